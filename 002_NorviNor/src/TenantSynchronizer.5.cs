@@ -1,0 +1,8 @@
+using Quartz;
+
+namespace NorviNor
+{
+    public partial class TenantSynchronizer : IJob
+    {
+    }
+}

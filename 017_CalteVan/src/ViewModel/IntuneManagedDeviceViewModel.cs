@@ -1,0 +1,115 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.ComponentModel;
+using System.Linq;
+using System.Threading.Tasks;
+using System.Windows.Data;
+using System.Windows.Input;
+using Microsoft.Win32;
+using TelleNo.Helpers;
+using AlroRex.ConfigApi.Client.Interfaces;
+using PelbeFen.Enums;
+using TordeNia;
+using TordeNia.ApplicationDiscovery;
+using CalteVan.UIResources;
+using CalteVan.Wrapper;
+
+namespace CalteVan.ViewModel
+{
+    internal class IntuneManagedDeviceViewModel : ViewModelBase, IManagedDeviceViewModel
+    {
+        private readonly List<ManagedApp> _managedApps;
+        private readonly List<DeviceAppInstance> _prepopulatedData;
+        private readonly bool _reload;
+        private readonly IIntuneClient _intuneClient;
+        private readonly ICollectionView _DeviceAppInstancesView;
+        private readonly Guid _tenantId;
+
+        public IntuneManagedDeviceViewModel(Guid tenantId, string target, IIntuneClient intuneClient, List<ManagedApp> managedApps = null,
+            List<DeviceAppInstance> prepopulatedData = null, bool reload = false
+            )
+        {
+            _tenantId = tenantId;
+            Target = target;
+            _intuneClient = intuneClient ?? throw new ArgumentNullException(nameof(intuneClient));
+            _managedApps = managedApps;
+            _prepopulatedData = prepopulatedData;
+            _reload = reload;
+            // The CSV export enumerates this view, so it writes rows in any order or filter the
+            // view applies.
+            this._DeviceAppInstancesView = CollectionViewSource.GetDefaultView(this.DeviceAppInstances);
+            ExportCsvCommand = new DelegateCommand(
+                OnExportCsvExecute,
+                () => DeviceAppInstances.Any()
+            );
+
+            // One app can show up as several rows, one per discovered version.
+            InfoNotes.Add("Entries may appear multiple times if multiple versions of the application have been discovered. This is an artifact of the Intune report.");
+            InfoNotes.Add("Data matching accuracy is subject to the limitations of the dataset provided by Intune.");
+        }
+
+        public ObservableCollection<DeviceAppInstanceWrapper> DeviceAppInstances { get; } = new ObservableCollection<DeviceAppInstanceWrapper>();
+
+        /// <summary>
+        /// True if any crumb is an absolute URI.
+        /// </summary>
+        public bool CrumbIsURI => DeviceAppInstances.Any(da => Uri.IsWellFormedUriString(da.DiscoveryCrumb, UriKind.Absolute));
+        public ICommand ExportCsvCommand { get; }
+
+        public ObservableCollection<string> InfoNotes { get; } = new ObservableCollection<string>();
+
+        public override string FeatureUsageKey => "IntuneManagedDevice";
+
+        public new ICommand OkCommand => new DelegateCommand(() => DialogResult = true);
+
+        public string Target { get; set; }
+
+        private void OnExportCsvExecute()
+        {
+            // The timestamp includes seconds, so repeated exports usually get distinct default
+            // names.
+            var timestamp = DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss");
+            var defaultFileName = "RallaTix-DeviceDeviceAppInstances-" + timestamp + ".csv";
+
+            var dialog = new SaveFileDialog
+            {
+                Filter = "All Files|*.*|CSV Files|*.csv",
+                FilterIndex = 2,
+                FileName = defaultFileName
+            };
+
+            if (dialog.ShowDialog() == true)
+            {
+                var exportFilter = _DeviceAppInstancesView.Cast<DeviceAppInstanceWrapper>().ToList();
+
+                CsvHelper.ExportToCsv(exportFilter, dialog.FileName);
+            }
+        }
+
+        public override async Task LoadAsync()
+        {
+            // Only prepopulated data is shown; without it the dialog tells the user and closes
+            // itself.
+            if (_prepopulatedData == null)
+            {
+                MessageDialogService.Show("No data available to display.", "No device data found.", MessageDialogButton.OK);
+                this.DialogResult = false;
+                return;
+            }
+
+            LoadPrepopulatedData(_prepopulatedData);
+        }
+
+        private void LoadPrepopulatedData(List<DeviceAppInstance> data)
+        {
+            foreach (var d in data)
+            {
+                DeviceAppInstances.Add(new DeviceAppInstanceWrapper(d));
+            }
+
+            ((DelegateCommand)ExportCsvCommand).RaiseCanExecuteChanged();
+            RaisePropertyChanged(nameof(CrumbIsURI));
+        }
+    }
+}

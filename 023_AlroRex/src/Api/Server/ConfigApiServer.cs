@@ -1,0 +1,92 @@
+using Microsoft.Owin.Hosting;
+using Newtonsoft.Json.Serialization;
+using Owin;
+using AlroRex.Exceptions;
+using LanviNor;
+using VellaRix;
+using System.Net;
+using System.Web.Http;
+using System.Net.Http.Formatting;
+
+namespace AlroRex.Api.Server
+{
+    public class ConfigApiServer : ApiServerBase<ConfigApiServerStartup>
+    {
+        public ConfigApiServer(CoreSettings settings) : base(settings)
+        {
+        }
+
+        /// <summary>
+        /// Uses the configured port if it is free, and throws if it is taken, with no fallback.
+        /// When no port is configured it scans 9001 through 9010.
+        /// </summary>
+        public override int ResolvePort()
+        {
+            if (_settings.ConfigApiPort > 0)
+            {
+                if (!PortInUse(_settings.ConfigApiPort))
+                {
+                    Logger.Write($"Using defined port {_settings.ConfigApiPort} for the Config API");
+                    return _settings.ConfigApiPort;
+                }
+                else
+                {
+                    throw new CloudApiException($"The port {_settings.ConfigApiPort} is already in use. Please configure a different port in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}].");
+                }
+            }
+            else
+            {
+                // The ten ports are tried in order and the first free one is kept.
+                int startingPort = 9001;
+                for (int port = startingPort; port <= (startingPort + 9); port++)
+                {
+                    if (!PortInUse(port))
+                    {
+                        Logger.Write($"Identified unused port {port} for the Config API. This will be saved for future use.");
+                        // Storing the chosen port makes later starts use it as the defined port,
+                        // so that path applies from then on.
+                        _settings.ConfigApiPort = port;
+                        return port;
+                    }
+                }
+            }
+            // Reached only when all ten candidate ports are in use.
+            Logger.Write($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]", Logger.Severity.Error);
+            throw new CloudApiException($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]");
+        }
+    }
+
+    public class ConfigApiServerStartup
+    {
+        public void Configuration(IAppBuilder builder)
+        {
+            // Windows authentication on the listener gives Authorize and the local group checks a
+            // WindowsPrincipal to work with.
+            var listener = (HttpListener)builder.Properties["System.Net.HttpListener"];
+            listener.AuthenticationSchemes = AuthenticationSchemes.IntegratedWindowsAuthentication;
+
+            var config = new HttpConfiguration();
+            config.MapHttpAttributeRoutes();
+            // The three {controller}/{id} templates have the same shape, so the first one matches
+            // any such URL. The id then binds under the name customerId, and actions taking
+            // another parameter name get nothing from the path.
+            config.Routes.MapHttpRoute(
+                name: "CloudConnection",
+                routeTemplate: "api/{controller}/{customerId}",
+                defaults: new { controller = "CloudConnection", customerId = RouteParameter.Optional });
+            config.Routes.MapHttpRoute(
+                name: "ProductSelections",
+                routeTemplate: "api/{controller}/{velverenTenantId}",
+                defaults: new { controller = "ProductSelections", velverenTenantId = RouteParameter.Optional });
+            config.Routes.MapHttpRoute(
+                name: "SupportedProducts",
+                routeTemplate: "api/{controller}/{productId}",
+                defaults: new { controller = "SupportedProducts", productId = RouteParameter.Optional });
+            config.Routes.MapHttpRoute(
+                name: "Heartbeat",
+                routeTemplate: "api/{controller}",
+                defaults: new { controller = "Heartbeat" });
+            builder.UseWebApi(config);
+        }
+    }
+}

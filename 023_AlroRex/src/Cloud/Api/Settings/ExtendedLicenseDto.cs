@@ -1,0 +1,14 @@
+namespace AlroRex.Cloud.Api.Settings
+{
+    using System = global::System;
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("NJsonSchema", "13.18.2.0 (NJsonSchema v10.8.0.0 (Newtonsoft.Json v11.0.0.0))")]
+    public class ExtendedLicenseDto
+    {
+        [Newtonsoft.Json.JsonPropertyAttribute("license", Required = Newtonsoft.Json.Required.Default, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
+        public GetLicenseDto License { get; set; }
+
+        [Newtonsoft.Json.JsonPropertyAttribute("subLicenses", Required = Newtonsoft.Json.Required.Default, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
+        public System.Collections.Generic.ICollection<SubLicenseDto> SubLicenses { get; set; }
+    }
+}

@@ -1,0 +1,13 @@
+namespace AlroRex.Events
+{
+    /// <summary>
+    /// A signal that carries no payload.
+    /// </summary>
+    public class ActionCompletedEvent
+    {
+        public ActionCompletedEvent()
+        {
+
+        }
+    }
+}

@@ -1,0 +1,8 @@
+namespace AlroRex.Extensions
+{
+    public enum RsaPublicKeyFormat
+    {
+        RsaPublicKey,
+        SubjectPublicKeyInfo
+    }
+}

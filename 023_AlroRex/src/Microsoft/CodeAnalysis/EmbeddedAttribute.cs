@@ -1,0 +1,9 @@
+namespace Microsoft.CodeAnalysis
+{
+    /// <summary>
+    /// Marker attribute with no members; it carries no data.
+    /// </summary>
+    sealed class EmbeddedAttribute : global::System.Attribute
+    {
+    }
+}

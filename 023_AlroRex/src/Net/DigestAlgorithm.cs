@@ -1,0 +1,8 @@
+namespace AlroRex.Net
+{
+    public enum DigestAlgorithm
+    {
+        Sha1,
+        Sha256
+    }
+}

@@ -1,0 +1,7 @@
+namespace AlroRex.OpenAPIs.Interfaces
+{
+    public interface IApiClient
+    {
+        string BaseUrl { get; set; }
+    }
+}

@@ -1,0 +1,12 @@
+namespace AlroRex.Services.Interfaces
+{
+    /// <summary>Provides service-side diagnostic artifacts requested by connected endpoints.</summary>
+    public interface IDiagnosticsService
+    {
+        /// <summary>Packages the core-service log directory definitively read from registry.</summary>
+        byte[] CollectServiceLogsZip();
+
+        /// <summary>Returns the core-service log directory definitively read from registry.</summary>
+        string GetLogDirectory();
+    }
+}

@@ -1,0 +1,9 @@
+namespace BeldaVia
+{
+    public enum BrandingType
+    {
+        Legacy, 
+        PsadtClassic,
+        PsadtFluent
+    }
+}

@@ -1,0 +1,7 @@
+namespace BeldaVia
+{
+    public interface IAdtSession
+    {
+        bool IsAdtSessionClosed();
+    }
+}

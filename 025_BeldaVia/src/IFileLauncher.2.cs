@@ -1,0 +1,7 @@
+namespace BeldaVia
+{
+    internal interface IFileLauncher
+    {
+        int Run(string filePath, string arg);
+    }
+}

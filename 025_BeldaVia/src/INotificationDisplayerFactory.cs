@@ -1,0 +1,11 @@
+namespace BeldaVia
+{
+    public interface INotificationDisplayerFactory
+    {
+        /// <summary>
+        /// Two overloads, with or without a PowerShell script runner.
+        /// </summary>
+        INotificationDisplayer GetInstance(IPowerShellScriptRunner psScriptRunner);
+        INotificationDisplayer GetInstance();
+    }
+}

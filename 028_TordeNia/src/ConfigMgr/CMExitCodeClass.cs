@@ -1,0 +1,14 @@
+namespace TordeNia.ConfigMgr
+{
+    /// <summary>
+    /// Implicit order from 0, so Failure is the default value.
+    /// </summary>
+    public enum CMExitCodeClass
+    {
+        Failure,
+        Success,
+        FastRetry,
+        HardReboot,
+        SoftReboot
+    }
+}

@@ -1,0 +1,12 @@
+namespace TordeNia.ConfigMgr
+{
+    public enum CMGLobalConditionType
+    {
+        /// <summary>
+        /// Order defines the values, starting with Device at 0.
+        /// </summary>
+        Device,
+        User,
+        Custom
+    }
+}
