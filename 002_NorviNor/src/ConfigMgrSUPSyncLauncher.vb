@@ -13,7 +13,7 @@ Public Class ConfigMgrSUPSyncLauncher
             retVal = configMgrSmsProviderHelper.TriggerSupSyncNow(isFullSync)
             ' Zero is the only success code; any other value is logged as a failure.
             If retVal = 0 Then
-                Logger.Write($"{Resources.Info_SupSyncSuccess}", Logger.Severity.Info)
+                Logger.Write($"{Resources.Info_SupSyncSuccess}", Logger.Severity.Information)
             Else
                 Logger.Write($"{Resources.Err_SupSyncFail}", Logger.Severity.Err)
             End If
@@ -42,19 +42,19 @@ Public Class ConfigMgrSUPSyncLauncher
     Public Shared Sub CreateSynFile(ByRef path As String)
         If Not String.IsNullOrEmpty(path) Then
             Dim fi As FileInfo
-            Logger.Write($"{Resources.Info_SyncFilePath} {path}", Logger.Severity.Info)
+            Logger.Write($"{Resources.Info_SyncFilePath} {path}", Logger.Severity.Information)
             fi = New FileInfo(System.IO.Path.Combine(path, "SELF.SYN"))
             ' An existing SELF.SYN is left untouched and only a warning is logged, so a pending
             ' request is never overwritten.
             If Not fi.Exists Then
                 ' Closing the writer at once leaves an empty file and releases its handle.
                 fi.CreateText.Close()
-                Logger.Write($"{Resources.Info_SyncFileCreated} {path}", Logger.Severity.Info)
+                Logger.Write($"{Resources.Info_SyncFileCreated} {path}", Logger.Severity.Information)
             Else
-                Logger.Write($"{Resources.Warning_SyncFileAlreadyExists} {path}", Logger.Severity.Warn)
+                Logger.Write($"{Resources.Warning_SyncFileAlreadyExists} {path}", Logger.Severity.Warning)
             End If
         Else
-            Logger.Write($"{Resources.Warning_CantFindSmsInstallationDirectory}", Logger.Severity.Warn)
+            Logger.Write($"{Resources.Warning_CantFindSmsInstallationDirectory}", Logger.Severity.Warning)
             ' A null or empty path logs a warning, then throws, so callers must handle
             ' FileNotFoundException.
             Throw New FileNotFoundException(String.Empty, path)

@@ -36,7 +36,7 @@ Public Class DailyScheduleStragety
 
             Return nextDate
         Catch ex As Exception
-            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return startingAt.AddDays(1)

@@ -15,7 +15,7 @@ Public Class HourlyScheduleStrategy
             ' ScheduleTime and no jitter.
             Return startingAt.AddHours(settings.HourlyInterval)
         Catch ex As Exception
-            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return startingAt.AddDays(1)
@@ -30,7 +30,7 @@ Public Class HourlyScheduleStrategy
             ' leaves the Date range, the one-day fallback is used.
             Return lastSyncDate.AddHours(settings.HourlyInterval)
         Catch ex As Exception
-            Logger.WriteException("while computing the next sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the next sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return (lastSyncDate.AddDays(1))

@@ -38,7 +38,7 @@ Public Class LastWeekDayOfTheMonthStrategy
 
             Return nextDate
         Catch ex As Exception
-            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return startingAt.AddDays(1)

@@ -43,7 +43,7 @@ Public Class MonthlyScheduleStrategy
 
             Return nextDate
         Catch ex As Exception
-            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return startingAt.AddDays(1)

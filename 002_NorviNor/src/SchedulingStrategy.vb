@@ -107,7 +107,7 @@ Public MustInherit Class SchedulingStrategy
             ' FifthWeek can spill into the next month, so callers check the month.
             dateTime = dateTime.AddDays(CInt(weekRank) * 7)
         Catch ex As Exception
-            Logger.Write($"StartingDate = {month}/{year} day = {day} of the {weekRank}", Logger.Severity.Error)
+            Logger.Write($"StartingDate = {month}/{year} day = {day} of the {weekRank}", Logger.Severity.Errors)
         End Try
 
         Return dateTime

@@ -80,7 +80,7 @@ Public Module SoftwareDistributionPackageHandler
                     Throw New ArgumentOutOfRangeException("sdp", "Couldn't infer Installable Item type.")
             End Select
         Catch ex As Exception
-            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Err_UpdatingCommandLine, ex.Message), Logger.Severity.Error)
+            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Err_UpdatingCommandLine, ex.Message), Logger.Severity.Errors)
         End Try
     End Sub
 

@@ -12,7 +12,7 @@ using AlroRex.Notifications;
 using AlroRex.Publishing.Intune;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;

@@ -30,7 +30,7 @@ Public Class WeeklyScheduleStrategy
                 Return nextDate.Value.AddDays(settings.ScheduleDay - startingAt.DayOfWeek)
             End If
         Catch ex As Exception
-            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while computing the first sync date", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return startingAt.AddDays(1)

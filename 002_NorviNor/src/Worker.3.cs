@@ -3,7 +3,7 @@ using AlroRex.Events;
 using AlroRex.Net;
 using System;
 using System.Diagnostics;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System.Threading;
 using System.Threading.Tasks;
 using Environment = System.Environment;

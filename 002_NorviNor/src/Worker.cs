@@ -16,7 +16,7 @@ using AlroRex.Settings;
 using TallaLin.Extensions;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor.Configurations;
 using CylaTra;
 using CylaTra.FileOperations;

@@ -472,7 +472,7 @@ namespace CyteTo.ViewModel
                 Logger.WriteException(
                     "while connecting to Azure with your Azure App Registration details.",
                     exc,
-                    Logger.Severity.Error,
+                    Logger.Severity.Errors,
                     Resources.Err_KB_AppRegistration);
             }
 

@@ -16,7 +16,7 @@ Public Class SupportedProductHandler
     Try
       supportedPost = XDocument.Load(path)
       ' The count includes comments and text nodes, so it can exceed the number of vendors.
-      Logger.Write(String.Format("{0} nodes found in the SupportedProducts file.", supportedPost.Root.Nodes.Count), Logger.Severity.Info)
+      Logger.Write(String.Format("{0} nodes found in the SupportedProducts file.", supportedPost.Root.Nodes.Count), Logger.Severity.Information)
       For Each vendorNode As XNode In supportedPost.Root.Nodes
         Try
           If vendorNode.NodeType = XmlNodeType.Element Then
@@ -33,11 +33,11 @@ Public Class SupportedProductHandler
             End If
           End If
         Catch ex As Exception
-          Logger.Write(My.Resources.Resources.Err_GetSupportedProductsNode & ex.Message, Logger.Severity.Error)
+          Logger.Write(My.Resources.Resources.Err_GetSupportedProductsNode & ex.Message, Logger.Severity.Errors)
         End Try
       Next
     Catch ex As Exception
-      Logger.Write(My.Resources.Resources.Err_GetSupportedProductsGeneral & ex.Message, Logger.Severity.Error)
+      Logger.Write(My.Resources.Resources.Err_GetSupportedProductsGeneral & ex.Message, Logger.Severity.Errors)
     End Try
     Return result
   End Function
@@ -69,7 +69,7 @@ Public Class SupportedProductHandler
           End If
         End If
       Catch ex As Exception
-        Logger.Write(My.Resources.Resources.Err_GetVendor & ex.Message, Logger.Severity.Error)
+        Logger.Write(My.Resources.Resources.Err_GetVendor & ex.Message, Logger.Severity.Errors)
       End Try
     Next
     Return result
@@ -175,7 +175,7 @@ Public Class SupportedProductHandler
           End If
         End If
       Catch ex As Exception
-        Logger.Write(My.Resources.Resources.Err_GetProduct & ex.Message, Logger.Severity.Error)
+        Logger.Write(My.Resources.Resources.Err_GetProduct & ex.Message, Logger.Severity.Errors)
       End Try
     Next
     ' Every bit of the requested capability must be set. For example, with a request of 3 and a
@@ -252,7 +252,7 @@ Public Class SupportedProductHandler
         End If
       Catch ex As Exception
         ' TargetSite names the method that threw.
-        Logger.Write(String.Format("{0} {1} {2}", My.Resources.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Error)
+        Logger.Write(String.Format("{0} {1} {2}", My.Resources.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Errors)
       End Try
     Next
     Return result

@@ -154,7 +154,7 @@ Public Class FrmSccmAppManager
 
             If DgvApplications.SelectedRows.Count = 1 Then
                 Dim dgvRow As DataGridViewRow = DgvApplications.SelectedRows(0)
-                Logger.Write($"Extracting content of {dgvRow.Cells("Publisher").Value} {dgvRow.Cells("Title").Value}", Logger.Severity.Info)
+                Logger.Write($"Extracting content of {dgvRow.Cells("Publisher").Value} {dgvRow.Cells("Title").Value}", Logger.Severity.Information)
                 Dim dialog As FolderBrowserDialog = New FolderBrowserDialog()
                 If dialog.ShowDialog() = DialogResult.OK Then
                     Dim app As Application = dgvRow.Cells("AppObj").Value
@@ -163,7 +163,7 @@ Public Class FrmSccmAppManager
                     Dim sourcePath As String = app.DeploymentTypes(0).Installer.Contents(0).Location
                     Dim sourceDirectoryInfo As DirectoryInfo = New DirectoryInfo(sourcePath)
                     If sourceDirectoryInfo.Exists Then
-                        Logger.Write($"Copying file from {sourceDirectoryInfo.FullName} to {dialog.SelectedPath}", Logger.Severity.Info)
+                        Logger.Write($"Copying file from {sourceDirectoryInfo.FullName} to {dialog.SelectedPath}", Logger.Severity.Information)
 
                         ' GetFiles returns top-level files only, so subfolders are not copied.
                         ' CopyTo does not overwrite, so an existing file stops the remaining
@@ -183,7 +183,7 @@ Public Class FrmSccmAppManager
                 MessageBox.Show("Select one and only one application.", "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while extracting a package from SCCM", ex, Logger.Severity.Error, "")
+            Logger.WriteException("while extracting a package from SCCM", ex, Logger.Severity.Errors, "")
         End Try
         Me.Cursor = Cursors.Default
         ChangeUIState(True)

@@ -140,11 +140,11 @@ Partial Public Class SccmHelper
 
                     installer.InstallProcessDetection.ProcessList.Add(procInfo)
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while adding an executable file to close. {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while adding an executable file to close. {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
                 End Try
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while adding an executable file to close. {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while adding an executable file to close. {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
     End Sub
 

@@ -64,7 +64,7 @@ Partial Public Class SccmHelper
 
                         If Not String.IsNullOrWhiteSpace(tierApp.PackageID) Then
 
-                            Logger.Write($"Found a superseded application: {tier}", Logger.Severity.INFO)
+                            Logger.Write($"Found a superseded application: {tier}", Logger.Severity.Information)
 
                             ' -NAMEDOBJECT
                             ' Previously, object full name was derived from NamedObject.DefaultScope
@@ -90,10 +90,10 @@ Partial Public Class SccmHelper
                                 appWrapper.InnerAppManObject = app
                                 appWrapper.PutWithRetry()
 
-                                Logger.Write($"New application name: {newName}", Logger.Severity.INFO)
+                                Logger.Write($"New application name: {newName}", Logger.Severity.Information)
 
                             Else
-                                Logger.Write($"No need to append the software version to {app.Title}", Logger.Severity.INFO)
+                                Logger.Write($"No need to append the software version to {app.Title}", Logger.Severity.Information)
                             End If
 
                         End If
@@ -195,7 +195,7 @@ Partial Public Class SccmHelper
 
         If categoryName Is Nothing Then
             Logger.Write($"Cannot retrieve {NameOf(SmsSecuredCategory)} " &
-                          $"with {NameOf(categoryName)}=null", Logger.Severity.ERROR)
+                          $"with {NameOf(categoryName)}=null", Logger.Severity.Errors)
             Throw New ArgumentNullException(NameOf(categoryName))
         End If
 
@@ -219,7 +219,7 @@ Partial Public Class SccmHelper
         Next
 
         Logger.Write($"Cannot retrieve {NameOf(SmsSecuredCategory)} " &
-                          $"with {NameOf(categoryName)}={If(categoryName, "null")}", Logger.Severity.ERROR)
+                          $"with {NameOf(categoryName)}={If(categoryName, "null")}", Logger.Severity.Errors)
 
         Return Nothing
     End Function
@@ -228,7 +228,7 @@ Partial Public Class SccmHelper
 
         If categoryId Is Nothing Then
             Logger.Write($"Cannot retrieve {NameOf(SmsSecuredCategory)} " &
-                          $"with {NameOf(categoryId)}=null", Logger.Severity.ERROR)
+                          $"with {NameOf(categoryId)}=null", Logger.Severity.Errors)
             Throw New ArgumentNullException(NameOf(categoryId))
         End If
 
@@ -250,7 +250,7 @@ Partial Public Class SccmHelper
         Next
 
         Logger.Write($"Cannot retrieve {NameOf(SmsSecuredCategory)} " &
-                          $"with {NameOf(categoryId)}={If(categoryId, "null")}", Logger.Severity.ERROR)
+                          $"with {NameOf(categoryId)}={If(categoryId, "null")}", Logger.Severity.Errors)
 
         ' An unknown ID is an error here, unlike the by-name lookup.
         Throw New ArgumentOutOfRangeException(NameOf(categoryId))
@@ -260,7 +260,7 @@ Partial Public Class SccmHelper
 
         If objectKey Is Nothing Then
             Logger.Write($"Cannot retrieve SMS_SecuredCategoryMembership " &
-                          $"with {NameOf(objectKey)}=null", Logger.Severity.ERROR)
+                          $"with {NameOf(objectKey)}=null", Logger.Severity.Errors)
             Throw New ArgumentNullException(NameOf(objectKey))
         End If
 
@@ -269,7 +269,7 @@ Partial Public Class SccmHelper
             Logger.Write($"Cannot retrieve SMS_SecuredCategoryMembership " &
                             $"with {NameOf(objectKey)}={objectKey} " &
                             $"because the list of known {NameOf(SecurityScopes)} is empty." &
-                            $"{NameOf(RefreshSecurityScopes)} should be called prior to {NameOf(GetSecurityScopeMemberships)}", Logger.Severity.ERROR)
+                            $"{NameOf(RefreshSecurityScopes)} should be called prior to {NameOf(GetSecurityScopeMemberships)}", Logger.Severity.Errors)
             Throw New EmptyListException(NameOf(SecurityScopes))
         End If
 
@@ -324,14 +324,14 @@ Partial Public Class SccmHelper
     Public Sub UpdateSecurityScopes(packageID As String, sccmAppRoleScopeTagIds As List(Of String), enforceScopes As Boolean)
 
         If packageID Is Nothing Then
-            Logger.Write($"Cannot update security scopes for {NameOf(packageID)}=null", Logger.Severity.ERROR)
+            Logger.Write($"Cannot update security scopes for {NameOf(packageID)}=null", Logger.Severity.Errors)
             Throw New ArgumentNullException(NameOf(packageID))
         End If
 
         If (Not SecurityScopes.Any()) Then
             Logger.Write($"Cannot update Security Scopes for {NameOf(packageID)}={packageID} " &
                             $"because the list of known {NameOf(SecurityScopes)} is empty." &
-                            $"{NameOf(RefreshSecurityScopes)} should be called prior to {NameOf(UpdateSecurityScopes)}", Logger.Severity.ERROR)
+                            $"{NameOf(RefreshSecurityScopes)} should be called prior to {NameOf(UpdateSecurityScopes)}", Logger.Severity.Errors)
             Throw New EmptyListException(NameOf(SecurityScopes))
         End If
 
@@ -354,7 +354,7 @@ Partial Public Class SccmHelper
         If enforceScopes Then
 
             Logger.Write($"Product is configured to enforce selected scopes. Checked for unexpected scopes",
-                      Logger.Severity.INFO)
+                      Logger.Severity.Information)
 
             Dim extraScopes As List(Of SmsSecuredCategory) = GetExtraScopes(modelName, Enums.ConfigMgrObjectType.Application, scopesToProcess)
 
@@ -462,7 +462,7 @@ Partial Public Class SccmHelper
         Catch ex As Exception
             ' Errors are logged and turned into an empty title, so callers cannot tell a failure
             ' from a missing app.
-            Logger.Write($"An error occurred while retreiving ConfigMgr application title: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ERROR)
+            Logger.Write($"An error occurred while retreiving ConfigMgr application title: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         Return String.Empty
@@ -480,7 +480,7 @@ Partial Public Class SccmHelper
             Next
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while retreiving ConfigMgr application title: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ERROR)
+            Logger.Write($"An error occurred while retreiving ConfigMgr application title: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         Return String.Empty

@@ -85,11 +85,11 @@ Partial Public Class SccmHelper
                     Dim resultWrapper As AppManWrapper = AppManWrapper.WrapExisting(resultObject, New ApplicationFactory())
                     applications.Add(resultWrapper)
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while retreiving a ConfigMgr application [{appName}]: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while retreiving a ConfigMgr application [{appName}]: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
                 End Try
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while retreiving ConfigMgr applications: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while retreiving ConfigMgr applications: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
         Return applications
     End Function
@@ -181,7 +181,7 @@ Partial Public Class SccmHelper
                 contentDir.Delete(True)
                 Logger.Write($"{appTitle} has been fully removed from ConfigMgr.")
             Catch ex As Exception
-                Logger.Write($"An error occurred while deleting the content folder: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+                Logger.Write($"An error occurred while deleting the content folder: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
             End Try
         Else
             Logger.Write($"The content folder {contentPath} doesn't exist.", Logger.Severity.Warning)
@@ -273,7 +273,7 @@ Partial Public Class SccmHelper
                         Logger.Write("Deployment deleted.")
                     End Try
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while deleting a deployment: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while deleting a deployment: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
                 End Try
             Next
         End If

@@ -141,9 +141,9 @@ Partial Public Class SccmHelper
                 newDeploymentType.Supersedes.Add(rule)
             Next
 
-            Logger.Write($"A total of {oldDeploymentType.Supersedes.Count} supersedence relationships copied forward", Logger.Severity.Verbose)
+            Logger.Write($"A total of {oldDeploymentType.Supersedes.Count} supersedence relationships copied forward", Logger.Severity.Debug)
         Else
-            Logger.Write($"No supersedence relationships found to copy forward from {oldDeploymentType.Name} with id {oldDeploymentType.Id}", Logger.Severity.Verbose)
+            Logger.Write($"No supersedence relationships found to copy forward from {oldDeploymentType.Name} with id {oldDeploymentType.Id}", Logger.Severity.Debug)
         End If
     End Sub
 
@@ -176,12 +176,12 @@ Partial Public Class SccmHelper
                 ' settings, so old ones would duplicate or contradict them. Requirements already
                 ' on the new deployment type are not added twice.
                 If t.Expression.[GetType]() <> GetType(OperatingSystemExpression) AndAlso Not newDeploymentType.Requirements.Contains(t) Then
-                    Logger.Write($"Identified requirement to copy: {t.Annotation.DisplayName.Text}", Logger.Severity.Verbose)
+                    Logger.Write($"Identified requirement to copy: {t.Annotation.DisplayName.Text}", Logger.Severity.Debug)
                     newDeploymentType.Requirements.Add(t)
                     currentCount += 1
                 End If
             Next
-            If currentCount > 0 Then Logger.Write($"{currentCount} requirement{If(currentCount > 1, "s have", " has")} been carried from the previous deployment type.", Logger.Severity.Verbose)
+            If currentCount > 0 Then Logger.Write($"{currentCount} requirement{If(currentCount > 1, "s have", " has")} been carried from the previous deployment type.", Logger.Severity.Debug)
         Catch exception As Exception
             Logger.WriteException($"while preserving the requirements from the previous deployment type", exception, Logger.Severity.Err)
         End Try

@@ -16,7 +16,7 @@ Partial Public Class SccmHelper
     ''' </summary>
     Private Sub UpdateAppDependencyReference(appCIID As String, oldDTID As ObjectId, newDTID As ObjectId)
         Try
-            Logger.Write($"Updating dependencies for: {GetApplicationTitleFromCIID(appCIID)}", Logger.Severity.Info)
+            Logger.Write($"Updating dependencies for: {GetApplicationTitleFromCIID(appCIID)}", Logger.Severity.Information)
 
             Dim newApp = GetApplicationFromCIID(appCIID)
             Dim modelApp As Application = newApp.InnerAppManObject

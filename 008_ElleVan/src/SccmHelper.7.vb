@@ -48,7 +48,7 @@ Partial Public Class SccmHelper
             ' When no source folder is given it defaults to 0. The MoveMembers call is skipped
             ' when the destination resolves to the same ID as the source.
             If destinationFolderID <> sourceFolderID Then
-                Logger.Write($"{My.Resources.Info_MovingAppFrom} {sourceFolderID} to {destinationFolderID}", Logger.Severity.Info)
+                Logger.Write($"{My.Resources.Info_MovingAppFrom} {sourceFolderID} to {destinationFolderID}", Logger.Severity.Information)
 
                 Dim InstanceKeyColl(0) As String
                 InstanceKeyColl(0) = modelName
@@ -66,7 +66,7 @@ Partial Public Class SccmHelper
                 ' MoveMembers reports success only as ReturnValue "0". Any other value is logged
                 ' as an error code, and nothing is thrown.
                 If (responseValue = "0") Then
-                    Logger.Write($"Application moved to [{destinationFolderID}] {destinationFolderPath}", Logger.Severity.Info)
+                    Logger.Write($"Application moved to [{destinationFolderID}] {destinationFolderPath}", Logger.Severity.Information)
                 Else
                     Logger.Write($"Failed to move the application to [{destinationFolderPath}], error code:{responseValue}", Logger.Severity.ErrorMsg)
                 End If

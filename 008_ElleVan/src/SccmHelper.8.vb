@@ -25,7 +25,7 @@ Partial Public Class SccmHelper
         Try
             Return SwbemServices.InstancesOf(query)
         Catch ex As COMException
-            WriteException($"while performing a WMI query to retrieve instances of an object. Will attempt again after reconnecting to the SMS Provider [Query: {query}]", ex, Logger.Severity.Error, "")
+            WriteException($"while performing a WMI query to retrieve instances of an object. Will attempt again after reconnecting to the SMS Provider [Query: {query}]", ex, Logger.Severity.Errors, "")
             SetupConnection()
             Return SwbemServices.InstancesOf(query)
         End Try
@@ -78,7 +78,7 @@ Partial Public Class SccmHelper
             ' quotes. The % wildcards added by GetQueryFormattedPath stay active.
             Dim escapedSourceFolder = GetQueryFormattedPath(sourceFolder).Replace("\", "\\").Replace("[", "[[]").Replace("'", "\'")
 
-            Logger.Write($"Querying SMSProvider for package info based on [SourceFolder: {sourceFolder}] [EscapedSourceFolder: {escapedSourceFolder}]", Logger.Severity.Verbose)
+            Logger.Write($"Querying SMSProvider for package info based on [SourceFolder: {sourceFolder}] [EscapedSourceFolder: {escapedSourceFolder}]", Logger.Severity.Debug)
             Dim query = $"SELECT ContentId, ContentSource, SecurityKey, ContentType, ContentUniqueID, ContentVersion, ObjectTypeId, RelatedContentID FROM SMS_Content WHERE (ContentSource LIKE '{escapedSourceFolder}%')"
             Dim contentPaths = ExecQuery(query)
 
@@ -122,14 +122,14 @@ Partial Public Class SccmHelper
                             .RelatedContentID = path.RelatedContentID
                         })
                     Catch ex As Exception
-                        WriteException("while adding package info to the list", ex, Logger.Severity.Error, "")
+                        WriteException("while adding package info to the list", ex, Logger.Severity.Errors, "")
                     End Try
                 End If
             Next
 
 
         Catch ex As Exception
-            WriteException($"while querying the SMSProvider for SMS_Content using source path [{sourceFolder}]", ex, Logger.Severity.Error, "")
+            WriteException($"while querying the SMSProvider for SMS_Content using source path [{sourceFolder}]", ex, Logger.Severity.Errors, "")
             ' Rethrown so that a failed query is not reported as an empty match.
             Throw
         End Try
@@ -161,7 +161,7 @@ Partial Public Class SccmHelper
                 success = DoRefresh(wrapper, dt)
             Next
         Catch ex As Exception
-            WriteException("while refreshing package source content", ex, Logger.Severity.Error, "")
+            WriteException("while refreshing package source content", ex, Logger.Severity.Errors, "")
         End Try
         Return success
     End Function
@@ -208,7 +208,7 @@ Partial Public Class SccmHelper
             Return True
 
         Catch smsEx As SmsException
-            Logger.Write($"A failure occurred while attempting to update content for [Deployment Type Name: {dtSelected.Name}] [Deployment Type ID: {dtSelected.Id}]", Logger.Severity.Error)
+            Logger.Write($"A failure occurred while attempting to update content for [Deployment Type Name: {dtSelected.Name}] [Deployment Type ID: {dtSelected.Id}]", Logger.Severity.Errors)
 
 
         End Try
@@ -292,7 +292,7 @@ Partial Public Class SccmHelper
 
                 ' An unrecognised state makes Enum.Parse throw, and nothing here catches it.
                 Dim syncStatus As SUPLastSyncState = [Enum].Parse(GetType(SUPLastSyncState), supLastSyncStatus)
-                Logger.Write($"Identified SUP [Name: {supName}] [LastSyncStatus: {syncStatus}]", Logger.Severity.Verbose)
+                Logger.Write($"Identified SUP [Name: {supName}] [LastSyncStatus: {syncStatus}]", Logger.Severity.Debug)
 
                 ' Returns True as soon as any update point is pending or syncing.
                 If {SUPLastSyncState.SyncPending,
@@ -312,7 +312,7 @@ Partial Public Class SccmHelper
     Public Function TriggerSupSyncNow(isFullSync As Boolean) As Integer
         Dim wmiClass = "SMS_SoftwareUpdate"
 
-        Logger.Write(My.Resources.Info_TriggeringSupSync, Logger.Severity.Info)
+        Logger.Write(My.Resources.Info_TriggeringSupSync, Logger.Severity.Information)
 
         ' Stays -1 when the sync call throws.
         Dim triggerStatus = -1
@@ -321,9 +321,9 @@ Partial Public Class SccmHelper
             Dim smsSoftwareUpdate = GetObject(wmiClass)
             triggerStatus = smsSoftwareUpdate.SyncNow(isFullSync)
 
-            Logger.Write($"{My.Resources.Info_TriggeredSupSync} {triggerStatus.ToString}", Logger.Severity.Info)
+            Logger.Write($"{My.Resources.Info_TriggeredSupSync} {triggerStatus.ToString}", Logger.Severity.Information)
         Catch ex As Exception
-            Logger.Write($"{My.Resources.Err_TriggeringSupSync} {ex.Message} {GetExceptionTypeFullName(ex)} [{triggerStatus.ToString}]", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_TriggeringSupSync} {ex.Message} {GetExceptionTypeFullName(ex)} [{triggerStatus.ToString}]", Logger.Severity.Errors)
         End Try
 
         Return triggerStatus
@@ -350,7 +350,7 @@ Partial Public Class SccmHelper
                 productList.Add(smsUpdateCategory)
             Next
         Catch ex As Exception
-            WriteException($"while querying for product based on name: {name}", ex, Logger.Severity.Error, "")
+            WriteException($"while querying for product based on name: {name}", ex, Logger.Severity.Errors, "")
         End Try
 
         Return productList
@@ -374,20 +374,20 @@ Partial Public Class SccmHelper
                 Dim isEnabled = category.IsSubscribed
 
                 ' Logged as a warning when the category is not yet subscribed.
-                Logger.Write($"Identified Update Category - [Name: {productName}] [Id: {instanceID}] [IsSubscribed: {isEnabled}]", If(isEnabled, Logger.Severity.Info, Logger.Severity.Warning))
+                Logger.Write($"Identified Update Category - [Name: {productName}] [Id: {instanceID}] [IsSubscribed: {isEnabled}]", If(isEnabled, Logger.Severity.Information, Logger.Severity.Warning))
 
                 'Modify the value
                 category.IsSubscribed = enabled
                 category.Put_()
 
-                Logger.Write($"[Name: {productName}] [Id: {instanceID}] Update Category has been {If(enabled, "enabled", "disabled")} in ConfigMgr", Logger.Severity.Info)
+                Logger.Write($"[Name: {productName}] [Id: {instanceID}] Update Category has been {If(enabled, "enabled", "disabled")} in ConfigMgr", Logger.Severity.Information)
 
 
 
             Next
 
         Catch ex As Exception
-            WriteException($"while attempting to {If(enabled, "enable", "disable")} RallaTix update category in ConfigMgr.", ex, Logger.Severity.Error, "https://docs.example/installation-guides/configmgr/updates")
+            WriteException($"while attempting to {If(enabled, "enable", "disable")} RallaTix update category in ConfigMgr.", ex, Logger.Severity.Errors, "https://docs.example/installation-guides/configmgr/updates")
         End Try
 
     End Sub

@@ -17,13 +17,13 @@ Partial Public Class SccmHelper
                 Dim catInstName = objInst.LocalizedCategoryInstanceName
                 Dim isSubscribed = objInst.IsSubscribed
                 ' A category that was not yet subscribed is logged as a warning.
-                Logger.Write($"Identified Update Category - [Name: {catInstName}] [Id: {catInstID}] [IsSubscribed: {isSubscribed}]", If(isSubscribed, Logger.Severity.Info, Logger.Severity.Warning))
+                Logger.Write($"Identified Update Category - [Name: {catInstName}] [Id: {catInstID}] [IsSubscribed: {isSubscribed}]", If(isSubscribed, Logger.Severity.Information, Logger.Severity.Warning))
                 objInst.IsSubscribed = True
                 objInst.Put_()
-                Logger.Write($"[Name: {catInstName}] [Id: {catInstID}] Update Category has been enabled in ConfigMgr", Logger.Severity.Info)
+                Logger.Write($"[Name: {catInstName}] [Id: {catInstID}] Update Category has been enabled in ConfigMgr", Logger.Severity.Information)
             Next
         Catch ex As Exception
-            Logger.WriteException("while attempting to enable RallaTix update category in ConfigMgr. Please enable the product manually according to the setup docs.", ex, Logger.Severity.Error, "https://docs.vendor.example/installation-guides/configmgr/updates")
+            Logger.WriteException("while attempting to enable RallaTix update category in ConfigMgr. Please enable the product manually according to the setup docs.", ex, Logger.Severity.Errors, "https://docs.vendor.example/installation-guides/configmgr/updates")
         End Try
     End Sub
 
@@ -49,37 +49,37 @@ Partial Public Class SccmHelper
         Try
             Return ExecQuery("SELECT * FROM SMS_Site").Count > 0
         Catch ex As Exception
-            Logger.WriteException("while testing the WMI layer of SCCM", ex, Logger.Severity.Error, "")
+            Logger.WriteException("while testing the WMI layer of SCCM", ex, Logger.Severity.Errors, "")
             Return False
         End Try
     End Function
 
     Public Function TestAdminRoleExists(roleName As Object) As Boolean
-        Logger.Write($"{My.Resources.Info_TestIfRoleExists} {roleName}", Logger.Severity.Info)
+        Logger.Write($"{My.Resources.Info_TestIfRoleExists} {roleName}", Logger.Severity.Information)
         Try
             ' The first matching row is enough. A query error is logged and then reported as
             ' False, the same as a missing role.
             For Each role In ExecQuery($"SELECT RoleID FROM SMS_Role WHERE RoleName='{EscapeWql(roleName)}'")
-                Logger.Write($"{My.Resources.Info_RoleExists} {roleName}", Logger.Severity.Info)
+                Logger.Write($"{My.Resources.Info_RoleExists} {roleName}", Logger.Severity.Information)
                 Return True
             Next
         Catch ex As Exception
-            Logger.Write($"{My.Resources.Err_TestIfRoleExists} [{roleName}] {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_TestIfRoleExists} [{roleName}] {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
         Logger.Write($"{My.Resources.Debug_RoleDoesNotExist} {roleName}", Logger.Severity.Debug)
         Return False
     End Function
 
     Public Function ImportAdminRole(rolesXML As String, overwrite As Boolean) As Integer
-        Logger.Write($"{My.Resources.Info_ImportingRole} {overwrite}", Logger.Severity.Info)
+        Logger.Write($"{My.Resources.Info_ImportingRole} {overwrite}", Logger.Severity.Information)
         Dim roleID As Integer = -1
         Try
             ' roleID stays -1 when the import fails, so callers see -1 and the error log shows
             ' [-1].
             roleID = CInt(GetObject("SMS_Role").ImportRole(rolesXML, overwrite))
-            Logger.Write($"{My.Resources.Info_ImportedRole} {roleID}", Logger.Severity.Info)
+            Logger.Write($"{My.Resources.Info_ImportedRole} {roleID}", Logger.Severity.Information)
         Catch ex As Exception
-            Logger.Write($"{My.Resources.Err_ImportingRole} {ex.Message} {GetExceptionTypeFullName(ex)} [{roleID}]", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_ImportingRole} {ex.Message} {GetExceptionTypeFullName(ex)} [{roleID}]", Logger.Severity.Errors)
         End Try
         Return roleID
     End Function
@@ -92,7 +92,7 @@ Partial Public Class SccmHelper
             ' missing, the exception is caught and an empty name is returned.
             Return doc.SelectSingleNode("/SMS_Roles/SMS_Role/@RoleName").Value
         Catch ex As Exception
-            Logger.Write($"{My.Resources.Err_ExtractingRoleName} {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_ExtractingRoleName} {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
             Return String.Empty
         End Try
     End Function
@@ -176,7 +176,7 @@ Partial Public Class SccmHelper
                 Return New SmsCategory(obj.PropertyList("LocalizedCategoryInstanceName"), CType(obj.PropertyList("CategoryInstanceID"), Integer), obj.PropertyList("CategoryInstance_UniqueID"))
             Next
         End If
-        Logger.Write($"Cannot retrieve SmsCategory with UniqueID={If(uniqueID, "null")}", Logger.Severity.Error)
+        Logger.Write($"Cannot retrieve SmsCategory with UniqueID={If(uniqueID, "null")}", Logger.Severity.Errors)
         ' Both a null ID and an ID with no match throw; UpdateCategories relies on this to skip
         ' IDs that do not resolve.
         Throw New ArgumentOutOfRangeException(NameOf(uniqueID))
@@ -209,7 +209,7 @@ Partial Public Class SccmHelper
                 Next
             End If
         Catch ex As Exception
-            Logger.WriteException($"while getting a category of type {categoryTypeName} with name {categoryName}", ex, Logger.Severity.Error, "")
+            Logger.WriteException($"while getting a category of type {categoryTypeName} with name {categoryName}", ex, Logger.Severity.Errors, "")
         End Try
         Logger.Write($"Unable to find a category with type {categoryTypeName} and name {categoryName}", Logger.Severity.Warning)
         ' Returns Nothing both when nothing matches and when the query fails; the warning is
@@ -234,12 +234,12 @@ Partial Public Class SccmHelper
         ' changed.
         If ReturnCodesChanged(returnCodes, exitCodes) Then
 
-            Logger.Write("Updating return codes…", Logger.Severity.Info)
+            Logger.Write("Updating return codes…", Logger.Severity.Information)
 
             Using enumerator = returnCodes.GetEnumerator()
                 While enumerator.MoveNext()
                     Dim returnCode = enumerator.Current
-                    Logger.Write($"Setting return code: {returnCode.Code.Value} - Type: {returnCode.Type.GetDescription()}", Logger.Severity.Info)
+                    Logger.Write($"Setting return code: {returnCode.Code.Value} - Type: {returnCode.Type.GetDescription()}", Logger.Severity.Information)
                 End While
             End Using
 
@@ -253,7 +253,7 @@ Partial Public Class SccmHelper
 
             appMgr.InnerAppManObject = app
             appMgr.PutWithRetry()
-            Logger.Write("Return codes updated", Logger.Severity.Info)
+            Logger.Write("Return codes updated", Logger.Severity.Information)
         End If
     End Sub
 
@@ -297,12 +297,12 @@ Partial Public Class SccmHelper
             Try
                 Dim ucMissingCat As SmsCategory = GetCategory(ucMissingCatID)
                 Dim ucMissingCatName As String = ucMissingCat.Name
-                Logger.Write($"Adding a missing user category to {app.Title}: {ucMissingCatName}", Logger.Severity.Info)
+                Logger.Write($"Adding a missing user category to {app.Title}: {ucMissingCatName}", Logger.Severity.Information)
                 ' User categories are added only to the first DisplayInfo entry.
                 app.DisplayInfo(0).UserCategories.Add(ucMissingCatID)
                 ucHasChanged = True
             Catch ex As Exception
-                Logger.WriteException("while retrieving an SmsCategory from his ID", ex, Logger.Severity.Error, "")
+                Logger.WriteException("while retrieving an SmsCategory from his ID", ex, Logger.Severity.Errors, "")
             End Try
         Next
 
@@ -312,12 +312,12 @@ Partial Public Class SccmHelper
             Try
                 Dim acMissingCat As SmsCategory = GetCategory(acMissingCatID)
                 Dim acMissingCatName As String = acMissingCat.Name
-                Logger.Write($"Adding a missing admin category to {app.Title}: {acMissingCatName}", Logger.Severity.Info)
+                Logger.Write($"Adding a missing admin category to {app.Title}: {acMissingCatName}", Logger.Severity.Information)
                 ' Admin category IDs are collected first and appended to CategoryIds in one
                 ' assignment below.
                 acCatIDs.Add(acMissingCatID)
             Catch ex As Exception
-                Logger.WriteException("while retrieving an SmsCategory from his ID", ex, Logger.Severity.Error, "")
+                Logger.WriteException("while retrieving an SmsCategory from his ID", ex, Logger.Severity.Errors, "")
             End Try
         Next
 
@@ -329,12 +329,12 @@ Partial Public Class SccmHelper
 
         ' The application is written only if at least one category was added.
         If ucHasChanged OrElse acCatIDs.Any Then
-            Logger.Write("Committing changes…", Logger.Severity.Info)
+            Logger.Write("Committing changes…", Logger.Severity.Information)
 
             appMgr.InnerAppManObject = app
             appMgr.PutWithRetry()
 
-            Logger.Write("Changes committed", Logger.Severity.Info)
+            Logger.Write("Changes committed", Logger.Severity.Information)
         End If
 
     End Sub
@@ -355,7 +355,7 @@ Partial Public Class SccmHelper
                 Exit For
             Next
         Catch ex As Exception
-            Logger.WriteException($"while querying the computer count of collectionId {collectionId}.", ex, Logger.Severity.Error, "")
+            Logger.WriteException($"while querying the computer count of collectionId {collectionId}.", ex, Logger.Severity.Errors, "")
         End Try
         ' Returns 0 both when no collection matches and when the query fails. Only the first row
         ' is read.
@@ -374,7 +374,7 @@ Partial Public Class SccmHelper
                 Exit For
             Next
         Catch ex As Exception
-            Logger.WriteException("while querying the computer count of collectionId SMS00001.", ex, Logger.Severity.Error, "")
+            Logger.WriteException("while querying the computer count of collectionId SMS00001.", ex, Logger.Severity.Errors, "")
         End Try
         Return count
     End Function

@@ -160,8 +160,8 @@ End If
 ' minimums. A newer site with an older console still gives False.
 Me._SupportsInstallBehavior = Me.SccmVersion >= Me.MIN_SITE_VERSION_FOR_INSTALL_BEHAVIOR AndAlso Me.ConsoleVersion >= Me.MIN_CONSOLE_VERSION_FOR_INSTALL_BEHAVIOR
 Catch ex As Exception
-Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_GettingSccmVersion, ex.Message, GetExceptionTypeFullName(ex)), Logger.Severity.Error)
-Logger.Write(My.Resources.Err_InsufficientPermissions, Logger.Severity.Error)
+Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_GettingSccmVersion, ex.Message, GetExceptionTypeFullName(ex)), Logger.Severity.Errors)
+Logger.Write(My.Resources.Err_InsufficientPermissions, Logger.Severity.Errors)
 ' Every failure in this block, including the unsupported-version check, surfaces
 ' as UnauthorizedAccessException. The real cause and its type are only in the log.
 Throw New UnauthorizedAccessException("Insufficient permissions for the computer account or connection account.")
@@ -188,15 +188,15 @@ Dim selectedProvider As SMSProviderLocation
 
 'If you get failures hire, swbemservice is not a com obj it is the return when 
 'connecting to the stupid wmi provider.  we need the swbemlocator obj for connection'
-Logger.Write(String.Format("Getting the list of SMS_ProviderLocation from [{0}]", Me.ServerName), Logger.Severity.Info)
+Logger.Write(String.Format("Getting the list of SMS_ProviderLocation from [{0}]", Me.ServerName), Logger.Severity.Information)
 wmiLocator = CreateObject("WbemScripting.SWbemLocator")
 ' Set on the locator before ConnectServer so every connection made through it uses
 ' this level. Level 6 is packet privacy.
 wmiLocator.Security_.AuthenticationLevel = 6
 If Not String.IsNullOrEmpty(Me.Username) Then
-Logger.Write(String.Format("Username={0}{1}", Me.Username, If(Not String.IsNullOrEmpty(Me.Password), " and provided password", " and no password")), Logger.Severity.Info)
+Logger.Write(String.Format("Username={0}{1}", Me.Username, If(Not String.IsNullOrEmpty(Me.Password), " and provided password", " and no password")), Logger.Severity.Information)
 Else
-Logger.Write("Using SYSTEM account", Logger.Severity.Info)
+Logger.Write("Using SYSTEM account", Logger.Severity.Information)
 End If
 
 
@@ -240,11 +240,11 @@ Else
 Logger.Write(String.Format("Unable to identify SMSProviderLocation matching {0} or {1} - falling back to looping full list of available providers",
 					   SmsProviderMachineName,
 					   Me.ServerName),
-					   Logger.Severity.Error)
+					   Logger.Severity.Errors)
 ' selectedProvider is the loop variable itself, so after Exit For it still holds
 ' the provider that connected, which is needed for SiteCode below.
 For Each selectedProvider In results.Where(Function(smsProv) smsProv.ProviderForLocalSite)
-	Logger.Write(String.Format("Connecting to {0}", selectedProvider.Machine), Logger.Severity.Info)
+	Logger.Write(String.Format("Connecting to {0}", selectedProvider.Machine), Logger.Severity.Information)
 	swbemServicesObj = wmiLocator.ConnectServer(selectedProvider.Machine, "root\sms\site_" + selectedProvider.SiteCode, Me.Username, Me.Password)
 	If swbemServicesObj IsNot Nothing Then
 		Exit For
@@ -254,7 +254,7 @@ End If
 
 
 If swbemServicesObj Is Nothing Then
-Logger.Write(My.Resources.Err_SccmServicesReturnsNothing, Logger.Severity.Error)
+Logger.Write(My.Resources.Err_SccmServicesReturnsNothing, Logger.Severity.Errors)
 Throw New Exception(My.Resources.Err_SccmServicesReturnsNothing)
 End If
 'Them SWbemServices object does not return itself but for some reason they still have it configured for returning SWbemServices'

@@ -105,10 +105,10 @@ Public Class SmsComponentManager
                 ' matches neither is logged, and the state stays Unknown.
                 componentState = [Enum].Parse(GetType(Enums.SmsComponentState), methodResult.Result)
             Catch ex As Exception
-                Logger.WriteException($"while querying for component state. [Component: {smsComponent}]. Unknown component state: {methodResult.Result}", ex, Logger.Severity.Error, "")
+                Logger.WriteException($"while querying for component state. [Component: {smsComponent}]. Unknown component state: {methodResult.Result}", ex, Logger.Severity.Errors, "")
             End Try
         Catch ex As Exception
-            Logger.WriteException($"while querying for component state. [Component: {smsComponent}]", ex, Logger.Severity.Error, "")
+            Logger.WriteException($"while querying for component state. [Component: {smsComponent}]", ex, Logger.Severity.Errors, "")
         End Try
 
         Return componentState
@@ -193,7 +193,7 @@ Public Class SmsComponentManager
         Dim result As Object = locator.ConnectServer(ServerName, "root\default", Username, Password)
 
         If result Is Nothing Then
-            Logger.Write(My.Resources.Resources.Err_SccmServicesReturnsNothing, Logger.Severity.Error)
+            Logger.Write(My.Resources.Resources.Err_SccmServicesReturnsNothing, Logger.Severity.Errors)
             Throw New Exception(My.Resources.Resources.Err_SccmServicesReturnsNothing)
         End If
 
@@ -202,7 +202,7 @@ Public Class SmsComponentManager
         ' instance.
         ComponentManager = result.Get(_smsComponentManagerClass)
 
-        Logger.Write($"{My.Resources.Resources.Info_SuccessfullyConnected} [ServerName: {ServerName}]", Logger.Severity.Info)
+        Logger.Write($"{My.Resources.Resources.Info_SuccessfullyConnected} [ServerName: {ServerName}]", Logger.Severity.Information)
     End Sub
     Private Function ExecuteMethod(methodName As String, smsComponent As SmsComponent) As Integer
         Dim returnValue As Integer = 1
@@ -220,7 +220,7 @@ Public Class SmsComponentManager
             ' 1.
             returnValue = executeResult.Result
         Catch ex As Exception
-            Logger.WriteException($"while executing the method {methodName} [ReturnValue: {executeResult.Result}]", ex, Logger.Severity.Error, "")
+            Logger.WriteException($"while executing the method {methodName} [ReturnValue: {executeResult.Result}]", ex, Logger.Severity.Errors, "")
         End Try
 
         Return returnValue

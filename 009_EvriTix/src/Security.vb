@@ -97,7 +97,7 @@ Public Class Security
         Try
             ' If Keys have not been rotated yet
             If String.IsNullOrWhiteSpace(registryProvider.GetRegistryValue(KEY_ROTATION_VALUENAME)) Then
-                Write("Keys have not been rotated yet, beginning key rotation.", Severity.INFO)
+                Write("Keys have not been rotated yet, beginning key rotation.", Severity.Information)
                 RotateKeysNow(registryProvider)
 
                 Dim privateKey As String = registryProvider.GetRegistryValue(PRIVATE_KEY_VALUENAME)
@@ -115,7 +115,7 @@ Public Class Security
                     Write("The keys were not rotated successfully", Severity.WARNING)
                     Return False
                 Else
-                    Write("The keys were rotated successfully", Severity.INFO)
+                    Write("The keys were rotated successfully", Severity.Information)
                     Return True
                 End If
             End If
@@ -170,7 +170,7 @@ Public Class Security
                     ' Find Allow rules for BUILTIN\Users
                     For Each rule As RegistryAccessRule In AAR
                         If Not removeRegistryAccessRules AndAlso rule.IsBuiltinUsersAllowRule Then
-                            Write("Identified at least one over permissioned Registry Access Rule", Severity.INFO)
+                            Write("Identified at least one over permissioned Registry Access Rule", Severity.Information)
                             removeRegistryAccessRules = True
                         End If
                     Next
@@ -189,7 +189,7 @@ Public Class Security
 
                             For Each rule As RegistryAccessRule In AAR
                                 If rule.IsBuiltinUsersAllowRule Then
-                                    Write("Identified an over permissioned Registry Access Rule - Remove Allow rule for BUILTIN\Users", Severity.INFO)
+                                    Write("Identified an over permissioned Registry Access Rule - Remove Allow rule for BUILTIN\Users", Severity.Information)
                                     ' Remove allow rule
                                     regKeySecurity.RemoveAccessRule(rule)
                                 End If
@@ -197,7 +197,7 @@ Public Class Security
 
                             ' Remove the allow rule for BUILTIN\Users
                             velverenSetupKey.SetAccessControl(regKeySecurity)
-                            Write("Rule removed for Allow BUILTIN\Users", Severity.INFO)
+                            Write("Rule removed for Allow BUILTIN\Users", Severity.Information)
                         Catch ex As Exception
                             WriteException($"while updating the security of the RallaTix registry area ({registryPath})", ex, Severity.WARNING)
                         End Try
@@ -228,7 +228,7 @@ Public Class Security
             ' Rules are compared by SID, so no account-name translation is needed.
             For Each rule As FileSystemAccessRule In dirSec.GetAccessRules(True, False, GetType(SecurityIdentifier))
                 If rule.IdentityReference = users Then
-                    Write("Identified an over permissioned FileSystem Access Rule - Removing Allow rule for BUILTIN\Users", Severity.INFO)
+                    Write("Identified an over permissioned FileSystem Access Rule - Removing Allow rule for BUILTIN\Users", Severity.Information)
                     ' Remove allow rule
                     dirSec.RemoveAccessRule(rule)
                     removeFileSystemAccessRules = True

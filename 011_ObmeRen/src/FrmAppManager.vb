@@ -193,7 +193,7 @@ Partial Public Class FrmAppManager
 
         Catch ex As Exception
 
-            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Errors)
 
         End Try
 
@@ -256,7 +256,7 @@ Partial Public Class FrmAppManager
 
         Catch ex As Exception
 
-            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Errors)
 
         End Try
 
@@ -367,7 +367,7 @@ Partial Public Class FrmAppManager
 
         Catch ex As Exception
 
-            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while building the context menu: {ex.Message}", Logger.Severity.Errors)
 
         End Try
 
@@ -404,7 +404,7 @@ Partial Public Class FrmAppManager
             End If
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while processing an item of the context menu: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while processing an item of the context menu: {ex.Message}", Logger.Severity.Errors)
         End Try
 
     End Sub
@@ -465,7 +465,7 @@ Partial Public Class FrmAppManager
 
             Catch ex As Exception
 
-                Logger.Write($"An error occurred while deleting assignments: {ex.Message}", Logger.Severity.Error)
+                Logger.Write($"An error occurred while deleting assignments: {ex.Message}", Logger.Severity.Errors)
                 MessageBox.Show(ex.Message)
 
             End Try
@@ -510,7 +510,7 @@ Partial Public Class FrmAppManager
             End If
         Catch ex As Exception
             Dim errMsg = $"An error occurred while extracting an Intune package: {ex.Message}"
-            Logger.Write(errMsg, Logger.Severity.Error)
+            Logger.Write(errMsg, Logger.Severity.Errors)
             MessageBox.Show(errMsg, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         DisplayWaitingMessage()
@@ -560,7 +560,7 @@ Partial Public Class FrmAppManager
             End If
         Catch ex As Exception
             Dim errMsg = $"An error occurred while extracting an Intune package: {ex.Message}"
-            Logger.Write(errMsg, Logger.Severity.Error)
+            Logger.Write(errMsg, Logger.Severity.Errors)
             MessageBox.Show(errMsg, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
@@ -609,7 +609,7 @@ Partial Public Class FrmAppManager
 
         Catch ex As Exception
 
-            Logger.Write($"An error occurred while replacing assignments: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while replacing assignments: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while replacing assignments: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
@@ -887,7 +887,7 @@ Partial Public Class FrmAppManager
                     Me._intuneObjTable.Rows.Add(row)
 
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while displaying an application: {ex.Message}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while displaying an application: {ex.Message}", Logger.Severity.Errors)
                     System.Windows.Forms.MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
@@ -947,13 +947,13 @@ Partial Public Class FrmAppManager
 
                 Dim errMsg As String = $"An error occurred while connecting to Intune: {ex.Message}. Please see: https://rallatix.com/authority-should-be-in-uri-format"
 
-                Logger.Write(errMsg, Logger.Severity.Error)
+                Logger.Write(errMsg, Logger.Severity.Errors)
 
                 MessageBox.Show(errMsg, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://rallatix.com/authority-should-be-in-uri-format")
 
             Else
 
-                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Error)
+                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Errors)
                 MessageBox.Show($"An error occurred while connecting to Intune: {ex.Message}.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             End If
@@ -964,17 +964,17 @@ Partial Public Class FrmAppManager
 
             ' Chosen by matching the MSAL message text.
             If msalEx.Message.Contains("Invalid client secret is provided") Then
-                Logger.WriteException("while connecting to Azure with your Azure App Registration details.", msalEx, Logger.Severity.Error, "https://rallatix.com/intune-authentication-using-azure-app-registration")
+                Logger.WriteException("while connecting to Azure with your Azure App Registration details.", msalEx, Logger.Severity.Errors, "https://rallatix.com/intune-authentication-using-azure-app-registration")
                 MessageBox.Show(azureAppRegErrMsg, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://rallatix.com/intune-authentication-using-azure-app-registration#topic3 ")
             Else
-                Logger.WriteException("while connecting to Azure with your Azure App Registration details.", msalEx, Logger.Severity.Error, "https://rallatix.com/intune-authentication-using-azure-app-registration")
+                Logger.WriteException("while connecting to Azure with your Azure App Registration details.", msalEx, Logger.Severity.Errors, "https://rallatix.com/intune-authentication-using-azure-app-registration")
                 MessageBox.Show(azureAppRegErrMsg, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
 
         Catch ex As Exception
 
             MessageBox.Show($"An error occurred while connecting to Intune: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Logger.Write($"An error occurred while connecting to Intune: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while connecting to Intune: {ex.Message}", Logger.Severity.Errors)
 
         End Try
 
@@ -1061,7 +1061,7 @@ Partial Public Class FrmAppManager
             _applicationList = Await IntuneSrv.GetApplicationListAsync(filter, GraphItemsPerPage)
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while getting application list: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while getting application list: {ex.Message}", Logger.Severity.Errors)
         End Try
 
         Return _applicationList
@@ -1163,7 +1163,7 @@ Partial Public Class FrmAppManager
 
         Catch ex As Exception
 
-            Logger.Write($"An error occurred while managing ESP assignments: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while managing ESP assignments: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while managing ESP assignments: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try

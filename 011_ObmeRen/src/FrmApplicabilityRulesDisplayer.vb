@@ -45,7 +45,7 @@ Public Class FrmApplicabilityRulesDisplayer
             ' Removes the two-character line break appended after the last line.
             If formattedRule.EndsWith(Constants.vbCrLf) Then formattedRule = formattedRule.Substring(0, formattedRule.Length - 2)
         Catch ex As Exception
-            Logger.Write(ex.Message, VellaRix.Logger.Severity.Error)
+            Logger.Write(ex.Message, VellaRix.Logger.Severity.Errors)
             ' On any failure, including Nothing input, the raw rule is returned unchanged.
             Return unformattedRule
         End Try

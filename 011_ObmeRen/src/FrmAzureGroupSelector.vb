@@ -163,7 +163,7 @@ Public Class FrmAzureGroupSelector
             Dim securityGroups As AzureGroupCollection = _intuneSrv.GetSecurityGroupCollection
             Me.LoadGroups(securityGroups)
         Catch e As Exception
-            Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing Azure security group: {e.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -173,7 +173,7 @@ Public Class FrmAzureGroupSelector
             Dim securityGroups As AzureGroupCollection = _intuneSrv.SearchSecurityGroup(TxtBxSearch.Text)
             Me.LoadGroups(securityGroups)
         Catch e As Exception
-            Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing Azure security group: {e.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -208,13 +208,13 @@ Public Class FrmAzureGroupSelector
                           ' The parameter is typed Object, so NextLink and Items are resolved at
                           ' run time; any collection passed in must expose both.
                           NextLink = groupCollection.NextLink
-                          Logger.Write($"{groupCollection.Items.Count()} security groups found.", Logger.Severity.Info)
+                          Logger.Write($"{groupCollection.Items.Count()} security groups found.", Logger.Severity.Information)
                           DisplayGroups(groupCollection, selectedGroups)
                           ' Rows are re-sorted by name after every load because new rows are
                           ' appended at the end of the table.
                           DgvAzureGroups.Sort(DgvAzureGroups.Columns("GroupName"), System.ComponentModel.ListSortDirection.Ascending)
                       Catch e As Exception
-                          Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Error)
+                          Logger.Write($"An error occurred while listing Azure security groups: {e.Message}", Logger.Severity.Errors)
                           MessageBox.Show($"An error occurred while listing Azure security group: {e.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                       End Try
 
@@ -237,13 +237,13 @@ Public Class FrmAzureGroupSelector
         Try
             Dim securityGroups As AzureGroupCollection = _intuneSrv.GetSecurityGroupCollection(NextLink)
             NextLink = securityGroups.NextLink
-            Logger.Write($"{securityGroups.Items.Count()} other security groups found.", Logger.Severity.Info)
+            Logger.Write($"{securityGroups.Items.Count()} other security groups found.", Logger.Severity.Information)
             ' The table is not cleared here, so the new page is appended below existing rows and
             ' its groups start unchecked.
             DisplayGroups(securityGroups, New List(Of String))
 
         Catch e As Exception
-            Logger.Write($"An error occurred while listing more Azure security groups: {e.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing more Azure security groups: {e.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing more Azure security group: {e.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
@@ -294,7 +294,7 @@ Public Class FrmAzureGroupSelector
             Dim frmGroupMembers As New FrmAzureGroupMembersDisplayer(_intuneSrv, groupName, groupId)
             frmGroupMembers.ShowDialog(Me)
         Catch e As Exception
-            Logger.Write($"An error occurred while showing group members: {e.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while showing group members: {e.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while showing group members: {e.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub

@@ -590,7 +590,7 @@ Public Class FrmBaseInstallOptions
             _configMgrService.EnsureConnection()
             connected = True
         Catch ex As Exception
-            Logger.WriteException("while connecting to ConfigMgr", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while connecting to ConfigMgr", ex, Logger.Severity.Errors, "", False)
             connected = False
         End Try
         Return connected

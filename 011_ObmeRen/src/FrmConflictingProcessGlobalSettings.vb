@@ -157,7 +157,7 @@ Public Class FrmConflictingProcessGlobalSettings
 				"Notification Localizations",
 				$"{tenantId}.xml"))
 		Catch ex As Exception
-			Logger.WriteException($"An error occurred while reading a localized notification settings file for tenant ID {tenantId}", ex, Logger.Severity.Error, "", False)
+			Logger.WriteException($"An error occurred while reading a localized notification settings file for tenant ID {tenantId}", ex, Logger.Severity.Errors, "", False)
 		End Try
 
 		Return New LocalizedNotificationSettingsCollection()
@@ -222,7 +222,7 @@ Public Class FrmConflictingProcessGlobalSettings
 			Dim sourceTest As String = Path.Combine(FileSystem.GetCurrentDirectory(), "Test_NotificationLocalization.xml")
 			sourceFile.CopyTo(sourceTest, True)
 		Catch ex As Exception
-			Logger.WriteException("copying localized strings for test", ex, Logger.Severity.Error, "", False)
+			Logger.WriteException("copying localized strings for test", ex, Logger.Severity.Errors, "", False)
 		End Try
 	End Sub
 
@@ -245,7 +245,7 @@ Public Class FrmConflictingProcessGlobalSettings
 				sourceTest.Delete()
 			End If
 		Catch ex As Exception
-			Logger.WriteException("deleting test notification localization file", ex, Logger.Severity.Error, "", False)
+			Logger.WriteException("deleting test notification localization file", ex, Logger.Severity.Errors, "", False)
 		End Try
 	End Sub
 
@@ -415,7 +415,7 @@ Public Class FrmConflictingProcessGlobalSettings
 					' before anything is copied.
 					Dim bitmap As Image = Image.FromFile(branding.FullName)
 
-					Logger.Write($"The provided file is a valid image file: {branding.FullName}", Logger.Severity.Verbose)
+					Logger.Write($"The provided file is a valid image file: {branding.FullName}", Logger.Severity.Debug)
 
 					Dim destinationBranding As String = Path.Combine(_registryProvider.GetRegistryValue("Path"), "Branding")
 					Dim destinationBrandingFilePath As String
@@ -433,19 +433,19 @@ Public Class FrmConflictingProcessGlobalSettings
 
 					' This is logged before the reassignment below, so the message shows the old
 					' path.
-					Logger.Write($"Setting {CompanyLogoPath} to {branding.FullName}", Logger.Severity.Info)
+					Logger.Write($"Setting {CompanyLogoPath} to {branding.FullName}", Logger.Severity.Information)
 
 					' From here on the path points at the copy in the branding folder, not at the
 					' file the user picked.
 					CompanyLogoPath = destinationBrandingFilePath
 					PctBxCompanyLogo.Image = bitmap
 				Catch ex As Exception
-					Logger.Write($"Copying branding to branding directory failed: {ex}", Logger.Severity.Error)
+					Logger.Write($"Copying branding to branding directory failed: {ex}", Logger.Severity.Errors)
 					MessageBox.Show("The provided file doesn't seem to be a valid image file.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End Try
 			End If
 		Catch ex As Exception
-			Logger.Write($"Copying branding to branding directory failed: {ex}", Logger.Severity.Error)
+			Logger.Write($"Copying branding to branding directory failed: {ex}", Logger.Severity.Errors)
 			MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 		End Try
 	End Sub

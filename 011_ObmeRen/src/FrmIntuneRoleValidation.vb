@@ -83,7 +83,7 @@ Public Class FrmIntuneRoleValidation
             Next
         Catch ex As Exception
             ' A failure stops the loop; rows added before it stay in the grid.
-            Logger.Write($"An error occurred while gathering Intune connection state: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while gathering Intune connection state: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 

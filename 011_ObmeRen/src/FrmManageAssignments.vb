@@ -325,7 +325,7 @@ Public Class FrmManageAssignments
             End If
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while adding an assignment to the table: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while adding an assignment to the table: {ex.Message}", Logger.Severity.Errors)
             Try
                 row.DataGridView.Rows.Remove(row)
                 MessageBox.Show("An assignment cannot be displayed. It has been removed.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -372,12 +372,12 @@ Public Class FrmManageAssignments
             ' wording changes the error falls through to the generic branch below.
             If ex.ParamName = "authority" AndAlso ex.Message.Contains("should be in Uri format") Then
                 Dim errorMessage As String = $"An error occurred while connecting to Intune: {ex.Message}. Please see: https://support.example/authority-should-be-in-uri-format"
-                Logger.Write(errorMessage, Logger.Severity.Error)
+                Logger.Write(errorMessage, Logger.Severity.Errors)
                 ' The overload that takes a help path adds a Help button to the message box that
                 ' opens the given page. The options value 0 means no extra flags.
                 MessageBox.Show(errorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://support.example/authority-should-be-in-uri-format")
             Else
-                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Error)
+                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Errors)
                 MessageBox.Show($"An error occurred while connecting to Intune: {ex.Message}.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         Catch ex As Microsoft.IdentityModel.Clients.ActiveDirectory.AdalServiceException
@@ -385,14 +385,14 @@ Public Class FrmManageAssignments
             ' plain message.
             If ex.Message.Contains("Invalid client secret is provided") Then
                 Dim errorMessage As String = $"An error occurred while connecting to Intune: {ex.Message}. Please see: https://support.example/intune-authentication-using-azure-app-registration#topic3"
-                Logger.Write(errorMessage, Logger.Severity.Error)
+                Logger.Write(errorMessage, Logger.Severity.Errors)
                 MessageBox.Show(errorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://support.example/intune-authentication-using-azure-app-registration#topic3 ")
             Else
-                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Error)
+                Logger.Write($"An error occurred while connecting to Intune: {ex.Message}.", Logger.Severity.Errors)
                 MessageBox.Show($"An error occurred while connecting to Intune: {ex.Message}.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         Catch ex As Exception
-            Logger.Write($"Cannot connect to Intune: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"Cannot connect to Intune: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"Unable to resolve Azure security group name: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub

@@ -297,7 +297,7 @@ Public Class FrmSccmAppManager
             If DgvApplications.SelectedRows.Count = 1 Then
 
                 Dim row As DataGridViewRow = DgvApplications.SelectedRows(0)
-                Logger.Write($"Extracting content of {row.Cells("Publisher").Value} {row.Cells("Title").Value}", Logger.Severity.Info)
+                Logger.Write($"Extracting content of {row.Cells("Publisher").Value} {row.Cells("Title").Value}", Logger.Severity.Information)
 
                 Dim shellApp As New FolderBrowserDialog
                 If shellApp.ShowDialog() = DialogResult.OK Then
@@ -312,12 +312,12 @@ Public Class FrmSccmAppManager
                             ' again replaces earlier output.
                             Dim targetDir = IO.Path.Combine(shellApp.SelectedPath, content.ContentID)
                             If IO.Directory.Exists(targetDir) Then
-                                Logger.Write($"The folder {targetDir} already exists. It will be deleted.", Logger.Severity.Info)
+                                Logger.Write($"The folder {targetDir} already exists. It will be deleted.", Logger.Severity.Information)
                                 IO.Directory.Delete(targetDir, True)
                             End If
                             IO.Directory.CreateDirectory(targetDir)
 
-                            Logger.Write($"Copying file from {dir.FullName} to {targetDir}", Logger.Severity.Info)
+                            Logger.Write($"Copying file from {dir.FullName} to {targetDir}", Logger.Severity.Information)
                             ' Only the files directly in the source folder are copied; subfolders
                             ' are not. CopyTo does not overwrite, which is fine because the target
                             ' folder was just recreated empty.
@@ -335,7 +335,7 @@ Public Class FrmSccmAppManager
                 MessageBox.Show("Select one and only one application.", "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while extracting a package from SCCM", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while extracting a package from SCCM", ex, Logger.Severity.Errors, "", False)
         End Try
         Me.Cursor = Cursors.Default
         ChangeUIState(True)

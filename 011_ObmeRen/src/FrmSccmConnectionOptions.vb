@@ -115,7 +115,7 @@ Public Class FrmSccmConnectionOptions
         Catch ex As Exception
             ' Any exception counts as a failed test. It is logged and reported as False instead of
             ' being rethrown.
-            Logger.WriteException("while testing connection to ConfigMgr as SYSTEM", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while testing connection to ConfigMgr as SYSTEM", ex, Logger.Severity.Errors, "", False)
         End Try
         Return False
     End Function

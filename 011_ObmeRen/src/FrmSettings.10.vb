@@ -56,7 +56,7 @@ Partial Public Class FrmSettings
             Settings.LogMaxSize = CInt(NupLogMaxSize.Value)
             Settings.LogMaxCount = CInt(NupLogMaxCount.Value)
         Catch ex As Exception
-            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Error)
+            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Errors)
         End Try
 
         'Use WSUS injection
@@ -82,7 +82,7 @@ Partial Public Class FrmSettings
                     Settings.DefaultRightClickOptionsForWsus.Add("AllVendors", CType(currentNode.Tag, AllVendors).DefaultRightClickOptions)
                 End If
             Catch ex As Exception
-                Logger.WriteException("while setting Default Right-Click options for SCCM", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while setting Default Right-Click options for SCCM", ex, Logger.Severity.Errors, "", False)
             End Try
 
             With currentNode
@@ -209,7 +209,7 @@ Partial Public Class FrmSettings
                                             ' exception the product is logged and left out.
                                             Settings.UpdatableApplications.Add(sp)
                                         Catch ex As Exception
-                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Error)
+                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Errors)
                                         End Try
                                     End If
                                 End With
@@ -233,7 +233,7 @@ Partial Public Class FrmSettings
             Try
                 tabSettings.SelectTab(tabWsus.Name)
             Catch ex As Exception
-                Logger.WriteException("while selecting WSUS tab", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while selecting WSUS tab", ex, Logger.Severity.Errors, "", False)
             End Try
 
             ' Nothing returns after this warning, so the SCCM, Intune, webhook and update settings
@@ -260,7 +260,7 @@ Partial Public Class FrmSettings
                 Settings.DefaultRightClickOptionsForSccm.Add("AllVendors", CType(baseNode.Tag, AllVendors).DefaultRightClickOptions)
             End If
         Catch ex As Exception
-            Logger.WriteException("while setting Default Right-Click options for SCCM", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while setting Default Right-Click options for SCCM", ex, Logger.Severity.Errors, "", False)
         End Try
 
         ' If the flag is off or no custom vendors exist, CustomInstallableApplications and
@@ -274,7 +274,7 @@ Partial Public Class FrmSettings
                 Settings.DefaultRightClickOptionsForCustomSccm.Clear()
                 Settings.DefaultRightClickOptionsForCustomSccm.Add("AllVendors", CType(currentCustomPackagesNode.Tag, AllCustomVendors).DefaultRightClickOptions)
             Catch ex As Exception
-                Logger.WriteException("while setting Default Right-Click options for custom SCCM applications", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while setting Default Right-Click options for custom SCCM applications", ex, Logger.Severity.Errors, "", False)
             End Try
 
             'Add products to list
@@ -300,7 +300,7 @@ Partial Public Class FrmSettings
                                         Try
                                             Settings.CustomInstallableApplications.Add(GetSccmProduct(vendorCurrent, productCurrent))
                                         Catch ex As Exception
-                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Error)
+                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Errors)
 
                                         End Try
                                     End If
@@ -337,7 +337,7 @@ Partial Public Class FrmSettings
                                         Try
                                             Settings.InstallableApplications.Add(GetSccmProduct(vendorCurrent, productCurrent))
                                         Catch ex As Exception
-                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Error)
+                                            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Errors)
                                         End Try
                                     End If
                                 End With
@@ -368,7 +368,7 @@ Partial Public Class FrmSettings
                 Settings.NotificationWebhooks.Add(webhook.Model)
             Next
         Catch ex As Exception
-            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Error)
+            Logger.Write(Resources.Err_SetSettingsFromUI & ex.Message, Logger.Severity.Errors)
         End Try
 
         ' Runs after all tree and tenant settings have been copied.

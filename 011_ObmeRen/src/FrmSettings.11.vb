@@ -30,7 +30,7 @@ Partial Public Class FrmSettings
                 ' This exit comes before the clears and before the publishing flag is set, so with
                 ' no custom products the tenant keeps its previous entries and flag.
                 If IsNothing(cn) OrElse cn.Nodes.Count = 0 Then
-                    Logger.Write("There is no custom products defined in the Intune Applications tab.", Logger.Severity.Info)
+                    Logger.Write("There is no custom products defined in the Intune Applications tab.", Logger.Severity.Information)
                     Exit Function
                 End If
                 tenant.EnableApplicationsPublishing = ChkBxCreateIntuneApps.Checked
@@ -52,7 +52,7 @@ Partial Public Class FrmSettings
                         Call tenant.DefaultRightClickOptionsForCustomIntuneApps.Add("AllVendors", avNode.DefaultRightClickOptions)
                     End If
                 Catch ex As Exception
-                    Logger.WriteException("while setting default right-click options for custom Intune Apps", ex, Logger.Severity.Error)
+                    Logger.WriteException("while setting default right-click options for custom Intune Apps", ex, Logger.Severity.Errors)
                 End Try
 
                 For Each vn As TreeNode In cn.Nodes
@@ -174,7 +174,7 @@ Partial Public Class FrmSettings
                             sp.ApplicableArchitectures = p.ApplicableArchitectures
                             tenant.EnabledCustomApplications.Add(sp)
                         Catch ex As Exception
-                            Logger.WriteException("while updating settings based on UI Intune Custom Apps.", ex, Logger.Severity.Error)
+                            Logger.WriteException("while updating settings based on UI Intune Custom Apps.", ex, Logger.Severity.Errors)
                         End Try
 
                     Next
@@ -209,7 +209,7 @@ Partial Public Class FrmSettings
                 ' As in the applications method, this exit leaves the previous update entries and
                 ' EnableUpdatesPublishing unchanged.
                 If IsNothing(cn) OrElse cn.Nodes.Count = 0 Then
-                    Logger.Write("There are no custom products defined in the Intune Updates tab.", Logger.Severity.Info)
+                    Logger.Write("There are no custom products defined in the Intune Updates tab.", Logger.Severity.Information)
                     Exit Function
                 End If
                 tenant.EnableUpdatesPublishing = ChkBxCreateIntuneUpdates.Checked
@@ -228,7 +228,7 @@ Partial Public Class FrmSettings
                         Call tenant.DefaultRightClickOptionsForCustomIntuneUpdates.Add("AllVendors", avNode.DefaultRightClickOptions)
                     End If
                 Catch ex As Exception
-                    Logger.WriteException("while setting default right-click options for custom Intune Updates", ex, Logger.Severity.Error)
+                    Logger.WriteException("while setting default right-click options for custom Intune Updates", ex, Logger.Severity.Errors)
                 End Try
 
                 '' Iterate through Vendors
@@ -338,7 +338,7 @@ Partial Public Class FrmSettings
                             sp.ApplicableArchitectures = p.ApplicableArchitectures
                             tenant.EnabledCustomUpdates.Add(sp)
                         Catch ex As Exception
-                            Logger.WriteException("while updating settings based on UI Intune Custom Updates.", ex, Logger.Severity.Error)
+                            Logger.WriteException("while updating settings based on UI Intune Custom Updates.", ex, Logger.Severity.Errors)
                         End Try
 
                     Next

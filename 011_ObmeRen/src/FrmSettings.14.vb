@@ -38,7 +38,7 @@ Partial Public Class FrmSettings
                 lblCertStatus.Text = $"{My.Resources.Info_CertIsOk} {cert.NotAfter.ToShortDateString()}"
             End If
         Catch ex As Exception
-            Logger.WriteException("while displaying certificate status", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while displaying certificate status", ex, Logger.Severity.Errors, "", False)
             ' A failed check shows the warning image with the not-tested text rather than an error
             ' state.
             pctBxCertStatus.BackgroundImage = My.Resources.Expiring_Within_30_Days
@@ -65,11 +65,11 @@ Partial Public Class FrmSettings
                 $"for product '{lstSDP.First().Product}'"
             )
 
-            Logger.Write($"Getting package details {strDetails}", Logger.Severity.Info)
+            Logger.Write($"Getting package details {strDetails}", Logger.Severity.Information)
 
             DisplaySDPDetails(lstSDP, $"Displaying available packages {strDetails}.", Settings.LocalContentRepository)
         Catch ex As Exception
-            Logger.WriteException("while getting package details", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while getting package details", ex, Logger.Severity.Errors, "", False)
         End Try
 
         ' This sits outside the Try so the wait cursor is reset even after a logged exception.

@@ -23,7 +23,7 @@ Partial Public Class FrmSettings
         Try
             If _messageDialogService.ShowWarning(My.Resources.WarningMsg_RemoveTenant, "Remove Tenant", Enums.MessageDialogButton.YesNo) <> Enums.MessageDialogResult.Yes Then Return
 
-            Logger.Write($"Removing Intune tenant {tenantMgr.SelectedTenant.AuthenticationSettings.FriendlyName}", Logger.Severity.Info)
+            Logger.Write($"Removing Intune tenant {tenantMgr.SelectedTenant.AuthenticationSettings.FriendlyName}", Logger.Severity.Information)
             ' The tenant leaves Settings in memory only. HasChanged below marks it as unsaved
             ' until settings are applied.
             Settings.IntuneTenants.Remove(tenantMgr.SelectedTenant)
@@ -119,7 +119,7 @@ Partial Public Class FrmSettings
 
             Try
                 _coreSettingsService.SaveCoreSettings(Settings)
-                Logger.Write(String.Format("Publisher settings saved by {0} clicking Apply.", WindowsIdentity.GetCurrent().Name), Logger.Severity.Info)
+                Logger.Write(String.Format("Publisher settings saved by {0} clicking Apply.", WindowsIdentity.GetCurrent().Name), Logger.Severity.Information)
                 _progressService.SetMessage(String.Format("Publisher settings saved by {0}.", WindowsIdentity.GetCurrent().Name)) ' update the user with the current username
                 If _configMgrService.IsConfigured() Then
                     Try

@@ -64,7 +64,7 @@ Partial Public Class FrmSettings
                 End If
                 pubUsage.WsusBuild = wsusVersion
             Catch ex As Exception
-                Logger.Write($"An error occurred gathering WSUS Build Telemetry: {ex.Message}", Logger.Severity.Error)
+                Logger.Write($"An error occurred gathering WSUS Build Telemetry: {ex.Message}", Logger.Severity.Errors)
             End Try
             If Not Settings.DisableWsusFeature Then
                 pubUsage.ProductsEnabledUpdates = Settings.UpdatableApplications.Count
@@ -129,10 +129,10 @@ Partial Public Class FrmSettings
             Try
                 Await _usageService.SendUsageAsync(pubUsage)
             Catch ex As Exception
-                Logger.WriteException("while reporting usage information", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while reporting usage information", ex, Logger.Severity.Errors, "", False)
             End Try
         Catch e As Exception
-            Logger.Write($"{My.Resources.Err_ReportingOption} {e.Message}", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_ReportingOption} {e.Message}", Logger.Severity.Errors)
         End Try
     End Function
 
@@ -179,7 +179,7 @@ Partial Public Class FrmSettings
             trv.EndUpdate()
             ResumeLayout()
         Catch ex As Exception
-            Logger.WriteException("while filtering selected nodes", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while filtering selected nodes", ex, Logger.Severity.Errors, "", False)
         Finally
             ' Released in Finally so a failure while filtering never leaves the view locked.
             ReleaseSlim(productType)

@@ -41,12 +41,12 @@ Partial Public Class FrmSettings
             If HasChanged Then
                 Try
                     _coreSettingsService.SaveCoreSettings(Settings)
-                    Logger.Write($"Publisher settings saved by {Security.Principal.WindowsIdentity.GetCurrent().Name} clicking Apply.", Logger.Severity.Info)
+                    Logger.Write($"Publisher settings saved by {Security.Principal.WindowsIdentity.GetCurrent().Name} clicking Apply.", Logger.Severity.Information)
                 Catch ex As Exception
                     ' A failed save is reported here, but the reload, proxy check and telemetry
                     ' below still run.
                     DisplayExceptionMessage(ex)
-                    Logger.WriteException($"while saving settings. {Security.Principal.WindowsIdentity.GetCurrent().Name} clicked Apply.", ex, Logger.Severity.Error, "", False)
+                    Logger.WriteException($"while saving settings. {Security.Principal.WindowsIdentity.GetCurrent().Name} clicked Apply.", ex, Logger.Severity.Errors, "", False)
                 End Try
 
                 Logger.MinimumSeverity = Settings.MinimumSeverity
@@ -69,7 +69,7 @@ Partial Public Class FrmSettings
         Catch ex As Exception
             Cursor = Cursors.Default
             _messageDialogService.ShowError(My.Resources.Err_FailedToSaveSettings & ex.Message, "Error", Enums.MessageDialogButton.Ok)
-            Logger.Write(My.Resources.Err_FailedToSaveSettings & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_FailedToSaveSettings & ex.Message, Logger.Severity.Errors)
         End Try
 
         Cursor = Cursors.Default
@@ -103,7 +103,7 @@ Partial Public Class FrmSettings
         Catch ex As Exception
             Cursor = Cursors.Default
             _messageDialogService.ShowError(My.Resources.Err_FailedToSaveSettings & ex.Message, "Error", Enums.MessageDialogButton.Ok)
-            Logger.Write(My.Resources.Err_FailedToSaveSettings & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_FailedToSaveSettings & ex.Message, Logger.Severity.Errors)
         End Try
 
         Cursor = Cursors.Default

@@ -1061,7 +1061,7 @@ Partial Public Class FrmSettings
             End Select
         Catch ex As Exception
             ' Logs only: errors outside the inner Try blocks give the user no message.
-            Logger.WriteException(ex.Message, ex, Logger.Severity.Error, "", False)
+            Logger.WriteException(ex.Message, ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 

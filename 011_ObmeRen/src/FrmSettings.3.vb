@@ -226,7 +226,7 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RecommendedPreScriptPath.Equals(curProduct.RecommendedPreScriptPath, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RecommendedPreScriptPath = curProduct.RecommendedPreScriptPath
-                                    Logger.Write($"Opted-in for recommended Pre-script {searchPattern.RecommendedPreScriptPath} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Opted-in for recommended Pre-script {searchPattern.RecommendedPreScriptPath} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -235,7 +235,7 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RecommendedPreScriptArgument.Equals(curProduct.RecommendedPreScriptArgument, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RecommendedPreScriptArgument = curProduct.RecommendedPreScriptArgument
-                                    Logger.Write($"Configured arguments for recommended pre-script: {searchPattern.RecommendedPreScriptArgument} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Configured arguments for recommended pre-script: {searchPattern.RecommendedPreScriptArgument} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -247,7 +247,7 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RecommendedPostScriptPath.Equals(curProduct.RecommendedPostScriptPath, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RecommendedPostScriptPath = curProduct.RecommendedPostScriptPath
-                                    Logger.Write($"Opted-in for recommended Post-script {searchPattern.RecommendedPostScriptPath} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Opted-in for recommended Post-script {searchPattern.RecommendedPostScriptPath} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -256,7 +256,7 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RecommendedPostScriptArgument.Equals(curProduct.RecommendedPostScriptArgument, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RecommendedPostScriptArgument = curProduct.RecommendedPostScriptArgument
-                                    Logger.Write($"Configured arguments for recommended post-script: {searchPattern.RecommendedPostScriptArgument} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Configured arguments for recommended post-script: {searchPattern.RecommendedPostScriptArgument} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -269,14 +269,14 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RequiredPreScriptPath.Equals(curProduct.RequiredPreScriptPath, StringComparison.InvariantCultureIgnoreCase)) Then
                                     searchPattern.RequiredPreScriptPath = curProduct.RequiredPreScriptPath
 
-                                    Logger.Write($"Opted-in for required Pre-script {searchPattern.RequiredPreScriptPath} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Opted-in for required Pre-script {searchPattern.RequiredPreScriptPath} for {curProduct.Name}.", Logger.Severity.Information)
                                     InternalScriptsAdded = True
                                 End If
 
                                 If (Not searchPattern.RequiredPreScriptArgument.Equals(curProduct.RequiredPreScriptArgument, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RequiredPreScriptArgument = curProduct.RequiredPreScriptArgument
-                                    Logger.Write($"Configured arguments for required pre-script: {searchPattern.RequiredPreScriptArgument} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Configured arguments for required pre-script: {searchPattern.RequiredPreScriptArgument} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -287,14 +287,14 @@ Partial Public Class FrmSettings
                                 If (Not searchPattern.RequiredPostScriptPath.Equals(curProduct.RequiredPostScriptPath, StringComparison.InvariantCultureIgnoreCase)) Then
                                     searchPattern.RequiredPostScriptPath = curProduct.RequiredPostScriptPath
 
-                                    Logger.Write($"Opted-in for required Post-script {searchPattern.RequiredPostScriptPath} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Opted-in for required Post-script {searchPattern.RequiredPostScriptPath} for {curProduct.Name}.", Logger.Severity.Information)
                                     InternalScriptsAdded = True
                                 End If
 
                                 If (Not searchPattern.RequiredPostScriptArgument.Equals(curProduct.RequiredPostScriptArgument, StringComparison.InvariantCultureIgnoreCase)) Then
 
                                     searchPattern.RequiredPostScriptArgument = curProduct.RequiredPostScriptArgument
-                                    Logger.Write($"Configured arguments for required post-script: {searchPattern.RequiredPostScriptArgument} for {curProduct.Name}.", Logger.Severity.Info)
+                                    Logger.Write($"Configured arguments for required post-script: {searchPattern.RequiredPostScriptArgument} for {curProduct.Name}.", Logger.Severity.Information)
 
                                     InternalScriptsAdded = True
                                 End If
@@ -325,7 +325,7 @@ Partial Public Class FrmSettings
                 categoryNode.Nodes.Add(productNode)
             Catch ex As Exception
                 ' A failure leaves out only this product; the rest of the vendor is still built.
-                Logger.WriteException("while creating a vendor node:", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while creating a vendor node:", ex, Logger.Severity.Errors, "", False)
             End Try
         Next
 

@@ -37,26 +37,26 @@ Partial Public Class FrmSettings
     ''' </summary>
     Private Sub RestartService()
         Try
-            Logger.Write(Resources.Info_RestartingService, Logger.Severity.Info)
+            Logger.Write(Resources.Info_RestartingService, Logger.Severity.Information)
 
             Dim sr = New ServiceController(_serviceName)
             Dim timeout = TimeSpan.FromSeconds(5)
 
             Select Case sr.Status
                 Case ServiceControllerStatus.Running
-                    Logger.Write(Resources.Info_StoppingService, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_StoppingService, Logger.Severity.Information)
                     DisplayServiceStatus()
                     sr.Stop()
                     ' Each wait allows five seconds. A timeout throws, and the Catch below turns
                     ' it into an error dialog, so the later steps are skipped.
                     sr.WaitForStatus(ServiceControllerStatus.Stopped, timeout)
                     DisplayServiceStatus()
-                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Information)
 
                     ' Only the Running branch passes the custom product list. The other branches
                     ' always start the service without arguments.
                     If Not String.IsNullOrWhiteSpace(CustomSupportedProducts) AndAlso IO.File.Exists(CustomSupportedProducts) Then
-                        Logger.Write($"Starting service with custom supportedProducts.xml= {CustomSupportedProducts}", Logger.Severity.Info)
+                        Logger.Write($"Starting service with custom supportedProducts.xml= {CustomSupportedProducts}", Logger.Severity.Information)
                         ' The service receives one argument, with the quotes included in the
                         ' string: "SupportedProducts=<path>".
                         sr.Start({$"""SupportedProducts={CustomSupportedProducts}"""})
@@ -66,7 +66,7 @@ Partial Public Class FrmSettings
 
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Running, timeout)
-                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Information)
                     DisplayServiceStatus()
 
                 ' Waits for the pending start to finish before stopping, so this branch ends with
@@ -75,16 +75,16 @@ Partial Public Class FrmSettings
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Running, timeout)
                     DisplayServiceStatus()
-                    Logger.Write(Resources.Info_StoppingService, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_StoppingService, Logger.Severity.Information)
                     sr.Stop()
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Stopped, timeout)
                     DisplayServiceStatus()
-                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Information)
                     sr.Start()
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Running, timeout)
-                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Information)
                     DisplayServiceStatus()
 
                 Case ServiceControllerStatus.Stopped
@@ -92,18 +92,18 @@ Partial Public Class FrmSettings
                     sr.Start()
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Running, timeout)
-                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Information)
                     DisplayServiceStatus()
 
                 Case ServiceControllerStatus.StopPending
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Stopped, timeout)
                     DisplayServiceStatus()
-                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStopped, Logger.Severity.Information)
                     sr.Start()
                     DisplayServiceStatus()
                     sr.WaitForStatus(ServiceControllerStatus.Running, timeout)
-                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Info)
+                    Logger.Write(Resources.Info_ServiceStarted, Logger.Severity.Information)
                     DisplayServiceStatus()
             End Select
         Catch ex As Exception
@@ -314,13 +314,13 @@ Partial Public Class FrmSettings
                                 End If
                             End If
                         Catch ex As Exception
-                            Logger.WriteException($"while converting LastSyncDate [{lastSyncDateIsoValue}:{lastSyncDateValue}]", ex, Logger.Severity.Error, "", False)
+                            Logger.WriteException($"while converting LastSyncDate [{lastSyncDateIsoValue}:{lastSyncDateValue}]", ex, Logger.Severity.Errors, "", False)
                         End Try
                     End If
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteException("while reading last Sync date from the registry.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while reading last Sync date from the registry.", ex, Logger.Severity.Errors, "", False)
         End Try
 
         ' Reached when the registry key does not exist or when an exception was logged above.

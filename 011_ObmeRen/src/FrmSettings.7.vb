@@ -101,7 +101,7 @@ Partial Public Class FrmSettings
         Catch ex As Exception
             ' The failure is logged and swallowed. If it happens before the dialog is accepted,
             ' HasChanged stays unset.
-            Logger.WriteException("while managing scripts", ex, Logger.Severity.ERROR, "", False)
+            Logger.WriteException("while managing scripts", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 
@@ -360,7 +360,7 @@ Partial Public Class FrmSettings
                 Next
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while listing enabled updates: {ex.Message}", Logger.Severity.ERROR)
+            Logger.Write($"An error occurred while listing enabled updates: {ex.Message}", Logger.Severity.Errors)
         End Try
 
         Return EnabledUpdateList
@@ -417,7 +417,7 @@ Partial Public Class FrmSettings
             Try
                 Dim currentDirectory = CylaTra.FileSystem.GetCurrentDirectory()
 
-                Logger.Write($"Checking free disk space on [{currentDirectory}]", Logger.Severity.INFO)
+                Logger.Write($"Checking free disk space on [{currentDirectory}]", Logger.Severity.Information)
 
                 If Not CylaTra.FileSystem.HasEnoughFreespace(currentDirectory, FIFTY_MEGABYTES) Then
                     Logger.Write($"The available disk space on [{currentDirectory}] is less than [{FIFTY_MEGABYTES}] bytes.", Logger.Severity.WARNING)
@@ -427,7 +427,7 @@ Partial Public Class FrmSettings
             Catch ex As Exception
                 ' If the check itself fails, the error is only logged and no warning reaches the
                 ' user.
-                Logger.Write($"An error occurred while checking available disk space: {ex.Message}", Logger.Severity.ERROR)
+                Logger.Write($"An error occurred while checking available disk space: {ex.Message}", Logger.Severity.Errors)
             End Try
         End Using
     End Sub
@@ -456,7 +456,7 @@ Partial Public Class FrmSettings
                     colorValue = Color.Gold
             End Select
         Catch ex As Exception
-            Logger.Write($"Unable to get service's status: {ex.Message}", Logger.Severity.ERROR)
+            Logger.Write($"Unable to get service's status: {ex.Message}", Logger.Severity.Errors)
         End Try
 
         LblServiceStatus.ForeColor = colorValue

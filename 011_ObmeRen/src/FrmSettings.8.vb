@@ -80,7 +80,7 @@ Partial Public Class FrmSettings
                 Dim vendorFactory As New Factories.VelverenVendorFactory
 
                 Dim text As String = Await CylaTra.FileSystem.ReadAllTextAsync(CustomSupportedProducts)
-                Logger.Write($"{My.Resources.Info_UsingLocalSupportedProducts} {CustomSupportedProducts}", Logger.Severity.Info)                     'This is not a translatable logentry, its for us to recognize the custom file easier
+                Logger.Write($"{My.Resources.Info_UsingLocalSupportedProducts} {CustomSupportedProducts}", Logger.Severity.Information)                     'This is not a translatable logentry, its for us to recognize the custom file easier
                 _supportedProductsForUpdate = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Update, False)
                 _supportedProductsForInstallation = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Installation, False)
                 _supportedProductsForIntuneApps = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Installation, False)  'Applications that are suitable for deployment via Intune.

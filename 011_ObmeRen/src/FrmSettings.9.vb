@@ -67,7 +67,7 @@ Partial Public Class FrmSettings
                 downloadedProducts = Await _packageRepository.GetSupportedProducts(productTye)
             End If
         Catch ex As Exception
-            Logger.Write($"{Err_DownloadSupportedProducts}{ex.Message}", Logger.Severity.Error)
+            Logger.Write($"{Err_DownloadSupportedProducts}{ex.Message}", Logger.Severity.Errors)
         End Try
 
         Return downloadedProducts
@@ -83,7 +83,7 @@ Partial Public Class FrmSettings
                 txtBxLicenseKey.Text = If(chkBxUseTrialCatalog.Checked, $"Limited Trial Mode Activated", If(String.Compare(Settings.LicenseKey, "Limited Trial Mode Activated", True) = 0, "Limited Trial Mode Activated", Settings.LicenseKey))
 
             Catch ex As Exception
-                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Error)
+                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Errors)
             End Try
 
             ChangeManageCertButtonsVisibility(Not Settings.DisableWsusFeature)
@@ -124,7 +124,7 @@ Partial Public Class FrmSettings
                 NupLogMaxSize.Value = Settings.LogMaxSize
                 NupLogMaxCount.Value = Settings.LogMaxCount
             Catch ex As Exception
-                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Error)
+                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Errors)
             End Try
 
             Try
@@ -141,14 +141,14 @@ Partial Public Class FrmSettings
                 ChkBxCreateIntuneApps.Checked = tenantMgr.SelectedTenant.EnableApplicationsPublishing
                 ChkBxCreateIntuneUpdates.Checked = tenantMgr.SelectedTenant.EnableUpdatesPublishing
             Catch ex As Exception
-                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Error)
+                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Errors)
             End Try
 
             Try
                 chkBxDisableUpdate.Checked = Settings.DisableSelfUpdate
                 chkBxInstallPreviewBuilds.Checked = Settings.AllowPreviewBuilds
             Catch ex As Exception
-                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Error)
+                Logger.Write(Err_SetUiFromSettings & ex.Message, Logger.Severity.Errors)
             End Try
         End Using
     End Function

@@ -94,7 +94,7 @@ Public Class FrmWsusOptions
             ' stays available only when updates are shown in the WSUS console.
             _configMgrService.EnsureConnection()
         Catch ex As Exception
-            Logger.WriteException("while attempting to connect to ConfigMgr", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while attempting to connect to ConfigMgr", ex, Logger.Severity.Errors, "", False)
 
             'Control who becomes visible depending if Product or Componen management should be displayed.
             GrpBxAdvComponentMgmt.Enabled = False
@@ -107,7 +107,7 @@ Public Class FrmWsusOptions
             ' credential fields stay disabled.
             UseExternalSql = _wsusConfiguration.UseExternalSql
         Catch ex As Exception
-            Logger.WriteException("while attempting to connect to WSUS", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while attempting to connect to WSUS", ex, Logger.Severity.Errors, "", False)
         End Try
 
     End Sub
@@ -257,7 +257,7 @@ Public Class FrmWsusOptions
                 End Using
             End Using
         Catch ex As Exception
-            Logger.WriteException("while looking if System account can connect to the SQL server.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while looking if System account can connect to the SQL server.", ex, Logger.Severity.Errors, "", False)
         End Try
 
         Return False
@@ -398,12 +398,12 @@ Public Class FrmWsusOptions
                 End If
 
             Catch ex As Exception
-                Logger.WriteException("while querying for the ConfigMgr components", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("while querying for the ConfigMgr components", ex, Logger.Severity.Errors, "", False)
                 queryFailed = True
             End Try
 
         Catch ex As Exception
-            Logger.WriteException($"while connecting to {_currentSettings.SmsProviderName} for component management via WMI.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException($"while connecting to {_currentSettings.SmsProviderName} for component management via WMI.", ex, Logger.Severity.Errors, "", False)
             queryFailed = True
         End Try
 
@@ -623,11 +623,11 @@ Public Class FrmWsusOptions
                     dgvProductSelection.Rows.Add(product.LocalizedCategoryInstanceName, product.IsSubscribed, False, product.CategoryInstance_UniqueID, String.Empty)
                 Next
             Catch ex As Exception
-                Logger.WriteException("while attempting to connect to ConfigMgr", ex, Logger.Severity.Error, "", False)
-                Logger.Write("No ConfigMgr connection available, skipping query of SUP for RallaTix Product.", Logger.Severity.Info)
+                Logger.WriteException("while attempting to connect to ConfigMgr", ex, Logger.Severity.Errors, "", False)
+                Logger.Write("No ConfigMgr connection available, skipping query of SUP for RallaTix Product.", Logger.Severity.Information)
             End Try
         Else
-            Logger.Write("No ConfigMgr connection available, skipping query of SUP for RallaTix Product.", Logger.Severity.Info)
+            Logger.Write("No ConfigMgr connection available, skipping query of SUP for RallaTix Product.", Logger.Severity.Information)
         End If
 
 
@@ -693,7 +693,7 @@ Public Class FrmWsusOptions
             ' tried.
             Dim errorMessage As String = $"while attempting to {If(Convert.ToBoolean(productRow.Cells(productType).EditedFormattedValue), "enable", "disable")} RallaTix update category in {If(e.ColumnIndex = 1, "ConfigMgr", "WSUS")}."
             Dim url As String = "https://docs.vendor.example/installation-guides/configmgr/updates"
-            Logger.WriteException(errorMessage, ex, Logger.Severity.Error, url, False)
+            Logger.WriteException(errorMessage, ex, Logger.Severity.Errors, url, False)
 
             ' Passing the link as the help path adds a Help button to the message box.
             MessageBox.Show($"An error occurred while {errorMessage}", "Product State Change", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), url)

@@ -677,7 +677,7 @@ namespace IxnoVik
                 // Sensitive element, e.g. <ClientSecret>plain-secret</ClientSecret>.
                 redactedXml = Regex.Replace(
                     redactedXml,
-                    "(<(?<name>[A-Za-z_][\\w:.-]*" + escapedFragment + "[\\w:.-]*)\\b[^>]*>)(.*?)(</\\k<name>>)",
+                    "(<(?<name>(?:[A-Za-z_][\\w:.-]*)?" + escapedFragment + "[\\w:.-]*)\\b[^>]*>)(.*?)(</\\k<name>>)",
                     "$1[REDACTED]$3",
                     RegexOptions.IgnoreCase | RegexOptions.Singleline);
             }

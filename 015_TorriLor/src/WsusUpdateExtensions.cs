@@ -1,5 +1,5 @@
 using Microsoft.UpdateServices.Administration;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TorriLor;
 

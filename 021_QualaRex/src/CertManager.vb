@@ -51,7 +51,7 @@ Public Class CertManager
         Try
             X509Certificate2UI.DisplayCertificate(cert)
         Catch ex As Exception
-            WriteException("while displaying a certificate", ex, Severity.Error, "", False)
+            WriteException("while displaying a certificate", ex, Severity.Errors, "", False)
         End Try
     End Sub
 
@@ -76,7 +76,7 @@ Public Class CertManager
                 If ex.Message.StartsWith("%1") Then
                     errMessage &= " See Kb: https://kb.example/wsus-error-message-1-is-not-a-valid-win32-application"
                 End If
-                Write($"{errMessage} {certfile.FullName} : {ex.Message}", Severity.Error)
+                Write($"{errMessage} {certfile.FullName} : {ex.Message}", Severity.Errors)
             End Try
         End Using
         Write(My.Resources.Warning_ExtractCertFailed, Severity.Warning)
@@ -93,11 +93,11 @@ Public Class CertManager
         Dim result As New List(Of InstalledCertificate)
 
         ' Personal Store
-        Write("Searching for code signing certificates in Windows store.", Severity.Info)
+        Write("Searching for code signing certificates in Windows store.", Severity.Information)
         result.AddRange(GetCodeSigningCertificatesFromWindowsStore(String.Empty))
 
         ' WSUS Store
-        Write("Searching for code signing certificates in WSUS store.", Severity.Info)
+        Write("Searching for code signing certificates in WSUS store.", Severity.Information)
         result.AddRange(GetCodeSigningCertificatesFromWindowsStore("WSUS"))
 
         Return result
@@ -125,7 +125,7 @@ Public Class CertManager
         Catch ex As Exception
             ' Errors are logged and the items collected so far are returned, so no exception
             ' escapes.
-            WriteException("while searching for certificates", ex, Severity.Error, "", False)
+            WriteException("while searching for certificates", ex, Severity.Errors, "", False)
         Finally
             ' Close failures are swallowed so they cannot replace the original error or the
             ' result.
@@ -165,7 +165,7 @@ Public Class CertManager
                 End If
             Next
         Catch ex As Exception
-            WriteException("while searching for code signing certificates", ex, Severity.Error, "", False)
+            WriteException("while searching for code signing certificates", ex, Severity.Errors, "", False)
         Finally
             Try
                 If store IsNot Nothing Then
@@ -198,7 +198,7 @@ Public Class CertManager
             Write($"Cannot retrieve certificate with thumbprint [{thumbprint}] in store [{storeName}]", Severity.Warning)
 
         Catch ex As Exception
-            Write($"Cannot retrieve certificate with thumbprint [{thumbprint}] in store [{storeName}]: {ex.Message}", Severity.Error)
+            Write($"Cannot retrieve certificate with thumbprint [{thumbprint}] in store [{storeName}]: {ex.Message}", Severity.Errors)
         End Try
 
         ' Callers get Nothing both when no certificate matches and when the store cannot be read.
@@ -229,7 +229,7 @@ Public Class CertManager
         Dim myUpdateServerConfig As IUpdateServerConfiguration = AdminProxy.GetUpdateServer().GetConfiguration()
         myUpdateServerConfig.SetSigningCertificate(pfxFilename, password)
         myUpdateServerConfig.Save()
-        Write(My.Resources.Info_ImportCertSuccess, Severity.Info)
+        Write(My.Resources.Info_ImportCertSuccess, Severity.Information)
 
         ' Setup Trust for Clients
         Using tempdir As New DisposableFolder()
@@ -240,10 +240,10 @@ Public Class CertManager
                 ' file cannot be read, IsSelfSigned returns False, so Root is skipped.
                 If CertManager.IsSelfSigned(tempCert) Then
                     CertManager.InstallCertificate(tempCert, StoreName.Root)
-                    Write(My.Resources.Info_AddCertIntoRootStore, Severity.Info)
+                    Write(My.Resources.Info_AddCertIntoRootStore, Severity.Information)
                 End If
                 CertManager.InstallCertificate(tempCert, StoreName.TrustedPublisher)
-                Write(My.Resources.Info_AddCertIntoPublisherStore, Severity.Info)
+                Write(My.Resources.Info_AddCertIntoPublisherStore, Severity.Information)
             End If
         End Using
 
@@ -268,7 +268,7 @@ Public Class CertManager
         Dim myUpdateServerConfig As IUpdateServerConfiguration = AdminProxy.GetUpdateServer().GetConfiguration()
         myUpdateServerConfig.SetSigningCertificate()
         myUpdateServerConfig.Save()
-        Write(My.Resources.Info_ImportCertSuccess, Severity.Info)
+        Write(My.Resources.Info_ImportCertSuccess, Severity.Information)
 
         ' Setup Trust for Clients
         Using tempdir As New DisposableFolder()
@@ -276,10 +276,10 @@ Public Class CertManager
             If CertManager.SaveCodeSigningCertificate(tempCert) Then
                 If CertManager.IsSelfSigned(tempCert) Then
                     CertManager.InstallCertificate(tempCert, StoreName.Root)
-                    Write(My.Resources.Info_AddCertIntoRootStore, Severity.Info)
+                    Write(My.Resources.Info_AddCertIntoRootStore, Severity.Information)
                 End If
                 CertManager.InstallCertificate(tempCert, StoreName.TrustedPublisher)
-                Write(My.Resources.Info_AddCertIntoPublisherStore, Severity.Info)
+                Write(My.Resources.Info_AddCertIntoPublisherStore, Severity.Information)
             End If
         End Using
     End Sub
@@ -311,7 +311,7 @@ Public Class CertManager
         Try
             If (cert IsNot Nothing) Then
                 ExpirationDate = cert.NotAfter
-                Write($"{My.Resources.Info_CertExpirationDate} {ExpirationDate}", Severity.Info)
+                Write($"{My.Resources.Info_CertExpirationDate} {ExpirationDate}", Severity.Information)
 
                 CertificateStatus = CertVerificationFailedReasons.None
                 ' Local Now is compared with NotAfter, which X509Certificate2 reports in local
@@ -328,7 +328,7 @@ Public Class CertManager
                 CertificateStatus = CertVerificationFailedReasons.Missing
             End If
         Catch ex As Exception
-            Write($"{My.Resources.Err_GetCertStatus}{ex.Message}", Severity.Error)
+            Write($"{My.Resources.Err_GetCertStatus}{ex.Message}", Severity.Errors)
         End Try
     End Sub
 
@@ -340,7 +340,7 @@ Public Class CertManager
         Try
             Return CheckCertificateValidity(New X509Certificate2(pfxfilename, password))
         Catch ex As Exception
-            Write($"{My.Resources.Err_CertVerificationFailed}{ex.Message}", Severity.Error)
+            Write($"{My.Resources.Err_CertVerificationFailed}{ex.Message}", Severity.Errors)
         End Try
         Return CertVerificationFailedReasons.Unknown
     End Function
@@ -392,7 +392,7 @@ Public Class CertManager
                     End If
 
                 Catch
-                    Write("The private key length cannot be tested. Assuming it is at least 1024 bits", Severity.Info)
+                    Write("The private key length cannot be tested. Assuming it is at least 1024 bits", Severity.Information)
                 End Try
             End If
 
@@ -415,7 +415,7 @@ Public Class CertManager
 
         Catch ex As Exception
             result = CertVerificationFailedReasons.Unknown
-            Write($"{My.Resources.Err_CertVerificationFailed}{ex.Message}", Severity.Error)
+            Write($"{My.Resources.Err_CertVerificationFailed}{ex.Message}", Severity.Errors)
         End Try
 
         Return result
@@ -464,7 +464,7 @@ Public Class CertManager
             End If
 
         Catch ex As Exception
-            Write($"An error occurred while getting the public key: {ex.Message}", Severity.Error)
+            Write($"An error occurred while getting the public key: {ex.Message}", Severity.Errors)
         End Try
         Return String.Empty
     End Function
@@ -474,7 +474,7 @@ Public Class CertManager
     ''' </summary>
     Public Shared Sub UseSelfSignedCertificate(ByVal subject As String,
                 ByVal friendlyName As String, ByVal lifetime As Integer, ByVal keyLength As Integer)
-        Write(My.Resources.Info_CreatingSelfSignedCert, Severity.Info)
+        Write(My.Resources.Info_CreatingSelfSignedCert, Severity.Information)
         Dim selfsigncert As X509Certificate2 = CertManager.
                    CreateSelfSignedCertificate(subject, friendlyName, lifetime, keyLength)
 
@@ -551,7 +551,7 @@ Public Class CertManager
                                    ByVal thumbprint As String,
                                    ByVal storeName As String,
                                    ByVal enforceTimestamping As Boolean)
-        Write($"Signing {filePath} with the code signing certificate [Thumbprint={thumbprint}][Store=LocalMachine\{storeName}]", Severity.Info)
+        Write($"Signing {filePath} with the code signing certificate [Thumbprint={thumbprint}][Store=LocalMachine\{storeName}]", Severity.Information)
 
         ' An absent key or value reads as 0, so the native method is the default. Any nonzero
         ' value forces PowerShell only.
@@ -560,15 +560,15 @@ Public Class CertManager
 
         ' get the cert
         Dim codeSigningCert As X509Certificate2 = GetCertificate(thumbprint, storeName)
-        Write($"Code signing certificate signature algorithm: {codeSigningCert.SignatureAlgorithm.FriendlyName}", Severity.Info)
+        Write($"Code signing certificate signature algorithm: {codeSigningCert.SignatureAlgorithm.FriendlyName}", Severity.Information)
 
         If useLegacySigningMethod Then
             ' process using PowerShell command
-            Write("Native method is disable by registry setting [UseLegacyMethodToSignScript]. Using PowerShell command…", Severity.Info)
+            Write("Native method is disable by registry setting [UseLegacyMethodToSignScript]. Using PowerShell command…", Severity.Information)
             FileSigner.SignFileWithPowerShellCommand(filePath, timestampServerUrl, codeSigningCert, thumbprint, storeName, enforceTimestamping)
         Else
             ' try to process using native method
-            Write("Signing with Windows native method…", Severity.Info)
+            Write("Signing with Windows native method…", Severity.Information)
             Try
                 ' The native method is tried first, and any exception falls back to PowerShell. An
                 ' exception from the fallback propagates to the caller, and enforceTimestamping is
@@ -578,10 +578,10 @@ Public Class CertManager
                                                     codeSigningCert,
                                                     timestampServerUrl,
                                                     enforceTimestamping)
-                Write("Successfully signed with Windows native method", Severity.Info)
+                Write("Successfully signed with Windows native method", Severity.Information)
             Catch ex As Exception
                 ' if native method fail, process using a PowerShell command as backup method
-                Write($"Failed to sign the file using native method. [{ex.Message}]. Trying with PowerShell command…", Severity.Info)
+                Write($"Failed to sign the file using native method. [{ex.Message}]. Trying with PowerShell command…", Severity.Information)
                 FileSigner.SignFileWithPowerShellCommand(filePath, timestampServerUrl, codeSigningCert, thumbprint, storeName, enforceTimestamping)
             End Try
         End If
@@ -707,7 +707,7 @@ Public Class CertManager
             container.Close()
 
         Catch ex As Exception
-            Write(My.Resources.Err_IntallCert & ex.Message, Severity.Error)
+            Write(My.Resources.Err_IntallCert & ex.Message, Severity.Errors)
         End Try
     End Sub
 
@@ -740,7 +740,7 @@ Public Class CertManager
         Try
             Return IsSelfSigned(New X509Certificate2(certFilePath))
         Catch ex As Exception
-            Write(My.Resources.Err_IsSelfSigned & ex.Message, Severity.Error)
+            Write(My.Resources.Err_IsSelfSigned & ex.Message, Severity.Errors)
         End Try
         Return False
     End Function
@@ -755,7 +755,7 @@ Public Class CertManager
             ' certificate whose subject and issuer names match counts as self-signed.
             Return (String.Compare(certificate.SubjectName.Name, certificate.IssuerName.Name, ignoreCase:=True) = 0)
         Catch ex As Exception
-            Write(My.Resources.Err_IsSelfSigned & ex.Message, Severity.Error)
+            Write(My.Resources.Err_IsSelfSigned & ex.Message, Severity.Errors)
         End Try
         Return False
     End Function
@@ -779,7 +779,7 @@ Public Class CertManager
             container.Close()
 
         Catch ex As Exception
-            Write($"An error occurred while searching for a certificate in the Windows Certificate Store: {ex.Message}", Severity.Error)
+            Write($"An error occurred while searching for a certificate in the Windows Certificate Store: {ex.Message}", Severity.Errors)
         End Try
 
         Return certFound
@@ -908,7 +908,7 @@ Public Class CertManager
                 End If
             Next
         Catch ex As Exception
-            Write(My.Resources.Err_ValidateWsusCertServer & ex.Message, Severity.Error)
+            Write(My.Resources.Err_ValidateWsusCertServer & ex.Message, Severity.Errors)
         End Try
     End Sub
 

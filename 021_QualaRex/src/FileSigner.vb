@@ -331,7 +331,7 @@ Public Class FileSigner
         End If
 
         For Each c In script
-            Logger.Write($"PowerShell {c.Key}: {c.Value}", Logger.Severity.Verbose)
+            Logger.Write($"PowerShell {c.Key}: {c.Value}", Logger.Severity.Debug)
         Next
 
         ' The lines must run in the order they were added: the error preference first and the
@@ -344,7 +344,7 @@ Public Class FileSigner
             ' chosen below is logged.
             LogResult(psEngine.Invoke)
             LogStreams(psEngine)
-            Logger.Write("PowerShell successfully signed the file.", Logger.Severity.Info)
+            Logger.Write("PowerShell successfully signed the file.", Logger.Severity.Information)
         Catch ex As Exception
             ' Only an invocation that recorded errors is logged. The exception is rethrown
             ' only in the enforced-timestamp case below.
@@ -367,16 +367,16 @@ Public Class FileSigner
                     ' The help link is chosen by comparing with the thrown text, ignoring
                     ' case.
                     If err.Message.Equals(timeStampMissingError, StringComparison.OrdinalIgnoreCase) Then
-                        Logger.WriteException(msgPart, err, Logger.Severity.Error, "https://docs.vendor.example/ui-doc-timestamp-failure", False)
+                        Logger.WriteException(msgPart, err, Logger.Severity.Errors, "https://docs.vendor.example/ui-doc-timestamp-failure", False)
                     Else
-                        Logger.WriteException(msgPart, err, Logger.Severity.Error, "https://docs.vendor.example/ui-doc-certificate-not-suitable-for-code-signing", False)
+                        Logger.WriteException(msgPart, err, Logger.Severity.Errors, "https://docs.vendor.example/ui-doc-certificate-not-suitable-for-code-signing", False)
                     End If
 
                     ' The message is appended so the rethrown AuthenticodeSignatureException
                     ' carries the script's error text.
                     msgPart += $": {err.Message}"
                 Else
-                    Logger.Write($"An error occurred {msgPart}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred {msgPart}", Logger.Severity.Errors)
                 End If
 
                 ' ALWAYS throw an error, if timestamping should be enforced, but is not working
@@ -402,56 +402,56 @@ Public Class FileSigner
     Private Shared Sub LogResult(results As Collection(Of PSObject))
         Try
             If results.Any Then
-                Logger.Write("============================== Beginning of the result of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== Beginning of the result of the PowerShell command ==============================", Logger.Severity.Information)
                 For Each result In results
-                    Logger.Write(result.ToString, Logger.Severity.Info)
+                    Logger.Write(result.ToString, Logger.Severity.Information)
                 Next
-                Logger.Write("============================== End of the result of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== End of the result of the PowerShell command ==============================", Logger.Severity.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while copying the result of the PowerShell command.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while copying the result of the PowerShell command.", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 
     Private Shared Sub LogInformation(psEngine As PowerShell)
         Try
             If psEngine.Streams.Information.Any Then
-                Logger.Write("============================== Beginning of the information stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== Beginning of the information stream of the PowerShell command ==============================", Logger.Severity.Information)
                 For Each infoRecord In psEngine.Streams.Information
-                    Logger.Write(infoRecord.ToString, Logger.Severity.Info)
+                    Logger.Write(infoRecord.ToString, Logger.Severity.Information)
                 Next
-                Logger.Write("============================== End of the information stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== End of the information stream of the PowerShell command ==============================", Logger.Severity.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while copying the information stream of the PowerShell command.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while copying the information stream of the PowerShell command.", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 
     Private Shared Sub LogWarnings(psEngine As PowerShell)
         Try
             If psEngine.Streams.Warning.Any Then
-                Logger.Write("============================== Beginning of the warning stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== Beginning of the warning stream of the PowerShell command ==============================", Logger.Severity.Information)
                 For Each warningRecord In psEngine.Streams.Warning
-                    Logger.Write(warningRecord.ToString, Logger.Severity.Info)
+                    Logger.Write(warningRecord.ToString, Logger.Severity.Information)
                 Next
-                Logger.Write("============================== End of the warning stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== End of the warning stream of the PowerShell command ==============================", Logger.Severity.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while copying the warning stream of the PowerShell command.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while copying the warning stream of the PowerShell command.", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 
     Private Shared Sub LogErrors(psEngine As PowerShell)
         Try
             If psEngine.Streams.[Error].Any Then
-                Logger.Write("============================== Beginning of the error stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== Beginning of the error stream of the PowerShell command ==============================", Logger.Severity.Information)
                 For Each e In psEngine.Streams.[Error]
-                    Logger.Write(e.ToString, Logger.Severity.Info)
+                    Logger.Write(e.ToString, Logger.Severity.Information)
                 Next
-                Logger.Write("============================== End of the error stream of the PowerShell command ==============================", Logger.Severity.Info)
+                Logger.Write("============================== End of the error stream of the PowerShell command ==============================", Logger.Severity.Information)
             End If
         Catch ex As Exception
-            Logger.WriteException("while copying the error stream of the PowerShell command.", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while copying the error stream of the PowerShell command.", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 End Class

@@ -109,7 +109,7 @@ namespace AlroRex
         {
             try
             {
-                Logger.Write(certPinningError, Logger.Severity.Warn);
+                Logger.Write(certPinningError, Logger.Severity.Warning);
                 var settings = ServiceLocator.Settings;
                 var uploader = new UploaderClient(NetUtil.GetProxy(settings.ProxyMethod, settings.ProxyUrl, settings.ProxyPort, settings.ProxyLogin, settings.ProxyPassword));
                 var telemetry = new Telemetry(settings.LicenseKey, uploader, false);

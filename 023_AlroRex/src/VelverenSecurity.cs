@@ -3,7 +3,7 @@ using velveren.Logger.Extensions;
 using AlroRex.Certificate;
 using AlroRex.Factories;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using System;
 using System.Collections.Generic;

@@ -85,7 +85,7 @@ Public Class FrmSccmCollectionDisplayer
                    End Sub)
         Catch ex As Exception
             ' On failure the grid is left as it was and only the message is logged.
-            Logger.Write(String.Format("{0}", ex.Message), Logger.Severity.Error)
+            Logger.Write(String.Format("{0}", ex.Message), Logger.Severity.Errors)
         End Try
     End Sub
 

@@ -344,7 +344,7 @@ Public Class FrmSccmManagedAppDisplayer
         Dim installedSoftwareAvailable As Boolean = sqlHlp.IsInstalledSoftwareAvailable()
         Dim search As List(Of SccmManagedApp) = sqlHlp.SearchManagedApplicationsInSCCM(appList, collectionID, installedSoftwareAvailable)
         watch.Stop()
-        Logger.Write($"SCCM Application Scan Runtime: {watch.Elapsed}", Logger.Severity.Info)
+        Logger.Write($"SCCM Application Scan Runtime: {watch.Elapsed}", Logger.Severity.Information)
 
         Return search
     End Function

@@ -1,7 +1,7 @@
 using evlaDex.Shared;
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Collections.Generic;
 using System.Globalization;

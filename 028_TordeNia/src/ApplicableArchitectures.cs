@@ -1,6 +1,6 @@
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Collections.Generic;
 using System.Globalization;

@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using evlaDex.Shared.Models;
 

@@ -1,6 +1,6 @@
 using System;
 using System.Collections.Generic;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using evlaDex.Shared.Models;
 using TordeNia.Intune;

@@ -2,7 +2,7 @@ using System;
 using System.Runtime.Serialization;
 using Microsoft.UpdateServices.Administration;
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 
 namespace TordeNia

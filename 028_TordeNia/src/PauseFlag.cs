@@ -1,6 +1,6 @@
 using System;
 using Newtonsoft.Json;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TordeNia
 {

@@ -1,5 +1,5 @@
 using System;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TordeNia
 {

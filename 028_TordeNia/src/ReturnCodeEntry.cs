@@ -1,5 +1,5 @@
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TordeNia
 {

@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.ConfigMgr;
 using TordeNia.Intune;
 using evlaDex.Shared.Enums;

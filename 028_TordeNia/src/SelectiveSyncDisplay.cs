@@ -1,6 +1,6 @@
 using evlaDex.Shared.Models;
 using evlaDex.Shared.Models.Attributes;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 
 namespace TordeNia

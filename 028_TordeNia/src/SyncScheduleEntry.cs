@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TordeNia
 {

@@ -1,6 +1,6 @@
 using System;
 using System.ComponentModel.DataAnnotations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using evlaDex.Shared.Models;
 
 namespace TordeNia

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
 

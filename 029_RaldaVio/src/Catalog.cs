@@ -192,7 +192,7 @@ namespace RaldaVio
                 if (tenant.EnabledApplications.Any(app => app.PublishNow) || 
                     tenant.EnabledUpdates.Any(app => app.PublishNow))
                 {
-                    Logger.Write($"PublishNow flags found in settings.xml for Intune applications/updates, running a selective sync", Logger.Severity.Info);
+                    Logger.Write($"PublishNow flags found in settings.xml for Intune applications/updates, running a selective sync", Logger.Severity.Information);
 
                     //Do Intune Apps
                     if (tenant.EnableApplicationsPublishing)
@@ -241,7 +241,7 @@ namespace RaldaVio
                 {
                     //No apps/updates marked for selective sync
                     //This is most likely due to an incorrect option selection when setting up the tenant in the console
-                    Logger.Write($"Selective Sync triggered, but no Intune applications or Intune updates marked for Selective Sync. No Intune products will be processed for tenant {tenant.AuthenticationSettings.FriendlyName}.", Logger.Severity.Info);
+                    Logger.Write($"Selective Sync triggered, but no Intune applications or Intune updates marked for Selective Sync. No Intune products will be processed for tenant {tenant.AuthenticationSettings.FriendlyName}.", Logger.Severity.Information);
                     // Returning here leaves packagesToProcess unchanged for this tenant.
                     return;
                 }
@@ -421,7 +421,7 @@ namespace RaldaVio
             
             // SdpForWsus is used as the count for all four lists, because every node adds to all
             // of them together or to none.
-            Logger.Write(Resources.Info_GetSdpFromXmlCatalog_FoundSdp + SdpForWsus.Count, Logger.Severity.Info);
+            Logger.Write(Resources.Info_GetSdpFromXmlCatalog_FoundSdp + SdpForWsus.Count, Logger.Severity.Information);
         }
 
         public void CreateSingleSdpListFromXmlCatalog(string filename)
@@ -504,7 +504,7 @@ namespace RaldaVio
                 }
             }
 
-            Logger.Write(Resources.Info_GetSdpFromXmlCatalog_FoundSdp + SdpForAllTarget.Count, Logger.Severity.Info);
+            Logger.Write(Resources.Info_GetSdpFromXmlCatalog_FoundSdp + SdpForAllTarget.Count, Logger.Severity.Information);
         }
 
         /// <summary>
@@ -573,23 +573,23 @@ namespace RaldaVio
                 }
             }
 
-            Logger.Write($"{Resources.Info_FilterPackage_NumberActive} {totalActiveUpdates}", Logger.Severity.Info);
-            Logger.Write($"{Resources.Info_FilterPackage_NumberExpired} {totalExpiredUpdates}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_FilterPackage_NumberActive} {totalActiveUpdates}", Logger.Severity.Information);
+            Logger.Write($"{Resources.Info_FilterPackage_NumberExpired} {totalExpiredUpdates}", Logger.Severity.Information);
 
             if (eolPackages.Any())
             {
-                Logger.Write("You have the following products selected in the Publisher which have been marked as EOL or expired for another reason.", Logger.Severity.Info);
+                Logger.Write("You have the following products selected in the Publisher which have been marked as EOL or expired for another reason.", Logger.Severity.Information);
 
                 foreach (var eolPackage in eolPackages)
                 {
                     // A null title is logged as an empty line instead of throwing.
-                    Logger.Write(eolPackage.Title??"", Logger.Severity.Info);
+                    Logger.Write(eolPackage.Title??"", Logger.Severity.Information);
                 }
 
-                Logger.Write("Please visit https://vendor.example/ui-doc-product-eol for more information", Logger.Severity.Info);
+                Logger.Write("Please visit https://vendor.example/ui-doc-product-eol for more information", Logger.Severity.Information);
             }
 
-            Logger.Write($"{Resources.Info_FilterPackage_TotalUpdates} {(totalActiveUpdates + totalExpiredUpdates)}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_FilterPackage_TotalUpdates} {(totalActiveUpdates + totalExpiredUpdates)}", Logger.Severity.Information);
             return foundPackages;
         }
 
@@ -657,7 +657,7 @@ namespace RaldaVio
                 }
             }
 
-            Logger.Write($"{Resources.Info_InstallableApplicationsCount} {finalSelection.Count}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_InstallableApplicationsCount} {finalSelection.Count}", Logger.Severity.Information);
             return finalSelection;
         }
 
@@ -727,7 +727,7 @@ namespace RaldaVio
 
             // This count is taken before superseded packages are removed, so it can be larger than
             // the number returned.
-            Logger.Write($"{Resources.Info_IntuneUpdatesFound} {foundPackages.Count}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_IntuneUpdatesFound} {foundPackages.Count}", Logger.Severity.Information);
             return finalSelection;
         }
 
@@ -793,7 +793,7 @@ namespace RaldaVio
             }
 
             // This count is also taken before supersedence filtering.
-            Logger.Write($"{Resources.Info_IntuneApplicationsFound} {foundPackages.Count}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_IntuneApplicationsFound} {foundPackages.Count}", Logger.Severity.Information);
             return finalSelection;
         }
 
@@ -858,7 +858,7 @@ namespace RaldaVio
                 }
             }
 
-            Logger.Write($"{Resources.Info_IntuneApplicationsFound} {foundPackages.Count}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_IntuneApplicationsFound} {foundPackages.Count}", Logger.Severity.Information);
             return finalSelection;
         }
 
@@ -922,7 +922,7 @@ namespace RaldaVio
                 }
             }
 
-            Logger.Write($"{Resources.Info_IntuneUpdatesFound} {foundPackages.Count}", Logger.Severity.Info);
+            Logger.Write($"{Resources.Info_IntuneUpdatesFound} {foundPackages.Count}", Logger.Severity.Information);
             return finalSelection;
         }
 

@@ -33,7 +33,7 @@ namespace RaldaVio
                     var originFile = doc.SelectSingleNode("//smc:SoftwareDistributionPackage/sdp:InstallableItem/sdp:OriginFile", nsmgr);
                     if (originFile == null)
                     {
-                        Logger.Write("Unable to find the OriginFile node when parsing SDP XML", Logger.Severity.Error);
+                        Logger.Write("Unable to find the OriginFile node when parsing SDP XML", Logger.Severity.Errors);
                     } else
                     {
                         var size = originFile.Attributes["Size"];
@@ -53,7 +53,7 @@ namespace RaldaVio
                         }
                         else
                         {
-                            Logger.Write("Unable to find the Size attribute in the OriginFile node when parsing SDP XML", Logger.Severity.Error);
+                            Logger.Write("Unable to find the Size attribute in the OriginFile node when parsing SDP XML", Logger.Severity.Errors);
                         }
                     } //end if/else originFile==null
                 } //end if sdpNode != null

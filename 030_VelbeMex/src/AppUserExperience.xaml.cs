@@ -106,7 +106,7 @@ namespace VelbeMex
             }
             catch (Exception ex)
             {
-                VellaRix.Logger.Write(ex.Message, VellaRix.Logger.Severity.Error);
+                VellaRix.Logger.Write(ex.Message, VellaRix.Logger.Severity.Errors);
             }
             e.Handled = true;
         }

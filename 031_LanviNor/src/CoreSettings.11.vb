@@ -163,7 +163,7 @@ Partial Public Class CoreSettings
             ' SetIntuneTenants, no ShouldProcess check is applied.
             IntuneTenants.Add(intuneTenant)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting IntuneOptions: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting IntuneOptions: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -186,11 +186,11 @@ Partial Public Class CoreSettings
                     Dim intuneTenant = GetIntuneTenant(subElement, fastReload)
                     If intuneTenant.ShouldProcess(fastReload) Then IntuneTenants.Add(intuneTenant)
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while reading a tenant node: {ex.Message}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while reading a tenant node: {ex.Message}", Logger.Severity.Errors)
                 End Try
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting IntuneTenants: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting IntuneTenants: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 End Class

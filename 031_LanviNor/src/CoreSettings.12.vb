@@ -237,7 +237,7 @@ Partial Public Class CoreSettings
         Catch ex As Exception
             ' The error is logged and not rethrown, so the remaining tenant elements are still
             ' read.
-            Write($"An error occurred while setting IntuneApplications: {ex.Message}", Severity.Error)
+            Write($"An error occurred while setting IntuneApplications: {ex.Message}", Severity.Errors)
 
         End Try
     End Sub
@@ -253,7 +253,7 @@ Partial Public Class CoreSettings
             Next
 
         Catch ex As Exception
-            Write($"An error occurred while setting CustomIntuneApplications: {ex.Message}", Severity.Error)
+            Write($"An error occurred while setting CustomIntuneApplications: {ex.Message}", Severity.Errors)
 
         End Try
     End Sub
@@ -269,7 +269,7 @@ Partial Public Class CoreSettings
             Next
 
         Catch ex As Exception
-            Write($"An error occurred while setting IntuneUpdates: {ex.Message}", Severity.Error)
+            Write($"An error occurred while setting IntuneUpdates: {ex.Message}", Severity.Errors)
 
         End Try
     End Sub
@@ -284,7 +284,7 @@ Partial Public Class CoreSettings
                 End If
             Next
         Catch ex As Exception
-            Write($"An error occurred while setting CustomIntuneUpdates: {ex.Message}", Severity.Error)
+            Write($"An error occurred while setting CustomIntuneUpdates: {ex.Message}", Severity.Errors)
 
         End Try
     End Sub
@@ -296,7 +296,7 @@ Partial Public Class CoreSettings
             ' empty, not partly filled.
             tenant.AutomaticDeploymentRules.AddRange(GetIntuneAutomaticDeploymentRules(currentElement))
         Catch ex As Exception
-            Write($"An error occurred while setting IntuneADRs: {ex.Message}", Severity.Error)
+            Write($"An error occurred while setting IntuneADRs: {ex.Message}", Severity.Errors)
         End Try
     End Sub
 
@@ -349,7 +349,7 @@ Partial Public Class CoreSettings
         Catch ex As Exception
             ' SetIntuneOptions catches its own errors, so one bad Options element does not stop
             ' the ones after it.
-            WriteException("while setting Intune default options", ex, Severity.Error, "")
+            WriteException("while setting Intune default options", ex, Severity.Errors, "")
         End Try
     End Sub
 
@@ -372,7 +372,7 @@ Partial Public Class CoreSettings
 
             End Select
         Catch ex As Exception
-            WriteException("while setting Intune options", ex, Severity.Error, "")
+            WriteException("while setting Intune options", ex, Severity.Errors, "")
         End Try
     End Sub
 

@@ -55,7 +55,7 @@ Partial Public Class CoreSettings
             ' written.
             AllowAppTaskSequence = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting AllowAppTaskSequence: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting AllowAppTaskSequence: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -67,7 +67,7 @@ Partial Public Class CoreSettings
             ' "Applications".
             ConsoleFolderPath = If(MoveApplications, consoleFolderPathString, CONFIGMGR_APP_FOLDER_NAME)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting MoveApplications: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting MoveApplications: {ex.Message}", Logger.Severity.Errors)
         End Try
 
     End Sub
@@ -76,7 +76,7 @@ Partial Public Class CoreSettings
         Try
             AllowDPFromSiteDefaultBoundary = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting AllowDPFromSiteDefaultBoundary: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting AllowDPFromSiteDefaultBoundary: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -84,7 +84,7 @@ Partial Public Class CoreSettings
         Try
             RemoveAdminCategoriesFromRetainedApps = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting RemoveAdminCategoriesFromRetainedApps: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting RemoveAdminCategoriesFromRetainedApps: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -92,7 +92,7 @@ Partial Public Class CoreSettings
         Try
             RemoveAppVersion = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting RemoveAppVersion: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting RemoveAppVersion: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -120,7 +120,7 @@ Partial Public Class CoreSettings
                 End Select
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting DefaultOptions: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting DefaultOptions: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -128,7 +128,7 @@ Partial Public Class CoreSettings
         Try
             RepublishedUpdatesAppendDatetime = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting RepublishedUpdatesAppendDatetime: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting RepublishedUpdatesAppendDatetime: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -149,7 +149,7 @@ Partial Public Class CoreSettings
                 DeleteUnneededUpdateFiles = Boolean.Parse(currentElement.Attribute("deleteUnneededUpdateFiles").Value)
             End If
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting EnableAutomaticCleanup: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting EnableAutomaticCleanup: {ex.Message}", Logger.Severity.Errors)
         End Try
 
     End Sub
@@ -160,7 +160,7 @@ Partial Public Class CoreSettings
             ' retention days unchanged.
             ScriptrunnerLogRetentionDays = CType(currentElement.Value, Integer)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting ScriptrunnerLogRetentionDays: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting ScriptrunnerLogRetentionDays: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -189,12 +189,12 @@ Partial Public Class CoreSettings
                     End If
 
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while setting Default Options for the AllVendors node: {ex.Message}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while setting Default Options for the AllVendors node: {ex.Message}", Logger.Severity.Errors)
                 End Try
             Next
 
             If options Is Nothing Then
-                Logger.Write("Can't find default options for AllVendors node.", Logger.Severity.Error)
+                Logger.Write("Can't find default options for AllVendors node.", Logger.Severity.Errors)
                 Return
             End If
 
@@ -214,11 +214,11 @@ Partial Public Class CoreSettings
                     ' repeat is logged.
                     defaultOptions.Add(vendorName, ReadVendorOptions(element))
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while setting Default Options for a vendor: {ex.Message}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while setting Default Options for a vendor: {ex.Message}", Logger.Severity.Errors)
                 End Try
             Next
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Default Options for a target: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting Default Options for a target: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 

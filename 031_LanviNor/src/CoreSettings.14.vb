@@ -174,7 +174,7 @@ Partial Public Class CoreSettings
             Dim settingFile As New FileInfo(sourceFilename)
             ' An existing destination file is overwritten.
             settingFile.CopyTo(destinationFilename, True)
-            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Debug_SettingsCopiedTo, destinationFilename), Logger.Severity.Info)
+            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Debug_SettingsCopiedTo, destinationFilename), Logger.Severity.Information)
         Catch ex As Exception
             Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Err_CopySettingsFile, ex.Message), Logger.Severity.[Error])
         End Try
@@ -298,7 +298,7 @@ Partial Public Class CoreSettings
                     Return "weekly"
                 ' An undefined enum value is returned as its numeric text.
                 Case Else
-                    Logger.Write(String.Format("Schedule method {0} is unknown and won't be reported.", scheduleMethod), Logger.Severity.Warn)
+                    Logger.Write(String.Format("Schedule method {0} is unknown and won't be reported.", scheduleMethod), Logger.Severity.Warning)
                     Return scheduleMethod.ToString()
             End Select
         Catch
@@ -368,7 +368,7 @@ Partial Public Class CoreSettings
                         Return
                     End If
                 Catch ex As Exception
-                    Logger.Write(String.Format("{0} will be ignored. {1}", backupList.Item(i).Path, ex.Message), Logger.Severity.Warn)
+                    Logger.Write(String.Format("{0} will be ignored. {1}", backupList.Item(i).Path, ex.Message), Logger.Severity.Warning)
                 End Try
             Next
         Catch ex As Exception
@@ -376,7 +376,7 @@ Partial Public Class CoreSettings
         End Try
         ' Reached when no backup qualified or an error ended the search. The flag is set on this
         ' path as well as on the success path.
-        Logger.Write("We did not find any suitable settings for the timestamp server URL in the backup folder. We'll use the default values.", Logger.Severity.Warn)
+        Logger.Write("We did not find any suitable settings for the timestamp server URL in the backup folder. We'll use the default values.", Logger.Severity.Warning)
         UseDefaultTimestampServer = True
         TimestampServerUrl = DEFAULT_TIMESTAMP_URL
         _timestampServerUrlRestored = True

@@ -337,7 +337,7 @@ Partial Public Class CoreSettings
                     ' 11th wait, which is 33 seconds in total.
                     Thread.Sleep(fileLockTry * 500)
                 Else
-                    Logger.Write("The settings file is not opened in another process. Opening.", Logger.Severity.Info)
+                    Logger.Write("The settings file is not opened in another process. Opening.", Logger.Severity.Information)
                     openFile = True
                 End If
             Loop Until fileLockTry > 10 OrElse openFile
@@ -363,7 +363,7 @@ Partial Public Class CoreSettings
                 IntuneTenants.Add(New Tenant())
             End If
         Catch ex As Exception
-            Logger.Write(My.Resources.Resources.Warning_SettingsConstructor & Me.SettingsPath & " : " & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Resources.Warning_SettingsConstructor & Me.SettingsPath & " : " & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 End Class

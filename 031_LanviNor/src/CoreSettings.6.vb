@@ -55,7 +55,7 @@ Partial Public Class CoreSettings
 
                 Catch ex As Exception
                     Logger.Write(String.Format("An error occurred while saving default options for a vendor: {0}", ex.Message),
-                                 Logger.Severity.Error)
+                                 Logger.Severity.Errors)
 
                 End Try
             Next
@@ -64,7 +64,7 @@ Partial Public Class CoreSettings
 
         Catch ex As Exception
             Logger.Write(String.Format("An error occurred while saving default options for {0}: {1}", target, ex.Message), 
-                            Logger.Severity.Error)
+                            Logger.Severity.Errors)
 
         End Try
     End Sub
@@ -183,7 +183,7 @@ Partial Public Class CoreSettings
 
         Catch ex As Exception
             Logger.Write(String.Format("An error occurred while saving default value for {0}: {1}", vendorName, ex.Message),
-                            Logger.Severity.Error)
+                            Logger.Severity.Errors)
 
         End Try
     End Sub
@@ -255,7 +255,7 @@ Partial Public Class CoreSettings
         cloudUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("CloudUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(cloudUriOverride) Then
-            Logger.Write($"CloudUriOverride registry value found: {cloudUriOverride}", Logger.Severity.Info)
+            Logger.Write($"CloudUriOverride registry value found: {cloudUriOverride}", Logger.Severity.Information)
 
             CloudBaseUrl = cloudUriOverride
             SettingsApiBaseUrl = cloudUriOverride
@@ -270,7 +270,7 @@ Partial Public Class CoreSettings
         settingsApiUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("SettingsApiUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(settingsApiUriOverride) Then
-            Logger.Write($"SettingsApiUriOverride registry value found: {settingsApiUriOverride}", Logger.Severity.Info)
+            Logger.Write($"SettingsApiUriOverride registry value found: {settingsApiUriOverride}", Logger.Severity.Information)
 
             SettingsApiBaseUrl = settingsApiUriOverride
         End If
@@ -280,7 +280,7 @@ Partial Public Class CoreSettings
         catalogApiUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("CatalogApiUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(catalogApiUriOverride) Then
-            Logger.Write($"CatalogApiUriOverride registry value found: {catalogApiUriOverride}", Logger.Severity.Info)
+            Logger.Write($"CatalogApiUriOverride registry value found: {catalogApiUriOverride}", Logger.Severity.Information)
 
             CatalogApiBaseUrl = catalogApiUriOverride
         End If
@@ -290,7 +290,7 @@ Partial Public Class CoreSettings
         geoApiUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("GeoApiUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(geoApiUriOverride) Then
-            Logger.Write($"GeoApiUriOverride registry value found: {geoApiUriOverride}", Logger.Severity.Info)
+            Logger.Write($"GeoApiUriOverride registry value found: {geoApiUriOverride}", Logger.Severity.Information)
 
             GeoApiBaseUrl = geoApiUriOverride
         End If
@@ -300,7 +300,7 @@ Partial Public Class CoreSettings
         storageApiUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("StorageApiUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(storageApiUriOverride) Then
-            Logger.Write($"StorageApiUriOverride registry value found: {storageApiUriOverride}", Logger.Severity.Info)
+            Logger.Write($"StorageApiUriOverride registry value found: {storageApiUriOverride}", Logger.Severity.Information)
 
             StorageApiBaseUrl = storageApiUriOverride
         End If
@@ -310,7 +310,7 @@ Partial Public Class CoreSettings
         usersApiUriOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("UsersApiUriOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(usersApiUriOverride) Then
-            Logger.Write($"UsersApiUriOverride registry value found: {usersApiUriOverride}", Logger.Severity.Info)
+            Logger.Write($"UsersApiUriOverride registry value found: {usersApiUriOverride}", Logger.Severity.Information)
 
             UsersApiBaseUrl = usersApiUriOverride
         End If
@@ -320,7 +320,7 @@ Partial Public Class CoreSettings
         aadClientIdOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("AadClientIdOverride", String.Empty)
 
         If Not String.IsNullOrEmpty(aadClientIdOverride) Then
-            Logger.Write($"AadClientIdOverride registry value found: {aadClientIdOverride}", Logger.Severity.Info)
+            Logger.Write($"AadClientIdOverride registry value found: {aadClientIdOverride}", Logger.Severity.Information)
 
             AadClientId = aadClientIdOverride
         End If
@@ -330,7 +330,7 @@ Partial Public Class CoreSettings
         aadUserImpersonationScopeOverride = _velverenRegistryProvider.GetRegistryValueOrDefault("AadUserImpersonationScope", String.Empty)
 
         If Not String.IsNullOrEmpty(aadUserImpersonationScopeOverride) Then
-            Logger.Write($"AadUserImpersonationScope registry value found: {aadUserImpersonationScopeOverride}", Logger.Severity.Info)
+            Logger.Write($"AadUserImpersonationScope registry value found: {aadUserImpersonationScopeOverride}", Logger.Severity.Information)
 
             AadUserImpersonationScope = aadUserImpersonationScopeOverride
         End If
@@ -342,7 +342,7 @@ Partial Public Class CoreSettings
         If Not String.IsNullOrEmpty(saasApiKeyOverride) Then
             ' Unlike the other overrides, only the presence of the API key is logged, not its
             ' value.
-            Logger.Write("SaaSApiKeyOverride registry value found", Logger.Severity.Info)
+            Logger.Write("SaaSApiKeyOverride registry value found", Logger.Severity.Information)
 
             CloudApiKey = saasApiKeyOverride
         End If
@@ -377,7 +377,7 @@ Partial Public Class CoreSettings
                 Logger.Write("Sccm Publishing is disabled by registry value", Logger.Severity.Debug)
             End If
         Catch ex As Exception
-            Logger.Write($"An error occurred while reading disabled features in registry: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while reading disabled features in registry: {ex.Message}", Logger.Severity.Errors)
         End Try
 
     End Sub
@@ -388,7 +388,7 @@ Partial Public Class CoreSettings
             _velverenRegistryProvider.SetRegistryValue("DisableSccmPublishing", CStr(If(DisableSccmFeature, 1, 0)))
             _velverenRegistryProvider.SetRegistryValue("DisableWsusPublishing", CStr(If(DisableWsusFeature, 1, 0)))
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting disabled features in registry: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting disabled features in registry: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -497,7 +497,7 @@ Partial Public Class CoreSettings
                     Try
                         ScheduleDay = GetDay(currentElement.Attribute("day").Value)
                     Catch ex As Exception
-                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Error)
+                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Errors)
                     End Try
                     ScheduleTime = GetTime(timeValue)
                 Case "Monthly"
@@ -509,7 +509,7 @@ Partial Public Class CoreSettings
                     Try
                         ScheduleDate = Integer.Parse(currentElement.Attribute("date").Value)
                     Catch ex As Exception
-                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Error)
+                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Errors)
                     End Try
                     ScheduleTime = GetTime(timeValue)
                 Case "DayOfTheNthWeek"
@@ -533,7 +533,7 @@ Partial Public Class CoreSettings
                         End Try
 
                     Catch ex As Exception
-                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Error)
+                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Errors)
                     End Try
                     ScheduleTime = GetTime(timeValue)
                 Case "LastWeekDayOfTheMonth"
@@ -543,7 +543,7 @@ Partial Public Class CoreSettings
                     Try
                         ScheduleDay = GetDay(currentElement.Attribute("day").Value)
                     Catch ex As Exception
-                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Error)
+                        Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Errors)
                     End Try
                     ScheduleTime = GetTime(timeValue)
                 Case "LastDayOfTheMonth"
@@ -552,7 +552,7 @@ Partial Public Class CoreSettings
                     ScheduleTime = GetTime(timeValue)
             End Select
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetSettingsFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -562,7 +562,7 @@ Partial Public Class CoreSettings
             ' True. Other text is logged and leaves EnableWsusUpdates unchanged.
             EnableWsusUpdates = CBool(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting EnableWsusUpdates: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while setting EnableWsusUpdates: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 

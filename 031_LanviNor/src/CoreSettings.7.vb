@@ -31,14 +31,14 @@ Partial Public Class CoreSettings
                             SplitDualBinaryProduct(searchPattern, UpdatableApplications)
                         End If
                     Catch ex As Exception
-                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for WSUS updates: {0}", ex.Message), Logger.Severity.Error)
+                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for WSUS updates: {0}", ex.Message), Logger.Severity.Errors)
                     End Try
                 End If
             Next
 
 
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -57,12 +57,12 @@ Partial Public Class CoreSettings
                             CustomUpdatableApplications.Add(searchPattern)
                         End If
                     Catch ex As Exception
-                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for custom WSUS updates: {0}", ex.Message), Logger.Severity.Error)
+                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for custom WSUS updates: {0}", ex.Message), Logger.Severity.Errors)
                     End Try
                 End If
             Next
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -86,14 +86,14 @@ Partial Public Class CoreSettings
                             SplitDualBinaryProduct(searchPattern, InstallableApplications)
                         End If
                     Catch ex As Exception
-                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for ConfigMgr applications: {0}", ex.Message), Logger.Severity.Error)
+                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for ConfigMgr applications: {0}", ex.Message), Logger.Severity.Errors)
                     End Try
                 End If
             Next
 
 
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -112,12 +112,12 @@ Partial Public Class CoreSettings
                             CustomInstallableApplications.Add(searchPattern)
                         End If
                     Catch ex As Exception
-                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for custom ConfigMgr applications: {0}", ex.Message), Logger.Severity.Error)
+                        Logger.Write(String.Format("An error occurred while creating a SearchPattern for custom ConfigMgr applications: {0}", ex.Message), Logger.Severity.Errors)
                     End Try
                 End If
             Next
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_GetSearchPatternFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 

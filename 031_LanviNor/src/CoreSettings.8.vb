@@ -35,7 +35,7 @@ Partial Public Class CoreSettings
                 If String.Compare(searchPattern.Product, "Royal TS", True) = 0 Then
                     ' The log line uses the incoming Product name and is written before any clone
                     ' is renamed. Entries kept unchanged produce no log line.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' The incoming entry itself is never appended when a rule matches; it is
                     ' replaced by its clones. Only Product, Include and the flags set explicitly
                     ' after each Clone differ from what Clone returns. Clones are appended in the
@@ -68,7 +68,7 @@ Partial Public Class CoreSettings
                 ' and 7 for that architecture only. The architecture appears both in the Product
                 ' name and as a fixed part of the Include.
                 If String.Compare(searchPattern.Product, "ESET Endpoint Security (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "ESET Endpoint Security 6 (x86)"
                     s1.Include = "ESET Endpoint Security 6%x86%"
@@ -79,7 +79,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "ESET Endpoint Security (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "ESET Endpoint Security 6 (x64)"
                     s1.Include = "ESET Endpoint Security 6%x64%"
@@ -90,7 +90,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "ESET File Security (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "ESET File Security 6 (x86)"
                     s1.Include = "ESET File Security 6%x86%"
@@ -101,7 +101,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "ESET File Security (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "ESET File Security 6 (x64)"
                     s1.Include = "ESET File Security 6%x64%"
@@ -116,7 +116,7 @@ Partial Public Class CoreSettings
                 End If
             Case "igor pavlov"
                 If String.Compare(searchPattern.Product, "7-Zip (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "7-Zip (x64) - EXE Install"
                     s1.Include = "7-Zip%EXE%x64%"
@@ -132,7 +132,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "7-Zip (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "7-Zip (x86) - EXE Install"
                     s1.Include = "7-Zip%EXE%x86%"
@@ -149,7 +149,7 @@ Partial Public Class CoreSettings
                 End If
             Case "dominik reichl"
                 If String.Compare(searchPattern.Product, "KeePass v1", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "KeePass v1 - EXE Install"
                     s1.Include = "KeePass 1%EXE%"
@@ -164,7 +164,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "KeePass v2", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "KeePass v2 - EXE Install"
                     s1.Include = "KeePass 2%EXE%"
@@ -185,7 +185,7 @@ Partial Public Class CoreSettings
                 ' those, the list receives entries with identical Product names, and nothing here
                 ' removes duplicates.
                 If String.Compare(searchPattern.Product, "Adobe Flash Player", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Adobe Flash Player PPAPI for Chrome - MSI Install"
                     s1.Include = "Adobe Flash Player%PPAPI%MSI%"
@@ -220,7 +220,7 @@ Partial Public Class CoreSettings
                     productList.Add(s6)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Flash Player - EXE Install", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s4 As SearchPattern = searchPattern.Clone
                     s4.Product = "Adobe Flash Player PPAPI for Chrome - EXE Install"
                     s4.Include = "Adobe Flash Player%PPAPI%EXE%"
@@ -242,7 +242,7 @@ Partial Public Class CoreSettings
                     productList.Add(s6)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Flash Player - MSI Install", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Adobe Flash Player PPAPI for Chrome - MSI Install"
                     s1.Include = "Adobe Flash Player%PPAPI%MSI%"
@@ -257,7 +257,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Acrobat Reader DC", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Adobe Acrobat Reader DC Continuous (en-US)"
                     s1.Include = "Adobe Acrobat Reader DC Continuous (en-US)%"
@@ -287,14 +287,14 @@ Partial Public Class CoreSettings
                     productList.Add(s4)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Acrobat Reader DC (en-US)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Adobe Acrobat Reader DC Continuous (en-US)"
                     s1.Include = "Adobe Acrobat Reader DC Continuous (en-US)%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Acrobat Reader DC MUI", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     s2.Product = "Adobe Acrobat Reader 2015 Classic"
                     s2.Include = "Adobe Acrobat Reader DC - MUI Update 15%"
@@ -317,7 +317,7 @@ Partial Public Class CoreSettings
                     productList.Add(s4)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Acrobat DC", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     s2.Product = "Adobe Acrobat 2015 Classic"
                     s2.Include = "Adobe Acrobat DC Update 15%"
@@ -337,7 +337,7 @@ Partial Public Class CoreSettings
                     productList.Add(s4)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Lightroom", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Adobe Lightroom (x86)"
                     ' Only an x86 clone is produced. The incoming entry is not kept, so after the
@@ -350,7 +350,7 @@ Partial Public Class CoreSettings
                 End If
             Case "microsoft corporation"
                 If String.Compare(searchPattern.Product, "Microsoft .NET Core Runtime (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft .NET Core Runtime 2 (x86)"
                     ' The digits in these Include patterns are not the version digits shown in
@@ -364,7 +364,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft .NET Core Runtime (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft .NET Core Runtime 2 (x64)"
                     s1.Include = "Microsoft .NET Core Runtime 16%x64%"
@@ -375,7 +375,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft .NET Core SDK (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft .NET Core SDK 2 (x86)"
                     s1.Include = "Microsoft .NET Core SDK 2%x86%"
@@ -386,7 +386,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft .NET Core SDK (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft .NET Core SDK 2 (x64)"
                     s1.Include = "Microsoft .NET Core SDK 2%x64%"
@@ -397,7 +397,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft .NET Core Runtime and Hosting Bundle", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft .NET Core Runtime and Hosting Bundle 2"
                     s1.Include = "Microsoft .NET Core Runtime and Hosting Bundle 2%"
@@ -408,7 +408,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Skype", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Skype 7"
                     s1.Include = "Skype 7%"
@@ -419,7 +419,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft SQL Management Studio", True) = 0 And Not searchPattern.Include.ToLower().StartsWith("baseinstallonlynotforupdating_") Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft SQL Server Management Studio 16"
                     s1.Include = "Microsoft SQL %Management Studio 16%"
@@ -434,7 +434,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft SQL Management Studio", True) = 0 And searchPattern.Include.ToLower().StartsWith("baseinstallonlynotforupdating_") Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     s2.Product = "Microsoft SQL Server Management Studio 17"
                     s2.Include = "BaseInstallOnlyNotForUpdating_Microsoft SQL %Management Studio v17%"
@@ -447,7 +447,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft OneDrive", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft OneDrive (x86)"
                     s1.Include = "Microsoft OneDrive%"
@@ -458,14 +458,14 @@ Partial Public Class CoreSettings
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft Visual C++ 2015-2019 Redistributable (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft Visual C++ 2015-2022 Redistributable (x86)"
                     s1.Include = "Microsoft Visual C++ 2015-2022 Redistributable %(x86)%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Microsoft Visual C++ 2015-2019 Redistributable (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Microsoft Visual C++ 2015-2022 Redistributable (x64)"
                     s1.Include = "Microsoft Visual C++ 2015-2022 Redistributable %(x64)%"
@@ -476,7 +476,7 @@ Partial Public Class CoreSettings
                 End If
             Case "oracle corporation"
                 If String.Compare(searchPattern.Product, "Oracle VM VirtualBox", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Oracle VM VirtualBox 5"
                     s1.Include = "Oracle VM VirtualBox 5%"
@@ -493,14 +493,14 @@ Partial Public Class CoreSettings
                 ' The x86 input yields only a version 10 entry. The x64 input below yields four
                 ' entries: 10, 18, 19 and 20.
                 If String.Compare(searchPattern.Product, "Tableau Reader (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Tableau Reader 10 (x86)"
                     s1.Include = "Tableau Reader%10%x86%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Tableau Reader (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Tableau Reader 10 (x64)"
                     s1.Include = "Tableau Reader%10%x64%"
@@ -522,7 +522,7 @@ Partial Public Class CoreSettings
                     ' These Include patterns put a space on both sides of the %, so the version
                     ' and the "(x64)" suffix must each be separated from the rest of the title by
                     ' a space.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Tableau Prep Builder 2021.4 (x64)"
                     s1.Include = "Tableau Prep Builder 2021.4 % (x64)"
@@ -541,7 +541,7 @@ Partial Public Class CoreSettings
                 End If
             Case "teamviewer"
                 If String.Compare(searchPattern.Product, "TeamViewer", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "TeamViewer 11"
                     s1.Include = "TeamViewer 11%"
@@ -560,21 +560,21 @@ Partial Public Class CoreSettings
                     productList.Add(s4)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "TeamViewer Host 15", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "TeamViewer Host 15 (x86) - EXE Install" 'Product name must be differ from the TeamViewer Vendor
                     s1.Include = "TeamViewer Host 15%(EXE-x86)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "TeamViewer Host 15 (MSI)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "TeamViewer Host 15 (x86) - MSI Install" 'Product name must be differ from the TeamViewer Vendor
                     s1.Include = "TeamViewer Host 15%(MSI-x86)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "TeamViewer 15", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "TeamViewer 15 (x86) - EXE Install" 'Product name must be differ from the TeamViewer Vendor
                     s1.Include = "TeamViewer 15%(EXE-x86)"
@@ -583,7 +583,7 @@ Partial Public Class CoreSettings
                 ElseIf String.Compare(searchPattern.Product, "TeamViewer 15 (MSI)", True) = 0 Then
                     ' The MSI input yields both an x86 and an x64 clone, while the plain
                     ' "TeamViewer 15" input above yields only the x86 EXE clone.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "TeamViewer 15 (x86) - MSI Install" 'Product name must be differ from the TeamViewer Vendor
                     s1.Include = "TeamViewer 15%(MSI-x86)"
@@ -598,7 +598,7 @@ Partial Public Class CoreSettings
                 End If
             Case "telerik inc."
                 If String.Compare(searchPattern.Product, "Progress TestStudio", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Progress TestStudio 2017"
                     s1.Include = "Telerik Progress TestStudio Ultimate 2017%"
@@ -615,14 +615,14 @@ Partial Public Class CoreSettings
                 If String.Compare(searchPattern.Product, "SketchUp Make (x86)", True) = 0 Then
                     ' The x86 inputs of SketchUp Make and Pro yield only a 2016 entry. The x64
                     ' inputs yield 2016 and 2017.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "SketchUp Make 2016(x86)"
                     s1.Include = "SketchUp Make 2016%x86%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "SketchUp Make (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "SketchUp Make 2016 (x64)"
                     s1.Include = "SketchUp Make 2016%x64%"
@@ -633,14 +633,14 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "SketchUp Pro (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "SketchUp Pro 2016 (x86)"
                     s1.Include = "SketchUp Pro 2016%x86%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "SketchUp Pro (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "SketchUp Pro 2016 (x64)"
                     s1.Include = "SketchUp Pro 2016%x64%"
@@ -655,7 +655,7 @@ Partial Public Class CoreSettings
                 End If
             Case "vmware, inc."
                 If String.Compare(searchPattern.Product, "VMware Workstation", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VMware Workstation 10"
                     s1.Include = "VMware Workstation 10%"
@@ -666,7 +666,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "VMware Workstation Pro", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VMware Workstation Pro 12"
                     s1.Include = "VMware Workstation Pro 12%"
@@ -681,7 +681,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "VMware Workstation Player", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VMware Workstation Player 12"
                     s1.Include = "VMware Workstation Player 12%"
@@ -696,7 +696,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "VMware Horizon Client", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VMware Horizon Client 5"
                     s1.Include = "VMware Horizon Client 5%"
@@ -711,7 +711,7 @@ Partial Public Class CoreSettings
                 End If
             Case "winzip computing, s.l."
                 If String.Compare(searchPattern.Product, "WinZip (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "WinZip 19 (x86)"
                     s1.Include = "WinZip 19%x86%"
@@ -722,7 +722,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "WinZip (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "WinZip 19 (x64)"
                     s1.Include = "WinZip 19%x64%"
@@ -737,7 +737,7 @@ Partial Public Class CoreSettings
                 End If
             Case "google, inc."
                 If String.Compare(searchPattern.Product, "Google Earth Pro", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Google Earth Pro (x64)"
                     s1.Include = "Google Earth%(x64)%"
@@ -748,7 +748,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Google Drive File Stream", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     ' The File Stream entry becomes a single clone named "Google Drive", with an
                     ' Include that starts with that name.
@@ -761,7 +761,7 @@ Partial Public Class CoreSettings
                 End If
             Case "the document foundation"
                 If String.Compare(searchPattern.Product, "LibreOffice", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "LibreOffice (x64)"
                     s1.Include = "LibreOffice%(x64)%"
@@ -776,7 +776,7 @@ Partial Public Class CoreSettings
                 End If
             Case "mozilla"
                 If String.Compare(searchPattern.Product, "Mozilla Thunderbird", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Mozilla Thunderbird (x64)"
                     s1.Include = "Mozilla Thunderbird%(x64)%"
@@ -787,7 +787,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Mozilla Firefox (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' Each Firefox input becomes one en-US clone of the same architecture.
                     ' Thunderbird above is instead split into one clone per architecture.
                     Dim s1 As SearchPattern = searchPattern.Clone
@@ -796,21 +796,21 @@ Partial Public Class CoreSettings
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Mozilla Firefox (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Mozilla Firefox (x64 en-US)"
                     s1.Include = "Mozilla Firefox%(x64 en-US)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Mozilla Firefox ESR (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Mozilla Firefox ESR (x64 en-US)"
                     s1.Include = "Mozilla Firefox ESR%(x64 en-US)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Mozilla Firefox ESR (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Mozilla Firefox ESR (x86 en-US)"
                     s1.Include = "Mozilla Firefox ESR%(x86 en-US)"
@@ -821,7 +821,7 @@ Partial Public Class CoreSettings
                 End If
             Case "vivaldi"
                 If String.Compare(searchPattern.Product, "Vivaldi", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Vivaldi (x64)"
                     s1.Include = "Vivaldi%(x64)%"
@@ -836,7 +836,7 @@ Partial Public Class CoreSettings
                 End If
             Case "app dynamic"
                 If String.Compare(searchPattern.Product, "AirServer Universal", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "AirServer Universal (x64)"
                     s1.Include = "AirServer Universal%(x64)%"
@@ -851,7 +851,7 @@ Partial Public Class CoreSettings
                 End If
             Case "techsmith corporation"
                 If String.Compare(searchPattern.Product, "Camtasia", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Camtasia 2018"
                     s1.Include = "Camtasia 2018%"
@@ -867,7 +867,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Snagit (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Snagit 2018 (x86)"
                     s1.Include = "Snagit 18%x86%"
@@ -882,7 +882,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Snagit (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Snagit 2018 (x64)"
                     s1.Include = "Snagit 18%x64%"
@@ -897,28 +897,28 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Snagit 2020 (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Snagit 2020 (x64) - EXE Install"
                     s1.Include = "Snagit 20%EXE%x64%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Snagit 2020 (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Snagit 2020 (x86) - EXE Install"
                     s1.Include = "Snagit 20%EXE%x86%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Camtasia 2019", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Camtasia 2019 - EXE Install"
                     s1.Include = "Camtasia 2019%EXE%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Camtasia 2020", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Camtasia 2020 - EXE Install"
                     s1.Include = "Camtasia 2020%EXE%"
@@ -929,7 +929,7 @@ Partial Public Class CoreSettings
                 End If
             Case "nitro"
                 If String.Compare(searchPattern.Product, "Nitro Pro (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nitro Pro 11 (x86)"
                     s1.Include = "Nitro Pro 11%x86%"
@@ -944,7 +944,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Nitro Pro (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nitro Pro 11 (x64)"
                     s1.Include = "Nitro Pro 11%x64%"
@@ -959,7 +959,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Nitro Pro Enterprise (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nitro Pro Enterprise 11 (x86)"
                     s1.Include = "Nitro Pro Enterprise 11%x86%"
@@ -974,7 +974,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Nitro Pro Enterprise (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nitro Pro Enterprise 11 (x64)"
                     s1.Include = "Nitro Pro Enterprise 11%x64%"
@@ -993,7 +993,7 @@ Partial Public Class CoreSettings
                 End If
             Case "node.js foundation"
                 If String.Compare(searchPattern.Product, "Node.js LTS (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Node.js 10 LTS (x86)"
                     s1.Include = "Node.js 10%LTS (x86)"
@@ -1004,7 +1004,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Node.js LTS (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Node.js 10 LTS (x64)"
                     s1.Include = "Node.js 10%LTS (x64)"
@@ -1015,7 +1015,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Node.js (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' The unversioned Node.js inputs map to a single 20 LTS MSI entry for their
                     ' architecture. The "Node.js LTS" inputs above cover versions 10 and 12.
                     Dim s1 As SearchPattern = searchPattern.Clone
@@ -1024,7 +1024,7 @@ Partial Public Class CoreSettings
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Node.js (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Node.js 20 LTS (MSI-x64)"
                     s1.Include = "Node.js 20% LTS (MSI-x64)"
@@ -1035,14 +1035,14 @@ Partial Public Class CoreSettings
                 End If
             Case "videolan"
                 If String.Compare(searchPattern.Product, "VLC Media Player (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VLC Media Player (x64) - EXE Install"
                     s1.Include = "VLC Media Player%EXE-x64%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "VLC Media Player (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VLC Media Player (x86) - EXE Install"
                     s1.Include = "VLC Media Player%EXE-x86%"
@@ -1053,7 +1053,7 @@ Partial Public Class CoreSettings
                 End If
             Case "cisco systems, inc."
                 If String.Compare(searchPattern.Product, "Cisco Jabber", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Cisco Jabber 12"
                     s1.Include = "Cisco Jabber 12%"
@@ -1063,7 +1063,7 @@ Partial Public Class CoreSettings
                     s2.Include = "Cisco Jabber 14%"
                     productList.Add(s2)
                 ElseIf String.Compare(searchPattern.Product, "Cisco WebEx Teams", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     ' The WebEx Teams entry becomes one clone whose Include names the x64 build
                     ' only.
@@ -1078,7 +1078,7 @@ Partial Public Class CoreSettings
                 If String.Compare(searchPattern.Product, "Citrix Receiver", True) = 0 Then
                     ' A single clone under a new Product name replaces the Receiver entry. The
                     ' split is a rename with a new Include, and ProductSplitted is still set.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Citrix Workspace"
                     s1.Include = "Citrix Workspace%"
@@ -1089,7 +1089,7 @@ Partial Public Class CoreSettings
                 End If
             Case "foxit software inc."
                 If String.Compare(searchPattern.Product, "Foxit PhantomPDF", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Foxit PhantomPDF 9"
                     s1.Include = "Foxit PhantomPDF 9%"
@@ -1107,7 +1107,7 @@ Partial Public Class CoreSettings
                 End If
             Case "splunk, inc."
                 If String.Compare(searchPattern.Product, "Splunk Universal Forwarder (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Splunk Universal Forwarder 7 (x86)"
                     s1.Include = "Splunk Universal Forwarder 7%x86%"
@@ -1118,7 +1118,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Splunk Universal Forwarder (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Splunk Universal Forwarder 7 (x64)"
                     s1.Include = "Splunk Universal Forwarder 7%x64%"
@@ -1131,14 +1131,14 @@ Partial Public Class CoreSettings
                 ElseIf String.Compare(searchPattern.Product, "Splunk Universal Forwarder 9 (x86)", True) = 0 Then
                     ' The version 9 inputs yield one 9.1 MSI entry each. The unversioned Splunk
                     ' inputs above yield versions 7 and 8.
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Splunk Universal Forwarder 9.1 (x86)"
                     s1.Include = "Splunk Universal Forwarder 9.1.% (MSI-x86)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Splunk Universal Forwarder 9 (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Splunk Universal Forwarder 9.1 (x64)"
                     s1.Include = "Splunk Universal Forwarder 9.1.% (MSI-x64)"
@@ -1149,14 +1149,14 @@ Partial Public Class CoreSettings
                 End If
             Case "bluebeam, inc."
                 If String.Compare(searchPattern.Product, "Bluebeam Revu (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Bluebeam Revu 2020 (x64)"
                     s1.Include = "Bluebeam Revu 20%x64%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Bluebeam OCR", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Bluebeam OCR 2020"
                     ' This Include starts with "BluebeamOCR" without a space, while the Product
@@ -1169,7 +1169,7 @@ Partial Public Class CoreSettings
                 End If
             Case "freedom scientific"
                 If String.Compare(searchPattern.Product, "JAWS (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "JAWS 2019 (x64)"
                     s1.Include = "Jaws%2019%x64)"
@@ -1184,7 +1184,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "JAWS (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' The x86 clones are appended in the order 2021, 2019, 2020, not in the year
                     ' order used by the x64 branch above. Any code that walks the list sees them
                     ' in this order.
@@ -1206,7 +1206,7 @@ Partial Public Class CoreSettings
                 End If
             Case "tracker software products"
                 If String.Compare(searchPattern.Product, "PDF-XChange Editor (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "PDF-XChange Editor 8 (x64)"
                     s1.Include = "PDF-XChange Editor 8%x64%"
@@ -1217,7 +1217,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "PDF-XChange Editor (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "PDF-XChange Editor 8 (x86)"
                     s1.Include = "PDF-XChange Editor 8%x86%"
@@ -1228,7 +1228,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "PDF-XChange PRO (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "PDF-XChange PRO 8 (x64)"
                     s1.Include = "PDF-XChange PRO 8%x64%"
@@ -1239,7 +1239,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "PDF-XChange PRO (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' The PRO x86 clones are appended with 9 before 8, the reverse of the other
                     ' three PDF-XChange branches.
                     Dim s1 As SearchPattern = searchPattern.Clone
@@ -1256,7 +1256,7 @@ Partial Public Class CoreSettings
                 End If
             Case "risa tech, inc."
                 If String.Compare(searchPattern.Product, "RISA-3D (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     s2.Product = "RISA-3D 18 (x64)"
                     s2.Include = "RISA-3D 18%(x64)"
@@ -1267,7 +1267,7 @@ Partial Public Class CoreSettings
                     productList.Add(s3)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "RISAConnection (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "RISAConnection 11 (x64)"
                     s1.Include = "RISAConnection 11%(x64)"
@@ -1282,7 +1282,7 @@ Partial Public Class CoreSettings
                 End If
             Case "zoom"
                 If String.Compare(searchPattern.Product, "Zoom Meetings", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Zoom Meetings (x64)"
                     s1.Include = "Zoom Meetings%(x64)"
@@ -1297,7 +1297,7 @@ Partial Public Class CoreSettings
                 End If
             Case "8x8, inc."
                 If String.Compare(searchPattern.Product, "8x8 - Virtual Office", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     ' The Virtual Office entry becomes one x64 MSI clone under a new name. No x86
                     ' or EXE entry is produced.
@@ -1310,7 +1310,7 @@ Partial Public Class CoreSettings
                 End If
             Case "nextcloud gmbh"
                 If String.Compare(searchPattern.Product, "Nextcloud", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nextcloud (x86)"
                     ' Only an x86 clone is produced, and the incoming Nextcloud entry is dropped.
@@ -1324,7 +1324,7 @@ Partial Public Class CoreSettings
                 ' The unversioned input yields versions 5 and 6. Each Include ends with " (x64)",
                 ' so both clones cover the x64 build only.
                 If String.Compare(searchPattern.Product, "GlobalProtect", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "GlobalProtect 5"
                     s1.Include = "GlobalProtect 5.% (x64)"
@@ -1335,7 +1335,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "GlobalProtect 6", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "GlobalProtect 6.0"
                     s1.Include = "GlobalProtect 6.0% (x64)"
@@ -1350,7 +1350,7 @@ Partial Public Class CoreSettings
                 End If
             Case "pitney bowes"
                 If String.Compare(searchPattern.Product, "MapInfo Pro (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "MapInfo Pro 15 (x64)"
                     s1.Include = "MapInfo Pro 15%x64%"
@@ -1365,7 +1365,7 @@ Partial Public Class CoreSettings
                 End If
             Case "tenable, inc."
                 If String.Compare(searchPattern.Product, "Nessus Agent (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nessus Agent 8 (x64)"
                     ' The x64 branch uses a space before "(x64)" in the version 8 Include but not
@@ -1379,7 +1379,7 @@ Partial Public Class CoreSettings
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Nessus Agent (x86)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Nessus Agent 8 (x86)"
                     s1.Include = "Nessus Agent 8% (x86)"
@@ -1397,7 +1397,7 @@ Partial Public Class CoreSettings
                 ' settings list containing both therefore ends with two identical entries, because
                 ' nothing here merges them.
                 If String.Compare(searchPattern.Product, "Remote Desktop Manager Free", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Remote Desktop Manager (MSI-x64)"
                     ' Both Remote Desktop Manager inputs share this Include, which fixes only the
@@ -1406,7 +1406,7 @@ Partial Public Class CoreSettings
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Remote Desktop Manager Enterprise", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Remote Desktop Manager (MSI-x64)"
                     s1.Include = "Remote Desktop Manager % (MSI)"
@@ -1417,7 +1417,7 @@ Partial Public Class CoreSettings
                 End If
             Case "pulse secure, llc"
                 If String.Compare(searchPattern.Product, "Pulse Connect Secure (x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     ' The Pulse Connect Secure entry is replaced by one clone under a different
                     ' Product name and Include. No entry under the incoming name remains in the
                     ' list.
@@ -1431,14 +1431,14 @@ Partial Public Class CoreSettings
                 End If
             Case "realvnc ltd"
                 If String.Compare(searchPattern.Product, "VNC Viewer", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VNC Viewer 7 (EXE)"
                     s1.Include = "VNC Viewer 7 % (EXE)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "RealVNC", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "VNC Server 7 (EXE)"
                     s1.Include = "VNC Server 7 % (EXE)"
@@ -1452,21 +1452,21 @@ Partial Public Class CoreSettings
                 ' same Universal entry. If both are configured, two entries with the same Product
                 ' are appended.
                 If String.Compare(searchPattern.Product, "Dell Command Update for Windows 10", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Dell Command Update for Windows Universal"
                     s1.Include = "Dell Command Update for Windows Universal%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Dell Command Update", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Dell Command Update for Windows Universal"
                     s1.Include = "Dell Command Update for Windows Universal%"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Dell Display Manager", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "Dell Display Manager 1"
                     ' The Display Manager input becomes a single clone limited by its Include to
@@ -1481,14 +1481,14 @@ Partial Public Class CoreSettings
                 ' The EXE and MSI inputs each become one 7.0 clone of the same installer type and
                 ' architecture.
                 If String.Compare(searchPattern.Product, "FortiClient VPN (EXE-x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "FortiClient VPN 7.0 (EXE-x64)"
                     s1.Include = "FortiClient VPN 7.0% (EXE-x64)"
                     productList.Add(s1)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "FortiClient VPN (MSI-x64)", True) = 0 Then
-                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Info)
+                    Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
                     s1.Product = "FortiClient VPN 7.0 (MSI-x64)"
                     s1.Include = "FortiClient VPN 7.0% (MSI-x64)"

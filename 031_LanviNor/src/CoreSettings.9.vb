@@ -22,7 +22,7 @@ Partial Public Class CoreSettings
             ' other text throws and keeps the previous value.
             UseTrialCatalog = Boolean.Parse(xElement.Value)
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetTrialCatalogFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetTrialCatalogFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetCatalogUrlFromXml(ByRef xElement As XElement)
@@ -32,7 +32,7 @@ Partial Public Class CoreSettings
             ' paid catalog link.
             LicenseKey = MigrateCatalogUrlToLicenseKey(xElement.Value.Trim(), UseTrialCatalog)
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetCatalogFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetCatalogFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     ''' <summary>
@@ -48,7 +48,7 @@ Partial Public Class CoreSettings
                 If catalogUrl.Length = 20 Then
                     Return catalogUrl
                 Else
-                    Logger.Write(String.Format("Migrating {0} to a license key.", catalogUrl), Logger.Severity.Info)
+                    Logger.Write(String.Format("Migrating {0} to a license key.", catalogUrl), Logger.Severity.Information)
 
                     ' Throws for relative or malformed text. The exception is caught below and
                     ' String.Empty is returned.
@@ -62,7 +62,7 @@ Partial Public Class CoreSettings
                 End If
             End If
         Catch ex As Exception
-            Logger.WriteException("while migrating a catalog URL to a LicenseKey.", ex, Logger.Severity.Error, "")
+            Logger.WriteException("while migrating a catalog URL to a LicenseKey.", ex, Logger.Severity.Errors, "")
         End Try
 
         Return String.Empty
@@ -102,7 +102,7 @@ Partial Public Class CoreSettings
             End If
 
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetCatalogFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetCatalogFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetMinimumSeverityFromXml(ByRef xElement As XElement)
@@ -111,7 +111,7 @@ Partial Public Class CoreSettings
             ' throws and leaves MinimumSeverity as it was.
             MinimumSeverity = DirectCast([Enum].Parse(GetType(Logger.Severity), xElement.Value), Logger.Severity)
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetMinimumSeverityFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetMinimumSeverityFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetLogMaxSize(ByRef xElement As XElement)
@@ -120,14 +120,14 @@ Partial Public Class CoreSettings
             ' Non-numeric or out-of-range text throws and keeps the previous size.
             LogMaxSize = CInt(xElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while settings LogMaxSize: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while settings LogMaxSize: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetLogMaxCount(ByRef xElement As XElement)
         Try
             LogMaxCount = CInt(xElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while settings LogMaxCount: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while settings LogMaxCount: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetProxy(ByRef xElement As XElement)
@@ -176,7 +176,7 @@ Partial Public Class CoreSettings
             End If
 
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetProxyFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetProxyFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetSmtp(ByRef xElement As XElement)
@@ -233,21 +233,21 @@ Partial Public Class CoreSettings
             End If
 
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetSmtpFromXml & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetSmtpFromXml & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetCompanyLogoImagePath(xElement As XElement)
         Try
             CompanyLogoImagePath = xElement.Value
         Catch ex As Exception
-            Logger.Write($"An error occurred while settings CompanyLogoImagePath: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while settings CompanyLogoImagePath: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetOrganizationName(xElement As XElement)
         Try
             OrganizationName = xElement.Value.Trim()
         Catch ex As Exception
-            Logger.Write($"An error occurred while settings OrganizationName: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while settings OrganizationName: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetMSTeams(ByRef xElement As XElement)
@@ -283,7 +283,7 @@ Partial Public Class CoreSettings
                 NotificationWebhooks.Add(hook)
             End If
         Catch ex As Exception
-            Logger.Write("An error occurred while reading MSTeams node: " + ex.Message, Logger.Severity.Error)
+            Logger.Write("An error occurred while reading MSTeams node: " + ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetNotifications(xElement As XElement)
@@ -447,7 +447,7 @@ Partial Public Class CoreSettings
                 End If
             End If
         Catch ex As Exception
-            Logger.WriteException("while reading Notifications node: ", ex, Logger.Severity.Error, "")
+            Logger.WriteException("while reading Notifications node: ", ex, Logger.Severity.Errors, "")
         End Try
     End Sub
     ''' <summary>
@@ -483,21 +483,21 @@ Partial Public Class CoreSettings
                 End If
             End If
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetShowUpdates & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetShowUpdates & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetConfigMgrSUPSyncOption(currentElement As XElement)
         Try
             LaunchConfigManagerSupSync = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetCfgMngSync & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetCfgMngSync & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
     Private Sub SetLocalContentRepository(currentElement As XElement)
         Try
             LocalContentRepository = currentElement.Value
         Catch ex As Exception
-            Logger.Write(My.Resources.Err_SetLocalContentRepository & ex.Message, Logger.Severity.Error)
+            Logger.Write(My.Resources.Err_SetLocalContentRepository & ex.Message, Logger.Severity.Errors)
         End Try
     End Sub
 

@@ -67,7 +67,7 @@ Partial Public Class CoreSettings
     Private _ScheduleRank As Integer = 1
     Private _offsetDay As Integer = 0
     Private _useTrialCatalog As Boolean = False
-    Private _minimumSeverity As Logger.Severity = Logger.Severity.Info
+    Private _minimumSeverity As Logger.Severity = Logger.Severity.Information
     Private _logMaxSize As Integer = 3
     Private _logMaxCount As Integer = 5
     ''' <summary>
@@ -113,7 +113,7 @@ Partial Public Class CoreSettings
 #Region " Methods "
 
     Public Sub New(fullPath As String)
-        Logger.Write($"Initializing settings from file: {fullPath}", Logger.Severity.Info)
+        Logger.Write($"Initializing settings from file: {fullPath}", Logger.Severity.Information)
         ' The single-path constructor logs first, then loads with an empty filter and Intune
         ' app secret decryption not skipped.
         Load(fullPath, New List(Of String), False)

@@ -388,7 +388,7 @@ Public Class SearchPattern
                 End If
             Next
         Catch ex As Exception
-            Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Error)
+            Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Errors)
         End Try
         Return fileSystemItems
     End Function
@@ -404,7 +404,7 @@ Public Class SearchPattern
                 Try
                     assignmentList.Add(GetIntuneAssignment(elem))
                 Catch ex As Exception
-                    Logger.Write($"An error occurred while reading an IntuneAssignment node: {ex.Message}", Logger.Severity.Error)
+                    Logger.Write($"An error occurred while reading an IntuneAssignment node: {ex.Message}", Logger.Severity.Errors)
                 End Try
             End If
         Next
@@ -627,7 +627,7 @@ Public Class SearchPattern
                 ' updaterAction stays Nothing for unknown element names.
                 If Not updaterAction Is Nothing Then actions.Add(updaterAction)
             Catch ex As Exception
-                Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Error)
+                Logger.Write(String.Format("{0} {1} {2}", My.Resources.Err_SetSettingsFromXml, ex.TargetSite, ex.Message), Logger.Severity.Errors)
             End Try
 
         Next

@@ -614,7 +614,7 @@ Public Class SearchPattern
                 End If
             Next
         Catch e As Exception
-            Logger.Write($"{My.Resources.Err_SetSettingsFromXml} {e.TargetSite} {e.Message}", Logger.Severity.Error)
+            Logger.Write($"{My.Resources.Err_SetSettingsFromXml} {e.TargetSite} {e.Message}", Logger.Severity.Errors)
         End Try
 
         Return fileSystemItems
@@ -631,7 +631,7 @@ Public Class SearchPattern
                 Try
                     assignments.Add(GetIntuneAssignment(child))
                 Catch ex As Exception
-                    Logger.Write(String.Format("An error occurred while reading an IntuneAssignment node: {0}", ex.Message), Logger.Severity.Error)
+                    Logger.Write(String.Format("An error occurred while reading an IntuneAssignment node: {0}", ex.Message), Logger.Severity.Errors)
                 End Try
             End If
         Next
@@ -646,7 +646,7 @@ Public Class SearchPattern
                     categories.Add(child.Value)
                 End If
             Catch ex As Exception
-                Logger.WriteException("while getting Categories from xml settings file", ex, Logger.Severity.Error)
+                Logger.WriteException("while getting Categories from xml settings file", ex, Logger.Severity.Errors)
             End Try
         Next
         Return categories
@@ -671,7 +671,7 @@ Public Class SearchPattern
                     AppEspIDs.Add(child.Value)
                 End If
             Catch ex As Exception
-                Logger.WriteException("while getting Esp IDs from xml settings file", ex, Logger.Severity.Error)
+                Logger.WriteException("while getting Esp IDs from xml settings file", ex, Logger.Severity.Errors)
             End Try
         Next
         Return AppEspIDs
@@ -848,14 +848,14 @@ Public Class SearchPattern
                         actionAttr.Value = actionValue
 
                     Case Else
-                        Logger.Write($"{My.Resources.Warning_UnknownSelfUpdaterAction} {child.Name}", Logger.Severity.Warn)
+                        Logger.Write($"{My.Resources.Warning_UnknownSelfUpdaterAction} {child.Name}", Logger.Severity.Warning)
                 End Select
 
                 If newAction IsNot Nothing Then
                     actions.Add(newAction)
                 End If
             Catch ex As Exception
-                Logger.Write($"{My.Resources.Err_SetSettingsFromXml} {ex.TargetSite} {ex.Message}", Logger.Severity.Error)
+                Logger.Write($"{My.Resources.Err_SetSettingsFromXml} {ex.TargetSite} {ex.Message}", Logger.Severity.Errors)
             End Try
         Next
         Return actions
@@ -869,7 +869,7 @@ Public Class SearchPattern
                     categories.Add(child.Value)
                 End If
             Catch ex As Exception
-                Logger.WriteException("while getting Sccm Categories from xml settings file", ex, Logger.Severity.Error)
+                Logger.WriteException("while getting Sccm Categories from xml settings file", ex, Logger.Severity.Errors)
             End Try
         Next
         Return categories

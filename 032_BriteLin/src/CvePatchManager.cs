@@ -44,7 +44,7 @@ namespace BriteLin
         /// </summary>
         private void GetAllUpdates()
         {
-            Logger.Write("Getting all locally published updates from WSUS…", Logger.Severity.Info);
+            Logger.Write("Getting all locally published updates from WSUS…", Logger.Severity.Information);
 
             WsusUpdates.Clear();
 
@@ -78,7 +78,7 @@ namespace BriteLin
                 {
                 }
             }
-            Logger.Write($"{WsusUpdates.Count} updates found.", Logger.Severity.Info);
+            Logger.Write($"{WsusUpdates.Count} updates found.", Logger.Severity.Information);
         }
 
         /// <summary>
@@ -177,7 +177,7 @@ namespace BriteLin
         /// <param name="csvFilePath"></param>
         private void ParseCsvFile(string csvFilePath)
         {
-            Logger.Write("Extracting CVE IDs from " + csvFilePath, Logger.Severity.Info);
+            Logger.Write("Extracting CVE IDs from " + csvFilePath, Logger.Severity.Information);
             int lineCount = 0;
             CveIdList.Clear();
             using (StreamReader stream = new StreamReader(csvFilePath))
@@ -201,7 +201,7 @@ namespace BriteLin
                     }
                 }
             }
-            Logger.Write($"Found {CveIdList.Count} unique CVE IDs in {lineCount} lines.", Logger.Severity.Info);
+            Logger.Write($"Found {CveIdList.Count} unique CVE IDs in {lineCount} lines.", Logger.Severity.Information);
         }
 
         /// <summary>

@@ -289,7 +289,7 @@ namespace BriteLin
         private void ShowError(Exception ex)
         {
             MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
-            Logger.Write(ex.Message, Logger.Severity.Error); 
+            Logger.Write(ex.Message, Logger.Severity.Errors); 
         }
 
         private void UnselectAllAvailablePatches()
@@ -454,7 +454,7 @@ namespace BriteLin
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
             e.Handled = true;
         }

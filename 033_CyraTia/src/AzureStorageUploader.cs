@@ -82,7 +82,7 @@ namespace CyraTia
         var startWriteDate = DateTime.Now;
         // Clamped to 1..10 workers that share one queue and one file reader.
         var uploaderThreadCount = Math.Max(DEFAULT_MIN_THREAD_COUNT, Math.Min(DEFAULT_MAX_THREAD_COUNT, AzureUploaderMaxThreadCount));
-        Logger.Write($"Uploading {chunkQueue.Count} chunks to Azure using {uploaderThreadCount} threads and chunk size: {chunkSize:N0}.", Logger.Severity.Verbose);
+        Logger.Write($"Uploading {chunkQueue.Count} chunks to Azure using {uploaderThreadCount} threads and chunk size: {chunkSize:N0}.", Logger.Severity.Debug);
         Task[] tasks = new Task[uploaderThreadCount];
 
         for (var i = 0; i < uploaderThreadCount; i++)
@@ -128,7 +128,7 @@ namespace CyraTia
     {
       Logger.Write($"Monitoring {azureStorageFile.AzureStorageUrl} for expiration. " +
         $"Expiration date: {azureStorageFile.UrlExpirationDateTime:o} " +
-        $"Current date: {DateTime.UtcNow:o}", Logger.Severity.Verbose);
+        $"Current date: {DateTime.UtcNow:o}", Logger.Severity.Debug);
       while (true)
       {
         if (cancellationToken.IsCancellationRequested)

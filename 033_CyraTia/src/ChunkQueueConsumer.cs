@@ -55,7 +55,7 @@ namespace CyraTia
           {
             using (var content = new ByteArrayContent(chunk, 0, fileChunkInfo.Length))
             {
-              Logger.Write($"Uploading file chunk {Encoding.ASCII.GetString(Convert.FromBase64String(fileChunkInfo.Id))}", Logger.Severity.Verbose);
+              Logger.Write($"Uploading file chunk {Encoding.ASCII.GetString(Convert.FromBase64String(fileChunkInfo.Id))}", Logger.Severity.Debug);
               _anonymousHttpClient.PutAsync(
                   _azureStorageUrl + "&comp=block&blockid=" + fileChunkInfo.Id,
                   content).GetAwaiter().GetResult().EnsureSuccessStatusCode();

@@ -97,7 +97,7 @@ namespace CyraTia
             }
             catch (Exception)
             {
-                Logger.Write(errorMsg, Logger.Severity.Error);
+                Logger.Write(errorMsg, Logger.Severity.Errors);
                 throw;
             }
         }
@@ -155,12 +155,12 @@ namespace CyraTia
             }
             catch (MsalServiceException ex)
             {
-                Logger.WriteException("while attempting to get the authorization header: ", ex, Logger.Severity.Error, "https://support.example/intune-authentication-using-azure-app-registration");
+                Logger.WriteException("while attempting to get the authorization header: ", ex, Logger.Severity.Errors, "https://support.example/intune-authentication-using-azure-app-registration");
                 throw;
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while attempting to get the authorization header: ", ex, Logger.Severity.Error, "https://support.example/intune-authentication-using-azure-app-registration");
+                Logger.WriteException("while attempting to get the authorization header: ", ex, Logger.Severity.Errors, "https://support.example/intune-authentication-using-azure-app-registration");
                 throw;
             }
         }
@@ -236,7 +236,7 @@ namespace CyraTia
             }
             catch (Exception ex)
             {
-                Logger.Write($"GetAsync failed for URI: {url} [{ex}]. {httpContent}", Logger.Severity.Error);
+                Logger.Write($"GetAsync failed for URI: {url} [{ex}]. {httpContent}", Logger.Severity.Errors);
                 throw;
             }
 
@@ -264,7 +264,7 @@ namespace CyraTia
             }
             catch (Exception ex)
             {
-                Logger.Write($"PostAsync failed for batch: {batch} [{ex}]", Logger.Severity.Error);
+                Logger.Write($"PostAsync failed for batch: {batch} [{ex}]", Logger.Severity.Errors);
             }
 
             return await response.Content.ReadAsStringAsync().ConfigureAwait(false);
@@ -286,7 +286,7 @@ namespace CyraTia
             }
             catch (Exception)
             {
-                Logger.Write(errorMsg, Logger.Severity.Error);
+                Logger.Write(errorMsg, Logger.Severity.Errors);
                 throw;
             }
 
@@ -319,7 +319,7 @@ namespace CyraTia
                     return httpContent;
                 }
 
-                Logger.Write($"Error during a Post: HttpStatus: {response.StatusCode}.{httpContent}", Logger.Severity.Error);
+                Logger.Write($"Error during a Post: HttpStatus: {response.StatusCode}.{httpContent}", Logger.Severity.Errors);
                 numberOfTries++;
                 var delay = GetWaitingDelay(response);
                 if (delay == TimeSpan.Zero)
@@ -349,7 +349,7 @@ namespace CyraTia
             }
             catch (Exception)
             {
-                Logger.Write(errorMsg, Logger.Severity.Error);
+                Logger.Write(errorMsg, Logger.Severity.Errors);
                 try
                 {
                     // Thread.Sleep blocks the thread inside an async method. This path allows a
@@ -363,7 +363,7 @@ namespace CyraTia
                 }
                 catch (Exception)
                 {
-                    Logger.Write(errorMsg, Logger.Severity.Error);
+                    Logger.Write(errorMsg, Logger.Severity.Errors);
                     throw new AzureException(errorMsg);
                 }
             }

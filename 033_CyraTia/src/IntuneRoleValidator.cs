@@ -42,7 +42,7 @@ namespace CyraTia
                 currentRoleState.Add(stateChange);
 
                 if(log)
-                    Logger.Write($"Result of testing for Intune access: [Role: {stateChange.RoleName}] [IsPresent: {stateChange.IsPresent}]", stateChange.IsPresent ? Logger.Severity.Info : Logger.Severity.Error);
+                    Logger.Write($"Result of testing for Intune access: [Role: {stateChange.RoleName}] [IsPresent: {stateChange.IsPresent}]", stateChange.IsPresent ? Logger.Severity.Information : Logger.Severity.Errors);
             }
 
             // A detected role matched here that no required permission lists also gets a second,
@@ -108,7 +108,7 @@ namespace CyraTia
             // false returns false.
             var isValidPermissions = requireAll? expectedRoles.All(er => currentRoleState.Any(cr => cr.RoleName == er && cr.IsPresent)) : expectedRoles.Any(er => currentRoleState.Any(cr => cr.RoleName == er && cr.IsPresent));
 
-            Logger.Write($"Testing for Intune access: [RolesToTest: {string.Join(";",expectedRoles)}] [IsValidToken: {isValidPermissions}]", isValidPermissions ? Logger.Severity.Info : Logger.Severity.Error);
+            Logger.Write($"Testing for Intune access: [RolesToTest: {string.Join(";",expectedRoles)}] [IsValidToken: {isValidPermissions}]", isValidPermissions ? Logger.Severity.Information : Logger.Severity.Errors);
 
             return isValidPermissions;
         }

@@ -1333,7 +1333,7 @@ namespace CyraTia
                 }
                 catch (Exception e)
                 {
-                    Logger.Write($"An error occurred while adding an assignment: {e.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while adding an assignment: {e.Message}", Logger.Severity.Errors);
                 }
             }
 
@@ -1370,7 +1370,7 @@ namespace CyraTia
                 }
                 catch (Exception e)
                 {
-                    Logger.Write($"An error occurred while assigning the new application to a group: {e.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while assigning the new application to a group: {e.Message}", Logger.Severity.Errors);
                 }
             }
             return newAssignmentList;
@@ -1431,7 +1431,7 @@ namespace CyraTia
                     {
                         Logger.Write(
                             $"Unable to identify an existing assignment to update with assignmentId {currentAssignment.id} - no changes will be made",
-                            Logger.Severity.Error);
+                            Logger.Severity.Errors);
                         return;
                     }
 
@@ -1470,7 +1470,7 @@ namespace CyraTia
                 }
                 catch (Exception e)
                 {
-                    Logger.Write($"An error occurred while updating the assignment settings: {e.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while updating the assignment settings: {e.Message}", Logger.Severity.Errors);
 
                 }
             }
@@ -1503,13 +1503,13 @@ namespace CyraTia
                 }
                     catch (Exception e)
                 {
-                        Logger.Write($"An error occurred while deleting an assignment: {e.Message}", Logger.Severity.Error);
+                        Logger.Write($"An error occurred while deleting an assignment: {e.Message}", Logger.Severity.Errors);
                     }
                 }
             }
             catch (Exception e)
             {
-                Logger.Write($"An error occurred while deleting the assignments: {e.Message}", Logger.Severity.Error);
+                Logger.Write($"An error occurred while deleting the assignments: {e.Message}", Logger.Severity.Errors);
             }
         }
 
@@ -1544,7 +1544,7 @@ namespace CyraTia
                 {
                     Logger.Write(
                         $"The group id provided for assignment recreation do not match: [CurrentAssignmentGroupId: {currentAssignment.target.groupId}] [DesiredAssignmentGroupId: {desiredAssignmentSettings.target.groupId}]",
-                        Logger.Severity.Error);
+                        Logger.Severity.Errors);
                 }
             }
             catch (Exception e)
@@ -1622,7 +1622,7 @@ namespace CyraTia
             }
             catch(Exception e)
             {
-                Logger.Write(e.Message, Logger.Severity.Error);
+                Logger.Write(e.Message, Logger.Severity.Errors);
             }
 
             return defaultName ?? groupId ?? string.Empty;

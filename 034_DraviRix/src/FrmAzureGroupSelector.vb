@@ -169,7 +169,7 @@ Public Class FrmAzureGroupSelector
             Dim allGroups As AzureGroupCollection = _intuneSrv.GetSecurityGroupCollection()
             LoadGroups(allGroups)
         Catch ex As Exception
-            Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing Azure security group: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -182,7 +182,7 @@ Public Class FrmAzureGroupSelector
             Dim allGroups As AzureGroupCollection = _intuneSrv.SearchSecurityGroup(TxtBxSearch.Text, searchOperator)
             LoadGroups(allGroups)
         Catch ex As Exception
-            Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing Azure security group: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -216,11 +216,11 @@ Public Class FrmAzureGroupSelector
                               Next
                               _groupTable.Clear()
                               NextLink = groupCollection.NextLink
-                              Logger.Write($"{groupCollection.Items.Count} security groups found.", Logger.Severity.Info)
+                              Logger.Write($"{groupCollection.Items.Count} security groups found.", Logger.Severity.Information)
                               DisplayGroups(groupCollection, selectedGroup)
                               DgvAzureGroups.Sort(DgvAzureGroups.Columns("GroupName"), ComponentModel.ListSortDirection.Ascending)
                           Catch ex As Exception
-                              Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Error)
+                              Logger.Write($"An error occurred while listing Azure security groups: {ex.Message}", Logger.Severity.Errors)
                               MessageBox.Show($"An error occurred while listing Azure security group: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                           End Try
                           Me.Cursor = Cursors.Default
@@ -246,10 +246,10 @@ Public Class FrmAzureGroupSelector
         Try
             Dim secuityGroups As AzureGroupCollection = _intuneSrv.GetSecurityGroupCollection(NextLink)
             NextLink = secuityGroups.NextLink
-            Logger.Write($"{secuityGroups.Items.Count} other security groups found.", Logger.Severity.Info)
+            Logger.Write($"{secuityGroups.Items.Count} other security groups found.", Logger.Severity.Information)
             DisplayGroups(secuityGroups, New List(Of String))
         Catch ex As Exception
-            Logger.Write($"An error occurred while listing more Azure security groups: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while listing more Azure security groups: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while listing more Azure security group: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
@@ -323,7 +323,7 @@ Public Class FrmAzureGroupSelector
             Dim groupMemberDisplayer As New FrmAzureGroupMembersDisplayer(_intuneSrv, groupName, groupId)
             groupMemberDisplayer.ShowDialog(Me)
         Catch ex As Exception
-            Logger.Write($"An error occurred while showing group members: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while showing group members: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"An error occurred while showing group members: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub

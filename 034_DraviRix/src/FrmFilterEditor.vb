@@ -130,7 +130,7 @@ Public Class FrmFilterEditor
             LoadFilters(filterCollection)
 
         Catch ex As Exception
-            VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Error)
+            VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Errors)
 
             MessageBox.Show($"An error occurred while listing Azure filters: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -160,7 +160,7 @@ Public Class FrmFilterEditor
                            _filterTable.Clear()
 
                            Me.NextLink = filterCollection.NextLink
-                           VellaRix.Logger.Write($"{filterCollection.Items.Count} filters found.", VellaRix.Logger.Severity.Info)
+                           VellaRix.Logger.Write($"{filterCollection.Items.Count} filters found.", VellaRix.Logger.Severity.Information)
                            'add filters to datatable
                            DisplayFilters(filterCollection)
 
@@ -170,7 +170,7 @@ Public Class FrmFilterEditor
 
                        Catch ex As Exception
 
-                           VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Error)
+                           VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Errors)
 
                            MessageBox.Show($"An error occurred while listing Azure filters: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                        End Try
@@ -206,13 +206,13 @@ Public Class FrmFilterEditor
 
             Me.NextLink = filterCollection.NextLink
 
-            VellaRix.Logger.Write($"{filterCollection.Items.Count} other security groups found.", VellaRix.Logger.Severity.Info)
+            VellaRix.Logger.Write($"{filterCollection.Items.Count} other security groups found.", VellaRix.Logger.Severity.Information)
             'add filters to datatable
             DisplayFilters(filterCollection)
 
         Catch ex As Exception
 
-            VellaRix.Logger.Write($"An error occurred while listing more Azure filters: {ex.Message}", VellaRix.Logger.Severity.Error)
+            VellaRix.Logger.Write($"An error occurred while listing more Azure filters: {ex.Message}", VellaRix.Logger.Severity.Errors)
 
             MessageBox.Show($"An error occurred while listing more Azure filters: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -238,7 +238,7 @@ Public Class FrmFilterEditor
 
         Catch ex As Exception
 
-            VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Error)
+            VellaRix.Logger.Write($"An error occurred while listing Azure filters: {ex.Message}", VellaRix.Logger.Severity.Errors)
 
             MessageBox.Show($"An error occurred while listing Azure filters: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try

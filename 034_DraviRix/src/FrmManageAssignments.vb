@@ -557,7 +557,7 @@ Public Class FrmManageAssignments
                 Me.Close()
             End If
         Catch ex As Exception
-            Logger.WriteException("while connecting to Intune to manage assignments", ex, Logger.Severity.Error, "https://vendor.example/ui-doc-intune-authentication", False)
+            Logger.WriteException("while connecting to Intune to manage assignments", ex, Logger.Severity.Errors, "https://vendor.example/ui-doc-intune-authentication", False)
             MessageBox.Show(ex.Message, "Error while querying for Groups or Filters", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), "https://vendor.example/ui-doc-intune-authentication")
             Me.Close()
         End Try
@@ -745,7 +745,7 @@ Public Class FrmManageAssignments
             ' enables or disables it.
             ValidateFilters()
         Catch ex As Exception
-            Logger.Write($"An error occurred while adding an assignment to the table: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"An error occurred while adding an assignment to the table: {ex.Message}", Logger.Severity.Errors)
             Try
                 row.DataGridView.Rows.Remove(row)
                 MessageBox.Show($"An assignment cannot be displayed. It has been removed.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -830,25 +830,25 @@ Public Class FrmManageAssignments
         Catch ae As ArgumentException
             If ae.ParamName = "authority" AndAlso ae.Message.Contains("should be in Uri format") Then
                 Dim message As String = $"An error occurred while connecting to Intune: {ae.Message}. Please see: https://vendor.example/authority-should-be-in-uri-format"
-                Logger.Write(message, Logger.Severity.Error)
+                Logger.Write(message, Logger.Severity.Errors)
 
                 MessageBox.Show(message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), "https://vendor.example/authority-should-be-in-uri-format")
             Else
-                Logger.Write($"An error occurred while connecting to Intune: {ae.Message}.", Logger.Severity.Error)
+                Logger.Write($"An error occurred while connecting to Intune: {ae.Message}.", Logger.Severity.Errors)
                 MessageBox.Show($"An error occurred while connecting to Intune: {ae.Message}.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         Catch msx As Microsoft.Identity.Client.MsalServiceException
             If msx.Message.Contains("Invalid client secret is provided") Then
                 Dim message As String = $"An error occurred while connecting to Intune: {msx.Message}. Please see: https://vendor.example/intune-authentication-using-azure-app-registration#topic3"
-                Logger.Write(message, Logger.Severity.Error)
+                Logger.Write(message, Logger.Severity.Errors)
 
                 MessageBox.Show(message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), "https://vendor.example/intune-authentication-using-azure-app-registration#topic3 ")
             Else
-                Logger.Write($"An error occurred while connecting to Intune: {msx.Message}.", Logger.Severity.Error)
+                Logger.Write($"An error occurred while connecting to Intune: {msx.Message}.", Logger.Severity.Errors)
                 MessageBox.Show($"An error occurred while connecting to Intune: {msx.Message}.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         Catch ex As Exception
-            Logger.Write($"Cannot connect to Intune: {ex.Message}", Logger.Severity.Error)
+            Logger.Write($"Cannot connect to Intune: {ex.Message}", Logger.Severity.Errors)
             MessageBox.Show($"Unable to resolve Azure security group name: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -942,7 +942,7 @@ Public Class FrmManageAssignments
 
                     e.Handled = True
                 Catch ex As Exception
-                    Logger.WriteException("while sorting assignments", ex, Logger.Severity.Error, "", False)
+                    Logger.WriteException("while sorting assignments", ex, Logger.Severity.Errors, "", False)
                     GoTo ApplyCorrectSort
                 End Try
                 Return

@@ -48,7 +48,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while sending the license at risk notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("while sending the license at risk notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 
@@ -78,7 +78,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Error occurred while sending the certificate validation notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending the certificate validation notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 
@@ -106,7 +106,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Error occurred while sending the license expiration notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending the license expiration notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 		
@@ -132,7 +132,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Error occurred while sending the failed Publisher upgrade notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending the failed Publisher upgrade notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 
@@ -152,15 +152,15 @@ namespace PelreLix
                 string recipientList = GetListOfRecipient(mail.To);
                 string ccRecipientList = GetListOfRecipient(mail.CC);
                 // The CC part is appended only when at least one CC address was added.
-                Logger.Write($"Mail sent to {recipientList}" + (!string.IsNullOrEmpty(ccRecipientList) ? $" and CC to: {ccRecipientList}" : string.Empty), Logger.Severity.Info);
+                Logger.Write($"Mail sent to {recipientList}" + (!string.IsNullOrEmpty(ccRecipientList) ? $" and CC to: {ccRecipientList}" : string.Empty), Logger.Severity.Information);
             }
             catch (SmtpException exSmtp)
             {
-                Logger.WriteException("Error occurred while sending notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", exSmtp, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", exSmtp, Logger.Severity.Errors);
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Unexpected error occurred while sending the mail", ex, Logger.Severity.Error);
+                Logger.WriteException("Unexpected error occurred while sending the mail", ex, Logger.Severity.Errors);
             }
         }
 		
@@ -189,7 +189,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Error occurred while sending the successfull Publisher upgrade notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending the successfull Publisher upgrade notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 
@@ -215,7 +215,7 @@ namespace PelreLix
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Error occurred while sending the license suspended notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Error);
+                Logger.WriteException("Error occurred while sending the license suspended notification mail, https://rallatix.com/troubleshooting-smtp-email-sending", ex, Logger.Severity.Errors);
             }
         }
 
@@ -224,7 +224,7 @@ namespace PelreLix
             try
             {
                 SendSinglePlainTextMail(mailSettings);
-                Logger.Write($"Test email has been sent to {mailSettings.Recipients}" + (!string.IsNullOrEmpty(mailSettings.CcRecipients) ? $" and CC to: {mailSettings.CcRecipients}" : string.Empty), Logger.Severity.Info);
+                Logger.Write($"Test email has been sent to {mailSettings.Recipients}" + (!string.IsNullOrEmpty(mailSettings.CcRecipients) ? $" and CC to: {mailSettings.CcRecipients}" : string.Empty), Logger.Severity.Information);
             }
             catch
             {
@@ -251,7 +251,7 @@ namespace PelreLix
             }
             catch
             {
-                Logger.Write("Error while getting the list of recipients", Logger.Severity.Error);               
+                Logger.Write("Error while getting the list of recipients", Logger.Severity.Errors);               
             }
             if (!string.IsNullOrEmpty(result) && result.EndsWith(";"))
             {
@@ -274,7 +274,7 @@ namespace PelreLix
                 }
                 catch (Exception ex)
                 {
-                    Logger.Write($"Error passing recipients list: {ex.Message}", Logger.Severity.Error);
+                    Logger.Write($"Error passing recipients list: {ex.Message}", Logger.Severity.Errors);
                 }
             }
             // An empty or malformed sender makes MailAddress throw, which aborts building the
@@ -297,7 +297,7 @@ namespace PelreLix
                 }
                 catch (Exception ex)
                 {
-                    Logger.Write($"Error passing recipients list: {ex.Message}", Logger.Severity.Error);                        
+                    Logger.Write($"Error passing recipients list: {ex.Message}", Logger.Severity.Errors);                        
                 }
             }
 
@@ -340,18 +340,18 @@ namespace PelreLix
                 GetSmtpClient(mailSettings.SmtpServer, mailSettings.SmtpPort, mailSettings.UseTls, mailSettings.AuthMethod, mailSettings.Username, mailSettings.Password).Send(mail);
                 string recipientList = GetListOfRecipient(mail.To);
                 string ccRecipientList = GetListOfRecipient(mail.CC);
-                Logger.Write($"Mail sent to {recipientList}" + (!string.IsNullOrEmpty(ccRecipientList) ? $" and CC to: {ccRecipientList}" : string.Empty), Logger.Severity.Info);
+                Logger.Write($"Mail sent to {recipientList}" + (!string.IsNullOrEmpty(ccRecipientList) ? $" and CC to: {ccRecipientList}" : string.Empty), Logger.Severity.Information);
             }
             catch (SmtpException exSmtp)
             {
                 // Unlike SendHtmlMail, which only logs, this path rethrows after logging so
                 // SendTestMail can report the failure to its caller.
-                Logger.WriteException("SMTP error occurred while sending the mail. Please check the SMTP settings", exSmtp, Logger.Severity.Error);
+                Logger.WriteException("SMTP error occurred while sending the mail. Please check the SMTP settings", exSmtp, Logger.Severity.Errors);
                 throw;
             }
             catch (Exception ex)
             {
-                Logger.WriteException("Unexpected error occurred while sending the mail", ex, Logger.Severity.Error);
+                Logger.WriteException("Unexpected error occurred while sending the mail", ex, Logger.Severity.Errors);
                 throw;
             }
         }

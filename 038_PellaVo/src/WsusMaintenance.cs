@@ -61,7 +61,7 @@ namespace PellaVo
             }
             else
             {
-                Logger.Write("Can't find WsusUtil.exe. [" + wsusUtilPath + "]", Logger.Severity.Error);
+                Logger.Write("Can't find WsusUtil.exe. [" + wsusUtilPath + "]", Logger.Severity.Errors);
                 throw new FileNotFoundException("Can't find WsusUtil.exe.", wsusUtilPath);
             }
             return unreferencedPackageFolders;

@@ -84,7 +84,7 @@ namespace TorvaVel
             }
             catch (Exception e)
             {
-                Logger.Write(Resources.Err_GettingProxy + " " + e.Message, Logger.Severity.Error);
+                Logger.Write(Resources.Err_GettingProxy + " " + e.Message, Logger.Severity.Errors);
             }
 
             // Any error building the proxy falls back to null after being logged.

@@ -99,7 +99,7 @@ namespace TorvaVel
             // online origin.
             if (tmpDestination.Exists)
             {
-                Logger.Write(Resources.Info_GettingFileFromCache, Logger.Severity.Info);
+                Logger.Write(Resources.Info_GettingFileFromCache, Logger.Severity.Information);
                 tmpDestination.CopyTo(payloadFile.DestinationFile.FullName, true);
                 payloadFile.DestinationFile.Refresh();
 
@@ -111,7 +111,7 @@ namespace TorvaVel
             else if (payloadFile.CacheFile)
             {
                 // Copy the file to be cached using the "DownloadPayloadFile())" method
-                Logger.Write(Resources.Info_GettingFileToCache, Logger.Severity.Info);
+                Logger.Write(Resources.Info_GettingFileToCache, Logger.Severity.Information);
 
                 // Copy the file to a tmp folder to be used to cache the file then destroy
                 downloadResult = DownloadPayloadFile(payloadFile.Title, payloadFile.Source, tmpDestination);
@@ -153,7 +153,7 @@ namespace TorvaVel
                     {
                         // The origin is the share, so there is no internet address to fall back
                         // to.
-                        Logger.Write(updateTitle + " " + Resources.Err_CantFindLocalFile1 + " " + filePath.Name + ". " + Resources.Err_CantFindLocalFile2 , Logger.Severity.Warn);
+                        Logger.Write(updateTitle + " " + Resources.Err_CantFindLocalFile1 + " " + filePath.Name + ". " + Resources.Err_CantFindLocalFile2 , Logger.Severity.Warning);
                         result.IsSuccessful = false;
                         result.Cause = DownloadResult.Causes.LocalFileMissing;
                         result.ErrorMessage = updateTitle + " " + Resources.Err_CantFindLocalFile1 + " " + filePath.Name + "." +
@@ -184,7 +184,7 @@ namespace TorvaVel
 
                 if (fileIsHere.Exists)
                 {
-                    Logger.Write(Resources.Info_LocalFileIs + " " + fileIsHere.FullName, Logger.Severity.Info);
+                    Logger.Write(Resources.Info_LocalFileIs + " " + fileIsHere.FullName, Logger.Severity.Information);
 
                     // copy/move
                     filePath.Directory.Create();
@@ -192,14 +192,14 @@ namespace TorvaVel
                     if (DeleteLocalContentFile)
                     {
                         fileIsHere.MoveTo(filePath.FullName);
-                        Logger.Write(Resources.Info_DownloadPayload_MoveSuccess, Logger.Severity.Info);
+                        Logger.Write(Resources.Info_DownloadPayload_MoveSuccess, Logger.Severity.Information);
                     }
                     else
                     {
                         // CopyTo without overwrite throws when the destination already exists, and
                         // that lands in the catch below.
                         fileIsHere.CopyTo(filePath.FullName);
-                        Logger.Write(Resources.Info_DownloadPayload_CopySuccess, Logger.Severity.Info);
+                        Logger.Write(Resources.Info_DownloadPayload_CopySuccess, Logger.Severity.Information);
                     }
 
                     // After MoveTo, fileIsHere points at the new location, and the size is the
@@ -216,7 +216,7 @@ namespace TorvaVel
             {
                 Logger.Write(
                     "An error occurred while moving " + filePath.Name + " from local content repository to the destination folder. " +
-                    e.Message, Logger.Severity.Error);
+                    e.Message, Logger.Severity.Errors);
                 result.IsSuccessful = false;
                 result.Cause = DownloadResult.Causes.Other;
                 result.ErrorMessage = updateTitle + " " + Resources.Err_CantFindLocalFile1 + " " + filePath.Name + ". " + Resources.Err_CantFindLocalFile2
@@ -240,7 +240,7 @@ namespace TorvaVel
                 DownLoadFileAsync(originUri, filePath.FullName);
                 filePath.Refresh();
                 result.Size = filePath.Length;
-                Logger.Write(Resources.Info_DownloadPayload_DownloadSuccess, Logger.Severity.Info);
+                Logger.Write(Resources.Info_DownloadPayload_DownloadSuccess, Logger.Severity.Information);
             }
             catch (WebException webEx)
             {
@@ -265,7 +265,7 @@ namespace TorvaVel
                             // 999 marks a failure that carries no HTTP status.
                             result.HttpStatusCode = 999;
                             result.ErrorMessage = Resources.Err_DownloadFailedWebErr + " " + ex.Message;
-                            Logger.Write($"{Resources.Err_DownloadFailedWebErr} {ex.Message} [{ex.GetType()}]", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_DownloadFailedWebErr} {ex.Message} [{ex.GetType()}]", Logger.Severity.Errors);
                         }
                     }
                 }
@@ -275,7 +275,7 @@ namespace TorvaVel
                     result.Cause = DownloadResult.Causes.DownloadFailed;
                     result.HttpStatusCode = 999;
                     result.ErrorMessage = Resources.Err_DownloadFailedWebErr + " " + exc.Message;
-                    Logger.Write(Resources.Err_DownloadFailedWebErr + " " + exc.Message, Logger.Severity.Error);
+                    Logger.Write(Resources.Err_DownloadFailedWebErr + " " + exc.Message, Logger.Severity.Errors);
                 }
             }
             catch (Exception exc)
@@ -284,7 +284,7 @@ namespace TorvaVel
                 result.Cause = DownloadResult.Causes.DownloadFailed;
                 result.HttpStatusCode = 999;
                 result.ErrorMessage = Resources.Err_DownloadFailedWebErr + " " + exc.Message;
-                Logger.Write($"{Resources.Err_DownloadFailedWebErr} {exc.Message} [{exc.GetType()}]", Logger.Severity.Error);
+                Logger.Write($"{Resources.Err_DownloadFailedWebErr} {exc.Message} [{exc.GetType()}]", Logger.Severity.Errors);
             }
 
             return result;
@@ -300,7 +300,7 @@ namespace TorvaVel
             // Any earlier file at the destination is removed before writing.
             FileSystem.DeleteFile(DestinationFile);
 
-            Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Info);
+            Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Information);
 
             using (var wb = new WebClientEx(Common.GetDownloadTimeoutValue()))
             {
@@ -328,7 +328,7 @@ namespace TorvaVel
             DestinationFile.Refresh();
             FileSystem.DeleteFile(DestinationFile);
 
-            Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Info);
+            Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Information);
 
             using (var wb = new WebClientEx(Common.GetDownloadTimeoutValue()))
             {
@@ -424,7 +424,7 @@ namespace TorvaVel
         {
             if (!string.IsNullOrEmpty(rootFolder))
             {
-                Logger.Write("Searching " + filename + " in " + rootFolder + " or one of its subfolders…", Logger.Severity.Info);
+                Logger.Write("Searching " + filename + " in " + rootFolder + " or one of its subfolders…", Logger.Severity.Information);
 
                 var rootDir = new DirectoryInfo(rootFolder);
                 // Throws when the folder is missing or unreachable; DownloadSharedContent catches
@@ -438,16 +438,16 @@ namespace TorvaVel
 
                 if (files.Length == 0)
                 {
-                    Logger.Write("Can not find " + filename + " in local content repository, will download instead", Logger.Severity.Info);
+                    Logger.Write("Can not find " + filename + " in local content repository, will download instead", Logger.Severity.Information);
                 }
                 else
                 {
-                    Logger.Write("More than one files have been found in local content repository, will download instead", Logger.Severity.Info);
+                    Logger.Write("More than one files have been found in local content repository, will download instead", Logger.Severity.Information);
                 }
             }
             else
             {
-                Logger.Write(Resources.LocalContentFolderNotSpecified, Logger.Severity.Warn);
+                Logger.Write(Resources.LocalContentFolderNotSpecified, Logger.Severity.Warning);
             }
 
             // Returned when no single match was found, so the caller's Exists check decides the
@@ -513,11 +513,11 @@ namespace TorvaVel
                     Logger.Write(
                         Resources.Info_DownloadFile_Finished + " [" + (url?.OriginalString ?? string.Empty) + "] Average speed: " +
                         GetAverageSpeed(DestinationFile.Length, Chrono.Elapsed.TotalSeconds) + " (" +
-                        GetFormattedSize(DestinationFile.Length) + ")", Logger.Severity.Info);
+                        GetFormattedSize(DestinationFile.Length) + ")", Logger.Severity.Information);
                 }
                 else
                 {
-                    Logger.Write(Resources.Err_DownloadCompleteWithError + " " + e.Error.Message, Logger.Severity.Error);
+                    Logger.Write(Resources.Err_DownloadCompleteWithError + " " + e.Error.Message, Logger.Severity.Errors);
                 }
             }
             catch (Exception)
@@ -543,15 +543,15 @@ namespace TorvaVel
                     {
                         case WebExceptionStatus.SecureChannelFailure:
                         case WebExceptionStatus.TrustFailure:
-                            Logger.Write(Resources.Err_SSLChannelFailure, Logger.Severity.Error);
+                            Logger.Write(Resources.Err_SSLChannelFailure, Logger.Severity.Errors);
                             result.ErrorMessage = Resources.Err_SSLChannelFailure + " " + webEx.Message;
                             break;
                         case WebExceptionStatus.Timeout:
-                            Logger.Write(Resources.Err_DownloadTimeout, Logger.Severity.Error);
+                            Logger.Write(Resources.Err_DownloadTimeout, Logger.Severity.Errors);
                             result.ErrorMessage = webEx.Message + " " + Resources.Err_DownloadTimeout;
                             break;
                         default:
-                            Logger.Write($"{Resources.Err_DownloadFailedWebErr} {webEx.Status}", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_DownloadFailedWebErr} {webEx.Status}", Logger.Severity.Errors);
                             result.ErrorMessage = $"{Resources.Err_DownloadFailedWebErr} {webEx.Status} {webEx.Message}";
                             break;
                     }
@@ -572,22 +572,22 @@ namespace TorvaVel
                             break;
                         case HttpStatusCode.NotFound:
                             result.ErrorMessage = webEx.Message;
-                            Logger.Write($"{Resources.Err_WebFilterBlocking} [{status}] {webEx.Message}", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_WebFilterBlocking} [{status}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.UseProxy:
                         case HttpStatusCode.ProxyAuthenticationRequired:
                             result.ErrorMessage = Resources.Err_ProxyErr + " " + webEx.Message;
-                            Logger.Write($"{Resources.Err_ProxyErr} [{status}] {webEx.Message}", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_ProxyErr} [{status}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.RequestTimeout:
                             result.ErrorMessage = webEx.Message + " " + Resources.Err_DownloadTimeout;
-                            Logger.Write($"{Resources.Err_DownloadTimeout} [{status}] {webEx.Message}", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_DownloadTimeout} [{status}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.MethodNotAllowed:
                         case HttpStatusCode.NotAcceptable:
                         default:
                             result.ErrorMessage = webEx.Message + " " + Resources.Err_WebFilterBlocking;
-                            Logger.Write($"{Resources.Err_WebFilterBlocking} [{status}] {webEx.Message}", Logger.Severity.Error);
+                            Logger.Write($"{Resources.Err_WebFilterBlocking} [{status}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                     }
                 }
@@ -595,8 +595,8 @@ namespace TorvaVel
             catch (Exception exc)
             {
                 result.ErrorMessage = $"{Resources.Err_DownloadFailedWebErr} {webEx.Status} {webEx.Message}";
-                Logger.Write($"{Resources.Err_DownloadFailedWebErr} {webEx.Status} {webEx.Message}", Logger.Severity.Error);
-                Logger.Write("Unable to process the webEx or HttpEx: " + exc.Message, Logger.Severity.Error);
+                Logger.Write($"{Resources.Err_DownloadFailedWebErr} {webEx.Status} {webEx.Message}", Logger.Severity.Errors);
+                Logger.Write("Unable to process the webEx or HttpEx: " + exc.Message, Logger.Severity.Errors);
             }
         }
 

@@ -114,7 +114,7 @@ namespace TorvaVel
                             downloadJob.Result.Cause            = DownloadResult.Causes.DownloadFailed;
                             downloadJob.Result.HttpStatusCode   = 999;
                             downloadJob.Result.ErrorMessage     = "A web error occurred while downloading the file:  " + exception.Message;
-                            Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", exception, Logger.Severity.Error);
+                            Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", exception, Logger.Severity.Errors);
                         }
                     }
                 }
@@ -124,7 +124,7 @@ namespace TorvaVel
                     downloadJob.Result.Cause            = DownloadResult.Causes.DownloadFailed;
                     downloadJob.Result.HttpStatusCode   = 999;
                     downloadJob.Result.ErrorMessage     = "A web error occurred while downloading the file:  " + aex.Message;
-                    Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", aex, Logger.Severity.Error);
+                    Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", aex, Logger.Severity.Errors);
                 }
             }
             catch (Exception ex)
@@ -136,7 +136,7 @@ namespace TorvaVel
                 downloadJob.Result.Cause            = DownloadResult.Causes.DownloadFailed;
                 downloadJob.Result.HttpStatusCode   = 999;
                 downloadJob.Result.ErrorMessage     = "A web error occurred while downloading the file:  " + ex.Message;
-                Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", ex, Logger.Severity.Error);
+                Logger.WriteException("A web error occurred while downloading the file (" + downloadJob.PayloadFile.Source.AbsoluteUri + ")", ex, Logger.Severity.Errors);
             }
         }
 
@@ -152,7 +152,7 @@ namespace TorvaVel
             }
             catch(Exception ex)
             {
-                Logger.WriteException("while reporting FTP download completed", ex, Logger.Severity.Error);
+                Logger.WriteException("while reporting FTP download completed", ex, Logger.Severity.Errors);
             }
         }
 
@@ -171,7 +171,7 @@ namespace TorvaVel
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while reporting FTP download progress", ex, Logger.Severity.Error);
+                Logger.WriteException("while reporting FTP download progress", ex, Logger.Severity.Errors);
             }
         }
 
@@ -195,7 +195,7 @@ namespace TorvaVel
                     }
                     catch(Exception ex2)
                     {
-                        Logger.Write(ex2.Message, Logger.Severity.Error);
+                        Logger.Write(ex2.Message, Logger.Severity.Errors);
                     }
 
                     string currentUriString = downloadedUri != null ? downloadedUri.OriginalString : string.Empty;
@@ -203,11 +203,11 @@ namespace TorvaVel
                     string formattedElapsed = GetAverageSpeed(DestinationFile.Length, Chrono.Elapsed.TotalSeconds);
                     Logger.Write("Finished downloading file: [" + currentUriString + "] Average speed: " + formattedElapsed + " (" + formattedSize + ")", Logger.Severity.Information);
                 }
-                else Logger.WriteException(string.Format("WebClient reported an error during download ({0})", CurrentUri), e.Error, Logger.Severity.Error);
+                else Logger.WriteException(string.Format("WebClient reported an error during download ({0})", CurrentUri), e.Error, Logger.Severity.Errors);
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
         }
 
@@ -229,7 +229,7 @@ namespace TorvaVel
                     }
                     catch (Exception ex2)
                     {
-                        Logger.Write(ex2.Message, Logger.Severity.Error);
+                        Logger.Write(ex2.Message, Logger.Severity.Errors);
                     }
 
                     Logger.Write(string.Format("WebClient reporting progress for download on file [{0}] {1}%", downloadedUri != null ? downloadedUri.OriginalString : string.Empty, progressPercentage), Logger.Severity.Debug);
@@ -237,7 +237,7 @@ namespace TorvaVel
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
         }
 
@@ -268,7 +268,7 @@ namespace TorvaVel
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
             return string.Empty;
         }
@@ -288,12 +288,12 @@ namespace TorvaVel
                     // article.
                     if (webEx.Message.StartsWith(@"Could not create SSL/TLS secure channel"))
                     {
-                        Logger.Write(@"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/the-request-was-aborted-could-not-create-ssl-tls-secure-channel", Logger.Severity.Error);
+                        Logger.Write(@"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/the-request-was-aborted-could-not-create-ssl-tls-secure-channel", Logger.Severity.Errors);
                         result.ErrorMessage = @"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/the-request-was-aborted-could-not-create-ssl-tls-secure-channel " + webEx.Message;
                     }
                     else
                     {
-                        Logger.Write(@"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/could-not-establish-trust-relationship-for-the-ssl-tls-secure-channel", Logger.Severity.Error);
+                        Logger.Write(@"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/could-not-establish-trust-relationship-for-the-ssl-tls-secure-channel", Logger.Severity.Errors);
                         result.ErrorMessage = @"SSL/TLS secure channel failure, please see the KB article: https://kb.vendor.example/could-not-establish-trust-relationship-for-the-ssl-tls-secure-channel " + webEx.Message;
                     }
                 }
@@ -301,19 +301,19 @@ namespace TorvaVel
                 {
                     if (webEx.Status == WebExceptionStatus.Timeout)
                     {
-                        Logger.Write("The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service for how you can increase the default download timeout.", Logger.Severity.Error);
+                        Logger.Write("The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service for how you can increase the default download timeout.", Logger.Severity.Errors);
                         result.ErrorMessage = webEx.Message + " The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service for how you can increase the default download timeout.";
                     }
                     else
                     {
-                        Logger.Write("Download timed out after "+NetUtil.ConvertTimeout(NetUtil.GetDownloadTimeoutValue()) + ".",Logger.Severity.Error);
+                        Logger.Write("Download timed out after "+NetUtil.ConvertTimeout(NetUtil.GetDownloadTimeoutValue()) + ".",Logger.Severity.Errors);
                         Logger.Write("The timeout value can be adjusted in the registry. [Key: HKLM:\\SOFTWARE\\RallaTix Publishing Service] [Property: DownloadTimeout] " + Environment.NewLine  +"See the following KB for more information - https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service", Logger.Severity.Warning);
                         result.ErrorMessage = webEx.Message + " The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service for how you can increase the default download timeout.";
                     }
                 }
                 else if (webEx.Status != WebExceptionStatus.Success)
                 {
-                    Logger.Write(string.Format("A web error occurred while downloading the file:  {0}", webEx.Status), Logger.Severity.Error);
+                    Logger.Write(string.Format("A web error occurred while downloading the file:  {0}", webEx.Status), Logger.Severity.Errors);
                     result.ErrorMessage = string.Format("A web error occurred while downloading the file:  {0} {1}", webEx.Status, webEx.Message);
                 }
 
@@ -338,17 +338,17 @@ namespace TorvaVel
                         case HttpStatusCode.NotFound:
                             result.ErrorMessage = webEx.Message;
                             Logger.Write("This error appears to be a known error. Please see our KB article " +
-                                $"https://kb.vendor.example/digest-mismatch-download-filtered for the resolution. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Error);
+                                $"https://kb.vendor.example/digest-mismatch-download-filtered for the resolution. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.UseProxy:
                         case HttpStatusCode.ProxyAuthenticationRequired:
                             result.ErrorMessage = "An error related to the proxy occurred: " + webEx.Message;
-                            Logger.Write($"An error related to the proxy occurred: [{httpStatusCode}] {webEx.Message}", Logger.Severity.Error);
+                            Logger.Write($"An error related to the proxy occurred: [{httpStatusCode}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.RequestTimeout:
                             result.ErrorMessage = webEx.Message + " The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service for how you can increase the default download timeout.";
                             Logger.Write("The web request for the download has timed out. Please see our KB article https://kb.vendor.example/advanced-configurations-available-using-the-registry-for-the-publishing-service " +
-                                $"for how you can increase the default download timeout. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Error);
+                                $"for how you can increase the default download timeout. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                         case HttpStatusCode.Ambiguous:
                         case HttpStatusCode.BadRequest:
@@ -358,7 +358,7 @@ namespace TorvaVel
                         default:
                             result.ErrorMessage = webEx.Message + " This error appears to be a known error. Please see our KB article https://kb.vendor.example/digest-mismatch-download-filtered for the resolution.";
                             Logger.Write("This error appears to be a known error. Please see our KB article " +
-                                $"https://kb.vendor.example/digest-mismatch-download-filtered for the resolution. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Error);
+                                $"https://kb.vendor.example/digest-mismatch-download-filtered for the resolution. [{httpStatusCode}] {webEx.Message}", Logger.Severity.Errors);
                             break;
                     }
                 }
@@ -366,8 +366,8 @@ namespace TorvaVel
             catch (Exception ex)
             {
                 result.ErrorMessage = string.Format("A web error occurred while downloading the file:  {0} {1}", webEx.Status, webEx.Message);
-                Logger.Write(string.Format("A web error occurred while downloading the file:  {0} {1}", webEx.Status, webEx.Message), Logger.Severity.Error);
-                Logger.Write("Unable to process the webEx or HttpEx: " + ex.Message, Logger.Severity.Error);
+                Logger.Write(string.Format("A web error occurred while downloading the file:  {0} {1}", webEx.Status, webEx.Message), Logger.Severity.Errors);
+                Logger.Write("Unable to process the webEx or HttpEx: " + ex.Message, Logger.Severity.Errors);
             }
         }
 

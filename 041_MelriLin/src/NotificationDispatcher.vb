@@ -39,7 +39,7 @@ Public Class NotificationDispatcher
             Try
                 sender.StopMonitoring()
             Catch ex As Exception
-                Logger.WriteException("cancelling NotificationSender", ex, Logger.Severity.Error, "", False)
+                Logger.WriteException("cancelling NotificationSender", ex, Logger.Severity.Errors, "", False)
             End Try
         Next sender
     End Sub

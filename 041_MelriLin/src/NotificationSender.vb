@@ -36,7 +36,7 @@ Public Class NotificationSender
     ''' instead of queuing.
     ''' </summary>
     Public Sub Send(message As String) Implements INotificationSender.Send
-        Logger.Write($"Adding a notification to the message queue for {_webhook}. {_messageQueue.Count} messages are already in the queue.", Logger.Severity.Info)
+        Logger.Write($"Adding a notification to the message queue for {_webhook}. {_messageQueue.Count} messages are already in the queue.", Logger.Severity.Information)
         _messageQueue.TryAdd(message)
         totalMsgCount += 1
     End Sub
@@ -65,12 +65,12 @@ Public Class NotificationSender
                 Dim retryAfter As TimeSpan? = If(ex.GetType() = GetType(TooManyRequestsException), CType(ex, TooManyRequestsException).RetryAfter, Nothing)
                 If _retryPolicy.ShouldRetry(ex) Then
                     Dim delay As TimeSpan = _retryPolicy.GetDelay(retryAfter)
-                    Logger.Write($"The message has been rejected by the messaging platform. Waiting {delay} before retrying...", Logger.Severity.Info)
+                    Logger.Write($"The message has been rejected by the messaging platform. Waiting {delay} before retrying...", Logger.Severity.Information)
                     Threading.Thread.Sleep(delay)
                     _retryPolicy.IncrementRetryCount()
                 Else
                     discardMsg += 1
-                    Logger.WriteException("sending a notification to the messaging platform", ex, Logger.Severity.Error, "", False)
+                    Logger.WriteException("sending a notification to the messaging platform", ex, Logger.Severity.Errors, "", False)
                     ' The count is also reset after a discard, so the next message is not charged
                     ' for this one's failures.
                     _retryPolicy.ResetRetryCount()
@@ -87,13 +87,13 @@ Public Class NotificationSender
                 ' InvalidOperationException only once the queue is drained, so messages queued
                 ' before the stop are still sent.
                 Dim message As String = _messageQueue.Take()
-                Logger.Write($"Processing notification to {_webhook}", Logger.Severity.Info)
+                Logger.Write($"Processing notification to {_webhook}", Logger.Severity.Information)
                 SendMessage(message)
             End While
         Catch ex As InvalidOperationException
-            Logger.Write("The NotificationSender has received a CompleteAdding signal and is shutting down.", Logger.Severity.Info)
+            Logger.Write("The NotificationSender has received a CompleteAdding signal and is shutting down.", Logger.Severity.Information)
         Catch ex As Exception
-            Logger.WriteException($"while sending a message to {_webhook}", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException($"while sending a message to {_webhook}", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 
@@ -102,7 +102,7 @@ Public Class NotificationSender
             Logger.Write("Stopping NotificationSender.", Logger.Severity.Debug)
             _messageQueue.CompleteAdding()
         Catch ex As Exception
-            Logger.WriteException("while stopping to monitor the message queue", ex, Logger.Severity.Error, "", False)
+            Logger.WriteException("while stopping to monitor the message queue", ex, Logger.Severity.Errors, "", False)
         End Try
     End Sub
 

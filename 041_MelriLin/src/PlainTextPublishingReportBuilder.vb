@@ -60,7 +60,7 @@ Public Class PlainTextPublishingReportBuilder
             txtReportHeader.AppendLine($"Catalog subscription is licensed to {customerLicense.CompanyName} and the expiration date is {customerLicense.ExpirationDate.ToShortDateString()} ({customerLicense.RemainingDays} days left){vbTab}")
 
         Catch ex As Exception
-            WriteException("while inserting license information in the plain text publishing report", ex, Severity.Error, "", False)
+            WriteException("while inserting license information in the plain text publishing report", ex, Severity.Errors, "", False)
         End Try
         Return txtReportHeader.ToString()
     End Function

@@ -29,7 +29,7 @@ namespace ElvaRo
                 //  3 = ..all the rest are the original args, if any..
                 if (args != null && args.Length >= 3 && string.Compare(args[0], "/stopprocess", true) == 0)
                 {
-                    var originalExe = args[2];
+                    var originalExe = args[2].Substring("/OriginalExe=".Length);
                     // Only the SYSTEM account skips the script-runner and elevation checks.
                     if (WindowsIdentity.GetCurrent().IsSystem)
                         RunAsSystem(args, originalExe);

@@ -53,7 +53,7 @@ namespace MelviLio
             if (string.IsNullOrEmpty(xmlText))
             {
                 Logger.Write("An empty XML payload was retrieved from the cloud. If there are no applications published " +
-                             "then this is expected.", Logger.Severity.Warn);
+                             "then this is expected.", Logger.Severity.Warning);
                 return vendors;
             }
 
@@ -462,7 +462,7 @@ namespace MelviLio
                             regDetection = new RegistryDetection(child.Attribute("Key").Value, child.Attribute("Value").Value, child.Value, Convert.ToBoolean(child.Attribute("WOW6432Node").Value), child.Attribute("Type").Value, child.Attribute("Operator").Value);
                             break;
                         default:
-                            Logger.Write(string.Format("Unknown Self-Updater action type passed into GetRegKeyDetections: {0}", child.Name), Logger.Severity.Warn);
+                            Logger.Write(string.Format("Unknown Self-Updater action type passed into GetRegKeyDetections: {0}", child.Name), Logger.Severity.Warning);
                             break;
                     }
                     if (regDetection != null)
@@ -513,7 +513,7 @@ namespace MelviLio
                                 selfUpdaterAction = new TaskAction(child.Attribute("Action").Value, child.Value);
                                 break;
                             default:
-                                Logger.Write(string.Format("Unknown Self-Updater action: {0}", child.Name), Logger.Severity.Warn);
+                                Logger.Write(string.Format("Unknown Self-Updater action: {0}", child.Name), Logger.Severity.Warning);
                                 break;
                         }
                         if (selfUpdaterAction != null)

@@ -34,7 +34,7 @@ namespace MelviLio
             try
             {
                 Logger.Write(
-                    $"Getting the list of vendors and custom products from the Cloud [Capability: {capability}] [AcceptIntuneInstallOnly: {acceptIntuneInstallonly}]", Logger.Severity.Info);
+                    $"Getting the list of vendors and custom products from the Cloud [Capability: {capability}] [AcceptIntuneInstallOnly: {acceptIntuneInstallonly}]", Logger.Severity.Information);
                 
                 // Reading x.Result inside the first continuation rethrows a failed fetch wrapped
                 // in AggregateException, so the 404 filter below only matches an ApiException
@@ -72,7 +72,7 @@ namespace MelviLio
                                                     }
                                                     Logger.WriteException(
                                                         "while getting the list of vendors",
-                                                        ex, Logger.Severity.Error);
+                                                        ex, Logger.Severity.Errors);
                                                 }
 
                                                 // Every failure path reaches here, so the next step
@@ -92,7 +92,7 @@ namespace MelviLio
                 // Catches what escapes the continuations, including a handler exception rethrown
                 // through the awaited task.
                 Logger.WriteException(
-                    $"while getting the list of vendors based on [Capability: {capability}] [AcceptIntuneInstallOnly: {acceptIntuneInstallonly}]", ex, Logger.Severity.Error);
+                    $"while getting the list of vendors based on [Capability: {capability}] [AcceptIntuneInstallOnly: {acceptIntuneInstallonly}]", ex, Logger.Severity.Errors);
                 
                 // we don't want to break the application in any circumstances related to the file  with the list of vendors
                 return new SupportedVendorCollection();

@@ -56,6 +56,12 @@ namespace velveren.usage.common
         /// <summary>A response status this SDK does not map to a more specific reason.</summary>
         UnexpectedStatusCode,
 
+        /// <summary>A success status whose JSON body lacks the expected record id.</summary>
+        UnexpectedResponse,
+
+        /// <summary>A success status whose body is not JSON, so the endpoint is not the usage service.</summary>
+        MisconfiguredServer,
+
         /// <summary>The request could not reach the service at all.</summary>
         NetworkUnreachable,
 

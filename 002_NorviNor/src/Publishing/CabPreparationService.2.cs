@@ -9,7 +9,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;

@@ -18,7 +18,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.SoftwareUpdatePoint;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;

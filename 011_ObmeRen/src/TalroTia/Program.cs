@@ -15,7 +15,7 @@ using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using SelviNo;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.DI;
 using CalteVan.Services;
 using velveren.Logger;

@@ -48,7 +48,7 @@ using CalteVan.View.Certificates;
 using CalteVan.View.Settings;
 using CalteVan.ViewModel.ConflictingProcess;
 using CalteVan.View.ConflictingProcess;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.ViewModel.ConfigurationWizard;
 using evlaDex.Shared.Models;
 using evlaDex.Shared.Enums;

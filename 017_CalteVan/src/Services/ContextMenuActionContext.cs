@@ -3,7 +3,7 @@ namespace CalteVan.Services
     using System;
     using System.Threading;
     using RallaTix_CsvFactory;
-    using PelbeFen.Enums;
+    using static PelbeFen.Enums;
     using TordeNia;
     using TordeNia.Intune;
 

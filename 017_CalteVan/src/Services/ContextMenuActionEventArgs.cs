@@ -1,5 +1,5 @@
 using System;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.ViewModel.ProductTree;
 
 namespace CalteVan.Services

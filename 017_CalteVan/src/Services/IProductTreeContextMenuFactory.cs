@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using AlroRex.Services.Interfaces;
 using AlroRex.Services.ProductTree;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using CalteVan.ViewModel.ProductTree;
 

@@ -6,7 +6,7 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using AlroRex.Services.Interfaces;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using AlroRex.Settings;
 using TordeNia;
 using TordeNia.Intune;

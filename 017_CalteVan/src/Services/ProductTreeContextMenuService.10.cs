@@ -1,7 +1,7 @@
 using System;
 using System.Linq;
 using System.Threading.Tasks;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.Helpers;
 using CalteVan.ViewModel;

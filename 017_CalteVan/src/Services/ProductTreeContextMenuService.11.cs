@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 using CalteVan.Helpers;
 using CalteVan.View.Intune.AssignmentManager;
 using CalteVan.ViewModel.Intune.AssignmentManager;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using velveren.Logger.Extensions;

@@ -11,7 +11,7 @@ using CalteVan.DI;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.ViewModel.ConfigurationWizard;
 using TordeNia;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.View;
 using AlroRex.Constants;
 using AlroRex.Services;

@@ -2,7 +2,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using RallaTix_DataAccess.Contracts;
 using System;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using System.ServiceProcess;
 using TordeNia;

@@ -9,7 +9,7 @@ using AlroRex.Helpers.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using AlroRex.Utilities.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.DI;

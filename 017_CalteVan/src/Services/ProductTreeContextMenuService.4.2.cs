@@ -4,7 +4,7 @@ using System.Windows;
 using AlroRex.Services.Interfaces;
 using AlroRex.Services.PowerShell;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.DI;
 using CalteVan.Properties;

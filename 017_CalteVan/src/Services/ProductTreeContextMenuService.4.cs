@@ -7,7 +7,7 @@ using AlroRex.Constants;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using PelbeFen.Constants;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using PelbeFen.Extensions;
 using TordeNia;
 using CalteVan.DI;

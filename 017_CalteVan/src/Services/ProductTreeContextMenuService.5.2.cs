@@ -14,7 +14,7 @@ using CalteVan.ViewModel;
 using CalteVan.ViewModel.ConfigurationWizard;
 using CalteVan.ViewModel.ConflictingProcess;
 using velveren.Logger.Extensions;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.View.ConflictingProcess;
 
 namespace CalteVan.Services

@@ -3,7 +3,7 @@ using System.Linq;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using CalteVan.DI;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.View;
 using CalteVan.ViewModel;

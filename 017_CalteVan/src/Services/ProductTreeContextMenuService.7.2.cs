@@ -3,7 +3,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using AlroRex.UI.RightClickOptionsHelper;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.DI;

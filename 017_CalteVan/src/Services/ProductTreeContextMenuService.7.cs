@@ -12,7 +12,7 @@ using CalteVan.View;
 using CalteVan.View.Intune.AssignmentManager;
 using CalteVan.Helpers;
 using CalteVan.ViewModel.Intune.AssignmentManager;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 
 namespace CalteVan.Services

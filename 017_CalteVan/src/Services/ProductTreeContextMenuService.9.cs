@@ -2,7 +2,7 @@ using AlroRex.Logging;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Behaviors;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.Properties;

@@ -15,7 +15,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using AlroRex.ViewModel;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.DI;
 using CalteVan.Resources;

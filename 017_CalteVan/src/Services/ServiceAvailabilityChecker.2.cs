@@ -4,7 +4,7 @@ using AlroRex.Exceptions;
 using AlroRex.Factories;
 using AlroRex.Services;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Net;
 using System.Threading.Tasks;

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Services;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 
 namespace CalteVan.Services

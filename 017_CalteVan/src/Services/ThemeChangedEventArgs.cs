@@ -1,5 +1,5 @@
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Windows;
 

@@ -7,7 +7,7 @@ using AlroRex.Events;
 using AlroRex.Factories;
 using TallaLin.Helpers;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using static AlroRex.Settings.CoreSettings;
 
 namespace CalteVan.Services

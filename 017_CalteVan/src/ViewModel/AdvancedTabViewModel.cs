@@ -3,7 +3,7 @@ using AlroRex.ConfigApi.DTOs;
 using AlroRex.Exceptions;
 using AlroRex.Factories;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.View;
 using velveren.Logger.Extensions;
 using System;

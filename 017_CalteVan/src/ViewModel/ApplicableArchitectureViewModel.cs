@@ -4,7 +4,7 @@ using System.ComponentModel;
 using System.Linq;
 using System.Threading.Tasks;
 using AlroRex.Factories;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.UIResources;
 using CalteVan.Wrapper;

@@ -6,7 +6,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using RallaTix_CsvFactory;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using VellaRix;
 using TordeNia;

@@ -19,7 +19,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Dtos;
 using CalteVan.Extensions;

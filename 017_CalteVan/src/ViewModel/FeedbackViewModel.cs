@@ -4,7 +4,7 @@ using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
 using IxnoVik;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Services;
 using CalteVan.UIResources;
 using System;

@@ -1,6 +1,6 @@
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Repositories.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using CalteVan.DI;
 using CalteVan.UIResources;

@@ -9,7 +9,7 @@ using System.Windows.Input;
 using Microsoft.Win32;
 using TelleNo.Helpers;
 using AlroRex.ConfigApi.Client.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using CalteVan.UIResources;

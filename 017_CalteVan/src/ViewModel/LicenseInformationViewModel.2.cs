@@ -3,7 +3,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Services;
 using CalteVan.UIResources;
 using velveren.Logger.Extensions;

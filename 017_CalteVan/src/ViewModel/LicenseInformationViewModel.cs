@@ -9,7 +9,7 @@ using AlroRex.Factories;
 using AlroRex.Events;
 using CalteVan.UIResources;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Licensing;
 using velveren.Logger.Extensions;
 

@@ -1,7 +1,7 @@
 using System.Linq;
 using System.Windows.Input;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.UIResources;
 using CalteVan.Wrapper;

@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.Collections.Generic;
 using System.Windows.Input;
 using CalteVan.UIResources;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace CalteVan.ViewModel
 {

@@ -14,7 +14,7 @@ using TordeNia.Intune;
 using CalteVan.UIResources;
 using CalteVan.Wrapper;
 
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace CalteVan.ViewModel
 {

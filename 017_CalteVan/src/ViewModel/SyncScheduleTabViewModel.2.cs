@@ -9,7 +9,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.DI;

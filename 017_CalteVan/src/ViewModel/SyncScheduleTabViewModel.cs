@@ -4,7 +4,7 @@ using AlroRex.Reporting;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using velveren.Logger.Extensions;
 using CalteVan.DI;

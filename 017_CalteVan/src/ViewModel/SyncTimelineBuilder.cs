@@ -4,7 +4,7 @@ using System.Globalization;
 using System.Linq;
 using AlroRex.Scheduling;
 using AlroRex.ConfigApi.DTOs;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace CalteVan.ViewModel

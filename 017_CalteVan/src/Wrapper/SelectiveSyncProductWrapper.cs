@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.Wrapper.Interfaces;
 

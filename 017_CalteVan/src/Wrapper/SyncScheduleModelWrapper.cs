@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Windows;
 
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace CalteVan.Wrapper

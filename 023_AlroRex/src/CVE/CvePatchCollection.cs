@@ -1,6 +1,6 @@
 using System;
 using System.Collections.ObjectModel;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.CVE;
 
 

@@ -11,7 +11,7 @@ namespace AlroRex.Cloud
         {
             // MSAL output is forwarded only while the service logger is at Info severity, and then
             // at every level up to Verbose.
-            return Logger.MinimumSeverity == Logger.Severity.Info && eventLogLevel <= MinLogLevel;
+            return Logger.MinimumSeverity == Logger.Severity.Information && eventLogLevel <= MinLogLevel;
         }
 
         public void Log(LogEntry entry)

@@ -3,7 +3,7 @@ using AlroRex.ConfigApi.Client;
 using AlroRex.Events;
 using AlroRex.OpenAPIs.Exceptions;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using System;

@@ -310,7 +310,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
                 // Rethrows so callers do not proceed with an unknown view state.
                 throw;
             }
@@ -433,7 +433,7 @@ namespace AlroRex.ConfigMgr
             catch (Exception ex)
             {
                 // Errors are swallowed and a partial or empty list is returned.
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
 
             return collections;

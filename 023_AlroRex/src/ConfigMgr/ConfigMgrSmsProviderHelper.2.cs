@@ -26,7 +26,7 @@ namespace AlroRex.ConfigMgr
                 try
                 {
                     var smsAppList = GetLatestContentForApplications(app.PackageDirectory.FullName);
-                    Logger.Write($"Found a superseded application: {app.PackageDirectory}", Logger.Severity.Verbose);
+                    Logger.Write($"Found a superseded application: {app.PackageDirectory}", Logger.Severity.Debug);
                     // Sets the authoring scope before any application objects are loaded or saved
                     // in the loop below. It is reassigned for every superseded package.
                     Microsoft.ConfigurationManagement.ApplicationManagement.NamedObject.DefaultScope = Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation.ApplicationFactory.GetAuthoringScope(_connectionManager);
@@ -46,10 +46,10 @@ namespace AlroRex.ConfigMgr
                             app2.Title = newTitle;
                             appWrapper.InnerAppManObject = app2;
                             appWrapper.PutWithRetry();
-                            Logger.Write("New application name: " + newTitle, Logger.Severity.Verbose);
+                            Logger.Write("New application name: " + newTitle, Logger.Severity.Debug);
                         }
                         else
-                            Logger.Write("No need to append the software version to " + app2.Title, Logger.Severity.Verbose);
+                            Logger.Write("No need to append the software version to " + app2.Title, Logger.Severity.Debug);
                     }
                 }
                 catch (Exception ex)
@@ -103,7 +103,7 @@ namespace AlroRex.ConfigMgr
                     // remaining ones from being added.
                     try
                     {
-                        Logger.Write("Adding an executable file to close before installation: " + process, Logger.Severity.Verbose);
+                        Logger.Write("Adding an executable file to close before installation: " + process, Logger.Severity.Debug);
                         // The display name is the file name with ".exe" removed, so "winword.exe"
                         // is shown as "winword". Replace removes every occurrence of ".exe", not
                         // only a trailing one.
@@ -193,7 +193,7 @@ namespace AlroRex.ConfigMgr
                 throw new ArgumentNullException(nameof(appModelName));
             try
             {
-                Logger.Write("Searching for application deployment types from app model name: " + appModelName, Logger.Severity.Verbose);
+                Logger.Write("Searching for application deployment types from app model name: " + appModelName, Logger.Severity.Debug);
 
                 var query = "SELECT ModelName FROM SMS_DeploymentType WHERE AppModelName='" + EscapeWqlValue(appModelName) + "' AND IsExpired = 'False' AND IsLatest = 'True'";
 
@@ -202,7 +202,7 @@ namespace AlroRex.ConfigMgr
                 foreach (WqlResultObject o in ExecuteQuery(query))
                 {
                     var modelName = o["ModelName"].StringValue;
-                    Logger.Write("Model name is " + modelName, Logger.Severity.Verbose);
+                    Logger.Write("Model name is " + modelName, Logger.Severity.Debug);
                     return modelName;
                 }
             }
@@ -359,7 +359,7 @@ namespace AlroRex.ConfigMgr
                     }
                     catch (Exception ex)
                     {
-                        Logger.Write("An error occurred while deleting a deployment: " + ex.Message + " " + ex.GetType().FullName, Logger.Severity.Error);
+                        Logger.Write("An error occurred while deleting a deployment: " + ex.Message + " " + ex.GetType().FullName, Logger.Severity.Errors);
                     }
                 }
             }

@@ -49,11 +49,11 @@ namespace AlroRex.ConfigMgr
                             newDeploymentType.Supersedes.Add(supersedence);
                         }
 
-                        Logger.Write(string.Format(@"A total of {0} supersedence relationships copied forward", oldDeploymentType.Supersedes.Count), Logger.Severity.Verbose);
+                        Logger.Write(string.Format(@"A total of {0} supersedence relationships copied forward", oldDeploymentType.Supersedes.Count), Logger.Severity.Debug);
                     }
                     else
                     {
-                        Logger.Write(string.Format(@"No supersedence relationships found to copy forward from {0} with id {1}", oldDeploymentType.Name, oldDeploymentType.Id), Logger.Severity.Verbose);
+                        Logger.Write(string.Format(@"No supersedence relationships found to copy forward from {0} with id {1}", oldDeploymentType.Name, oldDeploymentType.Id), Logger.Severity.Debug);
                     }
                 }
                 else
@@ -212,7 +212,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception e)
             {
-                Logger.Write("An error occurred while retreiving all ConfigMgr application ModelNames and Revisions: " + e.Message + " " + e.GetType().FullName, Logger.Severity.Error);
+                Logger.Write("An error occurred while retreiving all ConfigMgr application ModelNames and Revisions: " + e.Message + " " + e.GetType().FullName, Logger.Severity.Errors);
             }
 
             return modelNamesRevisions;
@@ -297,7 +297,7 @@ namespace AlroRex.ConfigMgr
                 // Each name is quote-escaped, then joined into an IN list. Example: ["A","B'C"]
                 // gives IN ('A','B''C'). A null list throws and the method returns null.
                 string filter = string.Join("','", modelNames.Select(ModelName => ModelName.Replace("'", "''")));
-                Logger.Write("Querying ConfigMgr for matching applications", Logger.Severity.Verbose);
+                Logger.Write("Querying ConfigMgr for matching applications", Logger.Severity.Debug);
                 return GetFilteredInstances("SMS_ApplicationLatest", "ModelName IN ('" + filter + "')");
             }
             catch (Exception ex)
@@ -318,7 +318,7 @@ namespace AlroRex.ConfigMgr
                 // Package", not null.
                 if (resultObject == null)
                 {
-                    Logger.Write("No package found with PackageID: " + packageID, Logger.Severity.Error);
+                    Logger.Write("No package found with PackageID: " + packageID, Logger.Severity.Errors);
                 }
                 else
                 {
@@ -327,7 +327,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.Write("An error occurred while querying for the package name: [PackageID: " + ((packageID == null) ? "null" : packageID) + "] " + ex.Message, Logger.Severity.Error);
+                Logger.Write("An error occurred while querying for the package name: [PackageID: " + ((packageID == null) ? "null" : packageID) + "] " + ex.Message, Logger.Severity.Errors);
             }
 
             return "Unknown Package";
@@ -341,18 +341,18 @@ namespace AlroRex.ConfigMgr
         private string GetApplicationModelNameFromPackageId(string packageId)
         {
             // SMS_CIContentPackage = Content based on content. Package only.
-            Logger.Write("Searching for application model name for " + packageId, Logger.Severity.Verbose);
+            Logger.Write("Searching for application model name for " + packageId, Logger.Severity.Debug);
             // Only the first matching row is used; if there is none, an empty string is returned.
             foreach (WqlResultObject app in GetFilteredInstances("SMS_CIContentPackage", "PackageID='" + packageId?.Replace("'", "''") + "'", "ModelName"))
             {
                 string modelName = app["ModelName"].StringValue;
 
-                Logger.Write("Model name found: " + modelName, Logger.Severity.Verbose);
+                Logger.Write("Model name found: " + modelName, Logger.Severity.Debug);
 
                 return modelName;
             }
 
-            Logger.Write("No application model name found for package ID: " + packageId, Logger.Severity.Verbose);
+            Logger.Write("No application model name found for package ID: " + packageId, Logger.Severity.Debug);
             return string.Empty;
         }
 
@@ -435,13 +435,13 @@ namespace AlroRex.ConfigMgr
         {
             NamedObject.DefaultScope = ApplicationFactory.GetAuthoringScope(this._connectionManager);
 
-            Logger.Write("Checking if packages exist in ConfigMgr based on package Id: " + packageId, Logger.Severity.Verbose);
+            Logger.Write("Checking if packages exist in ConfigMgr based on package Id: " + packageId, Logger.Severity.Debug);
             return GetApplicationFromPackageId(packageId) != null;
         }
 
         public bool TestPackageExistsBySourceFolder(string sourceFolder)
         {
-            Logger.Write("Checking if packages exist in ConfigMgr based on source folder: " + sourceFolder, Logger.Severity.Verbose);
+            Logger.Write("Checking if packages exist in ConfigMgr based on source folder: " + sourceFolder, Logger.Severity.Debug);
             return GetLatestContentForApplications(sourceFolder).Any();
         }
 
@@ -455,7 +455,7 @@ namespace AlroRex.ConfigMgr
             // by GetQueryFormattedPath.
             string querySourceFolder = GetQueryFormattedPath(sourceFolder);
 
-            Logger.Write(@"Querying SMSProvider for package info based on [SourceFolder: " + sourceFolder + "] [EscapedSourceFolder: " + querySourceFolder + "]", Logger.Severity.Verbose);
+            Logger.Write(@"Querying SMSProvider for package info based on [SourceFolder: " + sourceFolder + "] [EscapedSourceFolder: " + querySourceFolder + "]", Logger.Severity.Debug);
             // SMS_Content = ADO Object containing info about a content object.  This class specifies information about content that can be distributed to distribution points.
             List<WqlResultObject> contentInfos = GetFilteredInstances("SMS_Content", "ContentSource LIKE '" + querySourceFolder + "%'", "ContentId, ContentSource, SecurityKey, ContentType, ContentUniqueID, ContentVersion, ObjectTypeId, RelatedContentID");
             foreach (WqlResultObject contentInfo in contentInfos)

@@ -323,7 +323,7 @@ namespace AlroRex.ConfigMgr
                 }
                 catch (Exception ex)
                 {
-                    Logger.WriteException($"while updating Security Scopes for {smsApp.Title}", ex, Logger.Severity.Error, $"https://rallatix.com/ui-doc-sms-provider-permissions");
+                    Logger.WriteException($"while updating Security Scopes for {smsApp.Title}", ex, Logger.Severity.Errors, $"https://rallatix.com/ui-doc-sms-provider-permissions");
                 }
             }
 
@@ -364,7 +364,7 @@ namespace AlroRex.ConfigMgr
 
             if (string.IsNullOrEmpty(appTitle))
             {
-                Logger.Write("Unable to find an application with ScopeId=" + scopeId + " and NameId=" + nameId, Logger.Severity.Warn);
+                Logger.Write("Unable to find an application with ScopeId=" + scopeId + " and NameId=" + nameId, Logger.Severity.Warning);
                 return;
             }
 
@@ -437,7 +437,7 @@ namespace AlroRex.ConfigMgr
             // No revisions were found, so the folder is left alone.
             if (contentVersionCounter == 0)
             {
-                Logger.Write("No application has been deleted.", Logger.Severity.Warn);
+                Logger.Write("No application has been deleted.", Logger.Severity.Warning);
 
                 return;
             }
@@ -448,7 +448,7 @@ namespace AlroRex.ConfigMgr
 
             if (string.IsNullOrEmpty(contentLocation))
             {
-                Logger.Write("Unable to find the content folder.", Logger.Severity.Warn);
+                Logger.Write("Unable to find the content folder.", Logger.Severity.Warning);
                 return;
             }
 
@@ -468,12 +468,12 @@ namespace AlroRex.ConfigMgr
                 }
                 catch (Exception ex)
                 {
-                    Logger.Write("An error occurred while deleting the content folder: " + ex.Message + " " + ex.GetType().FullName, Logger.Severity.Error);
+                    Logger.Write("An error occurred while deleting the content folder: " + ex.Message + " " + ex.GetType().FullName, Logger.Severity.Errors);
                 }
             }
             else
             {
-                Logger.Write("The content folder " + contentLocation + " doesn't exist.", Logger.Severity.Warn);
+                Logger.Write("The content folder " + contentLocation + " doesn't exist.", Logger.Severity.Warning);
             }
         }
         private string Store(Application application, SmsApplication smsApp)

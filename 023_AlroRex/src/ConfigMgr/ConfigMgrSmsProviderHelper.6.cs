@@ -45,7 +45,7 @@ public partial class ConfigMgrSmsProviderHelper
                         Logger.Write($"Application moved to [{targetContainerNodeId}] {destinationFolderPath}");
                     else
                         Logger.Write("Failed to move the application to [" + destinationFolderPath + "], error code:" +
-                                     returnCode, Logger.Severity.Error);
+                                     returnCode, Logger.Severity.Errors);
                 }
             }
             else
@@ -257,7 +257,7 @@ public partial class ConfigMgrSmsProviderHelper
                     wqlResultObject["CategoryInstance_UniqueID"].StringValue);
         }
 
-        Logger.Write("Cannot retrieve SmsCategory with UniqueID=" + (uniqueID ?? "null"), Logger.Severity.Error);
+        Logger.Write("Cannot retrieve SmsCategory with UniqueID=" + (uniqueID ?? "null"), Logger.Severity.Errors);
         throw new ArgumentOutOfRangeException(nameof(uniqueID));
     }
 
@@ -329,7 +329,7 @@ public partial class ConfigMgrSmsProviderHelper
         }
 
         Logger.Write("Unable to find a category with type " + categoryTypeName + " and name " + categoryName,
-            Logger.Severity.Warn);
+            Logger.Severity.Warning);
         // Null means either no match or a failed query, and both cases are logged.
         return null;
     }
@@ -490,7 +490,7 @@ public partial class ConfigMgrSmsProviderHelper
             {
                 Logger.Write(
                     $@"Unable to gather the computer count from CollectionId {collectionId} - this is expected if the Publisher is remote from the Site Server and Read Collection is not configured.",
-                    Logger.Severity.Warn);
+                    Logger.Severity.Warning);
                 return 0;
             }
 
@@ -517,7 +517,7 @@ public partial class ConfigMgrSmsProviderHelper
             {
                 Logger.Write(
                     $@"Unable to gather the computer count from CollectionId SMS00001 - this is expected if the Publisher is remote from the Site Server and Read Collection is not configured.",
-                    Logger.Severity.Warn);
+                    Logger.Severity.Warning);
                 return 0;
             }
 
@@ -592,7 +592,7 @@ public partial class ConfigMgrSmsProviderHelper
                 var isSubscribed = wqlResult.PropertyList["IsSubscribed"];
                 Logger.Write(
                     $"Identified Update Category - [Name: {localizedCategoryInstanceName}] [Id: {categoryInstanceId}] [IsSubscribed: {isSubscribed}]",
-                    isSubscribed == "True" ? Logger.Severity.Info : Logger.Severity.Warn);
+                    isSubscribed == "True" ? Logger.Severity.Information : Logger.Severity.Warning);
                 // IsSubscribed is set to true whatever its current value. Every category with this
                 // name is updated, not just the first.
                 wqlResult["IsSubscribed"].BooleanValue = true;
@@ -663,7 +663,7 @@ public partial class ConfigMgrSmsProviderHelper
                 var isSubscribed = wqlResult["IsSubscribed"].BooleanValue;
                 Logger.Write(
                     $"Identified Update Category - [Name: {localizedCategoryInstanceName}] [Id: {categoryInstanceId}] [IsSubscribed: {isSubscribed}]",
-                    isSubscribed ? Logger.Severity.Info : Logger.Severity.Warn);
+                    isSubscribed ? Logger.Severity.Information : Logger.Severity.Warning);
                 // Every instance with this unique ID is set to the requested state, even when it
                 // already has that state.
                 wqlResult["IsSubscribed"].BooleanValue = enabled;
@@ -709,7 +709,7 @@ public partial class ConfigMgrSmsProviderHelper
         }
         else
         {
-            Logger.Write("EnableThirdPartyUpdates property not found in ConfigMgr configuration.", Logger.Severity.Error);
+            Logger.Write("EnableThirdPartyUpdates property not found in ConfigMgr configuration.", Logger.Severity.Errors);
             return false;
         }
 

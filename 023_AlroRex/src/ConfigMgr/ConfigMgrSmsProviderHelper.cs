@@ -151,7 +151,7 @@ namespace AlroRex.ConfigMgr
                             _connectionManager.Connect(smsProvider);
                         }
 
-                        Logger.Write(String.Format("ConfigMgr WqlConnection requested from {0} and created to {1}", smsProvider, _connectionManager.NamedValueDictionary["ProviderMachineName"]), Logger.Severity.Info);
+                        Logger.Write(String.Format("ConfigMgr WqlConnection requested from {0} and created to {1}", smsProvider, _connectionManager.NamedValueDictionary["ProviderMachineName"]), Logger.Severity.Information);
 
                         // These properties are filled in while the lock is still held. Another
                         // thread that connects later sees a full set of site details that all come
@@ -201,7 +201,7 @@ namespace AlroRex.ConfigMgr
                         var scopeId = wqlObj["CI_UniqueID"].StringValue.Split('/')[0];
                         if (distinctScopeIds.Add(scopeId))
                         {
-                            Logger.Write("ScopeId found: " + scopeId, Logger.Severity.Info);
+                            Logger.Write("ScopeId found: " + scopeId, Logger.Severity.Information);
                         }
                     }
                     catch (Exception ex)
@@ -214,23 +214,23 @@ namespace AlroRex.ConfigMgr
                 // value.
                 if (distinctScopeIds.Count > 1)
                 {
-                    Logger.Write("Multiple ScopeIds found in SMS_Application.CI_UniqueID, this is not supported.", Logger.Severity.Error);
+                    Logger.Write("Multiple ScopeIds found in SMS_Application.CI_UniqueID, this is not supported.", Logger.Severity.Errors);
                     return string.Empty;
                 }
                 else if (distinctScopeIds.Count == 1)
                 {
-                    Logger.Write("Single ScopeId found: " + distinctScopeIds.First(), Logger.Severity.Info);
+                    Logger.Write("Single ScopeId found: " + distinctScopeIds.First(), Logger.Severity.Information);
                     return distinctScopeIds.First();
                 }
                 else
                 {
-                    Logger.Write("No ScopeId found in SMS_Application.CI_UniqueID", Logger.Severity.Error);
+                    Logger.Write("No ScopeId found in SMS_Application.CI_UniqueID", Logger.Severity.Errors);
                     return string.Empty;
                 }
             }
             else
             {
-                Logger.Write("Unable to retrieve ScopeId from SMS_Application.CI_UniqueID", Logger.Severity.Error);
+                Logger.Write("Unable to retrieve ScopeId from SMS_Application.CI_UniqueID", Logger.Severity.Errors);
                 return string.Empty;
             }
         }
@@ -268,7 +268,7 @@ namespace AlroRex.ConfigMgr
         {
             if (packageID is null)
             {
-                Logger.Write("Cannot update security scopes for packageID=null", Logger.Severity.Error);
+                Logger.Write("Cannot update security scopes for packageID=null", Logger.Severity.Errors);
                 throw new ArgumentNullException(nameof(packageID));
             }
             // RefreshSecurityScopes must run first. Both the role filter and the membership lookup
@@ -276,7 +276,7 @@ namespace AlroRex.ConfigMgr
             if (!SecurityScopes.Any())
             {
                 Logger.Write("Cannot update Security Scopes for packageID=" + packageID + " because the list of known SecurityScopes is empty."
-                    + "RefreshSecurityScopes should be called prior to UpdateSecurityScopes", Logger.Severity.Error);
+                    + "RefreshSecurityScopes should be called prior to UpdateSecurityScopes", Logger.Severity.Errors);
                 throw new Microsoft.ConfigurationManagement.ApplicationManagement.EmptyListException($"{nameof(SecurityScopes)}");
             }
 
@@ -293,7 +293,7 @@ namespace AlroRex.ConfigMgr
             // no removals are attempted.
             foreach (var missingScope in missingScopes)
             {
-                Logger.Write("Adding a missing security scope to " + app.Title + ": " + missingScope.CategoryName, Logger.Severity.Info);
+                Logger.Write("Adding a missing security scope to " + app.Title + ": " + missingScope.CategoryName, Logger.Severity.Information);
                 AddObjectToSecurityScope(missingScope.CategoryId, modelName, Enums.ConfigMgrObjectType.SMS_Application);
             }
 
@@ -305,13 +305,13 @@ namespace AlroRex.ConfigMgr
                 var extraScopes = GetExtraScopes(modelName, Enums.ConfigMgrObjectType.SMS_Application, rbacScopes);
                 if (extraScopes.Any())
                 {
-                    Logger.Write($"Identified {extraScopes.Count()} unneeded scopes and Enforce Scopes is true.", Logger.Severity.Info);
+                    Logger.Write($"Identified {extraScopes.Count()} unneeded scopes and Enforce Scopes is true.", Logger.Severity.Information);
 
                     // A removal that fails is logged and the loop goes on to the remaining scopes.
                     // The method still returns normally in that case.
                     foreach (var extraScope in extraScopes)
                     {
-                        Logger.Write("Removing " + extraScope.CategoryName + " from " + app.Name, Logger.Severity.Info);
+                        Logger.Write("Removing " + extraScope.CategoryName + " from " + app.Name, Logger.Severity.Information);
                         try
                         {
                             RemoveObjectScope(extraScope.CategoryId, modelName, Enums.ConfigMgrObjectType.SMS_Application);
@@ -380,7 +380,7 @@ namespace AlroRex.ConfigMgr
         {
             if (scopeId is null)
             {
-                Logger.Write("Cannot delete security scope with scopeId=null.", Logger.Severity.Error);
+                Logger.Write("Cannot delete security scope with scopeId=null.", Logger.Severity.Errors);
                 throw new ArgumentNullException(nameof(scopeId));
             }
             var resultObj = GetInstanceByIdentifier("SMS_SecuredCategory.CategoryID='" + EscapeWqlLiteral(scopeId) + "'");
@@ -406,7 +406,7 @@ namespace AlroRex.ConfigMgr
         {
             if (categoryId is null)
             {
-                Logger.Write("Cannot retrieve SmsSecuredCategory with categoryId=null", Logger.Severity.Error);
+                Logger.Write("Cannot retrieve SmsSecuredCategory with categoryId=null", Logger.Severity.Errors);
                 throw new ArgumentNullException(nameof(categoryId));
             }
 
@@ -426,7 +426,7 @@ namespace AlroRex.ConfigMgr
 
             // An unknown ID throws here, while GetSecurityScopeByName returns null for an unknown
             // name.
-            Logger.Write("Cannot retrieve SmsSecuredCategory with categoryId=" + categoryId, Logger.Severity.Error);
+            Logger.Write("Cannot retrieve SmsSecuredCategory with categoryId=" + categoryId, Logger.Severity.Errors);
             throw new ArgumentOutOfRangeException(nameof(categoryId));
         }
 
@@ -435,7 +435,7 @@ namespace AlroRex.ConfigMgr
             // A blank or whitespace-only name is rejected just like null.
             if (string.IsNullOrWhiteSpace(categoryName))
             {
-                Logger.Write("Cannot retrieve SmsSecuredCategory with categoryName=null", Logger.Severity.Error);
+                Logger.Write("Cannot retrieve SmsSecuredCategory with categoryName=null", Logger.Severity.Errors);
                 throw new ArgumentNullException(nameof(categoryName));
             }
 
@@ -452,7 +452,7 @@ namespace AlroRex.ConfigMgr
                 };
             }
 
-            Logger.Write("Cannot retrieve SmsSecuredCategory with categoryName=" + categoryName, Logger.Severity.Error);
+            Logger.Write("Cannot retrieve SmsSecuredCategory with categoryName=" + categoryName, Logger.Severity.Errors);
             return null;
         }
 
@@ -465,13 +465,13 @@ namespace AlroRex.ConfigMgr
         {
             if (objectKey is null)
             {
-                Logger.Write("Cannot retrieve SMS_SecuredCategoryMembership with objectKey=null", Logger.Severity.Error);
+                Logger.Write("Cannot retrieve SMS_SecuredCategoryMembership with objectKey=null", Logger.Severity.Errors);
                 throw new ArgumentNullException(nameof(objectKey));
             }
             if (!SecurityScopes.Any())
             {
                 Logger.Write("Cannot retrieve SMS_SecuredCategoryMembership with objectKey=" + objectKey + " because the list of known SecurityScopes is empty."
-                    + " RefreshSecurityScopes should be called prior to GetSecurityScopeMemberships", Logger.Severity.Error);
+                    + " RefreshSecurityScopes should be called prior to GetSecurityScopeMemberships", Logger.Severity.Errors);
                 throw new Microsoft.ConfigurationManagement.ApplicationManagement.EmptyListException($"{nameof(SecurityScopes)}");
             }
 

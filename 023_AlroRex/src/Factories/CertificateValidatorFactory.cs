@@ -4,7 +4,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Net;
 

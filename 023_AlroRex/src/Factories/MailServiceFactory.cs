@@ -3,7 +3,7 @@ using AlroRex.Notifications;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 
 namespace AlroRex.Factories

@@ -4,7 +4,7 @@ using AlroRex.Settings;
 using System;
 using System.Net;
 using AlroRex.Net;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace AlroRex.Factories

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using velveren.Logger;
 using velveren.Logger.Extensions;

@@ -1,6 +1,6 @@
 using System.Text;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace AlroRex.Helpers;

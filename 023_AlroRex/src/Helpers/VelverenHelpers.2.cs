@@ -1,6 +1,6 @@
 using AlroRex.UI.Forms;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using SoltaTo;
 using System;

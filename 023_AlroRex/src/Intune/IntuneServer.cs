@@ -178,7 +178,7 @@ namespace AlroRex.Intune
         /// </summary>
         private void Configure(string appId, string appSecret)
         {
-            Logger.Write($"Connecting to Intune server with AppId: {appId}", Logger.Severity.Info);
+            Logger.Write($"Connecting to Intune server with AppId: {appId}", Logger.Severity.Information);
             Logger.Write("Authenticating with client secret", Logger.Severity.Debug);
             IntuneProxy.ApplicationId = appId;
             IntuneProxy.ApplicationSecret = appSecret;
@@ -186,7 +186,7 @@ namespace AlroRex.Intune
 
         private void Configure(string appId, X509Certificate2 appCertificate)
         {
-            Logger.Write($"Connecting to Intune server with AppId: {appId}", Logger.Severity.Info);
+            Logger.Write($"Connecting to Intune server with AppId: {appId}", Logger.Severity.Information);
             Logger.Write("Authenticating with certificate", Logger.Severity.Debug);
             IntuneProxy.ApplicationId = appId;
             IntuneProxy.ApplicationCertificate = appCertificate;
@@ -569,7 +569,7 @@ namespace AlroRex.Intune
         /// <returns></returns>
         public async Task<List<DeviceEnrollmentConfiguration>> GetDeviceEnrollmentConfigurationsAsync()
         {
-            Logger.Write("Querying Microsoft Graph for Enrollment Status Page profiles", Logger.Severity.Info);
+            Logger.Write("Querying Microsoft Graph for Enrollment Status Page profiles", Logger.Severity.Information);
             List<DeviceEnrollmentConfiguration> esps = new List<DeviceEnrollmentConfiguration>();
 
             var deviceEnrollmentCollection = await GetDeviceEnrollmentConfigurationsCollectionAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.DeviceEnrollmentConfigurations, string.Empty) ?? string.Empty).ConfigureAwait(false);
@@ -1360,7 +1360,7 @@ namespace AlroRex.Intune
                 }
                 catch (Exception e)
                 {
-                    Logger.Write($"An error occurred while adding an assignment: {e.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while adding an assignment: {e.Message}", Logger.Severity.Errors);
                 }
             }
             return addedAssignments;
@@ -1395,7 +1395,7 @@ namespace AlroRex.Intune
                 }
                 catch (Exception e)
                 {
-                    Logger.Write($"An error occurred while assigning the new application to a group: {e.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while assigning the new application to a group: {e.Message}", Logger.Severity.Errors);
                 }
             }
 
@@ -1443,7 +1443,7 @@ namespace AlroRex.Intune
                     var currentMobileAppAssignment = currentMobileAppAssignments.Items.FirstOrDefault(a => a.id == currentAssignment.id);
                     if (currentMobileAppAssignment == null)
                     {
-                        Logger.Write($"Unable to identify an existing assignment to update with assignmentId {currentAssignment.id} - no changes will be made", Logger.Severity.Error);
+                        Logger.Write($"Unable to identify an existing assignment to update with assignmentId {currentAssignment.id} - no changes will be made", Logger.Severity.Errors);
 
                         return;
                     }
@@ -1485,7 +1485,7 @@ namespace AlroRex.Intune
                 }
                 catch (Exception ex)
                 {
-                    Logger.Write($"An error occurred while updating the assignment settings: {ex.Message}", Logger.Severity.Error);
+                    Logger.Write($"An error occurred while updating the assignment settings: {ex.Message}", Logger.Severity.Errors);
                 }
             }
             else
@@ -1533,13 +1533,13 @@ namespace AlroRex.Intune
                     }
                     catch (Exception e)
                     {
-                        Logger.Write($"An error occurred while deleting an assignment: {e.Message}", Logger.Severity.Error);
+                        Logger.Write($"An error occurred while deleting an assignment: {e.Message}", Logger.Severity.Errors);
                     }
                 }
             }
             catch (Exception e)
             {
-                Logger.Write($"An error occurred while deleting the assignments: {e.Message}", Logger.Severity.Error);
+                Logger.Write($"An error occurred while deleting the assignments: {e.Message}", Logger.Severity.Errors);
             }
         }
 
@@ -1573,7 +1573,7 @@ namespace AlroRex.Intune
                 }
                 else
                 {
-                    Logger.Write($"The group id provided for assignment recreation do not match: [CurrentAssignmentGroupId: {currentAssignment.target.groupId}] [DesiredAssignmentGroupId: {desiredAssignmentSettings.target.groupId}]", Logger.Severity.Error);
+                    Logger.Write($"The group id provided for assignment recreation do not match: [CurrentAssignmentGroupId: {currentAssignment.target.groupId}] [DesiredAssignmentGroupId: {desiredAssignmentSettings.target.groupId}]", Logger.Severity.Errors);
                     return;
                 }
             }
@@ -1668,7 +1668,7 @@ namespace AlroRex.Intune
             }
             catch (Exception ex)
             {
-                Logger.Write(ex.Message, Logger.Severity.Error);
+                Logger.Write(ex.Message, Logger.Severity.Errors);
             }
 
             // The one-argument overload passes string.Empty, so a failed lookup there returns an

@@ -209,7 +209,7 @@ namespace AlroRex.Licensing
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while listing FeatureEnablementAttribute", ex, Logger.Severity.Error, "", rethrow: false);
+                Logger.WriteException("while listing FeatureEnablementAttribute", ex, Logger.Severity.Errors, "", rethrow: false);
             }
 
             return properties;

@@ -377,7 +377,7 @@ namespace AlroRex.Licensing
                             }
                             else
                             {
-                                Logger.Write($"Invalid value for InternalPreview: {line.Substring(ipPrefix.Length)}. Setting IsInternalPreview to false", Logger.Severity.Verbose);
+                                Logger.Write($"Invalid value for InternalPreview: {line.Substring(ipPrefix.Length)}. Setting IsInternalPreview to false", Logger.Severity.Debug);
                                 license.IsInternalPreview = false;
                             }
                         }
@@ -391,7 +391,7 @@ namespace AlroRex.Licensing
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", ex, Logger.Severity.Error, "https://support.example/troubleshooting-license-activation-issues.", rethrow: false);
+                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues.", rethrow: false);
             }
         }
 
@@ -416,14 +416,14 @@ namespace AlroRex.Licensing
                 else
                 {
                     license = CreateNewLicense(licenseKey, QueryLicenseServer(licenseKey));
-                    Logger.Write(license.HasValidID ? "The subscription licensed to " + license.CompanyName : "This license doesn't match with a valid customer ID.", Logger.Severity.Verbose);
+                    Logger.Write(license.HasValidID ? "The subscription licensed to " + license.CompanyName : "This license doesn't match with a valid customer ID.", Logger.Severity.Debug);
                 }
 
                 return license;
             }
             catch (Exception ex)
             {
-                Logger.WriteException($"while checking the license validity, please verify proxy configurations and firewall settings. [{MaskLicenseKey(licenseKey)}]", ex, Logger.Severity.Error, "https://support.example/troubleshooting-license-activation-issues", rethrow: false);
+                Logger.WriteException($"while checking the license validity, please verify proxy configurations and firewall settings. [{MaskLicenseKey(licenseKey)}]", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues", rethrow: false);
                 // On an error the reply is treated as empty, so a non-trial key comes back
                 // Unlicensed with the expired and insufficient flags set.
                 return CreateNewLicense(licenseKey, string.Empty);
@@ -436,7 +436,7 @@ namespace AlroRex.Licensing
         /// </summary>
         public void GetLicenseAsync(string licenseKey)
         {
-            Logger.Write($"Checking license: {MaskLicenseKey(licenseKey)}", Logger.Severity.Verbose);
+            Logger.Write($"Checking license: {MaskLicenseKey(licenseKey)}", Logger.Severity.Debug);
             Task.Factory.StartNew(() =>
             {
                 QueryLicenseInfoAsync(licenseKey);

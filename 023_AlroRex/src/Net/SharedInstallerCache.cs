@@ -8,7 +8,7 @@ using System.Security.Principal;
 using System.Text;
 using System.Threading;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using AlroRex.Factories;
 using AlroRex.Helpers;
 using velveren.Logger;

@@ -3,7 +3,7 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using AlroRex.ConfigApi.DTOs;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.Notifications
 {

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using AlroRex.Net;
 using AlroRex.Notifications.Helpers;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using TordeNia;

@@ -6,7 +6,7 @@ using velveren.Logger.Extensions;
 using AlroRex.Net;
 using AlroRex.Notifications.Helpers;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;

@@ -10,7 +10,7 @@ using AlroRex.Net;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using velveren.Logger.Extensions;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using System.Linq;
 

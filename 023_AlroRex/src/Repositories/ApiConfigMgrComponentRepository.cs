@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System.Collections.Generic;
 using TordeNia.ConfigMgr;
 using AlroRex.ConfigApi.Client.Interfaces;

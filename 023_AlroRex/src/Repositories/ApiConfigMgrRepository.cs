@@ -4,7 +4,7 @@ using Microsoft.UpdateServices.Administration;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.ConfigMgr;
 using AlroRex.Repositories.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using RallaTix_Helper_Common.Models;
 using TordeNia;
 using TordeNia.ConfigMgr;

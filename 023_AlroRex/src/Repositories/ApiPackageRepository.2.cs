@@ -3,7 +3,7 @@ using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Helpers;
 using AlroRex.Utilities;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Dtos;
 using System;

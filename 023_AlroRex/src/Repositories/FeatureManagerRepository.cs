@@ -1,6 +1,6 @@
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using AlroRex.Repositories.Interfaces;
 using TordeNia.Licensing;
 using velveren.Logger;

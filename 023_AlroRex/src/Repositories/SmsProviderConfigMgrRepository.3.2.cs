@@ -7,7 +7,7 @@ using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Repositories.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ConfigMgr;
 using System;

@@ -8,7 +8,7 @@ using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Expressio
 using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules;
 using AlroRex.ConfigMgr;
 using AlroRex.Repositories.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ConfigMgr;
 using velveren.Logger;

@@ -8,7 +8,7 @@ using AlroRex.Net;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.ConfigMgr;
 using velveren.Logger;
 using velveren.Logger.Extensions;

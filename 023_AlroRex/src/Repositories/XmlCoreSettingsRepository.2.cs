@@ -8,7 +8,7 @@ using AlroRex.Crypto;
 using TallaLin.Interfaces;
 using TordeNia;
 using TordeNia.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using CylaTra;

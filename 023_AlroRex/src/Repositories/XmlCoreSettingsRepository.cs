@@ -13,7 +13,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services;
 using AlroRex.Settings;
 using TallaLin.Implementations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.Interfaces;

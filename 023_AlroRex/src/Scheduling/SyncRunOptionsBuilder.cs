@@ -4,7 +4,7 @@ using System.Globalization;
 using System.Linq;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Reporting;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace AlroRex.Scheduling

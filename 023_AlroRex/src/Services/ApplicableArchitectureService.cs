@@ -1,6 +1,6 @@
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using velveren.Logger;
 using velveren.Logger.Extensions;

@@ -6,7 +6,7 @@ using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.Intune;

@@ -14,7 +14,7 @@ using AlroRex.Factories;
 using TordeNia.Wsus;
 using TordeNia.Dtos;
 using System.Threading.Tasks;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.CVE;
 

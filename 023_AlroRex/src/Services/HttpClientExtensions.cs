@@ -8,7 +8,7 @@ using AlroRex.Providers.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using velveren.Logger.Extensions;
 using System;

@@ -1,6 +1,6 @@
 using TallaLin.Interfaces;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System.ServiceProcess;
 
 namespace AlroRex.Services

@@ -9,7 +9,7 @@ using Microsoft.UpdateServices.Administration;
 
 using AlroRex.Events;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;

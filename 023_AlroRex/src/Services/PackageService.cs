@@ -11,7 +11,7 @@ using AlroRex.Factories;
 using AlroRex.Intune;
 using AlroRex.Services.Interfaces;
 using AlroRex.Services.ProductTree;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Dtos;
 using velveren.Logger.Extensions;

@@ -10,7 +10,7 @@ using System.Net.Http;
 using System.Net.Mail;
 using System.Threading;
 using System.Threading.Tasks;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.Services
 {

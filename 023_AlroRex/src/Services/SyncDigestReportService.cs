@@ -6,7 +6,7 @@ using AlroRex.Reporting;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using System;

@@ -6,7 +6,7 @@ using AlroRex.Factories;
 using AlroRex.Reporting;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -7,7 +7,7 @@ using AlroRex.Reporting;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -8,7 +8,7 @@ using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using velveren.Logger;
 using velveren.Logger.Extensions;

@@ -8,7 +8,7 @@ using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

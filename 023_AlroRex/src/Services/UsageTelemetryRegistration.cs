@@ -8,7 +8,7 @@ using Microsoft.Extensions.Logging;
 using velveren.usage.common;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Licensing;
 
 namespace AlroRex.Services

@@ -17,7 +17,7 @@ using AlroRex.Utilities;
 using AlroRex.Net;
 using AlroRex.Settings;
 using TordeNia;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using AlroRex.Services.Interfaces;
 
 using Microsoft.UpdateServices.Administration;

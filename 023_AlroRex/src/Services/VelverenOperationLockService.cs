@@ -5,7 +5,7 @@ using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -9,7 +9,7 @@ using TallaLin.Interfaces;
 using AlroRex.Services.Interfaces;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.Services
 {

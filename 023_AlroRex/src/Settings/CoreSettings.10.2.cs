@@ -5,7 +5,7 @@ using System.Xml.Linq;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 

@@ -11,7 +11,7 @@ using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Crypto;
 using TallaLin.Implementations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.Interfaces;

@@ -6,7 +6,7 @@ using AlroRex.Core;
 using AlroRex.Helper;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using velveren_Extensions;

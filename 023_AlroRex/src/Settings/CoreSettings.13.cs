@@ -3,7 +3,7 @@ using AlroRex.Crypto;
 using AlroRex.Providers;
 using AlroRex.Intune;
 using TallaLin.Implementations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.Extensions;

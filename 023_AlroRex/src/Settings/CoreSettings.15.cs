@@ -4,7 +4,7 @@ using AlroRex.SoftwareRepoToolKit;
 using TallaLin;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Cloud;
 using TordeNia.Gallery;

@@ -3,7 +3,7 @@ using AlroRex.Factories;
 using AlroRex.Reporting;
 using TallaLin;
 using TallaLin.Implementations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using evlaDex.Shared.Models;

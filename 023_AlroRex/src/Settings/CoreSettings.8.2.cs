@@ -3,7 +3,7 @@ using Newtonsoft.Json.Serialization;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using System;

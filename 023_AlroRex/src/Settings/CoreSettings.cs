@@ -7,7 +7,7 @@ using System.Threading;
 using AlroRex.Crypto;
 using AlroRex.Reporting;
 using TallaLin.Implementations;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.ConfigMgr;

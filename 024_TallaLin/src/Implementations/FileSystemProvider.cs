@@ -4,7 +4,7 @@ using System.IO;
 using System.Linq;
 using Microsoft.Deployment.Compression.Cab;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 
 namespace TallaLin.Implementations

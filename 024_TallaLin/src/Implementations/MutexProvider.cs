@@ -126,7 +126,7 @@ namespace TallaLin.Implementations
                     Logger.Write(
                         "Mutex access requested by " + _callerName +
                         " but a timeout occurred while waiting for mutex to be released. ",
-                        Logger.Severity.Error);
+                        Logger.Severity.Errors);
 
                     return false;
                 }

@@ -6,7 +6,7 @@ using System.Security.AccessControl;
 using Microsoft.Win32;
 using TallaLin.Exceptions;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TallaLin.Implementations
 {

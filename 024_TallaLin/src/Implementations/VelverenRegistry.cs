@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TallaLin.Implementations
 {

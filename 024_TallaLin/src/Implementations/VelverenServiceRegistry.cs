@@ -1,5 +1,5 @@
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TallaLin.Implementations
 {

@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Dtos;
 using System;
 

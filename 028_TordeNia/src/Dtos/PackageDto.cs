@@ -1,6 +1,6 @@
 using LiteDB;
 using TelleNo.Helpers;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Collections.Generic;
 using TorriLor;

@@ -1,5 +1,5 @@
 using Newtonsoft.Json;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace TordeNia.Intune
 {

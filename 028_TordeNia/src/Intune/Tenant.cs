@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Xml.Serialization;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune.IntuneGraphCustomModels;
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;

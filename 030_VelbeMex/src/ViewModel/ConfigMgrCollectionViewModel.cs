@@ -2,7 +2,7 @@ using VelbeMex.DataAccess;
 using VelbeMex.Model;
 using VelbeMex.View.Services;
 using VelbeMex.Wrapper;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using VellaRix;
 using Prism.Commands;
 using System;

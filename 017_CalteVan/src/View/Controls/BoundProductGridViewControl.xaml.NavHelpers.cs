@@ -6,7 +6,7 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 using System.Windows.Media;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.UIResources;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.ViewModel.Settings.Tabs;

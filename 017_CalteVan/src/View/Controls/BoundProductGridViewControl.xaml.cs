@@ -8,7 +8,7 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 using System.Windows.Media;
 using System.Windows.Threading;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Controls;
 using CalteVan.Services;
 using CalteVan.UIResources;

@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Behaviors;
 using CalteVan.Controls;
 using CalteVan.Services;

@@ -6,7 +6,7 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using CalteVan.Controls;
 using CalteVan.ViewModel.ProductTree;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace CalteVan.View.Controls
 {

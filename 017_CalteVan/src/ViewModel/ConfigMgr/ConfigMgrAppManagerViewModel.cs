@@ -11,7 +11,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.UIResources;
 using AlroRex.Factories;
 using velveren.Logger.Extensions;

@@ -22,7 +22,7 @@ using AlroRex.Repositories;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using PelbeFen.Enums.Uplink;
 using TordeNia;
 using CalteVan.Services;

@@ -1,6 +1,6 @@
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.UIResources;
 using velveren.Logger.Extensions;
 using System;

@@ -21,7 +21,7 @@ using CalteVan.UIResources;
 using CalteVan.Services;
 using CalteVan.Services.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger.Extensions;
 
 namespace CalteVan.ViewModel.ConfigMgr

@@ -1,5 +1,5 @@
 using evlaDex.Shared.Models;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.DI;

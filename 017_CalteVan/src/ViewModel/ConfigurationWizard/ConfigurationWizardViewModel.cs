@@ -22,7 +22,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
     using AlroRex.UI.Services;
     using TordeNia;
     using TordeNia.Intune;
-    using PelbeFen.Enums;
+    using static PelbeFen.Enums;
     using evlaDex.Shared.Enums;
     using static evlaDex.Shared.Enums.ScriptRunnerEnums;
     using AlroRex.Configuration;

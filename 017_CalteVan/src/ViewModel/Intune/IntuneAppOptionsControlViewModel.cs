@@ -1,6 +1,6 @@
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.DI;
 using CalteVan.View.Certificates;
 using CalteVan.Wrapper.Intune;

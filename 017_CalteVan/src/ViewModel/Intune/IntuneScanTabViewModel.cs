@@ -8,7 +8,7 @@ using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using PelbeFen.CustomEventArgs;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TorriLor;
 using TordeNia;
 using TordeNia.Intune;

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.UIResources;
 
 namespace CalteVan.ViewModel.ProcessList

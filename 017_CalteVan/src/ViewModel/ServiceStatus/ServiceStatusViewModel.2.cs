@@ -7,7 +7,7 @@ using AlroRex.Settings;
 using CalteVan.Helpers;
 using CalteVan.UIResources;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CylaTra;
 using TordeNia;
 using TordeNia.Intune;

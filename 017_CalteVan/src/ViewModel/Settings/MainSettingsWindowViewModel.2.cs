@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 using velveren.Logger.Extensions;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 
 namespace CalteVan.ViewModel.Settings;

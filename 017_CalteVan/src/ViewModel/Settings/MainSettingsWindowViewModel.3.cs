@@ -20,7 +20,7 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Diagnostics;
 using AlroRex.UI.Services;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.EventArgs;
 using System.Linq;
 using AlroRex.Factories;

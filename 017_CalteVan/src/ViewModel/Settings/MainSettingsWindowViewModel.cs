@@ -19,7 +19,7 @@ using AlroRex.UI.Services;
 using AlroRex.Utilities;
 using AlroRex.WSUSConfiguration;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using CalteVan.DI;
 using CalteVan.Services;

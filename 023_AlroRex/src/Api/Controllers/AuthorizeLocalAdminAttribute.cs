@@ -24,7 +24,7 @@ namespace AlroRex.Api.Controllers
                     }
                     else
                     {
-                        Logger.Write($"Unauthorized access attempt to API. User is not a member of the local administrators group. [User: {windowsPrincipal.Identity.Name}]", Logger.Severity.Warn);
+                        Logger.Write($"Unauthorized access attempt to API. User is not a member of the local administrators group. [User: {windowsPrincipal.Identity.Name}]", Logger.Severity.Warning);
                     }
                 }
             }

@@ -32,7 +32,7 @@ namespace AlroRex.Api.Controllers
                     }
                     else
                     {
-                        Logger.Write($"Unauthorized access attempt to API. User is not a member of the {_localGroupName} group. [User: {windowsPrincipal.Identity?.Name}]", Logger.Severity.Warn);
+                        Logger.Write($"Unauthorized access attempt to API. User is not a member of the {_localGroupName} group. [User: {windowsPrincipal.Identity?.Name}]", Logger.Severity.Warning);
                     }
                 }
             }

@@ -61,12 +61,12 @@ namespace AlroRex.Api.Controllers
                 var tenant = _settings.IntuneTenants.FirstOrDefault(t => t.Id == Guid.Parse(velverenTenantId));
                 if (tenant is null)
                 {
-                    Logger.Write($"Unable to find a tenant based on provided tenantId {velverenTenantId}", Logger.Severity.Error);
+                    Logger.Write($"Unable to find a tenant based on provided tenantId {velverenTenantId}", Logger.Severity.Errors);
                     return NotFound();
                 }
                 else
                 {
-                    Logger.Write($"Found tenant {tenant.AuthenticationSettings.FriendlyName} based on tenantId {velverenTenantId}", Logger.Severity.Info);
+                    Logger.Write($"Found tenant {tenant.AuthenticationSettings.FriendlyName} based on tenantId {velverenTenantId}", Logger.Severity.Information);
                 }
 
                 // This build is only used to connect and read the tenant id.
@@ -91,7 +91,7 @@ namespace AlroRex.Api.Controllers
                 {
                     // intuneTenantId is Guid.Empty here whenever parsing failed, so the log shows
                     // zeros rather than the requested id.
-                    Logger.Write($"Failed to get the Intune tenant ID from the access token for tenant {intuneTenantId}", Logger.Severity.Error);
+                    Logger.Write($"Failed to get the Intune tenant ID from the access token for tenant {intuneTenantId}", Logger.Severity.Errors);
                     return this.BadRequest("Failed to get the Intune tenant ID");
                 }
             }

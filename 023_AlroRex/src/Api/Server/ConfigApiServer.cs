@@ -51,7 +51,7 @@ namespace AlroRex.Api.Server
                 }
             }
             // Reached only when all ten candidate ports are in use.
-            Logger.Write($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]", Logger.Severity.Error);
+            Logger.Write($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]", Logger.Severity.Errors);
             throw new CloudApiException($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]");
         }
     }

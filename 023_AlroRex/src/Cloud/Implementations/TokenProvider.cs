@@ -139,7 +139,7 @@ namespace AlroRex.Cloud.Implementations
                     return tokenExpirationTime.LocalDateTime;
                 }
 
-                Logger.Write($"The token does not contain a valid expiration claim", Logger.Severity.Error);
+                Logger.Write($"The token does not contain a valid expiration claim", Logger.Severity.Errors);
                 return DateTime.MinValue;
             }
             catch (Exception ex)
@@ -220,7 +220,7 @@ namespace AlroRex.Cloud.Implementations
                 }
                 else
                 {
-                    Logger.Write($"Failed to acquire user access token", Logger.Severity.Error);
+                    Logger.Write($"Failed to acquire user access token", Logger.Severity.Errors);
                 }
             }
         }
@@ -263,7 +263,7 @@ namespace AlroRex.Cloud.Implementations
                     }
                     else
                     {
-                        Logger.Write($"Failed to acquire user Aad token", Logger.Severity.Error);
+                        Logger.Write($"Failed to acquire user Aad token", Logger.Severity.Errors);
                     }
                 }
                 catch (Exception ex)

@@ -1,7 +1,7 @@
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Factories;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Licensing;
 using System.Collections.Generic;
 using System.Net.Http;

@@ -2,7 +2,7 @@ using AlroRex.Dtos;
 using AlroRex.Factories;
 using AlroRex.ConfigApi.Client.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Net.Http;
 using System.Threading.Tasks;

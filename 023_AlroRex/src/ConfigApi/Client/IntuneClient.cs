@@ -9,7 +9,7 @@ using AlroRex.Contracts;
 using AlroRex.Factories;
 using AlroRex.Intune.RequestFilter;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using TordeNia.Intune;

@@ -8,7 +8,7 @@ using System.Net.Http;
 using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.ConfigApi.Client
 {

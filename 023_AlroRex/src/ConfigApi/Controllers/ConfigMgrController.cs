@@ -13,7 +13,7 @@ using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Jobs;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using TordeNia.ConfigMgr;

@@ -7,7 +7,7 @@ using Newtonsoft.Json;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger.Extensions;
 
 namespace AlroRex.ConfigApi.Controllers

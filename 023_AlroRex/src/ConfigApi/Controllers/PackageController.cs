@@ -7,7 +7,7 @@ using AlroRex.Factories.Interfaces;
 using AlroRex.Helpers;
 using AlroRex.Services.Interfaces;
 using AlroRex.Utilities;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Dtos;
 using velveren.Logger.Extensions;

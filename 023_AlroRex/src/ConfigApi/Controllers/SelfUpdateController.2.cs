@@ -12,7 +12,7 @@ using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using velveren.Logger.Extensions;
 
 namespace AlroRex.ConfigApi.Controllers

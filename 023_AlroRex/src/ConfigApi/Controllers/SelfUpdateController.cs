@@ -3,7 +3,7 @@ using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using System;
 using System.IO;

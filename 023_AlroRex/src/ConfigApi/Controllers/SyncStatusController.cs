@@ -6,7 +6,7 @@ using AlroRex.Reporting;
 using AlroRex.Scheduling;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using System;

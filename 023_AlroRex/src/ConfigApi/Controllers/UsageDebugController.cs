@@ -12,7 +12,7 @@ using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using TallaLin.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.ConfigMgr;
 using velveren.Logger.Extensions;
 using velveren.usage.common;

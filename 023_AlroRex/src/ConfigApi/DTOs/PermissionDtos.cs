@@ -1,6 +1,6 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Collections.Generic;
 using System.Linq;

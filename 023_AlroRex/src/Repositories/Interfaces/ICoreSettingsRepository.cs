@@ -1,6 +1,6 @@
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Licensing;
 using System.Collections.Generic;
 using System.Threading.Tasks;

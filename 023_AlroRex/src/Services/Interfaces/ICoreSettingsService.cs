@@ -7,7 +7,7 @@ using PelbeFen;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.Services.Interfaces
 {

@@ -1,7 +1,7 @@
 using AlroRex.Helpers;
 using AlroRex.Services.ProductTree;
 using TordeNia.Dtos;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using System;
 using System.Collections.Generic;

@@ -1,5 +1,5 @@
 using AlroRex.Cloud.Api.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using System;
 

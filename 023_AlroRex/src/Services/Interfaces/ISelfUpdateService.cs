@@ -1,5 +1,5 @@
 using AlroRex.ConfigApi.DTOs;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using System;
 using System.Threading.Tasks;

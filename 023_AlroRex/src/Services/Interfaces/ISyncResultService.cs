@@ -2,7 +2,7 @@ using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Reporting;
 using TordeNia.Dtos;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Collections.Generic;
 

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Microsoft.UpdateServices.Administration;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using Models = TordeNia.Wsus;
 
 namespace AlroRex.Services.Interfaces

@@ -4,7 +4,7 @@ using AlroRex.Services.Interfaces;
 using System.Collections.Generic;
 using System.Linq;
 using AlroRex.Settings;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using velveren.Logger;
 using velveren.Logger.Extensions;

@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 
 namespace AlroRex.UI.Services
 {

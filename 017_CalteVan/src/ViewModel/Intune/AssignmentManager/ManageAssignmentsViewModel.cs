@@ -9,7 +9,7 @@ using System.Windows;
 using System.Windows.Input;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using CalteVan.DI;
 using CalteVan.UI.Services;

@@ -5,7 +5,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using AlroRex.Utilities;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using CalteVan;

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Wrapper;
 using CalteVan.Wrapper.Interfaces;
 

@@ -15,7 +15,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using TordeNia.Connection;

@@ -14,7 +14,7 @@ using CalteVan.DI;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using TordeNia.Intune;

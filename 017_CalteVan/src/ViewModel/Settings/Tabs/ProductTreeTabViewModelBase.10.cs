@@ -6,7 +6,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Services.ProductTree;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using TordeNia.Intune;

@@ -11,7 +11,7 @@ using AlroRex.Helpers;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using TordeNia.Intune;

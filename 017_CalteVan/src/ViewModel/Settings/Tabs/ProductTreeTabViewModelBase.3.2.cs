@@ -1,4 +1,4 @@
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using CalteVan.Services;
 using CalteVan.UIResources;
 using CalteVan.ViewModel.ProductTree;

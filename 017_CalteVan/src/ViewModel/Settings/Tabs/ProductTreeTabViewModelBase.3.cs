@@ -15,7 +15,7 @@ using AlroRex.Events;
 using AlroRex.Providers.Interfaces;
 using AlroRex.Services.ProductTree;
 using AlroRex.Shared;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel;
 using CalteVan.ViewModel.ProductTree;

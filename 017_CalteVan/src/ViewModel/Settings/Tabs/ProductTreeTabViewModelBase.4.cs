@@ -2,7 +2,7 @@ using CalteVan.Wrapper;
 using CalteVan.ViewModel;
 using AlroRex.Events;
 using TordeNia;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia.Intune;
 using AlroRex.Services.Interfaces;
 using System;

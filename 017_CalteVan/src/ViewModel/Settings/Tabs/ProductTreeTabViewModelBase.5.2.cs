@@ -13,7 +13,7 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Services.ProductTree;
 using AlroRex.Settings;
 using PelbeFen;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using PelbeFen.NamedConstants;
 using velveren.Logger;
 using TordeNia;

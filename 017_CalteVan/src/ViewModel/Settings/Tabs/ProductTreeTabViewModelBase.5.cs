@@ -9,7 +9,7 @@ using System.Windows.Input;
 using AlroRex.Factories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.Services;

@@ -1,7 +1,7 @@
 namespace CalteVan.ViewModel.Settings.Tabs
 {
     using PelbeFen;
-    using PelbeFen.Enums;
+    using static PelbeFen.Enums;
     using AlroRex.Events;
     using AlroRex.Helpers;
     using AlroRex.Services.Interfaces;

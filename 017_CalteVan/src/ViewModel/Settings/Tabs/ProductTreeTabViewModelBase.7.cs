@@ -1,5 +1,5 @@
 using AlroRex.Events;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.Wrapper;

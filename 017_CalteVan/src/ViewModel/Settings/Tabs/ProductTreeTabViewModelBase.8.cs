@@ -1,7 +1,7 @@
 using AlroRex.Events;
 using AlroRex.Services.Interfaces;
 using PelbeFen.DTO;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using CalteVan.DI;

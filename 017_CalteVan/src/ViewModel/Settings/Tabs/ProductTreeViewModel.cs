@@ -2,7 +2,7 @@ using Microsoft.Extensions.DependencyInjection;
 using AlroRex.Factories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.Services;
 using CalteVan.ViewModel.ProductTree;

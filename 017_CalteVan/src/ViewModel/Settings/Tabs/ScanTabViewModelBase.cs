@@ -9,7 +9,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Data;
 using AlroRex.Repositories.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
 using ProductSource = AlroRex.Repositories.RepositoryContext.ProductSource;

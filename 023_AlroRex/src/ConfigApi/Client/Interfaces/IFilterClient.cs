@@ -1,5 +1,5 @@
 using AlroRex.Dtos;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 using System.Threading.Tasks;
 

@@ -11,7 +11,7 @@ using AlroRex.Helpers;
 using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
 using Capabilities = TordeNia.Product.Capabilities;

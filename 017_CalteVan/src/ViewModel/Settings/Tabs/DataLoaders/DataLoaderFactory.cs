@@ -2,7 +2,7 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Factories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using System;
 
 namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders

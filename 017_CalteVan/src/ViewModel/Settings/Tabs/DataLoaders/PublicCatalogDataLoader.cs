@@ -9,7 +9,7 @@ using AlroRex.Factories;
 using AlroRex.Helpers;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
 namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders

@@ -7,7 +7,7 @@ using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Utilities;
-using PelbeFen.Enums;
+using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
 using TordeNia.Product;

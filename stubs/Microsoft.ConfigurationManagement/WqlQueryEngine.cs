@@ -1,0 +1,410 @@
+// Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine):
+// a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
+// queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
+// Server methods are not run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only
+// the two methods that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
+// Not the vendor's code.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+
+namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
+{
+    public class WqlConnectionManager : ConnectionManagerBase
+    {
+        private readonly QueryProcessorImpl _queryProcessor;
+        private InstanceStore _store;
+
+        public WqlConnectionManager()
+        {
+            _queryProcessor = new QueryProcessorImpl(this);
+        }
+
+        public Dictionary<string, object> NamedValueDictionary { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        public override IQueryProcessor QueryProcessor => _queryProcessor;
+
+        internal InstanceStore Store => _store ?? throw new SmsException("The connection manager is not connected.");
+
+        public bool Connect(string server)
+        {
+            return Connect(server, null, null);
+        }
+
+        public bool Connect(string server, string user, string password)
+        {
+            _store = InstanceStore.For(server);
+            NamedValueDictionary["ProviderMachineName"] = server;
+            return true;
+        }
+
+        public override IResultObject CreateInstance(string className)
+        {
+            return new WqlResultObject(this, className, null, Store);
+        }
+
+        /// <summary>Finds the instance named by a path such as Class.Key='value',Other=2; null when there is none.</summary>
+        public IResultObject GetInstance(string objectPath)
+        {
+            int dot = objectPath.IndexOf('.');
+            string className = dot < 0 ? objectPath : objectPath.Substring(0, dot);
+            var keys = new List<KeyValuePair<string, string>>();
+            if (dot >= 0)
+            {
+                var reader = new WqlReader(objectPath.Substring(dot + 1));
+                do
+                {
+                    string name = reader.Word();
+                    reader.Expect("=");
+                    keys.Add(new KeyValuePair<string, string>(name, ValueText.Format(reader.Literal())));
+                }
+                while (reader.Take(","));
+            }
+
+            InstanceStore.Record record = Store.All(className).FirstOrDefault(r => keys.All(k => Wql.Compare(r.Get(k.Key), k.Value) == 0));
+            return record == null ? null : new WqlResultObject(this, className, record, Store);
+        }
+
+        /// <summary>The class with its stored instances (Count is their number).</summary>
+        public IResultObject GetClassObject(string className)
+        {
+            return new WqlQueryResultsObject(Store.All(className).Select(r => (IResultObject)new WqlResultObject(this, className, r, Store)).ToList());
+        }
+
+        public IResultObject ExecuteMethod(string className, string methodName, Dictionary<string, object> parameters)
+        {
+            return Methods.Run(this, className, null, methodName, parameters);
+        }
+
+        public string EscapeQueryString(string value, EscapeQuoteType quoteType)
+        {
+            string quote = quoteType == EscapeQuoteType.SingleQuote ? "'" : "\"";
+            return value?.Replace("\\", "\\\\").Replace(quote, "\\" + quote);
+        }
+
+        public override void Dispose()
+        {
+            _store = null;
+        }
+
+        private sealed class QueryProcessorImpl : IQueryProcessor
+        {
+            private readonly WqlConnectionManager _connection;
+
+            public QueryProcessorImpl(WqlConnectionManager connection)
+            {
+                _connection = connection;
+            }
+
+            public IResultObject ExecuteQuery(string query)
+            {
+                return Wql.Execute(_connection, query);
+            }
+        }
+    }
+
+    public class WqlQueryException : SmsException
+    {
+        public WqlQueryException(string message, string details) : base(message)
+        {
+            Details = details;
+        }
+
+        public string Details { get; }
+    }
+
+    /// <summary>Base of the result objects; a member that makes no sense for a kind of object throws.</summary>
+    public abstract class WqlResultObjectBase : IResultObject
+    {
+        public virtual IResultObject this[string propertyName] => throw NotFor("The indexer");
+
+        public virtual IResultObject Properties => this;
+
+        public virtual PropertyList PropertyList => throw NotFor(nameof(PropertyList));
+
+        public virtual Dictionary<string, IResultObject> EmbeddedProperties => throw NotFor(nameof(EmbeddedProperties));
+
+        public virtual object ManagedObject => this;
+
+        public virtual int Count => 1;
+
+        public virtual string StringValue { get => throw NotFor(nameof(StringValue)); set => throw NotFor(nameof(StringValue)); }
+
+        public virtual int IntegerValue { get => throw NotFor(nameof(IntegerValue)); set => throw NotFor(nameof(IntegerValue)); }
+
+        public virtual bool BooleanValue { get => throw NotFor(nameof(BooleanValue)); set => throw NotFor(nameof(BooleanValue)); }
+
+        public virtual DateTime DateTimeValue { get => throw NotFor(nameof(DateTimeValue)); set => throw NotFor(nameof(DateTimeValue)); }
+
+        public virtual object[] ObjectArrayValue { get => throw NotFor(nameof(ObjectArrayValue)); set => throw NotFor(nameof(ObjectArrayValue)); }
+
+        public virtual void Get() => throw NotFor(nameof(Get));
+
+        public virtual void Put() => throw NotFor(nameof(Put));
+
+        public virtual void Delete() => throw NotFor(nameof(Delete));
+
+        public virtual IResultObject ExecuteMethod(string methodName, Dictionary<string, object> parameters) => throw NotFor(nameof(ExecuteMethod));
+
+        public virtual IEnumerator GetEnumerator()
+        {
+            yield return this;
+        }
+
+        public virtual void Dispose()
+        {
+        }
+
+        private NotSupportedException NotFor(string member)
+        {
+            return new NotSupportedException(member + " is not available on a " + GetType().Name + ".");
+        }
+    }
+
+    /// <summary>One instance; Put() writes its properties to the connection's store.</summary>
+    public class WqlResultObject : WqlResultObjectBase
+    {
+        private readonly WqlConnectionManager _connection;
+        private readonly InstanceStore _store;
+        private InstanceStore.Record _record;
+
+        internal WqlResultObject(WqlConnectionManager connection, string className, InstanceStore.Record record, InstanceStore store, IEnumerable<string> selected = null)
+        {
+            _connection = connection;
+            _store = store;
+            _record = record;
+            ClassName = className;
+            if (record != null)
+            {
+                Load(selected);
+            }
+        }
+
+        internal string ClassName { get; }
+
+        internal Dictionary<string, object> Values { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        public override IResultObject this[string propertyName] => new PropertyValue(Values, propertyName);
+
+        public override PropertyList PropertyList => new PropertyList(Values);
+
+        public override Dictionary<string, IResultObject> EmbeddedProperties { get; } = new Dictionary<string, IResultObject>(StringComparer.OrdinalIgnoreCase);
+
+        public override void Get()
+        {
+            if (_record != null)
+            {
+                Load(null);
+            }
+        }
+
+        public override void Put()
+        {
+            _record = _store.Put(ClassName, _record, Values, EmbeddedProperties);
+        }
+
+        public override void Delete()
+        {
+            if (_record == null || !_store.Remove(_record))
+            {
+                throw new WqlQueryException("Delete failed.", "The instance of " + ClassName + " is not stored on the provider.");
+            }
+
+            _record = null;
+        }
+
+        public override IResultObject ExecuteMethod(string methodName, Dictionary<string, object> parameters)
+        {
+            return Methods.Run(_connection, ClassName, this, methodName, parameters);
+        }
+
+        private void Load(IEnumerable<string> selected)
+        {
+            Values.Clear();
+            EmbeddedProperties.Clear();
+            lock (_store)
+            {
+                foreach (KeyValuePair<string, object> pair in _record.Values)
+                {
+                    if (selected == null || selected.Contains(pair.Key, StringComparer.OrdinalIgnoreCase))
+                    {
+                        Values[pair.Key] = pair.Value is object[] array ? (object[])array.Clone() : pair.Value;
+                    }
+                }
+
+                foreach (KeyValuePair<string, IResultObject> pair in _record.Embedded)
+                {
+                    EmbeddedProperties[pair.Key] = pair.Value;
+                }
+            }
+        }
+    }
+
+    /// <summary>The rows a query answered.</summary>
+    public class WqlQueryResultsObject : WqlResultObjectBase
+    {
+        private readonly List<IResultObject> _rows;
+
+        internal WqlQueryResultsObject(List<IResultObject> rows)
+        {
+            _rows = rows;
+        }
+
+        public override int Count => _rows.Count;
+
+        public override IEnumerator GetEnumerator()
+        {
+            return _rows.GetEnumerator();
+        }
+    }
+
+    /// <summary>The out-parameters of a method call.</summary>
+    public class WqlArrayItems : WqlResultObject
+    {
+        internal WqlArrayItems(WqlConnectionManager connection) : base(connection, "__PARAMETERS", null, null)
+        {
+        }
+
+        public override void Put() => throw new NotSupportedException("Out-parameters are not stored.");
+    }
+
+    /// <summary>One property of an instance, read and written through the typed accessors.</summary>
+    internal sealed class PropertyValue : WqlResultObjectBase
+    {
+        private readonly Dictionary<string, object> _values;
+        private readonly string _name;
+
+        public PropertyValue(Dictionary<string, object> values, string name)
+        {
+            _values = values;
+            _name = name;
+        }
+
+        private object Value => _values.TryGetValue(_name, out object value) ? value : null;
+
+        public override string StringValue { get => ValueText.Format(Value); set => _values[_name] = value; }
+
+        public override int IntegerValue { get => Value == null ? 0 : Convert.ToInt32(Value, CultureInfo.InvariantCulture); set => _values[_name] = value; }
+
+        public override bool BooleanValue { get => Value != null && Convert.ToBoolean(Value, CultureInfo.InvariantCulture); set => _values[_name] = value; }
+
+        public override DateTime DateTimeValue { get => Convert.ToDateTime(Value, CultureInfo.InvariantCulture); set => _values[_name] = value; }
+
+        public override object[] ObjectArrayValue { get => Value as object[]; set => _values[_name] = value; }
+    }
+
+    /// <summary>The instances kept for one server name, for the life of the process.</summary>
+    internal sealed class InstanceStore
+    {
+        private static readonly Dictionary<string, InstanceStore> Stores = new Dictionary<string, InstanceStore>(StringComparer.OrdinalIgnoreCase);
+        private readonly List<Record> _records = new List<Record>();
+
+        public static InstanceStore For(string server)
+        {
+            lock (Stores)
+            {
+                if (!Stores.TryGetValue(server ?? string.Empty, out InstanceStore store))
+                {
+                    store = new InstanceStore();
+                    Stores[server ?? string.Empty] = store;
+                }
+
+                return store;
+            }
+        }
+
+        public List<Record> All(string className)
+        {
+            lock (this)
+            {
+                return _records.Where(r => string.Equals(r.ClassName, className, StringComparison.OrdinalIgnoreCase)).ToList();
+            }
+        }
+
+        public Record Put(string className, Record record, Dictionary<string, object> values, Dictionary<string, IResultObject> embedded)
+        {
+            lock (this)
+            {
+                if (record == null || !_records.Contains(record))
+                {
+                    record = new Record(className);
+                    _records.Add(record);
+                }
+
+                foreach (KeyValuePair<string, object> pair in values)
+                {
+                    record.Values[pair.Key] = pair.Value;
+                }
+
+                foreach (KeyValuePair<string, IResultObject> pair in embedded)
+                {
+                    record.Embedded[pair.Key] = pair.Value;
+                }
+
+                return record;
+            }
+        }
+
+        public bool Remove(Record record)
+        {
+            lock (this)
+            {
+                return _records.Remove(record);
+            }
+        }
+
+        internal sealed class Record
+        {
+            public Record(string className)
+            {
+                ClassName = className;
+            }
+
+            public string ClassName { get; }
+
+            public Dictionary<string, object> Values { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+            public Dictionary<string, IResultObject> Embedded { get; } = new Dictionary<string, IResultObject>(StringComparer.OrdinalIgnoreCase);
+
+            public object Get(string name)
+            {
+                return Values.TryGetValue(name, out object value) ? value : null;
+            }
+        }
+    }
+
+    internal static class Methods
+    {
+        public static IResultObject Run(WqlConnectionManager connection, string className, WqlResultObject target, string methodName, Dictionary<string, object> parameters)
+        {
+            parameters = parameters ?? new Dictionary<string, object>();
+            if (target != null && methodName == "SetIsExpired" && parameters.TryGetValue("Expired", out object expired))
+            {
+                target.Values["IsExpired"] = expired;
+                target.Put();
+            }
+            else if (className == "SMS_ObjectContainerItem" && methodName == "MoveMembers")
+            {
+                var keys = ((IEnumerable)parameters["InstanceKeys"]).Cast<object>().Select(ValueText.Format).ToList();
+                foreach (InstanceStore.Record item in connection.Store.All(className))
+                {
+                    if (keys.Contains(ValueText.Format(item.Get("InstanceKey")))
+                        && Wql.Compare(item.Get("ContainerNodeID"), parameters["ContainerNodeID"]) == 0
+                        && Wql.Compare(item.Get("ObjectType"), parameters["ObjectType"]) == 0)
+                    {
+                        lock (connection.Store)
+                        {
+                            item.Values["ContainerNodeID"] = parameters["TargetContainerNodeID"];
+                        }
+                    }
+                }
+            }
+
+            var result = new WqlArrayItems(connection);
+            result.Values["ReturnValue"] = 0;
+            return result;
+        }
+    }
+}

@@ -1,0 +1,50 @@
+// Stand-in written for this project for the Windows PowerShell engine (System.Management.Automation.Host);
+// not the vendor's code. The base classes of a custom host, with the members that it overrides.
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.Globalization;
+using System.Security;
+
+namespace System.Management.Automation.Host
+{
+    public abstract class PSHost
+    {
+        public abstract string Name { get; }
+        public abstract Version Version { get; }
+        public abstract Guid InstanceId { get; }
+        public abstract PSHostUserInterface UI { get; }
+        public abstract CultureInfo CurrentCulture { get; }
+        public abstract CultureInfo CurrentUICulture { get; }
+        public abstract void EnterNestedPrompt();
+        public abstract void ExitNestedPrompt();
+        public abstract void NotifyBeginApplication();
+        public abstract void NotifyEndApplication();
+        public abstract void SetShouldExit(int exitCode);
+    }
+
+    public abstract class PSHostUserInterface
+    {
+        public abstract PSHostRawUserInterface RawUI { get; }
+        public abstract string ReadLine();
+        public abstract SecureString ReadLineAsSecureString();
+        public abstract void Write(string value);
+        public abstract void Write(ConsoleColor foregroundColor, ConsoleColor backgroundColor, string value);
+        public abstract void WriteLine(string value);
+        public abstract void WriteErrorLine(string value);
+        public abstract void WriteDebugLine(string message);
+        public abstract void WriteProgress(long sourceId, ProgressRecord record);
+        public abstract void WriteVerboseLine(string message);
+        public abstract void WriteWarningLine(string message);
+        public abstract Dictionary<string, PSObject> Prompt(string caption, string message, Collection<FieldDescription> descriptions);
+        public abstract PSCredential PromptForCredential(string caption, string message, string userName, string targetName);
+        public abstract PSCredential PromptForCredential(string caption, string message, string userName, string targetName,
+            PSCredentialTypes allowedCredentialTypes, PSCredentialUIOptions options);
+        public abstract int PromptForChoice(string caption, string message, Collection<ChoiceDescription> choices, int defaultChoice);
+    }
+
+    public abstract class PSHostRawUserInterface { }
+
+    public class FieldDescription { }
+
+    public class ChoiceDescription { }
+}
