@@ -6,6 +6,7 @@ using Microsoft.UpdateServices.Administration;
 using PelbeFen;
 using evlaDex.Shared.Enums;
 using static PelbeFen.Enums;
+using ReturnCode = Microsoft.UpdateServices.Administration.ReturnCode;
 
 namespace TorriLor
 {
@@ -98,23 +99,23 @@ namespace TorriLor
             switch (sdp.PackageUpdateClassification)
             {
                 case PackageUpdateClassification.Update:
-                    return WsusPackageUpdateClassification.Update;
+                    return WsusPackageUpdateClassification.Updates;
                 case PackageUpdateClassification.UpdateRollup:
-                    return WsusPackageUpdateClassification.UpdateRollup;
+                    return WsusPackageUpdateClassification.UpdateRollups;
                 case PackageUpdateClassification.FeaturePack:
-                    return WsusPackageUpdateClassification.FeaturePack;
+                    return WsusPackageUpdateClassification.FeaturePacks;
                 case PackageUpdateClassification.ServicePack:
-                    return WsusPackageUpdateClassification.ServicePack;
+                    return WsusPackageUpdateClassification.ServicePacks;
                 case PackageUpdateClassification.Critical:
-                    return WsusPackageUpdateClassification.Critical;
+                    return WsusPackageUpdateClassification.CriticalUpdates;
                 case PackageUpdateClassification.Security:
-                    return WsusPackageUpdateClassification.Security;
+                    return WsusPackageUpdateClassification.SecurityUpdates;
                 case PackageUpdateClassification.Driver:
-                    return WsusPackageUpdateClassification.Driver;
+                    return WsusPackageUpdateClassification.Drivers;
                 case PackageUpdateClassification.Tool:
-                    return WsusPackageUpdateClassification.Tool;
+                    return WsusPackageUpdateClassification.Tools;
                 case PackageUpdateClassification.Definition:
-                    return WsusPackageUpdateClassification.Definition;
+                    return WsusPackageUpdateClassification.Unknown;
                 default:
                     return WsusPackageUpdateClassification.Unknown;
             }
@@ -305,12 +306,12 @@ namespace TorriLor
         public static bool OriginFileIsZip(this SoftwareDistributionPackage sdp)
         {
             return GetOriginFileExtension(sdp)
-                .Equals(ScriptRunnerEnums.FileType.Zip.GetDescription(), StringComparison.InvariantCultureIgnoreCase);
+                .Equals(ScriptRunnerEnums.FileType.ZIP.GetDescription(), StringComparison.InvariantCultureIgnoreCase);
         }
 
         public static bool OriginUriIsZip(this SoftwareDistributionPackage sdp)
         {
-            return GetOriginUri(sdp).FileType().Equals(ScriptRunnerEnums.FileType.Zip);
+            return GetOriginUri(sdp).FileType().Equals(ScriptRunnerEnums.FileType.ZIP);
         }
 
         public static bool IsZippedContent(this SoftwareDistributionPackage sdp)
@@ -529,7 +530,7 @@ namespace TorriLor
                 }
                 else
                 {
-                    return ReturnCodeType.Failure;
+                    return ReturnCodeType.Failed;
                 }
             }
         }

@@ -32,7 +32,7 @@ public static class UriExtensions
             }
         }
 
-        // Any unrecognised extension maps to NotQuiet.
-        return ScriptRunnerEnums.FileType.NotQuiet; // Fallback to NotQuiet for unknown types
+        // Any unrecognised extension maps to UNSUPPORTED.
+        return ScriptRunnerEnums.FileType.UNSUPPORTED; // Fallback to UNSUPPORTED for unknown types
     }
 }

@@ -19,34 +19,34 @@ public static class WsusUpdateExtensions
             case PublicationState.Published:
                 return WsusPublicationState.Published;
             default:
-                return WsusPublicationState.Unpublished;
+                return WsusPublicationState.Unknown;
         }
     }
 
     /// <summary>
-    /// Maps the server update state one to one; any value not listed falls back to Unknown rather
-    /// than None.
+    /// Maps the server update state onto the nearest install state; None, UnknownToAllUpstreamServers
+    /// and any value not listed give Unknown.
     /// </summary>
     public static WsusUpdateState GetState(this IUpdate update)
     {
         switch (update.State)
         {
             case UpdateState.Active:
-                return WsusUpdateState.Active;
+                return WsusUpdateState.Ready;
             case UpdateState.Declined:
-                return WsusUpdateState.Declined;
+                return WsusUpdateState.NotNeeded;
             case UpdateState.DeclinedInAllUpstreamServers:
-                return WsusUpdateState.DeclinedInAllUpstreamServers;
+                return WsusUpdateState.NotNeeded;
             case UpdateState.Expired:
-                return WsusUpdateState.Expired;
+                return WsusUpdateState.InstallationImpossible;
             case UpdateState.Obsolete:
-                return WsusUpdateState.Obsolete;
+                return WsusUpdateState.NotNeeded;
             case UpdateState.ObsoleteInAllUpstreamServers:
-                return WsusUpdateState.ObsoleteInAllUpstreamServers;
+                return WsusUpdateState.NotNeeded;
             case UpdateState.UnknownToAllUpstreamServers:
-                return WsusUpdateState.UnknownToAllUpstreamServers;
+                return WsusUpdateState.Unknown;
             case UpdateState.None:
-                return WsusUpdateState.None;
+                return WsusUpdateState.Unknown;
             default:
                 return WsusUpdateState.Unknown;
         }
@@ -54,7 +54,7 @@ public static class WsusUpdateExtensions
 
     public static WsusSecurityRating GetSecurityRating(this IUpdate update)
     {
-        // Unspecified and any unlisted severity both map to Unspecified.
+        // Unspecified and any unlisted severity both map to None.
         switch (update.MsrcSeverity)
         {
             case MsrcSeverity.Critical:
@@ -66,16 +66,16 @@ public static class WsusUpdateExtensions
             case MsrcSeverity.Moderate:
                 return WsusSecurityRating.Moderate;
             case MsrcSeverity.Unspecified:
-                return WsusSecurityRating.Unspecified;
+                return WsusSecurityRating.None;
             default:
-                return WsusSecurityRating.Unspecified;
+                return WsusSecurityRating.None;
         }
     }
 
     public static WsusPackageUpdateClassification GetClassification(this IUpdate update)
     {
         // Matching is on the classification title text and is case sensitive, so a localised or
-        // differently cased title maps to None.
+        // differently cased title maps to Unknown.
         switch (update.UpdateClassificationTitle)
         {
             case "Updates":
@@ -87,8 +87,8 @@ public static class WsusUpdateExtensions
             case "Feature Packs":
                 return WsusPackageUpdateClassification.FeaturePacks;
             case "Definition Updates":
-                // Definition Updates maps to the member named Definition, not DefinitionUpdates.
-                return WsusPackageUpdateClassification.Definition;
+                // The enum has no member for definition updates, so they map to Unknown.
+                return WsusPackageUpdateClassification.Unknown;
             case "Service Packs":
                 return WsusPackageUpdateClassification.ServicePacks;
             case "Tools":
@@ -98,7 +98,7 @@ public static class WsusUpdateExtensions
             case "Drivers":
                 return WsusPackageUpdateClassification.Drivers;
             default:
-                return WsusPackageUpdateClassification.None;
+                return WsusPackageUpdateClassification.Unknown;
         }
     }
 

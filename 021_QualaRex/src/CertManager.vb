@@ -638,7 +638,7 @@ Public Class CertManager
     ''' <returns>The private key object</returns>
     Private Shared Function GetNewPrivateKey(ByVal keyLength As Integer) As CX509PrivateKey
         Write("Get new private key", Severity.Debug)
-        Dim myNewPrivateKey As IX509PrivateKey = Activator.CreateInstance(Type.GetTypeFromProgID("X509Enrollment.CX509PrivateKey"))
+        Dim myNewPrivateKey As IX509PrivateKey = CreateObject("X509Enrollment.CX509PrivateKey")
         ' Plaintext export is allowed so that CreatePFX can export the key. MachineContext
         ' persists it for the machine rather than the current user.
         myNewPrivateKey.ExportPolicy = X509PrivateKeyExportFlags.XCN_NCRYPT_ALLOW_PLAINTEXT_EXPORT_FLAG

@@ -1,5 +1,4 @@
 using Newtonsoft.Json;
-using AlroRex.Debug;
 using AlroRex.Events;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Repositories.Interfaces;

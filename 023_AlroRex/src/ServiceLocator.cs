@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Runtime.CompilerServices;
-using LanviNor;
+using AlroRex.Settings;
 using AlroRex.Api.Client;
 using AlroRex.Cloud;
 

@@ -190,6 +190,33 @@ Public NotInheritable Class FileSystem
         End If
     End Sub
 
+    ''' <summary>
+    ''' Extracts every file of the cabinet into the destination folder, which is created when
+    ''' missing, keeping their relative paths and replacing files already there.
+    ''' </summary>
+    Public Shared Sub UncompressCabinetFile(cabFilePath As String, destinationFolder As String)
+        Call New CabInfo(cabFilePath).Unpack(destinationFolder)
+    End Sub
+
+    ''' <summary>
+    ''' True when the cabinet holds fileName, in any letter case, at its root, where
+    ''' UncompressCabinetFile puts it straight into the destination folder.
+    ''' </summary>
+    Public Shared Function CabinetContainsFile(cabFilePath As String, fileName As String) As Boolean
+        Return New CabInfo(cabFilePath).GetFiles().Any(Function(f) f.Path.Length = 0 AndAlso String.Equals(f.Name, fileName, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    ''' <summary>
+    ''' Extracts the XML files of a downloaded catalog cabinet straight into the destination folder,
+    ''' beside the cabinet, replacing files already there.
+    ''' </summary>
+    Public Shared Sub ExtractXmlCatalogFromCAB(cabFilePath As String, destinationFolder As String)
+        Dim cabinet As New CabInfo(cabFilePath)
+        For Each entry In cabinet.GetFiles().Where(Function(f) f.Name.EndsWith(".xml", StringComparison.OrdinalIgnoreCase))
+            cabinet.UnpackFile(Path.Combine(entry.Path, entry.Name), Path.Combine(destinationFolder, entry.Name))
+        Next
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -36,8 +36,8 @@ namespace TordeNia
         {
           foreach (Product product in vendor.Products)
           {
-            if (product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
-              return ScriptRunnerEnums.InstallationBehavior.Both;
+            if (product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
+              return ScriptRunnerEnums.InstallationBehavior.Any;
           }
         }
         return ScriptRunnerEnums.InstallationBehavior.System;

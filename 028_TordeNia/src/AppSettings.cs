@@ -3,7 +3,7 @@ using System.IO;
 using System.Linq;
 using VellaRix;
 using System.Threading;
-using SelvoTo;
+using evlaDex.Shared.Enums;
 
 namespace TordeNia
 {
@@ -27,12 +27,12 @@ namespace TordeNia
         public string ApplicationVersionFilter { get; set; } = string.Empty;
         public string ApplicationMajorVersionFilter { get; set; } = "%";
         public string CommandLine { get; set; } = string.Empty;
-        public ScriptRunnerEnums.InstallationBehavior InstallationBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.NormalUser;
+        public ScriptRunnerEnums.InstallationBehavior InstallationBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.System;
         public string PackageID { get; set; } = string.Empty;
         public string ProductName { get; set; } = string.Empty;
         public string SilentUninstallArg { get; set; } = string.Empty;
         public string EnforcedUninstallArgument { get; set; } = string.Empty;
-        public ScriptRunnerEnums.SQLSearchTargets SQLSearchTargets { get; set; } = ScriptRunnerEnums.SQLSearchTargets.Both;
+        public ScriptRunnerEnums.SQLSearchTargets SQLSearchTargets { get; set; } = ScriptRunnerEnums.SQLSearchTargets.TargetDefault;
         public string VendorName { get; set; } = string.Empty;
 
         /// <summary>

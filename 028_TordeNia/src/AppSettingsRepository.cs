@@ -4,7 +4,7 @@ using System.Text;
 using System.Xml;
 using System.Xml.Linq;
 using VellaRix;
-using SelvoTo;
+using evlaDex.Shared.Enums;
 
 namespace TordeNia
 {
@@ -102,7 +102,7 @@ namespace TordeNia
                                         }
                                     case "InstallationBehavior":
                                         {
-                                            var installationBehavior = ScriptRunnerEnums.InstallationBehavior.NormalUser;
+                                            var installationBehavior = ScriptRunnerEnums.InstallationBehavior.System;
                                             // Enum.TryParse also accepts numeric strings and is
                                             // case-sensitive here. Its out value is assigned
                                             // whether or not parsing succeeded.
@@ -112,7 +112,7 @@ namespace TordeNia
                                         }
                                     case "SQLSearchTargets":
                                         {
-                                            var searchTargets = ScriptRunnerEnums.SQLSearchTargets.Both;
+                                            var searchTargets = ScriptRunnerEnums.SQLSearchTargets.TargetDefault;
                                             System.Enum.TryParse(element.Value, out searchTargets);
                                             instance.SQLSearchTargets = searchTargets;
                                             break;

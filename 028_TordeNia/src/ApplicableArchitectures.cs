@@ -30,9 +30,9 @@ namespace TordeNia
 
     public ApplicationRequirementArchitecture RequirementArchitecture { get; set; }
 
-    public bool RequiresServerOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.Server);
+    public bool RequiresServerOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.Servers);
 
-    public bool RequiresWorkstationOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.WorkStation);
+    public bool RequiresWorkstationOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.Workstations);
 
     public ApplicationRequirementArchitecture SupportedArchitectures { get; set; }
 
@@ -135,7 +135,7 @@ namespace TordeNia
     /// </summary>
     public System.Collections.Generic.List<OSRequirement> GetOSRequirements()
     {
-      if (OSRequirement == OSRequirement.Unspecified)
+      if (OSRequirement == OSRequirement.None)
       {
         return new System.Collections.Generic.List<OSRequirement>();
       }
@@ -143,7 +143,7 @@ namespace TordeNia
       var results = new System.Collections.Generic.List<OSRequirement>();
       foreach (var arch in _allOSRequirements)
       {
-        if (arch != OSRequirement.Unspecified &&
+        if (arch != OSRequirement.None &&
             OSRequirement.HasFlag(arch))
         {
           results.Add(arch);
@@ -159,9 +159,9 @@ namespace TordeNia
     {
       switch (sqlSearchTarget)
       {
-        case ScriptRunnerEnums.SQLSearchTargets.SOFTWARE64:
+        case ScriptRunnerEnums.SQLSearchTargets.Target64Bit:
           return ApplicationRequirementArchitecture.x64;
-        case ScriptRunnerEnums.SQLSearchTargets.SOFTWARE32:
+        case ScriptRunnerEnums.SQLSearchTargets.Target32Bit:
           return ApplicationRequirementArchitecture.x86;
         default:
           return ApplicationRequirementArchitecture.Unspecified;

@@ -28,21 +28,21 @@ namespace TordeNia
       bool allowInternalPreviewBuilds,
       bool allowPrivatePreviewBuilds = false)
     {
-      ReleaseType releaseType = ReleaseType.LTS;
+      ReleaseType releaseType = ReleaseType.Production;
       Version version = this.ProductionVersionNumber;
       if (allowPreviewBuilds && AvailableReleases.IsHigherThan(this.PreviewVersionNumber, version))
       {
-        releaseType = ReleaseType.RTM;
+        releaseType = ReleaseType.Preview;
         version = this.PreviewVersionNumber;
       }
       if (allowPrivatePreviewBuilds && AvailableReleases.IsHigherThan(this.PrivatePreviewVersionNumber, version))
       {
-        releaseType = ReleaseType.Private;
+        releaseType = ReleaseType.PrivatePreview;
         version = this.PrivatePreviewVersionNumber;
       }
       // Internal is compared against the best so far, not against production alone.
       if (allowInternalPreviewBuilds && AvailableReleases.IsHigherThan(this.InternalPreviewVersionNumber, version))
-        releaseType = ReleaseType.Internal;
+        releaseType = ReleaseType.InternalPreview;
       return releaseType;
     }
 
@@ -52,11 +52,11 @@ namespace TordeNia
       bool allowPrivatePreviewBuilds = false)
     {
       ReleaseType greaterRelease = this.GetGreaterRelease(allowPreviewBuilds, allowInternalPreviewBuilds, allowPrivatePreviewBuilds);
-      if (greaterRelease == ReleaseType.Internal)
+      if (greaterRelease == ReleaseType.InternalPreview)
         return this.InternalPreviewVersionNumber;
-      if (greaterRelease == ReleaseType.Private)
+      if (greaterRelease == ReleaseType.PrivatePreview)
         return this.PrivatePreviewVersionNumber;
-      return greaterRelease == ReleaseType.RTM ? this.PreviewVersionNumber : this.ProductionVersionNumber;
+      return greaterRelease == ReleaseType.Preview ? this.PreviewVersionNumber : this.ProductionVersionNumber;
     }
 
     /// <summary>

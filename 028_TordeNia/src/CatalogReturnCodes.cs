@@ -1,5 +1,6 @@
 using Microsoft.UpdateServices.Administration;
 using static PelbeFen.Enums;
+using ReturnCode = Microsoft.UpdateServices.Administration.ReturnCode;
 using TorriLor;
 using System;
 using System.Collections.Generic;
@@ -32,9 +33,9 @@ namespace TordeNia
       {
         new ReturnCodeEntry(new int?(0), ReturnCodeType.Success, false),
         new ReturnCodeEntry(new int?(1707), ReturnCodeType.Success, false),
-        new ReturnCodeEntry(new int?(3010), ReturnCodeType.Reboot, false),
-        new ReturnCodeEntry(new int?(1641), ReturnCodeType.RestartInitiated, false),
-        new ReturnCodeEntry(new int?(1618), ReturnCodeType.RetryableFailure, false)
+        new ReturnCodeEntry(new int?(3010), ReturnCodeType.SoftReboot, false),
+        new ReturnCodeEntry(new int?(1641), ReturnCodeType.HardReboot, false),
+        new ReturnCodeEntry(new int?(1618), ReturnCodeType.Retry, false)
       };
     }
 
@@ -56,10 +57,10 @@ namespace TordeNia
     {
       switch (productType)
       {
-        case ProductType.General:
-        case ProductType.Custom:
-        case ProductType.CompositeAppV2:
-        case ProductType.MSIWrap:
+        case ProductType.WsusUpdate:
+        case ProductType.ConfigMgrApp:
+        case ProductType.IntuneApp:
+        case ProductType.IntuneUpdate:
           return true;
         default:
           return false;
@@ -68,7 +69,7 @@ namespace TordeNia
 
     /// <summary>
     /// Returns an empty list when sdp is null, the type does not apply, or the package has no
-    /// codes. General uses the package codes as-is. The other types merge them into the platform
+    /// codes. WsusUpdate uses the package codes as-is. The other types merge them into the platform
     /// defaults.
     /// </summary>
     public static List<ReturnCodeEntry> GetForProductType(
@@ -80,7 +81,7 @@ namespace TordeNia
       IList<ReturnCode> returnCodeList = sdp.GetStandardizedReturnCodes();
       if (returnCodeList.Count == 0)
         return new List<ReturnCodeEntry>();
-      return productType != ProductType.General ? CatalogReturnCodes.MergeWithPlatformDefaults((IEnumerable<ReturnCode>) returnCodeList) : returnCodeList.Select<ReturnCode, ReturnCodeEntry>(new System.Func<ReturnCode, ReturnCodeEntry>(CatalogReturnCodes.ToEntry)).ToList<ReturnCodeEntry>();
+      return productType != ProductType.WsusUpdate ? CatalogReturnCodes.MergeWithPlatformDefaults((IEnumerable<ReturnCode>) returnCodeList) : returnCodeList.Select<ReturnCode, ReturnCodeEntry>(new System.Func<ReturnCode, ReturnCodeEntry>(CatalogReturnCodes.ToEntry)).ToList<ReturnCodeEntry>();
     }
 
     /// <summary>
@@ -127,7 +128,7 @@ namespace TordeNia
         return new CatalogReturnCodes.PublishResolution(CatalogReturnCodes.PublishTier.Configured, returnCodeEntryList);
       if (hasPreviousVersionReturnCodes)
         return new CatalogReturnCodes.PublishResolution(CatalogReturnCodes.PublishTier.PreviousVersion, new List<ReturnCodeEntry>());
-      if (source == PackageSource.Catalog)
+      if (source == PackageSource.VELVEREN)
       {
         List<ReturnCodeEntry> forProductType = CatalogReturnCodes.GetForProductType(sdp, productType);
         if (forProductType.Count > 0)

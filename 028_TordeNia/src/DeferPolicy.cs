@@ -1,4 +1,4 @@
-using SelvoTo;
+using evlaDex.Shared.Enums;
 
 namespace TordeNia
 {

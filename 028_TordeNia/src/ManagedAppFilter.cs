@@ -18,6 +18,6 @@ namespace TordeNia
 
 		public String AppVendorFilter { get; set; } = String.Empty;
 
-		public ComparisonOperator ComparisonOperator { get; set; } = ComparisonOperator.GreaterThanEqualTo;
+		public ComparisonOperator ComparisonOperator { get; set; } = ComparisonOperator.GreaterThanOrEqual;
 	}
 }

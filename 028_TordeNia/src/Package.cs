@@ -80,8 +80,8 @@ namespace TordeNia
 
                 // A legacy custom package maps to Intune.
                 return GetBooleanOrDefault(info, LegacyIsCustomName)
-                    ? PackageSource.Intune
-                    : PackageSource.Everything;
+                    ? PackageSource.Customer
+                    : PackageSource.VELVEREN;
             }
         }
 
@@ -115,12 +115,12 @@ namespace TordeNia
         /// <summary>
         /// True when the package source is anything other than the default source.
         /// </summary>
-        public bool UsesCustomPublishingPipeline => Source != PackageSource.Everything;
+        public bool UsesCustomPublishingPipeline => Source != PackageSource.VELVEREN;
 
         /// <summary>
         /// Only the Intune source counts as cloud-hosted content.
         /// </summary>
-        public bool HasCloudHostedContent => Source == PackageSource.Intune;
+        public bool HasCloudHostedContent => Source == PackageSource.Customer;
 
         public bool IsWinGet => Source == PackageSource.WinGet;
 

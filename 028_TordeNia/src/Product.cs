@@ -78,7 +78,7 @@ namespace TordeNia
 
         public string? SqlSearchInclude { get; set; } = string.Empty;
 
-        public ScriptRunnerEnums.SQLSearchTargets SqlSearchTarget { get; set; } = ScriptRunnerEnums.SQLSearchTargets.FindApplicationName;
+        public ScriptRunnerEnums.SQLSearchTargets SqlSearchTarget { get; set; } = ScriptRunnerEnums.SQLSearchTargets.TargetDefault;
 
         /// <summary>
         /// "%" is the LIKE wildcard, so by default the version does not restrict the search.
@@ -230,7 +230,7 @@ namespace TordeNia
                 // here.
                 var a = ApplicableArchitectures?.DefinedApplicableArchitectures ?? ApplicationRequirementArchitecture.None;
 
-                return a.HasFlag(ApplicationRequirementArchitecture.Arm64) &&
+                return a.HasFlag(ApplicationRequirementArchitecture.ARM64) &&
                        !a.HasFlag(ApplicationRequirementArchitecture.x86) &&
                        !a.HasFlag(ApplicationRequirementArchitecture.x64);
             }
@@ -412,23 +412,23 @@ namespace TordeNia
             switch (sourceSetting)
             {
                 case ScriptRunnerEnums.InstallationBehavior.User:
-                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                     {
                         return ScriptRunnerEnums.InstallationBehavior.User;
                     }
 
                     return RightClickOptions.AppInstallBehavior;
                 case ScriptRunnerEnums.InstallationBehavior.System:
-                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.System || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.System || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                     {
                         return ScriptRunnerEnums.InstallationBehavior.System;
                     }
 
                     return RightClickOptions.AppInstallBehavior;
                 default:
-                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                     {
-                        return ScriptRunnerEnums.InstallationBehavior.Both;
+                        return ScriptRunnerEnums.InstallationBehavior.Any;
                     }
 
                     return RightClickOptions.AppInstallBehavior;
@@ -440,9 +440,9 @@ namespace TordeNia
             // Only OnlyWhenUserLoggedOn is adjusted. A User-install source whose product does not
             // allow User installs keeps the product's current logon requirement. Every other
             // combination returns the source value.
-            if (sourceLogonRequirement == LogonRequirement.OnlyWhenUserLoggedOn)
+            if (sourceLogonRequirement == LogonRequirement.OnlyLoggedOn)
             {
-                if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+                if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                 {
                     if (sourceInstallBehavior == ScriptRunnerEnums.InstallationBehavior.User)
                     {
@@ -467,7 +467,7 @@ namespace TordeNia
             {
                 if (sourceInstallBehavior == ScriptRunnerEnums.InstallationBehavior.User)
                 {
-                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+                    if (InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                     {
                         return sourceUserInteraction;
                     }

@@ -111,13 +111,13 @@ namespace TordeNia
         public string TransformFile { get; set; } = string.Empty;
         public bool RunPreScriptBeforeSkipOrKill { get; set; }
         public bool RunPreScriptBeforeSkipOrKillUninstall { get; set; }
-        public InstallationBehavior AppInstallBehavior { get; set; } = InstallationBehavior.ForceForNonApplicationFiles;
-        public LogonRequirement ConfigMgrAppLogonRequirement { get; set; } = LogonRequirement.WheatherOrNotUserIsLoggedOn;
-        public RestartBehavior ConfigMgrAppRestartBehavior { get; set; } = RestartBehavior.MEMCM;
+        public InstallationBehavior AppInstallBehavior { get; set; } = InstallationBehavior.System;
+        public LogonRequirement ConfigMgrAppLogonRequirement { get; set; } = LogonRequirement.LoggedOnOrOff;
+        public RestartBehavior ConfigMgrAppRestartBehavior { get; set; } = RestartBehavior.BasedOnExitCode;
         public ProgramVisibility ConfigMgrAppProgramVisibility { get; set; } = ProgramVisibility.Normal;
         public bool ConfigMgrAllowUserInteraction { get; set; }
 
-        public UpdateMode SccmAppUpdateMode { get; set; } = UpdateMode.LastVersion;
+        public UpdateMode SccmAppUpdateMode { get; set; } = UpdateMode.Update;
         public int? SccmAppRetentionRange { get; set; }
         public bool? SccmAppRetentionRemoveAdminCategories { get; set; }
         public bool? SccmAppRetentionDeleteDeployments { get; set; }
@@ -133,7 +133,7 @@ namespace TordeNia
         {
             // A role scope tag of "0" counts as default, so a list holding only "0" entries is not
             // an override.
-            if (AdditionalArg.Length != 0 || CommandLineOverride.Length != 0 || AdditionalFiles.Count != 0 || AdditionalFolders.Count != 0 || CabTransformFile.Length != 0 || CustomName.Length != 0 || EnableInstallBehavior || LoggingOptions.EnableLogging || EstimatedRuntime != 5 || !InheritEstimatedRuntime || MaxRuntime != 120 || !InheritMaxRuntime || ConfigMgrAllowUserInteraction || !InheritUserInteraction || AppInstallBehavior != InstallationBehavior.ForceForNonApplicationFiles || !InheritInstallationBehavior || ConfigMgrAppLogonRequirement != LogonRequirement.WheatherOrNotUserIsLoggedOn || !InheritLogonRequirement || ConfigMgrAppProgramVisibility != ProgramVisibility.Normal || !InheritProgramVisibility || ConfigMgrAppRestartBehavior != RestartBehavior.MEMCM || !InheritRestartBehavior || ExcludedFromAutoEnroll || IntuneAssignments.Items.Count != 0 || IntuneCategoryIDs.Count != 0 || IntuneAppEspIDs.Count != 0 || IntuneAppRoleScopeTagIds.Any(t => t != "0"))
+            if (AdditionalArg.Length != 0 || CommandLineOverride.Length != 0 || AdditionalFiles.Count != 0 || AdditionalFolders.Count != 0 || CabTransformFile.Length != 0 || CustomName.Length != 0 || EnableInstallBehavior || LoggingOptions.EnableLogging || EstimatedRuntime != 5 || !InheritEstimatedRuntime || MaxRuntime != 120 || !InheritMaxRuntime || ConfigMgrAllowUserInteraction || !InheritUserInteraction || AppInstallBehavior != InstallationBehavior.System || !InheritInstallationBehavior || ConfigMgrAppLogonRequirement != LogonRequirement.LoggedOnOrOff || !InheritLogonRequirement || ConfigMgrAppProgramVisibility != ProgramVisibility.Normal || !InheritProgramVisibility || ConfigMgrAppRestartBehavior != RestartBehavior.BasedOnExitCode || !InheritRestartBehavior || ExcludedFromAutoEnroll || IntuneAssignments.Items.Count != 0 || IntuneCategoryIDs.Count != 0 || IntuneAppEspIDs.Count != 0 || IntuneAppRoleScopeTagIds.Any(t => t != "0"))
             {
                 return true;
             }
@@ -145,7 +145,7 @@ namespace TordeNia
             // Any non-null nullable setting counts as an override, even false. Writing
             // IsDisableSelfUpdaterEnabled = false still stores a value, so this check then returns
             // true.
-            if (EnforceIntuneAssignments || SccmAdminCategories.Count != 0 || SccmUserCategories.Count != 0 || SccmRoleScopeTagIDs.Any() || SccmEnforceRoleScopeTags || DisableSelfUpdaterOverride != null || IsFeatured || IsDeleteShortCutEnabled || BlockingProcessManagementPolicy.Policy != 0 || MetaData || PreCommand.Length != 0 || PreCommandArgument.Length != 0 || AbortOnPreScriptFail || PostCommand.Length != 0 || PostCommandArgument.Length != 0 || RunPreScriptBeforeSkipOrKill || SccmFolder.Length != 0 || TransformFile.Length != 0 || SccmAppUpdateMode != UpdateMode.LastVersion || EnableSccmAppRetention != null || SccmAppRetentionRange != null || SccmAppRetentionRemoveAdminCategories != null || SccmAppRetentionDeleteDeployments != null || SccmAppUpgradeDelay != null)
+            if (EnforceIntuneAssignments || SccmAdminCategories.Count != 0 || SccmUserCategories.Count != 0 || SccmRoleScopeTagIDs.Any() || SccmEnforceRoleScopeTags || DisableSelfUpdaterOverride != null || IsFeatured || IsDeleteShortCutEnabled || BlockingProcessManagementPolicy.Policy != 0 || MetaData || PreCommand.Length != 0 || PreCommandArgument.Length != 0 || AbortOnPreScriptFail || PostCommand.Length != 0 || PostCommandArgument.Length != 0 || RunPreScriptBeforeSkipOrKill || SccmFolder.Length != 0 || TransformFile.Length != 0 || SccmAppUpdateMode != UpdateMode.Update || EnableSccmAppRetention != null || SccmAppRetentionRange != null || SccmAppRetentionRemoveAdminCategories != null || SccmAppRetentionDeleteDeployments != null || SccmAppUpgradeDelay != null)
             {
                 return true;
             }

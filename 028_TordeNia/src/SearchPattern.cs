@@ -1,7 +1,6 @@
 using evlaDex.Shared.Enums;
 using TelleNo.Helpers;
 using PelbeFen;
-using PelbeFen.Extensions;
 using TordeNia.ConfigMgr;
 using TordeNia.Intune;
 using evlaDex.Shared;
@@ -241,10 +240,10 @@ namespace TordeNia
         public string CabTransformFile { get; set; } = string.Empty;
 
         [CsvHelper(Order = 50)]
-        public ScriptRunnerEnums.InstallationBehavior AppInstallBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.InstallForSystem;
+        public ScriptRunnerEnums.InstallationBehavior AppInstallBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.System;
 
         [CsvHelper(Order = 51)]
-        public Enums.LogonRequirement ConfigMgrAppLogonRequirement { get; set; } = Enums.LogonRequirement.WhetherOrNotUserLoggedOn;
+        public Enums.LogonRequirement ConfigMgrAppLogonRequirement { get; set; } = Enums.LogonRequirement.LoggedOnOrOff;
 
         [CsvHelper(Order = 52)]
         public Enums.ProgramVisibility ConfigMgrAppProgramVisibility { get; set; } = Enums.ProgramVisibility.Normal;
@@ -330,7 +329,7 @@ namespace TordeNia
         public List<string> SccmAppRoleScopeTagIds { get; set; } = new List<string>();
 
         [CsvHelper(Order = 90)]
-        public Enums.UpdateMode SccmAppUpdateMode { get; set; } = Enums.UpdateMode.AllUsers;
+        public Enums.UpdateMode SccmAppUpdateMode { get; set; } = Enums.UpdateMode.Update;
 
         [CsvHelper(Order = 95)]
         public string SccmFolder { get; set; } = string.Empty;
@@ -359,7 +358,7 @@ namespace TordeNia
         public string SqlSearchExclude { get; set; } = string.Empty;
 
         [CsvHelper(Exclude = true)]
-        public ScriptRunnerEnums.SQLSearchTargets SqlSearchTarget { get; set; } = ScriptRunnerEnums.SQLSearchTargets.ApplicationInstalled;
+        public ScriptRunnerEnums.SQLSearchTargets SqlSearchTarget { get; set; } = ScriptRunnerEnums.SQLSearchTargets.TargetDefault;
 
         [CsvHelper(Exclude = true)]
         public string SqlSearchVersionInclude { get; set; } = "%";
@@ -680,7 +679,7 @@ namespace TordeNia
             {
                 yield return "install pausing is configured";
             }
-            if (BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Disabled)
+            if (BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 yield return $"the blocking process management policy is set to {BlockingProcessManagementPolicy.Policy}";
             }
@@ -1369,13 +1368,13 @@ namespace TordeNia
                                     ApplicableArchitectures.SupportedArchitectures |= Enums.ApplicationRequirementArchitecture.x64;
                                     break;
                                 case "SupportsArm64":
-                                    ApplicableArchitectures.SupportedArchitectures |= Enums.ApplicationRequirementArchitecture.arm64;
+                                    ApplicableArchitectures.SupportedArchitectures |= Enums.ApplicationRequirementArchitecture.ARM64;
                                     break;
                                 case "RequiresServerOS":
-                                    ApplicableArchitectures.OSRequirement |= Enums.OSRequirement.Server;
+                                    ApplicableArchitectures.OSRequirement |= Enums.OSRequirement.Servers;
                                     break;
                                 case "RequiresWorkstationOS":
-                                    ApplicableArchitectures.OSRequirement |= Enums.OSRequirement.Workstation;
+                                    ApplicableArchitectures.OSRequirement |= Enums.OSRequirement.Workstations;
                                     break;
                             }
                         }
@@ -1396,7 +1395,7 @@ namespace TordeNia
                         break;
                     case "AddArm64Requirement":
                         ApplicableArchitectures ??= new ApplicableArchitectures();
-                        ApplicableArchitectures.SupportedArchitectures |= Enums.ApplicationRequirementArchitecture.arm64;
+                        ApplicableArchitectures.SupportedArchitectures |= Enums.ApplicationRequirementArchitecture.ARM64;
                         break;
                     case "RequirementArchitecture":
                         ApplicableArchitectures ??= new ApplicableArchitectures();
@@ -1712,28 +1711,28 @@ namespace TordeNia
         {
             switch (position)
             {
-                case Enums.PrePostScriptType.PreScript:
+                case Enums.PrePostScriptType.PreCommand:
                     return PreCommand;
 
-                case Enums.PrePostScriptType.PostScript:
+                case Enums.PrePostScriptType.PostCommand:
                     return PostCommand;
 
-                case Enums.PrePostScriptType.PreScriptUninstall:
+                case Enums.PrePostScriptType.PreCommandUninstall:
                     return PreCommandUninstall;
 
-                case Enums.PrePostScriptType.PostScriptUninstall:
+                case Enums.PrePostScriptType.PostCommandUninstall:
                     return PostCommandUninstall;
 
-                case Enums.PrePostScriptType.RecommProductPreScript:
+                case Enums.PrePostScriptType.RecommendedPreCommand:
                     return RecommendedPreScriptPath;
 
-                case Enums.PrePostScriptType.RecommProductPostScript:
+                case Enums.PrePostScriptType.RecommendedPostCommand:
                     return RecommendedPostScriptPath;
 
-                case Enums.PrePostScriptType.RequiredProductPreScript:
+                case Enums.PrePostScriptType.RequiredPreCommand:
                     return RequiredPreScriptPath;
 
-                case Enums.PrePostScriptType.RequiredProductPostScript:
+                case Enums.PrePostScriptType.RequiredPostCommand:
                     return RequiredPostScriptPath;
 
                 default:
@@ -2209,7 +2208,7 @@ namespace TordeNia
                     policyObject.PreventConflictingProcessRestart = !isVendor && bool.Parse(currentElement.Attribute("PreventConflictingProcessRestart")?.Value);
                 }
 
-                if (policyObject.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.NotifyWhenConflictingProcessesAreRunning)
+                if (policyObject.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                 {
                     // The NotificationPolicy child is required for this policy. If it is missing,
                     // ElementAtOrDefault returns null, and the resulting exception is caught
@@ -2231,7 +2230,7 @@ namespace TordeNia
                     policyObject.NotificationPolicy.Policy = (ScriptRunnerEnums.NotificationPolicy)Enum.Parse(typeof(ScriptRunnerEnums.NotificationPolicy), notificationNode.Attribute("Policy").Value);
                     policyObject.NotificationPolicy.FocusAssistPolicy = (ScriptRunnerEnums.FocusAssistPolicy)Enum.Parse(typeof(ScriptRunnerEnums.FocusAssistPolicy), notificationNode.Attribute("FocusAssistPolicy").Value);
 
-                    if (policyObject.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.DeferAllowed)
+                    if (policyObject.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
                         var deferNode = notificationNode.Elements("DeferPolicy").ElementAtOrDefault(0);
 
@@ -2241,7 +2240,7 @@ namespace TordeNia
                         }
                         policyObject.NotificationPolicy.DeferPolicy.Policy = (ScriptRunnerEnums.DeferPolicy)Enum.Parse(typeof(ScriptRunnerEnums.DeferPolicy), deferNode.Attribute("Policy").Value);
 
-                        if (policyObject.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.DeferXTimes)
+                        if (policyObject.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
                             // DeferCount is read only for DeferXTimes and Deadline only for
                             // DeferTillDeadline, as in the writer. The attribute name "DeadLine"
@@ -2249,7 +2248,7 @@ namespace TordeNia
                             policyObject.NotificationPolicy.DeferPolicy.DeferCount = int.Parse(deferNode.Attribute("DeferCount").Value);
                         }
 
-                        if (policyObject.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.DeferTillDeadline)
+                        if (policyObject.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline)
                         {
                             policyObject.NotificationPolicy.DeferPolicy.Deadline = int.Parse(deferNode.Attribute("DeadLine").Value);
                         }
@@ -2337,7 +2336,7 @@ namespace TordeNia
                     writer.WriteElementString("SqlSearchExclude", SqlSearchExclude);
                 }
 
-                if (SqlSearchTarget != ScriptRunnerEnums.SQLSearchTargets.ApplicationInstalled)
+                if (SqlSearchTarget != ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
                 {
                     writer.WriteElementString("SqlSearchTarget", SqlSearchTarget.ToString());
                 }
@@ -2358,7 +2357,7 @@ namespace TordeNia
                 }
 
                 // MetaData is written only for the SCCM product type and only when it is true.
-                if (productType == Enums.ProductType.SCCM && MetaData)
+                if (productType == Enums.ProductType.WsusUpdate && MetaData)
                 {
                     writer.WriteElementString("MetaData", MetaData.ToString().ToLower());
                 }
@@ -2643,7 +2642,7 @@ namespace TordeNia
                 }
 
                 //ConfigMgr Product
-                if (productType == Enums.ProductType.CustomSCCM || productType == Enums.ProductType.CustomIntune || productType == Enums.ProductType.Intune)
+                if (productType == Enums.ProductType.ConfigMgrApp || productType == Enums.ProductType.IntuneApp || productType == Enums.ProductType.IntuneUpdate)
                 {
                     if (RecreateDetectionScript)
                     {
@@ -2700,14 +2699,14 @@ namespace TordeNia
                     // InstallForSystem is the default and is not written. The same
                     // default-omission rule applies to EstimatedRuntime 5, MaxRuntime 120 and the
                     // ConfigMgr enums below.
-                    if (AppInstallBehavior != ScriptRunnerEnums.InstallationBehavior.InstallForSystem)
+                    if (AppInstallBehavior != ScriptRunnerEnums.InstallationBehavior.System)
                     {
                         writer.WriteElementString("InstallationBehavior", AppInstallBehavior.ToString());
                     }
                 }
 
                 //ConfigMgr specific
-                if (productType == Enums.ProductType.CustomSCCM)
+                if (productType == Enums.ProductType.ConfigMgrApp)
                 {
                     if (EstimatedRuntime != 5)
                     {
@@ -2724,7 +2723,7 @@ namespace TordeNia
                         writer.WriteElementString("AllowUserInteraction", ConfigMgrAllowUserInteraction.ToString().ToLower());
                     }
 
-                    if (ConfigMgrAppLogonRequirement != Enums.LogonRequirement.WhetherOrNotUserLoggedOn)
+                    if (ConfigMgrAppLogonRequirement != Enums.LogonRequirement.LoggedOnOrOff)
                     {
                         writer.WriteElementString("LogonRequirement", ConfigMgrAppLogonRequirement.ToString());
                     }
@@ -2734,12 +2733,12 @@ namespace TordeNia
                         writer.WriteElementString("ProgramVisibility", ConfigMgrAppProgramVisibility.ToString());
                     }
 
-                    if (ConfigMgrAppRestartBehavior != Enums.RestartBehavior.ProgramDecides)
+                    if (ConfigMgrAppRestartBehavior != Enums.RestartBehavior.BasedOnExitCode)
                     {
                         writer.WriteElementString("RestartBehavior", ConfigMgrAppRestartBehavior.ToString());
                     }
 
-                    if (SccmAppUpdateMode != Enums.UpdateMode.AllUsers)
+                    if (SccmAppUpdateMode != Enums.UpdateMode.Update)
                     {
                         writer.WriteElementString("SccmAppUpdateMode", SccmAppUpdateMode.ToString());
                     }
@@ -2812,7 +2811,7 @@ namespace TordeNia
                 }
 
                 //Intune
-                if (productType == Enums.ProductType.CustomIntune || productType == Enums.ProductType.Intune)
+                if (productType == Enums.ProductType.IntuneApp || productType == Enums.ProductType.IntuneUpdate)
                 {
                     if (EnforceIntuneAssignments)
                     {
@@ -2890,7 +2889,7 @@ namespace TordeNia
 
             // OS requirement flags are written only for CustomSCCM. For Intune product types they
             // are dropped and do not come back on reload.
-            if (productType == Enums.ProductType.CustomSCCM)
+            if (productType == Enums.ProductType.ConfigMgrApp)
             {
                 if (ApplicableArchitectures.RequiresServerOS)
                 {
@@ -3002,7 +3001,7 @@ namespace TordeNia
 
             // Only CustomIntune is written as the application profile. Intune and every other
             // product type use the update-side values.
-            var isApplication = productType == Enums.ProductType.CustomIntune;
+            var isApplication = productType == Enums.ProductType.IntuneApp;
 
             // The combined tags carry the value of the profile being written; the profile-specific
             // tags are written below.
@@ -3016,7 +3015,7 @@ namespace TordeNia
             // one.
             switch (productType)
             {
-                case Enums.ProductType.CustomIntune:
+                case Enums.ProductType.IntuneApp:
                     writer.WriteElementString("AllowAvailableUninstall", publishingOptionsOverride.AllowAvailableUninstall.ToString());
                     writer.WriteElementString("UpdateEspAssociation", publishingOptionsOverride.UpdateEspAssociation.ToString());
                     writer.WriteElementString("CopyAssignmentsApplications", publishingOptionsOverride.CopyAssignmentsApplications.ToString());
@@ -3038,7 +3037,7 @@ namespace TordeNia
                     writer.WriteString(publishingOptionsOverride.DelayApplications.ToString());
                     writer.WriteEndElement();
                     break;
-                case Enums.ProductType.Intune:
+                case Enums.ProductType.IntuneUpdate:
                     writer.WriteElementString("CopyAssignmentsUpdates", publishingOptionsOverride.CopyAssignmentsUpdates.ToString());
                     writer.WriteElementString("CopyRequirementsUpdates", publishingOptionsOverride.CopyRequirementsUpdates.ToString());
                     writer.WriteElementString("DeleteAssignmentsUpdates", publishingOptionsOverride.DeleteAssignmentsUpdates.ToString());
@@ -3087,7 +3086,7 @@ namespace TordeNia
         {
             // A disabled policy writes nothing. On reload the property then keeps a new default
             // policy.
-            if (blockingPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Disabled)
+            if (blockingPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 writer.WriteStartElement("BlockingProcessManagementPolicy");
                 writer.WriteAttributeString("Policy", blockingPolicy.Policy.ToString());
@@ -3096,12 +3095,12 @@ namespace TordeNia
                 {
                     // The restart-prevention attribute is kept only for the kill and notify
                     // policies. Other policies drop it.
-                    if (blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillConflictingProcesses || blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.NotifyWhenConflictingProcessesAreRunning)
+                    if (blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill || blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                     {
                         writer.WriteAttributeString("PreventConflictingProcessRestart", blockingPolicy.PreventConflictingProcessRestart.ToString());
                     }
                 }
-                if (blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.NotifyWhenConflictingProcessesAreRunning)
+                if (blockingPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                 {
                     writer.WriteStartElement("NotificationPolicy");
                     if (blockingPolicy.NotificationPolicy.TimeOutUseMaxRuntime)
@@ -3115,18 +3114,18 @@ namespace TordeNia
                     writer.WriteAttributeString("Policy", blockingPolicy.NotificationPolicy.Policy.ToString());
                     writer.WriteAttributeString("FocusAssistPolicy", blockingPolicy.NotificationPolicy.FocusAssistPolicy.ToString());
 
-                    if (blockingPolicy.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.DeferAllowed)
+                    if (blockingPolicy.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
                         writer.WriteStartElement("DeferPolicy");
                         writer.WriteAttributeString("DefaultAction", blockingPolicy.NotificationPolicy.DeferPolicy.DefaultAction.ToString());
                         writer.WriteAttributeString("Policy", blockingPolicy.NotificationPolicy.DeferPolicy.Policy.ToString());
 
-                        if (blockingPolicy.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.DeferXTimes)
+                        if (blockingPolicy.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
                             writer.WriteAttributeString("DeferCount", blockingPolicy.NotificationPolicy.DeferPolicy.DeferCount.ToString());
                         }
 
-                        if (blockingPolicy.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.DeferTillDeadline)
+                        if (blockingPolicy.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline)
                         {
                             writer.WriteAttributeString("DeadLine", blockingPolicy.NotificationPolicy.DeferPolicy.Deadline.ToString());
                         }
@@ -3275,11 +3274,11 @@ namespace TordeNia
             // For SCCM, the product's kill list is kept when install behavior is enabled, or when
             // the policy is neither Disabled nor ExitVendor. && binds tighter than ||, so
             // EnableInstallBehavior alone is enough.
-            finalPattern.KillProcessList = (options.EnableInstallBehavior || options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Disabled && options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.ExitVendorWhenConflictingProcessIsDetected) ? currentProduct.KillProcessList : string.Empty;
+            finalPattern.KillProcessList = (options.EnableInstallBehavior || options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None && options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip) ? currentProduct.KillProcessList : string.Empty;
             finalPattern.CustomizedKillProcessList = options.CustomizedKillProcessList;
             // The skip list is used only by the ExitVendor policy and is cleared for every other
             // policy.
-            finalPattern.SkipProcessList = options.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.ExitVendorWhenConflictingProcessIsDetected ? currentProduct.SkipProcessList : string.Empty;
+            finalPattern.SkipProcessList = options.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip ? currentProduct.SkipProcessList : string.Empty;
             finalPattern.CustomizedSkipProcessList = options.CustomizedSkipProcessList;
             finalPattern.BlockingProcessManagementPolicy = options.BlockingProcessManagementPolicy.Clone();
             finalPattern.PreCommand = options.PreCommand;
@@ -3383,9 +3382,9 @@ namespace TordeNia
 
             // A per-user install forces the ConfigMgr logon requirement to "only when a user is
             // logged on" and allows user interaction, overriding the options copied above.
-            if (finalPattern.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.InstallForUser)
+            if (finalPattern.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.User)
             {
-                finalPattern.ConfigMgrAppLogonRequirement = Enums.LogonRequirement.OnlyWhenUserLoggedOn;
+                finalPattern.ConfigMgrAppLogonRequirement = Enums.LogonRequirement.OnlyLoggedOn;
                 finalPattern.ConfigMgrAllowUserInteraction = true;
             }
 
@@ -3465,9 +3464,9 @@ namespace TordeNia
             finalPattern.SqlSearchExclude = currentProduct.SqlSearchExclude;
             // For Intune, the kill list depends only on the policy, and the install-behavior
             // switch has no effect here.
-            finalPattern.KillProcessList = options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Disabled && options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.ExitVendorWhenConflictingProcessIsDetected ? currentProduct.KillProcessList : string.Empty;
+            finalPattern.KillProcessList = options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None && options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip ? currentProduct.KillProcessList : string.Empty;
             finalPattern.CustomizedKillProcessList = options.CustomizedKillProcessList;
-            finalPattern.SkipProcessList = options.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.ExitVendorWhenConflictingProcessIsDetected ? currentProduct.SkipProcessList : string.Empty;
+            finalPattern.SkipProcessList = options.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip ? currentProduct.SkipProcessList : string.Empty;
             finalPattern.CustomizedSkipProcessList = options.CustomizedSkipProcessList;
             finalPattern.BlockingProcessManagementPolicy = options.BlockingProcessManagementPolicy.Clone();
             finalPattern.PreCommand = options.PreCommand;

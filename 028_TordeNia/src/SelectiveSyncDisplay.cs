@@ -1,5 +1,4 @@
 using evlaDex.Shared.Models;
-using evlaDex.Shared.Models.Attributes;
 using static PelbeFen.Enums;
 using System;
 
@@ -17,7 +16,7 @@ namespace TordeNia
             ProductType = productType;
             // Only Intune and ConfigMgr entries keep the given tenant name; every other product
             // type uses its own enum name as tenant, and the tenantName argument is dropped.
-            if (productType == ProductType.Intune || productType == ProductType.ConfigMgr)
+            if (productType == ProductType.IntuneApp || productType == ProductType.IntuneUpdate)
             {
                 TenantName = tenantName;
             }

@@ -12,21 +12,21 @@ namespace TordeNia
         /// </summary>
         public SelfUpgradeStrategy(ReleaseType channel, Version currentVersion, Version minimumVersion, int minimumDelay = 0, int maximumDelay = 0)
         {
-            if (channel == ReleaseType.Beta || channel == ReleaseType.RC)
+            if (channel == ReleaseType.Preview || channel == ReleaseType.InternalPreview)
             {
                 Policy = SelfUpgradePolicy.Immediately;
             }
-            else if (maximumDelay == 0 || channel == ReleaseType.Weekly || minimumVersion == null || currentVersion < minimumVersion)
+            else if (maximumDelay == 0 || channel == ReleaseType.PrivatePreview || minimumVersion == null || currentVersion < minimumVersion)
             {
                 Policy = SelfUpgradePolicy.Immediately;
             }
             else
             {
-                Policy = SelfUpgradePolicy.FixedDelay;
+                Policy = SelfUpgradePolicy.Delayed;
                 Delay  = GetRandomDelay(minimumDelay, maximumDelay);
                 
             }
-            ModelsLog.Information?.Invoke($"Self-Upgrade strategy is: {Policy}{(Policy == SelfUpgradePolicy.FixedDelay ? $" Delay: {Delay} days." : string.Empty)}");
+            ModelsLog.Information?.Invoke($"Self-Upgrade strategy is: {Policy}{(Policy == SelfUpgradePolicy.Delayed ? $" Delay: {Delay} days." : string.Empty)}");
         }
 
         public SelfUpgradePolicy Policy { get; set; } = SelfUpgradePolicy.Immediately;

@@ -162,13 +162,13 @@ namespace TordeNia
         {
             foreach (var product in Products)
             {
-                if (product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.DeployMode || product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.SupportsUserInstalls)
+                if (product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User || product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
                 {
-                    return ScriptRunnerEnums.InstallationBehavior.SupportsUserInstalls;
+                    return ScriptRunnerEnums.InstallationBehavior.Any;
                 }
             }
 
-            return ScriptRunnerEnums.InstallationBehavior.InstallForAllUsers;
+            return ScriptRunnerEnums.InstallationBehavior.System;
         }
 
         public override string ToString()

@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using TordeNia.Intune;
 
 namespace CyraTia
 {

@@ -17,7 +17,6 @@ using Microsoft.Win32;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Factories;
-using CertificateException = AlroRex.Exceptions.CertificateException;
 using System.Security.Cryptography;
 using X509Extension = System.Security.Cryptography.X509Certificates.X509Extension;
 using X509KeyUsageExtension = System.Security.Cryptography.X509Certificates.X509KeyUsageExtension;

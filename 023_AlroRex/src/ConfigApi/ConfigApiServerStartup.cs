@@ -71,7 +71,7 @@ namespace AlroRex.ConfigApi
                 new ServiceProviderControllerActivator(_serviceProvider));
 
             // Set the dependency resolver for filters and other Web API services
-            config.DependencyResolver = new MicrosoftDependencyResolver(_serviceProvider);
+            config.DependencyResolver = new Server.DefaultDependencyResolver(_serviceProvider);
 
             // Configure attribute-based routing
             config.MapHttpAttributeRoutes();

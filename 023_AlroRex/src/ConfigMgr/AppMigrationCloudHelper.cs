@@ -1,7 +1,6 @@
 using AlroRex.Cloud.Api.Migration;
 using AlroRex.ConfigApi.Client;
 using AlroRex.Events;
-using AlroRex.OpenAPIs.Exceptions;
 using AlroRex.Services.Interfaces;
 using static PelbeFen.Enums;
 using velveren.Logger;

@@ -17,8 +17,6 @@ using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Expressio
 
 using VellaRix;
 using TordeNia.ConfigMgr;
-using TordeNia.Enums;
-using TordeNia.JsonToObject.ConfigMgrWqlGeneric;
 
 namespace AlroRex.ConfigMgr
 {

@@ -9,7 +9,6 @@ using Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine;
 using VellaRix;
 using static VellaRix.Logger;
 using System.IO;
-using RallaTix_MsiReader;
 using TordeNia.ConfigMgr;
 using TordeNia;
 using PelbeFen;
@@ -18,8 +17,6 @@ using TallaLin;
 using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules;
 using AdminUI.AppManFoundation;
 using static PelbeFen.EnumExtensions;
-using CylaTra.PackageFileSystem.PackageDto;
-using TordeNia.FileSystem;
 using Task = System.Threading.Tasks.Task;
 
 namespace AlroRex.ConfigMgr

@@ -16,19 +16,14 @@ using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules;
 using Microsoft.UpdateServices.Administration;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
-using AlroRex.CatalogModels;
-using AlroRex.Common.ConfigMgr;
-using AlroRex.Network;
 using PelbeFen;
 using TorriLor;
 using VellaRix;
 using TordeNia;
 using TordeNia.ConfigMgr;
-using RallaTix_MsiReader;
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Data;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
@@ -678,17 +673,6 @@ namespace AlroRex.ConfigMgr
             {
                 Logger.WriteException("while moving application by package ID", ex, Logger.Severity.ERROR);
             }
-        }
-
-        /// <summary>
-        /// Doubles backslashes first, then escapes quotes, because WQL string literals treat
-        /// backslash as the escape character. Reversing the order would double the backslash added
-        /// before each quote and end the literal early. Example: a\b'c becomes a\\b\'c. A null
-        /// input gives null.
-        /// </summary>
-        private static string EscapeWqlValue(string value)
-        {
-            return value?.Replace("\\", "\\\\").Replace("'", "\\'");
         }
     }
 }

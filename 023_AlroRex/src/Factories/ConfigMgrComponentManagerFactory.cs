@@ -26,13 +26,14 @@ public class ConfigMgrComponentManagerFactory : PulseFactory<IConfigMgrComponent
 
     /// <summary>
     /// Dependencies are resolved only on this path, so the API path never needs the settings
-    /// service or event aggregator registered.
+    /// service, event aggregator or logger factory registered.
     /// </summary>
     public override IConfigMgrComponentRepository CreateDirectConnectionRepository()
     {
         var coreSettingsService = _serviceProvider.GetRequiredService<ICoreSettingsService>();
         var eventAggregator = _serviceProvider.GetRequiredService<IEventAggregator>();
+        var loggerFactory = _serviceProvider.GetRequiredService<ILoggerFactory>();
         
-        return new WmiConfigMgrComponentManager(coreSettingsService, eventAggregator);
+        return new WmiConfigMgrComponentManager(coreSettingsService, eventAggregator, loggerFactory);
     }
 }

@@ -3,6 +3,7 @@ using LiteDB;
 using AlroRex.Helpers;
 using velveren.Logger;
 using velveren.Logger.Extensions;
+using System;
 
 namespace AlroRex.Factories;
 

@@ -1,5 +1,6 @@
 using Microsoft.Extensions.DependencyInjection;
 using AlroRex.Repositories.Interfaces;
+using System;
 
 namespace AlroRex.Factories;
 

@@ -1,6 +1,5 @@
 using System;
 using System.Globalization;
-using AlroRex.Common;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -1,8 +1,6 @@
 using System;
 using System.Text;
 using System.Windows.Forms;
-using AlroRex.Common;
-using PelbeFen.Common;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -1,3 +1,5 @@
+using System;
+using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using velveren.Logger;
 using velveren.Logger.Extensions;

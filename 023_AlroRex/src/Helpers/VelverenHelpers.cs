@@ -1,3 +1,8 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+using System.Threading.Tasks;
 using System.Buffers;
 using Polly;
 using Polly.Retry;
@@ -31,16 +36,16 @@ public static class VelverenHelpers
 
             var (sha1Hash, sha256Hash) = await CalculateFileHashesAsync(fileStream, ct);
 
-            // Both hex forms are lowercase without dashes. The Base64 value is built from the same
-            // SHA-256 bytes.
+            // Both hex forms are lowercase without dashes. The SCUP digest is the Base64 of the
+            // SHA-1 bytes.
             var hexSha1 = BitConverter.ToString(sha1Hash).Replace("-", string.Empty).ToLowerInvariant();
             var hexSha256 = BitConverter.ToString(sha256Hash).Replace("-", string.Empty).ToLowerInvariant();
-            var base64Sha256 = Convert.ToBase64String(sha256Hash);
+            var base64Sha1 = Convert.ToBase64String(sha1Hash);
 
             return new() {
                 { PelbeFen.Enums.HashAlgorithm.SHA256, hexSha256 },
                 { PelbeFen.Enums.HashAlgorithm.SHA1, hexSha1 },
-                { PelbeFen.Enums.HashAlgorithm.Base64SHA256, base64Sha256 }
+                { PelbeFen.Enums.HashAlgorithm.SCUPDigest, base64Sha1 }
             };
         }
 

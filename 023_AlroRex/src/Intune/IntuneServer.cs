@@ -1,6 +1,6 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
-using QualaRex;
+using AlroRex.Certificate;
 using AlroRex.Exceptions;
 using AlroRex.Intune.Interfaces;
 using TorriLor;

@@ -8,7 +8,6 @@ using velveren.Logger.Extensions;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using CylaTra;
-using VelverenContracts.Download;
 
 namespace AlroRex.Net
 {

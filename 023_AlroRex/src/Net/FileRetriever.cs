@@ -1,8 +1,6 @@
 using LiteDB;
-using RallaTix_Ctlg_Shared.Models;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using VelverenFileSystem;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;

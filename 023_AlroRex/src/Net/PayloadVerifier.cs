@@ -4,7 +4,6 @@ using System.Net.Http;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using CylaTra;
-using RallaTix_Helper_Functions;
 
 namespace AlroRex.Net
 {

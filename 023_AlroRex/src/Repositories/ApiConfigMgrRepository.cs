@@ -5,7 +5,6 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.ConfigMgr;
 using AlroRex.Repositories.Interfaces;
 using static PelbeFen.Enums;
-using RallaTix_Helper_Common.Models;
 using TordeNia;
 using TordeNia.ConfigMgr;
 using evlaDex.Shared.Enums;
@@ -13,6 +12,7 @@ using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
+using AppSettings = evlaDex.Shared.Models.AppSettings;
 
 namespace AlroRex.Repositories
 {

@@ -1,7 +1,7 @@
 using System.Threading.Tasks;
 using AlroRex.Repositories.Interfaces;
 using TordeNia;
-using TordeNia.Product;
+using static TordeNia.Product;
 
 namespace AlroRex.Repositories
 {

@@ -67,7 +67,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [advanced insights]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsAdvancedInsightsEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowAdvancedInsights)]
         private bool AllowAdvancedInsights
         {
             get
@@ -83,7 +83,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [ARM support]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsArm64SupportEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowArmSupport)]
         private bool AllowArmSupport { get => _customerLicense.SupportsArm64Applications && HasRegistryValue("AllowArmSupport"); }
 
         /// <summary>
@@ -92,7 +92,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [cloud connection]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsCloudConnectionEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowCloudConnection)]
         private bool AllowCloudConnection
         {
             get
@@ -111,7 +111,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [ConfigMgr duplicate cleanup]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsCleanupEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowConfigMgrDuplicateCleanup)]
         private bool AllowConfigMgrDuplicateCleanup
         {
             get
@@ -134,7 +134,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [custom products]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsCustomProductsEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowCustomProducts)]
         private bool AllowCustomProducts
         {
             get
@@ -155,7 +155,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if the advanced deployment rule settings are available; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsIntuneAdrEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowIntuneADR)]
         private bool AllowIntuneADR
         {
             get
@@ -175,7 +175,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [intune filters]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsIntuneFiltersEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowIntuneFilters)]
         private bool AllowIntuneFilters
         {
             get
@@ -196,7 +196,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [intune multitenancy]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsIntuneMultitenancyEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowIntuneMultitenancy)]
         private bool AllowIntuneMultitenancy
         {
             get
@@ -226,7 +226,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [intune publishing]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsIntunePublishingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowIntunePublishing)]
         private bool AllowIntunePublishing
         {
             get
@@ -251,7 +251,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [limited telemetry]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsLimitedTelemetryEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowLimitedTelemetry)]
         private bool AllowLimitedTelemetry { get => HasRegistryValue("LimitedTelemetry"); }
 
         /// <summary>
@@ -260,7 +260,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [migration]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.HasLogParserMigration)]
+        [FeatureEnablement(FeatureFlags.AllowMigration)]
         private bool AllowMigration
         {
             get
@@ -277,7 +277,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow multiple configurations]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsVelverenMultipleConfigurationsEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowMultipleConfigurations)]
         private bool AllowMultipleConfigurations
         {
             get => HasRemoteFeatureFlag(MultipleConfigurationsFeatureName);
@@ -286,7 +286,7 @@ namespace AlroRex.Repositories
         /// <summary>
         ///     Checks if the phased schedule remote feature flag is enabled.
         /// </summary>
-        [FeatureEnablement(FeatureFlags.IsVelverenMultiScheduleEnabled)]
+        [FeatureEnablement(FeatureFlags.MultiSchedule)]
         private bool MultiSchedule
         {
             get => HasRemoteFeatureFlag(MultiScheduleFeatureName);
@@ -298,7 +298,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [patch insights]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsPatchInsightsEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowPatchInsights)]
         private bool AllowPatchInsights
         {
             get
@@ -319,7 +319,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow pause publishing]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsPausePublishingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowPausePublishing)]
         private bool AllowPausePublishing
         {
             get
@@ -340,7 +340,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow preview features]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsPreviewFeaturesEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowPreviewFeatures)]
         private bool AllowPreviewFeatures
         {
             get
@@ -373,7 +373,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow preview features]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsPreviewFeaturesLicenseAndRegistryEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowPreviewFeaturesLicenseAndRegistry)]
         private bool AllowPreviewFeaturesLicenseAndRegistry
         {
             // Ignores the AllowPreviewBuilds setting; needs the registry value and only
@@ -393,7 +393,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow preview features]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsPreviewFeaturesRegistryEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowPreviewFeaturesRegistry)]
         private bool AllowPreviewFeaturesRegistry => HasRegistryValue("AllowPreviewFeatures");
 
         /// <summary>
@@ -402,7 +402,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [allow winget catalog]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsWinGetCatalogEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowWinGetCatalog)]
         private bool AllowWinGetCatalog
         {
             get
@@ -433,7 +433,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [SCCM publishing]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsSccmPublishingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowSccmPublishing)]
         private bool AllowSccmPublishing
         {
             get
@@ -456,7 +456,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [webhook scoping]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsWebhookScopingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowWebhookScoping)]
         private bool AllowWebhookScoping
         { 
             get
@@ -477,7 +477,7 @@ namespace AlroRex.Repositories
         /// <value>
         ///     <c>true</c> if [WSUS publishing]; otherwise, <c>false</c>.
         /// </value>
-        [FeatureEnablement(FeatureFlags.IsWsusPublishingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowWsusPublishing)]
         private bool AllowWsusPublishing
         {
             get
@@ -498,7 +498,7 @@ namespace AlroRex.Repositories
         /// <summary>
         ///     Checks if the tenant manager remote feature flag is enabled.
         /// </summary>
-        [FeatureEnablement(FeatureFlags.IsVelverenTenantManagerEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowTenantManager)]
         private bool AllowTenantManager
         {
             get => HasRemoteFeatureFlag(TenantManagerFeatureName);
@@ -507,7 +507,7 @@ namespace AlroRex.Repositories
         /// <summary>
         /// Checks if the SimpleWSUS fast publishing remote feature flag is enabled.
         /// </summary>
-        [FeatureEnablement(FeatureFlags.IsVelverenFastWsusPublishingEnabled)]
+        [FeatureEnablement(FeatureFlags.AllowFastWsusPublishing)]
         private bool AllowFastWsusPublishing
         {
             get => HasRemoteFeatureFlag(FastWsusPublishingFeatureName);
@@ -559,7 +559,7 @@ namespace AlroRex.Repositories
                         bool enabled = (bool)method.GetValue(this);
 
                         // The name is the enum member name lower-cased with the invariant culture,
-                        // so IsCleanupEnabled becomes "iscleanupenabled". The single-flag lookup
+                        // so AllowConfigMgrDuplicateCleanup becomes "allowconfigmgrduplicatecleanup". The single-flag lookup
                         // and the remote-name matching depend on this form.
                         string name = featureEnablementAttribute.TokenName.ToString().ToLower(CultureInfo.InvariantCulture);
 

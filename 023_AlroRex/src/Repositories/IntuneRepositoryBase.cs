@@ -14,6 +14,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net;
 using System.Threading.Tasks;
+using UrlFactory = AlroRex.Intune.UrlFactory;
 
 namespace AlroRex.Repositories
 {

@@ -20,6 +20,7 @@ using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
 using System.Management;
 using InstallationBehavior = evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior;
+using AppSettings = evlaDex.Shared.Models.AppSettings;
 
 namespace AlroRex.Repositories
 {

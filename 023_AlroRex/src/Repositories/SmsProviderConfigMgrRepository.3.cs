@@ -4,8 +4,6 @@ using Microsoft.ConfigurationManagement.ManagementProvider;
 using Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine;
 using Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules;
 using AlroRex.ConfigMgr;
-using AlroRex.Discovery;
-using AlroRex.Extensions.ConfigMgr;
 using AlroRex.Helpers;
 using AlroRex.Repositories.Interfaces;
 using velveren.Logger;
@@ -550,10 +548,6 @@ namespace AlroRex.Repositories
 
       }
     }
-
-    /// <summary>Escapes a value for use inside a single-quoted WQL string literal.</summary>
-    private static string EscapeWqlString(string value) =>
-        value?.Replace("\\", "\\\\").Replace("'", "\\'");
 
     /// <summary>Returns <c>true</c> when the retirement confirmation read-back reported a successful retire.</summary>
     internal static bool IsRetireConfirmed(string isExpiredPropertyValue) => isExpiredPropertyValue == "True";

@@ -631,12 +631,18 @@ namespace AlroRex.Repositories
             return categoryList;
         }
 
-        private static string EscapeWqlString(string value)
+        private async Task<List<SmsCategory>> GetCategoriesAsync(string categoryTypeName)
         {
-            // Backslashes are doubled before quotes are escaped; the other order would double the
-            // backslash added for each quote. Example: O'Neil\x becomes O\'Neil\\x. Null passes
-            // through as null.
-            return value?.Replace("\\", "\\\\").Replace("'", "\\'");
+            // Unlike the synchronous version, exceptions here are not caught and reach the caller.
+            return 
+                await GetFilteredInstancesAsync(SmsCategory.ClassName, 
+                    "CategoryTypeName='" + categoryTypeName + "'", 
+                    cat => (new SmsCategory(
+                        cat["LocalizedCategoryInstanceName"].StringValue, 
+                        cat["CategoryInstanceID"].IntegerValue, 
+                        cat["CategoryInstance_UniqueID"].StringValue)),
+                    "LocalizedCategoryInstanceName, CategoryInstanceID, CategoryInstance_UniqueID", 
+                    disposed: true).ConfigureAwait(false);
         }
 
     }

@@ -15,8 +15,6 @@ using velveren.Logger.Extensions;
 using velveren.usage.common;
 using Polly;
 using Polly.Retry;
-using Constants = AlroRex.helpers.Constants;
-using ILogger = velveren.Logger.ILogger;
 using AlroRex.Repositories.Interfaces;
 
 namespace AlroRex.Repositories {

@@ -51,7 +51,7 @@ namespace AlroRex.Services
             // and over inference.
             if (applicableArchitectures != null && applicableArchitectures.IsConfigured())
             {
-                ApplicationRequirementArchitecture newRequirement = ApplicationRequirementArchitecture.Unchanged;
+                ApplicationRequirementArchitecture newRequirement = ApplicationRequirementArchitecture.None;
 
                 if (applicableArchitectures.SupportsX86)
                 {
@@ -73,7 +73,7 @@ namespace AlroRex.Services
 
                 // When no flag is set the result stays Unchanged, which lets the later catalog and
                 // inference steps run.
-                if (newRequirement != ApplicationRequirementArchitecture.Unchanged)
+                if (newRequirement != ApplicationRequirementArchitecture.None)
                 {
                     architectures.SupportedArchitectures = newRequirement;
                     _logger.LogDebug($"[ARCH-TRACE] Built architecture from individual flags: {newRequirement}");
@@ -81,7 +81,7 @@ namespace AlroRex.Services
 
                 // The Settings OS requirement overrides the one copied from the search pattern
                 // earlier, even when no architecture flag was set.
-                if (applicableArchitectures.OSRequirement != OSRequirement.Unknown)
+                if (applicableArchitectures.OSRequirement != OSRequirement.None)
                 {
                     _logger.LogDebug($"OSRequirement is set in Settings.xml to {applicableArchitectures.OSRequirement}, adding to requirement rule.");
                     architectures.OSRequirement = applicableArchitectures.OSRequirement;
@@ -89,7 +89,7 @@ namespace AlroRex.Services
 
                 // Only return early if we actually set architecture flags from the Settings object
                 // If all architecture flags are false (Unchanged), continue to alternative checks
-                if (applicableArchitectures != null && architectures.SupportedArchitectures != ApplicationRequirementArchitecture.Unchanged)
+                if (applicableArchitectures != null && architectures.SupportedArchitectures != ApplicationRequirementArchitecture.None)
                 {
                     _logger.LogDebug($"[ARCH-TRACE] Returning early with SupportedArchitectures from individual flags: {architectures.SupportedArchitectures}");
                     return architectures;
@@ -101,8 +101,8 @@ namespace AlroRex.Services
             _logger.LogInformation("Checking if Supported Products has Supported Architectures set.");
 
             // Unchanged and Unknown both count as unset, so neither is copied into the result.
-            if (applicableArchitectures != null && applicableArchitectures.SupportedArchitectures != ApplicationRequirementArchitecture.Unchanged &&
-                applicableArchitectures.SupportedArchitectures != ApplicationRequirementArchitecture.Unknown)
+            if (applicableArchitectures != null && applicableArchitectures.SupportedArchitectures != ApplicationRequirementArchitecture.None &&
+                applicableArchitectures.SupportedArchitectures != ApplicationRequirementArchitecture.Unspecified)
             {
                 _logger.LogDebug($"Applicable Architectures is set in SupportedProducts to {applicableArchitectures.SupportedArchitectures}, using that to set requirement rule.");
                 _logger.LogDebug($"[ARCH-TRACE] Using SupportedArchitectures directly: {applicableArchitectures.SupportedArchitectures}");
@@ -117,9 +117,9 @@ namespace AlroRex.Services
             // The catalog's defined architectures are used only when no supported architectures
             // were given, and take priority over RequirementArchitecture.
             if (applicableArchitectures != null
-                && applicableArchitectures.SupportedArchitectures == ApplicationRequirementArchitecture.Unchanged
-                && applicableArchitectures.DefinedApplicableArchitectures != ApplicationRequirementArchitecture.Unchanged
-                && applicableArchitectures.DefinedApplicableArchitectures != ApplicationRequirementArchitecture.Unknown)
+                && applicableArchitectures.SupportedArchitectures == ApplicationRequirementArchitecture.None
+                && applicableArchitectures.DefinedApplicableArchitectures != ApplicationRequirementArchitecture.None
+                && applicableArchitectures.DefinedApplicableArchitectures != ApplicationRequirementArchitecture.Unspecified)
             {
                 _logger.LogDebug($"[ARCH-TRACE] Using catalog DefinedApplicableArchitectures: {applicableArchitectures.DefinedApplicableArchitectures} (RequirementArchitecture: {applicableArchitectures.RequirementArchitecture})");
                 architectures.SupportedArchitectures = applicableArchitectures.DefinedApplicableArchitectures;
@@ -130,8 +130,8 @@ namespace AlroRex.Services
 
             // Unlike the previous check, Unknown is not excluded here, so an Unknown
             // RequirementArchitecture is still returned as the result.
-            if (applicableArchitectures != null && applicableArchitectures.SupportedArchitectures == ApplicationRequirementArchitecture.Unchanged &&
-                applicableArchitectures.RequirementArchitecture != ApplicationRequirementArchitecture.Unchanged)
+            if (applicableArchitectures != null && applicableArchitectures.SupportedArchitectures == ApplicationRequirementArchitecture.None &&
+                applicableArchitectures.RequirementArchitecture != ApplicationRequirementArchitecture.None)
             {
                 _logger.LogDebug($"Required Architectures is set in SupportedProducts to {applicableArchitectures.RequirementArchitecture}, using that to set requirement rule.");
                 _logger.LogDebug($"[ARCH-TRACE] Using RequirementArchitecture: {applicableArchitectures.RequirementArchitecture}");
@@ -213,20 +213,17 @@ namespace AlroRex.Services
                 return ApplicationRequirementArchitecture.x86;
             }
 
-            // The SQL search target is ignored for SCCM install behaviour, so such packages depend
-            // on the include pattern alone.
-            if (architectureFromSQLSearchTarget != ApplicationRequirementArchitecture.Unknown
-                && application.MatchingSearchPattern.AppInstallBehavior != evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.SCCM)
+            if (architectureFromSQLSearchTarget != ApplicationRequirementArchitecture.Unspecified)
             {
                 return architectureFromSQLSearchTarget;
             }
 
             _logger.LogDebug($"[ARCH-TRACE]   - Returning Unspecified (no architecture inferred)");
-            return ApplicationRequirementArchitecture.Unknown;
+            return ApplicationRequirementArchitecture.Unspecified;
         }
 
         /// <summary>
-        /// Determines the machine architecture a detection object is valid on. Returns <see cref="ApplicationRequirementArchitecture.Unknown"/>
+        /// Determines the machine architecture a detection object is valid on. Returns <see cref="ApplicationRequirementArchitecture.Unspecified"/>
         /// when no architecture can be inferred, in which case the caller supplies its fallback.
         /// </summary>
         public ApplicationRequirementArchitecture InferDetectionArchitectureFromPackage(Package application)
@@ -246,7 +243,7 @@ namespace AlroRex.Services
             _logger.LogDebug($"[ARCH-TRACE]   - Inferred from SqlSearchTarget: {architectureFromSQLSearchTarget}");
 
             // Installed-product selectors take precedence over the include pattern.
-            if (architectureFromSQLSearchTarget != ApplicationRequirementArchitecture.Unknown)
+            if (architectureFromSQLSearchTarget != ApplicationRequirementArchitecture.Unspecified)
             {
                 return architectureFromSQLSearchTarget;
             }
@@ -272,7 +269,7 @@ namespace AlroRex.Services
             _logger.LogDebug($"[ARCH-TRACE]   - Returning Unspecified (no architecture inferred)");
             // Unknown tells the caller to apply its own fallback; this method never widens the
             // result the way CreateFromPackage does.
-            return ApplicationRequirementArchitecture.Unknown;
+            return ApplicationRequirementArchitecture.Unspecified;
         }
     }
 }

@@ -136,7 +136,7 @@ namespace AlroRex.Services
                             _baseBackgroundServiceLogger.LogInformation($"Work completed for {_implementingClass}");
                             backgroundServiceInterval = GetInterval();
                             _baseBackgroundServiceLogger.LogDebug($"Waiting for {backgroundServiceInterval} minute(s) before next check for {_implementingClass}");
-                            await Task.Delay(TimeSpan.FromMinutes(backgroundServiceInterval), cancellationToken);
+                            await DelayAsync(TimeSpan.FromMinutes(backgroundServiceInterval), cancellationToken);
                         }
                     }
                     else
@@ -144,7 +144,7 @@ namespace AlroRex.Services
                         _baseBackgroundServiceLogger.LogInformation($"Pre-condition check not met for {_implementingClass}. Retrying in {backgroundServiceInterval} minute(s).");
                         // This wait uses the last stored interval, which is not re-read from the
                         // registry here. Until GetInterval has run once, it is 60 minutes.
-                        await Task.Delay(TimeSpan.FromMinutes(backgroundServiceInterval), cancellationToken);
+                        await DelayAsync(TimeSpan.FromMinutes(backgroundServiceInterval), cancellationToken);
                     }
 
                     // Reaching here means the loop iteration completed cleanly (no exception),
@@ -186,6 +186,12 @@ namespace AlroRex.Services
             }
 
             _baseBackgroundServiceLogger.LogInformation($"{_implementingClass} is stopping");
+        }
+
+        // The wait between checks; a subclass may end it early.
+        protected virtual Task DelayAsync(TimeSpan delay, CancellationToken cancellationToken)
+        {
+            return Task.Delay(delay, cancellationToken);
         }
 
         protected virtual int GetInterval()

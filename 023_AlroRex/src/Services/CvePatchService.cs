@@ -94,7 +94,7 @@ namespace AlroRex.Services
                             // identifier.
                             if (string.Compare(id.Trim(), cveId, StringComparison.OrdinalIgnoreCase) == 0)
                             {
-                                patches.Add(new CvePatch(cveId, u, CvePatchSource.WSUS));
+                                patches.Add(new CvePatch(cveId, u, CvePatchSource.Wsus));
                                 updateFound = true;
                                 break;
                             }
@@ -112,7 +112,7 @@ namespace AlroRex.Services
                     {
                         // A package whose ID is already in the collection as a WSUS patch is
                         // skipped, so one item is not reported from both sources.
-                        if (patches.Contains(sdp.ID, CvePatchSource.WSUS))
+                        if (patches.Contains(sdp.ID, CvePatchSource.Wsus))
                         {
                             continue;
                         }
@@ -121,7 +121,7 @@ namespace AlroRex.Services
                         {
                             if (String.Compare(id.Trim(), cveId, StringComparison.OrdinalIgnoreCase) == 0)
                             {
-                                var sdpPatch = new CvePatch(cveId, sdp, CvePatchSource.SDP);
+                                var sdpPatch = new CvePatch(cveId, sdp, CvePatchSource.Catalog);
                                 sdpPatch.VendorName = sdp.Vendor;
                                 // Catalog lookup later fills only what is still empty, so values
                                 // set here from the package are kept.
@@ -185,7 +185,7 @@ namespace AlroRex.Services
         {
             foreach (var p in cvePatches)
             {
-                if (p.Source == CvePatchSource.Invalid)
+                if (p.Source == CvePatchSource.None)
                 {
                     continue;
                 }

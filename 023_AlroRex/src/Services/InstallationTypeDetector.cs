@@ -82,7 +82,7 @@ namespace AlroRex.Services
             {
                 // A null registry gives a null path, which is reported below as the UI not being
                 // installed.
-                string uiPath = registry?.GetRegistryValueOrDefault("PATH", null, RegistryBaseKey.Hkcu);
+                string uiPath = registry?.GetRegistryValueOrDefault("PATH", null, RegistryBaseKey.CurrentUser);
                 if (string.IsNullOrEmpty(uiPath))
                 {
                     return false;

@@ -239,7 +239,7 @@ namespace AlroRex.Services
             // Only the send itself is retried; the policy also gets the cancellation token, so
             // cancelling stops further attempts.
             await NotificationRetryPolicy.CreateAsyncPolicy(_logger, "email", cancellationToken, RetryDelayProvider)
-                .ExecuteAsync(ct => mailService.SendMailAsync(settings.SmtpSender, toRecipients, ccRecipients, subject, body, isBodyHtml: true, ct), cancellationToken)
+                .ExecuteAsync(ct => mailService.SendMailAsync(settings.SmtpSender, toRecipients, ccRecipients, subject, body, isHtml: true, ct), cancellationToken)
                 .ConfigureAwait(false);
 
             // Logged only after a successful send; if every attempt fails, the exception

@@ -14,7 +14,6 @@ using velveren.Logger.Extensions;
 using Polly;
 using System.Collections.Concurrent;
 using System.Collections.Immutable;
-using AlroRex.Services.Extensions;
 using AlroRex.Settings;
 using evlaDex.Shared.Enums;
 

@@ -43,8 +43,8 @@ namespace AlroRex.Services
             Enums.ProductType targetProductType,
             bool copyCustomOptions,
             Guid? targetTenantId,
-            Enums.PackageSource sourcePackageSource = Enums.PackageSource.LocalCustom,
-            Enums.PackageSource targetPackageSource = Enums.PackageSource.LocalCustom,
+            Enums.PackageSource sourcePackageSource = Enums.PackageSource.Customer,
+            Enums.PackageSource targetPackageSource = Enums.PackageSource.Customer,
             Guid? sourceTenantId = null,
             IList<Product>? notCopiedProducts = null)
         {

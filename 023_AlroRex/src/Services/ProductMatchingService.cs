@@ -537,7 +537,7 @@ namespace AlroRex.Services
             {
                 target.ConfigMgrAllowUserInteraction = true;
                 target.AppInstallBehavior = ScriptRunnerEnums.InstallationBehavior.User;
-                target.ConfigMgrAppLogonRequirement = PelbeFen.Enums.LogonRequirement.OnlyWhenUserIsLoggedOn;
+                target.ConfigMgrAppLogonRequirement = PelbeFen.Enums.LogonRequirement.OnlyLoggedOn;
             }
             else
             {

@@ -192,11 +192,11 @@ namespace AlroRex.Services
                 Port            = _smtpPort,
                 EnableSsl       = _useTls,
                 DeliveryMethod  = SmtpDeliveryMethod.Network,
-                UseDefaultCredentials = _authMethod == SmtpAuthenticationMethod.WindowsIntegrated
+                UseDefaultCredentials = _authMethod == SmtpAuthenticationMethod.System
             };
 
             // Configure authentication
-            if (_authMethod == SmtpAuthenticationMethod.Basic)
+            if (_authMethod == SmtpAuthenticationMethod.UserCredentials)
             {
                 // Set after the initializer because assigning Credentials last keeps
                 // UseDefaultCredentials (false for Basic) from discarding it.
@@ -204,7 +204,7 @@ namespace AlroRex.Services
             }
 
             // The password is deliberately absent from this diagnostic line.
-            _logger?.LogDebug($"SmtpClient created: [Server: {_smtpServer}] [Port: {_smtpPort}] [EnableSsl: {_useTls}] [AuthMethod: {_authMethod}] [UseDefaultCredentials: {_authMethod == SmtpAuthenticationMethod.WindowsIntegrated}]");
+            _logger?.LogDebug($"SmtpClient created: [Server: {_smtpServer}] [Port: {_smtpPort}] [EnableSsl: {_useTls}] [AuthMethod: {_authMethod}] [UseDefaultCredentials: {_authMethod == SmtpAuthenticationMethod.System}]");
 
             return smtpClient;
         }

@@ -1,6 +1,4 @@
 using velveren.Logger.Extensions;
-using velveren.Logger.Model;
-using velveren.Logger.Contracts;
 using velveren.Logger;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;

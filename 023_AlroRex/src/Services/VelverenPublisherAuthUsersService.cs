@@ -1,5 +1,4 @@
 using velveren.Logger.Extensions;
-using velveren.Logger.Model;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Factories.Interfaces;

@@ -421,7 +421,7 @@ namespace AlroRex.Services
         {
             try
             {
-                return _registry.GetRegistryValue(valueName, RegistryBaseKey.HKEY_LOCAL_MACHINE);
+                return _registry.GetRegistryValue(valueName, RegistryBaseKey.LocalMachine);
             }
             catch (RegistryProviderException ex)
             {

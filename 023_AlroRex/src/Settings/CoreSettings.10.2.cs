@@ -11,7 +11,7 @@ using TordeNia.Intune;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         private Tenant GetIntuneTenant(XElement tenantElement)
         {

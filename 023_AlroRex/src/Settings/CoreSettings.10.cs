@@ -21,7 +21,7 @@ using System.Xml;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         /// <summary>
         /// Restores automatic deployment rules that are missing from the current settings, using up
@@ -192,7 +192,7 @@ namespace AlroRex.Settings
                                 {
                                     var isMissing = !currentAdrIds.Contains(backupAdr.Id);
                                     var hasEnabledSeverity = backupAdr.Rules.Any(r => r.FilterType == IntuneADRFilterType.Severity && r.Enabled);
-                                    var hasEnabledClassification = backupAdr.Rules.Any(r => r.FilterType == IntuneADRFilterType.Classification && r.Enabled);
+                                    var hasEnabledClassification = backupAdr.Rules.Any(r => r.FilterType == IntuneADRFilterType.UpdateClassification && r.Enabled);
                                     _log?.LogDebug($"  ADR '{backupAdr.Name}' (Id: {backupAdr.Id}): " +
                                                    $"{(isMissing ? "MISSING from current" : "already present in current")}, " +
                                                    $"Severity filter: {(hasEnabledSeverity ? "enabled" : "not enabled")}, " +
@@ -207,7 +207,7 @@ namespace AlroRex.Settings
 
                                 // Only restore when a missing ADR has an enabled Severity or Classification filter.
                                 var hasSeverityEvidence   = missingAdrs.Any(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.Severity && r.Enabled));
-                                var hasClassificationEvidence = missingAdrs.Any(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.Classification && r.Enabled));
+                                var hasClassificationEvidence = missingAdrs.Any(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.UpdateClassification && r.Enabled));
                                 // The filter check is a gate for the whole tenant. Once one
                                 // missing rule has an enabled Severity or Classification filter,
                                 // every missing rule is restored, including rules without either
@@ -227,7 +227,7 @@ namespace AlroRex.Settings
                                 // filter of that type. A rule with both filter types counts in
                                 // both.
                                 restoredCount += missingAdrs.Count(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.Severity && r.Enabled));
-                                restoredClassificationCount += missingAdrs.Count(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.Classification && r.Enabled));
+                                restoredClassificationCount += missingAdrs.Count(a => a.Rules.Any(r => r.FilterType == IntuneADRFilterType.UpdateClassification && r.Enabled));
                             }
 
                             // The first backup that changes anything ends the search. A tenant
@@ -475,29 +475,29 @@ namespace AlroRex.Settings
         /// </summary>
         private static string GetSearchPatternParentPath<ProductFlag>(ProductFlag flag) where ProductFlag : IProductFlag
         {
-            // SCCM, MECM and WinGet paths start with "//" and are not tenant-scoped, so
+            // WSUS and ConfigMgr paths start with "//" and are not tenant-scoped, so
             // SelectSingleNode returns the first match in document order. The Intune and update
             // paths are scoped by the tenant's Id attribute. The container is one of three element
             // names, chosen by the package source.
             switch (flag.ProductType)
             {
-                case ProductType.SCCM:
-                case ProductType.MECM:
-                    return "//" + (flag.PackageSource == PackageSource.Velveren ? "SearchPatterns" : "CustomSearchPatterns");
+                case ProductType.WsusUpdate:
+                case ProductType.WsusCustomUpdate:
+                    return "//" + (flag.PackageSource == PackageSource.VELVEREN ? "SearchPatterns" : "CustomSearchPatterns");
 
-                case ProductType.AzureWindows:
-                case ProductType.AzureWinGet:
-                case ProductType.WinGet:
+                case ProductType.ConfigMgrApp:
+                case ProductType.ConfigMgrCustomApp:
+                case ProductType.ConfigMgrWinGetApp:
                     return "//" + VelverenCustomWinGetElement(flag.PackageSource, "Packages", "CustomPackages", "WinGetPackages");
 
-                case ProductType.Intune:
-                case ProductType.IntuneWindows:
-                case ProductType.IntuneSupersededApps:
+                case ProductType.IntuneApp:
+                case ProductType.IntuneCustomApp:
+                case ProductType.IntuneWinGetApp:
                     return $"//Tenant[@Id='{flag.TenantId}']/{VelverenCustomWinGetElement(flag.PackageSource, "Applications", "CustomApplications", "WinGetApplications")}";
 
-                case ProductType.WindowsUpdates:
-                case ProductType.IntuneUpdates:
-                case ProductType.IntuneFeatureUpdates:
+                case ProductType.IntuneUpdate:
+                case ProductType.IntuneCustomUpdate:
+                case ProductType.IntuneWinGetUpdate:
                     return $"//Tenant[@Id='{flag.TenantId}']/{VelverenCustomWinGetElement(flag.PackageSource, "Updates", "CustomUpdates", "WinGetUpdates")}";
 
                 default:

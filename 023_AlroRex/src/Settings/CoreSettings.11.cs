@@ -2,23 +2,19 @@ using System;
 using System.ComponentModel.DataAnnotations;
 using System.Security.Principal;
 using System.Xml.Linq;
-using AlroRex.Core;
-using AlroRex.Helper;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
-using velveren_Extensions;
 using evlaDex.Shared.Models;
-using velveren_usage_common;
 using System.Threading;
 using Newtonsoft.Json;
 
 namespace AlroRex.Settings
 {
 	/// <summary>Publishing service configuration data.</summary>
-	public partial class CoreSettings : Model<CoreSettings>
+	public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
 	{
 		/// <summary>
 		/// Resolved from the working directory unless a full path is combined with it elsewhere.

@@ -95,7 +95,7 @@ namespace AlroRex.Settings
             {
                 // WSUS products never carry a recreate-detection element. The flag is ignored for
                 // them and never removed.
-                if (flag.ProductType == ProductType.WSUS)
+                if (flag.ProductType == ProductType.WsusUpdate)
                 {
                     return;
                 }
@@ -157,7 +157,7 @@ namespace AlroRex.Settings
                 // container.
                 if (MoveToElement(reader, packageSource == PackageSource.VELVEREN ? "SearchPatterns" : "CustomSearchPatterns"))
                 {
-                    return ParseProductFlags(reader, productId.Value, ProductType.WSUS, packageSource, configId: configId);
+                    return ParseProductFlags(reader, productId.Value, ProductType.WsusUpdate, packageSource, configId: configId);
                 }
             }
 
@@ -177,7 +177,7 @@ namespace AlroRex.Settings
             {
                 if (MoveToElement(reader, VelverenCustomWinGetElement(packageSource, "Packages", "CustomPackages", "WinGetPackages")))
                 {
-                    return ParseProductFlags(reader, productId.Value, ProductType.ConfigMgr, packageSource, configId: configId);
+                    return ParseProductFlags(reader, productId.Value, ProductType.ConfigMgrApp, packageSource, configId: configId);
                 }
             }
 
@@ -235,21 +235,21 @@ namespace AlroRex.Settings
         /// </summary>
         private static string ResolveRootNodeName(PackageSource packageSource, ProductType producttype)
         {
-            if (producttype == ProductType.IntuneApp || producttype == ProductType.IntuneClientApp)
+            if (producttype == ProductType.IntuneApp || producttype == ProductType.IntuneCustomApp)
             {
                 return VelverenCustomWinGetElement(packageSource, "Applications", "CustomApplications", "WinGetApplications");
             }
 
-            if (producttype == ProductType.IntuneUpdate || producttype == ProductType.IntuneUpdateScript)
+            if (producttype == ProductType.IntuneUpdate || producttype == ProductType.IntuneCustomUpdate)
             {
                 return VelverenCustomWinGetElement(packageSource, "Updates", "CustomUpdates", "WinGetUpdates");
             }
 
-            if (producttype == ProductType.ConfigMgr || producttype == ProductType.ConfigMgrDeploy)
+            if (producttype == ProductType.ConfigMgrApp || producttype == ProductType.ConfigMgrCustomApp)
             {
                 return VelverenCustomWinGetElement(packageSource, "Packages", "CustomPackages", "WinGetPackages");
             }
-            if (producttype == ProductType.WSUS)
+            if (producttype == ProductType.WsusUpdate)
             {
                 return packageSource != PackageSource.VELVEREN ? "CustomSearchPatterns" : "SearchPatterns";
             }
@@ -264,7 +264,7 @@ namespace AlroRex.Settings
         private static string VelverenCustomWinGetElement(PackageSource packageSource, string velveren, string custom, string winget) => packageSource switch
         {
             PackageSource.VELVEREN => velveren,
-            PackageSource.WINGET => winget,
+            PackageSource.WinGet => winget,
             _ => custom,
         };
 
@@ -521,20 +521,20 @@ namespace AlroRex.Settings
         {
             switch (target)
             {
-                case ProductType.WSUS:
+                case ProductType.WsusUpdate:
                     return GetWsusProductFlags(settingsPath, packageSource, productId, configId);
 
-                case ProductType.ConfigMgr:
-                case ProductType.ConfigMgrDeploy:
+                case ProductType.ConfigMgrApp:
+                case ProductType.ConfigMgrCustomApp:
                 // IntuneCollection flags are stored in the ConfigMgr package containers.
                 // IntuneSupersedence and IntuneUpdateCatalog likewise share the app and update
                 // containers.
-                case ProductType.IntuneCollection:
+                case ProductType.ConfigMgrWinGetApp:
                     return GetConfigMgrProductFlags(settingsPath, packageSource, productId, configId);
 
                 case ProductType.IntuneApp:
-                case ProductType.IntuneClientApp:
-                case ProductType.IntuneSupersedence:
+                case ProductType.IntuneCustomApp:
+                case ProductType.IntuneWinGetApp:
                     // An empty Guid is rejected together with null, because the tenant lookup
                     // needs a real Id to match against.
                     if (!tenantId.HasValue || tenantId.Value == Guid.Empty)
@@ -544,8 +544,8 @@ namespace AlroRex.Settings
                     return GetIntuneAppProductFlags(settingsPath, packageSource, productId, tenantId.Value, configId);
 
                 case ProductType.IntuneUpdate:
-                case ProductType.IntuneUpdateScript:
-                case ProductType.IntuneUpdateCatalog:
+                case ProductType.IntuneCustomUpdate:
+                case ProductType.IntuneWinGetUpdate:
                     if (!tenantId.HasValue || tenantId.Value == Guid.Empty)
                     {
                         throw new ArgumentNullException(nameof(tenantId), "Tenant ID is required for IntuneUpdate product flags.");
@@ -574,23 +574,23 @@ namespace AlroRex.Settings
                     switch (settingsReader.Name)
                     {
                         case "SearchPatterns":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.VELVEREN, ProductType.WSUS));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.VELVEREN, ProductType.WsusUpdate));
                             break;
 
                         case "CustomSearchPatterns":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.CUSTOM, ProductType.WSUS));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.Customer, ProductType.WsusUpdate));
                             break;
 
                         case "Packages":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.VELVEREN, ProductType.ConfigMgr));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.VELVEREN, ProductType.ConfigMgrApp));
                             break;
 
                         case "CustomPackages":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.CUSTOM, ProductType.ConfigMgr));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.Customer, ProductType.ConfigMgrApp));
                             break;
 
                         case "WinGetPackages":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WINGET, ProductType.ConfigMgr));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WinGet, ProductType.ConfigMgrApp));
                             break;
 
                         case "Tenant":
@@ -607,7 +607,7 @@ namespace AlroRex.Settings
                             break;
 
                         case "CustomApplications":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.CUSTOM, ProductType.IntuneApp));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.Customer, ProductType.IntuneApp));
                             break;
 
                         case "Updates":
@@ -615,15 +615,15 @@ namespace AlroRex.Settings
                             break;
 
                         case "CustomUpdates":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.CUSTOM, ProductType.IntuneUpdate));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.Customer, ProductType.IntuneUpdate));
                             break;
 
                         case "WinGetApplications":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WINGET, ProductType.IntuneApp));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WinGet, ProductType.IntuneApp));
                             break;
 
                         case "WinGetUpdates":
-                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WINGET, ProductType.IntuneUpdate));
+                            productsNodes.Add(new ElementInfo(settingsReader.Name, PackageSource.WinGet, ProductType.IntuneUpdate));
                             break;
                     }
                 }

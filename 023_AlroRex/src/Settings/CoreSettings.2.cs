@@ -19,7 +19,7 @@ using velveren.Logger.Extensions;
 /// The CoreSettings class inherits from the Model base class and represents the main settings for the RallaTix Core.
 /// It contains several properties that define the behavior of the RallaTix Core.
 /// </summary>
-public partial class CoreSettings : Model<CoreSettings>
+public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
 {
     #region Various
 
@@ -79,10 +79,8 @@ public partial class CoreSettings : Model<CoreSettings>
             SqlPassword == sentinel,
             "WSUS SQL password",
             current,
-            () => SameTarget(current.WsusServerName ?? string.Empty, WsusServerName ?? string.Empty, StringComparison.OrdinalIgnoreCase)
-                && SameTarget(current.WsusDatabaseName ?? string.Empty, WsusDatabaseName ?? string.Empty, StringComparison.OrdinalIgnoreCase)
-                && current.SqlConnectionMethod == SqlConnectionMethod
-                && SameTarget(current.SqlUsername ?? string.Empty, SqlUsername ?? string.Empty),
+            () => current.UseSystemAccount == UseSystemAccount
+                && SameTarget(current.SqlLogin ?? string.Empty, SqlLogin ?? string.Empty),
             () => SqlPassword = current.SqlPassword,
             unresolved,
             scalarSecretRestores);
@@ -91,20 +89,18 @@ public partial class CoreSettings : Model<CoreSettings>
             "ConfigMgr SMS password",
             current,
             () => SameTarget(current.SmsProviderName ?? string.Empty, SmsProviderName ?? string.Empty, StringComparison.OrdinalIgnoreCase)
-                && SameTarget(current.SmsSiteCode ?? string.Empty, SmsSiteCode ?? string.Empty, StringComparison.OrdinalIgnoreCase)
-                && current.SmsConnectionMethod == SmsConnectionMethod
-                && SameTarget(current.SmsUsername ?? string.Empty, SmsUsername ?? string.Empty),
+                && current.SmsImpersonation == SmsImpersonation
+                && SameTarget(current.SmsLogin ?? string.Empty, SmsLogin ?? string.Empty),
             () => SmsPassword = current.SmsPassword,
             unresolved,
             scalarSecretRestores);
-        // The site id is matched on provider and site code only, so changing the connection method
-        // or user keeps it.
+        // The site id is matched on the provider only, so changing the connection method or user
+        // keeps it.
         AddRestoreIfTargetMatches(
             SmsSiteId == sentinel,
             "ConfigMgr SMS site id",
             current,
-            () => SameTarget(current.SmsProviderName ?? string.Empty, SmsProviderName ?? string.Empty, StringComparison.OrdinalIgnoreCase)
-                && SameTarget(current.SmsSiteCode ?? string.Empty, SmsSiteCode ?? string.Empty, StringComparison.OrdinalIgnoreCase),
+            () => SameTarget(current.SmsProviderName ?? string.Empty, SmsProviderName ?? string.Empty, StringComparison.OrdinalIgnoreCase),
             () => SmsSiteId = current.SmsSiteId,
             unresolved,
             scalarSecretRestores);
@@ -430,11 +426,11 @@ public partial class CoreSettings : Model<CoreSettings>
         }
         // Integrated authentication needs no credentials. Any method other than Integrated or SQL
         // counts as incomplete.
-        if (ScanSccmConnectionMethod == ScanSccmAuthMethod.Integrated)
+        if (ScanSccmConnectionMethod == ScanSccmAuthMethod.CurrentUser)
         {
             return true;
         }
-        return ScanSccmConnectionMethod == ScanSccmAuthMethod.SQL
+        return ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser
             && !string.IsNullOrWhiteSpace(ScanSccmUsername)
             && !string.IsNullOrWhiteSpace(ScanSccmPassword);
     }

@@ -2,29 +2,17 @@ using CylaTra;
 using Microsoft.ConfigurationManagement.ApplicationManagement;
 using Microsoft.ConfigurationManagement.ApplicationManagement.Serialization;
 using Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine;
-using AlroRex.CustomRepository;
-using AlroRex.Models;
 using AlroRex.Notifications;
-using AlroRex.PackageCreation;
-using AlroRex.ProductCatalog;
 using AlroRex.Settings.Interfaces;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
 using velveren.Logger;
-using VELVEREN_Core.Model;
-using TordeNia.CmSql;
-using TordeNia.CustomSupportedProducts;
 using TordeNia.Intune;
-using TordeNia.LocalSupportedProducts;
-using TordeNia.ProductCatalog;
-using TordeNia.SUP;
-using velveren_Diagnostics.Support_Tool;
 using evlaDex.Shared.Models;
 using velveren.Logger.Extensions;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
-using System.DirectoryServices.AccountManagement;
 using System.Globalization;
 using System.IO;
 using System.Linq;
@@ -37,7 +25,6 @@ using System.Xml.Linq;
 
 namespace AlroRex.Settings
 {
-    [Serializable]
     public partial class CoreSettings : Model<CoreSettings>, ISettings, ISupportedProductsSettings
     {
         #region SettingsBackupMethodes

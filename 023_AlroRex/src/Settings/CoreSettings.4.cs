@@ -2,7 +2,6 @@
 
 using System;
 using System.Collections.Generic;
-using System.Collections.Immutable;
 using System.IO;
 using System.Linq;
 using System.Security.Principal;
@@ -10,16 +9,10 @@ using System.Xml;
 using System.Xml.Serialization;
 using Newtonsoft.Json.Serialization;
 using velveren.Logger;
-using velveren.Logger.Enum;
 using velveren.Logger.Extensions;
-using velveren.Usage.Common;
-using AlroRex.Models;
-using IxnoVik.Error_Handling;
 using PelbeFen;
 using CylaTra;
 using TordeNia;
-using RallaTix_Serializers;
-using velveren_DependencyProviders;
 using evlaDex.Shared.Models;
 
 #endregion
@@ -29,7 +22,7 @@ namespace AlroRex.Settings
     /// <summary>
     /// Core Settings
     /// </summary>
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         /// <summary>
         /// Schedules a background backup with a single trailing run, coalescing rapid save hooks

@@ -15,7 +15,7 @@ using System.Xml;
 
 namespace AlroRex.Settings
 {
-	public partial class CoreSettings : Model<CoreSettings>
+	public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
 	{
 		/// <summary>
 		/// Emits one &lt;Options target="..."&gt; element; the "AllVendors" entry is the baseline
@@ -130,13 +130,13 @@ namespace AlroRex.Settings
 				}
 				// Enum values are stored as their integer codes, so renumbering these enums
 				// changes what saved files mean.
-				if (options.AppInstallBehavior != ScriptRunnerEnums.InstallationBehavior.UserInteractionNotAllowed)
+				if (options.AppInstallBehavior != ScriptRunnerEnums.InstallationBehavior.System)
 				{
 					writer.WriteElementString("InstallationBehavior", ((int)options.AppInstallBehavior).ToString());
 				}
 
 				// ConfigMgr specific options
-				if (options.ConfigMgrAppProgramVisibility != Enums.ProgramVisibility.Visible)
+				if (options.ConfigMgrAppProgramVisibility != Enums.ProgramVisibility.Normal)
 				{
 					writer.WriteElementString("ProgramVisibility", ((int)options.ConfigMgrAppProgramVisibility).ToString());
 				}
@@ -144,7 +144,7 @@ namespace AlroRex.Settings
 				{
 					writer.WriteElementString("InheritProgramVisibility", Convert.ToString(options.InheritProgramVisibility));
 				}
-				if (options.ConfigMgrAppRestartBehavior != Enums.RestartBehavior.Auto)
+				if (options.ConfigMgrAppRestartBehavior != Enums.RestartBehavior.BasedOnExitCode)
 				{
 					writer.WriteElementString("RestartBehavior", ((int)options.ConfigMgrAppRestartBehavior).ToString());
 				}
@@ -152,7 +152,7 @@ namespace AlroRex.Settings
 				{
 					writer.WriteElementString("InheritRestartBehavior", Convert.ToString(options.InheritRestartBehavior));
 				}
-				if (options.ConfigMgrAppLogonRequirement != Enums.LogonRequirement.WhetherOrNotUserLoggedOn)
+				if (options.ConfigMgrAppLogonRequirement != Enums.LogonRequirement.LoggedOnOrOff)
 				{
 					writer.WriteElementString("LogonRequirement", ((int)options.ConfigMgrAppLogonRequirement).ToString());
 				}
@@ -215,7 +215,7 @@ namespace AlroRex.Settings
 				{
 					writer.WriteElementString("SccmFolder", options.SccmFolder);
 				}
-				if (options.SccmAppUpdateMode != Enums.UpdateMode.AllSupersededApps)
+				if (options.SccmAppUpdateMode != Enums.UpdateMode.Inherited)
 				{
 					// Unlike the other enums, this one is stored by name, not by integer code.
 					writer.WriteElementString("SccmAppUpdateMode", options.SccmAppUpdateMode.ToString());

@@ -20,7 +20,7 @@ using System.Xml.Linq;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         #region Private Methods
         void SetScheduleFromXml(XElement currentElement)
@@ -87,7 +87,7 @@ namespace AlroRex.Settings
                         ScheduleTime = GetTime(ref strMonthly);
                         break;
                     case "DayOfTheNthWeek":
-                        ScheduleMethod = Enums.SyncScheduleType.NthWeekDay;
+                        ScheduleMethod = Enums.SyncScheduleType.DayOfTheNthWeek;
                         string strDayOfTheNthWeek = currentElement.Value;
                         ScheduleDay = DayOfWeek.Friday;
                         ScheduleRank = 1;
@@ -115,7 +115,7 @@ namespace AlroRex.Settings
                         break;
                     case "LastWeekDayOfTheMonth":
                         string strLastWeekDayOfTheMonthWeek = currentElement.Value;
-                        ScheduleMethod = Enums.SyncScheduleType.LastWeekDay;
+                        ScheduleMethod = Enums.SyncScheduleType.LastWeekDayOfTheMonth;
                         ScheduleDay = DayOfWeek.Friday;
                         try
                         {
@@ -128,7 +128,7 @@ namespace AlroRex.Settings
                         break;
                     case "LastDayOfTheMonth":
                         string strLastWeek = currentElement.Value;
-                        ScheduleMethod = Enums.SyncScheduleType.LastDay;
+                        ScheduleMethod = Enums.SyncScheduleType.LastDayOfTheMonth;
                         ScheduleTime = GetTime(ref strLastWeek);
                         break;
                 }
@@ -185,7 +185,7 @@ namespace AlroRex.Settings
                         Enabled = bool.TryParse((string)element.Attribute("enabled"), out bool enabled) ? enabled : true,
                         RunMissedOnStartup = bool.TryParse((string)element.Attribute("runmissedsynconstartup"), out bool miss) && miss,
                         OverlapBehavior = Enum.TryParse((string)element.Attribute("overlap"), true, out ScheduleOverlapBehavior behavior)
-                            && Enum.IsDefined(typeof(ScheduleOverlapBehavior), behavior) ? behavior : ScheduleOverlapBehavior.AllowOverlap,
+                            && Enum.IsDefined(typeof(ScheduleOverlapBehavior), behavior) ? behavior : ScheduleOverlapBehavior.Wait,
                         Recurrence = ReadSyncScheduleModelFromXml(element),
                         Scope = ReadSyncScopeFromXml(element.Element("Scope")),
                     };

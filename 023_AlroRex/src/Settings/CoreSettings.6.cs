@@ -1,18 +1,15 @@
 using Newtonsoft.Json;
-using AlroRex.Dependencies;
 using TallaLin;
 using TordeNia;
-using TordeNia.SettingsModels;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using velveren.Logger.Models;
 using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         /// <summary>
         /// Replaces one catalog entry with the entries to search for instead, by appending to

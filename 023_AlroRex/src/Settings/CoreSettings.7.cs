@@ -1,12 +1,7 @@
 using Microsoft.Extensions.Logging.Abstractions;
-using AlroRex.Model;
 using AlroRex.Utilities;
-using AlroRex.WebHooks;
-using TallaLin.Abstractions;
 using PelbeFen;
 using TordeNia;
-using TordeNia.Internal;
-using evlaDex.Shared.Interfaces;
 using evlaDex.Shared.Models;
 using velveren.Logger.Extensions;
 using System;
@@ -15,7 +10,7 @@ using System.Xml.Linq;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         #region Methods
 
@@ -261,11 +256,11 @@ namespace AlroRex.Settings
                                 // credentials. "true" gives NoAuthentication.
                                 if (Item.Attribute("auth").Value == "True")
                                 {
-                                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.Credentials;
+                                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.UserCredentials;
                                 }
                                 else
                                 {
-                                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.NoAuthentication;
+                                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.Anonymous;
                                 }
                             }
                             // These four attributes are required. A missing one throws, and Server
@@ -329,10 +324,10 @@ namespace AlroRex.Settings
                 }
                 // Credentials with both login and password blank are downgraded, so an empty
                 // credential pair is never used.
-                if (SmtpAuthMethod == Enums.SmtpAuthenticationMethod.Credentials &&
+                if (SmtpAuthMethod == Enums.SmtpAuthenticationMethod.UserCredentials &&
                     string.IsNullOrWhiteSpace(SmtpLogin) && string.IsNullOrWhiteSpace(SmtpPassword))
                 {
-                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.NoAuthentication;
+                    SmtpAuthMethod = Enums.SmtpAuthenticationMethod.Anonymous;
                 }
             }
             catch (Exception exc) when (!_throwOnLoadFailure)
@@ -393,7 +388,7 @@ namespace AlroRex.Settings
                         var value = GetDecryptedWebHook(item.Value);
                         if (!string.IsNullOrWhiteSpace(item.Value) && item.Attribute("label") != null)
                         {
-                            var newMSTeams = new NotificationWebhook(item.Attribute("label").Value, value, Enums.NotificationCategory.none, Enums.MessagingSystem.MSTeams);
+                            var newMSTeams = new NotificationWebhook(item.Attribute("label").Value, value, Enums.NotificationCategory.All, Enums.MessagingSystem.MSTeams);
                             newMSTeams.PerProductNotifications = perProduct;
                             NotificationWebhooks.Add(newMSTeams);
                         }
@@ -403,7 +398,7 @@ namespace AlroRex.Settings
                 {
                     // With no child elements, the element's own text is taken as one webhook under
                     // a fixed label, even when that text is blank.
-                    var newMSTeams = new NotificationWebhook("VELVEREN Notifications", GetDecryptedWebHook(xElement.Value), Enums.NotificationCategory.none, Enums.MessagingSystem.MSTeams);
+                    var newMSTeams = new NotificationWebhook("VELVEREN Notifications", GetDecryptedWebHook(xElement.Value), Enums.NotificationCategory.All, Enums.MessagingSystem.MSTeams);
                     newMSTeams.PerProductNotifications = perProduct;
                     NotificationWebhooks.Add(newMSTeams);
                 }
@@ -586,9 +581,9 @@ namespace AlroRex.Settings
                             }
                             else
                             {
-                                // An item without notifyLevel gets category none. Its system is
+                                // An item without notifyLevel gets category All. Its system is
                                 // MSTeams unless the root names a target.
-                                var newMSTeams = new NotificationWebhook(item.Attribute("label").Value, value, Enums.NotificationCategory.none, attr == null ? Enums.MessagingSystem.MSTeams : multiTargetEnum);
+                                var newMSTeams = new NotificationWebhook(item.Attribute("label").Value, value, Enums.NotificationCategory.All, attr == null ? Enums.MessagingSystem.MSTeams : multiTargetEnum);
                                 if (attrPerProduct != null)
                                 {
                                     newMSTeams.PerProductNotifications = perProduct;
@@ -604,7 +599,7 @@ namespace AlroRex.Settings
                     // becomes a single webhook with a fixed label.
                     if (!xElement.IsEmpty)
                     {
-                        NotificationWebhooks.Add(new NotificationWebhook("VELVEREN Notifications", GetDecryptedWebHook(xElement.Value), Enums.NotificationCategory.none));
+                        NotificationWebhooks.Add(new NotificationWebhook("VELVEREN Notifications", GetDecryptedWebHook(xElement.Value), Enums.NotificationCategory.All));
                     }
                 }
 

@@ -11,7 +11,7 @@ using static PelbeFen.Enums;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         #region Global properties
         /// <summary>
@@ -25,7 +25,7 @@ namespace AlroRex.Settings
             switch (rule.FilterType)
             {
                 // bool filters
-                case IntuneADRFilterType.Bool:
+                case IntuneADRFilterType.HasCVE:
                     foreach (var ruleString in ruleList)
                     {
                         // Enables the value equal to the parsed string and disables the other one,
@@ -38,7 +38,7 @@ namespace AlroRex.Settings
                     break;
 
                 // enum filter values: security rating
-                case IntuneADRFilterType.Enum_SecurityRating:
+                case IntuneADRFilterType.Severity:
                     // Enum.Parse is case-sensitive and throws on an unknown name. First throws
                     // when no value matches. These cases only enable values, so values already
                     // enabled stay enabled.
@@ -48,7 +48,7 @@ namespace AlroRex.Settings
                     break;
 
                 // enum filter values: category
-                case IntuneADRFilterType.Enum_Category:
+                case IntuneADRFilterType.UpdateClassification:
                     {
                         foreach (var ruleString in ruleList)
                             rule.Values.First(r => r.Value.Equals(Enum.Parse(typeof(WsusPackageUpdateClassification), ruleString))).Enabled = true;
@@ -57,7 +57,7 @@ namespace AlroRex.Settings
                     }
 
                 // string filter values: english number
-                case IntuneADRFilterType.String_EnglishNumber:
+                case IntuneADRFilterType.Title:
 
                     // Each string is appended as a new value and is not checked against existing
                     // values, so repeated calls or duplicate strings add duplicate entries.

@@ -12,7 +12,7 @@ using ScanSccmAuthMethod = PelbeFen.Enums.ScanSccmAuthMethod;
 
 namespace AlroRex.Settings
 {
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         #region Application Settings
 
@@ -140,15 +140,15 @@ namespace AlroRex.Settings
                 {
                     // A switch with when-guards is used because enum ToString() results are not
                     // constants, so they cannot be used as case labels.
-                    case var value when value == PackageUpdateOptions.AutomaticLatest.ToString():
-                        PackageUpdateOption = PackageUpdateOptions.AutomaticLatest;
+                    case var value when value == PackageUpdateOptions.CreateNewOne.ToString():
+                        PackageUpdateOption = PackageUpdateOptions.CreateNewOne;
                         break;
-                    case var value when value == PackageUpdateOptions.StaticToLatest.ToString():
-                        PackageUpdateOption = PackageUpdateOptions.StaticToLatest;
+                    case var value when value == PackageUpdateOptions.UpdateAndDistribute.ToString():
+                        PackageUpdateOption = PackageUpdateOptions.UpdateAndDistribute;
                         break;
-                    case var value when value == PackageUpdateOptions.Manual.ToString():
-                        // Migrate any stored Manual value to the merged StaticToLatest mode.
-                        PackageUpdateOption = PackageUpdateOptions.StaticToLatest;
+                    case var value when value == PackageUpdateOptions.UpdateOnly.ToString():
+                        // Migrate any stored UpdateOnly value to UpdateAndDistribute.
+                        PackageUpdateOption = PackageUpdateOptions.UpdateAndDistribute;
                         break;
                     default:
                         _log?.LogWarning($"Unsupported PackageUpdateOption: {currentElement.Value}");
@@ -224,7 +224,7 @@ namespace AlroRex.Settings
                 ScanSccmConnectionMethod = (ScanSccmAuthMethod)Convert.ToInt32(Enum.Parse(typeof(ScanSccmAuthMethod), currentElement.Attribute("AuthMethod").Value));
                 // For any method other than Credential, the username and password are not read, so
                 // any earlier values stay as they were.
-                if (ScanSccmConnectionMethod == ScanSccmAuthMethod.Credential)
+                if (ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser)
                 {
                     ScanSccmUsername = currentElement.Attribute("Username").Value;
                     ScanSccmPassword = DecryptPassword(currentElement.Attribute("Password").Value);

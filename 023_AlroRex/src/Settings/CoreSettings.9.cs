@@ -11,20 +11,12 @@ using Newtonsoft.Json;
 using velveren.Logger.Extensions;
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
-using AlroRex.Configuration;
-using AlroRex.Configuration.Enterprise;
 using AlroRex.Crypto;
-using AlroRex.History;
-using AlroRex.Packages;
-using AlroRex.Packages.Actions;
-using AlroRex.Packages.History;
 using AlroRex.Reporting;
 using AlroRex.Services;
-using AlroRex.Synchronization;
 using PelbeFen;
 using CylaTra;
 using TordeNia;
-using TordeNia.Inventory;
 using TordeNia.Intune;
 using static PelbeFen.Enums;
 
@@ -33,7 +25,7 @@ namespace AlroRex.Settings;
 /// <summary>
 ///     CoreSettings will load or create the configuration for the RallaTix - Worker module.
 /// </summary>
-public partial class CoreSettings : Model<CoreSettings>
+public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
 {
     /// <summary>
     /// Element names are matched case-sensitively, and unknown elements are ignored. A malformed
@@ -317,7 +309,7 @@ public partial class CoreSettings : Model<CoreSettings>
                     writer.WriteAttributeString("day", ScheduleDay.ToString());
                     writer.WriteValue(FormattedScheduleTime());
                     break;
-                case SyncScheduleType.NthWeekday:
+                case SyncScheduleType.DayOfTheNthWeek:
                     // These method strings differ from the enum member names, so whatever reads
                     // this element must match them exactly.
                     writer.WriteAttributeString("method", "DayOfTheNthWeek");
@@ -327,12 +319,12 @@ public partial class CoreSettings : Model<CoreSettings>
                     writer.WriteAttributeString("offset", OffsetDay.ToString());
                     writer.WriteValue(FormattedScheduleTime());
                     break;
-                case SyncScheduleType.LastWeekDayOfMonth:
+                case SyncScheduleType.LastWeekDayOfTheMonth:
                     writer.WriteAttributeString("method", "LastWeekDayOfTheMonth");
                     writer.WriteAttributeString("day", ScheduleDay.ToString());
                     writer.WriteValue(FormattedScheduleTime());
                     break;
-                case SyncScheduleType.LastDayOfMonth:
+                case SyncScheduleType.LastDayOfTheMonth:
                     writer.WriteAttributeString("method", "LastDayOfTheMonth");
                     writer.WriteValue(FormattedScheduleTime());
                     break;
@@ -464,8 +456,8 @@ public partial class CoreSettings : Model<CoreSettings>
             callingClassName = st.GetFrame(3).GetMethod().ReflectedType.Name;
 
             if (string.Compare(callingClassName, "FrmSettings", true) == 0)
-                return CallingProcess.FrmAdmin;
-            if (string.Compare(callingClassName, "Worker", true) == 0) return CallingProcess.Worker;
+                return CallingProcess.User;
+            if (string.Compare(callingClassName, "Worker", true) == 0) return CallingProcess.Service;
         }
         catch
         {
@@ -494,9 +486,9 @@ public partial class CoreSettings : Model<CoreSettings>
                 case SyncScheduleType.Hourly:
                     methodName = "hourly";
                     break;
-                case SyncScheduleType.LastDayOfMonth:
-                case SyncScheduleType.LastWeekDayOfMonth:
-                case SyncScheduleType.NthWeekday:
+                case SyncScheduleType.LastDayOfTheMonth:
+                case SyncScheduleType.LastWeekDayOfTheMonth:
+                case SyncScheduleType.DayOfTheNthWeek:
                 case SyncScheduleType.Monthly:
                     methodName = "monthly";
                     break;

@@ -19,7 +19,7 @@ using evlaDex.Shared.Models;
 namespace AlroRex.Settings
 {
     [Serializable]
-    public partial class CoreSettings : Model<CoreSettings>
+    public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     {
         private bool _trailingBackupScheduled;
         private long _settingsSaveVersion;
@@ -420,9 +420,9 @@ namespace AlroRex.Settings
         #region Messaging Provider Abstraction
 
         /// <summary>
-        /// The active messaging provider for sync reports. <see cref="MessagingSystem.Email"/> is the default.
+        /// The active messaging provider for sync reports. <see cref="MessagingSystem.MSTeams"/> is the default.
         /// </summary>
-        public MessagingSystem MessagingTarget { get; set; } = MessagingSystem.Email;
+        public MessagingSystem MessagingTarget { get; set; } = MessagingSystem.MSTeams;
 
         /// <summary>
         /// Incoming-webhook URLs that sync report notifications are sent to.

@@ -91,7 +91,7 @@ namespace AlroRex.Settings
             {
                 // Choosing None deletes the whole subkey instead of writing values, so Get then
                 // finds no method.
-                if (configuration.ProxyMethod == ProxyMethods.None)
+                if (configuration.ProxyMethod == ProxyMethods.NoProxy)
                 {
                     Clear();
                     return;
@@ -103,7 +103,7 @@ namespace AlroRex.Settings
 
                 // Only the Specific method keeps credentials; other methods overwrite login and
                 // password with empty strings so old credentials do not linger.
-                if (configuration.ProxyMethod == ProxyMethods.Specific)
+                if (configuration.ProxyMethod == ProxyMethods.ExpliciteProxyWithAuth)
                 {
                     _registry.SetValueInSubKey(SubKeyPath, ValueLogin, configuration.ProxyLogin ?? string.Empty, RegistryBaseKey.LocalMachine);
                     _registry.SetValueInSubKey(SubKeyPath, ValuePassword, Protect(configuration.ProxyPassword), RegistryBaseKey.LocalMachine);

@@ -35,12 +35,12 @@ namespace TallaLin.Implementations
             {
                 // This entry is written only after the lock is held, although it reads as a
                 // request.
-                _eventLogHelper.WriteEntry($"{callerName} has requested read lock on Settings.xml, Entering read lock", EventLogEntryType.Information, EventLogHelper.EventID.LockReadRequested);
+                _eventLogHelper.WriteEntry($"{callerName} has requested read lock on Settings.xml, Entering read lock", EventLogEntryType.Information, EventLogHelper.EventID.EnterSlimReadLock);
                 return new Releaser(_lock, LockType.Read, callerName, _eventLogHelper);
             }
             else
             {
-                _eventLogHelper.WriteEntry($"{callerName} failed to enter read lock within {_timeout} ms", EventLogEntryType.Error, EventLogHelper.EventID.LockReadFailed);
+                _eventLogHelper.WriteEntry($"{callerName} failed to enter read lock within {_timeout} ms", EventLogEntryType.Error, EventLogHelper.EventID.SlimReadLockTimeout);
                 throw new TimeoutException($"{callerName} failed to enter read lock within {_timeout} ms");
             }
         }
@@ -49,12 +49,12 @@ namespace TallaLin.Implementations
         {
             if (_lock.TryEnterWriteLock(_timeout))
             {
-                _eventLogHelper.WriteEntry($"{callerName} has requested write lock on Settings.xml, Entering write lock", EventLogEntryType.Information, EventLogHelper.EventID.LockWriteRequested);
+                _eventLogHelper.WriteEntry($"{callerName} has requested write lock on Settings.xml, Entering write lock", EventLogEntryType.Information, EventLogHelper.EventID.EnterSlimWriteLock);
                 return new Releaser(_lock, LockType.Write, callerName, _eventLogHelper);
             }
             else
             {
-                _eventLogHelper.WriteEntry($"{callerName} failed to enter write lock within {_timeout} ms", EventLogEntryType.Error, EventLogHelper.EventID.LockWriteFailed);
+                _eventLogHelper.WriteEntry($"{callerName} failed to enter write lock within {_timeout} ms", EventLogEntryType.Error, EventLogHelper.EventID.SettingsWriteLockTimeout);
                 throw new TimeoutException($"{callerName} failed to enter write lock within {_timeout} ms");
             }
         }
@@ -86,12 +86,12 @@ namespace TallaLin.Implementations
                     _perfTimerLogger.Dispose();
                     if (_lockType == LockType.Read)
                     {
-                        _eventLogHelper.WriteEntry($"{_callerName} exiting read lock after {_stopwatch.ElapsedMilliseconds} ms", EventLogEntryType.Information, EventLogHelper.EventID.LockReadReleased);
+                        _eventLogHelper.WriteEntry($"{_callerName} exiting read lock after {_stopwatch.ElapsedMilliseconds} ms", EventLogEntryType.Information, EventLogHelper.EventID.ExitSlimReadLock);
                         _lock.ExitReadLock();
                     }
                     else
                     {
-                        _eventLogHelper.WriteEntry($"{_callerName} exiting write lock after {_stopwatch.ElapsedMilliseconds} ms", EventLogEntryType.Information, EventLogHelper.EventID.LockWriteReleased);
+                        _eventLogHelper.WriteEntry($"{_callerName} exiting write lock after {_stopwatch.ElapsedMilliseconds} ms", EventLogEntryType.Information, EventLogHelper.EventID.ExitSlimWriteLock);
                         _lock.ExitWriteLock();
                     }
                     _disposed = true;

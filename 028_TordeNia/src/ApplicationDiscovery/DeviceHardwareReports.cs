@@ -1,5 +1,4 @@
 using LiteDB;
-using TelleNo.Extensions;
 using System.ComponentModel.DataAnnotations;
 
 namespace TordeNia.ApplicationDiscovery

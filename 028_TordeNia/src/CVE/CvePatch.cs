@@ -26,14 +26,14 @@ namespace TordeNia.CVE
 
             switch (source)
             {
-                case CvePatchSource.Viable:
-                    Status = CvePatchStatus.Viable;
+                case CvePatchSource.Catalog:
+                    Status = CvePatchStatus.Available;
                     break;
-                case CvePatchSource.PackageMetadata:
+                case CvePatchSource.Wsus:
                     Status = CvePatchStatus.Published;
                     break;
-                // Nvd and any other source keep the NoPatch initial status.
-                case CvePatchSource.Nvd:
+                // None and any other source keep the Unavailable initial status.
+                case CvePatchSource.None:
                     break;
                 default:
                     break;
@@ -47,8 +47,8 @@ namespace TordeNia.CVE
         public CvePatch(string cveId)
         {
             CveID = cveId;
-            Source = CvePatchSource.Undefined;
-            Status = CvePatchStatus.NoPatch;
+            Source = CvePatchSource.None;
+            Status = CvePatchStatus.Unavailable;
         }
 
         /// <summary>
@@ -79,7 +79,7 @@ namespace TordeNia.CVE
         /// <summary>
         /// Current status of this CvePatch
         /// </summary>
-        public CvePatchStatus Status { get; } = CvePatchStatus.NoPatch;
+        public CvePatchStatus Status { get; } = CvePatchStatus.Unavailable;
 
         /// <summary>
         /// Name of the vendor associated with this CvePatch

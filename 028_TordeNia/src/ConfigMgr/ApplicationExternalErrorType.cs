@@ -1,5 +1,4 @@
 using LiteDB;
-using TelleNo.Extensions;
 using PelbeFen;
 
 namespace TordeNia.ConfigMgr

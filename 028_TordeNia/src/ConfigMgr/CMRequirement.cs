@@ -1,8 +1,6 @@
 #nullable enable
 using System;
 using System.Collections.Generic;
-using TordeNia.ConfigMgr.Enums;
-using TordeNia.Enums;
 
 namespace TordeNia.ConfigMgr {
     /// <summary>

@@ -1,5 +1,4 @@
 #nullable enable
-using TordeNia.ConfigMgr.Enums;
 using System.Collections.Generic;
 
 namespace TordeNia.ConfigMgr {

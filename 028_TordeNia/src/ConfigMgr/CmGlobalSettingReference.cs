@@ -1,5 +1,4 @@
 #nullable enable
-using TordeNia.ConfigMgr.Enums;
 
 namespace TordeNia.ConfigMgr {
     /// <summary>

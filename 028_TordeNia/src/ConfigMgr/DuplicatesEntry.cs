@@ -1,6 +1,4 @@
 using System;
-using PelbeFen.Logging;
-using TordeNia.Enums;
 using evlaDex.Shared.Models;
 
 namespace TordeNia.ConfigMgr {

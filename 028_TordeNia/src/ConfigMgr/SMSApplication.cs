@@ -59,11 +59,11 @@ namespace TordeNia.ConfigMgr
         public Bitmap Icon { get; set; } = null;
         public bool IsDowngradedApp { get; set; }
         public bool IsFeatured { get; set; }
-        public ScriptRunnerEnums.InstallationBehavior InstallationBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.UninstallPrevious;
+        public ScriptRunnerEnums.InstallationBehavior InstallationBehavior { get; set; } = ScriptRunnerEnums.InstallationBehavior.System;
         public string Keywords { get; set; } = string.Empty;
         public string KillProcess { get; set; } = string.Empty;
         public string Language { get; set; } = "en";
-        public Enums.LogonRequirement LogonRequirement { get; set; } = Enums.LogonRequirement.WhetherOrNotUserLoggedOn;
+        public Enums.LogonRequirement LogonRequirement { get; set; } = Enums.LogonRequirement.LoggedOnOrOff;
         public string Manufacturer { get; set; } = string.Empty;
         public int MaxRuntime { get; set; } = 120;
         public string MsiProductCode { get; set; } = string.Empty;

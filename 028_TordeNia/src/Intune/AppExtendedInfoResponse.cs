@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using CyraTia;
 using Newtonsoft.Json;
 
 namespace TordeNia.Intune;

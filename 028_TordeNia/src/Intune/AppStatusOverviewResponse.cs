@@ -1,4 +1,5 @@
 using System;
+using CyraTia;
 using System.Collections.Generic;
 using System.Text;
 using Newtonsoft.Json;

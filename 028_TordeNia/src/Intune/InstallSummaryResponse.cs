@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using CyraTia;
 
 namespace TordeNia.Intune;
 public class InstallSummaryResponse : GraphResponseBase, IDataSelector<MobileAppInstallSummary>

@@ -70,7 +70,7 @@ public class IntuneDynamicAssignmentFilter : Model<IntuneDynamicAssignmentFilter
         {
             default:
                 return;
-            case Enums.IntuneADRFilterType.Detection:
+            case Enums.IntuneADRFilterType.HasCVE:
             {
                 var yesRule = new IntuneADRFilterValue { Value = true, Enabled = true };
                 var noRule = new IntuneADRFilterValue { Value = false, Enabled = false };
@@ -80,7 +80,7 @@ public class IntuneDynamicAssignmentFilter : Model<IntuneDynamicAssignmentFilter
 
                 return;
             }
-            case Enums.IntuneADRFilterType.SecurityRating:
+            case Enums.IntuneADRFilterType.Severity:
             {
                 foreach (var value in Enum.GetValues(typeof(Enums.WsusSecurityRating)))
                 {
@@ -99,12 +99,6 @@ public class IntuneDynamicAssignmentFilter : Model<IntuneDynamicAssignmentFilter
                 return;
             }
             case Enums.IntuneADRFilterType.Title:
-            case Enums.IntuneADRFilterType.FriendlyName:
-            case Enums.IntuneADRFilterType.UpdateKb:
-            case Enums.IntuneADRFilterType.ProductType:
-            case Enums.IntuneADRFilterType.Product:
-            case Enums.IntuneADRFilterType.LastModified:
-            case Enums.IntuneADRFilterType.Language:
                 break;
         }
     }

@@ -38,28 +38,28 @@ namespace TordeNia.Intune
                 // Value or ValueType.
                 switch (value.FilterType)
                 {
-                    case Enums.IntuneADRFilterType.SecurityRating:
+                    case Enums.IntuneADRFilterType.Severity:
                         if (v.Value is Enums.WsusSecurityRating r)
                         {
                             item["Value"] = r.ToString();
                             item["ValueType"] = "SecurityRating";
                         }
                         break;
-                    case Enums.IntuneADRFilterType.PackageUpdateClassification:
+                    case Enums.IntuneADRFilterType.UpdateClassification:
                         if (v.Value is Enums.WsusPackageUpdateClassification c)
                         {
                             item["Value"] = c.ToString();
                             item["ValueType"] = "PackageUpdateClassification";
                         }
                         break;
-                    case Enums.IntuneADRFilterType.Boolean:
+                    case Enums.IntuneADRFilterType.HasCVE:
                         if (v.Value is bool b)
                         {
                             item["Value"] = b;
                             item["ValueType"] = nameof(Boolean);
                         }
                         break;
-                    case Enums.IntuneADRFilterType.String:
+                    case Enums.IntuneADRFilterType.Title:
                         if (v.Value is string str)
                         {
                             item["Value"] = str;
@@ -125,21 +125,21 @@ namespace TordeNia.Intune
                     // Parse typed enums / primitives
                     switch (result.FilterType)
                     {
-                        case Enums.IntuneADRFilterType.SecurityRating:
+                        case Enums.IntuneADRFilterType.Severity:
                             if (Enum.TryParse(valueStr, out Enums.WsusSecurityRating sec))
                                 valueObj.Value = sec;
                             break;
-                        case Enums.IntuneADRFilterType.PackageUpdateClassification:
+                        case Enums.IntuneADRFilterType.UpdateClassification:
                             if (Enum.TryParse(valueStr, out Enums.WsusPackageUpdateClassification pkg))
                                 valueObj.Value = pkg;
                             break;
-                        case Enums.IntuneADRFilterType.Boolean:
+                        case Enums.IntuneADRFilterType.HasCVE:
                             // Value<bool> throws if the token is not a boolean or a string that
                             // can be converted to one.
                             if (jToken["Value"] != null)
                             valueObj.Value = jToken["Value"].Value<bool>();
                             break;
-                        case Enums.IntuneADRFilterType.String:
+                        case Enums.IntuneADRFilterType.Title:
                             // A missing value in a String filter becomes an empty string rather
                             // than null.
                             valueObj.Value = valueStr ?? "";

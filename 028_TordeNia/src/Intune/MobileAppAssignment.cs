@@ -1,7 +1,5 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
-using evlaDex.Shared.Classes;
-using evlaDex.Shared.Helper;
 using System;
 
 namespace TordeNia.Intune

@@ -4,7 +4,6 @@ using System.Linq;
 using System.Threading;
 using System.Xml.Serialization;
 using static PelbeFen.Enums;
-using TordeNia.Intune.IntuneGraphCustomModels;
 using evlaDex.Shared.Enums;
 using evlaDex.Shared.Models;
 
@@ -63,10 +62,10 @@ namespace TordeNia.Intune
         public Dictionary<ProductType, List<string>> SelectiveSync => new Dictionary<ProductType, List<string>>
         {
             {
-                ProductType.Application, EnabledApplications.Where(x => x.PublishNow == true).Select(x => x.Product).ToList() ?? new List<string>()
+                ProductType.IntuneApp, EnabledApplications.Where(x => x.PublishNow == true).Select(x => x.Product).ToList() ?? new List<string>()
             },
             {
-                ProductType.RallaTix, EnabledUpdates.Where(x => x.PublishNow == true).Select(x => x.Product).ToList() ?? new List<string>()
+                ProductType.IntuneUpdate, EnabledUpdates.Where(x => x.PublishNow == true).Select(x => x.Product).ToList() ?? new List<string>()
             }
         };
         /// <summary>

@@ -44,7 +44,7 @@ namespace TordeNia.Licensing
         /// Defaults to FormatError, so a new license counts as failed until validation sets another
         /// reason.
         /// </summary>
-        public LicenseValidationFailureTypes FailedReason { get; set; } = LicenseValidationFailureTypes.FormatError;
+        public LicenseValidationFailureTypes FailedReason { get; set; } = LicenseValidationFailureTypes.Unknown;
 
         /// <summary>
         /// Indicates that the license ID has a valid format.
@@ -57,7 +57,7 @@ namespace TordeNia.Licensing
         public bool IsSubjectToDeviceCountLimitation
         {
             // Follows Type only. Assigned values are discarded.
-            get => Type == CustomerType.LowerEnvs || Type == CustomerType.Free || Type == CustomerType.Partner;
+            get => Type == CustomerType.NFR || Type == CustomerType.PersonalLab || Type == CustomerType.LabTrial;
             set { }
         }
 
@@ -115,35 +115,35 @@ namespace TordeNia.Licensing
                     description = $"Licensed to {CompanyName} | Expires on {expirationDate} ({RemainingDays} days).";
                     break;
 
-                case LicenseValidationFailureTypes.LicenseExpired:
+                case LicenseValidationFailureTypes.Expired | LicenseValidationFailureTypes.Not_Subscribed:
                     description = $"Your license expired {expirationDate}.";
                     break;
 
-                case LicenseValidationFailureTypes.ExceededDeviceCount:
+                case LicenseValidationFailureTypes.At_Risk:
                     description = $"Licensed to {CompanyName} | Expires on {expirationDate} ({RemainingDays} days).";
                     break;
 
-                case LicenseValidationFailureTypes.ExceededConsumption:
+                case LicenseValidationFailureTypes.Expired | LicenseValidationFailureTypes.Suspended:
                     description = $"Licensed to {CompanyName} | Expires on {expirationDate} ({RemainingDays} days).";
                     break;
 
-                case LicenseValidationFailureTypes.SubscriptionIsTooLow:
+                case LicenseValidationFailureTypes.Not_Subscribed:
                     description = "Please upgrade to the Enterprise or Enterprise Plus subscription to use this service.";
                     break;
 
-                case LicenseValidationFailureTypes.SubscriptionExpired:
+                case LicenseValidationFailureTypes.Expired:
                     description = $"The subscription licensed to {CompanyName} expired on {expirationDate}.";
                     break;
 
-                case LicenseValidationFailureTypes.ForbiddenID:
+                case LicenseValidationFailureTypes.Invalid_ID | LicenseValidationFailureTypes.Expired | LicenseValidationFailureTypes.Not_Subscribed:
                     description = "Invalid license ID";
                     break;
 
-                case LicenseValidationFailureTypes.UnreachableServer:
+                case LicenseValidationFailureTypes.License_Server_Unreachable:
                     description = "License server unreachable";
                     break;
 
-                case LicenseValidationFailureTypes.NoCatalogURL:
+                case LicenseValidationFailureTypes.NoUrl:
                     description = "No catalog URL provided";
                     break;
             }
@@ -192,7 +192,7 @@ namespace TordeNia.Licensing
             else
             {
                 // Use the standard URL with the license ID parameter for paid licenses
-                return new Uri($"{Enums.PaidCatalogUrl}?id={ID}");
+                return new Uri($"{PaidCatalogUrl}?id={ID}");
             }
         }
 
@@ -208,11 +208,11 @@ namespace TordeNia.Licensing
                 && IsActive
                 && 
                 (
-                    SubscriptionLevel == FeatureLevel.EnterprisePlus ||
-                    SubscriptionLevel == FeatureLevel.EnterprisePlusXDR ||
+                    SubscriptionLevel == FeatureLevel.Enterprise_Plus ||
+                    SubscriptionLevel == FeatureLevel.Enterprise_Premium ||
 
-                    SubscriptionLevel == FeatureLevel.EnterpriseTest ||
-                    SubscriptionLevel == FeatureLevel.EnterprisePlusTest
+                    SubscriptionLevel == FeatureLevel.MSP_Plus ||
+                    SubscriptionLevel == FeatureLevel.SaaS
                 );
         }
 

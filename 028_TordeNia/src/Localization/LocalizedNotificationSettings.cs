@@ -2,6 +2,7 @@ using System;
 using System.Globalization;
 using PelbeFen;
 using SelvoTo;
+using Enums = evlaDex.Shared.Enums.ScriptRunnerEnums;
 
 namespace TordeNia.Localization
 {

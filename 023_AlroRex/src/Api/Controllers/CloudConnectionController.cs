@@ -6,7 +6,6 @@ using AlroRex.Crypto;
 using TallaLin.Implementations;
 using VellaRix;
 using TordeNia;
-using PrivoLia;
 using System;
 using System.Reflection;
 using System.Threading.Tasks;

@@ -1,7 +1,6 @@
 using AlroRex.Cloud;
 using AlroRex.Cloud.Implementations;
 
-using LanviNor;
 using VellaRix;
 using System;
 using System.IO;

@@ -3,7 +3,6 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using Owin;
 using VellaRix;
-using LanviNor;
 using TordeNia;
 using System;
 using System.Net;

@@ -2,7 +2,6 @@ using Microsoft.Owin.Hosting;
 using Newtonsoft.Json.Serialization;
 using Owin;
 using AlroRex.Exceptions;
-using LanviNor;
 using VellaRix;
 using System.Net;
 using System.Web.Http;

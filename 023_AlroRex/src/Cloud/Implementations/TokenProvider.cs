@@ -1,9 +1,7 @@
 using Microsoft.Identity.Client;
 using Newtonsoft.Json;
 using AlroRex.Cloud.Api.Users;
-using LanviNor;
 using VellaRix;
-using TorvaVel;
 using System;
 using System.IdentityModel.Tokens.Jwt;
 using System.Linq;

@@ -5,14 +5,13 @@ using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using AlroRex.ConfigApi.Client.Interfaces;
-using AlroRex.Contracts;
 using AlroRex.Factories;
-using AlroRex.Intune.RequestFilter;
 using TallaLin.Interfaces;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using TordeNia.Intune;
+using static AlroRex.Intune.RequestFilter;
 
 namespace AlroRex.ConfigApi.Client
 {

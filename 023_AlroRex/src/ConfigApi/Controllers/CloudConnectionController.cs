@@ -1,10 +1,8 @@
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.ConfigMgr;
 using AlroRex.Crypto;
-using AlroRex.Enums;
 using AlroRex.Events;
 using AlroRex.Factories;
-using AlroRex.Models.Exceptions;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;

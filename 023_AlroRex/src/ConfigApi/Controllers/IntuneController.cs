@@ -4,7 +4,7 @@ using AlroRex.Exceptions;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Intune;
-using AlroRex.Intune.RequestFilter;
+using static AlroRex.Intune.RequestFilter;
 using AlroRex.Jobs;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;

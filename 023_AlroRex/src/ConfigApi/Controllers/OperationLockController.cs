@@ -1,9 +1,6 @@
 using AlroRex.ConfigApi.DTOs;
-using AlroRex.Enums;
 using AlroRex.Events;
-using AlroRex.FileSystem;
 using AlroRex.Factories;
-using AlroRex.Models.Exceptions;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using System;

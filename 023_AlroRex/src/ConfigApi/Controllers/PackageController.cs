@@ -1,5 +1,4 @@
 using AlroRex.Cloud.Api.AppCat;
-using AlroRex.OpenAPIs.Exceptions;
 using AlroRex.Events;
 using AlroRex.Exceptions;
 using AlroRex.Factories;

@@ -1,7 +1,6 @@
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
-using AlroRex.OpenAPIs.Exceptions;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using velveren.Logger.Extensions;
@@ -9,7 +8,6 @@ using System;
 using System.Linq;
 using System.Threading;
 using System.Web.Http;
-using AlroRex.Enum;
 
 namespace AlroRex.ConfigApi.Controllers
 {

@@ -1,6 +1,3 @@
-using AlroRex.Business;
-using AlroRex.ConfigApi.Business.Interfaces;
-using AlroRex.ConfigApi.Security;
 using AlroRex.ConfigApi.Server;
 using AlroRex.Events;
 using AlroRex.Factories;

@@ -1,4 +1,3 @@
-using AlroRex.ConfigApi.Security;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;

@@ -1,4 +1,3 @@
-using AlroRex.Enum;
 using AlroRex.Events;
 using AlroRex.Exceptions;
 using velveren.Logger;

@@ -6,6 +6,15 @@ namespace AlroRex.ConfigApi.DTOs
 {
     public class JobAcceptedDto
     {
+        public JobAcceptedDto()
+        {
+        }
+
+        public JobAcceptedDto(Guid jobId)
+        {
+            JobId = jobId;
+        }
+
         /// <summary>
         /// Pins the JSON name to "jobId" whatever naming settings the serializer uses.
         /// </summary>

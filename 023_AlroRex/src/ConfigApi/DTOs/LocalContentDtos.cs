@@ -1,4 +1,3 @@
-using AlroRex.Actions.Patching;
 using System;
 using System.Collections.Generic;
 

@@ -3,7 +3,6 @@ using TordeNia.Licensing;
 using AlroRex.Notifications.Helpers;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using velveren.WSUS;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -6,11 +6,11 @@ using AlroRex.ConfigMgr;
 using AlroRex.Reporting;
 using PelbeFen;
 using TordeNia;
-using TordeNia.Catalog.Configuration;
 using TordeNia.ConfigMgr;
 using System.Collections.Generic;
 using System.Threading;
 using System.Threading.Tasks;
+using AppSettings = evlaDex.Shared.Models.AppSettings;
 
 namespace AlroRex.Repositories.Interfaces
 {

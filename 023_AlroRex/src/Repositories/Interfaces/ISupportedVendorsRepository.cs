@@ -1,5 +1,5 @@
 using TordeNia;
-using TordeNia.Product;
+using static TordeNia.Product;
 using System.Threading.Tasks;
 
 namespace AlroRex.Repositories.Interfaces

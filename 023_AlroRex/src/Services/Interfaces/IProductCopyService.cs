@@ -20,8 +20,8 @@ public interface IProductCopyService
         ProductType targetProductType,
         bool copyCustomOptions,
         Guid? targetTenantId,
-        PackageSource sourcePackageSource = PackageSource.None,
-        PackageSource targetPackageSource = PackageSource.None,
+        PackageSource sourcePackageSource = PackageSource.Customer,
+        PackageSource targetPackageSource = PackageSource.Customer,
         Guid? sourceTenantId = null,
         IList<Product> notCopiedProducts = null);
 

@@ -850,9 +850,9 @@ namespace AlroRex.Services.ProductTree
                 // Missing logging options mean logging is off.
                 UpdateSet(_hasLoggingEnabled, productId, options.LoggingOptions?.EnableLogging ?? false);
                 // This is a negated property pattern. The product is indexed as having a blocking
-                // policy unless the policy object exists and its Policy is exactly NoBlocking. A
+                // policy unless the policy object exists and its Policy is exactly None. A
                 // null policy object therefore counts as having a policy.
-                UpdateSet(_hasBlockingProcessPolicy, productId, options.BlockingProcessManagementPolicy is not { Policy: BlockingProcessAction.NoBlocking });
+                UpdateSet(_hasBlockingProcessPolicy, productId, options.BlockingProcessManagementPolicy is not { Policy: evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None });
                 UpdateSet(_excludedFromAutoEnroll, productId, options.ExcludedFromAutoEnroll);
                 UpdateSet(_deletesShortcut, productId, options.IsDeleteShortCutEnabled);
                 UpdateSet(_disablesSelfUpdater, productId, options.IsDisableSelfUpdaterEnabled);

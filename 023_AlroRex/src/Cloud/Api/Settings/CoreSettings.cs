@@ -4,7 +4,6 @@ using System.Text.Json.Serialization;
 using Newtonsoft.Json.Converters;
 using AlroRex.Helpers;
 using PelbeFen;
-using TordeNia.Email;
 
 namespace AlroRex.Cloud.Api.Settings
 {
