@@ -457,7 +457,15 @@ namespace PelbeFen
             Unspecified = 1 << 3,
             
             [Description("ARM64 OS architecture")]
-            ARM64 = 1 << 4
+            ARM64 = 1 << 4,
+
+            X64CX64 = 1 << 5,
+
+            X64Arm64Ex = 1 << 6,
+
+            X64X86 = 1 << 7,
+
+            X64Arm64X64X86 = 1 << 8
         }
 
         public enum CallingProcess
@@ -630,7 +638,14 @@ namespace PelbeFen
             Trial,
             MSP,
             MSP_Plus,
-            SaaS
+            SaaS,
+            SupporterPlusMSPP,
+            SupporterPlusPMENT,
+            SupporterPlusMSPPPSaaS,
+            SupporterPlusPMENTPSaaS,
+            SupporterPlusMSPPTrial,
+            SupporterPlusPMENP,
+            SupporterPlusPMSB
         }
 
         public enum HashAlgorithm
@@ -727,7 +742,9 @@ namespace PelbeFen
             LoggedOnOrOff,
 
             [Description("Only when no user is logged on")]
-            NoUserLoggedOn
+            NoUserLoggedOn,
+
+            AppDependent
         }
 
         public enum MainFormTab

@@ -206,7 +206,7 @@ public class VelverenCrypto : AlroRex.Crypto.ISettingsCryptoProvider
                 return _privateKey;
             }
 
-            return AlroRex.VelverenSecurity.GetPrivateKey(_registryProvider, updatesData: false);
+            return AlroRex.VelverenSecurity.GetPrivateKey(_registryProvider, refresh: false);
         }
     }
 
@@ -221,7 +221,7 @@ public class VelverenCrypto : AlroRex.Crypto.ISettingsCryptoProvider
                 return _saltKey;
             }
 
-            return AlroRex.VelverenSecurity.GetSalt(_registryProvider, updatesData: false);
+            return AlroRex.VelverenSecurity.GetSalt(_registryProvider, refresh: false);
         }
     }
 
@@ -236,7 +236,7 @@ public class VelverenCrypto : AlroRex.Crypto.ISettingsCryptoProvider
                 return _ivKey;
             }
 
-            return AlroRex.VelverenSecurity.GetIvKey(_registryProvider, updatesData: false);
+            return AlroRex.VelverenSecurity.GetIvKey(_registryProvider, refresh: false);
         }
     }
 

@@ -60,7 +60,7 @@ namespace AlroRex
             if (Timeout != request.Timeout)
             {
                 request.Timeout = Timeout;
-                Logger.Write($"Configured Download Timeout: {Net.NetUtil.ConvertTimeout(Timeout)}", Logger.Severity.DEBUG);
+                Logger.Write($"Configured Download Timeout: {Net.NetUtil.ConvertTimeout(Timeout)}", Logger.Severity.Debug);
             }
 
             var hwr = (HttpWebRequest) request;

@@ -25,7 +25,7 @@ namespace TordeNia
     public bool SupportsLogging => Vendors.Any(v => v.SupportLogging());
 
     /// <summary>
-    /// Returns Both as soon as any product installs per user or both ways. Otherwise it returns
+    /// Returns Any as soon as any product installs per user or both ways. Otherwise it returns
     /// System, also when there are no vendors. It never returns User.
     /// </summary>
     public ScriptRunnerEnums.InstallationBehavior SupportsUserInstall

@@ -1,3 +1,4 @@
+using evlaDex.Shared.Models;
 using System;
 using System.IO;
 using System.Linq;

@@ -1,3 +1,4 @@
+using evlaDex.Shared.Models;
 using evlaDex.Shared.Enums;
 
 namespace TordeNia

@@ -27,7 +27,8 @@ namespace TordeNia
         {
             Update = 1,
             Install = 2,
-            UpdateAndInstall = 3
+            UpdateAndInstall = 3,
+            Grid = 4
         }
 
         public Capabilities Capability { get; set; } = Capabilities.Update;
@@ -404,8 +405,8 @@ namespace TordeNia
 
         /// <summary>
         /// Keeps the source setting only when this product's InstallationBehavior allows it.
-        /// Otherwise the product's current RightClickOptions value is kept. Source Both is honored
-        /// only when the product is Both as well.
+        /// Otherwise the product's current RightClickOptions value is kept. Source Any is honored
+        /// only when the product is Any as well.
         /// </summary>
         private ScriptRunnerEnums.InstallationBehavior ResolveInstallationBehavior(ScriptRunnerEnums.InstallationBehavior sourceSetting)
         {
@@ -671,7 +672,8 @@ namespace TordeNia
             [Description("MSP installer")] 
             MSP,
             [Description("Unknown installer")] 
-            Unknown
+            Unknown,
+            MsiCustom
         }
 
         public override string ToString()

@@ -2242,8 +2242,8 @@ namespace TordeNia
 
                         if (policyObject.NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
-                            // DeferCount is read only for DeferXTimes and Deadline only for
-                            // DeferTillDeadline, as in the writer. The attribute name "DeadLine"
+                            // DeferCount is read only for Count and Deadline only for
+                            // Deadline, as in the writer. The attribute name "DeadLine"
                             // is case-sensitive.
                             policyObject.NotificationPolicy.DeferPolicy.DeferCount = int.Parse(deferNode.Attribute("DeferCount").Value);
                         }
@@ -2356,7 +2356,7 @@ namespace TordeNia
                     }
                 }
 
-                // MetaData is written only for the SCCM product type and only when it is true.
+                // MetaData is written only for the WsusUpdate product type and only when it is true.
                 if (productType == Enums.ProductType.WsusUpdate && MetaData)
                 {
                     writer.WriteElementString("MetaData", MetaData.ToString().ToLower());
@@ -2887,7 +2887,7 @@ namespace TordeNia
                 writer.WriteElementString("SupportsArm64", "");
             }
 
-            // OS requirement flags are written only for CustomSCCM. For Intune product types they
+            // OS requirement flags are written only for ConfigMgrApp. For Intune product types they
             // are dropped and do not come back on reload.
             if (productType == Enums.ProductType.ConfigMgrApp)
             {
@@ -2999,7 +2999,7 @@ namespace TordeNia
         {
             writer.WriteStartElement(elementName);
 
-            // Only CustomIntune is written as the application profile. Intune and every other
+            // Only IntuneApp is written as the application profile. IntuneUpdate and every other
             // product type use the update-side values.
             var isApplication = productType == Enums.ProductType.IntuneApp;
 

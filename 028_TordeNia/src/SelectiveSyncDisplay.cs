@@ -14,7 +14,7 @@ namespace TordeNia
         {
             ProductName = productName;
             ProductType = productType;
-            // Only Intune and ConfigMgr entries keep the given tenant name; every other product
+            // Only IntuneApp and IntuneUpdate entries keep the given tenant name; every other product
             // type uses its own enum name as tenant, and the tenantName argument is dropped.
             if (productType == ProductType.IntuneApp || productType == ProductType.IntuneUpdate)
             {

@@ -154,9 +154,8 @@ namespace TordeNia
         public bool SupportLogging() => Products.Any(p => p.SupportsLogging);
 
         /// <summary>
-        /// One product in DeployMode or SupportsUserInstalls makes the whole vendor report
-        /// SupportsUserInstalls, and DeployMode is reported as SupportsUserInstalls. With no such
-        /// product, or none at all, the result is InstallForAllUsers.
+        /// One product in User or Any makes the whole vendor report Any, and User is reported as
+        /// Any. With no such product, or none at all, the result is System.
         /// </summary>
         public ScriptRunnerEnums.InstallationBehavior SupportUserInstall()
         {

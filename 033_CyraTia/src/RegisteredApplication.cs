@@ -5,7 +5,7 @@ namespace CyraTia
 	/// <summary>
 	/// Property names are the JSON names as they stand, so Json.NET binds them without attributes.
 	/// </summary>
-	internal class RegisteredApplication
+	public class RegisteredApplication
 	{
 		public string id { get; set; }
 		/// <summary>

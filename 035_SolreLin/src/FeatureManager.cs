@@ -124,7 +124,7 @@ namespace SolreLin
             }
             catch (Exception e)
             {
-                Logger.WriteException("while listing FeatureEnablementAttribute", e, Logger.Severity.Alert);
+                Logger.WriteException("while listing FeatureEnablementAttribute", e, Logger.Severity.Errors);
             }
             return enablement;
         }

@@ -325,7 +325,7 @@ namespace SolreLin
         {
             try
             {
-                if (new VelverenRegistry().IsValueExist("UseStagingLicenseServer"))
+                if (new VelverenServiceRegistry().IsValueExist("UseStagingLicenseServer"))
                 {
                     Logger.Write("Publisher is configured to use the staging license server - https://licenseusage-staging.vendor.example/", Logger.Severity.Information);
                     return true;
@@ -408,7 +408,7 @@ namespace SolreLin
             }
             catch (Exception e)
             {
-                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", e, Logger.Severity.Alert, "https://vendor.example/troubleshooting-license-activation-issues.");
+                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", e, Logger.Severity.Errors, "https://vendor.example/troubleshooting-license-activation-issues.");
             }
         }
 

@@ -1,5 +1,6 @@
 using System;
 using TorvaVel;
+using AlroRex.Net;
 using VellaRix;
 using System.Threading.Tasks;
 
@@ -67,7 +68,7 @@ namespace SolreLin
             }
             catch (Exception e)
             {
-                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings. [" + MaskLicenseKey(licenseKey) + "]", e, Logger.Severity.Alert, "https://vendor.example/troubleshooting-license-activation-issues");
+                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings. [" + MaskLicenseKey(licenseKey) + "]", e, Logger.Severity.Errors, "https://vendor.example/troubleshooting-license-activation-issues");
             }
             return new License(licenseKey, String.Empty);
         }

@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.Net;
 using System.Reflection;
 using Microsoft.Win32;
-using LanviNor;
+using AlroRex.Settings;
 using VellaRix;
 using TorvaVel.Properties;
 
@@ -56,7 +56,7 @@ namespace TorvaVel
                 Logger.Write(Resources.Debug_GetProxyFromSettings, Logger.Severity.Debug);
                 WebProxy proxy = null;
                 // With NoProxy the result is null, the same as when building the proxy fails.
-                if (settings.ProxyMethod == CoreSettings.ProxyMethods.NoProxy)
+                if (settings.ProxyMethod == PelbeFen.Enums.ProxyMethods.NoProxy)
                 {
                     Logger.Write(Resources.Debug_NoProxyWillBeUse, Logger.Severity.Debug);
                     return proxy;
@@ -66,7 +66,7 @@ namespace TorvaVel
 
                 // Only ProxyWithAuth sends the stored login and password; every other non-NoProxy
                 // method uses the process's default credentials.
-                if (settings.ProxyMethod == CoreSettings.ProxyMethods.ProxyWithAuth)
+                if (settings.ProxyMethod == PelbeFen.Enums.ProxyMethods.ExpliciteProxyWithAuth)
                 {
                     Logger.Write(Resources.Debug_ProxyWithAuthWillBeUse , Logger.Severity.Debug);
 

@@ -4,8 +4,10 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Threading.Tasks;
-using LanviNor;
+using AlroRex.Settings;
 using CylaTra;
+using AlroRex.Net;
+using WebClientEx = AlroRex.WebClientException;
 using VellaRix;
 using TorvaVel.Properties;
 
@@ -295,10 +297,10 @@ namespace TorvaVel
             // DestinationFile is shared with DownloadCompleted, so one instance handles only one
             // download at a time.
             DestinationFile = new FileInfo(path);
-            FileSystem.CreateFolderForFile(DestinationFile);
+            FileSystem.CreateFolderForFile(DestinationFile.FullName);
             DestinationFile.Refresh();
             // Any earlier file at the destination is removed before writing.
-            FileSystem.DeleteFile(DestinationFile);
+            FileSystem.DeleteFile(DestinationFile.FullName);
 
             Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Information);
 
@@ -324,9 +326,9 @@ namespace TorvaVel
         public void DownloadFile(Uri url, string path)
         {
             DestinationFile = new FileInfo(path);
-            FileSystem.CreateFolderForFile(DestinationFile);
+            FileSystem.CreateFolderForFile(DestinationFile.FullName);
             DestinationFile.Refresh();
-            FileSystem.DeleteFile(DestinationFile);
+            FileSystem.DeleteFile(DestinationFile.FullName);
 
             Logger.Write(Resources.Info_DownloadFile + url, Logger.Severity.Information);
 

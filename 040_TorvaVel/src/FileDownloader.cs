@@ -1,4 +1,5 @@
 using VellaRix;
+using AlroRex.Net;
 using System;
 using System.ComponentModel;
 using System.IO;

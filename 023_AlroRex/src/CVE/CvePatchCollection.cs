@@ -22,9 +22,9 @@ namespace AlroRex.CVE
                 var cat = new System.Collections.Generic.Dictionary<string, object>();
                 foreach (var cvePatch in this.Items)
                 {
-                    // Catalog means the Cloud source; a CveID appearing in several rows is counted
+                    // A CveID appearing in several rows is counted
                     // once.
-                    if (cvePatch.Source == CvePatchSource.Cloud && !cat.ContainsKey(cvePatch.CveID))
+                    if (cvePatch.Source == CvePatchSource.Catalog && !cat.ContainsKey(cvePatch.CveID))
                         cat.Add(cvePatch.CveID, null);
                 }
 
@@ -52,7 +52,7 @@ namespace AlroRex.CVE
         }
 
         /// <summary>
-        /// Counts a CveID if any of its rows has Unknown status, even when another row for it does
+        /// Counts a CveID if any of its rows has Unavailable status, even when another row for it does
         /// not.
         /// </summary>
         public int UnknownPatchCount
@@ -62,7 +62,7 @@ namespace AlroRex.CVE
                 var unknownPatches = new System.Collections.Generic.Dictionary<string, object>();
                 foreach (var cvePatch in this.Items)
                 {
-                    if (cvePatch.Status == CvePatchStatus.Unknown &&
+                    if (cvePatch.Status == CvePatchStatus.Unavailable &&
                         !unknownPatches.ContainsKey(cvePatch.CveID))
                         unknownPatches.Add(cvePatch.CveID, null);
                 }
@@ -81,7 +81,7 @@ namespace AlroRex.CVE
                 var wu = new System.Collections.Generic.Dictionary<string, object>();
                 foreach (var cvePatch in this.Items)
                 {
-                    if (cvePatch.Source == CvePatchSource.WSUS && !wu.ContainsKey(cvePatch.CveID))
+                    if (cvePatch.Source == CvePatchSource.Wsus && !wu.ContainsKey(cvePatch.CveID))
                         wu.Add(cvePatch.CveID, null);
                 }
                 return wu.Count;

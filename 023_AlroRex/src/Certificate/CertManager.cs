@@ -956,7 +956,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
         {
             _log?.LogDebug($"Get new private key");
 
-            var privateKey = (IX509PrivateKey)Activator.CreateInstance(Type.GetTypeFromProgID("X509Enrollment.CX509PrivateKey"));
+            IX509PrivateKey privateKey = new CX509PrivateKey();
             privateKey.ExportPolicy = X509PrivateKeyExportFlags.XCN_NCRYPT_ALLOW_PLAINTEXT_EXPORT_FLAG;
             privateKey.KeySpec = X509KeySpec.XCN_AT_SIGNATURE;
             // Key lengths under 1024 are raised to 1024; larger values are used as given.

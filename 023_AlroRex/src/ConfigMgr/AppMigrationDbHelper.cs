@@ -381,7 +381,7 @@ namespace AlroRex.ConfigMgr
                     DefaultIgnoreCondition = JsonIgnoreCondition.WhenWritingNull,
                     Encoder = System.Text.Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping
                 };
-                var jsonString = JsonSerializer.Serialize(existingApps, jsonOptions);
+                var jsonString = System.Text.Json.JsonSerializer.Serialize(existingApps, jsonOptions);
                 File.WriteAllText(dbPathJson, jsonString);
             }
             catch (Exception ex)

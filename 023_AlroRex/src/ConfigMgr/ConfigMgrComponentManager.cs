@@ -43,7 +43,7 @@ namespace AlroRex.ConfigMgr
     private void Connect()
     {
       var currentSettings = _coreSettingsService.GetCoreSettings();
-      Logger.Write("Connecting to server [" + currentSettings.SmsProviderName + "]", Logger.Severity.INFO);
+      Logger.Write("Connecting to server [" + currentSettings.SmsProviderName + "]", Logger.Severity.Information);
       // PacketPrivacy makes WMI sign and encrypt every packet, so the password and results are not
       // sent in clear text.
       var connectionOptions = new ConnectionOptions { Authentication = AuthenticationLevel.PacketPrivacy };
@@ -57,9 +57,9 @@ namespace AlroRex.ConfigMgr
         connectionOptions.Password = currentSettings.SmsPassword;
       }
       if (!string.IsNullOrEmpty(currentSettings.SmsLogin))
-        Logger.Write("Username=" + currentSettings.SmsLogin + (string.IsNullOrEmpty(currentSettings.SmsPassword) ? " and no password" : " and provided password"), Logger.Severity.INFO);
+        Logger.Write("Username=" + currentSettings.SmsLogin + (string.IsNullOrEmpty(currentSettings.SmsPassword) ? " and no password" : " and provided password"), Logger.Severity.Information);
       else
-        Logger.Write("Using SYSTEM account", Logger.Severity.INFO);
+        Logger.Write("Using SYSTEM account", Logger.Severity.Information);
       // For provider "SRV01" this gives the path \\SRV01\root\DEFAULT.
       Scope = new ManagementScope("\\\\" + currentSettings.SmsProviderName + "\\root\\DEFAULT", connectionOptions);
       try
@@ -67,7 +67,7 @@ namespace AlroRex.ConfigMgr
         // Creating the searcher does not contact the server; the query runs on each Get(), so
         // connection errors surface in GetComponents rather than here.
         ComponentSearcher = new ManagementObjectSearcher(Scope, new ObjectQuery("SELECT * FROM SMSComponent"));
-        Logger.Write("Successfully connected to [ServerName: " + currentSettings.SmsProviderName + "]", Logger.Severity.WARNING);
+        Logger.Write("Successfully connected to [ServerName: " + currentSettings.SmsProviderName + "]", Logger.Severity.Warning);
       }
       catch (Exception e)
       {
@@ -118,9 +118,9 @@ namespace AlroRex.ConfigMgr
     /// <returns></returns>
     public SmsComponentState QueryComponent(SmsComponent smsComponent)
     {
-      // STOPPED is also what is returned when the call or the parse fails, so callers cannot tell
+      // Stopped is also what is returned when the call or the parse fails, so callers cannot tell
       // a failed query from a stopped component.
-      var state = SmsComponentState.STOPPED;
+      var state = SmsComponentState.Stopped;
       var methodName = "Query";
       var componentClass = new ManagementClass(Scope, new ManagementPath("SMSComponentManager"), null);
       var inputParam = componentClass.GetMethodParameters(methodName);
@@ -165,14 +165,14 @@ namespace AlroRex.ConfigMgr
       if (StopComponent(smsComponent) == 0)
       {
         while (!runStateSet & componentRunning){ //wait for component to stop
-          // The loop ends early once a query reports STOPPED or any state other than RUNNING or
-          // RESTARTING.
+          // The loop ends early once a query reports Stopped or any state other than Running or
+          // Stopping.
           if (waitTimer > 120){ //fail if it hasn't shutdown in 120 ticks
             break;
           }
           var smsComponentState = QueryComponent(smsComponent); 
-          componentRunning = smsComponentState == SmsComponentState.RUNNING || smsComponentState == SmsComponentState.RESTARTING;  //see if the component has stopped.
-          runStateSet = smsComponentState == SmsComponentState.STOPPED; //was its state FINALLY set to stopped or will we keep looping until timeout.
+          componentRunning = smsComponentState == SmsComponentState.Running || smsComponentState == SmsComponentState.Stopping;  //see if the component has stopped.
+          runStateSet = smsComponentState == SmsComponentState.Stopped; //was its state FINALLY set to stopped or will we keep looping until timeout.
           waitTimer++;
           System.Threading.Thread.Sleep(1000);
         }
@@ -184,15 +184,15 @@ namespace AlroRex.ConfigMgr
             if (waitTimer < 120){
               waitTimer = 0; //reset timer and runstate bool; now we're looking at the start sequence
               componentRunning = true;
-              // This phase waits while the component reports START_PENDING or UNINSTALL_PENDING
-              // and stops waiting on any other state.
+              // This phase waits while the component reports Starting and stops waiting on any
+              // other state.
               while (!runStateSet & componentRunning){
                 if (waitTimer >= 120){ //fail if it hasn't finished initiating in 120 ticks
                   break;
                 }
                 var smsComponentState = QueryComponent(smsComponent);
-                componentRunning = smsComponentState == SmsComponentState.START_PENDING || smsComponentState == SmsComponentState.UNINSTALL_PENDING; //still initiating
-                runStateSet = smsComponentState == SmsComponentState.STOPPED;
+                componentRunning = smsComponentState == SmsComponentState.Starting; //still initiating
+                runStateSet = smsComponentState == SmsComponentState.Stopped;
                 waitTimer++;
                 System.Threading.Thread.Sleep(1000);
               }

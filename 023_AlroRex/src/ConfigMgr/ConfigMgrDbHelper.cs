@@ -135,10 +135,10 @@ namespace AlroRex.ConfigMgr
                     {
                         switch (app.SqlSearchTarget)
                         {
-                            case Enums.SQLSearchTargets.Target32Bit:
+                            case evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets.Target32Bit:
                                 squashedIncludeList.Add(squashedInclude);
                                 break;
-                            case Enums.SQLSearchTargets.Target64Bit:
+                            case evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets.Target64Bit:
                                 squashedExcludeList.Add(squashedInclude);
                                 break;
                             default:
@@ -330,9 +330,9 @@ namespace AlroRex.ConfigMgr
                 if (ConnectionState != ConnectionState.Open)
                 {
                     // Credentials are put into the connection string only when both username and
-                    // password are set and the method is WindowsAuth; every other case uses
+                    // password are set and the method is SqlUser; every other case uses
                     // integrated security.
-                    if (!string.IsNullOrEmpty(_dbSettings.ScanSccmUsername) && !string.IsNullOrEmpty(_dbSettings.ScanSccmPassword) && _dbSettings.ScanSccmConnectionMethod == Enums.ScanSccmAuthMethod.WindowsAuth)
+                    if (!string.IsNullOrEmpty(_dbSettings.ScanSccmUsername) && !string.IsNullOrEmpty(_dbSettings.ScanSccmPassword) && _dbSettings.ScanSccmConnectionMethod == Enums.ScanSccmAuthMethod.SqlUser)
                     {
                         _sqlConnection.ConnectionString = "Server=" + _dbSettings.ScanSccmServerName + ";Database=" + _dbSettings.ScanSccmDatabaseName + ";User id=" + _dbSettings.ScanSccmUsername + ";Password=" + _dbSettings.ScanSccmPassword + ";";
                     }
@@ -491,15 +491,15 @@ namespace AlroRex.ConfigMgr
                                                 // Column 3 is the FromView label; it must parse to
                                                 // an SQLSearchTargets name or the row is skipped by
                                                 // the inner catch.
-                                                switch ((Enums.SQLSearchTargets)Enum.Parse(typeof(Enums.SQLSearchTargets), datareader.GetString(3)))
+                                                switch ((evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets)Enum.Parse(typeof(evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets), datareader.GetString(3)))
                                                 {
-                                                    case Enums.SQLSearchTargets.Target32Bit:
+                                                    case evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets.Target32Bit:
                                                         discoveryCrumb = "v_GS_ADD_REMOVE_PROGRAMS";
                                                         break;
-                                                    case Enums.SQLSearchTargets.Target64Bit:
+                                                    case evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets.Target64Bit:
                                                         discoveryCrumb = "v_GS_ADD_REMOVE_PROGRAMS_64";
                                                         break;
-                                                    case Enums.SQLSearchTargets.TargetDefault:
+                                                    case evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets.TargetDefault:
                                                         // TargetDefault rows come from the installed
                                                         // software view when it has data, and from both
                                                         // add/remove views otherwise.
@@ -595,7 +595,7 @@ namespace AlroRex.ConfigMgr
                                                 appsToSearch2 = appsToSearch;
                                             } else
                                             {
-                                                var sqlsearchTarget = (Enums.SQLSearchTargets)Enum.Parse(typeof(Enums.SQLSearchTargets), datareader.GetString(3));
+                                                var sqlsearchTarget = (evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets)Enum.Parse(typeof(evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets), datareader.GetString(3));
                                                 appsToSearch2 = appsBySqlSearchTarget[sqlsearchTarget];
                                             }
 

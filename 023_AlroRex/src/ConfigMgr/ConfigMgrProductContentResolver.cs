@@ -159,8 +159,8 @@ namespace AlroRex.ConfigMgr
             //Setup defaults
             AppContents.Clear();
 
-            var vendorFolder = Path.Combine(_packageRootFolder, _package.MatchingSearchPattern.Vendor.SanitizeFolderName());
-            var productFolderPath = Path.Combine(vendorFolder, _package.MatchingSearchPattern.Product.SanitizeFolderName());
+            var vendorFolder = Path.Combine(_packageRootFolder, FileSystem.SanitizeFolderName(_package.MatchingSearchPattern.Vendor));
+            var productFolderPath = Path.Combine(vendorFolder, FileSystem.SanitizeFolderName(_package.MatchingSearchPattern.Product));
 
             /* A configured configuration resolves its content beneath a Configs subfolder of the product folder,
             named after its ConfigId. An unconfigured configuration (ConfigId null) keeps the product folder. */
@@ -213,7 +213,7 @@ namespace AlroRex.ConfigMgr
 
                     if (Directory.Exists(ExpectedApplicationPath))
                     {
-                        var appContent = new ConfigMgrAppContent(ExpectedApplicationPath, true);
+                        var appContent = new ConfigMgrAppContent(ExpectedApplicationPath, true, -1, false);
                         AppContents.Add(appContent);
 
                         _logger?.LogInformation($"Identified latest release of {_package.MatchingSearchPattern} at the expected path of [{ExpectedApplicationPath}] with [PackageId: {appContent.PackageId}]");
@@ -244,7 +244,7 @@ namespace AlroRex.ConfigMgr
                                     if (string.Equals(releaseFolder.Name, _package.Sdp.PackageId.ToString(), StringComparison.InvariantCultureIgnoreCase))
                                     {
                                         _logger?.LogWarning($"Unable to find original calculated path of [{ExpectedApplicationPath}]. A folder with a matching update Id has been found and will be used [{releaseFolder.FullName}]. This typically happens if a product is renamed");
-                                        AppContents.Add(new ConfigMgrAppContent(releaseFolder.FullName, true));
+                                        AppContents.Add(new ConfigMgrAppContent(releaseFolder.FullName, true, -1, false));
                                         discoveryInProgress = true;
                                         break;
                                     }
@@ -328,7 +328,7 @@ namespace AlroRex.ConfigMgr
                                 foreach (var supersededAppId in _package.Sdp.SupersededPackages)
                                     if (string.Equals(releaseFolder.Name, supersededAppId.ToString(), StringComparison.InvariantCultureIgnoreCase))
                                     {
-                                        var appContent = new ConfigMgrAppContent(releaseFolder.FullName, false, _package.Sdp.SupersededPackages.IndexOf(supersededAppId));
+                                        var appContent = new ConfigMgrAppContent(releaseFolder.FullName, false, _package.Sdp.SupersededPackages.IndexOf(supersededAppId), false);
 
                                         AppContents.Add(appContent);
 

@@ -59,8 +59,8 @@ namespace AlroRex.ConfigMgr
             }
         }
         /// <summary>
-        /// Maps the logon requirement to RequiresLogOn: OnlyWhenNoUserLoggedOn gives true,
-        /// OnlyWhenUserLoggedOn gives false, and WhetherOrNotUserLoggedOn gives null. Any other
+        /// Maps the logon requirement to RequiresLogOn: NoUserLoggedOn gives true,
+        /// OnlyLoggedOn gives false, and LoggedOnOrOff gives null. Any other
         /// value also returns null.
         /// </summary>
         public bool? GetLogonRequirement(Enums.LogonRequirement logonRequirement)
@@ -69,13 +69,13 @@ namespace AlroRex.ConfigMgr
 
             switch (logonRequirement)
             {
-                case Enums.LogonRequirement.OnlyWhenNoUserLoggedOn:
+                case Enums.LogonRequirement.NoUserLoggedOn:
                     requiresLogon = true;
                     break;
-                case Enums.LogonRequirement.WhetherOrNotUserLoggedOn:
+                case Enums.LogonRequirement.LoggedOnOrOff:
                     requiresLogon = null;
                     break;
-                case Enums.LogonRequirement.OnlyWhenUserLoggedOn:
+                case Enums.LogonRequirement.OnlyLoggedOn:
                     requiresLogon = false;
                     break;
             }
@@ -290,7 +290,7 @@ namespace AlroRex.ConfigMgr
                 // no member of the same name throws ArgumentException.
                 msiInstaller.UserInteractionMode = (Microsoft.ConfigurationManagement.ApplicationManagement.UserInteractionMode)(Enum.Parse(typeof(Microsoft.ConfigurationManagement.ApplicationManagement.UserInteractionMode), Enum.GetName(typeof(Enums.ProgramVisibility), smsApp.ProgramVisibility)));
                 msiInstaller.PostInstallBehavior = (Microsoft.ConfigurationManagement.ApplicationManagement.PostExecutionBehavior)(Enum.Parse(typeof(Microsoft.ConfigurationManagement.ApplicationManagement.PostExecutionBehavior), Enum.GetName(typeof(Enums.RestartBehavior), smsApp.RestartBehavior)));
-                msiInstaller.ExecutionContext = (Microsoft.ConfigurationManagement.ApplicationManagement.ExecutionContext)(Enum.Parse(typeof(Microsoft.ConfigurationManagement.ApplicationManagement.ExecutionContext), Enum.GetName(typeof(Enums.InstallationBehavior), smsApp.InstallationBehavior)));
+                msiInstaller.ExecutionContext = (Microsoft.ConfigurationManagement.ApplicationManagement.ExecutionContext)(Enum.Parse(typeof(Microsoft.ConfigurationManagement.ApplicationManagement.ExecutionContext), Enum.GetName(typeof(evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior), smsApp.InstallationBehavior)));
                 msiInstaller.RequiresLogOn = GetLogonRequirement(smsApp.LogonRequirement);
                 msiInstaller.RequiresUserInteraction = smsApp.AllowUserInteraction;
             }

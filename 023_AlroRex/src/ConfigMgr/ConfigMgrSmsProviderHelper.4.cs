@@ -94,7 +94,7 @@ namespace AlroRex.ConfigMgr
                 Title = smsApp.RemoveAppVersion ? RemoveVersionFromTitle(smsApp.Title, smsApp.Version) : smsApp.Title,
                 Publisher = smsApp.Manufacturer,
                 SoftwareVersion = smsApp.Version,
-                AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == InstallationBehavior.PerInstance,
+                AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System,
                 ReleaseDate = string.Format("{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now),
                 Description = "Created by RallaTix Version " + publishedByVersion
             };
@@ -138,7 +138,7 @@ namespace AlroRex.ConfigMgr
             // dependency relationships that are being collected here.
             List<String> dependentAppIds = GetDependentAppIdList(modelName);
 
-            app.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == InstallationBehavior.PerInstance;
+            app.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System;
 
             IList<string> appCategoryRefs = new List<string>();
             if (app.DisplayInfo != null && app.DisplayInfo.Any())
@@ -226,7 +226,7 @@ namespace AlroRex.ConfigMgr
             string modelName = ConvertApplicationModelNameToCIID(app.Scope + "/" + app.Name);
             List<String> dependentAppIds = GetDependentAppIdList(modelName);
 
-            app.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == InstallationBehavior.PerInstance;
+            app.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System;
 
             IList<string> appCategoryRefs = new List<string>();
             if (app.DisplayInfo != null && app.DisplayInfo.Any())
@@ -595,13 +595,13 @@ namespace AlroRex.ConfigMgr
             {
                 case ReturnCodeType.Success:
                     return ExitCodeClass.Success;
-                case ReturnCodeType.SuccessRestartRequired:
+                case ReturnCodeType.SoftReboot:
                     return ExitCodeClass.SoftReboot;
                 case ReturnCodeType.HardReboot:
                     return ExitCodeClass.HardReboot;
-                case ReturnCodeType.FastRetry:
+                case ReturnCodeType.Retry:
                     return ExitCodeClass.FastRetry;
-                case ReturnCodeType.Failure:
+                case ReturnCodeType.Failed:
                     return ExitCodeClass.Failure;
                 // Any unmapped type becomes Failure.
                 default:

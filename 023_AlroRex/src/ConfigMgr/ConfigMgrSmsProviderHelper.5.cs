@@ -116,7 +116,7 @@ namespace AlroRex.ConfigMgr
             {
                 // A failure partway through leaves the requirements copied so far in place and is
                 // only logged.
-                Logger.WriteException("while preserving the requirements from the previous deployment type", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while preserving the requirements from the previous deployment type", ex, Logger.Severity.Errors);
             }
         }
 
@@ -129,7 +129,7 @@ namespace AlroRex.ConfigMgr
         {
             // The branches are exclusive. An x64 or x86 rule already carries the client/server
             // filter and the Windows 10 exclusion. A standalone Windows 10 exclusion is only added
-            // when the architecture is neither and the requirement is Both.
+            // when the architecture is neither and the requirement is None.
             if (smsApp.Architecture == SmsApplication.OSArchitecture.x64)
             {
                 newDeploymentType.Requirements.Add(
@@ -142,7 +142,7 @@ namespace AlroRex.ConfigMgr
                     Get32BitOSFilteringRule(smsApp.OSRequirement, smsApp.RequireWindows10Exclusion()));
                 return;
             }
-            else if (smsApp.OSRequirement != Enums.OSRequirement.Both)
+            else if (smsApp.OSRequirement != Enums.OSRequirement.None)
             {
                 newDeploymentType.Requirements.Add(GetOSFilteringRule(smsApp.OSRequirement, smsApp.RequireWindows10Exclusion()));
                 return;
@@ -176,10 +176,10 @@ namespace AlroRex.ConfigMgr
 
             // The rule ID must be unique within the deployment type, hence a fresh GUID. The
             // annotation text is only for display, for example "Operating System One of {All x64
-            // ClientOnly}".
+            // Workstations}".
             var requirement = new Rule("Rule_" + Guid.NewGuid().ToString("D"), NoncomplianceSeverity.None,
                 new Annotation("Operating System One of {All x64" +
-                               (osRequirement != Enums.OSRequirement.Both ? $" {osRequirement}" : "") + "}"),
+                               (osRequirement != Enums.OSRequirement.None ? $" {osRequirement}" : "") + "}"),
                 expression);
 
             return requirement;
@@ -198,9 +198,9 @@ namespace AlroRex.ConfigMgr
             try
             {
                 // Client or server is inferred only from whether DisplayText contains "Server".
-                // Both adds no filter at all.
+                // None adds no filter at all.
                 var clientServerStr =
-                    osRequirement == OSRequirement.ClientOnly ? " AND DisplayText NOT LIKE '%Server%'" : osRequirement == OSRequirement.ServerOnly ? " AND DisplayText LIKE '%Server%'" : "";
+                    osRequirement == OSRequirement.Workstations ? " AND DisplayText NOT LIKE '%Server%'" : osRequirement == OSRequirement.Servers ? " AND DisplayText LIKE '%Server%'" : "";
                 // Blank architecture drops the filter, so every architecture is returned. The
                 // value is escaped because it is written into the WQL literal.
                 var archStr = string.IsNullOrWhiteSpace(architecture) ? "" : (" AND OSPlatform='" + EscapeWqlValue(architecture) + "'");
@@ -216,7 +216,7 @@ namespace AlroRex.ConfigMgr
                         if (string.IsNullOrEmpty(result["CI_UniqueID"]?.StringValue))
                         {
                             VellaRix.Logger.Write(
-                                "Found a supported platform with an empty unique ID, skipping this entry. MinVersion: " + result["OSMinVersion"].StringValue + " MaxVersion: " + result["OSMaxVersion"].StringValue, Logger.Severity.WARNING);
+                                "Found a supported platform with an empty unique ID, skipping this entry. MinVersion: " + result["OSMinVersion"].StringValue + " MaxVersion: " + result["OSMaxVersion"].StringValue, Logger.Severity.Warning);
                             continue;
                         }
 
@@ -264,7 +264,7 @@ namespace AlroRex.ConfigMgr
 
             var requirement = new Rule("Rule_" + Guid.NewGuid().ToString("D"), NoncomplianceSeverity.None,
                 new Annotation("Operating System One of {All x86" +
-                               (osRequirement != Enums.OSRequirement.Both ? $" {osRequirement}" : "") + "}"),
+                               (osRequirement != Enums.OSRequirement.None ? $" {osRequirement}" : "") + "}"),
                 expression);
 
             return requirement;
@@ -388,7 +388,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while checking if we can get an instance of SMS_Site", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while checking if we can get an instance of SMS_Site", ex, Logger.Severity.Errors);
                 return false;
             }
         }
@@ -412,7 +412,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting SUP certificate management value in ConfigMgr", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting SUP certificate management value in ConfigMgr", ex, Logger.Severity.Errors);
                 return returnVal;
             }
         }
@@ -438,7 +438,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting enabled WSUS cleanup tasks in ConfigMgr", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting enabled WSUS cleanup tasks in ConfigMgr", ex, Logger.Severity.Errors);
             }
 
             return returnVal;
@@ -476,7 +476,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting ConfigMgr console folder structure", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting ConfigMgr console folder structure", ex, Logger.Severity.Errors);
             }
 
             return folders;
@@ -496,7 +496,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting console folder ID for application by package ID", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting console folder ID for application by package ID", ex, Logger.Severity.Errors);
             }
 
             return 0;
@@ -514,7 +514,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting console folder ID for application by model name", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting console folder ID for application by model name", ex, Logger.Severity.Errors);
             }
 
             return 0;
@@ -549,7 +549,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                VellaRix.Logger.WriteException("while getting folderId for " + folderPath, ex, Logger.Severity.ERROR);
+                VellaRix.Logger.WriteException("while getting folderId for " + folderPath, ex, Logger.Severity.Errors);
             }
 
             return 0;
@@ -579,7 +579,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting console folder ID for " + folderName, ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting console folder ID for " + folderName, ex, Logger.Severity.Errors);
             }
 
             return 0;
@@ -607,7 +607,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting console folder ID by instance key", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting console folder ID by instance key", ex, Logger.Severity.Errors);
             }
 
             return -1;
@@ -629,7 +629,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                VellaRix.Logger.WriteException("while creating console folder", ex, Logger.Severity.ERROR);
+                VellaRix.Logger.WriteException("while creating console folder", ex, Logger.Severity.Errors);
             }
 
             return 0;
@@ -645,7 +645,7 @@ namespace AlroRex.ConfigMgr
 
                 if (result == null)
                 {
-                    Logger.Write($"ConfigMgr folder with ID {folderId} not found", Logger.Severity.WARNING);
+                    Logger.Write($"ConfigMgr folder with ID {folderId} not found", Logger.Severity.Warning);
                     return string.Empty;
                 }
 
@@ -653,7 +653,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while getting folder name", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while getting folder name", ex, Logger.Severity.Errors);
             }
 
             return string.Empty;
@@ -671,7 +671,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while moving application by package ID", ex, Logger.Severity.ERROR);
+                Logger.WriteException("while moving application by package ID", ex, Logger.Severity.Errors);
             }
         }
     }

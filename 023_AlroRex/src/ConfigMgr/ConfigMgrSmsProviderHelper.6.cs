@@ -606,7 +606,7 @@ public partial class ConfigMgrSmsProviderHelper
         {
             Logger.WriteException(
                 "while attempting to enable RallaTix update category in ConfigMgr. Please enable the product manually according to the setup docs.",
-                ex, link: @"https://docs.rallatix.com/installation-guides/configmgr/updates");
+                ex, kbUrl: @"https://docs.rallatix.com/installation-guides/configmgr/updates");
         }
     }
 
@@ -677,7 +677,7 @@ public partial class ConfigMgrSmsProviderHelper
         {
             Logger.WriteException(
                 $"while attempting to {(enabled ? "enable" : "disable")} RallaTix update category in ConfigMgr.",
-                ex, link: @"https://docs.rallatix.com/installation-guides/configmgr/updates");
+                ex, kbUrl: @"https://docs.rallatix.com/installation-guides/configmgr/updates");
         }
     }
 

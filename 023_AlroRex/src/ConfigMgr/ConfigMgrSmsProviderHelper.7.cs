@@ -34,15 +34,14 @@ namespace AlroRex.ConfigMgr
                     // exception is caught here, so it reaches the caller.
                     SUPLastSyncState syncState = (SUPLastSyncState)Enum.Parse(typeof(SUPLastSyncState), lastSyncState);
 
-                    Logger.Write($"Identified SUP [Name: {name}] [LastSyncStatus: {syncState}]", Logger.Severity.VERBOSE);
+                    Logger.Write($"Identified SUP [Name: {name}] [LastSyncStatus: {syncState}]", Logger.Severity.Debug);
 
                     // Any one SUP in one of these active states makes the whole site count as
                     // busy. The first such SUP ends the loop.
-                    if (syncState == SUPLastSyncState.SyncInProgress
-                        || syncState == SUPLastSyncState.RetryingContentDownload
-                        || syncState == SUPLastSyncState.Replicating
-                        || syncState == SUPLastSyncState.Saving
-                        || syncState == SUPLastSyncState.Update)
+                    if (syncState == SUPLastSyncState.WSUSSynchronizationStarted
+                        || syncState == SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingWSUSServer
+                        || syncState == SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingSMSDatabase
+                        || syncState == SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingInternetFacingWSUSServer)
                     {
                         return true;
                     }
@@ -76,7 +75,7 @@ namespace AlroRex.ConfigMgr
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while triggering SUP sync. Please ensure the SUP is configured correctly and the service is running.", ex, Logger.Severity.ERROR, "https://docs.vendor.example/installation-guides/configmgr/updates");
+                Logger.WriteException("while triggering SUP sync. Please ensure the SUP is configured correctly and the service is running.", ex, Logger.Severity.Errors, "https://docs.vendor.example/installation-guides/configmgr/updates");
             }
 
             return result;
@@ -119,7 +118,7 @@ namespace AlroRex.ConfigMgr
                     }
                     else
                     {
-                        Logger.Write("Identified ConfigMgr Deployment Package with an empty PkgSourcePath. This is an invalid package and will be ignored: [Name: " + item["Name"].StringValue + "] [PackageID: " + item["PackageID"].StringValue + "]", Logger.Severity.WARNING);
+                        Logger.Write("Identified ConfigMgr Deployment Package with an empty PkgSourcePath. This is an invalid package and will be ignored: [Name: " + item["Name"].StringValue + "] [PackageID: " + item["PackageID"].StringValue + "]", Logger.Severity.Warning);
                     }
                 }
             }
@@ -159,7 +158,7 @@ namespace AlroRex.ConfigMgr
                 Logger.WriteException("while testing if role exists [" + roleName + "]", ex);
             }
 
-            Logger.Write("Role does not exist: " + roleName, Logger.Severity.VERBOSE);
+            Logger.Write("Role does not exist: " + roleName, Logger.Severity.Debug);
             return false;
         }
 
@@ -483,7 +482,7 @@ namespace AlroRex.ConfigMgr
             }
             else
             {
-                Logger.Write("No instances found for query: " + query, Logger.Severity.VERBOSE);
+                Logger.Write("No instances found for query: " + query, Logger.Severity.Debug);
             }
 
             return resultObjects;

@@ -25,7 +25,7 @@ namespace AlroRex.Events
             // The bag is made on first subscribe and never removed, even when it later empties.
             var eventHandlerBag = _eventHandlers.GetOrAdd(typeof(TEvent), type => new ConcurrentBag<Delegate>());
             eventHandlerBag.Add(eventHandler);
-            _logger?.LogDebug($"Subscribed to event of type {typeof(TEvent).Name}", null);
+            _logger?.LogDebug($"Subscribed to event of type {typeof(TEvent).Name}");
 
             // Disposing the returned object removes this one handler registration.
             return new Unsubscriber<TEvent>(_eventHandlers, eventHandler, _logger);
@@ -52,14 +52,14 @@ namespace AlroRex.Events
                         eventHandler(eventToPublishToSubscribers);
                     }
                 }
-                _logger?.LogDebug($"Published event of type {typeof(TEvent).Name}", null);
+                _logger?.LogDebug($"Published event of type {typeof(TEvent).Name}");
                 // Returns true whenever a bag exists for the type, even if it is empty and nothing
                 // ran.
                 return true;
             }
             
             var msg = $"Event of type {typeof(TEvent).Name} does not have a handler subscribed; ignoring";
-            _logger?.LogDebug(msg, null);
+            _logger?.LogDebug(msg);
             
             return false;
         }
@@ -105,7 +105,7 @@ namespace AlroRex.Events
                     // Copy and replace is not atomic, so a Subscribe racing with this can be lost.
                     _eventHandlers[typeof(TEvent)] = newEventHandlerBag;
 
-                    _logger?.LogDebug($"Unsubscribed from event of type {typeof(TEvent).Name}", null);
+                    _logger?.LogDebug($"Unsubscribed from event of type {typeof(TEvent).Name}");
                 }
             }
         }

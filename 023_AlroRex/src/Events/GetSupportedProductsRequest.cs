@@ -22,9 +22,9 @@ namespace AlroRex.Events
         public ProductType ProductType { get; }
 
         /// <summary>
-        /// ProductType.None is the default for a request that does not name a product type.
+        /// ProductType.Unknown is the default for a request that does not name a product type.
         /// </summary>
-        public GetSupportedProductsRequest(ProductType productType = ProductType.None)
+        public GetSupportedProductsRequest(ProductType productType = ProductType.Unknown)
         {
             ProductType = productType;
             Completion = new TaskCompletionSource<List<ManagedApp>>();

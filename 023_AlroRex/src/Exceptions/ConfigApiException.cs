@@ -36,7 +36,7 @@ namespace AlroRex.Exceptions
 
         public ConfigApiException(string message, Exception innerException) : base(message, innerException) { }
 
-        public ConfigApiException(string message, int statusCode, string response, IReadOnlyDictionary<string, IEnumerable<string>> headers, Exception innerException)
+        public ConfigApiException(string message, int statusCode, string response, IReadOnlyDictionary<string, IEnumerable<string>> headers = null, Exception innerException = null)
             : base(message, innerException)
         {
             this.StatusCode = statusCode;

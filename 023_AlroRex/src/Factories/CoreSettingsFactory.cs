@@ -5,6 +5,7 @@ using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using TallaLin.Implementations;
 using VellaRix;
+using AlroRex.Settings;
 
 namespace AlroRex.Factories;
 
@@ -29,7 +30,7 @@ public class CoreSettingsFactory : PulseFactory<ICoreSettingsRepository>
     /// </summary>
     public override ICoreSettingsRepository CreateDirectConnectionRepository()
     {
-        var repository = _serviceProvider.GetRequiredService<ReaderWriterLockSlimProvider>();
+        var repository = _serviceProvider.GetRequiredService<ReaderWriterLockSlimProvider<CoreSettings>>();
         return new XmlCoreSettingsRepository(repository);
     }
 }

@@ -4,6 +4,7 @@ using AlroRex.Helpers;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using System;
+using System.Threading;
 
 namespace AlroRex.Factories;
 

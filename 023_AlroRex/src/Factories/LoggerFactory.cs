@@ -2,6 +2,7 @@ using AlroRex.Certificate;
 using AlroRex.Crypto;
 using velveren.Logger;
 using System;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.Factories
 {

@@ -29,7 +29,7 @@ public abstract class PulseFactory<T> : Factory<T> where T : class
     {
         // The concrete factory's type name, used only in the log messages.
         var repository = GetType().Name;
-        if (_heartbeatClient.CheckHeartbeatAsync(3).GetAwaiter().GetResult())
+        if (_heartbeatClient.CheckHeartbeatAsync(3).GetAwaiter().GetResult() != null)
         {
             Logger.Write($"Using API repository for {repository}.", Logger.Severity.Debug);
             return CreateApiRepository(); 

@@ -35,8 +35,8 @@ namespace AlroRex.Factories
         {
             try
             {
-                // ProxyMethods.None returns null, which callers take to mean no proxy.
-                if (configuration.ProxyMethod == ProxyMethods.None)
+                // ProxyMethods.NoProxy returns null, which callers take to mean no proxy.
+                if (configuration.ProxyMethod == ProxyMethods.NoProxy)
                 {
                     _logger?.LogDebug($"No Remote UI proxy will be used");
                     return null;
@@ -46,9 +46,9 @@ namespace AlroRex.Factories
                 string proxyUrl = NetUtil.NormalizeProxyHost(configuration.ProxyUrl);
 
                 WebProxy proxy = new WebProxy(proxyUrl, configuration.ProxyPort);
-                // Only WithAuth sends the stored login; any other method other than None falls to
+                // Only ExpliciteProxyWithAuth sends the stored login; any method other than NoProxy falls to
                 // the default-credential branch.
-                if (configuration.ProxyMethod == ProxyMethods.WithAuth)
+                if (configuration.ProxyMethod == ProxyMethods.ExpliciteProxyWithAuth)
                 {
                     _logger?.LogDebug($"Remote UI proxy with Auth will be used");
                     // Default credentials are switched off so that the explicit NetworkCredential

@@ -1,5 +1,6 @@
 using System;
 using velveren.Logger;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.Helpers
 {

@@ -85,18 +85,18 @@ namespace AlroRex.Helpers
                 _logger?.LogDebug("Clearing all PublishNow flags after sync completion.");
 
                 // Clear flags for all product types and sources
-                var updateFlag1 = new PublishNowFlag(ProductType.WSUS, PackageSource.RallaTix, false);
+                var updateFlag1 = new PublishNowFlag(ProductType.WsusUpdate, PackageSource.VELVEREN, false, null);
                 // These four pairs are the only on-premises source and type pairs cleared here. A
                 // pair added to the enums but not listed here would keep its flag.
                 _coreSettingsService.UpdatePublishNowFlags(updateFlag1);
 
-                var updateFlag2 = new PublishNowFlag(ProductType.ConfigMgr, PackageSource.RallaTix, false);
+                var updateFlag2 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.VELVEREN, false, null);
                 _coreSettingsService.UpdatePublishNowFlags(updateFlag2);
 
-                var updateFlag3 = new PublishNowFlag(ProductType.ConfigMgr, PackageSource.Custom, false);
+                var updateFlag3 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.Customer, false, null);
                 _coreSettingsService.UpdatePublishNowFlags(updateFlag3);
 
-                var updateFlag4 = new PublishNowFlag(ProductType.ConfigMgr, PackageSource.WinGet, false);
+                var updateFlag4 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.WinGet, false, null);
                 _coreSettingsService.UpdatePublishNowFlags(updateFlag4);
 
                 if (tenantIds != null)
@@ -104,22 +104,22 @@ namespace AlroRex.Helpers
                     // For each tenant, every source is cleared for both Intune types.
                     foreach (var tenantId in tenantIds)
                     {
-                        var updateFlagCloudAppsRallaTix = new PublishNowFlag(ProductType.IntuneApps, PackageSource.RallaTix, false, tenantId);
+                        var updateFlagCloudAppsRallaTix = new PublishNowFlag(ProductType.IntuneApp, PackageSource.VELVEREN, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudAppsRallaTix);
 
-                        var updateFlagCloudUpdatesRallaTix = new PublishNowFlag(ProductType.IntuneUpdates, PackageSource.RallaTix, false, tenantId);
+                        var updateFlagCloudUpdatesRallaTix = new PublishNowFlag(ProductType.IntuneUpdate, PackageSource.VELVEREN, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudUpdatesRallaTix);
 
-                        var updateFlagCloudAppsCustom = new PublishNowFlag(ProductType.IntuneApps, PackageSource.Custom, false, tenantId);
+                        var updateFlagCloudAppsCustom = new PublishNowFlag(ProductType.IntuneApp, PackageSource.Customer, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudAppsCustom);
 
-                        var updateFlagCloudUpdatesCustom = new PublishNowFlag(ProductType.IntuneUpdates, PackageSource.Custom, false, tenantId);
+                        var updateFlagCloudUpdatesCustom = new PublishNowFlag(ProductType.IntuneUpdate, PackageSource.Customer, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudUpdatesCustom);
 
-                        var updateFlagCloudAppsWinGet = new PublishNowFlag(ProductType.IntuneApps, PackageSource.WinGet, false, tenantId);
+                        var updateFlagCloudAppsWinGet = new PublishNowFlag(ProductType.IntuneApp, PackageSource.WinGet, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudAppsWinGet);
 
-                        var updateFlagCloudUpdatesWinGet = new PublishNowFlag(ProductType.IntuneUpdates, PackageSource.WinGet, false, tenantId);
+                        var updateFlagCloudUpdatesWinGet = new PublishNowFlag(ProductType.IntuneUpdate, PackageSource.WinGet, false, tenantId);
                         _coreSettingsService.UpdatePublishNowFlags(updateFlagCloudUpdatesWinGet);
                     }
                 }
@@ -169,29 +169,29 @@ namespace AlroRex.Helpers
             var publishNowFlags = new PublishNowFlagsInfo
             {
                 // Flags check
-                ConfigMgrPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.ConfigMgr),
-                WsusPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.WSUS),
-                IntuneAppsPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.IntuneApps),
-                IntuneUpdatesPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.IntuneUpdates),
-                ConfigMgrCustomApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.ConfigMgr),
-                IntuneCustomApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.IntuneApps),
-                IntuneCustomUpdates = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.IntuneUpdates),
-                ConfigMgrWinGetApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.ConfigMgr),
-                IntuneWinGetApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneApps),
-                IntuneWinGetUpdates = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneUpdates),
+                ConfigMgrPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.ConfigMgrApp),
+                WsusPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.WsusUpdate),
+                IntuneAppsPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.IntuneApp),
+                IntuneUpdatesPublic = HasPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.IntuneUpdate),
+                ConfigMgrCustomApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.ConfigMgrApp),
+                IntuneCustomApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.IntuneApp),
+                IntuneCustomUpdates = HasPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.IntuneUpdate),
+                ConfigMgrWinGetApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.ConfigMgrApp),
+                IntuneWinGetApps = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneApp),
+                IntuneWinGetUpdates = HasPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneUpdate),
 
                 // Flagged products check for every package source and type
-                WsusUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.WSUS),
-                ConfigMgrAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.ConfigMgr),
-                IntuneAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.IntuneApps),
-                IntuneUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.RallaTix, ProductType.IntuneUpdates),
-                ConfigMgrCustomAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.ConfigMgr),
-                IntuneCustomAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.IntuneApps),
-                IntuneCustomUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Custom, ProductType.IntuneUpdates),
+                WsusUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.WsusUpdate),
+                ConfigMgrAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.ConfigMgrApp),
+                IntuneAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.IntuneApp),
+                IntuneUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.VELVEREN, ProductType.IntuneUpdate),
+                ConfigMgrCustomAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.ConfigMgrApp),
+                IntuneCustomAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.IntuneApp),
+                IntuneCustomUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.Customer, ProductType.IntuneUpdate),
                 // For WinGet, ConfigMgr type refers to Native ConfigMgr apps, while Intune types refer to apps/updates that are deployed to Intune
-                ConfigMgrWinGetAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.ConfigMgr),
-                IntuneWinGetAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneApps),
-                IntuneWinGetUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneUpdates)
+                ConfigMgrWinGetAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.ConfigMgrApp),
+                IntuneWinGetAppsFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneApp),
+                IntuneWinGetUpdatesFlagged = GetPublishNowFlags(flagsBySourceAndType, PackageSource.WinGet, ProductType.IntuneUpdate)
             };
 
             // The log writes counts only, not flag contents.

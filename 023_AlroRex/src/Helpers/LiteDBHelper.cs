@@ -6,6 +6,7 @@ using System.Threading.Tasks;
 using LiteDB;
 using AlroRex.Factories;
 using velveren.Logger;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.Helpers
 {

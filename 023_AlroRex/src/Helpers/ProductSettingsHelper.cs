@@ -36,38 +36,38 @@ namespace AlroRex.Helpers
 
             switch (productType)
             {
-                case ProductType.SCCMProductCatalog:
+                case ProductType.ConfigMgrApp:
                     // A missing settings list becomes a new empty list each call; adding to it
                     // does not update the settings.
                     return settings.InstallableApplications ?? new List<SearchPattern>();
 
-                case ProductType.SCCMCustomCatalog:
+                case ProductType.ConfigMgrCustomApp:
                     return settings.CustomInstallableApplications ?? new List<SearchPattern>();
 
-                case ProductType.WinGet:
+                case ProductType.ConfigMgrWinGetApp:
                     return settings.WinGetInstallableApplications ?? new List<SearchPattern>();
 
-                case ProductType.WSUSProductCatalog:
+                case ProductType.WsusUpdate:
                     return settings.UpdatableApplications ?? new List<SearchPattern>();
 
-                case ProductType.WSUSCustomCatalog:
+                case ProductType.WsusCustomUpdate:
                     return settings.CustomUpdatableApplications ?? new List<SearchPattern>();
 
-                case ProductType.IntuneProductCatalogApp:
+                case ProductType.IntuneApp:
                     // Intune types are per tenant and need tenantId; without it or with an unknown
                     // tenant an empty list comes back.
                     return GetIntuneTenantSearchPatterns(settings, tenantId, t => t.EnabledApplications);
 
-                case ProductType.IntuneCustomCatalogApp:
+                case ProductType.IntuneCustomApp:
                     return GetIntuneTenantSearchPatterns(settings, tenantId, t => t.EnabledCustomApplications);
 
                 case ProductType.IntuneWinGetApp:
                     return GetIntuneTenantSearchPatterns(settings, tenantId, t => t.EnabledWinGetApplications);
 
-                case ProductType.IntuneProductCatalogUpdate:
+                case ProductType.IntuneUpdate:
                     return GetIntuneTenantSearchPatterns(settings, tenantId, t => t.EnabledUpdates);
 
-                case ProductType.IntuneCustomCatalogUpdate:
+                case ProductType.IntuneCustomUpdate:
                     return GetIntuneTenantSearchPatterns(settings, tenantId, t => t.EnabledCustomUpdates);
 
                 case ProductType.IntuneWinGetUpdate:
@@ -126,26 +126,26 @@ namespace AlroRex.Helpers
             {
                 // Both WSUS catalogs share one options dictionary, whereas SCCM product and custom
                 // catalogs use separate ones.
-                case ProductType.WSUSProductCatalog:
-                case ProductType.WSUSCustomCatalog:
+                case ProductType.WsusUpdate:
+                case ProductType.WsusCustomUpdate:
                     return settings.DefaultRightClickOptionsForWsus;
-                case ProductType.SCCMProductCatalog:
+                case ProductType.ConfigMgrApp:
                     return settings.DefaultRightClickOptionsForSccm;
-                case ProductType.SCCMCustomCatalog:
+                case ProductType.ConfigMgrCustomApp:
                     return settings.DefaultRightClickOptionsForCustomSccm;
-                case ProductType.WinGet:
+                case ProductType.ConfigMgrWinGetApp:
                     return settings.DefaultRightClickOptionsForWinGetSccm;
-                case ProductType.IntuneProductCatalogApp:
+                case ProductType.IntuneApp:
                     // Yields null when tenantId is missing or the tenant is not configured, so
                     // callers must handle null.
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForIntuneApps;
-                case ProductType.IntuneCustomCatalogApp:
+                case ProductType.IntuneCustomApp:
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForCustomIntuneApps;
                 case ProductType.IntuneWinGetApp:
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForWinGetIntuneApps;
-                case ProductType.IntuneProductCatalogUpdate:
+                case ProductType.IntuneUpdate:
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForIntuneUpdates;
-                case ProductType.IntuneCustomCatalogUpdate:
+                case ProductType.IntuneCustomUpdate:
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForCustomIntuneUpdates;
                 case ProductType.IntuneWinGetUpdate:
                     return FindTenant(settings, tenantId)?.DefaultRightClickOptionsForWinGetIntuneUpdates;

@@ -27,7 +27,7 @@ public class UIHelper
         var dialogResult = messageDialogService.Show(
             messageText.ToString(),
             "Please, review your settings…",
-            MessageDialogButton.CancelOk
+            MessageDialogButton.OKCancel
         );
         // An empty collection still shows a dialog containing only the prefix.
         return dialogResult;

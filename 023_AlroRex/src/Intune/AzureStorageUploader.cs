@@ -1,6 +1,7 @@
 using Newtonsoft.Json;
 
 using TordeNia.Intune;
+using CyraTia;
 
 using velveren.Logger;
 using velveren.Logger.Extensions;

@@ -219,7 +219,7 @@ namespace AlroRex.Intune
 
         public async Task<string> GetFromIntuneAsync(string url, ConsistencyLevel level = ConsistencyLevel.Default, bool lightweightRetry = false)
         {
-            var profile = lightweightRetry ? GraphRetryPolicy.RetryProfile.Lightweight : GraphRetryPolicy.RetryProfile.Standard;
+            var profile = lightweightRetry ? GraphRetryPolicy.RetryProfile.Poll : GraphRetryPolicy.RetryProfile.Standard;
             var response = await this.SendWithRetryAsync(
                     async token =>
                     {

@@ -32,7 +32,7 @@ namespace AlroRex.Intune
         /// at most one entry per report name, and a newer request replaces the older entry.
         /// </summary>
         private readonly Dictionary<string, CachedReportInfo> _cachedReports = new Dictionary<string, CachedReportInfo>();
-        private readonly IRegistry _registryProvider = new VelverenRegistry();
+        private readonly IRegistry _registryProvider = new VelverenServiceRegistry();
         private readonly JsonSerializerSettings _jsonSettings = new JsonSerializerSettings {
             DefaultValueHandling = DefaultValueHandling.Ignore,
             NullValueHandling = NullValueHandling.Ignore,
@@ -141,7 +141,7 @@ namespace AlroRex.Intune
         private async Task<IEnumerable<T>> RequestReportFromGraph<T>(GraphReportRequest reportRequest) where T : class
         {
             Logger.Write("Sending a report request for: " + reportRequest.reportName);
-            string url = _urlFactory.GetUrl(UrlFactory.Perimeter.ExportReports);
+            string url = _urlFactory.GetUrl(UrlFactory.Perimeter.ExportReports, string.Empty);
             string content = JsonConvert.SerializeObject(reportRequest, _jsonSettings);
 
             HttpResponseMessage response = await _intuneProxy.PostToIntuneAsync(url, content);

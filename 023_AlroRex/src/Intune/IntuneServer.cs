@@ -1,6 +1,7 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using AlroRex.Certificate;
+using CyraTia;
 using AlroRex.Exceptions;
 using AlroRex.Intune.Interfaces;
 using TorriLor;
@@ -196,13 +197,15 @@ namespace AlroRex.Intune
         {
             X509Certificate2 appCertificate = CertManager.GetCertificate(appCertificateThumbprint, appCertificateStoreName);
             Configure(appId, appCertificate);
-            return IntuneProxy.GetGrantedPermissions();
+            IntuneProxy.GetGrantedPermissionsAsync().GetAwaiter().GetResult();
+            return AlroRex.Net.JwtTokenHelper.GetRolesFromToken(IntuneProxy.JsonWebToken);
         }
 
         private IEnumerable<Claim> ConnectAndGetRoles(string appId, string appSecret)
         {
             Configure(appId, appSecret);
-            return IntuneProxy.GetGrantedPermissions();
+            IntuneProxy.GetGrantedPermissionsAsync().GetAwaiter().GetResult();
+            return AlroRex.Net.JwtTokenHelper.GetRolesFromToken(IntuneProxy.JsonWebToken);
         }
 
         /// <summary>
@@ -244,7 +247,7 @@ namespace AlroRex.Intune
                 {
                     return action.Invoke();
                 }
-                catch (AzureUploadException ex) when (ex.AppContentFileUploadState == MobileAppContentFile.mobileAppContentFileUploadState.TransientError ||
+                catch (AzureUploadException ex) when (ex.AppContentFileUploadState == MobileAppContentFile.mobileAppContentFileUploadState.transientError ||
                                                       retryStates.Contains(ex.AppContentFileUploadState))
                 {
 
@@ -273,9 +276,9 @@ namespace AlroRex.Intune
         {
             switch (ex.AppContentFileUploadState)
             {
-                case MobileAppContentFile.mobileAppContentFileUploadState.TransientError:
-                case MobileAppContentFile.mobileAppContentFileUploadState.AzureStorageUriRequestFailed:
-                case MobileAppContentFile.mobileAppContentFileUploadState.CommitFileFailed:
+                case MobileAppContentFile.mobileAppContentFileUploadState.transientError:
+                case MobileAppContentFile.mobileAppContentFileUploadState.azureStorageUriRequestFailed:
+                case MobileAppContentFile.mobileAppContentFileUploadState.commitFileFailed:
                     return TimeSpan.FromSeconds(5);
 
                 default:
@@ -306,7 +309,7 @@ namespace AlroRex.Intune
             {
                 // The url passed in is relative to the app-management perimeter, in the form
                 // appId/microsoft.graph.win32LobApp/contentVersions/{version}/Files/{fileId}.
-                contentFile = JsonConvert.DeserializeObject<MobileAppContentFile>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, url), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), this._jsonSettings);
+                contentFile = JsonConvert.DeserializeObject<MobileAppContentFile>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, url), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), this._jsonSettings);
                 numberOfAttempts--;
 
                 if (contentFile.uploadState == successState)
@@ -625,7 +628,7 @@ namespace AlroRex.Intune
                 {
                     Stopwatch sw = Stopwatch.StartNew();
 
-                    HttpContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
+                    StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<DetectedAppsResponse, DetectedApp> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<DetectedAppsResponse, DetectedApp>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
                     detectedApps.AddRange(responses.GetSummary());
@@ -720,7 +723,7 @@ namespace AlroRex.Intune
                     // AzureStorageUriRequestFailed is retried here after 5 seconds without
                     // creating a new content version.
                     MobileAppContentFile file = RetryAzureUploadProcess(() => CreateContentFile(win32LoBApp.id, contentVersion.id, intuneWinInfo, intuneWinFileInfo.Length),
-                        retryStates: new[] { MobileAppContentFile.mobileAppContentFileUploadState.AzureStorageUriRequestFailed });
+                        retryStates: new[] { MobileAppContentFile.mobileAppContentFileUploadState.azureStorageUriRequestFailed });
                     Logger.Write($"ContentFile created: id={file.id}");
 
                     Thread.Sleep(2000);
@@ -759,7 +762,7 @@ namespace AlroRex.Intune
                     // this lambda wrapped as ApplicationCreationFailedException with the app id.
                     throw new ApplicationCreationFailedException(win32LoBApp.id, ex);
                 }
-            }, retryStates: new[] { MobileAppContentFile.mobileAppContentFileUploadState.CommitFileFailed });
+            }, retryStates: new[] { MobileAppContentFile.mobileAppContentFileUploadState.commitFileFailed });
         }
 
         public void UpdateApplicationIcon(Win32LoBApp app, MimeContent iconBytes)
@@ -972,7 +975,7 @@ namespace AlroRex.Intune
         /// <param name="appId"></param>
         public void DeleteApplication(string appId)
         {
-            IntuneProxy.DeleteFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId));
+            IntuneProxy.DeleteFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId)).GetAwaiter().GetResult();
         }
 
         /// <summary>
@@ -998,7 +1001,7 @@ namespace AlroRex.Intune
                 {
                     Stopwatch sw = Stopwatch.StartNew();
 
-                    HttpContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
+                    StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     BatchResultCollection responseItems = JsonConvert.DeserializeObject<BatchResultCollection>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
                     responses.AddRange(responseItems.Responses);
@@ -1062,7 +1065,7 @@ namespace AlroRex.Intune
         /// <returns>all contentVersion ids</returns>
         private ICollection<int> GetContentVersions(string appId)
         {
-            return JsonConvert.DeserializeObject<ContentVersions>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/microsoft.graph.win32LobApp/contentVersions"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), _jsonSettings)
+            return JsonConvert.DeserializeObject<ContentVersions>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/microsoft.graph.win32LobApp/contentVersions"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), _jsonSettings)
                 .ContentIds.Select(id => id.id)
                 .ToList();
         }
@@ -1107,8 +1110,8 @@ namespace AlroRex.Intune
             // URI, so this waits for AzureStorageUriRequestSuccess and treats any state other than
             // the pending one as failure.
             file = WaitAzureUploadProcess(appId + "/microsoft.graph.win32LobApp/contentVersions/" + contentVersionId + "/Files/" + file.id,
-                                          MobileAppContentFile.mobileAppContentFileUploadState.AzureStorageUriRequestSuccess,
-                                          MobileAppContentFile.mobileAppContentFileUploadState.AzureStorageUriRequestPending);
+                                          MobileAppContentFile.mobileAppContentFileUploadState.azureStorageUriRequestSuccess,
+                                          MobileAppContentFile.mobileAppContentFileUploadState.azureStorageUriRequestPending);
             return file;
         }
 
@@ -1162,7 +1165,7 @@ namespace AlroRex.Intune
         /// <param name="appId">application id</param>
         private MobileAppContentFileCollection GetMobileAppContentFiles(string appId)
         {
-            string json = IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.FileManagement, appId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default);
+            string json = IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.FileManagement, appId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<MobileAppContentFileCollection>(json, this._jsonSettings);
         }
 
@@ -1175,7 +1178,7 @@ namespace AlroRex.Intune
         /// <param name="contentFileId">gets a specific content file</param>
         private MobileAppContentFile GetMobileAppContentFile(string appId, int contentId, string contentFileId)
         {
-            return JsonConvert.DeserializeObject<MobileAppContentFile>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.FileManagement, appId, contentId.ToString(), contentFileId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), this._jsonSettings);
+            return JsonConvert.DeserializeObject<MobileAppContentFile>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.FileManagement, appId, contentId.ToString(), contentFileId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), this._jsonSettings);
         }
 
         /// <summary>
@@ -1260,7 +1263,7 @@ namespace AlroRex.Intune
         {
             // Requires the three-argument constructor to have supplied an uploader; an instance
             // created through the two-argument constructor has none.
-            AzureUploader.UploadFile(new AzureStorageFile(azureStorageUri, urlExpirationDateTime, filePath, appId, contentVersionId, fileId));
+            AzureUploader.UploadFileAsync(new AzureStorageFile(azureStorageUri, urlExpirationDateTime, filePath, appId, contentVersionId, fileId)).GetAwaiter().GetResult();
         }
 
         /// <summary>
@@ -1296,8 +1299,8 @@ namespace AlroRex.Intune
             // AzureUploadException, which the caller's outer retry may repeat for
             // CommitFileFailed.
             return WaitAzureUploadProcess(appId + "/microsoft.graph.win32LobApp/contentVersions/" + contentVersionId + "/Files/" + contentFileId,
-                                          MobileAppContentFile.mobileAppContentFileUploadState.CommitFileSuccess,
-                                          MobileAppContentFile.mobileAppContentFileUploadState.CommitFilePending);
+                                          MobileAppContentFile.mobileAppContentFileUploadState.commitFileSuccess,
+                                          MobileAppContentFile.mobileAppContentFileUploadState.commitFilePending);
         }
 
         #endregion Application creation internals
@@ -1307,7 +1310,7 @@ namespace AlroRex.Intune
         public MobileAppAssignmentCollection GetAssignmentCollection(string appId)
         {
             Logger.Write($"Getting assignments for AppId: {appId}");
-            string json = IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default);
+            string json = IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<MobileAppAssignmentCollection>(json, this._jsonSettings);
         }
 
@@ -1550,7 +1553,7 @@ namespace AlroRex.Intune
         /// <param name="assignmentId">assignment id to remove of the application</param>
         public void DeleteAssignment(string appId, string assignmentId)
         {
-            IntuneProxy.DeleteFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments/" + assignmentId));
+            IntuneProxy.DeleteFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments/" + assignmentId)).GetAwaiter().GetResult();
         }
 
         /// <summary>
@@ -1619,7 +1622,7 @@ namespace AlroRex.Intune
             }
             try
             {
-                AzureGroup group = JsonConvert.DeserializeObject<AzureGroup>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.Groups, groupId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), this._jsonSettings);
+                AzureGroup group = JsonConvert.DeserializeObject<AzureGroup>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.Groups, groupId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), this._jsonSettings);
                 return group.displayName;
             }
             catch (Exception ex)
@@ -1722,7 +1725,7 @@ namespace AlroRex.Intune
         /// <returns>the query result</returns>
         private AzureGroupCollection GetAzureSecurityGroupCollection(string url, IntuneProxy.ConsistencyLevel level = AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default)
         {
-            string json = IntuneProxy.GetFromIntune(url, level);
+            string json = IntuneProxy.GetFromIntuneAsync(url, level).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<AzureGroupCollection>(json, this._jsonSettings);
         }
 
@@ -1741,7 +1744,7 @@ namespace AlroRex.Intune
         {
             // Only the first page of up to 999 members is read; the response is parsed with a
             // dedicated deserializer instead of the shared settings.
-            return JsonConvert.DeserializeObject<List<AzureDirectoryObject>>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.Groups, $"{groupId}/members?{new RequestFilter.Top(999)}"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), new AzureDirectoryObjectDeserializer());
+            return JsonConvert.DeserializeObject<List<AzureDirectoryObject>>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.Groups, $"{groupId}/members?{new RequestFilter.Top(999)}"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), new AzureDirectoryObjectDeserializer());
         }
 
         #endregion Group communication
@@ -1772,7 +1775,7 @@ namespace AlroRex.Intune
         {
             RequestFilterBuilder builder = new RequestFilterBuilder()
                 .AddFilter(new RequestFilter.Top(999))
-                .AddFilter(new RequestFilter.FilterPlatform(new List<AzureFilterObject.DevicePlatformType> { AzureFilterObject.DevicePlatformType.Windows10AndLater }));
+                .AddFilter(new RequestFilter.FilterPlatform(new List<AzureFilterObject.DevicePlatformType> { AzureFilterObject.DevicePlatformType.windows10AndLater }));
 
             return GetAzureFilterCollection($"{this.UrlFact.GetUrl(UrlFactory.Perimeter.Filters, string.Empty)}?{builder.Build()}");
         }
@@ -1801,13 +1804,13 @@ namespace AlroRex.Intune
         private AzureFilterObjectCollection GetAzureFilterCollection(string url, IntuneProxy.ConsistencyLevel level = AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default)
         {
             Logger.Write($"Getting Azure filter collection from: {url}", Logger.Severity.Debug);
-            string json = IntuneProxy.GetFromIntune(url, level);
+            string json = IntuneProxy.GetFromIntuneAsync(url, level).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<AzureFilterObjectCollection>(json, this._jsonSettings);
         }
 
         private AzureFilterObject GetAzureFilterById(string url, IntuneProxy.ConsistencyLevel level = AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default)
         {
-            string json = IntuneProxy.GetFromIntune(url, level);
+            string json = IntuneProxy.GetFromIntuneAsync(url, level).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<AzureFilterObject>(json, this._jsonSettings);
         }
         #endregion Filters retrieval
@@ -2020,8 +2023,8 @@ namespace AlroRex.Intune
             }
             Logger.Write("Deleting App Category: " + categoryId);
 
-            IntuneProxy.DeleteFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, string.Empty)
-                + "/" + categoryId);
+            IntuneProxy.DeleteFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, string.Empty)
+                + "/" + categoryId).GetAwaiter().GetResult();
             // The cached category list is reloaded after the 2 second wait so it no longer
             // contains the deleted category.
             Thread.Sleep(2000); // we wait a few seconds for the server to properly index the deletion before refreshing
@@ -2069,7 +2072,7 @@ namespace AlroRex.Intune
         /// <returns>every categories</returns>
         private MobileAppCategoryCollection GetAppCategories()
         {
-            string json = IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, string.Empty), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default);
+            string json = IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, string.Empty), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<MobileAppCategoryCollection>(json, this._jsonSettings);
         }
 
@@ -2084,7 +2087,7 @@ namespace AlroRex.Intune
             {
                 throw new ArgumentNullException(nameof(appId));
             }
-            string json = IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, appId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default);
+            string json = IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, appId), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<MobileAppCategoryCollection>(json, this._jsonSettings);
         }
 
@@ -2170,7 +2173,7 @@ namespace AlroRex.Intune
                 Logger.Write("[" + category.displayName + "] will be unassigned from AppId " + appId);
                 string url = this.UrlFact.GetUrl(UrlFactory.Perimeter.Categories, appId) + "/" + category.id + "/$ref";
 
-                IntuneProxy.DeleteFromIntune(url);
+                IntuneProxy.DeleteFromIntuneAsync(url).GetAwaiter().GetResult();
             }
         }
 
@@ -2194,7 +2197,7 @@ namespace AlroRex.Intune
             {
                 await Task.Run(async () =>
                 {
-                    HttpContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
+                    StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<AppCategoriesResponse, MobileAppCategoryCollection> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<AppCategoriesResponse, MobileAppCategoryCollection>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
                     result.AddRange(responses.GetSummary());
@@ -2300,7 +2303,7 @@ namespace AlroRex.Intune
             {
                 await Task.Run(async () =>
                 {
-                    HttpContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
+                    StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<AppExtendedInfoResponse, MobileAppExtendedInfo> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<AppExtendedInfoResponse, MobileAppExtendedInfo>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
 
@@ -2318,7 +2321,7 @@ namespace AlroRex.Intune
                 throw new ArgumentNullException(nameof(appId));
             }
 
-            return JsonConvert.DeserializeObject<MobileAppInstallSummary>(IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/installSummary"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default), _jsonSettings);
+            return JsonConvert.DeserializeObject<MobileAppInstallSummary>(IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/installSummary"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult(), _jsonSettings);
 
         }
 
@@ -2339,7 +2342,7 @@ namespace AlroRex.Intune
             {
                 await Task.Run(async () =>
                 {
-                    HttpContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
+                    StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<InstallSummaryResponse, MobileAppInstallSummary> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<InstallSummaryResponse, MobileAppInstallSummary>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
                     installSummaries.AddRange(responses.GetSummary());
@@ -2483,7 +2486,7 @@ namespace AlroRex.Intune
 
         public MobileAppDependencyCollection GetAppDependencies(string targetAppId)
         {
-            string json = IntuneProxy.GetFromIntune(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, targetAppId + "/relationships"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default);
+            string json = IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, targetAppId + "/relationships"), AlroRex.Intune.IntuneProxy.ConsistencyLevel.Default).GetAwaiter().GetResult();
             return JsonConvert.DeserializeObject<MobileAppDependencyCollection>(json, this._jsonSettings);
         }
 

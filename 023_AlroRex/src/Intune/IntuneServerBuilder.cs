@@ -4,6 +4,7 @@ using AlroRex.Intune.Interfaces;
 using AlroRex.Net;
 using AlroRex.Settings;
 using TordeNia.Intune;
+using velveren.Logger;
 
 namespace AlroRex.Intune
 {
@@ -49,7 +50,8 @@ namespace AlroRex.Intune
             IntuneProxy = GetIntuneProxy();
             // The uploader and the server share the same Intune and internet proxies and the same
             // Graph base URL.
-            var azureUploader = new AzureStorageUploader(new UrlFactory(AuthenticationSettings.GraphBaseUrl), IntuneProxy, InternetProxy)
+            var azureUploader = new AzureStorageUploader(new UrlFactory(AuthenticationSettings.GraphBaseUrl), IntuneProxy, InternetProxy,
+                new VelverenLogger(nameof(AzureStorageUploader), () => new VelverenLoggerConfiguration()))
             {
                 AzureUploaderMaxThreadCount = AzureUploaderMaxThreadCount,
                 ChunkSize = ChunkSize

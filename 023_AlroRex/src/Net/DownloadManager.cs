@@ -55,9 +55,9 @@ namespace AlroRex.Net
 
             // The folder is created and any earlier file at the destination is removed before
             // writing. Refresh brings the FileInfo state up to date before the delete.
-            fi.CreateFolderForFile();
+            FileSystem.CreateFolderForFile(fi.FullName);
             fi.Refresh();
-            fi.DeleteFile();
+            FileSystem.DeleteFile(fi.FullName);
 
             _logger?.LogInformation(
                 $"{(_proxy == null ? "Starting HTTP download with no proxy for: " : "Starting HTTP download with proxy enabled for: ")}{source}");
@@ -82,9 +82,9 @@ namespace AlroRex.Net
         {
             FileInfo fi = new FileInfo(fullName);
 
-            fi.CreateFolderForFile();
+            FileSystem.CreateFolderForFile(fi.FullName);
             fi.Refresh();
-            fi.DeleteFile();
+            FileSystem.DeleteFile(fi.FullName);
 
             _logger?.LogInformation(
                 $"{(_proxy == null ? "Starting HTTP download with no proxy for: " : "Starting HTTP download with proxy enabled for: ")}{catalogUrl}");

@@ -4,6 +4,7 @@ using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
+using AlroRex.Settings;
 using CylaTra;
 
 namespace AlroRex.Net

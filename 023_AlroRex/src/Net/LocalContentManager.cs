@@ -185,7 +185,7 @@ namespace AlroRex.Net
       var path = string.Empty;
       try
       {
-        using (RegistryKey registryKey = Registry.LocalMachine)
+        using (RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine)
         {
           using (RegistryKey key = registryKey.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service"))
           {

@@ -545,7 +545,7 @@ namespace AlroRex.Net
             {
                 logger?.LogDebug("Getting proxy information from settings");
 
-                if (proxyConfiguration.ProxyMethod == Enums.ProxyMethods.None)
+                if (proxyConfiguration.ProxyMethod == Enums.ProxyMethods.NoProxy)
                 {
                     logger?.LogDebug("No proxy will be used");
                     return null;
@@ -557,7 +557,7 @@ namespace AlroRex.Net
                 // from, and the catch below then falls back to no proxy.
                 var proxy = new WebProxy(proxyHost, proxyConfiguration.ProxyPort);
 
-                if (proxyConfiguration.ProxyMethod == Enums.ProxyMethods.Proxy_With_Auth)
+                if (proxyConfiguration.ProxyMethod == Enums.ProxyMethods.ExpliciteProxyWithAuth)
                 {
                     if (IsMaskedSecret(proxyConfiguration.ProxyPassword))
                     {

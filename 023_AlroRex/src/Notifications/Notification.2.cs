@@ -42,13 +42,13 @@ public class Notification : Model<Notification>, IComparable
     /// </summary>
     private static readonly Dictionary<TaskKind, TaskKind> _localContentMapping = new()
     {
-        { TaskKind.CreatingConfigMgrApplication, TaskKind.CreatingConfigMgrLocalApplication },
-        { TaskKind.UpdatingConfigMgrApplication, TaskKind.UpdatingConfigMgrLocalApplication },
-        { TaskKind.PublishingWsusUpdate, TaskKind.PublishingWsusLocalUpdate },
-        { TaskKind.EnteringIntuneApplication, TaskKind.EnteringIntuneLocalApplication },
-        { TaskKind.UpdatingIntuneApplication, TaskKind.UpdatingIntuneLocalApplication },
-        { TaskKind.EnteringIntuneUpdate, TaskKind.EnteringIntuneLocalUpdate },
-        { TaskKind.UpdatingIntuneUpdate, TaskKind.UpdatingIntuneLocalUpdate }
+        { TaskKind.PackageCreationWithOnlineContent, TaskKind.PackageCreationWithLocalContent },
+        { TaskKind.PackageUpdateWithOnlineContent, TaskKind.PackageUpdateWithLocalContent },
+        { TaskKind.UpdateFullPublicationWithOnlineContent, TaskKind.UpdateFullPublicationWithLocalContent },
+        { TaskKind.IntuneAppCreationWithOnlineContent, TaskKind.IntuneAppCreationWithLocalContent },
+        { TaskKind.IntuneAppUpdateWithOnlineContent, TaskKind.IntuneAppUpdateWithLocalContent },
+        { TaskKind.IntuneUpdateCreationWithOnlineContent, TaskKind.IntuneUpdateCreationWithLocalContent },
+        { TaskKind.IntuneUpdateUpdateWithOnlineContent, TaskKind.IntuneUpdateUpdateWithLocalContent }
     };
 
     /// <summary>
@@ -57,13 +57,13 @@ public class Notification : Model<Notification>, IComparable
     /// </summary>
     private static readonly Dictionary<TaskKind, TaskKind> _onlineContentMapping = new()
     {
-        { TaskKind.CreatingConfigMgrLocalApplication, TaskKind.CreatingConfigMgrApplication },
-        { TaskKind.UpdatingConfigMgrLocalApplication, TaskKind.UpdatingConfigMgrApplication },
-        { TaskKind.PublishingWsusLocalUpdate, TaskKind.PublishingWsusUpdate },
-        { TaskKind.EnteringIntuneLocalApplication, TaskKind.EnteringIntuneApplication },
-        { TaskKind.UpdatingIntuneLocalApplication, TaskKind.UpdatingIntuneApplication },
-        { TaskKind.EnteringIntuneLocalUpdate, TaskKind.EnteringIntuneUpdate },
-        { TaskKind.UpdatingIntuneLocalUpdate, TaskKind.UpdatingIntuneUpdate }
+        { TaskKind.PackageCreationWithLocalContent, TaskKind.PackageCreationWithOnlineContent },
+        { TaskKind.PackageUpdateWithLocalContent, TaskKind.PackageUpdateWithOnlineContent },
+        { TaskKind.UpdateFullPublicationWithLocalContent, TaskKind.UpdateFullPublicationWithOnlineContent },
+        { TaskKind.IntuneAppCreationWithLocalContent, TaskKind.IntuneAppCreationWithOnlineContent },
+        { TaskKind.IntuneAppUpdateWithLocalContent, TaskKind.IntuneAppUpdateWithOnlineContent },
+        { TaskKind.IntuneUpdateCreationWithLocalContent, TaskKind.IntuneUpdateCreationWithOnlineContent },
+        { TaskKind.IntuneUpdateUpdateWithLocalContent, TaskKind.IntuneUpdateUpdateWithOnlineContent }
     };
 
     #endregion Fields
@@ -113,12 +113,12 @@ public class Notification : Model<Notification>, IComparable
     }
 
     /// <summary>
-    /// Success-style construction: Cause is None and the error text is empty.
+    /// Success-style construction: Cause is Success and the error text is empty.
     /// </summary>
     public Notification(TaskKind taskType, SoftwareDistributionPackage sdp, PublishingResult operationStatus)
     {
         this.TaskType = taskType;
-        Cause = Causes.None;
+        Cause = Causes.Success;
         Status = operationStatus;
         ErrorMessage = string.Empty;
         this.SetInfoFromSdp(sdp);
@@ -142,7 +142,7 @@ public class Notification : Model<Notification>, IComparable
         this.TaskType = taskType;
         Title = updateTitle;
         Status = operationStatus;
-        Cause = Causes.None;
+        Cause = Causes.Success;
         ErrorMessage = string.Empty;
     }
 
@@ -368,9 +368,9 @@ public class Notification : Model<Notification>, IComparable
     {
         return assignment.Mode switch
         {
-            deviceAndAppManagementAssignmentTarget.GroupType.All => "All Users",
+            deviceAndAppManagementAssignmentTarget.GroupType.AllUsers => "All Users",
             deviceAndAppManagementAssignmentTarget.GroupType.AllDevices => "All Devices",
-            deviceAndAppManagementAssignmentTarget.GroupType.Exclude => $"{assignment.GroupName} (Excluded)",
+            deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup => $"{assignment.GroupName} (Excluded)",
             _ => assignment.GroupName
         };
     }
@@ -384,21 +384,21 @@ public class Notification : Model<Notification>, IComparable
         // change the displayed text. Kinds not listed fall back to the enum name.
         return TaskType switch
         {
-            TaskKind.CreatingConfigMgrApplication or TaskKind.CreatingConfigMgrLocalApplication => "ConfigMgr Application Created",
-            TaskKind.RevisingConfigMgrApplication => "ConfigMgr Application Revised",
-            TaskKind.UpdatingConfigMgrApplication or TaskKind.UpdatingConfigMgrLocalApplication => "ConfigMgr Application Updated",
-            TaskKind.ExpiredWsusUpdate => "WSUS Update Expired",
-            TaskKind.PublishingWsusUpdate or TaskKind.PublishingWsusLocalUpdate or TaskKind.PublishingWsusThirdPartyUpdate => "WSUS Update Published",
-            TaskKind.RevisingWsusUpdate => "WSUS Update Revised",
-            TaskKind.CheckingSpace => "Disk Space Checking",
-            TaskKind.EnteringIntuneApplication or TaskKind.EnteringIntuneLocalApplication => "Intune Application Created",
-            TaskKind.UpdatingIntuneApplication or TaskKind.UpdatingIntuneLocalApplication => "Intune Application Updated",
-            TaskKind.EnteringIntuneUpdate or TaskKind.EnteringIntuneLocalUpdate => "Intune Update Created",
-            TaskKind.UpdatingIntuneUpdate or TaskKind.UpdatingIntuneLocalUpdate => "Intune Update Updated",
-            TaskKind.PausingIntuneApplication => "Intune Application Paused",
-            TaskKind.PausingIntuneUpdate => "Intune Update Paused",
-            TaskKind.PausingWsusUpdate => "WSUS Update Paused",
-            TaskKind.PausingConfigMgrApplication => "ConfigMgr Application Paused",
+            TaskKind.PackageCreationWithOnlineContent or TaskKind.PackageCreationWithLocalContent => "ConfigMgr Application Created",
+            TaskKind.PackageRevision => "ConfigMgr Application Revised",
+            TaskKind.PackageUpdateWithOnlineContent or TaskKind.PackageUpdateWithLocalContent => "ConfigMgr Application Updated",
+            TaskKind.UpdateExpiration => "WSUS Update Expired",
+            TaskKind.UpdateFullPublicationWithOnlineContent or TaskKind.UpdateFullPublicationWithLocalContent or TaskKind.UpdateMetaPublication => "WSUS Update Published",
+            TaskKind.UpdateRevision => "WSUS Update Revised",
+            TaskKind.DiskSpaceChecking => "Disk Space Checking",
+            TaskKind.IntuneAppCreationWithOnlineContent or TaskKind.IntuneAppCreationWithLocalContent => "Intune Application Created",
+            TaskKind.IntuneAppUpdateWithOnlineContent or TaskKind.IntuneAppUpdateWithLocalContent => "Intune Application Updated",
+            TaskKind.IntuneUpdateCreationWithOnlineContent or TaskKind.IntuneUpdateCreationWithLocalContent => "Intune Update Created",
+            TaskKind.IntuneUpdateUpdateWithOnlineContent or TaskKind.IntuneUpdateUpdateWithLocalContent => "Intune Update Updated",
+            TaskKind.IntuneAppPaused => "Intune Application Paused",
+            TaskKind.IntuneUpdatePaused => "Intune Update Paused",
+            TaskKind.UpdatePaused => "WSUS Update Paused",
+            TaskKind.PackagePaused => "ConfigMgr Application Paused",
             _ => TaskType.ToString(),
         };
     }
@@ -500,10 +500,10 @@ public class Notification : Model<Notification>, IComparable
         #region Constructors
 
         /// <summary>
-        /// Defaults to an included group with Include source, so only group name and intent are
+        /// Defaults to an included group with the default source, so only group name and intent are
         /// needed for the common case.
         /// </summary>
-        public IntuneAssignment(string groupName, string intent, Enums.IntuneAssignmentSource source = Enums.IntuneAssignmentSource.Include, deviceAndAppManagementAssignmentTarget.GroupType mode = deviceAndAppManagementAssignmentTarget.GroupType.Include)
+        public IntuneAssignment(string groupName, string intent, Enums.IntuneAssignmentSource source = default, deviceAndAppManagementAssignmentTarget.GroupType mode = deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup)
         {
             _groupName = groupName;
             _intent = intent;

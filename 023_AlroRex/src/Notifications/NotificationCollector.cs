@@ -175,9 +175,9 @@ namespace AlroRex.Notifications
 
         public IEnumerable<Notification> GetWarningItems(TaskKind kind, string title)
         {
-            // Only InfoWarning results match, and titles compare case-insensitively; a
+            // Only Warning results match, and titles compare case-insensitively; a
             // notification with a null Title throws here.
-            return _notifList.Where(n => n.TaskType == kind && n.Status == PublishingResult.InfoWarning && n.Title.Equals(title, StringComparison.OrdinalIgnoreCase))
+            return _notifList.Where(n => n.TaskType == kind && n.Status == PublishingResult.Warning && n.Title.Equals(title, StringComparison.OrdinalIgnoreCase))
                                           .ToList();
         }
 

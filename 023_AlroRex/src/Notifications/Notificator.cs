@@ -85,7 +85,7 @@ namespace AlroRex.Notifications
         public static IMarkdownConverter GetMarkdownConverter(MessagingSystem msgSystem) =>
             _converterCache.GetOrAdd(msgSystem, system => system switch
             {
-                MessagingSystem.MDTeams or MessagingSystem.MSTeams => new TeamsMrkdwnConverterStrategy(),
+                MessagingSystem.MSTeamsWorkflow or MessagingSystem.MSTeams => new TeamsMrkdwnConverterStrategy(),
                 MessagingSystem.Slack => new SlackMrkdwnConverterStrategy(),
                 _ => throw new ArgumentOutOfRangeException(nameof(system))
             });
@@ -100,102 +100,102 @@ namespace AlroRex.Notifications
         {
             switch (notificationType)
             {
-                case TaskKind.WsusGroupFullContent:
-                case TaskKind.WsusGroupFullContentUsingLocalContent:
-                case TaskKind.WsusGroupMetaDataOnly:
-                    // For these kinds any result other than Succeeded, including Skipped, gets the
-                    // failure title. Only Revise has its own title for Skipped.
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.UpdateFullPublicationWithOnlineContent:
+                case TaskKind.UpdateFullPublicationWithLocalContent:
+                case TaskKind.UpdateMetaPublication:
+                    // For these kinds any result other than Success, including Warning, gets the
+                    // failure title. Only Revise has its own title for Warning.
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Update Publishing Failed: ";
                     else
                         return "✅ Update Published: ";
-                case TaskKind.WsusGroupExpire:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.UpdateExpiration:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Update Expiration Failed: ";
                     else
                         return "✅ Update Expired: ";
-                case TaskKind.WsusGroupRevise:
-                    if (notificationStatus == PublishingResult.Succeeded)
+                case TaskKind.UpdateRevision:
+                    if (notificationStatus == PublishingResult.Success)
                         return "✅ Update Revised: ";
-                    else if (notificationStatus == PublishingResult.Skipped)
+                    else if (notificationStatus == PublishingResult.Warning)
                         return "⚠ Update Revision Not Possible: ";
                     else
                         return "❌ Update Revision Failed: ";
-                case TaskKind.CMAppCreation:
-                case TaskKind.CMAppCreationUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.PackageCreationWithOnlineContent:
+                case TaskKind.PackageCreationWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Application Creation Failed: ";
                     else
                         return "✅ Application Created: ";
-                case TaskKind.CMAppRevisionPattern:
+                case TaskKind.PackageDelayed:
                     return "⏸ Application Delayed: ";
-                case TaskKind.CMAppUpdate:
-                case TaskKind.CMAppUpdateUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.PackageUpdateWithOnlineContent:
+                case TaskKind.PackageUpdateWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Application Updating Failed: ";
                     else
                         return "✅ Application Updated: ";
-                case TaskKind.CMAppRevision:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.PackageRevision:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Application Revision Failed: ";
                     else
                         return "✅ Application Revised: ";
-                case TaskKind.FactEnableIntuneApp:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.AutoEnrolledIntuneApplication:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Application Auto-enable Failed: ";
                     else
                         return "✅ Intune Application Auto-enabled: ";
-                case TaskKind.FactEnableIntuneUpdate:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.AutoEnrolledIntuneUpdate:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Update Auto-enable Failed: ";
                     else
                         return "✅ Intune Update Auto-enabled: ";
-                case TaskKind.FactEnableConfigMgrApp:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.AutoEnrolledConfigMgrApplication:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Application Auto-enable Failed: ";
                     else
                         return "✅ Application Auto-enabled: ";
-                case TaskKind.FactEnableWsusUpdate:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.AutoEnrolledUpdate:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Update Auto-enable Failed: ";
                     else
                         return "✅ Update Auto-enabled: ";
-                case TaskKind.IntuneAppCreation:
-                case TaskKind.IntuneAppCreationUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.IntuneAppCreationWithOnlineContent:
+                case TaskKind.IntuneAppCreationWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Application Creation Failed: ";
                     else
                         return "✅ Intune Application Created: ";
-                case TaskKind.IntuneAppUpdate:
-                case TaskKind.IntuneAppUpdateUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.IntuneAppUpdateWithOnlineContent:
+                case TaskKind.IntuneAppUpdateWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Application Updating Failed: ";
                     else
                         return "✅ Intune Application Updated: ";
-                case TaskKind.IntuneUpdateCreation:
-                case TaskKind.IntuneUpdateCreationUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.IntuneUpdateCreationWithOnlineContent:
+                case TaskKind.IntuneUpdateCreationWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Update Creation Failed: ";
                     else
                         return "✅ Intune Update Created: ";
-                case TaskKind.IntuneUpdateUpdate:
-                case TaskKind.IntuneUpdateUpdateUsingLocalContent:
-                    if (notificationStatus != PublishingResult.Succeeded)
+                case TaskKind.IntuneUpdateUpdateWithOnlineContent:
+                case TaskKind.IntuneUpdateUpdateWithLocalContent:
+                    if (notificationStatus != PublishingResult.Success)
                         return "❌ Intune Update Updating Failed: ";
                     else
                         return "✅ Intune Update Updated: ";
-                case TaskKind.DiskSpaceCritical:
+                case TaskKind.DiskSpaceChecking:
                     return "⚠ Your are running low on disk space ";
-                case TaskKind.WsusGroupIsDeferred:
+                case TaskKind.UpdatePaused:
                     return "⏸ Update Not Processed: ";
-                case TaskKind.CMAppIsDeferred:
+                case TaskKind.PackagePaused:
                     return "⏸ Application Not Processed: ";
-                case TaskKind.IntuneAppIsDeferred:
+                case TaskKind.IntuneAppPaused:
                     return "⏸ Intune Application Not Processed: ";
-                case TaskKind.IntuneUpdateIsDeferred:
+                case TaskKind.IntuneUpdatePaused:
                     return "⏸ Intune Update Not Processed: ";
-                case TaskKind.ConfigurationError:
-                    // Here only Failed counts as an error. Succeeded and Skipped both show as
+                case TaskKind.Other:
+                    // Here only Failed counts as an error. Success and Warning both show as
                     // information.
                     if (notificationStatus != PublishingResult.Failed)
                         return "✅ Information";
@@ -218,8 +218,8 @@ namespace AlroRex.Notifications
                     {
                         Body = new TeamsMessageSetContainer[]
                         {
-                            GetTeamsHeaderWithStatusIcon("Test notification from Contoso Publisher", PublishingResult.Succeeded),
-                            GetAlertMessageContainer(messageText, PublishingResult.Succeeded),
+                            GetTeamsHeaderWithStatusIcon("Test notification from Contoso Publisher", PublishingResult.Success),
+                            GetAlertMessageContainer(messageText, PublishingResult.Success),
                             GetTeamsMessageFooter(string.Empty)
                         }
                     }
@@ -343,14 +343,14 @@ namespace AlroRex.Notifications
                 // and not through the per-product filter.
                 switch (notification.TaskType)
                 {
-                    case TaskKind.LicenseDeviceCountExceedsLimit:
+                    case TaskKind.LicenseVerification:
                         SendLicenseDeviceCountExceedsLimit(notification.ErrorMessage);
                         // Each alert method catches its own errors.
                         break;
-                    case TaskKind.ConfigMgrSourceMisconfigured:
+                    case TaskKind.ConflictingSourcePath:
                         SendConfigMgrSourceMisconfigured(notification.ErrorMessage);
                         break;
-                    case TaskKind.IntuneAuthenticationExpiresSoon:
+                    case TaskKind.IntuneAuthenicationMethodNearExpiration:
                         SendIntuneAuthenticationExpirationMessage(notification.ErrorMessage);
                         break;
                     default:
@@ -415,13 +415,13 @@ namespace AlroRex.Notifications
             if (notification is null)
                 return null;
 
-            // Only Failed and Skipped outcomes are logged. Succeeded and any other status return
+            // Only Failed and Warning outcomes are logged. Success and any other status return
             // null, which LogOutcome treats as nothing to log.
             if (notification.Status != PublishingResult.Failed &&
-                notification.Status != PublishingResult.Skipped)
+                notification.Status != PublishingResult.Warning)
                 return null;
 
-            // Skipped is reported as a warning.
+            // Warning is reported as a warning.
             var outcome = notification.Status == PublishingResult.Failed
                 ? "failed"
                 : "completed with a warning";
@@ -470,7 +470,7 @@ namespace AlroRex.Notifications
                 if (text is null)
                     return;
 
-                // Failed is logged as an error. Skipped, the only other status DescribeOutcome
+                // Failed is logged as an error. Warning, the only other status DescribeOutcome
                 // returns text for, is logged as a warning.
                 if (notification.Status == PublishingResult.Failed)
                     _logger?.LogError(text);
@@ -602,7 +602,7 @@ namespace AlroRex.Notifications
             // Each system maps to one payload format.
             switch (msgSystem)
             {
-                case MessagingSystem.MDTeams:
+                case MessagingSystem.MSTeamsWorkflow:
                     return GetTeamsAlertMessage(title, text, result);
                 case MessagingSystem.MSTeams:
                     {
@@ -632,7 +632,7 @@ namespace AlroRex.Notifications
             {
                 switch (messageSystemType)
                 {
-                    case MessagingSystem.MDTeams:
+                    case MessagingSystem.MSTeamsWorkflow:
                         // MDTeams gets an Adaptive Card JSON payload. MSTeams and Slack get their
                         // own message formats built from markdown text.
                         messages.Add(messageSystemType, GetTeamsAlertMessage(title, text, result));
@@ -879,24 +879,23 @@ namespace AlroRex.Notifications
         {
             switch (reportType)
             {
-                // Every report type uses a new text builder over the same collector. The
-                // UntrustedFiles type returns the Intune updates list.
-                case LogTextReportType.WsusListOfUpdatesFile:
+                // Every report type uses a new text builder over the same collector.
+                case LogTextReportType.WsusUpdate:
                     var wsusUpdatesReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return wsusUpdatesReport.CreateWsusUpdatesPlainTextReport();
-                case LogTextReportType.ConfigMgrListOfAppsFile:
+                case LogTextReportType.ConfigMgrApp:
                     var configMgrAppsReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return configMgrAppsReport.CreateConfigMgrAppsPlainTextReport();
-                case LogTextReportType.IntuneListOfAppsFile:
+                case LogTextReportType.IntuneApp:
                     var intuneAppsReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return intuneAppsReport.CreateIntuneAppsPlainTextReport();
-                case LogTextReportType.UntrustedFiles:
+                case LogTextReportType.IntuneUpdate:
                     var intuneUpatesReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return intuneUpatesReport.CreateIntuneUpdatesPlainTextReport();
-                case LogTextReportType.VerificationWarning:
+                case LogTextReportType.LicenseWarning:
                     var verifyLicense = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return verifyLicense.LicenseVerificationWarning();
-                case LogTextReportType.ShowHeaderReportDataOnly:
+                case LogTextReportType.Header:
                     var headerReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return headerReport.GetTextReportHeader();
                 default:
@@ -912,22 +911,22 @@ namespace AlroRex.Notifications
         {
             switch (reportType)
             {
-                case LogTextReportType.WsusListOfUpdatesFile:
+                case LogTextReportType.WsusUpdate:
                     var wsusUpdatesReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return wsusUpdatesReport.CreateWsusUpdatesPlainTextReport();
-                case LogTextReportType.ConfigMgrListOfAppsFile:
+                case LogTextReportType.ConfigMgrApp:
                     var configMgrAppsReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return configMgrAppsReport.CreateConfigMgrAppsPlainTextReport();
-                case LogTextReportType.IntuneListOfAppsFile:
+                case LogTextReportType.IntuneApp:
                     var intuneAppsReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return intuneAppsReport.CreateIntuneAppsPlainTextReport();
-                case LogTextReportType.UntrustedFiles:
+                case LogTextReportType.IntuneUpdate:
                     var intuneUpatesReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return intuneUpatesReport.CreateIntuneUpdatesPlainTextReport();
-                case LogTextReportType.VerificationWarning:
+                case LogTextReportType.LicenseWarning:
                     var verifyLicense = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     return verifyLicense.LicenseVerificationWarning();
-                case LogTextReportType.ShowHeaderReportDataOnly:
+                case LogTextReportType.Header:
                     var headerReport = new PlainTextPublishingReportBuilder(_notifCollector, _logger);
                     // Only the header report uses the license. Every other type gives the same
                     // text as the overload without a license.
@@ -1019,8 +1018,8 @@ namespace AlroRex.Notifications
         {
             try
             {
-                // Misconfiguration is sent as Skipped, so it shows as a warning.
-                SendAlert("⚠ ConfigMgr Source misconfigured", errMsg, PublishingResult.Skipped);
+                // Misconfiguration is sent as Warning, so it shows as a warning.
+                SendAlert("⚠ ConfigMgr Source misconfigured", errMsg, PublishingResult.Warning);
             }
             catch (Exception ex)
             {
@@ -1108,8 +1107,8 @@ namespace AlroRex.Notifications
             try
             {
                 // The title is fixed. The caller's message carries the details, and the result is
-                // Skipped so the alert shows warning styling.
-                SendAlert("⚠ Your Intune authentication method is about to expire", message, PublishingResult.Skipped);
+                // Warning so the alert shows warning styling.
+                SendAlert("⚠ Your Intune authentication method is about to expire", message, PublishingResult.Warning);
             }
             catch (Exception ex)
             {
@@ -1149,7 +1148,7 @@ namespace AlroRex.Notifications
                 try
                 {
                     // The inner catch covers send errors.
-                    SendAlert("⚠ Contoso License At Risk of Suspension", messageText, PublishingResult.Skipped);
+                    SendAlert("⚠ Contoso License At Risk of Suspension", messageText, PublishingResult.Warning);
                 }
                 catch (Exception ex)
                 {
@@ -1389,7 +1388,7 @@ namespace AlroRex.Notifications
                             // ToString turns the section message into the payload for that system.
                             webhooksBySystem.Add(messageSystemType, GetNotificationMessage(notif, messageSystemType).ToString());
                         }
-                        else if (messageSystemType == MessagingSystem.MDTeams)
+                        else if (messageSystemType == MessagingSystem.MSTeamsWorkflow)
                         {
                             // Per-item MDTeams messages use the deployment card rather than the
                             // section format.
@@ -1423,91 +1422,91 @@ namespace AlroRex.Notifications
             SendNetworkReachabilityAlert();
 
             // Send any messages about publishing success
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupFullContent, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateFullPublicationWithOnlineContent, PublishingResult.Success).ToList(),
                 "✅ Updates Published With Full-Content");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupFullContentUsingLocalContent, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateFullPublicationWithLocalContent, PublishingResult.Success).ToList(),
                 "✅ Updates Published With Full-Content Using Local-Content");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupMetaDataOnly, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateMetaPublication, PublishingResult.Success).ToList(),
                 "✅ Updates Published With Meta-Data Only");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupRevise, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateRevision, PublishingResult.Success).ToList(),
                 "✅ Updates Revised");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupExpire, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateExpiration, PublishingResult.Success).ToList(),
                 "✅ Updates Expired");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppCreation, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageCreationWithOnlineContent, PublishingResult.Success).ToList(),
                 "✅ Applications Created");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppCreationUsingLocalContent, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageCreationWithLocalContent, PublishingResult.Success).ToList(),
                 "✅ Applications Created Using Local-Content");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppUpdate, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageUpdateWithOnlineContent, PublishingResult.Success).ToList(),
                 "✅ Applications Updated");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppUpdateUsingLocalContent, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageUpdateWithLocalContent, PublishingResult.Success).ToList(),
                 "✅ Applications Updated Using Local-Content");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppRevision, PublishingResult.Succeeded).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageRevision, PublishingResult.Success).ToList(),
                 "✅ Applications Revised");
 
             // Send any messages about publishing failures
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupFullContent, PublishingResult.Skipped).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateFullPublicationWithOnlineContent, PublishingResult.Warning).ToList(),
                 "⚠ Updates Publishing Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupRevise, PublishingResult.Skipped).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateRevision, PublishingResult.Warning).ToList(),
                 "⚠ Updates Revision Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupFullContent, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateFullPublicationWithOnlineContent, PublishingResult.Failed).ToList(),
                 "❌ Updates Publishing Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupFullContentUsingLocalContent, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateFullPublicationWithLocalContent, PublishingResult.Failed).ToList(),
                 "❌ Updates Published With Full-Content Using Local-Content Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupMetaDataOnly, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateMetaPublication, PublishingResult.Failed).ToList(),
                 "❌ Updates Publishing With Meta-Data Only Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupRevise, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateRevision, PublishingResult.Failed).ToList(),
                 "❌ Updates Revision Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupExpire, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdateExpiration, PublishingResult.Failed).ToList(),
                 "❌ Updates Expiration Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppCreation, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageCreationWithOnlineContent, PublishingResult.Failed).ToList(),
                 "❌ Applications Creation Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppCreationUsingLocalContent, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageCreationWithLocalContent, PublishingResult.Failed).ToList(),
                 "❌ Applications Creation Using Local-Content Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppUpdate, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageUpdateWithOnlineContent, PublishingResult.Failed).ToList(),
                 "❌ Applications Updating Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppUpdateUsingLocalContent, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageUpdateWithLocalContent, PublishingResult.Failed).ToList(),
                 "❌ Applications Updating Using Local-Content Failed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppRevision, PublishingResult.Failed).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageRevision, PublishingResult.Failed).ToList(),
                 "❌ Applications Revision Failed");
 
             // Send any messages about auto-enabling
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.FactEnableWsusUpdate).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.AutoEnrolledUpdate).ToList(),
                 "✅ Updates Auto-Enabled");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.FactEnableConfigMgrApp).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.AutoEnrolledConfigMgrApplication).ToList(),
                 "✅ ConfigMgr Applications Auto-Enabled");
 
             // Send any messages about not processing
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.WsusGroupIsDeferred, PublishingResult.Skipped).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.UpdatePaused, PublishingResult.Warning).ToList(),
                 "⏸ Updates Not Processed");
 
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppIsDeferred, PublishingResult.Skipped).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackagePaused, PublishingResult.Warning).ToList(),
                 "⏸ Applications Not Processed");
 
             // Revision-pattern delays are grouped as awaiting a delay rather than as not
             // processed.
-            SendWebhookNotification(_notifCollector.GetItems(TaskKind.CMAppRevisionPattern, PublishingResult.Skipped).ToList(),
+            SendWebhookNotification(_notifCollector.GetItems(TaskKind.PackageDelayed, PublishingResult.Warning).ToList(),
                 "⏸ Applications Awaiting Delay");
 
             // Intune groups are sent once per tenant, so tenant-specific webhooks receive only
@@ -1517,67 +1516,67 @@ namespace AlroRex.Notifications
             foreach (var tenant in tenants)
             {
                 // Send any messages about publishing success
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreation, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationWithOnlineContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Applications Created");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationUsingLocalContent, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationWithLocalContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Applications Created Using Local-Content");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdate, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateWithOnlineContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Applications Updated");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateUsingLocalContent, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateWithLocalContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Applications Updated Using Local-Content");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreation, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationWithOnlineContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Updates Created");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationUsingLocalContent, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationWithLocalContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Updates Created Using Local-Content");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdate, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateWithOnlineContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Updates Updated");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateUsingLocalContent, PublishingResult.Succeeded, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateWithLocalContent, PublishingResult.Success, tenant).ToList(),
                     "✅ Intune Updates Updated Using Local-Content");
 
                 // Send any messages about publishing failures
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreation, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationWithOnlineContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Applications Creation Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationUsingLocalContent, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppCreationWithLocalContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Applications Creation Using Local-Content Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdate, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateWithOnlineContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Applications Updating Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateUsingLocalContent, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppUpdateWithLocalContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Applications Updating Using Local-Content Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreation, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationWithOnlineContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Updates Creation Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationUsingLocalContent, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateCreationWithLocalContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Updates Creation Using Local-Content Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdate, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateWithOnlineContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Updates Updating Failed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateUsingLocalContent, PublishingResult.Failed, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateUpdateWithLocalContent, PublishingResult.Failed, tenant).ToList(),
                     "❌ Intune Updates Updating Using Local-Content Failed");
 
                 // Send any messages about auto-enabling
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.FactEnableIntuneApp, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.AutoEnrolledIntuneApplication, tenant).ToList(),
                     "✅ Intune Applications Auto-Enabled");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.FactEnableIntuneUpdate, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.AutoEnrolledIntuneUpdate, tenant).ToList(),
                     "✅ Intune Updates Auto-Enabled");
 
                 // Send any messages about not processing
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppIsDeferred, PublishingResult.Skipped, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneAppPaused, PublishingResult.Warning, tenant).ToList(),
                     "⏸ Intune Applications Not Processed");
 
-                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdateIsDeferred, PublishingResult.Skipped, tenant).ToList(),
+                SendWebhookNotification(_notifCollector.GetItems(TaskKind.IntuneUpdatePaused, PublishingResult.Warning, tenant).ToList(),
                     "⏸ Intune Updates Not Processed");
             }
         }
@@ -1641,8 +1640,8 @@ namespace AlroRex.Notifications
             // The icon is chosen by result.
             return result switch
             {
-                PublishingResult.Succeeded => "https://iili.io/JjeJoEx.png",
-                PublishingResult.Skipped => "https://iili.io/dzAJopj.png",
+                PublishingResult.Success => "https://iili.io/JjeJoEx.png",
+                PublishingResult.Warning => "https://iili.io/dzAJopj.png",
                 PublishingResult.Failed => "https://iili.io/JjeJnBj.png",
                 _ => string.Empty
             };
@@ -1658,8 +1657,8 @@ namespace AlroRex.Notifications
             // Container style by result.
             return result switch
             {
-                PublishingResult.Succeeded => ContainerStyle.good,
-                PublishingResult.Skipped => ContainerStyle.warning,
+                PublishingResult.Success => ContainerStyle.good,
+                PublishingResult.Warning => ContainerStyle.warning,
                 PublishingResult.Failed => ContainerStyle.attention,
                 _ => null
             };
@@ -1675,7 +1674,7 @@ namespace AlroRex.Notifications
             // Text color by result.
             return result switch
             {
-                PublishingResult.Failed or PublishingResult.Skipped => TextBlockColor.attention,
+                PublishingResult.Failed or PublishingResult.Warning => TextBlockColor.attention,
                 _ => null,
             };
         }
@@ -1735,7 +1734,7 @@ namespace AlroRex.Notifications
             // The tenant appears in the footer only when a friendly name is given. Alerts pass
             // empty, so they never show one.
             var tenantLink = !string.IsNullOrEmpty(tenantName)
-                ? $". Intune Tenant: {GetMarkdownString(tenantName, MessagingSystem.MDTeams, isBold: true)}" : string.Empty;
+                ? $". Intune Tenant: {GetMarkdownString(tenantName, MessagingSystem.MSTeamsWorkflow, isBold: true)}" : string.Empty;
 
             var velverenLogo = new Column
             {
@@ -1769,7 +1768,7 @@ namespace AlroRex.Notifications
                  {
                      new TextBlock
                      {
-                         Text = $"Report generated on {GetMarkdownString(GetComputerName(), MessagingSystem.MDTeams, isBold: true)}{tenantLink}",
+                         Text = $"Report generated on {GetMarkdownString(GetComputerName(), MessagingSystem.MSTeamsWorkflow, isBold: true)}{tenantLink}",
                          Size = FontSize.small,
                          IsSubtle = true,
                          HorizontalAlignment = ElementAlignment.Right,
@@ -1845,14 +1844,14 @@ namespace AlroRex.Notifications
                     _logger?.LogDebug($"Webhook {webHook.Label} delivery preference (PerProductNotifications={webHook.PerProductNotifications}) does not match notification scope (detailed={detailed}). Skipping...");
                 }
                 else if (webHook.MessageCategory == NotificationCategory.All ||
-                    (webHook.MessageCategory == NotificationCategory.FailuresOnly &&
-                     (notification.Status == PublishingResult.Failed || notification.Status == PublishingResult.Skipped)) ||
-                    (webHook.MessageCategory == NotificationCategory.SuccessOnly &&
-                     notification.Status == PublishingResult.Succeeded))
+                    (webHook.MessageCategory == NotificationCategory.Error &&
+                     (notification.Status == PublishingResult.Failed || notification.Status == PublishingResult.Warning)) ||
+                    (webHook.MessageCategory == NotificationCategory.Success &&
+                     notification.Status == PublishingResult.Success))
                 {
                     _logger?.LogDebug($"Webhook {webHook.Label} matches MessageCategory");
-                    var isUpdateNotification = notification.TestNotificationCategory(TaskCategory.WSUS);
-                    var isConfigMgrNotification = notification.TestNotificationCategory(TaskCategory.ConfigMgr);
+                    var isUpdateNotification = notification.TestNotificationCategory(TaskCategory.WsusUpdate);
+                    var isConfigMgrNotification = notification.TestNotificationCategory(TaskCategory.ConfigMgrApp);
                     var isIntuneAppNotification = notification.TestNotificationCategory(TaskCategory.IntuneApp);
                     var isIntuneUpdateNotification = notification.TestNotificationCategory(TaskCategory.IntuneUpdate);
 
@@ -1955,7 +1954,7 @@ namespace AlroRex.Notifications
                 message += $"   \r\nProxy: {(report.ProxyUsed ? "configured proxy used" : "direct connection")}";
 
                 return GetAlertMessage("✅ Network Endpoints Reachable", message,
-                    provider, PublishingResult.Succeeded);
+                    provider, PublishingResult.Success);
             }
 
             // Example: "2 of 5 required network endpoints could not be reached". The denominator
@@ -1979,13 +1978,13 @@ namespace AlroRex.Notifications
                                   "check from the network icon in the Publisher console.";
 
             // Any critical failure makes the alert a failure. Failures that are all non-critical
-            // give a warning, with the Skipped styling.
+            // give a warning, with the Warning styling.
             var alertTitle = report.HasCriticalFailures
                 ? "❌ Required Network Endpoints Unreachable"
                 : "⚠ Network Endpoints Unreachable";
 
             return GetAlertMessage(alertTitle, failureTextMessage, provider,
-                report.HasCriticalFailures ? PublishingResult.Failed : PublishingResult.Skipped);
+                report.HasCriticalFailures ? PublishingResult.Failed : PublishingResult.Warning);
         }
 
         /// <summary>
@@ -2032,7 +2031,7 @@ namespace AlroRex.Notifications
         /// </summary>
         private string GetLicenseNearExpirationMessage(License customerLicense, MessagingSystem provider)
         {
-            // The near-expiration alert uses Skipped so it shows warning styling, not failure
+            // The near-expiration alert uses Warning so it shows warning styling, not failure
             // styling.
             var expiration = $"Your subscription expires on {customerLicense.ExpirationDate}";
 
@@ -2045,7 +2044,7 @@ namespace AlroRex.Notifications
             message += $"   \r\n{GetMarkdownLink("Learn more about subscription levels", "https://www.contoso.example/faq/#subscription-comparisons", provider)}";
 
             // Warning styling.
-            return GetAlertMessage("⚠ Your License Will Expire Soon", message, provider, PublishingResult.Skipped);
+            return GetAlertMessage("⚠ Your License Will Expire Soon", message, provider, PublishingResult.Warning);
         }
 
         /// <summary>
@@ -2084,19 +2083,19 @@ namespace AlroRex.Notifications
             var messageLink = GetMarkdownLink(notification.Title, notification.MoreInfoURL, provider);
 
             // Auto-enable notifications link as "Vendor - Product" rather than by title.
-            if (notification.TaskType == TaskKind.FactEnableIntuneApp ||
-                notification.TaskType == TaskKind.FactEnableIntuneUpdate ||
-                notification.TaskType == TaskKind.FactEnableConfigMgrApp ||
-                notification.TaskType == TaskKind.FactEnableWsusUpdate)
+            if (notification.TaskType == TaskKind.AutoEnrolledIntuneApplication ||
+                notification.TaskType == TaskKind.AutoEnrolledIntuneUpdate ||
+                notification.TaskType == TaskKind.AutoEnrolledConfigMgrApplication ||
+                notification.TaskType == TaskKind.AutoEnrolledUpdate)
             {
                 messageLink.Text = $"{notification.Vendor} - {notification.Product}";
             }
 
             // Add resume date, if appropriate
-            if (notification.TaskType == TaskKind.WsusGroupIsDeferred ||
-                notification.TaskType == TaskKind.CMAppIsDeferred ||
-                notification.TaskType == TaskKind.IntuneAppIsDeferred ||
-                notification.TaskType == TaskKind.IntuneUpdateIsDeferred)
+            if (notification.TaskType == TaskKind.UpdatePaused ||
+                notification.TaskType == TaskKind.PackagePaused ||
+                notification.TaskType == TaskKind.IntuneAppPaused ||
+                notification.TaskType == TaskKind.IntuneUpdatePaused)
             {
                 // Deferral sections have an empty activity and use the item title as the heading.
                 var section = new Section(this.GetMarkdownString(provider), GetMarkdownString(notification.Title, provider), sectionConverter);
@@ -2105,7 +2104,7 @@ namespace AlroRex.Notifications
             }
 
             // Delay facts.
-            if (notification.TaskType == TaskKind.CMAppRevisionPattern)
+            if (notification.TaskType == TaskKind.PackageDelayed)
             {
                 var section = new Section(this.GetMarkdownString(provider), GetMarkdownString(notification.Title, provider), sectionConverter);
                 section.Facts.Add(new Fact("Delay ends after", GetMarkdownString(notification.ResumeDate.ToShortDateString(), provider), factConverter));
@@ -2150,7 +2149,7 @@ namespace AlroRex.Notifications
                 publicationSection.Facts.Add(new Fact("CVE", GetMarkdownString($"{notification.GetCveMarkdownLink(GetMarkdownConverter(provider))}", provider), factConverter));
 
             // Only add an error if the status is failed or warning
-            if (notification.Status == PublishingResult.Failed || notification.Status == PublishingResult.Skipped)
+            if (notification.Status == PublishingResult.Failed || notification.Status == PublishingResult.Warning)
             {
                 if (!string.IsNullOrEmpty(notification.ErrorMessage))
                     publicationSection.Facts.Add(new Fact("Error", GetMarkdownString(notification.ErrorMessage.Replace("\\", "\\\\"), provider), factConverter));
@@ -2199,11 +2198,11 @@ namespace AlroRex.Notifications
 
             switch (notif.TaskType)
             {
-                case TaskKind.WsusGroupFullContent:
-                case TaskKind.WsusGroupFullContentUsingLocalContent:
+                case TaskKind.UpdateFullPublicationWithOnlineContent:
+                case TaskKind.UpdateFullPublicationWithLocalContent:
                     publicationType = "Full-Content";
                     break;
-                case TaskKind.WsusGroupMetaDataOnly:
+                case TaskKind.UpdateMetaPublication:
                     publicationType = "Metadata Only";
                     break;
             }
@@ -2484,13 +2483,13 @@ namespace AlroRex.Notifications
             }
 
             // Add resume date, if appropriate
-            if (notif.TaskType == TaskKind.WsusGroupIsDeferred ||
-                notif.TaskType == TaskKind.CMAppIsDeferred ||
-                notif.TaskType == TaskKind.IntuneAppIsDeferred ||
-                notif.TaskType == TaskKind.IntuneUpdateIsDeferred)
+            if (notif.TaskType == TaskKind.UpdatePaused ||
+                notif.TaskType == TaskKind.PackagePaused ||
+                notif.TaskType == TaskKind.IntuneAppPaused ||
+                notif.TaskType == TaskKind.IntuneUpdatePaused)
             {
                 // The resume date uses the short date format of the current culture.
-                var messageDeferText = $"Publishing will resume after {GetMarkdownString(notif.ResumeDate.ToShortDateString(), MessagingSystem.MDTeams)}";
+                var messageDeferText = $"Publishing will resume after {GetMarkdownString(notif.ResumeDate.ToShortDateString(), MessagingSystem.MSTeamsWorkflow)}";
                 rows.Add(new TableRow
                 {
                     Cells = new TableCell[]
@@ -2502,10 +2501,10 @@ namespace AlroRex.Notifications
             }
 
             // Add resume date, if appropriate
-            if (notif.TaskType == TaskKind.CMAppRevisionPattern)
+            if (notif.TaskType == TaskKind.PackageDelayed)
             {
                 // The revision-pattern delay uses the same ResumeDate field as deferrals.
-                var messageDeferText = $"Delay ends after {GetMarkdownString(notif.ResumeDate.ToShortDateString(), MessagingSystem.MDTeams)}";
+                var messageDeferText = $"Delay ends after {GetMarkdownString(notif.ResumeDate.ToShortDateString(), MessagingSystem.MSTeamsWorkflow)}";
 
                 rows.Add(new TableRow
                 {
@@ -2586,8 +2585,8 @@ namespace AlroRex.Notifications
                             "CVE:",
                             true, TextBlockStyle.heading, null, null, true),
                         new TableCell(
-                            GetMarkdownString(notif.GetCveMarkdownLink(GetMarkdownConverter(MessagingSystem.MDTeams)),
-                            MessagingSystem.MDTeams).ToString(),
+                            GetMarkdownString(notif.GetCveMarkdownLink(GetMarkdownConverter(MessagingSystem.MSTeamsWorkflow)),
+                            MessagingSystem.MSTeamsWorkflow).ToString(),
                             null, null, true, TextBlockWeight.bolder, true),
                     }
                 });
@@ -2604,7 +2603,7 @@ namespace AlroRex.Notifications
                             "Release Notes:",
                             true, TextBlockStyle.heading, null, null, true),
                         new TableCell(
-                            GetMarkdownLink(notif.Title, notif.MoreInfoURL, MessagingSystem.MDTeams).ToString(),
+                            GetMarkdownLink(notif.Title, notif.MoreInfoURL, MessagingSystem.MSTeamsWorkflow).ToString(),
                             null, null, true, TextBlockWeight.bolder, true),
                     }
                 });
@@ -2636,7 +2635,7 @@ namespace AlroRex.Notifications
                 messageSets.Add(GetAlertMessageContainer(notif.ErrorMessage, notif.Status));
 
             // Add assignments table
-            if (notif.Status == PublishingResult.Succeeded &&
+            if (notif.Status == PublishingResult.Success &&
                 notif.IntuneAssignments.Any(a => !string.IsNullOrWhiteSpace(a.GroupName)))
             {
                 // The Assignments heading is added only with the table that follows it.
@@ -2824,8 +2823,8 @@ namespace AlroRex.Notifications
                         new TableCell(
                             string.IsNullOrEmpty(notif.Title) ?
                             GetMarkdownLink($"{notif.Vendor} - {notif.Product}",
-                            notif.MoreInfoURL, MessagingSystem.MDTeams).ToString()
-                            : GetMarkdownLink(notif.Title, notif.MoreInfoURL, MessagingSystem.MDTeams).ToString(),
+                            notif.MoreInfoURL, MessagingSystem.MSTeamsWorkflow).ToString()
+                            : GetMarkdownLink(notif.Title, notif.MoreInfoURL, MessagingSystem.MSTeamsWorkflow).ToString(),
                             null, null, true, null, null),
                         new TableCell(notif.Severity, null, null, null, null, null),
                         new TableCell(notif.Classification, null, null, null, null, null),
@@ -2886,7 +2885,7 @@ namespace AlroRex.Notifications
             text += $"   \r\nPublisher Instance: {GetMarkdownString(GetComputerName(), provider, isBold: true)}";
 
             // Success styling.
-            return GetAlertMessage($"✅ Contoso Publisher has been upgraded to version: {releaseNumber}", text, provider, PublishingResult.Succeeded);
+            return GetAlertMessage($"✅ Contoso Publisher has been upgraded to version: {releaseNumber}", text, provider, PublishingResult.Success);
         }
 
         /// <summary>
@@ -2931,7 +2930,7 @@ namespace AlroRex.Notifications
                                 {
                                     webhooksBySystem.Add(messageSystemType, GetNotificationMessage(notifications, title, messageSystemType).ToString());
                                 }
-                                else if (messageSystemType == MessagingSystem.MDTeams)
+                                else if (messageSystemType == MessagingSystem.MSTeamsWorkflow)
                                 {
                                     // MDTeams summaries use the table card.
                                     webhooksBySystem.Add(messageSystemType, GetTeamsSummaryMessage(notifications, title));

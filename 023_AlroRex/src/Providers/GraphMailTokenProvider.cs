@@ -74,7 +74,7 @@ public class GraphMailTokenProvider : VelverenTokenProvider
 
         // A token is requested only when the cached one is missing or expires within five minutes;
         // otherwise the cached string is returned.
-        if (JwtTokenHelper.ExpiresSoon(_token, marginMinutes: 5, _logger))
+        if (JwtTokenHelper.ExpiresSoon(_token, minutes: 5, _logger))
         {
             try
             {
@@ -151,7 +151,7 @@ public class GraphMailTokenProvider : VelverenTokenProvider
             try
             {
                 // Only initialize OAuth if it's explicitly enabled
-                if (settings.SmtpAuthMethod != SmtpAuthenticationMethod.OAuth)
+                if (settings.SmtpAuthMethod != SmtpAuthenticationMethod.OAuth2)
                 {
                     _logger?.LogDebug("Graph Mail OAuth is not enabled");
                 }
@@ -194,7 +194,7 @@ public class GraphMailTokenProvider : VelverenTokenProvider
     {
         // With OAuth off, every other setting is ignored, so changing those fields never triggers
         // a rebuild.
-        if (settings.SmtpAuthMethod != SmtpAuthenticationMethod.OAuth)
+        if (settings.SmtpAuthMethod != SmtpAuthenticationMethod.OAuth2)
         {
             return "oauth-disabled";
         }

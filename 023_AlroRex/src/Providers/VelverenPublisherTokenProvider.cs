@@ -133,7 +133,7 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
         }
 
         // If the current token is expired or within 5 minutes of expiry, try to acquire a new one.
-        if (_token.ExpiresSoon(5, _logger))
+        if (JwtTokenHelper.ExpiresSoon(_token, 5, _logger))
         {
             try
             {

@@ -28,7 +28,7 @@ public class VelverenUserTokenProvider : VelverenTokenProvider<Guid>
     {
         // If the current token will expire within the next 5 minutes,
         // then acquire a new one
-        if (_token.ExpiresSoon(5, null))
+        if (JwtTokenHelper.ExpiresSoon(_token, 5, null))
         {
             var token = await _velverenUsersService.GetUserAccessTokenAsync(param1, cancellationToken).ConfigureAwait(false);
             // A failed fetch throws to the caller, because there is no catch here; an empty result

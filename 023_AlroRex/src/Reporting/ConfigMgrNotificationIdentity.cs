@@ -21,7 +21,7 @@ namespace AlroRex.Reporting
             // The package id is compared against UpdateId.
             return notifications.Where(notification => notification != null
                 && notification.UpdateId == packageId
-                && notification.TestNotificationCategory(Enums.TaskCategory.ConfigMgr))
+                && notification.TestNotificationCategory(Enums.TaskCategory.ConfigMgrApp))
                 .LastOrDefault();
         }
     }

@@ -98,8 +98,8 @@ namespace AlroRex.Reporting
             // Unparseable names fall back to the enum default value; TryParse results are ignored.
             Enum.TryParse(TaskKind, true, out Enums.TaskKind taskKind);
             Enum.TryParse(Status, true, out Enums.PublishingResult status);
-            var cause = Enums.Causes.NoError;
-            // Cause is stored empty for successes, so empty maps back to NoError rather than the
+            var cause = Enums.Causes.Success;
+            // Cause is stored empty for successes, so empty maps back to Success rather than the
             // enum default.
             if (!string.IsNullOrEmpty(Cause))
             {
@@ -148,18 +148,18 @@ namespace AlroRex.Reporting
         /// </summary>
         private static string GetTarget(Notification notification)
         {
-            if (notification.TestNotificationCategory(Enums.TaskCategory.WSUS))
+            if (notification.TestNotificationCategory(Enums.TaskCategory.WsusUpdate))
             {
                 return "WSUS";
             }
 
-            if (notification.TestNotificationCategory(Enums.TaskCategory.ConfigMgr))
+            if (notification.TestNotificationCategory(Enums.TaskCategory.ConfigMgrApp))
             {
                 return "ConfigMgr";
             }
 
-            // Win32 notifications are reported under the Intune target.
-            if (notification.TestNotificationCategory(Enums.TaskCategory.Intune) || notification.TestNotificationCategory(Enums.TaskCategory.Win32))
+            // Intune application and update notifications are reported under the Intune target.
+            if (notification.TestNotificationCategory(Enums.TaskCategory.IntuneApp) || notification.TestNotificationCategory(Enums.TaskCategory.IntuneUpdate))
             {
                 return "Intune";
             }

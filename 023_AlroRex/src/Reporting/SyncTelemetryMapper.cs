@@ -190,7 +190,7 @@ namespace AlroRex.Reporting
             // Scope flags are used only when no target summary names a platform.
             if (platforms.Count == 0 && Enum.TryParse(scopeTargets, true, out PublishTargets scopeFlags))
             {
-                if (scopeFlags.HasFlag(PublishTargets.WSUS))
+                if (scopeFlags.HasFlag(PublishTargets.Wsus))
                 {
                     platforms.Add("WSUS");
                 }
@@ -200,8 +200,8 @@ namespace AlroRex.Reporting
                     platforms.Add("ConfigMgr");
                 }
 
-                // Intune and Win32 both map to the single Intune platform.
-                if ((scopeFlags & (PublishTargets.Intune | PublishTargets.Win32)) != 0)
+                // Intune apps (Win32) and Intune updates both map to the single Intune platform.
+                if ((scopeFlags & PublishTargets.Intune) != 0)
                 {
                     platforms.Add("Intune");
                 }

@@ -83,7 +83,7 @@ namespace AlroRex.Repositories
 
         public SmsCategory CreateAdminCategory(string categoryName)
         {
-            return _apiClient.CreateAdminCategoryAsync(categoryName).GetAwaiter().GetResult();
+            return _apiClient.CreateAdminCategoryAsync(categoryName).GetAwaiter().GetResult().Value;
         }
 
         public async Task<List<SmsCategory>> GetUserCategoriesAsync()
@@ -94,7 +94,7 @@ namespace AlroRex.Repositories
 
         public SmsCategory CreateUserCategory(string categoryName)
         {
-            return _apiClient.CreateUserCategoryAsync(categoryName).GetAwaiter().GetResult();
+            return _apiClient.CreateUserCategoryAsync(categoryName).GetAwaiter().GetResult().Value;
         }
 
         // ---- Collections ----

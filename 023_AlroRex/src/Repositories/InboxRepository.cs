@@ -112,7 +112,7 @@ namespace AlroRex.Repositories
                 {
                     // Any storage error is reported as Failed instead of being thrown, so the
                     // caller must look at the result to know whether the event is durable.
-                    _logger?.LogException(ex, $"while durably recording inbound event '{record.RecordId}'. It has NOT been accepted, so the sender should re-send it");
+                    _logger?.LogException($"while durably recording inbound event '{record.RecordId}'. It has NOT been accepted, so the sender should re-send it", ex);
                     return InboxAcceptResult.Failed;
                 }
             }
@@ -393,7 +393,7 @@ namespace AlroRex.Repositories
                 }
                 catch (Exception ex)
                 {
-                    _logger?.LogException(ex, $"while recording the outcome of inbox record '{recordId}'. It will be retried once its lease expires");
+                    _logger?.LogException($"while recording the outcome of inbox record '{recordId}'. It will be retried once its lease expires", ex);
                     return false;
                 }
             }

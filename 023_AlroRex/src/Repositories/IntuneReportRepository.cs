@@ -14,7 +14,7 @@ using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Helpers;
 using AlroRex.Intune;
-using AlroRex.Intune.RequestFilter;
+using static AlroRex.Intune.RequestFilter;
 using AlroRex.Net;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
@@ -25,6 +25,10 @@ using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using TordeNia.Intune;
 using velveren.Logger.Extensions;
+using static PelbeFen.Enums;
+using UrlFactory = AlroRex.Intune.UrlFactory;
+using MobileAppCollection = CyraTia.MobileAppCollection;
+using JsonSerializer = Newtonsoft.Json.JsonSerializer;
 
 namespace AlroRex.Repositories
 {
@@ -75,11 +79,11 @@ namespace AlroRex.Repositories
         /// Gets all apps from local supported catalog merged with detection data from Intune.
         /// </summary>
         /// <param name="tenantId">The tenant ID to retrieve app data from.</param>
-        /// <param name="productType">The <see cref="ProductType"/> to query: AppPatching (apps) or OSUpdates (updates).</param>
+        /// <param name="productType">The <see cref="ProductType"/> to query: IntuneApp (apps) or IntuneUpdate (updates).</param>
         /// <returns>
         /// A list of <see cref="ManagedApp"/>.
         /// </returns>
-        public async Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Undefined)
+        public async Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown)
         {
             // The cache is always allowed here. If the local store is missing or empty,
             // GetDetectedApps may block while a full tenant report is generated.
@@ -227,14 +231,14 @@ namespace AlroRex.Repositories
         /// </summary>
         /// <param name="useCache">Indicates whether to use the cache or not.</param>
         /// <param name="tenantId">The tenant ID to retrieve app data from.</param>
-        /// <param name="productType">The <see cref="ProductType"/> to query: AppPatching (apps) or OSUpdates (updates).</param>
+        /// <param name="productType">The <see cref="ProductType"/> to query: IntuneApp (apps) or IntuneUpdate (updates).</param>
         /// <returns>Returns a list of <see cref="ManagedApp"/></returns>
-        public async Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Undefined)
+        public async Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown)
         {
             var dbPath = IntuneReportDatabaseHelper.GetTenantDatabasePath(tenantId);
-            // Every ProductType other than OSUpdates, including Undefined, reads the application
+            // Every ProductType other than IntuneUpdate, including Unknown, reads the application
             // collection.
-            var collectionName = productType == ProductType.OSUpdates ? "AppInventoryUpdates" : "AppInventoryApps";
+            var collectionName = productType == ProductType.IntuneUpdate ? "AppInventoryUpdates" : "AppInventoryApps";
 
             // Try to read existing data from LiteDB
             if (useCache)
@@ -328,7 +332,7 @@ namespace AlroRex.Repositories
         /// <param name="tenantId">The tenant ID to retrieve data from.</param>
         /// <param name="applicationName">The application name to filter by.</param>
         /// <returns>List of device instances where the application is installed.</returns>
-        public async Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Undefined)
+        public async Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown)
         {
             var dbPath = IntuneReportDatabaseHelper.GetTenantDatabasePath(tenantId);
 
@@ -339,8 +343,8 @@ namespace AlroRex.Repositories
                 return new List<DeviceAppInstance>();
             }
 
-            var inventoryCollectionName = productType == ProductType.OSUpdates ? "AppInventoryUpdates" : "AppInventoryApps";
-            var devicesCollectionName = productType == ProductType.OSUpdates ? "AppInventoryUpdatesDevices" : "AppInventoryAppsDevices";
+            var inventoryCollectionName = productType == ProductType.IntuneUpdate ? "AppInventoryUpdates" : "AppInventoryApps";
+            var devicesCollectionName = productType == ProductType.IntuneUpdate ? "AppInventoryUpdatesDevices" : "AppInventoryAppsDevices";
 
             try
             {
@@ -594,7 +598,7 @@ namespace AlroRex.Repositories
             {
                 // The fallback is passed as a string such as "30". When the value is missing, it
                 // therefore parses like a configured value.
-                var value = _registryProvider.GetRegistryValueOrDefault(keyName, fallback.TotalMinutes.ToString(), RegistryBaseKey.MachineHive);
+                var value = _registryProvider.GetRegistryValueOrDefault(keyName, fallback.TotalMinutes.ToString(), RegistryBaseKey.LocalMachine);
                 // Only a positive whole number of minutes is accepted. For example, "45" gives 45
                 // minutes, while "0", "-5" or "1.5" are logged and the 30-minute fallback is used.
                 // A registry read that throws also ends at the fallback.

@@ -80,7 +80,7 @@ namespace AlroRex.Repositories
             _loggerFactory = loggerFactory;
             // Only the logger factory is checked for null; the other dependencies are stored as
             // given and first used in Connect.
-            _intuneRepositoryLogger = loggerFactory?.CreateInstance(nameof(IntuneRepository)) ?? throw new ArgumentNullException(nameof(loggerFactory));
+            _intuneRepositoryLogger = loggerFactory?.CreateInstance("IntuneRepository") ?? throw new ArgumentNullException(nameof(loggerFactory));
             
             _licenseService = licenseService;
         }

@@ -104,9 +104,9 @@ namespace AlroRex.Repositories
             }
 
             // This point is reached only after an exception. It always returns a license marked
-            // DatafileCreationFailed, never null.
+            // Unknown, never null.
             var license1 = CreateNewLicense(string.Empty);
-            license1.FailedReason = LicenseValidationFailureTypes.DatafileCreationFailed;
+            license1.FailedReason = LicenseValidationFailureTypes.Unknown;
             return license1;
         }
 
@@ -130,7 +130,8 @@ namespace AlroRex.Repositories
                         // A real catalog must be larger than 1 MiB (1048576 bytes). Trial and
                         // limited-trial catalogs pass at any size, as long as the file was
                         // written.
-                        return tempFile.Exists && (tempFile.Length > 1048576 || license.IsLimitedTrial || license.Type == CustomerType.TrialCatalog);
+                        var downloaded = new System.IO.FileInfo(tempFile.FullName);
+                        return downloaded.Exists && (downloaded.Length > 1048576 || license.IsLimitedTrial || license.Type == CustomerType.Trial);
                     }
                 }
             }
@@ -452,10 +453,10 @@ namespace AlroRex.Repositories
             }
             License license     = new License
             {
-                SubscriptionLevel     = String.IsNullOrEmpty(_licenseKey) ? FeatureLevel.NoLicense : isLimitedTrial ? FeatureLevel.TrialCatalog : FeatureLevel.NoLicense,
+                SubscriptionLevel     = String.IsNullOrEmpty(_licenseKey) ? FeatureLevel.None : isLimitedTrial ? FeatureLevel.Trial : FeatureLevel.None,
                 OriginalString       = String.IsNullOrEmpty(_licenseKey) ? "No catalog URL provided" : isLimitedTrial ? "Limited Trial Mode Activated" : _licenseKey,
                 IsLimitedTrial       = isLimitedTrial,
-                FailedReason         = String.IsNullOrEmpty(_licenseKey) ? LicenseValidationFailureTypes.NoLicenseProvided : isLimitedTrial ? LicenseValidationFailureTypes.NoProblems : LicenseValidationFailureTypes.TrialCatalogInUse,
+                FailedReason         = String.IsNullOrEmpty(_licenseKey) ? LicenseValidationFailureTypes.NoUrl : isLimitedTrial ? LicenseValidationFailureTypes.None : LicenseValidationFailureTypes.Unknown,
             };
 
             if (!String.IsNullOrEmpty(_licenseKey) && !isLimitedTrial) // The trial license, we don't even bother
@@ -467,7 +468,7 @@ namespace AlroRex.Repositories
                     license.ID = _licenseKey;
                 }
 
-                // Without server text, the validation below runs on defaults alone: NoLicense and
+                // Without server text, the validation below runs on defaults alone: None and
                 // an inactive license.
                 if (!string.IsNullOrEmpty(licenseInfo))
                 {
@@ -475,11 +476,11 @@ namespace AlroRex.Repositories
                 }
 
                 // License validation errors based on BAD server response
-                license.FailedReason = (license.SubscriptionLevel == FeatureLevel.NoLicense ? LicenseValidationFailureTypes.InvalidLicense : LicenseValidationFailureTypes.NoProblems)
-                                       | ((license.SubscriptionLevel == FeatureLevel.Standard || license.SubscriptionLevel == FeatureLevel.NoLicense) ? LicenseValidationFailureTypes.NotLicensed : LicenseValidationFailureTypes.NoProblems)
-                                       | (license.IsActive ? LicenseValidationFailureTypes.NoProblems : LicenseValidationFailureTypes.LicenseDisabled)
-                                       | (license.SuspendedState == 2 ? LicenseValidationFailureTypes.SuspendedDueToPayment : 0)
-                                       | (license.SuspendedState == 1 ? LicenseValidationFailureTypes.SuspendedDueToSyncs : LicenseValidationFailureTypes.NoProblems);
+                license.FailedReason = (license.SubscriptionLevel == FeatureLevel.None ? LicenseValidationFailureTypes.Invalid_ID : LicenseValidationFailureTypes.None)
+                                       | ((license.SubscriptionLevel == FeatureLevel.Basic || license.SubscriptionLevel == FeatureLevel.None) ? LicenseValidationFailureTypes.Not_Subscribed : LicenseValidationFailureTypes.None)
+                                       | (license.IsActive ? LicenseValidationFailureTypes.None : LicenseValidationFailureTypes.Expired)
+                                       | (license.SuspendedState == 2 ? LicenseValidationFailureTypes.At_Risk : 0)
+                                       | (license.SuspendedState == 1 ? LicenseValidationFailureTypes.Suspended : LicenseValidationFailureTypes.None);
             }
 
             return license;

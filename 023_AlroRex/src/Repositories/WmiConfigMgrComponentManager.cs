@@ -16,7 +16,7 @@ namespace AlroRex.Repositories
     /// <summary>
     /// Lists and controls site components through the SMSComponentManager WMI class. When no
     /// connected scope is available, each public method logs a warning and returns a fallback: an
-    /// empty list, Unknown, or 1. No exception is thrown in that case.
+    /// empty list, FailedToQuery, or 1. No exception is thrown in that case.
     /// </summary>
     public class WmiConfigMgrComponentManager : BaseWmiRepository, IConfigMgrComponentRepository, IDisposable
     {
@@ -74,7 +74,7 @@ namespace AlroRex.Repositories
             if (!TryGetConnectedScope(out ManagementScope wmiScope))
             {
                 _logger.LogWarning("WMI Connection could not be established, cannot query for ConfigMgr component state.");
-                return Enums.SmsComponentState.Unknown;
+                return Enums.SmsComponentState.FailedToQuery;
             }
 
             return QueryComponent(wmiScope, smsComponent);
@@ -85,9 +85,9 @@ namespace AlroRex.Repositories
         /// </summary>
         protected virtual Enums.SmsComponentState QueryComponent(ManagementScope wmiScope, SmsComponent smsComponent)
         {
-            // Unknown is the result whenever the invocation or the parsing of Result fails. Both
+            // FailedToQuery is the result whenever the invocation or the parsing of Result fails. Both
             // failures are logged here and not rethrown.
-            var stateResult = Enums.SmsComponentState.Unknown;
+            var stateResult = Enums.SmsComponentState.FailedToQuery;
 
             const string METHODKEY = "Query";
 
@@ -150,13 +150,12 @@ namespace AlroRex.Repositories
             {
                 // The counter runs from 0 to 120 inclusive, so the stop wait allows up to 121
                 // polls, about two minutes at one second each. Polling ends early on Stopped, or
-                // on any state other than ControlPending or StartPending.
+                // on any state other than Stopping.
                 while (!isStopped && isRunning && timeOutCounter <= 120)
                 {
                     var statePerformed = QueryComponent(wmiScope, smsComponent);
 
-                    isRunning = (statePerformed == Enums.SmsComponentState.ControlPending ||
-                                       statePerformed == Enums.SmsComponentState.StartPending);
+                    isRunning = statePerformed == Enums.SmsComponentState.Stopping;
 
                     isStopped = statePerformed == Enums.SmsComponentState.Stopped;
 
@@ -179,10 +178,8 @@ namespace AlroRex.Repositories
                         {
                             var statePerformed = QueryComponent(wmiScope, smsComponent);
 
-                            // Polling continues only while the state is Starting or
-                            // ContinuePending.
-                            isRunning = (statePerformed == Enums.SmsComponentState.Starting ||
-                                               statePerformed == Enums.SmsComponentState.ContinuePending);
+                            // Polling continues only while the state is Starting.
+                            isRunning = statePerformed == Enums.SmsComponentState.Starting;
                             isStopped = statePerformed == Enums.SmsComponentState.Stopped;
 
                             timeOutCounter++;

@@ -106,7 +106,7 @@ public class XmlCoreSettingsRepository(
         try
         {
             // Captured before anything is written. On a first save there is no baseline, so root
-            // validation is skipped and provisioning gets no previous settings.
+            // validation is skipped.
             bool settingsFileExistedBeforeSave = File.Exists(_settingsPath);
             CoreSettings? previousCoreSettings = null;
             bool previousCoreSettingsReadFailed = false;
@@ -162,11 +162,7 @@ public class XmlCoreSettingsRepository(
 
             // Runs after the write lock is released. An exception from it is reported as
             // PersistFailed, although the file has already been written.
-            var createdFolders = SettingsFolderProvisioner.EnsureConfiguredFolders(
-                coreSettings,
-                _logger,
-                settingsFileExistedBeforeSave ? previousCoreSettings : null,
-                treatContentRootsAsChanged);
+            var createdFolders = SettingsFolderProvisioner.EnsureConfiguredFolders(coreSettings, _logger);
 
             return SettingsSaveResult.Succeeded(createdFolders);
         }

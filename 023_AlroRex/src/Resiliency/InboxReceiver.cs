@@ -114,8 +114,8 @@ namespace AlroRex.Resiliency
 					_telemetryService.RecordResurrected(topic);
 					return true;
 
-				case InboxAcceptResult.Declined:
-				// Unknown results are declined like Declined, so the sender keeps the event
+				case InboxAcceptResult.Failed:
+				// Unknown results are declined like Failed, so the sender keeps the event
 				// instead of losing it.
 				default:
 					_telemetryService.RecordRejected(topic);

@@ -74,15 +74,15 @@ namespace AlroRex.Scheduling
                     Id = entry.Id,
                     Name = entry.Name,
                     Enabled = entry.Enabled,
-                    ScheduleType = entry.Recurrence?.ScheduleType ?? SyncScheduleType.Manual,
+                    ScheduleType = entry.Recurrence?.ScheduleType ?? SyncScheduleType.Never,
                     Scope = entry.Scope?.Clone() ?? SyncScope.Full,
                     LastRunIso = lastRunIso,
                     IsRunning = active.Any(r => r.ScheduleIds != null && r.ScheduleIds.Contains(entry.Id)),
                 };
 
-                // Manual schedules and disabled ones get no next run time. A missing recurrence is
+                // Never (manual-only) schedules and disabled ones get no next run time. A missing recurrence is
                 // treated as recurring, so it is still asked for one.
-                if (entry.Enabled && (entry.Recurrence == null || entry.Recurrence.ScheduleType != SyncScheduleType.Manual) && nextRun != null)
+                if (entry.Enabled && (entry.Recurrence == null || entry.Recurrence.ScheduleType != SyncScheduleType.Never) && nextRun != null)
                 {
                     // nextRun already returns local time, so it is formatted without the
                     // UTC-to-local conversion that ToIso applies.

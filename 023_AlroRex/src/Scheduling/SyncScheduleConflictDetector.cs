@@ -80,8 +80,8 @@ namespace AlroRex.Scheduling
 
             // Targets is a bitmask, so each flag is tested on its own and a scope can select any
             // combination.
-            bool wsusSelected = (scope.Targets & PublishTargets.WsusServer) != 0;
-            bool configMgrSelected = (scope.Targets & PublishTargets.ConfigManager) != 0;
+            bool wsusSelected = (scope.Targets & PublishTargets.Wsus) != 0;
+            bool configMgrSelected = (scope.Targets & PublishTargets.ConfigMgr) != 0;
             // Either Intune flag counts as selecting Intune; which workloads are claimed is
             // decided further down.
             bool intuneSelected = (scope.Targets & (PublishTargets.IntuneApps | PublishTargets.IntuneUpdates)) != 0;
@@ -457,7 +457,7 @@ namespace AlroRex.Scheduling
         }
 
         private static bool IsActive(SyncScheduleEntry entry)
-            => entry != null && entry.Enabled && entry.Recurrence != null && entry.Recurrence.ScheduleType != RecurrenceScheduleType.None;
+            => entry != null && entry.Enabled && entry.Recurrence != null && entry.Recurrence.ScheduleType != PelbeFen.Enums.SyncScheduleType.Never;
 
         private static List<RunWindow> BuildWindows(SyncScheduleEntry entry, ISyncScheduleService scheduleService, IReadOnlyDictionary<Guid, TimeSpan> durations, DateTime from, TimeSpan horizon)
         {

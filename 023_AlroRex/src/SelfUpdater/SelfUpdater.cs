@@ -93,7 +93,7 @@ namespace AlroRex.SelfUpdater
         {
             // Throws if the Version value is missing or malformed, because the Version constructor
             // rejects such text.
-            return new Version(_registryProvider.GetRegistryValue("Version", Enums.RegistryBaseKey.ServiceRegistry));
+            return new Version(_registryProvider.GetRegistryValue("Version", Enums.RegistryBaseKey.LocalMachine));
         }
 
         public AvailableReleases GetLatestVersion(string filePath)
@@ -270,7 +270,7 @@ namespace AlroRex.SelfUpdater
 
         public static string GetLastCheckDate()
         {
-            return _registryProvider.GetRegistryValue("LastCheckDate", Enums.RegistryBaseKey.ServiceRegistry);
+            return _registryProvider.GetRegistryValue("LastCheckDate", Enums.RegistryBaseKey.LocalMachine);
         }
 
         public static void SetLastCheckDate()
@@ -279,7 +279,7 @@ namespace AlroRex.SelfUpdater
             {
                 // Written in the local time and culture format, and any failure is swallowed, so
                 // the stored value is best effort.
-                _registryProvider.SetRegistryValue("LastCheckDate", DateTime.Now.ToString(), Enums.RegistryBaseKey.ServiceRegistry);
+                _registryProvider.SetRegistryValue("LastCheckDate", DateTime.Now.ToString(), Enums.RegistryBaseKey.LocalMachine);
             }
             catch { }
         }
@@ -287,14 +287,14 @@ namespace AlroRex.SelfUpdater
 
         public static void DeletePendingSelfUpgradeDate()
         {
-            _registryProvider.DeleteRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.ServiceRegistry);
+            _registryProvider.DeleteRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.LocalMachine);
         }
 
         public static DateTime GetPendingSelfUpgradeDate()
         {
             // The stored text is read and marked as UTC without conversion, which matches
             // SetPendingSelfUpgradeDate only when given a UTC time; a missing value throws.
-            return DateTime.SpecifyKind(DateTime.Parse(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.ServiceRegistry)), DateTimeKind.Utc);
+            return DateTime.SpecifyKind(DateTime.Parse(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.LocalMachine)), DateTimeKind.Utc);
         }
 
         public static bool HasPendingSelfUpgradeDate()
@@ -303,9 +303,9 @@ namespace AlroRex.SelfUpdater
             {
                 // A missing, empty or unparsable value counts as no pending date rather than an
                 // error.
-                if (!string.IsNullOrEmpty(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.ServiceRegistry)))
+                if (!string.IsNullOrEmpty(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.LocalMachine)))
                 {
-                    return DateTime.TryParse(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.ServiceRegistry), out _);
+                    return DateTime.TryParse(_registryProvider.GetRegistryValue(_plannedUpgradeDateValueName, Enums.RegistryBaseKey.LocalMachine), out _);
                 }
             }
             catch { }
@@ -317,7 +317,7 @@ namespace AlroRex.SelfUpdater
         {
             // The "s" format writes a sortable form without a zone, for example
             // 2024-05-01T02:00:00.
-            _registryProvider.SetRegistryValue(_plannedUpgradeDateValueName, scheduleDate.ToString("s"), Enums.RegistryBaseKey.ServiceRegistry);
+            _registryProvider.SetRegistryValue(_plannedUpgradeDateValueName, scheduleDate.ToString("s"), Enums.RegistryBaseKey.LocalMachine);
         }
 
         /// <summary>
@@ -329,7 +329,7 @@ namespace AlroRex.SelfUpdater
 
             try
             {
-                var registryContent = _registryProvider.GetRegistryValue(_nextVersionValueName, Enums.RegistryBaseKey.ServiceRegistry);
+                var registryContent = _registryProvider.GetRegistryValue(_nextVersionValueName, Enums.RegistryBaseKey.LocalMachine);
 
                 if (!string.IsNullOrEmpty(registryContent))
                 {
@@ -349,7 +349,7 @@ namespace AlroRex.SelfUpdater
         {
             try
             {
-                _registryProvider.SetRegistryValue(_nextVersionValueName, LatestVersions.GetGreaterVersionNumber(allowPreviewBuild, allowInternalPreviewBuild).ToString(), Enums.RegistryBaseKey.ServiceRegistry);
+                _registryProvider.SetRegistryValue(_nextVersionValueName, LatestVersions.GetGreaterVersionNumber(allowPreviewBuild, allowInternalPreviewBuild).ToString(), Enums.RegistryBaseKey.LocalMachine);
             }
             catch (Exception ex)
             {
@@ -362,7 +362,7 @@ namespace AlroRex.SelfUpdater
         {
             try
             {
-                _registryProvider.DeleteRegistryValue(_nextVersionValueName, Enums.RegistryBaseKey.ServiceRegistry);
+                _registryProvider.DeleteRegistryValue(_nextVersionValueName, Enums.RegistryBaseKey.LocalMachine);
             }
             catch (Exception ex)
             {

@@ -3,6 +3,7 @@ using AlroRex.Factories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using velveren.Logger;
+using velveren.Logger.Extensions;
 using System;
 using System.IO;
 using System.Threading;

@@ -317,10 +317,10 @@ namespace AlroRex.Services
                 string environment = "";
                 switch (product.ProductType)
                 {
-                    case ProductType.WIN32_CATALOG:
-                    case ProductType.WIN32_CUSTOM:
-                    case ProductType.WIN32_CUSTOM_GRP:
-                    case ProductType.WIN32_CUSTOM_MSI:
+                    case ProductType.IntuneApp:
+                    case ProductType.IntuneCustomApp:
+                    case ProductType.IntuneUpdate:
+                    case ProductType.IntuneCustomUpdate:
                         // A tenant that is not found, or one without authentication settings,
                         // yields an empty environment name.
                         environment = intuneTenants
@@ -329,11 +329,11 @@ namespace AlroRex.Services
                         .FirstOrDefault()
                         ?? "";
                         break;
-                    case ProductType.MECM:
-                    case ProductType.MECM_FEATURE:
+                    case ProductType.ConfigMgrApp:
+                    case ProductType.ConfigMgrCustomApp:
                         environment = settings.SmsSiteId;
                         break;
-                    case ProductType.WSUS:
+                    case ProductType.WsusUpdate:
                         environment = $"WSUS";
                         break;
                     // Product types not listed above are skipped and not added to the result.

@@ -67,14 +67,14 @@ namespace AlroRex.Services
             // Block copy FROM custom/external TO WSUS to prevent enabling phantom products
             // whose metadata (EULAs, properties) cannot be resolved at serve time.
             bool isCustomOrExternalSource =
-                sourceProductType == Enums.ProductType.LocalCustomConfigMgr ||
-                sourceProductType == Enums.ProductType.LocalCustomIntune ||
-                sourceProductType == Enums.ProductType.LocalCustomIntuneUpdate ||
-                sourceProductType == Enums.ProductType.ExternalCustomConfigMgr ||
-                sourceProductType == Enums.ProductType.ExternalCustomIntune ||
-                sourceProductType == Enums.ProductType.ExternalCustomIntuneUpdate;
+                sourceProductType == Enums.ProductType.ConfigMgrCustomApp ||
+                sourceProductType == Enums.ProductType.IntuneCustomApp ||
+                sourceProductType == Enums.ProductType.IntuneCustomUpdate ||
+                sourceProductType == Enums.ProductType.ConfigMgrWinGetApp ||
+                sourceProductType == Enums.ProductType.IntuneWinGetApp ||
+                sourceProductType == Enums.ProductType.IntuneWinGetUpdate;
 
-            if (isCustomOrExternalSource && targetProductType == Enums.ProductType.WSUS)
+            if (isCustomOrExternalSource && targetProductType == Enums.ProductType.WsusUpdate)
             {
                 throw new InvalidOperationException(
                     $"Cannot copy custom or external products (source: {sourceProductType}) to WSUS. " +
@@ -200,8 +200,8 @@ namespace AlroRex.Services
 
                         // Enabled products with any other capability are only logged, not
                         // returned; disabled products are counted in the total but not logged.
-                        if (product.Capability == Product.Capabilities.InstallableAndUpdatable ||
-                            product.Capability == Product.Capabilities.FullyInstallableAndUpdatable)
+                        if (product.Capability == Product.Capabilities.UpdateAndInstall ||
+                            product.Capability == Product.Capabilities.UpdateAndInstall)
                         {
                             installableProducts++;
                             selectedProducts.Add(product);
@@ -262,26 +262,26 @@ namespace AlroRex.Services
         /// aside) gets no adjustment after copying options.
         /// </summary>
         private static bool IsIntune(Enums.ProductType t) =>
-            t == Enums.ProductType.LocalCustomIntune
-            || t == Enums.ProductType.CacheImportStandardIntune
-            || t == Enums.ProductType.CacheImportIntuneUpdate
-            || t == Enums.ProductType.ExternalCustomIntune
-            || t == Enums.ProductType.ExternalCustomIntuneUpdate
-            || t == Enums.ProductType.LocalCustomIntuneUpdate;
+            t == Enums.ProductType.IntuneCustomApp
+            || t == Enums.ProductType.IntuneApp
+            || t == Enums.ProductType.IntuneUpdate
+            || t == Enums.ProductType.IntuneWinGetApp
+            || t == Enums.ProductType.IntuneWinGetUpdate
+            || t == Enums.ProductType.IntuneCustomUpdate;
 
         private static bool IsConfigMgr(Enums.ProductType t) =>
-            t == Enums.ProductType.LocalCustomConfigMgr
-            || t == Enums.ProductType.CacheImportStandardConfigMgr
-            || t == Enums.ProductType.ExternalCustomConfigMgr;
+            t == Enums.ProductType.ConfigMgrCustomApp
+            || t == Enums.ProductType.ConfigMgrApp
+            || t == Enums.ProductType.ConfigMgrWinGetApp;
 
         /// <summary>
         /// Every Intune Update type is also in IsIntune, so Intune Update targets get the general
         /// Intune adjustments as well as the ESP clearing.
         /// </summary>
         private static bool IsIntuneUpdate(Enums.ProductType t) =>
-            t == Enums.ProductType.CacheImportIntuneUpdate
-            || t == Enums.ProductType.LocalCustomIntuneUpdate
-            || t == Enums.ProductType.ExternalCustomIntuneUpdate;
+            t == Enums.ProductType.IntuneUpdate
+            || t == Enums.ProductType.IntuneCustomUpdate
+            || t == Enums.ProductType.IntuneWinGetUpdate;
 
         private void CopyProductCustomOptions(Product sourceProduct, Product targetProduct,
             Enums.ProductType sourceProductType, Enums.ProductType targetProductType, Guid? sourceTenantId, Guid? targetTenantId)
@@ -311,7 +311,7 @@ namespace AlroRex.Services
             {
                 AdjustOptionsForConfigMgr(targetProduct);
             }
-            else if (targetProductType == Enums.ProductType.WSUS)
+            else if (targetProductType == Enums.ProductType.WsusUpdate)
             {
                 AdjustOptionsForWsus(targetProduct);
             }
@@ -527,11 +527,11 @@ namespace AlroRex.Services
                         AdjustOptionsForIntune(copiedRco, targetProductType, sourceProductType,
                             sourceTenantId, targetTenantId, $"{targetProduct.Name} ({existingTargetConfig.Name})");
                     }
-                    else if (targetProductType == Enums.ProductType.CacheImportStandardConfigMgr)
+                    else if (targetProductType == Enums.ProductType.ConfigMgrApp)
                     {
                         AdjustOptionsForConfigMgr(copiedRco, $"{targetProduct.Name} ({existingTargetConfig.Name})");
                     }
-                    else if (targetProductType == Enums.ProductType.WSUS)
+                    else if (targetProductType == Enums.ProductType.WsusUpdate)
                     {
                         AdjustOptionsForWsus(copiedRco, $"{targetProduct.Name} ({existingTargetConfig.Name})");
                     }
@@ -690,7 +690,7 @@ namespace AlroRex.Services
 
             // Proceed is the starting value, so with no vendor the code falls through to the
             // product-level check as if the vendor floor said Proceed.
-            var blockItems = evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Proceed;
+            var blockItems = evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None;
 
             bool catalogExcluded = false;
             TordeNia.RightClickOptions? vendorSeedRco = null;
@@ -700,7 +700,7 @@ namespace AlroRex.Services
                     targetProductType, targetTenantId,
                     vendor.Name, vendor.VendorId);
                 blockItems = vendorSeedRco.BlockingProcessManagementPolicy?.Policy
-                    ?? evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Proceed;
+                    ?? evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None;
                 // IsResolvedSnapshot on the vendor floor marks it as coming from the snapshot
                 // tier; only in that case does a vendor Proceed count as an explicit choice.
                 catalogExcluded = vendorSeedRco.IsResolvedSnapshot;
@@ -708,13 +708,13 @@ namespace AlroRex.Services
 
             // A vendor floor that already blocks (cancel with notification or process management)
             // wins, and the product policy is not touched.
-            if (blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.CancelWithNotification ||
-                blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.ProcessMgmt)
+            if (blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify ||
+                blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill)
                 return;
 
             // Only skip when the vendor floor came from the snapshot tier ("Selected").
             // A defaults-tier vendor Proceed defers to the product default below.
-            if (catalogExcluded && blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Proceed)
+            if (catalogExcluded && blockItems == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 _logger.LogDebug($"Skipping MCP default for '{product.Name}': vendor '{vendor?.Name}' explicitly selected 'Perform the installation'.");
                 return;
@@ -722,7 +722,7 @@ namespace AlroRex.Services
 
             var productRco = product.RightClickOptions;
             var productPolicy = productRco?.BlockingProcessManagementPolicy?.Policy
-                ?? evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Proceed;
+                ?? evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None;
 
             // Preserve an explicitly resolved product policy.
             if (productRco?.IsResolvedSnapshot == true)
@@ -733,13 +733,13 @@ namespace AlroRex.Services
 
             // Only a product still on Proceed (including a missing policy, which defaults to
             // Proceed above) is switched to Skip; any other product policy is kept.
-            if (productPolicy == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Proceed)
+            if (productPolicy == evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 _logger.LogInformation($"Applying MCP default (Skip) to '{product.Name}' (McpDefaultEnabled=true, vendorDefault={blockItems}).");
                 // This dereferences RightClickOptions and its policy object directly, so it relies
                 // on both being non-null whenever the policy resolved to Proceed.
                 product.RightClickOptions.BlockingProcessManagementPolicy.Policy =
-                    evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipCloseWithoutNotification;
+                    evlaDex.Shared.Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip;
             }
         }
 

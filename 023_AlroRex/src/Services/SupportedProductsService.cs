@@ -188,9 +188,9 @@ public class SupportedProductsService : ISupportedProductsService
         }
 
         var supportedProductsList = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement);
-        var supportedProductsListForInstallation = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Installation);
-        var supportedProductsListForUpdate = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Update);
-        var supportedProductsListForIntuneApps = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Installation);
+        var supportedProductsListForInstallation = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Install, false);
+        var supportedProductsListForUpdate = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Update, false);
+        var supportedProductsListForIntuneApps = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Install, false);
         var supportedProductsListForIntuneUpdates = SupportedProductHandler.GetSupportedProducts(_velverenVendorFactory, supportedProductsElement, TordeNia.Product.Capabilities.Update, true);
 
         UpdateVendors(supportedProductsList, ref _supportedProducts);

@@ -96,7 +96,7 @@ namespace AlroRex.Services {
 				// value happens inside it, so two concurrent callers cannot both compute and
 				// randomize different dates.
 				lock (_nextSyncResolveLock) {
-					if (settings.ScheduleMethod == SyncScheduleType.Disabled) {
+					if (settings.ScheduleMethod == SyncScheduleType.Never) {
 						ClearCachedNextSyncForDisabledSchedule();
 						return null;
 					}
@@ -158,7 +158,7 @@ namespace AlroRex.Services {
 							var weeklySync => weeklySync,
 						},
 
-						SyncScheduleType.DayOfNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfMonth or SyncScheduleType.LastDayOfMonth => GetSyncDate(
+						SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
 							new DateTime(nextSync.Year, nextSync.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
 							settings
 						),
@@ -219,7 +219,7 @@ namespace AlroRex.Services {
 		public DateTime? GetNextSyncDate(SyncScheduleEntry schedule, bool forceRecalculate = false) {
 			// A null schedule, a disabled entry, a missing recurrence and a Disabled type all mean
 			// "no next sync".
-			if (schedule == null || !schedule.Enabled || schedule.Recurrence == null || schedule.Recurrence.ScheduleType == SyncScheduleType.Disabled) {
+			if (schedule == null || !schedule.Enabled || schedule.Recurrence == null || schedule.Recurrence.ScheduleType == SyncScheduleType.Never) {
 				return null;
 			}
 
@@ -416,7 +416,7 @@ namespace AlroRex.Services {
 			List<DateTime> occurrences = new();
 			// An empty window (to <= from) or an inactive entry yields an empty list rather than
 			// null.
-			if (entry?.Recurrence == null || !entry.Enabled || entry.Recurrence.ScheduleType == SyncScheduleType.Disabled || to <= from) {
+			if (entry?.Recurrence == null || !entry.Enabled || entry.Recurrence.ScheduleType == SyncScheduleType.Never || to <= from) {
 				return occurrences;
 			}
 
@@ -470,7 +470,7 @@ namespace AlroRex.Services {
 		public DateTime? GetMissedScheduledSync() {
 			try {
 				CoreSettings settings = _coreSettingsService.GetCoreSettings();
-				if (settings.ScheduleMethod == SyncScheduleType.Disabled) {
+				if (settings.ScheduleMethod == SyncScheduleType.Never) {
 					return null;
 				}
 
@@ -552,7 +552,7 @@ namespace AlroRex.Services {
 			// Check schedule-specific settings based on method
 			// Use early-exit pattern - return as soon as we find any difference
 			switch (newSettings.ScheduleMethod) {
-				case SyncScheduleType.Disabled:
+				case SyncScheduleType.Never:
 					// No additional settings to check for disabled sync
 					return false;
 
@@ -566,7 +566,7 @@ namespace AlroRex.Services {
 					return oldSettings.ScheduleTime != newSettings.ScheduleTime
 						   || oldSettings.ScheduleDay != newSettings.ScheduleDay;
 
-				case SyncScheduleType.DayOfNthWeek:
+				case SyncScheduleType.DayOfTheNthWeek:
 					return oldSettings.ScheduleTime != newSettings.ScheduleTime
 						   || oldSettings.ScheduleDay != newSettings.ScheduleDay
 						   || oldSettings.ScheduleRank != newSettings.ScheduleRank
@@ -577,11 +577,11 @@ namespace AlroRex.Services {
 					return oldSettings.ScheduleTime != newSettings.ScheduleTime
 						   || oldSettings.ScheduleDate != newSettings.ScheduleDate;
 
-				case SyncScheduleType.LastWeekDayOfMonth:
+				case SyncScheduleType.LastWeekDayOfTheMonth:
 					return oldSettings.ScheduleTime != newSettings.ScheduleTime
 						   || oldSettings.ScheduleDay != newSettings.ScheduleDay;
 
-				case SyncScheduleType.LastDayOfMonth:
+				case SyncScheduleType.LastDayOfTheMonth:
 					return oldSettings.ScheduleTime != newSettings.ScheduleTime;
 
 				default:
@@ -681,7 +681,7 @@ namespace AlroRex.Services {
 
 		private IReadOnlyList<SyncScheduleEntry> GetActiveScheduleEntries() {
 			return GetConfiguredScheduleEntries()
-				.Where(entry => entry.Enabled && entry.Recurrence != null && entry.Recurrence.ScheduleType != SyncScheduleType.Disabled)
+				.Where(entry => entry.Enabled && entry.Recurrence != null && entry.Recurrence.ScheduleType != SyncScheduleType.Never)
 				.ToList();
 		}
 
@@ -711,7 +711,7 @@ namespace AlroRex.Services {
 			return new SyncScheduleEntry {
 				Id = SyncScheduleEntry.LegacyDefaultId,
 				Name = "Default schedule",
-				Enabled = settings.ScheduleMethod != SyncScheduleType.Disabled,
+				Enabled = settings.ScheduleMethod != SyncScheduleType.Never,
 				RunMissedOnStartup = settings.RunMissedSyncOnStartup,
 				Scope = SyncScope.Full,
 				Recurrence = new SyncScheduleModel {
@@ -769,10 +769,10 @@ namespace AlroRex.Services {
 					DateTime candidate when candidate <= lastSyncDate => AsLocalTime(candidate.AddDays(7)),
 					var weeklySync => weeklySync,
 				},
-				SyncScheduleType.DayOfNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfMonth or SyncScheduleType.LastDayOfMonth => GetSyncDate(
+				SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
 					new DateTime(lastSyncDate.Year, lastSyncDate.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
 					settings),
-				SyncScheduleType.Disabled => null,
+				SyncScheduleType.Never => null,
 				_ => LogDefaultScheduleFallback(lastSyncDate, settings)
 			};
 		}
@@ -1175,7 +1175,7 @@ namespace AlroRex.Services {
 		private DateTime? GetSyncDateInternal(DateTime startingAt, CoreSettings settings, bool applyRandomization, DateTime? lastSyncDate = null) {
 			try {
 				switch (settings.ScheduleMethod) {
-				case SyncScheduleType.Disabled:
+				case SyncScheduleType.Never:
 					return null;
 				case SyncScheduleType.Hourly:
 					// Hourly steps from startingAt with no clamp on HourlyInterval. An interval of
@@ -1191,13 +1191,13 @@ namespace AlroRex.Services {
 				case SyncScheduleType.Monthly:
 					return GetMonthlySync(startingAt, settings);
 
-				case SyncScheduleType.DayOfNthWeek:
+				case SyncScheduleType.DayOfTheNthWeek:
 					return GetDayOfNthWeekSync(startingAt, settings);
 
-				case SyncScheduleType.LastWeekDayOfMonth:
+				case SyncScheduleType.LastWeekDayOfTheMonth:
 					return GetLastWeekDayOfMonthSync(startingAt, settings);
 
-				case SyncScheduleType.LastDayOfMonth:
+				case SyncScheduleType.LastDayOfTheMonth:
 					return GetLastDayOfMonthSync(startingAt, settings);
 
 				default:

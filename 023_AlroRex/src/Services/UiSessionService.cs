@@ -473,7 +473,7 @@ namespace AlroRex.Services
                 var value = _registry.GetRegistryValueOrDefault(
                     AutoSessionTimeoutRegKey,
                     DefaultSessionExpiryMinutes.ToString(),
-                    RegistryBaseKey.PelneVex
+                    RegistryBaseKey.LocalMachine
                 );
 
                 // Zero, negative or non-numeric registry values fall back to the default. A value

@@ -27,7 +27,7 @@ namespace AlroRex.Services
         /// payloads. The default Lazy mode runs the factory only once under concurrent access. If
         /// the factory throws, that exception is cached and rethrown on every later access.
         /// </summary>
-        private static readonly Lazy<string> _publisherUuid = new Lazy<string>(UsageService.GetMachineIdentifier);
+        private static readonly Lazy<string> _publisherUuid = new Lazy<string>(AlroRex.Telemetry.Telemetry.GetMachineIdentifier);
 
         /// <summary>
         /// Returns enabled update/install products (base, custom, Intune); empty when settings are null.

@@ -163,7 +163,7 @@ namespace AlroRex.Services
         {
             // An empty or unparsable registry value falls back to the entry assembly, or to the
             // executing assembly when there is no entry assembly.
-            var registryVersion = registry.GetRegistryValueOrDefault(VersionRegistryValue, string.Empty, RegistryBaseKey.Policies);
+            var registryVersion = registry.GetRegistryValueOrDefault(VersionRegistryValue, string.Empty, RegistryBaseKey.LocalMachine);
 
             if (!string.IsNullOrWhiteSpace(registryVersion)
                 && Version.TryParse(registryVersion.Trim(), out var parsed))
@@ -192,7 +192,7 @@ namespace AlroRex.Services
         {
             allowInsecureTransport = false;
 
-            var configured = registry.GetRegistryValueOrDefault(UsageEndpointRegistryValue, string.Empty, RegistryBaseKey.Policies);
+            var configured = registry.GetRegistryValueOrDefault(UsageEndpointRegistryValue, string.Empty, RegistryBaseKey.LocalMachine);
 
             // Any absolute URI is accepted. Only the http scheme turns on insecure transport.
             // Relative, malformed or blank values fall back to the production host.
@@ -219,7 +219,7 @@ namespace AlroRex.Services
                 return null;
             }
 
-            var configured = registry.GetRegistryValueOrDefault(UsageEdgeApiKeyRegistryValue, string.Empty, RegistryBaseKey.Policies);
+            var configured = registry.GetRegistryValueOrDefault(UsageEdgeApiKeyRegistryValue, string.Empty, RegistryBaseKey.LocalMachine);
             if (!string.IsNullOrWhiteSpace(configured))
             {
                 return configured.Trim();

@@ -198,13 +198,13 @@ public class VelverenCatalogService : IVelverenCatalogService
     public bool SignTimeIsValid()
     {
         // The registry switch bypasses the signing-time check entirely.
-        if (_registryProvider.GetRegistryValue("SkipCatalogTimeCheck", RegistryBaseKey.HKEY_LOCAL_MACHINE).Equals("1"))
+        if (_registryProvider.GetRegistryValue("SkipCatalogTimeCheck", RegistryBaseKey.LocalMachine).Equals("1"))
             return true;
 
         // If the stored date is missing or unparsable, TryParse leaves DateTime.MinValue, so any
         // signed catalog passes.
         _ = DateTime.TryParse(
-            _registryProvider.GetRegistryValue("CatalogSignatureDate", RegistryBaseKey.HKEY_LOCAL_MACHINE),
+            _registryProvider.GetRegistryValue("CatalogSignatureDate", RegistryBaseKey.LocalMachine),
             CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, out var existingCatalogDateTime);
 
         if (SigningTime.HasValue)
@@ -391,7 +391,7 @@ public class VelverenCatalogService : IVelverenCatalogService
         localAll = allBuilder.ToImmutable();
         // Published only after all candidates are processed; cancellation or a failure leaves the
         // previous list in place.
-        _ = Interlocked.Exchange(ref _sdpForAll, localAll);
+        Interlocked.Exchange(ref _sdpForAll, localAll);
 
         _logger.LogInformation($"The number of updates found in the catalog is: {_sdpForAll.Count}");
     }
@@ -487,7 +487,8 @@ public class VelverenCatalogService : IVelverenCatalogService
             .Select(_ =>
                 Task.Run(async () =>
                 {
-                    await foreach (var item in channel.Reader.ReadAllAsync(cancellationToken).ConfigureAwait(false))
+                    while (await channel.Reader.WaitToReadAsync(cancellationToken).ConfigureAwait(false))
+                    while (channel.Reader.TryRead(out var item))
                     {
                         var sdp = await ProcessSingleNodeAsync(item.Item2, cancellationToken).ConfigureAwait(false);
                         if (sdp != null)

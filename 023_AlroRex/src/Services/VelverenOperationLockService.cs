@@ -81,7 +81,7 @@ namespace AlroRex.Services
 
                         return new OperationLockAcquireResponseDto
                         {
-                            Status = OperationLockStatus.AlreadyHeld,
+                            Status = OperationLockStatus.DeniedBusy,
                             LockToken = null,
                             CurrentState = BuildState()
                         };

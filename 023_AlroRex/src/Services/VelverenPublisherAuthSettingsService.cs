@@ -43,7 +43,7 @@ namespace AlroRex.Services
         {
             await RefreshToken(cancellationToken);
             // The machine identifier goes along as the publisher connection id.
-            return await _apiClient.SetPublisherProductSelectionsAsync(UsageService.GetMachineIdentifier(), environmentId, _apiVersion, body, cancellationToken);
+            return await _apiClient.SetPublisherProductSelectionsAsync(AlroRex.Telemetry.Telemetry.GetMachineIdentifier(), environmentId, _apiVersion, body, cancellationToken);
         }
         public async Task EnablePublisherMigrationAsync(string scopeId, CancellationToken cancellationToken)
         {
@@ -51,7 +51,7 @@ namespace AlroRex.Services
             // cancelled.
             await RefreshToken(CancellationToken.None);
 
-            await _apiClient.EnablePublisherMigrationAsync(UsageService.GetMachineIdentifier(), scopeId, _apiVersion, cancellationToken);
+            await _apiClient.EnablePublisherMigrationAsync(AlroRex.Telemetry.Telemetry.GetMachineIdentifier(), scopeId, _apiVersion, cancellationToken);
         }
         public async Task UpdateMigrationMigrationAsync(bool migrationEnabled, string scopeId, CancellationToken cancellationToken)
         {
@@ -59,7 +59,7 @@ namespace AlroRex.Services
             // stop it.
             await RefreshToken(CancellationToken.None);
 
-            await _apiClient.UpdatePublisherMigrationEnabledAsync(UsageService.GetMachineIdentifier(), migrationEnabled, scopeId, _apiVersion, cancellationToken);
+            await _apiClient.UpdatePublisherMigrationEnabledAsync(AlroRex.Telemetry.Telemetry.GetMachineIdentifier(), migrationEnabled, scopeId, _apiVersion, cancellationToken);
         }
 
         public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)

@@ -47,7 +47,7 @@ namespace AlroRex.Services
                 PublicKey2 = coreSettings.PublicKey2,
                 CustomerId = coreSettings.CustomerId,
                 AutoCleared = coreSettings.CloudConnectionAutoCleared,
-                ConnectionId = UsageService.GetMachineIdentifier(),
+                ConnectionId = AlroRex.Telemetry.Telemetry.GetMachineIdentifier(),
             };
         }
         

@@ -1,22 +1,12 @@
 using System;
 using System.Collections.Generic;
-using System.ComponentModel.DataAnnotations;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Runtime.Serialization;
-using Newtonsoft.Json;
-using Newtonsoft.Json.Converters;
-using velveren.Logger;
 using velveren.Logger.Extensions;
-using AlroRex.Crypto;
-using TallaLin.Implementations;
 using static PelbeFen.Enums;
 using CylaTra;
-using TordeNia;
 using TordeNia.Interfaces;
-using TordeNia.Intune;
-using evlaDex.Shared.Models;
 using System.Xml;
 
 namespace AlroRex.Settings

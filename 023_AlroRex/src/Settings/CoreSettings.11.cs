@@ -1,15 +1,8 @@
 using System;
-using System.ComponentModel.DataAnnotations;
-using System.Security.Principal;
 using System.Xml.Linq;
 using TallaLin.Implementations;
-using TallaLin.Interfaces;
 using static PelbeFen.Enums;
-using TordeNia;
-using TordeNia.Intune;
-using evlaDex.Shared.Models;
 using System.Threading;
-using Newtonsoft.Json;
 
 namespace AlroRex.Settings
 {

@@ -1,13 +1,10 @@
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Interfaces;
-using velveren.Logger;
 using velveren.Logger.Extensions;
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.IO.Compression;
-using System.Linq;
 using System.Xml;
 
 namespace AlroRex.Settings
@@ -153,7 +150,7 @@ namespace AlroRex.Settings
             using (var reader = XmlReader.Create(settingsPath))
             {
                 // WSUS flags sit directly under SearchPatterns for the VELVEREN source and under
-                // CustomSearchPatterns for every other source. WINGET has no separate WSUS
+                // CustomSearchPatterns for every other source. WinGet has no separate WSUS
                 // container.
                 if (MoveToElement(reader, packageSource == PackageSource.VELVEREN ? "SearchPatterns" : "CustomSearchPatterns"))
                 {
@@ -259,7 +256,7 @@ namespace AlroRex.Settings
         }
 
         /// <summary>
-        /// Any source other than VELVEREN or WINGET falls back to the custom element name.
+        /// Any source other than VELVEREN or WinGet falls back to the custom element name.
         /// </summary>
         private static string VelverenCustomWinGetElement(PackageSource packageSource, string velveren, string custom, string winget) => packageSource switch
         {
@@ -526,9 +523,8 @@ namespace AlroRex.Settings
 
                 case ProductType.ConfigMgrApp:
                 case ProductType.ConfigMgrCustomApp:
-                // IntuneCollection flags are stored in the ConfigMgr package containers.
-                // IntuneSupersedence and IntuneUpdateCatalog likewise share the app and update
-                // containers.
+                // The custom and WinGet kinds of each target share its containers, so they take
+                // the same path as the standard kind.
                 case ProductType.ConfigMgrWinGetApp:
                     return GetConfigMgrProductFlags(settingsPath, packageSource, productId, configId);
 
@@ -561,7 +557,7 @@ namespace AlroRex.Settings
         /// <summary>
         /// Makes one pass over the whole file and returns every non-empty product container and
         /// every Tenant with attributes, in document order. Element names map to a fixed source and
-        /// product type. For example, "WinGetUpdates" maps to WINGET and IntuneUpdate.
+        /// product type. For example, "WinGetUpdates" maps to WinGet and IntuneUpdate.
         /// </summary>
         private static List<ElementInfo> GetProductsElementInfo(XmlReader settingsReader)
         {

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
-using evlaDex.Shared.Models;
 using AlroRex.Notifications;
 using TallaLin.Implementations;
 using static PelbeFen.Enums;
@@ -12,7 +11,6 @@ using TordeNia.Intune;
 
 namespace AlroRex.Settings;
 
-using velveren.Logger;
 using velveren.Logger.Extensions;
 
 /// <summary>
@@ -424,7 +422,7 @@ public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
         {
             return false;
         }
-        // Integrated authentication needs no credentials. Any method other than Integrated or SQL
+        // CurrentUser authentication needs no credentials. Any method other than CurrentUser or SqlUser
         // counts as incomplete.
         if (ScanSccmConnectionMethod == ScanSccmAuthMethod.CurrentUser)
         {

@@ -4,16 +4,9 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Security.Principal;
 using System.Xml;
-using System.Xml.Serialization;
-using Newtonsoft.Json.Serialization;
-using velveren.Logger;
 using velveren.Logger.Extensions;
-using PelbeFen;
-using CylaTra;
 using TordeNia;
-using evlaDex.Shared.Models;
 
 #endregion
 

@@ -1,12 +1,8 @@
-using TallaLin.Implementations;
-using velveren.Logger;
 using velveren.Logger.Extensions;
 using PelbeFen;
 using TordeNia;
-using TordeNia.ConfigMgr;
 using TordeNia.Intune;
 using evlaDex.Shared.Enums;
-using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
 using System.IO;

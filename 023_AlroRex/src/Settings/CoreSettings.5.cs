@@ -1,20 +1,12 @@
 using LiteDB;
-using Newtonsoft.Json;
-using Newtonsoft.Json.Linq;
-using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Reporting;
 using PelbeFen;
 using TordeNia;
-using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
-using System.ComponentModel.DataAnnotations;
 using System.Globalization;
 using System.Linq;
-using System.Net.Http;
-using System.Reflection;
-using System.Security.Cryptography;
 using System.Xml;
 using System.Xml.Linq;
 

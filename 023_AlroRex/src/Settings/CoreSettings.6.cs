@@ -1,10 +1,5 @@
-using Newtonsoft.Json;
-using TallaLin;
 using TordeNia;
-using velveren.Logger;
 using velveren.Logger.Extensions;
-using evlaDex.Shared.Models;
-using System;
 using System.Collections.Generic;
 
 namespace AlroRex.Settings

@@ -1,8 +1,5 @@
-using Microsoft.Extensions.Logging.Abstractions;
-using AlroRex.Utilities;
 using PelbeFen;
 using TordeNia;
-using evlaDex.Shared.Models;
 using velveren.Logger.Extensions;
 using System;
 using System.Linq;
@@ -253,7 +250,7 @@ namespace AlroRex.Settings
                             if (Item.Attribute("auth") != null) // Probably old  settings file
                             {
                                 // This is an ordinal comparison, so only exactly "True" enables
-                                // credentials. "true" gives NoAuthentication.
+                                // credentials. "true" gives Anonymous.
                                 if (Item.Attribute("auth").Value == "True")
                                 {
                                     SmtpAuthMethod = Enums.SmtpAuthenticationMethod.UserCredentials;

@@ -4,9 +4,7 @@ using System.Linq;
 using System.Xml.Linq;
 using TordeNia;
 using TordeNia.Intune;
-using velveren.Logger;
 using velveren.Logger.Extensions;
-using evlaDex.Shared.Models;
 using static PelbeFen.Enums;
 
 namespace AlroRex.Settings

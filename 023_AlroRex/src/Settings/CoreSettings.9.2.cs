@@ -2,10 +2,8 @@ using TordeNia;
 using TordeNia.ConfigMgr;
 using TordeNia.Intune;
 using velveren.Logger.Extensions;
-using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using System.Xml.Linq;
 using PackageUpdateOptions = PelbeFen.Enums.PackageUpdateOptions;
 using ScanSccmAuthMethod = PelbeFen.Enums.ScanSccmAuthMethod;
@@ -222,7 +220,7 @@ namespace AlroRex.Settings
                 // case-sensitive. An unknown name throws. A number that has no defined member
                 // still parses, then goes through an int and is cast back to the enum.
                 ScanSccmConnectionMethod = (ScanSccmAuthMethod)Convert.ToInt32(Enum.Parse(typeof(ScanSccmAuthMethod), currentElement.Attribute("AuthMethod").Value));
-                // For any method other than Credential, the username and password are not read, so
+                // For any method other than SqlUser, the username and password are not read, so
                 // any earlier values stay as they were.
                 if (ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser)
                 {

@@ -6,18 +6,11 @@ using System.IO;
 using System.Linq;
 using System.Xml;
 using System.Xml.Linq;
-using LiteDB;
-using Newtonsoft.Json;
 using velveren.Logger.Extensions;
 using evlaDex.Shared.Enums;
-using evlaDex.Shared.Models;
-using AlroRex.Crypto;
 using AlroRex.Reporting;
-using AlroRex.Services;
-using PelbeFen;
 using CylaTra;
 using TordeNia;
-using TordeNia.Intune;
 using static PelbeFen.Enums;
 
 namespace AlroRex.Settings;
@@ -628,9 +621,9 @@ public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
             {
                 try
                 {
-                    // The backup is loaded read-only so that inspecting it cannot rewrite the
-                    // backup file.
-                    var oldSettings = new CoreSettings(settingsFiles[idx].Path, _cryptoProvider, writeAccess: false);
+                    // The backup is loaded in strict mode, which never saves, so inspecting it
+                    // cannot rewrite the backup file; a file that fails to load is skipped below.
+                    var oldSettings = new CoreSettings(settingsFiles[idx].Path, _cryptoProvider, throwOnLoadFailure: true);
 
                     if (oldSettings.UseDefaultTimestampServer ||
                         !string.IsNullOrEmpty(oldSettings.TimestampServerUrl))

@@ -14,7 +14,6 @@ using TordeNia.ConfigMgr;
 using TordeNia.Intune;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using evlaDex.Shared.Models;
 
 namespace AlroRex.Settings
 {

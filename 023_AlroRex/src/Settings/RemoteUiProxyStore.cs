@@ -89,7 +89,7 @@ namespace AlroRex.Settings
 
             try
             {
-                // Choosing None deletes the whole subkey instead of writing values, so Get then
+                // Choosing NoProxy deletes the whole subkey instead of writing values, so Get then
                 // finds no method.
                 if (configuration.ProxyMethod == ProxyMethods.NoProxy)
                 {
@@ -101,7 +101,7 @@ namespace AlroRex.Settings
                 _registry.SetValueInSubKey(SubKeyPath, ValueUrl, configuration.ProxyUrl?.Trim() ?? string.Empty, RegistryBaseKey.LocalMachine);
                 _registry.SetValueInSubKey(SubKeyPath, ValuePort, configuration.ProxyPort.ToString(), RegistryBaseKey.LocalMachine);
 
-                // Only the Specific method keeps credentials; other methods overwrite login and
+                // Only ExpliciteProxyWithAuth keeps credentials; other methods overwrite login and
                 // password with empty strings so old credentials do not linger.
                 if (configuration.ProxyMethod == ProxyMethods.ExpliciteProxyWithAuth)
                 {

@@ -13,7 +13,6 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using AlroRex.Net;
 using VellaRix;
-using TordeNia.Licensing;
 using TordeNia.Telemetry;
 
 namespace AlroRex.Telemetry
@@ -120,34 +119,34 @@ namespace AlroRex.Telemetry
         private readonly List<string> _mandatoryTelemetry =
             new List<string>
             {
-                nameof(UsageData.ApplicationsEnabled).ToLower(),
-                nameof(UsageData.IntuneEnabled).ToLower(),
-                nameof(UsageData.WsusBuild).ToLower(),
-                nameof(UsageData.VersionReported).ToLower(),
-                nameof(UsageData.SccmBuild).ToLower(),
-                nameof(UsageData.SccmConsoleBuild).ToLower(),
-                nameof(UsageData.NextSync).ToLower(),
+                nameof(PublisherUsage.ApplicationsEnabled).ToLower(),
+                nameof(PublisherUsage.IntuneEnabled).ToLower(),
+                nameof(PublisherUsage.WsusBuild).ToLower(),
+                nameof(PublisherUsage.VersionReported).ToLower(),
+                nameof(PublisherUsage.SccmBuild).ToLower(),
+                nameof(PublisherUsage.SccmConsoleBuild).ToLower(),
+                nameof(PublisherUsage.NextSync).ToLower(),
                 nameof(UsageData.LastSync).ToLower(),
                 nameof(PublisherUsage.IntuneUsageData).ToLower(),
                 nameof(PublisherUsage.ConfigMgrUsageData).ToLower(),
-                nameof(UsageData.TenantFriendlyName).ToLower(),
-                nameof(UsageData.TenantID).ToLower(),
+                nameof(IntuneUsage.TenantFriendlyName).ToLower(),
+                nameof(IntuneUsage.TenantID).ToLower(),
                 nameof(UsageData.LastSync).ToLower(),
-                nameof(UsageData.IntuneDeviceCountActive).ToLower(),
-                nameof(UsageData.IntuneDeviceCountRaw).ToLower(),
-                nameof(UsageData.SupportId).ToLower(),
-                nameof(UsageData.ApplicationsEnabled).ToLower(),
-                nameof(UsageData.SccmBuild).ToLower(),
-                nameof(UsageData.SccmConsoleBuild).ToLower(),
-                nameof(UsageData.ConfigMgrDeviceCountActive).ToLower(),
-                nameof(UsageData.ConfigMgrDeviceCountRaw).ToLower(),
+                nameof(IntuneUsage.IntuneDeviceCountActive).ToLower(),
+                nameof(IntuneUsage.IntuneDeviceCountRaw).ToLower(),
+                nameof(ConfigMgrUsage.SupportId).ToLower(),
+                nameof(PublisherUsage.ApplicationsEnabled).ToLower(),
+                nameof(PublisherUsage.SccmBuild).ToLower(),
+                nameof(PublisherUsage.SccmConsoleBuild).ToLower(),
+                nameof(ConfigMgrUsage.ConfigMgrDeviceCountActive).ToLower(),
+                nameof(ConfigMgrUsage.ConfigMgrDeviceCountRaw).ToLower(),
                 nameof(UsageData.LastSync).ToLower(),
-                nameof(UsageData.CertPinningError).ToLower(),
-                nameof(UsageData.CertValidationErrors).ToLower(),
-                nameof(UsageData.SignatureValidationError).ToLower(),
-                nameof(UsageData.CloudAttached).ToLower(),
-                nameof(UsageData.ConfigApiStarted).ToLower(),
-                nameof(UsageData.ConfigApiAccessible).ToLower(),
+                nameof(PublisherUsage.CertPinningError).ToLower(),
+                nameof(PublisherUsage.CertValidationErrors).ToLower(),
+                nameof(PublisherUsage.SignatureValidationError).ToLower(),
+                nameof(PublisherUsage.CloudAttached).ToLower(),
+                nameof(PublisherUsage.ConfigApiStarted).ToLower(),
+                nameof(PublisherUsage.ConfigApiAccessible).ToLower(),
             }.Distinct().ToList();
 
         /// <summary>
@@ -243,11 +242,11 @@ namespace AlroRex.Telemetry
                         {
                             var httpContent = new StringContent(jsonContent, Encoding.UTF8, "application/json");
 
-                            Uploader.Post(new License().PaidCatalogUrl + $"?id={CustomerID}", httpContent);
+                            Uploader.Post(PelbeFen.Enums.PaidCatalogUrl + $"?id={CustomerID}", httpContent);
 
                             // Counters are reset only after a successful post, so a failed send
                             // keeps its counts for the next attempt.
-                            publisherUsage.ResetIntProperties();
+                            publisherUsage.ResetProperties();
                         }
                         catch (HttpRequestException ex)
                         {
@@ -281,7 +280,7 @@ namespace AlroRex.Telemetry
             {
                 Logger.Write(
                     $"Writing out last telemetry payload to {Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)} with {jsonContent.Length} bytes",
-                    Logger.Severity.DEBUG);
+                    Logger.Severity.Debug);
 
                 File.WriteAllText(
                     Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location),
@@ -301,7 +300,7 @@ namespace AlroRex.Telemetry
                 new StringContent($"{{\"heartbeat\": \"{heartbeat:yyyy-MM-dd HH:mm:ss}\"}}", Encoding.UTF8,
                     "application/json");
 
-            Uploader.Post(new License().PaidCatalogUrl + $"?id={CustomerID}", content);
+            Uploader.Post(PelbeFen.Enums.PaidCatalogUrl + $"?id={CustomerID}", content);
         }
 
         /// <summary>

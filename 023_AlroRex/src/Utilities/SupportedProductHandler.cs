@@ -512,7 +512,7 @@ namespace AlroRex.Utilities
                             var type = (Product.InstallerTypeOptions)Enum.Parse(typeof(Product.InstallerTypeOptions), currentElement.Value);
                             // This only ever sets CanBeUninstalled to true. The uninstall elements
                             // below also set it, and nothing in this method clears it.
-                            if (type == Product.InstallerTypeOptions.Msi)
+                            if (type == Product.InstallerTypeOptions.MSI)
                             {
                                 product.CanBeUninstalled = true;
                             }
@@ -588,7 +588,7 @@ namespace AlroRex.Utilities
                     // and MsiCustom products end up with logging enabled whatever order the
                     // elements come in. It also means a catalog cannot switch logging off for
                     // those installer types.
-                    if (product.InstallerType == Product.InstallerTypeOptions.Msi ||
+                    if (product.InstallerType == Product.InstallerTypeOptions.MSI ||
                         product.InstallerType == Product.InstallerTypeOptions.MsiCustom)
                     {
                         product.SupportsLogging = true;
@@ -948,7 +948,7 @@ namespace AlroRex.Utilities
                             // An unknown installer type throws here, and the type stays at its
                             // factory default.
                             var parsedInstallerType = (Product.InstallerTypeOptions)Enum.Parse(typeof(Product.InstallerTypeOptions), currentElement.Value);
-                            if (parsedInstallerType == Product.InstallerTypeOptions.Msi)
+                            if (parsedInstallerType == Product.InstallerTypeOptions.MSI)
                             {
                                 product.CanBeUninstalled = true;
                             }
@@ -1024,7 +1024,7 @@ namespace AlroRex.Utilities
                     // and MsiCustom products end up with logging enabled whatever order the
                     // elements come in. It also means a catalog cannot switch logging off for
                     // those installer types.
-                    if (product.InstallerType == Product.InstallerTypeOptions.Msi ||
+                    if (product.InstallerType == Product.InstallerTypeOptions.MSI ||
                         product.InstallerType == Product.InstallerTypeOptions.MsiCustom)
                     {
                         product.SupportsLogging = true;
@@ -1067,13 +1067,13 @@ namespace AlroRex.Utilities
                 return;
             }
 
-            // A single inferred architecture widens to a combined flag mask. X64 becomes X64CX64 |
-            // X64Arm64Ex, and X86 becomes X64X86 | X64Arm64X64X86.
+            // A single inferred architecture widens to a combined flag mask. x64 becomes X64CX64 |
+            // X64Arm64Ex, and x86 becomes X64X86 | X64Arm64X64X86.
             var publishedArchitecture = inferredArchitecture switch
             {
-                Enums.ApplicationRequirementArchitecture.X64 => Enums.ApplicationRequirementArchitecture.X64CX64 | Enums.ApplicationRequirementArchitecture.X64Arm64Ex,
-                Enums.ApplicationRequirementArchitecture.X86 => Enums.ApplicationRequirementArchitecture.X64X86 | Enums.ApplicationRequirementArchitecture.X64Arm64X64X86,
-                Enums.ApplicationRequirementArchitecture.Arm => Enums.ApplicationRequirementArchitecture.Arm,
+                Enums.ApplicationRequirementArchitecture.x64 => Enums.ApplicationRequirementArchitecture.X64CX64 | Enums.ApplicationRequirementArchitecture.X64Arm64Ex,
+                Enums.ApplicationRequirementArchitecture.x86 => Enums.ApplicationRequirementArchitecture.X64X86 | Enums.ApplicationRequirementArchitecture.X64Arm64X64X86,
+                Enums.ApplicationRequirementArchitecture.ARM64 => Enums.ApplicationRequirementArchitecture.ARM64,
                 _ => inferredArchitecture
             };
 
@@ -1085,7 +1085,7 @@ namespace AlroRex.Utilities
 
             // An inferred ARM architecture also marks the product as an ARM product, in the same
             // way as an ARMProduct element does.
-            if (inferredArchitecture == Enums.ApplicationRequirementArchitecture.Arm)
+            if (inferredArchitecture == Enums.ApplicationRequirementArchitecture.ARM64)
             {
                 product.ArmProduct = true;
             }
@@ -1106,12 +1106,12 @@ namespace AlroRex.Utilities
             if (bracketMatch.Success)
             {
                 var value = bracketMatch.Groups[1].Value;
-                // ARM and ARM64 both map to the single Arm value.
+                // ARM and ARM64 both map to the single ARM64 value.
                 if (string.Equals(value, "ARM", StringComparison.OrdinalIgnoreCase) || string.Equals(value, "ARM64", StringComparison.OrdinalIgnoreCase))
                 {
-                    return Enums.ApplicationRequirementArchitecture.Arm;
+                    return Enums.ApplicationRequirementArchitecture.ARM64;
                 }
-                // The token is parsed case-insensitively, so "x86" maps to the X86 member.
+                // The token is parsed case-insensitively, so "X86" maps to the x86 member.
                 if (Enum.TryParse<Enums.ApplicationRequirementArchitecture>(value, true, out var parsedArchitecture))
                 {
                     return parsedArchitecture;

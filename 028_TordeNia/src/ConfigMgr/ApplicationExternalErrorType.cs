@@ -48,5 +48,10 @@ namespace TordeNia.ConfigMgr
         /// One or more higher revisions of this application exist
         /// </summary>
         IsRetired = 8,
+
+        /// <summary>
+        /// The package document was too large to store and its contents were removed
+        /// </summary>
+        InvalidPackageDocument = 9,
     }
 }

@@ -45,6 +45,7 @@ namespace TordeNia.ConfigMgr
         public bool AllowDPFromSiteDefaultBoundary { get; set; } = true;
         public bool AllowUserInteraction { get; set; }
         public ApplicableArchitectures ApplicableArchitectures { get; set; }
+        public OSArchitecture Architecture { get; set; } = OSArchitecture.Both;
         public bool CanBeUninstalled { get; set; }
         public string CustomLocalizedName { get; set; } = string.Empty;
         public string Description { get; set; } = string.Empty;
@@ -67,6 +68,7 @@ namespace TordeNia.ConfigMgr
         public string Manufacturer { get; set; } = string.Empty;
         public int MaxRuntime { get; set; } = 120;
         public string MsiProductCode { get; set; } = string.Empty;
+        public Enums.OSRequirement OSRequirement { get; set; }
         public string PackageID { get; set; } = string.Empty;
         public string PowerShellDetectionScript { get; set; } = string.Empty;
         public string PrivacyUrl { get; set; } = string.Empty;
@@ -89,6 +91,13 @@ namespace TordeNia.ConfigMgr
         public string Title { get; set; } = string.Empty;
         public List<string> UserCategories { get; } = new List<string>();
         public string Version { get; set; } = string.Empty;
+
+        public enum OSArchitecture
+        {
+            x86,
+            x64,
+            Both
+        }
 
         /// <summary>
         /// Fails with an ArgumentException naming the title when the filter pattern or version is

@@ -202,17 +202,15 @@ namespace TordeNia.Licensing
         public bool SupportsArm64Applications
         {
             // True only when the ID is valid, the license is active, and the level is one of these
-            // four. Any other level returns false.
+            // two (the test levels the check once named stand in no FeatureLevel). Any other level
+            // returns false.
             get =>
                 HasValidID
                 && IsActive
                 && 
                 (
                     SubscriptionLevel == FeatureLevel.Enterprise_Plus ||
-                    SubscriptionLevel == FeatureLevel.Enterprise_Premium ||
-
-                    SubscriptionLevel == FeatureLevel.MSP_Plus ||
-                    SubscriptionLevel == FeatureLevel.SaaS
+                    SubscriptionLevel == FeatureLevel.Enterprise_Premium
                 );
         }
 

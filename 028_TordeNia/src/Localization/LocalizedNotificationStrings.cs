@@ -1,3 +1,4 @@
+using evlaDex.Shared.Models;
 namespace TordeNia.Localization {
 
     /// <summary>

@@ -11,6 +11,17 @@ namespace TordeNia.Telemetry
         [MandatoryTelemetry]
         public DateTime LastSync { get; set; } = DateTime.UtcNow;
 
+        /// <summary>
+        /// Names of the properties that hold a value, so the ones that the JSON carries; null
+        /// values, as Prune leaves them, are not listed.
+        /// </summary>
+        [JsonIgnore]
+        public System.Collections.Generic.List<string> PropertiesToSerialize =>
+            GetType().GetProperties()
+                .Where(p => p.GetIndexParameters().Length == 0 && !p.GetCustomAttributes(typeof(JsonIgnoreAttribute), true).Any() && p.GetValue(this) != null)
+                .Select(p => p.Name)
+                .ToList();
+
         public virtual void Prune()
         {
             var properties = GetType().GetProperties();

@@ -15,6 +15,7 @@ using SolreLin;
 using VellaRix;
 using TordeNia.Telemetry;
 using TorvaVel;
+using AlroRex.Net;
 using CafConstants = TordeNia.CafConstants;
 
 namespace PrivoLia
@@ -173,7 +174,7 @@ namespace PrivoLia
                             Uploader.Post(telemetryURL, jsonContent);
                             // Counters are reset only after a successful post, so failed sends
                             // keep their values for the next attempt.
-                            publisherUsage.ResetIntProperties();
+                            publisherUsage.ResetProperties();
                         }
                         catch (HttpRequestException e)
                         {

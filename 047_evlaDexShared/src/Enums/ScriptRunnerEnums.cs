@@ -89,6 +89,8 @@ namespace evlaDex.Shared.Enums {
             /// </summary>
             [Description("Install for system if resource is device; otherwise install for user")]
             Any,
+            Hidden,
+            Graphic,
         }
 
         /// <summary>

@@ -1,3 +1,4 @@
+using AlroRex.Settings;
 using AlroRex.Cloud;
 using AlroRex.Cloud.Implementations;
 

@@ -1,3 +1,4 @@
+using AlroRex.Settings;
 using Microsoft.Owin.Hosting;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;

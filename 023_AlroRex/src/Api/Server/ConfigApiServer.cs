@@ -1,3 +1,4 @@
+using AlroRex.Settings;
 using Microsoft.Owin.Hosting;
 using Newtonsoft.Json.Serialization;
 using Owin;

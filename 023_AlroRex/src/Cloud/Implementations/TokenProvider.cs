@@ -1,3 +1,4 @@
+using AlroRex.Settings;
 using Microsoft.Identity.Client;
 using Newtonsoft.Json;
 using AlroRex.Cloud.Api.Users;

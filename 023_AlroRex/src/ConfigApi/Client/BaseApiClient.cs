@@ -21,7 +21,7 @@ namespace AlroRex.ConfigApi.Client
     /// HttpClient's base address and turns the answer into a result. A failed status becomes a
     /// ConfigApiException that carries the status, the server's Message and the raw body.
     /// </summary>
-    public class BaseApiClient
+    public class BaseApiClient : BaseApiClientRequests
     {
         /// <summary>Job wait used when the registry holds no value under the caller's timeout name.</summary>
         private const int DefaultJobTimeoutSeconds = 600;
@@ -39,10 +39,16 @@ namespace AlroRex.ConfigApi.Client
             _logger = loggerFactory?.CreateInstance(GetType().Name);
         }
 
+        /// <summary>Hands the one-parameter form of <see cref="BaseApiClientRequests"/> on to ExecuteRequest.</summary>
+        protected override Task<T> SendRequest<T>(Func<string, CancellationToken, Task<HttpResponseMessage>> request, string url, CancellationToken cancellationToken)
+        {
+            return ExecuteRequest<T>(request, url, cancellationToken);
+        }
+
         /// <summary>Sends the request and returns the body as <typeparamref name="T"/>; an empty body gives default.</summary>
         protected Task<T> ExecuteRequest<T>(Func<string, CancellationToken, Task<HttpResponseMessage>> request, string url, CancellationToken cancellationToken = default)
         {
-            return ExecuteRequestWithResponse(request, ReadResultAsync<T>, url, cancellationToken);
+            return ExecuteRequestWithResponse(request, ParseResponse<T>, url, cancellationToken);
         }
 
         /// <summary>Sends the request and lets <paramref name="handleResponse"/> read the answer, whatever its status.</summary>
@@ -164,7 +170,7 @@ namespace AlroRex.ConfigApi.Client
             {
                 if (response.StatusCode != HttpStatusCode.Accepted)
                 {
-                    return await ReadResultAsync<T>(response, cancellationToken).ConfigureAwait(false);
+                    return await ParseResponse<T>(response, cancellationToken).ConfigureAwait(false);
                 }
 
                 var accepted = JsonConvert.DeserializeObject<JobAcceptedDto>(await response.Content.ReadAsStringAsync().ConfigureAwait(false));
@@ -187,7 +193,8 @@ namespace AlroRex.ConfigApi.Client
             }
         }
 
-        private async Task<T> ReadResultAsync<T>(HttpResponseMessage response, CancellationToken cancellationToken)
+        /// <summary>The body of a successful answer as <typeparamref name="T"/> (default when empty); a failed status throws ConfigApiException.</summary>
+        protected async Task<T> ParseResponse<T>(HttpResponseMessage response, CancellationToken cancellationToken)
         {
             var body = await ReadContentSafelyAsync(response).ConfigureAwait(false);
             if (!response.IsSuccessStatusCode)
@@ -212,6 +219,21 @@ namespace AlroRex.ConfigApi.Client
             {
                 return null;
             }
+        }
+    }
+
+    /// <summary>
+    /// The request form written as a one-parameter lambda (uri => ...). It stands in this base class
+    /// so that a method group such as _httpClient.GetAsync binds to <see cref="BaseApiClient"/>'s
+    /// form with a cancellation token.
+    /// </summary>
+    public abstract class BaseApiClientRequests
+    {
+        protected abstract Task<T> SendRequest<T>(Func<string, CancellationToken, Task<HttpResponseMessage>> request, string url, CancellationToken cancellationToken);
+
+        protected Task<T> ExecuteRequest<T>(Func<string, Task<HttpResponseMessage>> request, string url, CancellationToken cancellationToken = default)
+        {
+            return SendRequest<T>((uri, ct) => request(uri), url, cancellationToken);
         }
     }
 }

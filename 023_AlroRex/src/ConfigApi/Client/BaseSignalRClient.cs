@@ -47,7 +47,7 @@ namespace AlroRex.ConfigApi.Client
             string host;
             int port;
             string scheme;
-            HttpClientExtensions.ResolveConfigApiEndpoint(registryProvider, out serviceInstalledLocally, out scheme, out host, out port);
+            Services.HttpClientExtensions.ResolveConfigApiEndpoint(registryProvider, out serviceInstalledLocally, out scheme, out host, out port);
             _hubUrl = SignalRNegotiationHelper.BuildHubUrl(serviceInstalledLocally, host, port);
             _logger?.LogDebug(GetType().Name + " resolved hub URL to " + _hubUrl);
         }

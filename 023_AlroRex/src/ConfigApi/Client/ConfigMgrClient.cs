@@ -103,10 +103,10 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 		return result;
 	}
 
-	public async Task<SmsCategory> CreateAdminCategoryAsync(string categoryName)
+	public async Task<SmsCategory?> CreateAdminCategoryAsync(string categoryName)
 	{
 		// categoryName is inserted into the query string without escaping.
-		var result = await ExecuteRequest<SmsCategory>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/admin?categoryName={categoryName}").ConfigureAwait(false);
+		var result = await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/admin?categoryName={categoryName}").ConfigureAwait(false);
 		return result;
 	}
 
@@ -116,11 +116,11 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 		return result;
 	}
 
-	public async Task<SmsCategory> CreateUserCategoryAsync(string categoryName)
+	public async Task<SmsCategory?> CreateUserCategoryAsync(string categoryName)
 	{
 		// categoryName is inserted into the query string without escaping, as in
 		// CreateAdminCategoryAsync.
-		var result = await ExecuteRequest<SmsCategory>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/user?categoryName={categoryName}").ConfigureAwait(false);
+		var result = await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/user?categoryName={categoryName}").ConfigureAwait(false);
 		return result;
 	}
 

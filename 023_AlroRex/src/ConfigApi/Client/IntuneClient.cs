@@ -11,6 +11,7 @@ using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.ApplicationDiscovery;
 using TordeNia.Intune;
+using CyraTia;
 using static AlroRex.Intune.RequestFilter;
 
 namespace AlroRex.ConfigApi.Client
@@ -31,7 +32,7 @@ namespace AlroRex.ConfigApi.Client
             _jobsClient = jobsClient ?? throw new ArgumentNullException(nameof(jobsClient));
         }
 
-        public async Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.None, CancellationToken cancellationToken = default)
+        public async Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown, CancellationToken cancellationToken = default)
         {
             // Report endpoints go through job polling instead of a single request. The string is
             // the timeout setting key passed to the helper, and the one-second span is passed on
@@ -229,7 +230,7 @@ namespace AlroRex.ConfigApi.Client
             return result;
         }
 
-        public async Task<List<ManagedApp>> GetDetectedApps(Guid tenantId, bool useCache, ProductType productType = ProductType.None, CancellationToken cancellationToken = default)
+        public async Task<List<ManagedApp>> GetDetectedApps(Guid tenantId, bool useCache, ProductType productType = ProductType.Unknown, CancellationToken cancellationToken = default)
         {
             var result = await ExecuteRequestWithJobPolling<List<ManagedApp>>(
                 _httpClient.GetAsync,
@@ -242,7 +243,7 @@ namespace AlroRex.ConfigApi.Client
         }
 
         public async Task<List<DeviceAppInstance>> GetCachedDeviceInstancesAsync(Guid tenantId, string applicationName,
-            ProductType productType = ProductType.None, CancellationToken cancellationToken = default)
+            ProductType productType = ProductType.Unknown, CancellationToken cancellationToken = default)
         {
             var result = await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(
                 _httpClient.GetAsync,

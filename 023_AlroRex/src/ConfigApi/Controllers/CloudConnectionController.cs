@@ -66,7 +66,7 @@ namespace AlroRex.ConfigApi.Controllers
                     CloudConnectionDto body = new CloudConnectionDto()
                     {
                         PublisherVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString(),
-                        Id = UsageService.GetMachineIdentifier(),
+                        Id = Telemetry.Telemetry.GetMachineIdentifier(),
                         LicenseId = coreSettings.LicenseKey,
                         PublicKey = crypto.PublicKey
                     };

@@ -18,6 +18,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
 using static PelbeFen.Enums;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.ConfigApi.Controllers
 {
@@ -208,12 +209,12 @@ namespace AlroRex.ConfigApi.Controllers
             }
             catch (Microsoft.Identity.Client.MsalException ex)
             {
-                base._Log?.LogDebug($"Entra ID authentication failed while getting roles: {ex}");
+                base._logger?.LogDebug($"Entra ID authentication failed while getting roles: {ex}");
                 throw new ConfigApiException(SanitizeAuthenticationFailure(ex.Message), (int)HttpStatusCode.BadRequest);
             }
             catch (ArgumentException ex)
             {
-                base._Log?.LogDebug($"Invalid tenant authentication values supplied while getting roles: {ex}");
+                base._logger?.LogDebug($"Invalid tenant authentication values supplied while getting roles: {ex}");
                 throw new ConfigApiException("The supplied tenant authentication settings are incomplete or invalid. Verify the application ID, secret or certificate, and authority, then try again.", (int)HttpStatusCode.BadRequest);
             }
         }
@@ -258,7 +259,7 @@ namespace AlroRex.ConfigApi.Controllers
         [AsyncJobResponse(typeof(AlroRex.ConfigApi.DTOs.JobAcceptedDto))]
         public async Task<IHttpActionResult> GetAllSupportedAppsWithDetectionStatus(
             [FromUri] Guid tenantId,
-            [FromUri] ProductType productType = ProductType.All)
+            [FromUri] ProductType productType = ProductType.Unknown)
         {
             // Checked before queueing, so a request without a tenant is rejected synchronously and
             // no job is created.
@@ -391,7 +392,7 @@ namespace AlroRex.ConfigApi.Controllers
         [Authorize]
         [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.IntuneWrite)]
         [Route("categories")]
-        public async Task<IHttpActionResult> CreateAppCategory([FromUri] Guid tenantId, [FromBody] TordeNia.Intune.MobileAppCategory category)
+        public async Task<IHttpActionResult> CreateAppCategory([FromUri] Guid tenantId, [FromBody] CyraTia.MobileAppCategory category)
         {
             var result = await ExecuteIntuneServiceMethodAsync(async () =>
             {
@@ -611,7 +612,7 @@ namespace AlroRex.ConfigApi.Controllers
         [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.IntuneRead, VelverenRole.IntuneWrite)]
         [Route("report/deviceinstances")]
         [AsyncJobResponse(typeof(AlroRex.ConfigApi.DTOs.JobAcceptedDto))]
-        public async Task<IHttpActionResult> GetDeviceInstances([FromUri] Guid tenantId, [FromUri] string applicationName, [FromUri] ProductType productType = ProductType.All)
+        public async Task<IHttpActionResult> GetDeviceInstances([FromUri] Guid tenantId, [FromUri] string applicationName, [FromUri] ProductType productType = ProductType.Unknown)
         {
             if (tenantId == Guid.Empty)
             {
@@ -696,7 +697,7 @@ namespace AlroRex.ConfigApi.Controllers
         [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.IntuneRead, VelverenRole.IntuneWrite)]
         [Route("report/detectedapps")]
         [AsyncJobResponse(typeof(AlroRex.ConfigApi.DTOs.JobAcceptedDto))]
-        public async Task<IHttpActionResult> GetDetectedApps([FromUri] Guid tenantId, [FromBody] List<TordeNia.ManagedApp> managedApps, [FromUri] bool useCache = false, [FromUri] string tenantName = "", [FromUri] ProductType productType = ProductType.All)
+        public async Task<IHttpActionResult> GetDetectedApps([FromUri] Guid tenantId, [FromBody] List<TordeNia.ManagedApp> managedApps, [FromUri] bool useCache = false, [FromUri] string tenantName = "", [FromUri] ProductType productType = ProductType.Unknown)
         {
             if (tenantId == Guid.Empty)
             {
@@ -959,7 +960,7 @@ namespace AlroRex.ConfigApi.Controllers
         [Authorize]
         [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.IntuneWrite)]
         [Route("applications/{appId}/categories")]
-        public async Task<IHttpActionResult> UnassignAppCategory([FromUri] Guid tenantId, string appId, [FromBody] TordeNia.Intune.MobileAppCategory category)
+        public async Task<IHttpActionResult> UnassignAppCategory([FromUri] Guid tenantId, string appId, [FromBody] CyraTia.MobileAppCategory category)
         {
             var result = await ExecuteIntuneServiceMethodAsync(async () =>
             {

@@ -7,6 +7,7 @@ using System.Threading.Tasks;
 using System.Web.Http;
 using AlroRex.Events;
 using AlroRex.Factories;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.ConfigApi.Controllers
 {

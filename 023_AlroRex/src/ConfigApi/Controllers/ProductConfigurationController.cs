@@ -9,6 +9,7 @@ using System.Web.Http;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Factories;
+using velveren.Logger.Extensions;
 
 namespace AlroRex.ConfigApi.Controllers
 {
@@ -143,18 +144,18 @@ namespace AlroRex.ConfigApi.Controllers
 
             if (HasRole(VelverenRole.WsusWrite))
             {
-                // WsusPackageId is the 'Kind' for WSUS packages.
-                deletableKinds.Add(ConfigurationDeletionArtifactKind.WsusPackageId);
+                // WsusUpdate is the 'Kind' for WSUS packages.
+                deletableKinds.Add(ConfigurationDeletionArtifactKind.WsusUpdate);
             }
             if (HasRole(VelverenRole.ConfigMgrWrite))
             {
-                // ConfigMgrApplicationId is the 'Kind' for ConfigMgr applications.
-                deletableKinds.Add(ConfigurationDeletionArtifactKind.ConfigMgrApplicationId);
+                // ConfigMgrApplication is the 'Kind' for ConfigMgr applications.
+                deletableKinds.Add(ConfigurationDeletionArtifactKind.ConfigMgrApplication);
             }
             if (HasRole(VelverenRole.IntuneWrite))
             {
-                // IntuneWin32ApplcationId is the 'Kind' for Intune applications.
-                deletableKinds.Add(ConfigurationDeletionArtifactKind.IntuneWin32ApplcationId);
+                // IntuneApplication is the 'Kind' for Intune applications.
+                deletableKinds.Add(ConfigurationDeletionArtifactKind.IntuneApplication);
             }
 
             return deletableKinds;

@@ -1,5 +1,6 @@
 using AlroRex.ConfigApi.Controllers;
 using AlroRex.Factories;
+using velveren.Logger.Extensions;
 using AlroRex.Services.Interfaces;
 using System;
 using System.Collections.Generic;

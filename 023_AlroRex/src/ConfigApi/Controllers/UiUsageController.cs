@@ -1,3 +1,4 @@
+using AlroRex.ConfigApi.Security;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;

@@ -66,8 +66,8 @@ namespace AlroRex.ConfigApi.Controllers
                     Date = now.ToString("yyyy-MM-dd"),
                     Time = now.ToString("HH:mm:ss"),
                     Timestamp = now.ToString("o"),
-                    LastSync = _registry?.GetRegistryValueOrDefault("LastSyncDateISO", (string)null, RegistryBaseKey.PublishingService),
-                    NextSync = _registry?.GetRegistryValueOrDefault("NextSyncDateISO", (string)null, RegistryBaseKey.PublishingService),
+                    LastSync = _registry?.GetRegistryValueOrDefault("LastSyncDateISO", (string)null, RegistryBaseKey.LocalMachine),
+                    NextSync = _registry?.GetRegistryValueOrDefault("NextSyncDateISO", (string)null, RegistryBaseKey.LocalMachine),
                     ServiceVersion = ServiceVersion(),
                     UserName = UsageObfuscation.Obfuscate(CallerName()),
                     MachineName = UsageObfuscation.Obfuscate(Environment.MachineName)

@@ -247,6 +247,9 @@ namespace AlroRex.ConfigApi.Controllers
         protected readonly VelverenLogger _logger;
         protected readonly IEventAggregator _eventAggregator;
 
+        /// <summary>The controller's logger under the name some controllers use.</summary>
+        protected VelverenLogger Logger => _logger;
+
         /// <summary>
         /// The logger may be null. Every use goes through ?., so a null logger only silences
         /// logging.

@@ -107,7 +107,7 @@ namespace AlroRex.ConfigApi.DTOs
         {
             // Only these two statuses count as failures. IsReachable checks Reachable alone, so
             // any other status counts as neither.
-            get { return Status == EndpointReachabilityStatus.FailedUnreachable || Status == EndpointReachabilityStatus.FailedBlocked; }
+            get { return Status == EndpointReachabilityStatus.Unreachable || Status == EndpointReachabilityStatus.Degraded; }
         }
 
         [JsonIgnore]
@@ -142,17 +142,17 @@ namespace AlroRex.ConfigApi.DTOs
         {
             switch (category)
             {
-                case EndpointCategory.CatalogDownload:
+                case EndpointCategory.Catalog:
                     return "Catalog download";
-                case EndpointCategory.ContentRepositories:
+                case EndpointCategory.Content:
                     return "Icons, scripts and other resources";
                 case EndpointCategory.Licensing:
                     return "Licensing validation";
-                case EndpointCategory.EvtaLors:
+                case EndpointCategory.Cloud:
                     return "RallaTix Cloud services";
                 case EndpointCategory.CertificateRevocation:
                     return "Certificate revocation (CRL and OCSP)";
-                case EndpointCategory.CodeSigning:
+                case EndpointCategory.Timestamping:
                     return "Code signing timestamping";
                 default:
                     return category.ToString();
@@ -242,7 +242,7 @@ namespace AlroRex.ConfigApi.DTOs
                 CheckedAtUtc = DateTime.UtcNow,
                 ServerName = serverName,
                 ProxyUsed = proxyUsed,
-                Results = NetworkEndpoint.RequiredNetworkEndpoints.Select(endpoint =>
+                Results = RequiredNetworkEndpoints.Select(endpoint =>
                 {
                     // Names absent from RequiredNetworkEndpoints have no effect, and every port of
                     // a listed host is marked unreachable.
@@ -256,7 +256,7 @@ namespace AlroRex.ConfigApi.DTOs
                         Category = endpoint.Category,
                         IsCritical = endpoint.IsCritical,
                         Status = isUnreachable
-                            ? EndpointReachabilityStatus.FailedUnreachable
+                            ? EndpointReachabilityStatus.Unreachable
                             : EndpointReachabilityStatus.Reachable,
                         Detail = isUnreachable
                             ? "Sample: the remote name could not be resolved (Debug Tools test message)"

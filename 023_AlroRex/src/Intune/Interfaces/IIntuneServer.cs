@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Security.Claims;
 using System.Threading.Tasks;
 using TordeNia.Intune;
+using CyraTia;
 
 namespace AlroRex.Intune.Interfaces
 {
@@ -98,7 +99,6 @@ namespace AlroRex.Intune.Interfaces
         MobileAppAssignmentCollection GetAssignmentCollection(string appId);
         Task<MobileAppAssignmentCollection> GetAssignmentCollectionAsync(string appId);
 
-        Task<Dictionary<string, int>> GetComputerCountAsync();
         List<string> GetCurrentAppEsp(string id);
 
         Task<List<ManagedDevice>> GetDetectedAppManagedDevicesAsync(string id);

@@ -498,7 +498,7 @@ namespace AlroRex.Notifications.Helpers
         /// </summary>
         public string GetAssignmentRow(Notification notification)
         {
-            if (notification.Status == PublishingResult.Fail)
+            if (notification.Status == PublishingResult.Failed)
             {
                 return "No assignments added as deployment failed";
             }

@@ -31,8 +31,8 @@ namespace AlroRex.Notifications.Helpers
         private static readonly PelbeFen.Enums.PublishingResult[] _reportStatuses =
             {
             PelbeFen.Enums.PublishingResult.Success,
-            PelbeFen.Enums.PublishingResult.Warnings,
-            PelbeFen.Enums.PublishingResult.Errors
+            PelbeFen.Enums.PublishingResult.Warning,
+            PelbeFen.Enums.PublishingResult.Failed
             };
 
         /// <summary>
@@ -42,16 +42,16 @@ namespace AlroRex.Notifications.Helpers
         private static readonly ReportCategory[] _reportCategories =
         {
             new ReportCategory("WSUS", false, false,
-                PelbeFen.Enums.TaskKind.AutoEnrolled_Wsus,
+                PelbeFen.Enums.TaskKind.AutoEnrolledUpdate,
                 PelbeFen.Enums.TaskKind.UniquePublishing_Wsus),
             new ReportCategory("ConfigMgr", false, true,
-                PelbeFen.Enums.TaskKind.AutoEnrolled_ConfigMgr,
+                PelbeFen.Enums.TaskKind.AutoEnrolledConfigMgrApplication,
                 PelbeFen.Enums.TaskKind.UniquePublishing_ConfigMgr),
             new ReportCategory("Intune Apps", true, true,
-                PelbeFen.Enums.TaskKind.AutoEnrolled_IntuneApp,
+                PelbeFen.Enums.TaskKind.AutoEnrolledIntuneApplication,
                 PelbeFen.Enums.TaskKind.UniquePublishing_IntuneApp),
             new ReportCategory("Intune Updates", true, true,
-                PelbeFen.Enums.TaskKind.AutoEnrolled_Picked_IntuneApp,
+                PelbeFen.Enums.TaskKind.AutoEnrolledIntuneUpdate,
                 PelbeFen.Enums.TaskKind.UniquePublishing_IntuneUpdate),
         };
 
@@ -195,7 +195,7 @@ namespace AlroRex.Notifications.Helpers
                 // tables below can still be empty one at a time; RenderTableSection then writes
                 // nothing.
                 if (_notifCollector.Count(intuneKinds,
-                        PelbeFen.Enums.PublishingResult.Warnings, tenant) == 0)
+                        PelbeFen.Enums.PublishingResult.Warning, tenant) == 0)
                     continue;
 
                 _builder.Append(HtmlComponents.IntuneTenantDivider(tenant.Value));
@@ -204,7 +204,7 @@ namespace AlroRex.Notifications.Helpers
                     "Paused Intune Applications", "#FFC700",
                     ColumnsPaused("Applications Paused", "Publishing Will Resume After"),
                     _notifCollector.GetItems(PelbeFen.Enums.TaskKind.UniquePublishing_IntuneApp,
-                            PelbeFen.Enums.PublishingResult.Warnings, tenant)
+                            PelbeFen.Enums.PublishingResult.Warning, tenant)
                         .ToList(),
                     RowPaused, PausedDetailRows, darkHeaderText: true);
 
@@ -212,7 +212,7 @@ namespace AlroRex.Notifications.Helpers
                     "Paused Intune Updates", "#FFC700",
                     ColumnsPaused("Updates Paused", "Publishing Will Resume After"),
                     _notifCollector.GetItems(PelbeFen.Enums.TaskKind.UniquePublishing_IntuneUpdate,
-                            PelbeFen.Enums.PublishingResult.Warnings, tenant)
+                            PelbeFen.Enums.PublishingResult.Warning, tenant)
                         .ToList(),
                     RowPaused, PausedDetailRows, darkHeaderText: true);
             }
@@ -375,7 +375,7 @@ namespace AlroRex.Notifications.Helpers
         private static string MapAssignments(Notification n)
         {
             // Failed items never show assignments, even when some are present.
-            if (n.Status == PelbeFen.Enums.PublishingResult.Errors)
+            if (n.Status == PelbeFen.Enums.PublishingResult.Failed)
                 return "No assignments added as deployment failed";
 
             if (n.IntuneAssignments == null || n.IntuneAssignments.Count == 0)
@@ -490,7 +490,7 @@ namespace AlroRex.Notifications.Helpers
                 RenderTableSection(ExtendedStatusTitle(status), HtmlComponents.StatusColor(status),
                     ExtendedColumns, items, RowExtended,
                     n => ExtendedDetailRows(n, category.ShowAssignments),
-                    darkHeaderText: status == PelbeFen.Enums.PublishingResult.Warnings);
+                    darkHeaderText: status == PelbeFen.Enums.PublishingResult.Warning);
             }
         }
 
@@ -532,7 +532,7 @@ namespace AlroRex.Notifications.Helpers
             {
                 case PelbeFen.Enums.PublishingResult.Success:
                     return "Success";
-                case PelbeFen.Enums.PublishingResult.Warnings:
+                case PelbeFen.Enums.PublishingResult.Warning:
                     return "Warnings";
                 // Any status other than Success or Warnings gets the title "Failed".
                 default:
@@ -583,22 +583,22 @@ namespace AlroRex.Notifications.Helpers
         {
             // The first matching category wins; an item with none gives an empty type, which adds
             // no group separator.
-            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.Wsus))
+            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.WsusUpdate))
                 return "WSUS";
-            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.ConfigMgr))
+            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.ConfigMgrApp))
                 return "ConfigMgr";
-            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.IntuneApps))
+            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.IntuneApp))
                 return "Intune App";
-            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.IntuneUpdates))
+            if (n.TestNotificationCategory(PelbeFen.Enums.TaskCategory.IntuneUpdate))
                 return "Intune Update";
             return string.Empty;
         }
 
         private static bool IsAutoEnrolled(PelbeFen.Enums.TaskKind kind) =>
-               kind == PelbeFen.Enums.TaskKind.AutoEnrolled_IntuneApp
-            || kind == PelbeFen.Enums.TaskKind.AutoEnrolled_ConfigMgr
-            || kind == PelbeFen.Enums.TaskKind.AutoEnrolled_Wsus
-            || kind == PelbeFen.Enums.TaskKind.AutoEnrolled_Picked_IntuneApp;
+               kind == PelbeFen.Enums.TaskKind.AutoEnrolledIntuneApplication
+            || kind == PelbeFen.Enums.TaskKind.AutoEnrolledConfigMgrApplication
+            || kind == PelbeFen.Enums.TaskKind.AutoEnrolledUpdate
+            || kind == PelbeFen.Enums.TaskKind.AutoEnrolledIntuneUpdate;
 
         private static string MapVersion(Notification n) => HtmlComponents.Escape(n.Version);
 
@@ -614,7 +614,7 @@ namespace AlroRex.Notifications.Helpers
         {
             var warnings = _notifCollector
                 .GetItems(PelbeFen.Enums.TaskKind.EnvironmentWarning,
-                    PelbeFen.Enums.PublishingResult.Warnings)
+                    PelbeFen.Enums.PublishingResult.Warning)
                 .ToList();
 
             if (warnings.Count == 0)

@@ -83,9 +83,9 @@ namespace AlroRex.Notifications.Helpers
             // Clearing first is what lets both public methods reuse the same builder.
             strBuilder.Clear();
             _notifCollector.Sort();
-            // Counts only WsusCVE successes, while the Failure section below also lists
-            // BaselineCVE failures.
-            int publishedCount = _notifCollector.Count(TaskKind.WsusCVE, PelbeFen.Enums.PublishingResult.Success);
+            // Counts only online-content successes, while the Failure section below also lists
+            // local-content failures.
+            int publishedCount = _notifCollector.Count(TaskKind.UpdateFullPublicationWithOnlineContent, PelbeFen.Enums.PublishingResult.Success);
             strBuilder.AppendLine("*** Report : \t\t");
             strBuilder.AppendLine("CVEs were imported from: " + cveFilePath + "\t");
             strBuilder.AppendLine($"A total of {totalCVECount} CVEs were imported\t");
@@ -96,14 +96,14 @@ namespace AlroRex.Notifications.Helpers
             strBuilder.AppendLine($"A total of {unknownCVEs.Count} CVEs were not found in the catalog\t");
 
             // Success
-            if (_notifCollector.Count(TaskKind.WsusCVE, PelbeFen.Enums.PublishingResult.Success) > 0)
+            if (_notifCollector.Count(TaskKind.UpdateFullPublicationWithOnlineContent, PelbeFen.Enums.PublishingResult.Success) > 0)
             {
                 strBuilder.AppendLine("*** Success:\t");
 
-                if (_notifCollector.Count(TaskKind.WsusCVE, PelbeFen.Enums.PublishingResult.Success) > 0)
+                if (_notifCollector.Count(TaskKind.UpdateFullPublicationWithOnlineContent, PelbeFen.Enums.PublishingResult.Success) > 0)
                 {
                     strBuilder.AppendLine("****** Published:\t");
-                    foreach (Notification notification in _notifCollector.GetItems(TaskKind.WsusCVE, PelbeFen.Enums.PublishingResult.Success))
+                    foreach (Notification notification in _notifCollector.GetItems(TaskKind.UpdateFullPublicationWithOnlineContent, PelbeFen.Enums.PublishingResult.Success))
                     {
                         strBuilder.AppendLine($"{notification.Title} was published with full content\t");
                     }
@@ -115,14 +115,14 @@ namespace AlroRex.Notifications.Helpers
             }
 
             // Failure
-            if (_notifCollector.Count(new[] { TaskKind.WsusCVE, TaskKind.BaselineCVE }, PelbeFen.Enums.PublishingResult.Fail) > 0)
+            if (_notifCollector.Count(new[] { TaskKind.UpdateFullPublicationWithOnlineContent, TaskKind.UpdateFullPublicationWithLocalContent }, PelbeFen.Enums.PublishingResult.Failed) > 0)
             {
                 strBuilder.AppendLine("*** Failed : \t");
-                foreach (Notification notification in _notifCollector.GetItems(TaskKind.WsusCVE, PelbeFen.Enums.PublishingResult.Fail))
+                foreach (Notification notification in _notifCollector.GetItems(TaskKind.UpdateFullPublicationWithOnlineContent, PelbeFen.Enums.PublishingResult.Failed))
                 {
                     strBuilder.AppendLine($"{notification.Title} has failed to be published with full content: {notification.Cause} : {notification.ErrorMessage}\t");
                 }
-                foreach (Notification notification in _notifCollector.GetItems(TaskKind.BaselineCVE, PelbeFen.Enums.PublishingResult.Fail))
+                foreach (Notification notification in _notifCollector.GetItems(TaskKind.UpdateFullPublicationWithLocalContent, PelbeFen.Enums.PublishingResult.Failed))
                 {
                     strBuilder.AppendLine($"{notification.Title} has failed to be published with full content: {notification.Cause} : {notification.ErrorMessage}\t");
                 }

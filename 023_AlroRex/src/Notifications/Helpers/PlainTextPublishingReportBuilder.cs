@@ -27,13 +27,13 @@ namespace AlroRex.Notifications.Helpers
             _logger = logger;
         }
         /// <summary>
-        /// Adds the error text only for UnexpectedError with a non-blank message, giving for
-        /// example "UnexpectedError - timeout". Any other cause prints just its name, even if a
+        /// Adds the error text only for Other with a non-blank message, giving for
+        /// example "Other - timeout". Any other cause prints just its name, even if a
         /// message is present.
         /// </summary>
         internal static string FormatCause(Notification notification)
         {
-            if (notification.Cause == Causes.UnexpectedError && !string.IsNullOrWhiteSpace(notification.ErrorMessage))
+            if (notification.Cause == Causes.Other && !string.IsNullOrWhiteSpace(notification.ErrorMessage))
                 return $"{notification.Cause} - {notification.ErrorMessage}";
 
             return notification.Cause.ToString();
@@ -72,10 +72,10 @@ namespace AlroRex.Notifications.Helpers
             licenseVerificationWarningReport.Clear();
             _notifCollector.Sort();
 
-            if (_notifCollector.Count(TaskKind.LicenseVerificationWarning) > 0)
+            if (_notifCollector.Count(TaskKind.LicenseVerification) > 0)
             {
                 _notifCollector.Sort();
-                foreach (Notification notification in _notifCollector.GetItems(TaskKind.LicenseVerificationWarning))
+                foreach (Notification notification in _notifCollector.GetItems(TaskKind.LicenseVerification))
                 {
                     licenseVerificationWarningReport.AppendLine("*** Licence Verification Warning : " + notification.ErrorMessage + "\t");
                 }

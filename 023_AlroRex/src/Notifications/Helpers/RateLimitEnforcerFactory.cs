@@ -22,7 +22,7 @@ namespace AlroRex.Notifications.Helpers
         {
             switch (_messagingTarget)
             {
-                case PelbeFen.Enums.MessagingSystem.Teams:
+                case PelbeFen.Enums.MessagingSystem.MSTeams:
                     // Each entry is a window period and the most messages allowed in it, e.g. 4
                     // per second or 1800 per day. Order doesn't matter; the enforcer sorts them.
                     return new MSTeamsRateLimitEnforcer(new List<RateLimitThreshold>

@@ -12,7 +12,7 @@ namespace AlroRex.Notifications.Helpers
         {
             switch (messagingTarget)
             {
-                case Enums.MessagingSystem.MicrosoftTeams:
+                case Enums.MessagingSystem.MSTeams:
                     // Waits 4 s at first, up to 604 s, over at most 5 retries.
                     return new MSTeamsRetryPolicy(TimeSpan.FromSeconds(4), TimeSpan.FromSeconds(604), 5);
                 case Enums.MessagingSystem.Slack:

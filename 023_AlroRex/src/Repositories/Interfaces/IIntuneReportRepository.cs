@@ -22,11 +22,11 @@ namespace AlroRex.Repositories.Interfaces
         /// </summary>
         Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "");
         Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "");
-        Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.PublishingSupported);
-        Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.PublishingSupported);
+        Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown);
+        Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown);
         Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(bool useCache, Guid tenantId);
         Task<List<Win32LoBApp>> GetCachedApplicationListAsync(bool useCache, Guid tenantId);
-        Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.PublishingSupported);
+        Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown);
         /// <summary>
         /// The filter string is passed into the Graph query as-is.
         /// </summary>

@@ -8,5 +8,8 @@ namespace AlroRex.Services.Interfaces
 
         /// <summary>Returns the core-service log directory definitively read from registry.</summary>
         string GetLogDirectory();
+
+        /// <summary>Returns the path of ConfigMgr's wsyncmgr.log on this machine; empty when ConfigMgr is not installed.</summary>
+        string GetWsyncmgrLogPath();
     }
 }

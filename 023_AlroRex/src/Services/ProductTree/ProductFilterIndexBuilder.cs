@@ -43,8 +43,8 @@ namespace AlroRex.Services.ProductTree
             // Order matters: the first list that holds a product supplies its index entry. A
             // product in both WSUS and IntuneApp is indexed from its WSUS Product object, with
             // that object's properties and right-click options.
-            ProcessVendorList(index, wsusVendors, ProductType.WSUS, enabledProductIds, pausedProductIds, indexedProducts);
-            ProcessVendorList(index, configMgrVendors, ProductType.ConfigMgr, enabledProductIds, pausedProductIds, indexedProducts);
+            ProcessVendorList(index, wsusVendors, ProductType.WsusUpdate, enabledProductIds, pausedProductIds, indexedProducts);
+            ProcessVendorList(index, configMgrVendors, ProductType.ConfigMgrApp, enabledProductIds, pausedProductIds, indexedProducts);
             ProcessVendorList(index, intuneAppVendors, ProductType.IntuneApp, enabledProductIds, pausedProductIds, indexedProducts);
             ProcessVendorList(index, intuneUpdateVendors, ProductType.IntuneUpdate, enabledProductIds, pausedProductIds, indexedProducts);
 
@@ -222,7 +222,7 @@ namespace AlroRex.Services.ProductTree
         }
 
         /// <summary>
-        /// Enum values outside the listed cases add nothing. InstallationBehavior.Both puts the
+        /// Enum values outside the listed cases add nothing. InstallationBehavior.Any puts the
         /// product in both context sets. Language is added for every product, including null or
         /// empty values.
         /// </summary>
@@ -255,7 +255,7 @@ namespace AlroRex.Services.ProductTree
                 case Product.Capabilities.Install:
                     index.AddInstallOnly(productId);
                     break;
-                case Product.Capabilities.UpdateInstall:
+                case Product.Capabilities.UpdateAndInstall:
                     index.AddUpdateAndInstall(productId);
                     break;
             }
@@ -263,13 +263,13 @@ namespace AlroRex.Services.ProductTree
             // Installation behavior
             switch (product.InstallationBehavior)
             {
-                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.SystemContext:
+                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System:
                     index.AddSystemContext(productId);
                     break;
-                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.UserContext:
+                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.User:
                     index.AddUserContext(productId);
                     break;
-                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.Both:
+                case evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.Any:
                     index.AddSystemContext(productId);
                     index.AddUserContext(productId);
                     break;

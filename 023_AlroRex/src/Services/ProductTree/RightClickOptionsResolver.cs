@@ -470,7 +470,7 @@ namespace AlroRex.Services.ProductTree
             if (sp.SccmAppUpgradeDelay.HasValue) return true;
             // A policy left at Default is not a custom choice. That leaves room for the vendor
             // merge and the MCP floor to fill it in later.
-            if (sp.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default) return true;
+            if (sp.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None) return true;
             if (sp.EnableLogging) return true;
             if (sp.AdditionalFiles.Count > 0) return true;
             if (sp.AdditionalFolders.Count > 0) return true;
@@ -647,8 +647,8 @@ namespace AlroRex.Services.ProductTree
             // choice, together with the vendor's kill/skip lists where the
             // product has none. Resolved snapshots are left untouched.
             if (!patternIsResolvedSnapshot
-                && product.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default
-                && vendor.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+                && product.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None
+                && vendor.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 product.BlockingProcessManagementPolicy = vendor.BlockingProcessManagementPolicy.Clone();
                 if (string.IsNullOrEmpty(product.CustomizedKillProcessList))
@@ -693,7 +693,7 @@ namespace AlroRex.Services.ProductTree
             }
 
             // Default on the product means "unset". Any non-Default vendor mode replaces it.
-            if (product.SccmAppUpdateMode == UpdateMode.Default && vendor.SccmAppUpdateMode != UpdateMode.Default)
+            if (product.SccmAppUpdateMode == UpdateMode.Inherited && vendor.SccmAppUpdateMode != UpdateMode.Inherited)
                 product.SccmAppUpdateMode = vendor.SccmAppUpdateMode;
 
             // Logging: product-specific wins if enabled
@@ -800,11 +800,11 @@ namespace AlroRex.Services.ProductTree
             // already have applied it.
             if (!patternIsResolvedSnapshot
                 && resolved.BlockingProcessManagementPolicy.Policy
-                    == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+                    == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 var vendorMcp = ResolveVendorMcpFloor(productType, tenantId, vendorName, vendorId);
                 if (vendorMcp.BlockingProcessManagementPolicy.Policy
-                    != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+                    != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
                 {
                     resolved.BlockingProcessManagementPolicy = vendorMcp.BlockingProcessManagementPolicy.Clone();
                 }
@@ -871,16 +871,16 @@ namespace AlroRex.Services.ProductTree
             var vendorMcp = ResolveVendorMcpFloor(productType, tenantId, vendorName, vendorId);
             // A configured vendor or AllVendors policy wins over the MCP default, even when the
             // mcpDefaultEnabled argument is true.
-            if (vendorMcp.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+            if (vendorMcp.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 floor.BlockingProcessManagementPolicy = vendorMcp.BlockingProcessManagementPolicy.Clone();
             }
             else if (mcpDefaultEnabled
                     && floor.BlockingProcessManagementPolicy.Policy
-                        == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+                        == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 floor.BlockingProcessManagementPolicy.Policy
-                    = ScriptRunnerEnums.BlockingProcessMgmtPolicy.ModifyAndSkip;
+                    = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip;
             }
 
             return floor;
@@ -890,7 +890,7 @@ namespace AlroRex.Services.ProductTree
         /// Applies the MCP=ON default to a resolved right-click options bag
         /// when <paramref name="mcpDefaultEnabled"/> is set. Leaves any explicit
         /// per-product choice (anything other than
-        /// <see cref="ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default"/>)
+        /// <see cref="ScriptRunnerEnums.BlockingProcessMgmtPolicy.None"/>)
         /// untouched so the user's settings always win.
         /// </summary>
         /// <param name="policyIsExplicitChoice">
@@ -907,10 +907,10 @@ namespace AlroRex.Services.ProductTree
             if (mcpDefaultEnabled
                 && !policyIsExplicitChoice
                 && resolved.BlockingProcessManagementPolicy.Policy
-                    == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Default)
+                    == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 resolved.BlockingProcessManagementPolicy.Policy
-                    = ScriptRunnerEnums.BlockingProcessMgmtPolicy.ModifyAndSkip;
+                    = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip;
             }
             return resolved;
         }

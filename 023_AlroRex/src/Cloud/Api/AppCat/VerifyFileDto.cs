@@ -1,3 +1,4 @@
+using AlroRex.Cloud.Api.StorageUpload;
 using System;
 using System.ComponentModel.DataAnnotations;
 

@@ -3,6 +3,7 @@ using AlroRex.Settings;
 using PelbeFen;
 using TordeNia;
 using TordeNia.Intune;
+using CyraTia;
 using System.Collections.Generic;
 using System.Threading;
 using System.Threading.Tasks;
@@ -18,10 +19,10 @@ public interface IIntuneClient
     Task AddAppToEsp(System.Guid tenantId, string appId, string espId);
     Task AssignAppCategory(System.Guid tenantId, string appId, string categoryId);
     /// <summary>
-    /// Defaults to ProductType.All, so callers that omit the argument get every product type rather
+    /// Defaults to ProductType.Unknown, so callers that omit the argument get every product type rather
     /// than none.
     /// </summary>
-    Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(System.Guid tenantId, Enums.ProductType productType = Enums.ProductType.All, CancellationToken cancellationToken = default);
+    Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(System.Guid tenantId, Enums.ProductType productType = Enums.ProductType.Unknown, CancellationToken cancellationToken = default);
     Task<IEnumerable<string>> GetRolesAsync(TenantAuth tenantAuth);
     /// <summary>
     /// Overloads differ only in how the tenant is identified: by stored auth details or by tenant
@@ -72,9 +73,9 @@ public interface IIntuneClient
     /// With useCache false the caller asks for current detection data, and the product type
     /// defaults to All.
     /// </summary>
-    Task<List<ManagedApp>> GetDetectedApps(System.Guid tenantId, bool useCache, Enums.ProductType productType = Enums.ProductType.All, CancellationToken cancellationToken = default);
+    Task<List<ManagedApp>> GetDetectedApps(System.Guid tenantId, bool useCache, Enums.ProductType productType = Enums.ProductType.Unknown, CancellationToken cancellationToken = default);
     Task<List<DeviceAppInstance>> GetDeviceAppInstancesAsync(System.Guid tenantId, List<ManagedApp> managedApp, CancellationToken cancellationToken = default);
-    Task<List<DeviceAppInstance>> GetCachedDeviceInstancesAsync(System.Guid tenantId, string applicationName, Enums.ProductType productType = Enums.ProductType.All, CancellationToken cancellationToken = default);
+    Task<List<DeviceAppInstance>> GetCachedDeviceInstancesAsync(System.Guid tenantId, string applicationName, Enums.ProductType productType = Enums.ProductType.Unknown, CancellationToken cancellationToken = default);
     Task<List<DeviceEnrollmentConfiguration>> GetEspProfiles(System.Guid tenantId, string appId);
     Task<List<DeviceEnrollmentConfiguration>> GetEspProfiles(System.Guid tenantId, bool refresh = false);
     Task<AzureFilterObject> GetFilterByIdAsync(System.Guid tenantId, string filterId);

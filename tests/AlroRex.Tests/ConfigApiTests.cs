@@ -1,0 +1,179 @@
+using System;
+using System.Net;
+using System.Net.Http;
+using System.Net.Sockets;
+using System.Security.Principal;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using System.Web.Http;
+using System.Web.Http.Controllers;
+using AlroRex.ConfigApi.Client;
+using AlroRex.ConfigApi.Controllers;
+using AlroRex.ConfigApi.DTOs;
+using AlroRex.ConfigApi.Server;
+using AlroRex.Events;
+using AlroRex.Exceptions;
+using AlroRex.Factories;
+using Microsoft.Extensions.DependencyInjection;
+using TallaLin.Implementations;
+using TallaLin.Interfaces;
+using velveren.Logger;
+using Xunit;
+
+namespace AlroRex.Tests
+{
+    public class ConfigApiTests
+    {
+        private sealed class TestLoggerFactory : ILoggerFactory
+        {
+            public VelverenLogger CreateInstance(string param) =>
+                new VelverenLogger(param, () => new VelverenLoggerConfiguration());
+        }
+
+        private sealed class StubHandler : HttpMessageHandler
+        {
+            private readonly HttpStatusCode _status;
+            private readonly string _body;
+
+            public StubHandler(HttpStatusCode status, string body)
+            {
+                _status = status;
+                _body = body;
+            }
+
+            protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken) =>
+                Task.FromResult(new HttpResponseMessage(_status) { Content = new StringContent(_body, Encoding.UTF8, "application/json"), RequestMessage = request });
+        }
+
+        private static readonly ILoggerFactory Loggers = new TestLoggerFactory();
+        private static readonly IRegistry TestRegistry = new Registry(@"SOFTWARE\AlroRex.Tests");
+
+        private static ServiceActionController NewServiceActionController(IEventAggregator events) =>
+            new ServiceActionController(TestRegistry, null, null, null, events, Loggers, new CancellationTokenSource());
+
+        private static int FreePort()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
+
+        [Fact]
+        public async Task ServiceStart_ServesHeartbeatAndGuardsWrites()
+        {
+            var events = new EventAggregator();
+            var services = new ServiceCollection()
+                .AddSingleton(Loggers)
+                .AddSingleton(TestRegistry)
+                .AddSingleton<IEventAggregator>(events)
+                .AddSingleton(new CancellationTokenSource())
+                .AddTransient<HeartbeatController>()
+                .AddTransient(sp => NewServiceActionController(events))
+                .BuildServiceProvider();
+
+            var serviceRegistry = new VelverenServiceRegistry();
+            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            var port = FreePort();
+            serviceRegistry.SetRegistryValue("ConfigApiPort", port.ToString());
+            var server = new ConfigApiBackgroundService(services, Loggers);
+            try
+            {
+                await server.StartAsync(CancellationToken.None);
+                Assert.Equal($"http://localhost:{port}", server.Url);
+
+                using var http = new HttpClient { BaseAddress = new Uri($"http://localhost:{port}/") };
+                var heartbeat = await new HeartbeatClient(http, TestRegistry, Loggers).CheckHeartbeatAsync(10);
+                Assert.Equal(Dns.GetHostName(), heartbeat?.ServerName);
+
+                // A write without the client header never reaches the action.
+                var commands = 0;
+                using var subscription = events.Subscribe<RunNowCommand>(_ => commands++);
+                using var denied = await http.PostAsync("api/service/run", new StringContent(string.Empty));
+                Assert.Equal(HttpStatusCode.Forbidden, denied.StatusCode);
+                Assert.Equal(0, commands);
+            }
+            finally
+            {
+                await server.StopAsync(CancellationToken.None);
+                if (string.IsNullOrEmpty(previousPort))
+                {
+                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
+                }
+                else
+                {
+                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
+                }
+            }
+        }
+
+        [Fact]
+        public async Task ServiceAction_RunPublishesCommand_RegistryValueNeedsName()
+        {
+            var events = new EventAggregator();
+            RunNowCommand received = null;
+            using var subscription = events.Subscribe<RunNowCommand>(c => received = c);
+            var controller = NewServiceActionController(events);
+            var scheduleId = Guid.NewGuid();
+
+            var ran = await controller.RunAsync(false, scheduleId);
+
+            Assert.IsType<System.Web.Http.Results.OkResult>(ran);
+            Assert.Equal(scheduleId, received?.ScheduleId);
+            Assert.False(received.SelectiveSync);
+
+            var refused = await controller.SetRegistryValueAsync(new RegistryValueRequest { Name = " ", Value = "1" });
+            Assert.Equal(HttpStatusCode.BadRequest, (HttpStatusCode)refused.GetType().GetProperty("StatusCode").GetValue(refused));
+        }
+
+        [Fact]
+        public async Task Clients_FailedAnswersCarryServerMessage()
+        {
+            var http = new HttpClient(new StubHandler(HttpStatusCode.Conflict, "{\"Message\":\"A run is already queued.\",\"ErrorDetails\":\"x\"}"))
+            {
+                BaseAddress = new Uri("http://localhost:1/")
+            };
+
+            var error = await Assert.ThrowsAsync<ConfigApiException>(() => new ServiceActionClient(http, TestRegistry, Loggers).RunAsync(true));
+
+            Assert.Equal(409, error.StatusCode);
+            Assert.Equal("A run is already queued.", error.Message);
+
+            // A refused settings save comes back as a classified result, not as an exception.
+            var settingsHttp = new HttpClient(new StubHandler(HttpStatusCode.Conflict, "{\"Message\":\"The settings changed meanwhile.\"}"))
+            {
+                BaseAddress = new Uri("http://localhost:1/")
+            };
+            var saved = await new SettingsConfigApiClient(settingsHttp, TestRegistry, Loggers).SaveCoreSettingsAsync(null);
+            Assert.False(saved.Success);
+            Assert.Equal(AlroRex.Settings.SettingsSaveFailureKind.Conflict, saved.FailureKind);
+        }
+
+        [Fact]
+        public void Authorization_RolesAndCallers()
+        {
+            var expanded = VelverenRoleMetadata.ExpandRoles(new[] { VelverenRole.ServiceAction });
+            Assert.Contains(VelverenRole.ServiceActionWrite, expanded);
+            Assert.Contains(VelverenRole.CoreSettingsRead, expanded);
+            Assert.DoesNotContain(VelverenRole.IntuneWrite, expanded);
+            Assert.Equal(VelverenRoleMetadata.AllRoles.Count, VelverenRoleMetadata.ExpandRoles(new[] { VelverenRole.VelverenAdministrator }).Count);
+
+            // An authenticated caller that is not a Windows account holds no role.
+            var request = new HttpRequestMessage(HttpMethod.Get, "http://localhost/api/service/heartbeat");
+            var configuration = new HttpConfiguration();
+            var controller = new HttpControllerDescriptor(configuration, "ServiceAction", typeof(ServiceActionController));
+            var context = new HttpActionContext(
+                new HttpControllerContext { Configuration = configuration, ControllerDescriptor = controller, Request = request, RequestContext = new HttpRequestContext { Principal = new GenericPrincipal(new GenericIdentity("someone"), null) } },
+                new ReflectedHttpActionDescriptor(controller, typeof(ServiceActionController).GetMethod(nameof(ServiceActionController.GetHeartbeatAsync))));
+            new AuthorizeLocalGroupMemberAttribute(VelverenRole.ServiceActionRead).OnAuthorization(context);
+            Assert.Equal(HttpStatusCode.Unauthorized, context.Response?.StatusCode);
+
+            Assert.True(RemoteAccessPolicy.IsLoopback("127.0.0.1"));
+            Assert.True(RemoteAccessPolicy.IsLoopback("::1"));
+            Assert.False(RemoteAccessPolicy.IsLoopback("10.1.2.3"));
+            Assert.False(RemoteAccessPolicy.IsLoopback(null));
+        }
+    }
+}

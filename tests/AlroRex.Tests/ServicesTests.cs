@@ -1,0 +1,77 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using AlroRex.ConfigApi.Client;
+using AlroRex.ConfigApi.DTOs;
+using AlroRex.Factories;
+using AlroRex.Repositories.Interfaces;
+using AlroRex.Services;
+using TallaLin.Implementations;
+using TordeNia;
+using TordeNia.Licensing;
+using velveren.Logger;
+using Xunit;
+using static PelbeFen.Enums;
+
+namespace AlroRex.Tests
+{
+    public class ServicesTests
+    {
+        private sealed class TestLoggerFactory : ILoggerFactory
+        {
+            public VelverenLogger CreateInstance(string param) =>
+                new VelverenLogger(param, () => new VelverenLoggerConfiguration());
+        }
+
+        private sealed class LicensedFeatures : IFeatureManagerRepository
+        {
+            private readonly FeatureEnablementInfo[] _features;
+
+            public LicensedFeatures(params FeatureEnablementInfo[] features) => _features = features;
+
+            public Task<IEnumerable<FeatureEnablementInfo>> GetFeatureEnablement() => Task.FromResult<IEnumerable<FeatureEnablementInfo>>(_features);
+
+            public Task<bool> GetFeatureEnablement(FeatureFlags feature) => throw new NotSupportedException();
+
+            public Task PreviewFeatures(bool enablePreviewFeatures) => throw new NotSupportedException();
+
+            public Task<bool> IsArmSupportLicenseEligible() => throw new NotSupportedException();
+        }
+
+        private static SyncScheduleEntry Hourly(int hours, bool enabled = true) => new SyncScheduleEntry
+        {
+            Enabled = enabled,
+            Recurrence = new SyncScheduleModel { ScheduleType = SyncScheduleType.Hourly, HourlyInterval = hours }
+        };
+
+        [Fact]
+        public void Schedule_occurrences_follow_the_interval_and_skip_inactive_entries()
+        {
+            var service = new SyncScheduleService(new TestLoggerFactory(), null, null, null);
+            var from = new DateTime(2030, 1, 1, 0, 0, 0, DateTimeKind.Local);
+
+            var occurrences = service.GetOccurrences(Hourly(4), from, from.AddHours(12));
+            Assert.Equal(new[] { 4, 8, 12 }, occurrences.Select(o => (int)(o - from).TotalHours).ToArray());
+
+            Assert.Empty(service.GetOccurrences(Hourly(4, enabled: false), from, from.AddHours(12)));
+            Assert.Empty(service.GetOccurrences(Hourly(4), from, from));
+        }
+
+        [Fact]
+        public void Second_remote_ui_session_is_read_write_only_with_the_multi_session_licence_feature()
+        {
+            foreach (var licensed in new[] { false, true })
+            {
+                var loggers = new TestLoggerFactory();
+                var features = new FeatureManagerService(new LicensedFeatures(new FeatureEnablementInfo("remote_ui_multi_session", licensed)));
+                using (var sessions = new UiSessionService(loggers, new UiSessionHubClient(loggers), features, new Registry(@"SOFTWARE\AlroRexTests")))
+                {
+                    Assert.True(sessions.TryAcquire(new UiSessionInfo { SessionId = "a", UserName = "u1", MachineName = "m1" }).IsActiveSession);
+                    var second = sessions.TryAcquire(new UiSessionInfo { SessionId = "b", UserName = "u2", MachineName = "m2" });
+                    Assert.Equal(licensed, second.IsActiveSession);
+                }
+            }
+        }
+    }
+}
