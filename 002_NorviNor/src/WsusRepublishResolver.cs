@@ -1,7 +1,6 @@
 using PelbeFen;
 using TordeNia;
 using TordeNia.Intune;
-using TordeNia.Intune.Inventory;
 
 namespace NorviNor
 {

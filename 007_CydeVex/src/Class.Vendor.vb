@@ -182,14 +182,14 @@ Public Class Vendor
 
     Public Function SupportUserInstall() As InstallationBehavior
         For Each p As Product In Products
-            ' An Unattended or Both product makes the whole vendor report Both. Only when no
-            ' product qualifies, including an empty list, is SystemOnly returned.
-            If p.InstallationBehavior = InstallationBehavior.Unattended OrElse
-            p.InstallationBehavior = InstallationBehavior.Both Then
-                Return InstallationBehavior.Both
+            ' A User or Any product makes the whole vendor report Any. Only when no
+            ' product qualifies, including an empty list, is System returned.
+            If p.InstallationBehavior = InstallationBehavior.User OrElse
+            p.InstallationBehavior = InstallationBehavior.Any Then
+                Return InstallationBehavior.Any
             End If
         Next
-        Return InstallationBehavior.SystemOnly
+        Return InstallationBehavior.System
     End Function
 
     Public Overrides Function ToString() As String

@@ -30,6 +30,11 @@ Public Class Product
         Install = 2
         UpdateAndInstall = 3
     End Enum
+    Public Enum SQLSearchTargets
+        Target32Bit
+        Target64Bit
+        TargetDefault
+    End Enum
 
     Sub New(ByRef name As String, ByRef includeRule As String, ByRef excludeRule As String)
         Me.Name = name
@@ -57,6 +62,7 @@ Public Class Product
     Public Property KillProcessList As String = String.Empty
     Public Property LoggingSwitch As String = String.Empty
     Public Property Name As String
+    Public Property PackagesOnly As Boolean = False
     Public Property RequiresManualDownload As Boolean = False
     Public Property RecommendedPreScriptPath As String = String.Empty
     Public Property RecommendedPreScriptDescription As String = String.Empty
@@ -81,10 +87,10 @@ Public Class Product
     Public Property SkipRegistryKeyValidation As Boolean = False
     Public Property SqlSearchExclude As String = String.Empty
     Public Property SqlSearchInclude As String = String.Empty
-    Public Property SqlSearchTarget As SQLSearchTargets = SQLSearchTargets.Registry
+    Public Property SqlSearchTarget As SQLSearchTargets = SQLSearchTargets.TargetDefault
     Public Property SqlSearchVersionInclude As String = "%"
     Public Property SupportsLogging As Boolean = False
-    Public Property InstallationBehavior As InstallationBehavior = InstallationBehavior.Minimal
+    Public Property InstallationBehavior As InstallationBehavior = InstallationBehavior.System
     Public Property UseUninstallString As Boolean = False
     Public Property VendorName As String = String.Empty
 
@@ -110,27 +116,27 @@ Public Class Product
 #Region "User experience copy"
 
     ''' <summary>
-    ''' The source setting wins when it matches this product's own behavior or the product has None.
+    ''' The source setting wins when it matches this product's own behavior or the product has Any.
     ''' Otherwise the current AppInstallBehavior is returned, so the caller's assignment leaves it
     ''' unchanged.
     ''' </summary>
     Private Function ResolveInstallationBehavior(sourceSetting As InstallationBehavior) As InstallationBehavior
         Select Case sourceSetting
-            Case InstallationBehavior.Full
-                If Me.InstallationBehavior = InstallationBehavior.Full OrElse Me.InstallationBehavior = InstallationBehavior.None Then
-                    Return InstallationBehavior.Full
+            Case InstallationBehavior.User
+                If Me.InstallationBehavior = InstallationBehavior.User OrElse Me.InstallationBehavior = InstallationBehavior.Any Then
+                    Return InstallationBehavior.User
                 Else
                     Return Me.RightClickOptions.AppInstallBehavior
                 End If
-            Case InstallationBehavior.Minimal
-                If Me.InstallationBehavior = InstallationBehavior.Minimal OrElse Me.InstallationBehavior = InstallationBehavior.None Then
-                    Return InstallationBehavior.Minimal
+            Case InstallationBehavior.System
+                If Me.InstallationBehavior = InstallationBehavior.System OrElse Me.InstallationBehavior = InstallationBehavior.Any Then
+                    Return InstallationBehavior.System
                 Else
                     Return Me.RightClickOptions.AppInstallBehavior
                 End If
             Case Else
-                If Me.InstallationBehavior = InstallationBehavior.None Then
-                    Return InstallationBehavior.None
+                If Me.InstallationBehavior = InstallationBehavior.Any Then
+                    Return InstallationBehavior.Any
                 Else
                     Return Me.RightClickOptions.AppInstallBehavior
                 End If
@@ -138,17 +144,17 @@ Public Class Product
     End Function
 
     ''' <summary>
-    ''' Only an Unspecified source requirement can be replaced, and only by the product's current
-    ''' value. That happens when the source behavior is Full and the product's own behavior is
-    ''' neither Full nor None. Any explicit source value passes through.
+    ''' Only an OnlyLoggedOn source requirement can be replaced, and only by the product's current
+    ''' value. That happens when the source behavior is User and the product's own behavior is
+    ''' neither User nor Any. Any explicit source value passes through.
     ''' </summary>
     Private Function ResolveLogonRequirement(sourceLogonRequirement As LogonRequirement,
                                              sourceInstallBehavior As InstallationBehavior) As LogonRequirement
         Select Case sourceLogonRequirement
-            Case LogonRequirement.Unspecified
-                If Not (Me.InstallationBehavior = InstallationBehavior.Full OrElse
-                    Me.InstallationBehavior = InstallationBehavior.None) AndAlso
-                   sourceInstallBehavior = InstallationBehavior.Full Then
+            Case LogonRequirement.OnlyLoggedOn
+                If Not (Me.InstallationBehavior = InstallationBehavior.User OrElse
+                    Me.InstallationBehavior = InstallationBehavior.Any) AndAlso
+                   sourceInstallBehavior = InstallationBehavior.User Then
                     Return Me.RightClickOptions.ConfigMgrAppLogonRequirement
                 End If
                 Return sourceLogonRequirement
@@ -158,26 +164,26 @@ Public Class Product
     End Function
 
     ''' <summary>
-    ''' A product whose own behavior is Full turns a disallowing source into True, and an allowing
-    ''' source with a non-Full behavior into False. An allowing source with Full behavior stays True
-    ''' when the product is Full or None. In all other allowing cases the product's current
+    ''' A product whose own behavior is User turns a disallowing source into True, and an allowing
+    ''' source with a non-User behavior into False. An allowing source with User behavior stays True
+    ''' when the product is User or Any. In all other allowing cases the product's current
     ''' interaction setting is kept; a disallowing source otherwise stays False.
     ''' </summary>
     Private Function ResolveUserInteraction(sourceUserInteraction As Boolean,
                                             sourceInstallBehavior As InstallationBehavior) As Boolean
         If sourceUserInteraction Then
             Select Case sourceInstallBehavior
-                Case InstallationBehavior.Full
-                    If Me.InstallationBehavior = InstallationBehavior.Full OrElse
-                       Me.InstallationBehavior = InstallationBehavior.None Then
+                Case InstallationBehavior.User
+                    If Me.InstallationBehavior = InstallationBehavior.User OrElse
+                       Me.InstallationBehavior = InstallationBehavior.Any Then
                         Return sourceUserInteraction
                     End If
                     Return Me.RightClickOptions.ConfigMgrAllowUserInteraction
                 Case Else
-                    If Me.InstallationBehavior = InstallationBehavior.Full Then Return False
+                    If Me.InstallationBehavior = InstallationBehavior.User Then Return False
                     Return Me.RightClickOptions.ConfigMgrAllowUserInteraction
             End Select
-        ElseIf Me.InstallationBehavior = InstallationBehavior.Full Then
+        ElseIf Me.InstallationBehavior = InstallationBehavior.User Then
             Return True
         End If
         Return sourceUserInteraction

@@ -158,7 +158,7 @@ Public Class Security
     Public Shared Sub VerifyBaseRegistryKeyAcl(registryPath As String)
         Try
             Dim le As IdentityReference = New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing).Translate(GetType(NTAccount))
-            Using velverenSubKey As RegistryKey = Registry.LocalMachine
+            Using velverenSubKey As RegistryKey = Microsoft.Win32.Registry.LocalMachine
                 Using velverenSetupKey As RegistryKey = velverenSubKey.OpenSubKey(registryPath, True)
                     Dim regKeySecurity As RegistrySecurity = velverenSetupKey.GetAccessControl()
                     ' Inherited rules are included here so that a Users rule coming from a parent

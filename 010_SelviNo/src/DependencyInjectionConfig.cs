@@ -12,6 +12,7 @@ using AlroRex.ConfigMgr;
 using AlroRex.Crypto;
 using AlroRex.Diagnostics;
 using AlroRex.Events;
+using AlroRex.Extensions;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Intune;
@@ -30,7 +31,6 @@ using TallaLin.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
 using AlroRex.Audit;
 using AlroRex.Jobs;
-using AlroRex.Publishing.Intune;
 using System;
 using System.Net;
 using System.Threading;
@@ -258,8 +258,8 @@ namespace SelviNo
             return services.AssignLogCategory<IntuneRepository>(LogCategory.Intune)
                 .AssignLogCategory<IntuneProxy>(LogCategory.Intune)
                 .AssignLogCategory<IntuneCacheService>(LogCategory.Intune)
-                .AssignLogCategory<SyncScheduleService>(LogCategory.Runtime)
-                .AssignLogCategory<IntunePackageMetadataSynchronizer>(LogCategory.Runtime)
+                .AssignLogCategory<SyncScheduleService>(LogCategory.Sync)
+                .AssignLogCategory<IntunePackageMetadataSynchronizer>(LogCategory.Sync)
                 .AssignLogCategory<ConfigMgrService>(LogCategory.ConfigMgr);
         }
 

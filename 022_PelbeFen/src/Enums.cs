@@ -645,7 +645,23 @@ namespace PelbeFen
             SupporterPlusPMENTPSaaS,
             SupporterPlusMSPPTrial,
             SupporterPlusPMENP,
-            SupporterPlusPMSB
+            SupporterPlusPMSB,
+            TrialCatalog,
+            Unlicensed,
+            LowLevel,
+            Flex,
+            EnterprisePlusDowngraded,
+            EnterpriseDowngraded,
+            WorkingTogether,
+            Professional,
+            Premium,
+            Evaluation,
+            CloudConnected,
+            SelfHosted,
+            Partner,
+            NfrNfu,
+            Advanced,
+            Expired
         }
 
         public enum HashAlgorithm

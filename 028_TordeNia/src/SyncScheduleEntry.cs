@@ -121,6 +121,7 @@ namespace TordeNia
         public SyncScope Scope { get; set; } = SyncScope.Full;
         public bool RunMissedOnStartup { get; set; }
         public ScheduleOverlapBehavior OverlapBehavior { get; set; }
+        public DateTime? LastRunUtc { get; set; }
 
         /// <summary>
         /// Fixed Id for the default schedule, so it can be recognised across runs.
@@ -157,6 +158,7 @@ namespace TordeNia
                 Scope = Scope == null ? SyncScope.Full : Scope.Clone(),
                 RunMissedOnStartup = RunMissedOnStartup,
                 OverlapBehavior = OverlapBehavior,
+                LastRunUtc = LastRunUtc,
             };
         }
     }

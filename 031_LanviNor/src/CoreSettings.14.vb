@@ -13,7 +13,7 @@ Imports CylaTra
 Imports TallaLin.Sccm
 
 Partial Public Class CoreSettings
-    Inherits TordeNia.Model(Of CoreSettings)
+    Inherits Model(Of CoreSettings)
 
 #Region "Constants"
 #End Region

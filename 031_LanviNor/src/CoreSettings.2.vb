@@ -78,7 +78,7 @@ Partial Public Class CoreSettings
         End If
     End Sub
 
-    Public Shared ReadOnly Property DefaultSettingsFilename() As String
+    Public Shared ReadOnly Property DefaultSettingsFilename() As String = "Settings.xml"
     Public Property SettingsPath As String = String.Empty
     Private Property ProductSplitted As Boolean = False
 
@@ -228,33 +228,32 @@ Partial Public Class CoreSettings
     End Property
 
 
-    Private _minimumSeverity As Severity = Severity.None
     Public Property MinimumSeverity As Severity
         Get
             Dim severityForEvaluation As Severity = Nothing
 
-            ' Only None and Debug are ever reported. Any other stored value reads back as
-            ' None.
+            ' Only Information and Debug are ever reported. Any other stored value reads back as
+            ' Information.
             Select Case _minimumSeverity
-                Case _minimumSeverity.None, _minimumSeverity.Debug
+                Case _minimumSeverity.Information, _minimumSeverity.Debug
                     severityForEvaluation = _minimumSeverity
 
                 Case Else
-                    severityForEvaluation = _minimumSeverity.None
+                    severityForEvaluation = _minimumSeverity.Information
             End Select
 
             Return severityForEvaluation
         End Get
         Set(value As Severity)
             ' Undefined values are ignored and the previous level is kept. Defined levels
-            ' other than None and Debug are stored as None, for example Warning becomes None.
+            ' other than Information and Debug are stored as Information, for example Warning becomes Information.
             If [Enum].IsDefined(GetType(Severity), value) Then
                 Select Case value
-                    Case value.None, value.Debug
+                    Case value.Information, value.Debug
                         _minimumSeverity = value
 
                     Case Else
-                        _minimumSeverity = _minimumSeverity.None
+                        _minimumSeverity = _minimumSeverity.Information
                 End Select
             End If
         End Set

@@ -35,9 +35,9 @@ Partial Public Class CoreSettings
     ' Properties : SCCM
     Public Property SmsImpersonation As Boolean
     Public Property DistributeToAllDPs As Boolean
-    Public ReadOnly Property DpGroupList As List(Of SmsDistributionPointGroup)
-    Public ReadOnly Property InstallableApplications As List(Of SearchPattern)
-    Public ReadOnly Property CustomInstallableApplications As List(Of SearchPattern)
+    Public ReadOnly Property DpGroupList As List(Of SmsDistributionPointGroup) = New List(Of SmsDistributionPointGroup)
+    Public ReadOnly Property InstallableApplications As List(Of SearchPattern) = New List(Of SearchPattern)
+    Public ReadOnly Property CustomInstallableApplications As List(Of SearchPattern) = New List(Of SearchPattern)
     Public Property PackageSourceFolder As String
     Public Property PackageUpdateOption As PackageUpdateOptions
     Public Property SignDetectionScripts As Boolean
@@ -72,7 +72,7 @@ Partial Public Class CoreSettings
     ' Properties : Intune
     Public Property EncryptionKey As String
     Public Property InitializationVector As String
-    Public ReadOnly Property IntuneTenants As List(Of Tenant)
+    Public ReadOnly Property IntuneTenants As List(Of Tenant) = New List(Of Tenant)
     Public Property RetainIntuneEncryptionInfo As Boolean
     Public Property GraphItemsPerPage As Integer
 

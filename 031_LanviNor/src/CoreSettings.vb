@@ -49,19 +49,12 @@ Partial Public Class CoreSettings
     Private ReadOnly _settingSaveLocker As New Object()
 
     Private _timestampServerUrlRestored As Boolean = False
-    Private ReadOnly _velverenRegistryProvider As New VelverenRegistry()
-    ''' <summary>
-    ''' Field initializers run in declaration order, so the registry provider above must stay
-    ''' declared before this line or Crypto would receive Nothing.
-    ''' </summary>
-    Private ReadOnly _cryptoProvider As New Crypto(_velverenRegistryProvider)
 
     Private _ScheduleMethod As SyncScheduleType = SyncScheduleType.Daily
     Private _HourlyInterval As Integer = 4
     ''' <summary>
     ''' The date part is year 1, January 1; the default time of day is 19:00.
     ''' </summary>
-    Private _ScheduleTime As DateTime = New DateTime(1, 1, 1, 19, 0, 0)
     Private _ScheduleDay As DayOfWeek = DayOfWeek.Monday
     Private _ScheduleDate As Integer = 1
     Private _ScheduleRank As Integer = 1
@@ -73,17 +66,10 @@ Partial Public Class CoreSettings
     ''' <summary>
     ''' These collections start empty rather than Nothing.
     ''' </summary>
-    Private _CveToImport As New Dictionary(Of Guid, CvePatchInfo)
     Private _TotalCatalogCVECount As Integer
     Private _TotalCVECount As Integer
     Private _TotalWsusCVECount As Integer
-    Private _UpdatableApplications As New List(Of SearchPattern)
-    Private _CustomUpdatableApplications As New List(Of SearchPattern)
-    Private _DpGroupList As New List(Of SmsDistributionPointGroup)
-    Private _InstallableApplications As New List(Of SearchPattern)
-    Private _CustomInstallableApplications As New List(Of SearchPattern)
     Private _smsSiteId As String
-    Private _IntuneTenants As New List(Of Tenant)
     Private _proxyMethod As ProxyMethods = ProxyMethods.None
     Private _proxyUrl As String = String.Empty
     Private _proxyPort As Integer = 8080
@@ -104,10 +90,6 @@ Partial Public Class CoreSettings
     ''' object.
     ''' </summary>
     Private Shared _loadingBackupSettings As Boolean = False
-    ''' <summary>
-    ''' Shared as well; changing it affects every instance created afterwards.
-    ''' </summary>
-    Private Shared _DefaultSettingsFilename As String = "Settings.xml"
 #End Region ' Declarations
 
 #Region " Methods "

@@ -28,8 +28,17 @@ namespace Microsoft.Owin.Hosting
         /// <summary>As <see cref="Start{TStartup}(string)"/>, with <paramref name="startup"/> registering the middleware.</summary>
         public static IDisposable Start(string url, Action<IAppBuilder> startup)
         {
+            return Start(new StartOptions(url), startup);
+        }
+
+        /// <summary>As <see cref="Start(string, Action{IAppBuilder})"/>, listening on every one of <see cref="StartOptions.Urls"/>.</summary>
+        public static IDisposable Start(StartOptions options, Action<IAppBuilder> startup)
+        {
             var listener = new HttpListener();
-            listener.Prefixes.Add(url.EndsWith("/") ? url : url + "/");
+            foreach (var url in options.Urls)
+            {
+                listener.Prefixes.Add(url.EndsWith("/") ? url : url + "/");
+            }
             var builder = new AppBuilder();
             builder.Properties["System.Net.HttpListener"] = listener;
             startup(builder);

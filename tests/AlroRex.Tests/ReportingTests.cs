@@ -1,5 +1,7 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
+using AlroRex.Helpers;
 using AlroRex.Notifications;
 using AlroRex.Notifications.Helpers;
 using AlroRex.Reporting;
@@ -39,6 +41,24 @@ namespace AlroRex.Tests
             Assert.Contains("Zoom 2 has failed to be published with full content: LocalFileMissing : gone", report);
             Assert.Single(collector.GetWarningItems(TaskKind.LicenseVerification, "LICENCE"));
             Assert.Empty(collector.GetWarningItems(TaskKind.UpdateFullPublicationWithLocalContent, "Zoom 2"));
+        }
+
+        [Fact]
+        public void SupersedenceChains_LeadEachSupersededUpdateToTheNewest_AndStopAtLoops()
+        {
+            Guid a = Guid.NewGuid(), b = Guid.NewGuid(), c = Guid.NewGuid(), x = Guid.NewGuid(), y = Guid.NewGuid();
+            var chains = ConfigMgrDuplicateHelper.BuildSupersedenceChains(new[]
+            {
+                new ConfigMgrDuplicateHelper.SdpSupersedenceInfo { UpdateId = c, Title = "App 3", SupersededPackages = new List<Guid> { b } },
+                new ConfigMgrDuplicateHelper.SdpSupersedenceInfo { UpdateId = b, Title = "App 2", SupersededPackages = new List<Guid> { a } },
+                new ConfigMgrDuplicateHelper.SdpSupersedenceInfo { UpdateId = x, Title = "X", SupersededPackages = new List<Guid> { y } },
+                new ConfigMgrDuplicateHelper.SdpSupersedenceInfo { UpdateId = y, Title = "Y", SupersededPackages = new List<Guid> { x } },
+            }, null);
+
+            Assert.Equal((c, "App 3", 2), (chains[a].LatestUpdateId, chains[a].LatestTitle, chains[a].SupersedenceIndex));
+            Assert.Equal((c, 1), (chains[b].LatestUpdateId, chains[b].SupersedenceIndex));
+            Assert.False(chains.ContainsKey(c));
+            Assert.Equal(y, chains[x].LatestUpdateId);
         }
     }
 }

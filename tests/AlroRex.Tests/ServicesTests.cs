@@ -73,5 +73,21 @@ namespace AlroRex.Tests
                 }
             }
         }
+
+        [Fact]
+        public async Task Usage_telemetry_needs_the_licence_feature_and_yields_to_the_kill_flag()
+        {
+            var on = new FeatureEnablementInfo(UsageTelemetryRegistration.EnableUsageFeatureName, true);
+            var kill = new FeatureEnablementInfo(UsageTelemetryRegistration.KillUsageFeatureName, true);
+
+            var licensed = new FeatureManagerService(new LicensedFeatures(on));
+            Assert.False(await UsageTelemetryRegistration.IsUsageEnabledAsync(licensed));
+            await licensed.GetFeatureEnablement();
+            Assert.True(await UsageTelemetryRegistration.IsUsageEnabledAsync(licensed));
+
+            var killed = new FeatureManagerService(new LicensedFeatures(on, kill));
+            await killed.GetFeatureEnablement();
+            Assert.False(await UsageTelemetryRegistration.IsUsageEnabledAsync(killed));
+        }
     }
 }

@@ -8,6 +8,7 @@ using System.Diagnostics;
 using NorviNor;
 using AlroRex.Factories;
 using AlroRex.Diagnostics;
+using AlroRex.Events;
 using AlroRex.Services.Interfaces;
 using velveren.Logger;
 using velveren.Logger.Extensions;
@@ -154,6 +155,49 @@ namespace EvtaLor
 
                 _host?.Dispose();
                 _host = null;
+            }
+        }
+
+        /// <summary>
+        /// Custom control codes 128..135 (<see cref="CustomCommands"/>): run requests go to the sync
+        /// engine as the same commands the Config API publishes; the tests and SUP syncs run here.
+        /// </summary>
+        protected override void OnCustomCommand(int command)
+        {
+            try
+            {
+                var events = _host.Services.GetRequiredService<IEventAggregator>();
+                switch ((CustomCommands)command)
+                {
+                    case CustomCommands.RunNow:
+                        events.Publish(new RunNowCommand());
+                        break;
+                    case CustomCommands.SelectiveSync:
+                        events.Publish(new RunNowCommand(selectiveSync: true));
+                        break;
+                    case CustomCommands.ReloadSettings:
+                        events.Publish(new ReloadSettingsCommand());
+                        break;
+                    case CustomCommands.PublishCvePatches:
+                        events.Publish(new PublishCvePatchesCommand());
+                        break;
+                    case CustomCommands.TestSqlConnectionAsSystem:
+                        SqlConnectionTester.TestSQLConnectionAsSystem(_wrk);
+                        break;
+                    case CustomCommands.TestSccmConnectionAsSystem:
+                        ConfigMgrConnectionTester.TestConnectionAsSystem(_wrk);
+                        break;
+                    case CustomCommands.TriggerSupSyncDelta:
+                    case CustomCommands.TriggerSupSynFull:
+                        ConfigMgrSUPSyncLauncher.LaunchConfigMgrSUPSync(
+                            _host.Services.GetRequiredService<IConfigMgrService>(),
+                            command == (int)CustomCommands.TriggerSupSynFull);
+                        break;
+                }
+            }
+            catch (Exception ex)
+            {
+                EventLog.WriteEntry($"An error occurred while running the custom command {command}: {ex.Message}", EventLogEntryType.Error);
             }
         }
 

@@ -127,7 +127,7 @@ namespace NorviNor.Publishing
                 runNow: false,
                 isCatchUp: false)
             {
-                SkipIfOverlapping = entry.OverlapBehavior == ScheduleOverlapBehavior.SkipIfRunning,
+                SkipIfOverlapping = entry.OverlapBehavior == ScheduleOverlapBehavior.Skip,
                 PriorityOptions = SeverityCvePriorityStrategy.BuildOptions(entry.Recurrence)
             }).ToList();
         }
@@ -195,7 +195,7 @@ namespace NorviNor.Publishing
                 {
                     // Every member of the group shares the key, so the first entry's recurrence
                     // gives options that agree with the rest on the three keyed fields.
-                    SkipIfOverlapping = group.Key.OverlapBehavior == ScheduleOverlapBehavior.SkipIfRunning,
+                    SkipIfOverlapping = group.Key.OverlapBehavior == ScheduleOverlapBehavior.Skip,
                     PriorityOptions = SeverityCvePriorityStrategy.BuildOptions(group.First().Recurrence)
                 })
                 .ToList();

@@ -66,18 +66,18 @@ namespace NorviNor.Publishing
         private static bool MatchesSource(Package package, SyncSourceFilter sources)
         {
             // All three sources, or none, both mean no source restriction.
-            if (sources == (SyncSourceFilter.InternalCatalog | SyncSourceFilter.Catalog | SyncSourceFilter.CustomMsi)
+            if (sources == SyncSourceFilter.All
                 || sources == SyncSourceFilter.None)
             {
                 return true;
             }
 
-            // Any source other than Public or Customs counts as the internal catalog.
-            var sourceFlag = package.Source == PackageSource.Public
+            // Any source other than the catalog or a customer product is WinGet.
+            var sourceFlag = package.Source == PackageSource.VELVEREN
             ? SyncSourceFilter.Catalog
-            : package.Source == PackageSource.Customs
-            ? SyncSourceFilter.CustomMsi
-            : SyncSourceFilter.InternalCatalog;
+            : package.Source == PackageSource.Customer
+            ? SyncSourceFilter.Custom
+            : SyncSourceFilter.WinGet;
 
             // The package passes only if its own source flag is in the requested set.
             return (sources & sourceFlag) == sourceFlag;

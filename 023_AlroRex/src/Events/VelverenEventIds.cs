@@ -93,6 +93,7 @@ namespace AlroRex.Events
 
         // 3030 reserved for clean UI shutdown; pairs with UiOpened to close the UI session line.
         public static readonly EventId UiClosed = new EventId(3030, nameof(UiClosed));
+        public static readonly EventId ContentRepositoryPathNotCompliant = new EventId(3031, nameof(ContentRepositoryPathNotCompliant));
 
 
         // 4xxx = catalog/operation lifecycle (success).

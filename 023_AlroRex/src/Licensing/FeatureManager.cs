@@ -36,7 +36,7 @@ namespace AlroRex.Licensing
         /// </summary>
         public bool AllowAdvancedInsights => _customerLicense.HasValidID
                 && _customerLicense.IsActive
-                && _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus;
+                && _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus;
 
         /// <summary>
         /// Same tier set as IntuneADR, IntuneFilters, PausePublishing and WebhookScoping; changing
@@ -44,7 +44,7 @@ namespace AlroRex.Licensing
         /// </summary>
         public bool AllowCustomProducts => _customerLicense.HasValidID && _customerLicense.IsActive &&
             (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -57,7 +57,7 @@ namespace AlroRex.Licensing
         public bool AllowDuplicateCleanup => _customerLicense.HasValidID &&
             _customerLicense.IsActive && HasRegistryValue("ConfigMgrDuplicateCleanup") &&
             (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex ||
-            _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus || 
+            _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus || 
             _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded ||
             _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded ||
             _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -66,7 +66,7 @@ namespace AlroRex.Licensing
         public bool AllowIntuneADR => _customerLicense.HasValidID &&
                 _customerLicense.IsActive &&
                 (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-                || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+                || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -77,7 +77,7 @@ namespace AlroRex.Licensing
         public bool AllowIntuneFilters => _customerLicense.HasValidID &&
                   _customerLicense.IsActive &&
                   (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -91,7 +91,7 @@ namespace AlroRex.Licensing
         public bool AllowIntuneMultitenancy => _customerLicense.HasValidID &&
                   _customerLicense.IsActive &&
                   ((_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus) && HasRegistryValue("IntuneMultitenancy") ||
+                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus) && HasRegistryValue("IntuneMultitenancy") ||
                   (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded)
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded);
 
@@ -106,7 +106,7 @@ namespace AlroRex.Licensing
         /// HasValidID or IsActive is false; only EnterprisePlus needs both checks.
         /// </summary>
         [FeatureEnablement("AllowMigration")]
-        public bool AllowMigration => _customerLicense.HasValidID && _customerLicense.IsActive && (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus) || (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex);
+        public bool AllowMigration => _customerLicense.HasValidID && _customerLicense.IsActive && (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus) || (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex);
 
         /// <summary>
         /// TrialCatalog passes without the ID and active checks; this is the only publishing switch
@@ -118,7 +118,7 @@ namespace AlroRex.Licensing
             (_customerLicense.HasValidID && _customerLicense.IsActive &&
                 (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-                || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+                || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
                 || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether));
@@ -135,7 +135,7 @@ namespace AlroRex.Licensing
         [FeatureEnablement("PausePublishing")]
         public bool AllowPausePublishing => _customerLicense.HasValidID && _customerLicense.IsActive &&
                   (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+                  || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
                   || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -148,14 +148,14 @@ namespace AlroRex.Licensing
         public bool AllowSccmPublishing => (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.TrialCatalog) || 
             (_customerLicense.HasValidID && _customerLicense.IsActive &&
             (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus  
+            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus  
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether));
 
         public bool AllowWebhookScoping => _customerLicense.HasValidID && _customerLicense.IsActive &&
             (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether);
@@ -169,7 +169,7 @@ namespace AlroRex.Licensing
             (_customerLicense.HasValidID && _customerLicense.IsActive &&
             (_customerLicense.SubscriptionLevel == Enums.FeatureLevel.Professional
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Flex
-            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlus
+            || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.Enterprise_Plus
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterpriseDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.EnterprisePlusDowngraded
             || _customerLicense.SubscriptionLevel == Enums.FeatureLevel.WorkingTogether));
@@ -209,7 +209,7 @@ namespace AlroRex.Licensing
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while listing FeatureEnablementAttribute", ex, Logger.Severity.Errors, "", rethrow: false);
+                Logger.WriteException("while listing FeatureEnablementAttribute", ex, Logger.Severity.Errors, "");
             }
 
             return properties;

@@ -57,7 +57,7 @@ namespace AlroRex.Licensing
             License license = new License
             {
                 SubscriptionLevel = string.IsNullOrEmpty(licenseKey) ? Enums.FeatureLevel.Unlicensed : IsTrialCatalog(licenseKey) ? Enums.FeatureLevel.TrialCatalog : Enums.FeatureLevel.Unlicensed,
-                FailedReason = string.IsNullOrEmpty(licenseKey) ? Enums.LicenseValidationFailureTypes.EmptyCatalogURL : IsTrialCatalog(licenseKey) ? Enums.LicenseValidationFailureTypes.None : Enums.LicenseValidationFailureTypes.UnexpectedError
+                FailedReason = string.IsNullOrEmpty(licenseKey) ? Enums.LicenseValidationFailureTypes.NoUrl : IsTrialCatalog(licenseKey) ? Enums.LicenseValidationFailureTypes.None : Enums.LicenseValidationFailureTypes.Unknown
             };
             // Check if license ID is valid if the license was created with a url and not the trial url.
             if (!string.IsNullOrEmpty(licenseKey) && !IsTrialCatalog(licenseKey))
@@ -73,11 +73,11 @@ namespace AlroRex.Licensing
                 // and inactive gives InvalidID | SubscriptionNotSufficient | SubscriptionExpired,
                 // which GetStatusDescription shows as "Invalid license ID".
                 license.FailedReason =
-                    (license.SubscriptionLevel == Enums.FeatureLevel.Unlicensed ? Enums.LicenseValidationFailureTypes.InvalidID : 0) |
-                    ((license.SubscriptionLevel == Enums.FeatureLevel.LowLevel || license.SubscriptionLevel == Enums.FeatureLevel.Unlicensed) ? Enums.LicenseValidationFailureTypes.SubscriptionNotSufficient : 0) |
-                    (license.IsActive ? 0 : Enums.LicenseValidationFailureTypes.SubscriptionExpired) |
-                    (license.SuspendedState == 2 ? Enums.LicenseValidationFailureTypes.SuspendedByCatalogService : 0) |
-                    (license.SuspendedState == 1 ? Enums.LicenseValidationFailureTypes.SuspendedByEnduser : 0);
+                    (license.SubscriptionLevel == Enums.FeatureLevel.Unlicensed ? Enums.LicenseValidationFailureTypes.Invalid_ID : 0) |
+                    ((license.SubscriptionLevel == Enums.FeatureLevel.LowLevel || license.SubscriptionLevel == Enums.FeatureLevel.Unlicensed) ? Enums.LicenseValidationFailureTypes.Not_Subscribed : 0) |
+                    (license.IsActive ? 0 : Enums.LicenseValidationFailureTypes.Expired) |
+                    (license.SuspendedState == 2 ? Enums.LicenseValidationFailureTypes.At_Risk : 0) |
+                    (license.SuspendedState == 1 ? Enums.LicenseValidationFailureTypes.Suspended : 0);
             }
 
             // Return the new license object
@@ -93,7 +93,7 @@ namespace AlroRex.Licensing
             if (license.SubscriptionLevel == Enums.FeatureLevel.TrialCatalog)
                 return new Uri("https://catalog.example/trial-catalog-download");
 
-            return new Uri($"{license.PaidCatalogUrl}?id={license.ID}");
+            return new Uri($"{Enums.PaidCatalogUrl}?id={license.ID}");
         }
 
         public string GetStatusDescription(License license)
@@ -109,28 +109,28 @@ namespace AlroRex.Licensing
                 case Enums.LicenseValidationFailureTypes.None:
                     description = $"Licensed to {license.CompanyName} | Expires on {date} ({license.RemainingDays} days).";
                     break;
-                case Enums.LicenseValidationFailureTypes.SubscriptionExpired | Enums.LicenseValidationFailureTypes.SubscriptionNotSufficient: // Subscription expired and not sufficient
+                case Enums.LicenseValidationFailureTypes.Expired | Enums.LicenseValidationFailureTypes.Not_Subscribed: // Subscription expired and not sufficient
                     description = $"Your license expired {date}.";
                     break;
-                case Enums.LicenseValidationFailureTypes.SuspendedByCatalogService:
+                case Enums.LicenseValidationFailureTypes.At_Risk:
                     description = $"Licensed to {license.CompanyName} | Expires on {date} ({license.RemainingDays} days).";
                     break;
-                case Enums.LicenseValidationFailureTypes.SuspendedByEnduser | Enums.LicenseValidationFailureTypes.SubscriptionExpired:
+                case Enums.LicenseValidationFailureTypes.Suspended | Enums.LicenseValidationFailureTypes.Expired:
                     description = $"Licensed to {license.CompanyName} | Expires on {date} ({license.RemainingDays} days).";
                     break;
-                case Enums.LicenseValidationFailureTypes.SubscriptionNotSufficient: // Subscription not sufficient
+                case Enums.LicenseValidationFailureTypes.Not_Subscribed: // Subscription not sufficient
                     description = "Please upgrade to the Enterprise or Enterprise Plus subscription to use this service.";
                     break;
-                case Enums.LicenseValidationFailureTypes.SubscriptionExpired: // Subscription expired
+                case Enums.LicenseValidationFailureTypes.Expired: // Subscription expired
                     description = $"The subscription licensed to {license.CompanyName} expired on {date}.";
                     break;
-                case Enums.LicenseValidationFailureTypes.InvalidID | Enums.LicenseValidationFailureTypes.SubscriptionExpired | Enums.LicenseValidationFailureTypes.SubscriptionNotSufficient: // Invalid catalog ID
+                case Enums.LicenseValidationFailureTypes.Invalid_ID | Enums.LicenseValidationFailureTypes.Expired | Enums.LicenseValidationFailureTypes.Not_Subscribed: // Invalid catalog ID
                     description = "Invalid license ID";
                     break;
-                case Enums.LicenseValidationFailureTypes.CatalogServerUnreachable: // License server unreachable
+                case Enums.LicenseValidationFailureTypes.License_Server_Unreachable: // License server unreachable
                     description = "License server unreachable";
                     break;
-                case Enums.LicenseValidationFailureTypes.EmptyCatalogURL: // Empty catalog URL
+                case Enums.LicenseValidationFailureTypes.NoUrl: // Empty catalog URL
                     description = "No catalog URL provided";
                     break;
             }
@@ -200,13 +200,11 @@ namespace AlroRex.Licensing
         }
 
         /// <summary>
-        /// Uses the PaidCatalogUrl of a fresh License, so the base address is whatever License sets
-        /// by default.
+        /// Uses the PaidCatalogUrl that PelbeFen.Enums sets.
         /// </summary>
         public string GetCustomerCatalogUrl(string licenseKey)
         {
-            License license = new License();
-            return $"{license.PaidCatalogUrl}?id={licenseKey}";
+            return $"{Enums.PaidCatalogUrl}?id={licenseKey}";
         }
 
         /// <summary>
@@ -385,13 +383,13 @@ namespace AlroRex.Licensing
                     catch (Exception ex)
                     {
                         // The whole line goes to the log, not just the field value.
-                        Logger.WriteException($"Error processing license token '{field}' with value '{line}'. Continuing with remaining license data.", ex, Logger.Severity.Warning, "https://support.example/troubleshooting-license-activation-issues.", rethrow: false);
+                        Logger.WriteException($"Error processing license token '{field}' with value '{line}'. Continuing with remaining license data.", ex, Logger.Severity.Warning, "https://support.example/troubleshooting-license-activation-issues.");
                     }
                 }
             }
             catch (Exception ex)
             {
-                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues.", rethrow: false);
+                Logger.WriteException("while checking the license validity, please verify proxy configurations and firewall settings.", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues.");
             }
         }
 
@@ -423,7 +421,7 @@ namespace AlroRex.Licensing
             }
             catch (Exception ex)
             {
-                Logger.WriteException($"while checking the license validity, please verify proxy configurations and firewall settings. [{MaskLicenseKey(licenseKey)}]", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues", rethrow: false);
+                Logger.WriteException($"while checking the license validity, please verify proxy configurations and firewall settings. [{MaskLicenseKey(licenseKey)}]", ex, Logger.Severity.Errors, "https://support.example/troubleshooting-license-activation-issues");
                 // On an error the reply is treated as empty, so a non-trial key comes back
                 // Unlicensed with the expired and insufficient flags set.
                 return CreateNewLicense(licenseKey, string.Empty);

@@ -15,20 +15,28 @@ namespace AlroRex.Services
     public class FeatureManagerService : IFeatureManagerService
     {
         private readonly IFeatureManagerRepository _featureManagerRepository;
+        private volatile IEnumerable<FeatureEnablementInfo> _lastFeatureEnablement;
 
         public FeatureManagerService(IFeatureManagerRepository featureManagerRepository)
         {
             _featureManagerRepository = featureManagerRepository;
         }
 
-        public Task<IEnumerable<FeatureEnablementInfo>> GetFeatureEnablement()
+        public async Task<IEnumerable<FeatureEnablementInfo>> GetFeatureEnablement()
         {
-            return _featureManagerRepository.GetFeatureEnablement();
+            var features = await _featureManagerRepository.GetFeatureEnablement().ConfigureAwait(false);
+            _lastFeatureEnablement = features;
+            return features;
         }
 
         public Task<bool> GetFeatureEnablement(FeatureFlags feature)
         {
             return _featureManagerRepository.GetFeatureEnablement(feature);
+        }
+
+        public IEnumerable<FeatureEnablementInfo> GetCachedFeatureEnablement()
+        {
+            return _lastFeatureEnablement;
         }
 
         public Task PreviewFeatures(bool enablePreviewFeatures)

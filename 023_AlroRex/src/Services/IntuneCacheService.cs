@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using TordeNia.Intune;
+using CyraTia;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 

@@ -31,41 +31,41 @@ namespace AlroRex.Services
 
             // ObjectId!.Value throws InvalidOperationException if a PublishNow WSUS or ConfigMgr
             // flag has no ObjectId. Only the Intune queries below filter on HasValue.
-            var wsusIds            = productFlags.Where(publishNowFilter(ProductType.WSUS,      PackageSource.None)).Select(p => p.ObjectId!.Value).ToList();
-            var customWsusIds      = productFlags.Where(publishNowFilter(ProductType.WSUS,      PackageSource.Custom)).Select(p => p.ObjectId!.Value).ToList();
-            var configMgrIds       = productFlags.Where(publishNowFilter(ProductType.ConfigMgr, PackageSource.None)).Select(p => p.ObjectId!.Value).ToList();
-            var customConfigMgrIds = productFlags.Where(publishNowFilter(ProductType.ConfigMgr, PackageSource.Custom)).Select(p => p.ObjectId!.Value).ToList();
-            var winGetConfigMgrIds = productFlags.Where(publishNowFilter(ProductType.ConfigMgr, PackageSource.WinGet)).Select(p => p.ObjectId!.Value).ToList();
+            var wsusIds            = productFlags.Where(publishNowFilter(ProductType.WsusUpdate,      PackageSource.VELVEREN)).Select(p => p.ObjectId!.Value).ToList();
+            var customWsusIds      = productFlags.Where(publishNowFilter(ProductType.WsusUpdate,      PackageSource.Customer)).Select(p => p.ObjectId!.Value).ToList();
+            var configMgrIds       = productFlags.Where(publishNowFilter(ProductType.ConfigMgrApp, PackageSource.VELVEREN)).Select(p => p.ObjectId!.Value).ToList();
+            var customConfigMgrIds = productFlags.Where(publishNowFilter(ProductType.ConfigMgrApp, PackageSource.Customer)).Select(p => p.ObjectId!.Value).ToList();
+            var winGetConfigMgrIds = productFlags.Where(publishNowFilter(ProductType.ConfigMgrApp, PackageSource.WinGet)).Select(p => p.ObjectId!.Value).ToList();
 
             var result = coreSettings.UpdatableApplications
-                .Where(sp => wsusIds.Contains(sp.ObjectId))
-                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.WSUS))
+                .Where(sp => wsusIds.Contains(sp.ProductId ?? Guid.Empty))
+                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.WsusUpdate, null))
                 .ToList();
             // Custom WSUS entries are reported with the plain WSUS type, while the ConfigMgr
             // custom and WinGet lists below get their own types.
             result.AddRange(coreSettings.CustomUpdatableApplications
-                .Where(sp => customWsusIds.Contains(sp.ObjectId))
-                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.WSUS)));
+                .Where(sp => customWsusIds.Contains(sp.ProductId ?? Guid.Empty))
+                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.WsusUpdate, null)));
 
             result.AddRange(coreSettings.InstallableApplications
-                .Where(sp => configMgrIds.Contains(sp.ObjectId))
-                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgr)));
+                .Where(sp => configMgrIds.Contains(sp.ProductId ?? Guid.Empty))
+                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgrApp, null)));
             result.AddRange(coreSettings.CustomInstallableApplications
-                .Where(sp => customConfigMgrIds.Contains(sp.ObjectId))
-                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgr_Custom)));
+                .Where(sp => customConfigMgrIds.Contains(sp.ProductId ?? Guid.Empty))
+                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgrCustomApp, null)));
             result.AddRange(coreSettings.WinGetInstallableApplications
-                .Where(sp => winGetConfigMgrIds.Contains(sp.ObjectId))
-                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgr_WinGet)));
+                .Where(sp => winGetConfigMgrIds.Contains(sp.ProductId ?? Guid.Empty))
+                .Select(sp => new SelectiveSyncDisplay(sp.Product, ProductType.ConfigMgrWinGetApp, null)));
 
             // Group Intune flags by (TenantId, PackageSource)
             var intuneAppGroups = productFlags
-            .Where(pf => pf.ProductType == ProductType.Intune
+            .Where(pf => pf.ProductType == ProductType.IntuneApp
                       && pf.TenantId.HasValue
                       && pf.ObjectId.HasValue)
             .GroupBy(pf => (TenantId: pf.TenantId!.Value, source: pf.PackageSource));
 
             var intuneUpdateGroups = productFlags
-                .Where(pf => pf.ProductType == ProductType.Intune_Update
+                .Where(pf => pf.ProductType == ProductType.IntuneUpdate
                           && pf.TenantId.HasValue
                           && pf.ObjectId.HasValue)
                 .GroupBy(pf => (TenantId: pf.TenantId!.Value, source: pf.PackageSource));
@@ -89,12 +89,12 @@ namespace AlroRex.Services
                 // Any source other than WinGet or Custom, including None, falls through to the
                 // standard lists.
                 var appConfigs    = packageSource == PackageSource.WinGet ? tenant.EnabledWinGetApplications :
-                                    packageSource == PackageSource.Custom   ? tenant.EnabledCustomApplications :
+                                    packageSource == PackageSource.Customer   ? tenant.EnabledCustomApplications :
                                                                               tenant.EnabledApplications;
 
-                var appProductType = packageSource == PackageSource.WinGet ? ProductType.Intune_WinGet :
-                                     packageSource == PackageSource.Custom   ? ProductType.Intune_Custom :
-                                                                               ProductType.Intune;
+                var appProductType = packageSource == PackageSource.WinGet ? ProductType.IntuneWinGetApp :
+                                     packageSource == PackageSource.Customer   ? ProductType.IntuneCustomApp :
+                                                                               ProductType.IntuneApp;
 
                 result.AddRange(appConfigs
                     .Where(sp => sp.ProductId.HasValue && flaggedIds.Contains((sp.ProductId.Value, sp.ConfigId)))
@@ -113,12 +113,12 @@ namespace AlroRex.Services
                     intuneUpdateGroup.Select(pf => (pf.ObjectId!.Value, pf.ConfigId)));
 
                 var updateConfigs    = packageSource == PackageSource.WinGet ? tenant.EnabledWinGetUpdates :
-                                       packageSource == PackageSource.Custom   ? tenant.EnabledCustomUpdates :
+                                       packageSource == PackageSource.Customer   ? tenant.EnabledCustomUpdates :
                                                                                  tenant.EnabledUpdates;
 
-                var updateProductType = packageSource == PackageSource.WinGet ? ProductType.Intune_Update_WinGet :
-                                        packageSource == PackageSource.Custom   ? ProductType.Intune_Update_Custom :
-                                                                                  ProductType.Intune_Update;
+                var updateProductType = packageSource == PackageSource.WinGet ? ProductType.IntuneWinGetUpdate :
+                                        packageSource == PackageSource.Customer   ? ProductType.IntuneCustomUpdate :
+                                                                                  ProductType.IntuneUpdate;
 
                 result.AddRange(updateConfigs
                     .Where(sp => sp.ProductId.HasValue && flaggedIds.Contains((sp.ProductId.Value, sp.ConfigId)))
@@ -138,22 +138,22 @@ namespace AlroRex.Services
             var coreSettings = _coreSettingsService.GetCoreSettings();
 
             // Custom and WinGet packages are not served here
-            if (productType is ProductType.ConfigMgr_Custom
-                            or ProductType.Intune_Custom or ProductType.Intune_Update_Custom
-                            or ProductType.ConfigMgr_WinGet or ProductType.Intune_WinGet
-                            or ProductType.Intune_Update_WinGet)
+            if (productType is ProductType.ConfigMgrCustomApp
+                            or ProductType.IntuneCustomApp or ProductType.IntuneCustomUpdate
+                            or ProductType.ConfigMgrWinGetApp or ProductType.IntuneWinGetApp
+                            or ProductType.IntuneWinGetUpdate)
                 throw new NotImplementedException($"GetPackages is not supported for product type '{productType}'. Custom and WinGet packages are managed separately.");
 
             var enableMultipleConfigurations = IsMultipleConfigurationsEnabled();
             switch (productType)
             {
-                case ProductType.WSUS:
+                case ProductType.WsusUpdate:
                     return ExpandPackagesForConfigurations(_wsusPackages, coreSettings.UpdatableApplications, enableMultipleConfigurations);
 
-                case ProductType.ConfigMgr:
+                case ProductType.ConfigMgrApp:
                     return ExpandPackagesForConfigurations(_configMgrPackages, coreSettings.InstallableApplications, enableMultipleConfigurations);
 
-                case ProductType.Intune:
+                case ProductType.IntuneApp:
                 {
                     if (string.IsNullOrWhiteSpace(environmentId) ||
                         !Guid.TryParse(environmentId, out var intuneAppEnvironmentId) ||
@@ -175,7 +175,7 @@ namespace AlroRex.Services
                     return ExpandPackagesForConfigurations(intuneAppPackages, intuneAppTenant.EnabledApplications, enableMultipleConfigurations);
                 }
 
-                case ProductType.Intune_Update:
+                case ProductType.IntuneUpdate:
                 {
                     if (string.IsNullOrWhiteSpace(environmentId) ||
                         !Guid.TryParse(environmentId, out var intuneUpdateEnvironmentId) ||

@@ -247,15 +247,15 @@ public partial class PackageService : BaseBackgroundService, IPackageService
     // Returns the cached package DTOs for the given product type.
     private ImmutableList<PackageDto> GetCachedPackageDtos(ProductType productType) => productType switch
     {
-        ProductType.WSUS => _wsusPackageDtos,
-        ProductType.ConfigMgr => _configMgrPackageDtos,
+        ProductType.WsusUpdate => _wsusPackageDtos,
+        ProductType.ConfigMgrApp => _configMgrPackageDtos,
         ProductType.IntuneApp => _intuneAppPackageDtos,
         ProductType.IntuneUpdate => _intuneUpdatePackageDtos,
-        ProductType.Custom => throw new NotImplementedException(
+        ProductType.ConfigMgrCustomApp => throw new NotImplementedException(
             $"GetCachedPackageDtos is not supported for custom product type '{productType}'. Custom apps have no public catalog DTOs."),
-        ProductType.Migration => throw new NotImplementedException(
+        ProductType.WsusCustomUpdate => throw new NotImplementedException(
             $"GetCachedPackageDtos is not supported for custom product type '{productType}'. Custom apps have no public catalog DTOs."),
-        ProductType.CustomIntuneApp => throw new NotImplementedException(
+        ProductType.IntuneCustomApp => throw new NotImplementedException(
             $"GetCachedPackageDtos is not supported for custom product type '{productType}'. Custom apps have no public catalog DTOs."),
         ProductType.Unknown => throw new ArgumentException("ProductType cannot be Unknown", nameof(productType)),
         _ => throw new ArgumentOutOfRangeException(nameof(productType), productType, null)

@@ -171,7 +171,7 @@ namespace AlroRex.Services
                 if (settings.InstallableApplications.Any() && _supportedProductsService.SupportedProductsForInstallation.Any())
                 {
                     UpdateSettingsFromSupportedProducts(settings.InstallableApplications, _supportedProductsService.SupportedProductsForInstallation.ToList(),
-                        Product.Capabilities.Deployment, false, _baseBackgroundServiceLogger);
+                        Product.Capabilities.Install, false, _baseBackgroundServiceLogger);
                 }
 
                 // Intune applications are refreshed first, then Intune updates in the loop below.
@@ -182,7 +182,7 @@ namespace AlroRex.Services
                     {
                         UpdateSettingsFromSupportedProducts(tenant.EnabledApplications,
                             _supportedProductsService.SupportedProductsForIntuneApps.ToList(),
-                            Product.Capabilities.Deployment, true, _baseBackgroundServiceLogger);
+                            Product.Capabilities.Install, true, _baseBackgroundServiceLogger);
                     }
                 }
 
@@ -387,9 +387,9 @@ namespace AlroRex.Services
 
                                 // System-context-only products always get these two values,
                                 // whatever they were before.
-                                if (clampedBehavior == ScriptRunnerEnums.InstallationBehavior.SystemContextOnly)
+                                if (clampedBehavior == ScriptRunnerEnums.InstallationBehavior.System)
                                 {
-                                    settingsProduct.ConfigMgrAppLogonRequirement = LogonRequirement.WhetherOrNotUserLoggedOn;
+                                    settingsProduct.ConfigMgrAppLogonRequirement = LogonRequirement.LoggedOnOrOff;
                                     settingsProduct.ConfigMgrAllowUserInteraction = true;
                                 }
 

@@ -151,7 +151,7 @@ public partial class PackageService : BaseBackgroundService, IPackageService
         {
             // GetAwaiter().GetResult() blocks on the async call and rethrows the original
             // exception unwrapped rather than as an AggregateException.
-            return _featureManagerService.GetFeatureEnablement(FeatureFlags.MULTICONFIGS).GetAwaiter().GetResult();
+            return _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations).GetAwaiter().GetResult();
         }
         catch (Exception ex)
         {
@@ -247,11 +247,11 @@ public partial class PackageService : BaseBackgroundService, IPackageService
         {
             _baseBackgroundServiceLogger.LogDebug($"Evaluating ADR rule '{evaluateAdr.Rule.Name}' for Intune Updates");
 
-            var availablePackages = GetCachedPackageDtos(ProductType.IntuneUpdates);
+            var availablePackages = GetCachedPackageDtos(ProductType.IntuneUpdate);
             var matchedPackages = new List<PackageDto>();
 
             // Get all SDPs and their corresponding packages
-            var sdps = GetPackages(ProductType.IntuneUpdates, evaluateAdr.TenantId.ToString())?.Select(p => p.Sdp);
+            var sdps = GetPackages(ProductType.IntuneUpdate, evaluateAdr.TenantId.ToString())?.Select(p => p.Sdp);
             // Only published SDPs take part, so a package without a published SDP can never match.
             // A PackageId that appears twice among them makes ToDictionary throw, and the catch
             // below then returns an empty list.
@@ -275,7 +275,7 @@ public partial class PackageService : BaseBackgroundService, IPackageService
         {
             // Rule is read null-safely because the failure being logged may itself come from a
             // missing rule.
-            _ = _baseBackgroundServiceLogger.LogException($"while evaluating ADR rule '{evaluateAdr.Rule?.Name ?? "Unknown"}'", ex);
+            _baseBackgroundServiceLogger.LogException($"while evaluating ADR rule '{evaluateAdr.Rule?.Name ?? "Unknown"}'", ex);
             // Errors and a rule that matches nothing both return an empty list.
             return [];
         }
@@ -289,20 +289,20 @@ public partial class PackageService : BaseBackgroundService, IPackageService
     {
         // Custom product types are rejected before the switch, so they never reach the
         // ArgumentOutOfRangeException default.
-        if (productType is ProductType.CustomUpdatesWsus or ProductType.Custom or ProductType.CustomIntuneApps)
+        if (productType is ProductType.WsusCustomUpdate or ProductType.ConfigMgrCustomApp or ProductType.IntuneCustomApp)
         {
             throw new NotImplementedException($"GetSupportedProducts is not supported for custom product type '{productType}'. Use CustomProductsDataLoader instead.");
         }
 
         switch (productType)
         {
-            case ProductType.UpdatesWsus:
+            case ProductType.WsusUpdate:
                 return GetWsusSupportedProducts(Interlocked.Read(ref _maximumWsusInstallerSize), false);
-            case ProductType.Updates:
+            case ProductType.ConfigMgrApp:
                 return _supportedProductsService.SupportedProductsForInstallation.ToList();
-            case ProductType.IntuneApps:
+            case ProductType.IntuneApp:
                 return _supportedProductsService.SupportedProductsForIntuneApps.ToList();
-            case ProductType.IntuneUpdates:
+            case ProductType.IntuneUpdate:
                 return _supportedProductsService.SupportedProductsForIntuneUpdates.ToList();
             case ProductType.Unknown:
                 throw new ArgumentException("ProductType cannot be Unknown", nameof(productType));
@@ -319,7 +319,7 @@ public partial class PackageService : BaseBackgroundService, IPackageService
     /// <returns></returns>
     public Package RequestPackage(ProductType productType, Guid packageId, string environmentId = "")
     {
-        if (productType is ProductType.CustomUpdatesWsus or ProductType.Custom or ProductType.CustomIntuneApps)
+        if (productType is ProductType.WsusCustomUpdate or ProductType.ConfigMgrCustomApp or ProductType.IntuneCustomApp)
         {
             throw new NotImplementedException("Requesting custom packages is not supported");
         }

@@ -66,6 +66,7 @@ namespace AlroRex.Services
 
         private const string UnlicensedCallerId = "unlicensed";
         public const string EnableUsageFeatureName = "usage_telem";
+        public const string KillUsageFeatureName = "usage_kill";
         private const string VersionRegistryValue = "Version";
 
         /// <summary>
@@ -88,7 +89,7 @@ namespace AlroRex.Services
                 // The kill flag wins: when it is enabled, telemetry is off even if usage_telem is
                 // also enabled. Flag names match case-insensitively.
                 if (enablements.Any(f =>
-                        string.Equals(f.Name, FeatureFlags.usage_kill.ToString(), StringComparison.OrdinalIgnoreCase)
+                        string.Equals(f.Name, KillUsageFeatureName, StringComparison.OrdinalIgnoreCase)
                         && f.IsEnabled))
                 {
                     return Task.FromResult(false);

@@ -6,10 +6,10 @@ namespace AlroRex.Cloud.Implementations
     public class MsalHttpClientFactory : IMsalHttpClientFactory
     {
         /// <summary>
-        /// One HttpClient is shared by every MSAL instance, set once when the type is first used.
+        /// The anonymous HttpClient that the typed-client registration hands in.
         /// </summary>
-        static readonly HttpClient _httpClient;
-        static MsalHttpClientFactory() => _httpClient = ServiceLocator.AnonymousHttpClient;
+        readonly HttpClient _httpClient;
+        public MsalHttpClientFactory(HttpClient httpClient) => _httpClient = httpClient;
         
         public HttpClient GetHttpClient() => _httpClient;
     }

@@ -8,11 +8,12 @@ namespace AlroRex.ConfigApi.DTOs
     }
 
     /// <summary>
-    /// Only the queued and active states are shown; a finished run has no member here.
+    /// Queued and active runs, and failed runs kept for display; a run that succeeded has no member here.
     /// </summary>
     public enum SyncRunState
     {
         Queued,
         Active,
+        Failed,
     }
 }

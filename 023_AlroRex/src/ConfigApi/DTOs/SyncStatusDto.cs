@@ -30,6 +30,10 @@ public class SyncStatusDto
     /// All currently queued sync runs.
     /// </summary>
     public List<SyncRunInfoDto> QueuedRuns { get; set; } = new();
+    /// <summary>
+    /// The most recent failed sync runs.
+    /// </summary>
+    public List<SyncRunInfoDto> FailedRuns { get; set; } = new();
 }
 
 /// <summary>
@@ -44,7 +48,7 @@ public class SyncRunInfoDto
     /// </summary>
     public Guid RunId { get; set; }
     /// <summary>
-    /// Lifecycle state of the run; a run appears in ActiveRuns or QueuedRuns according to where it
+    /// Lifecycle state of the run; a run appears in ActiveRuns, QueuedRuns or FailedRuns according to where it
     /// sits.
     /// </summary>
     public SyncRunState State { get; set; }
@@ -79,6 +83,11 @@ public class SyncRunInfoDto
     /// Start time as an ISO 8601 string; a queued run may not have one yet.
     /// </summary>
     public string StartedIso { get; set; }
+    /// <summary>
+    /// End time and error of a failed run.
+    /// </summary>
+    public string FinishedIso { get; set; }
+    public string ErrorMessage { get; set; }
 }
 
 /// <summary>

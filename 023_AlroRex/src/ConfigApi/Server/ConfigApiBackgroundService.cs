@@ -15,7 +15,7 @@ namespace AlroRex.ConfigApi.Server
     /// <summary>
     /// Hosts the Config API (Web API and the SignalR hubs at /VelverenRealtime, set up by
     /// <see cref="ConfigApiServerStartup"/>) on http://localhost at <see cref="CoreSettings.ConfigApiPort"/>,
-    /// the address the Config API clients resolve for a service on this machine.
+    /// the address the Config API clients resolve for a service on this machine, and on http://127.0.0.1.
     /// </summary>
     public class ConfigApiBackgroundService : IHostedService, IDisposable
     {
@@ -42,9 +42,12 @@ namespace AlroRex.ConfigApi.Server
                 (ILoggerFactory)_serviceProvider.GetService(typeof(ILoggerFactory))));
 
             var url = $"http://localhost:{CoreSettings.ConfigApiPort}";
-            _server = WebApp.Start(url, builder => new ConfigApiServerStartup(_serviceProvider).Configuration(builder));
+            // A listener matches the Host header: 127.0.0.1 is a second name that it answers to.
+            var options = new StartOptions(url);
+            options.Urls.Add($"http://127.0.0.1:{CoreSettings.ConfigApiPort}");
+            _server = WebApp.Start(options, builder => new ConfigApiServerStartup(_serviceProvider).Configuration(builder));
             Url = url;
-            _logger?.LogInformation($"The Config API is listening on {url}");
+            _logger?.LogInformation($"The Config API is listening on {string.Join(" and ", options.Urls)}");
             return Task.CompletedTask;
         }
 

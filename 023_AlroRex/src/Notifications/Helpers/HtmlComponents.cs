@@ -12,7 +12,7 @@ namespace AlroRex.Notifications.Helpers
     /// </summary>
     internal readonly struct ReportColumn
     {
-        public ReportColumn(string header, int colSpan, string width = null)
+        public ReportColumn(string header, int colSpan = 1, string width = null)
         {
             Header = header;
             ColSpan = colSpan;

@@ -621,7 +621,7 @@ namespace AlroRex.Notifications.Helpers
                 return;
 
             _builder.Append(HtmlComponents.SectionStart(
-                "Environment Warnings", "#FFC700", dark: true));
+                "Environment Warnings", "#FFC700", darkText: true));
             RenderMessageRows(warnings.Select(warning => HtmlComponents.Escape(warning.ErrorMessage)));
             _builder.Append(HtmlComponents.SectionEnd());
         }
@@ -638,11 +638,11 @@ namespace AlroRex.Notifications.Helpers
 
             // Critical failures take priority over plain failures in the heading and colour.
             if (report.HasCriticalFailures)
-                _builder.Append(HtmlComponents.SectionStart("Required Network Endpoints Unreachable", "#FE7182", dark: false));
+                _builder.Append(HtmlComponents.SectionStart("Required Network Endpoints Unreachable", "#FE7182", darkText: false));
             else if (report.HasFailures)
-                _builder.Append(HtmlComponents.SectionStart("Network Endpoints Unreachable", "#FFC700", dark: true));
+                _builder.Append(HtmlComponents.SectionStart("Network Endpoints Unreachable", "#FFC700", darkText: true));
             else
-                _builder.Append(HtmlComponents.SectionStart("Network Endpoints Reachable", "#50CD89", dark: false));
+                _builder.Append(HtmlComponents.SectionStart("Network Endpoints Reachable", "#50CD89", darkText: false));
 
             _builder.Append(HtmlComponents.HeaderRow(new[]
             {

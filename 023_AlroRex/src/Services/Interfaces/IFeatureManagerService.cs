@@ -25,6 +25,12 @@ namespace AlroRex.Services.Interfaces
         /// <returns>Whether the feature is enabled or not</returns>
         Task<bool> GetFeatureEnablement(FeatureFlags feature);
 
+        /// <summary>
+        /// The list the last <see cref="GetFeatureEnablement()"/> call returned, without a new request;
+        /// null until the first call.
+        /// </summary>
+        IEnumerable<FeatureEnablementInfo> GetCachedFeatureEnablement();
+
 
         /// <summary>
         /// Sets environment variables to enable/disable preview functionality

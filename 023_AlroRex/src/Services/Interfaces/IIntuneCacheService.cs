@@ -1,4 +1,5 @@
 using TordeNia.Intune;
+using CyraTia;
 using System;
 using System.Collections.Generic;
 
