@@ -15,11 +15,11 @@ Public Class ConfigMgrSUPSyncLauncher
             If retVal = 0 Then
                 Logger.Write($"{Resources.Info_SupSyncSuccess}", Logger.Severity.Information)
             Else
-                Logger.Write($"{Resources.Err_SupSyncFail}", Logger.Severity.Err)
+                Logger.Write($"{Resources.Err_SupSyncFail}", Logger.Severity.Errors)
             End If
         Catch ex As UnauthorizedAccessException
             ' Only access denial is caught here; other exceptions reach the caller.
-            Logger.WriteException("while trying to trigger SUP sync.", ex, Logger.Severity.Err, "https://docs.vendor.example/permissions-required-in-sccm-for-base-installation-packages", False)
+            Logger.WriteException("while trying to trigger SUP sync.", ex, Logger.Severity.Errors, "https://docs.vendor.example/permissions-required-in-sccm-for-base-installation-packages", False)
         End Try
     End Sub
 
@@ -28,7 +28,7 @@ Public Class ConfigMgrSUPSyncLauncher
         Using installDir = Registry.LocalMachine
             Using configMgrInstallSetup = installDir.OpenSubKey("SOFTWARE\Microsoft\SMS\Setup", False)
                 If configMgrInstallSetup Is Nothing Then
-                    Logger.Write($"{Resources.Err_RegKeyNotFound} HKLM\SOFTWARE\Microsoft\SMS\Setup", Logger.Severity.Err)
+                    Logger.Write($"{Resources.Err_RegKeyNotFound} HKLM\SOFTWARE\Microsoft\SMS\Setup", Logger.Severity.Errors)
                     ' An empty string means the key is missing; CreateSynFile treats it as not
                     ' found.
                     Return String.Empty

@@ -80,10 +80,10 @@ namespace NorviNor
             ApplicationRequirementArchitecture inferedDiscoveryArchitecture = applicableArchitectureService.InferDetectionArchitectureFromPackage(package);
             switch (inferedDiscoveryArchitecture)
             {
-                case ApplicationRequirementArchitecture.Win64:
+                case ApplicationRequirementArchitecture.x64:
                     Architecture = "x64";
                     break;
-                case ApplicationRequirementArchitecture.Win32:
+                case ApplicationRequirementArchitecture.x86:
                     Architecture = "x86";
                     break;
                 // ARM64 gets the same value as Win64.

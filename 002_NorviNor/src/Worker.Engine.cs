@@ -102,7 +102,6 @@ namespace NorviNor
                 // Leaves the host's start path at once; the loop itself blocks between time slices.
                 await Task.Yield();
                 Uploader = new Uploader(_proxyFactory.CreateInstance());
-                CustomerLicense = await _licenseService.GetLicense().ConfigureAwait(false);
                 _nextSyncDate = _syncScheduleService.GetNextDueSchedule(DateTime.Now)?.NextSyncDate ?? _syncScheduleService.GetNextSyncDate();
                 DateTime? missed = _syncScheduleService.GetMissedScheduledSync();
                 if (missed.HasValue)
@@ -249,7 +248,6 @@ namespace NorviNor
             bool isSyncFailed = false;
             try
             {
-                _cancellationMgr.Reset();
                 WriteEventLog("Start of synchronization", EventLogEntryType.Information, VelverenEventIds.StartOfSync);
                 _logger?.LogInformation($"Synchronization started (request {request.RequestId}, RunNow={request.RunNow}, CatchUp={request.IsCatchUp}, attempt {request.Attempt}, sole run: {WorkerSharedLocks.IsSoleRun(countOnEnter)}).");
 
@@ -283,6 +281,12 @@ namespace NorviNor
                     var plan = _publishingDispatcher.OrderForPublishing(target, scoped);
                     summary.RecordCandidatePackages(target, candidates.Count, plan.Count);
                     _logger?.LogInformation($"{target}: {plan.Count} of {candidates.Count} catalog packages are in this run's scope.");
+                }
+
+                // ConfigMgr's software update point picks up what this run published to WSUS.
+                if (SyncRunScopePolicy.ShouldTriggerSupSync(scope, Settings.LaunchConfigManagerSupSync && summary.ForTarget(PublishingTarget.Wsus).Published > 0))
+                {
+                    ConfigMgrSUPSyncLauncher.LaunchConfigMgrSUPSync(_services.GetRequiredService<IConfigMgrService>(), false);
                 }
 
                 _syncScheduleService.SetLastSyncDate(request.TriggerScheduleIds.Count > 0 ? request.TriggerScheduleIds : null);

@@ -54,7 +54,7 @@ namespace NorviNor
                 return null;
             }
 
-            return configured.Select(rc => rc.Code.Value.ToWsusReturnCode(rc.Type)).ToList();
+            return configured.Select(rc => SoftwareDistributionPackageExtension.ToWsusReturnCode(rc.Code.Value, rc.Type)).ToList();
         }
 
         /// <summary>

@@ -1102,7 +1102,19 @@ namespace PelbeFen
             UpdateClassification,
 
             [Description("Has CVE")]
-            HasCVE
+            HasCVE,
+
+            [Description("Catalog Types")]
+            CatalogTypes,
+
+            [Description("Products")]
+            Products,
+
+            [Description("Excluded Products")]
+            ExcludedProducts,
+
+            [Description("Locales")]
+            Locales
         }
 
         public enum SupportedProductTarget
@@ -1253,7 +1265,22 @@ namespace PelbeFen
             IntuneAuthenicationMethodExpired,
 
             [NotificationTag(TaskCategory.Alert)]
-            Other
+            Other,
+
+            [NotificationTag(TaskCategory.Alert)]
+            EnvironmentWarning,
+
+            [NotificationTag(TaskCategory.WsusUpdate)]
+            UniquePublishing_Wsus,
+
+            [NotificationTag(TaskCategory.ConfigMgrApp)]
+            UniquePublishing_ConfigMgr,
+
+            [NotificationTag(TaskCategory.IntuneApp)]
+            UniquePublishing_IntuneApp,
+
+            [NotificationTag(TaskCategory.IntuneUpdate)]
+            UniquePublishing_IntuneUpdate
         }
 
         public enum UpdateMode

@@ -18,6 +18,10 @@ public class TenantPackagesToProcess
 
     public List<Package> UpdatesToPublish { get; } = new List<Package>();
 
+    public List<Package> MatchedApplicationPackages { get; } = new List<Package>();
+
+    public List<Package> MatchedUpdatePackages { get; } = new List<Package>();
+
     /// <summary>
     /// Keeps only the tenant Id. A null tenant throws here.
     /// </summary>

@@ -1,6 +1,6 @@
 using Microsoft.UpdateServices.Administration;
 using RaldaVio.Properties;
-using QualaRex;
+using AlroRex.Certificate;
 using AlroRex;
 using AlroRex.Net;
 using CylaTra;

@@ -22,7 +22,7 @@ Partial Public Class CoreSettings
             ' "1" throws, so the property keeps its prior value.
             UseLocalContentRepositoryAsPrimarySource = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting SetUseLocalContentRepositoryFirst: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting SetUseLocalContentRepositoryFirst: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -30,7 +30,7 @@ Partial Public Class CoreSettings
         Try
             LocalSdp = currentElement.Value
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting the local SDP: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting the local SDP: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -38,7 +38,7 @@ Partial Public Class CoreSettings
         Try
             DeleteLocalContentFile = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Delete Local Content File: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Delete Local Content File: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -46,7 +46,7 @@ Partial Public Class CoreSettings
         Try
             DisableSelfUpdate = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Disable SelfUpdate: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Disable SelfUpdate: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -102,7 +102,7 @@ Partial Public Class CoreSettings
                 End If
             End If
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Allow Package Creation: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Allow Package Creation: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -110,7 +110,7 @@ Partial Public Class CoreSettings
         Try
             PackageSourceFolder = currentElement.Value.Trim()
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Package Source Folder: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Package Source Folder: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -118,7 +118,7 @@ Partial Public Class CoreSettings
         Try
             SignDetectionScripts = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting SignDetectionScripts: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting SignDetectionScripts: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -134,7 +134,7 @@ Partial Public Class CoreSettings
             Dim _encSmsPassword As String = currentElement.Attribute("Password").Value
             SmsPassword = DecryptPassword(_encSmsPassword)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Sms Credential: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Sms Credential: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -154,7 +154,7 @@ Partial Public Class CoreSettings
                     Logger.Write($"Unsupported PackageUpdateOption: {valueElement}", Logger.Severity.Warning)
             End Select
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Package Update Option: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Package Update Option: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -181,7 +181,7 @@ Partial Public Class CoreSettings
                 Next
             End If
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Distribution Point Group: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Distribution Point Group: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -189,7 +189,7 @@ Partial Public Class CoreSettings
         Try
             AllowPreviewBuilds = Boolean.Parse(currentElement.Value)
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting Allow Preview Builds: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting Allow Preview Builds: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -203,7 +203,7 @@ Partial Public Class CoreSettings
 
             ' The username and password are read only for SQL authentication. Other methods keep
             ' the previous credentials.
-            If ScanSccmConnectionMethod = Enums.ScanSccmAuthMethod.SqlAuth Then
+            If ScanSccmConnectionMethod = Enums.ScanSccmAuthMethod.SqlUser Then
                 ScanSccmUsername = currentElement.Attribute("Username").Value
                 ScanSccmPassword = DecryptPassword(currentElement.Attribute("Password").Value)
             End If
@@ -237,7 +237,7 @@ Partial Public Class CoreSettings
             End If
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting ScanSccm: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting ScanSccm: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -245,7 +245,7 @@ Partial Public Class CoreSettings
         Try
             SettingsBackupFolder = currentElement.Value
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting SettingsBackupFolder: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting SettingsBackupFolder: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -253,7 +253,7 @@ Partial Public Class CoreSettings
         Try
             TemporaryFolderLocation = currentElement.Value
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting TemporaryFolderLocation: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting TemporaryFolderLocation: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -261,7 +261,7 @@ Partial Public Class CoreSettings
         Try
             CveFilePath = currentElement.Value
         Catch ex As Exception
-            Logger.WriteException("whide setting CveFilePath", ex, Logger.Severity.Error_, "")
+            Logger.WriteException("whide setting CveFilePath", ex, Logger.Severity.Errors, "")
         End Try
     End Sub
 
@@ -269,7 +269,7 @@ Partial Public Class CoreSettings
         Try
             PublishingHistoryCsvFileLocation = currentElement.Value
         Catch ex As Exception
-            Logger.Write($"An error occurred while setting CsvFileLocation: {ex.Message}", Logger.Severity.Error_)
+            Logger.Write($"An error occurred while setting CsvFileLocation: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -294,7 +294,7 @@ Partial Public Class CoreSettings
                                                                     New Guid(_cve.Attribute("PackageId").Value)))
                         End If
                     Catch ex As Exception
-                        Logger.WriteException($"while creating a CVEPatchInfo from {_cve.ToString()}", ex, Logger.Severity.Error_, "")
+                        Logger.WriteException($"while creating a CVEPatchInfo from {_cve.ToString()}", ex, Logger.Severity.Errors, "")
                     End Try
                 End If
             Next
@@ -313,7 +313,7 @@ Partial Public Class CoreSettings
                 TotalWsusCVECount = Integer.Parse(currentElement.Attribute("WsusCve").Value)
             End If
         Catch ex As Exception
-            Logger.WriteException("while setting CveToImport.", ex, Logger.Severity.Error_, "")
+            Logger.WriteException("while setting CveToImport.", ex, Logger.Severity.Errors, "")
         End Try
     End Sub
 
@@ -333,7 +333,7 @@ Partial Public Class CoreSettings
                 End If
             Next
         Catch ex As Exception
-            Logger.WriteException("while setting UnknownCVEs.", ex, Logger.Severity.Error_, "")
+            Logger.WriteException("while setting UnknownCVEs.", ex, Logger.Severity.Errors, "")
         End Try
     End Sub
     'this isn't a setter, but similar, so put it here!

@@ -184,7 +184,7 @@ Partial Public Class CoreSettings
                 ' still load.
                 Try
                     Dim intuneTenant = GetIntuneTenant(subElement, fastReload)
-                    If intuneTenant.ShouldProcess(fastReload) Then IntuneTenants.Add(intuneTenant)
+                    If intuneTenant.ShouldProcess() Then IntuneTenants.Add(intuneTenant)
                 Catch ex As Exception
                     Logger.Write($"An error occurred while reading a tenant node: {ex.Message}", Logger.Severity.Errors)
                 End Try

@@ -42,7 +42,7 @@ Partial Public Class CoreSettings
                 Case "InstallationBehavior"
                     ' Enum.Parse here is case-sensitive, so a member name must match exactly. A
                     ' numeric string is accepted even when it matches no defined member.
-                    vendorOption.AppInstallBehavior = CType([Enum].Parse(GetType(Enums.InstallationBehavior), element.Value), Enums.InstallationBehavior)
+                    vendorOption.AppInstallBehavior = CType([Enum].Parse(GetType(InstallationBehavior), element.Value), InstallationBehavior)
                 Case "LogonRequirement"
                     vendorOption.ConfigMgrAppLogonRequirement = CType([Enum].Parse(GetType(Enums.LogonRequirement), element.Value), Enums.LogonRequirement)
                 Case "ProgramVisibility"
@@ -176,7 +176,7 @@ Partial Public Class CoreSettings
             settingFile.CopyTo(destinationFilename, True)
             Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Debug_SettingsCopiedTo, destinationFilename), Logger.Severity.Information)
         Catch ex As Exception
-            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Err_CopySettingsFile, ex.Message), Logger.Severity.[Error])
+            Logger.Write(String.Format("{0} {1}", My.Resources.Resources.Err_CopySettingsFile, ex.Message), Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -193,7 +193,7 @@ Partial Public Class CoreSettings
             ' attributes once element content has started. A ScheduleMethod not listed here writes
             ' an empty Schedule element with no method attribute.
             Select Case ScheduleMethod
-                Case Enums.SyncScheduleType.Disabled
+                Case Enums.SyncScheduleType.Never
                     writer.WriteAttributeString("method", "Never")
                 Case Enums.SyncScheduleType.Daily
                     writer.WriteAttributeString("method", "Daily")
@@ -201,11 +201,11 @@ Partial Public Class CoreSettings
                 Case Enums.SyncScheduleType.Hourly
                     writer.WriteAttributeString("method", "Hourly")
                     writer.WriteValue(HourlyInterval.ToString())
-                Case Enums.SyncScheduleType.OnceAMonth
+                Case Enums.SyncScheduleType.Monthly
                     writer.WriteAttributeString("method", "Monthly")
                     writer.WriteAttributeString("date", ScheduleDate.ToString())
                     writer.WriteValue(GetUsFormattedTime(ScheduleTime))
-                Case Enums.SyncScheduleType.OnceAWeek
+                Case Enums.SyncScheduleType.Weekly
                     writer.WriteAttributeString("method", "Weekly")
                     writer.WriteAttributeString("day", ScheduleDay.ToString())
                     writer.WriteValue(GetUsFormattedTime(ScheduleTime))
@@ -225,7 +225,7 @@ Partial Public Class CoreSettings
                     writer.WriteValue(GetUsFormattedTime(ScheduleTime))
             End Select
         Catch ex As Exception
-            Logger.Write(My.Resources.Resources.Err_GetXmlFormattedSchedule & ex.Message, Logger.Severity.[Error])
+            Logger.Write(My.Resources.Resources.Err_GetXmlFormattedSchedule & ex.Message, Logger.Severity.Errors)
         End Try
         writer.WriteEndElement()
     End Sub
@@ -243,7 +243,7 @@ Partial Public Class CoreSettings
             ' "7:30 AM". en-US fixes the AM/PM designator regardless of machine culture.
             result = time.ToString("h:m tt", CultureInfo.CreateSpecificCulture("en-US"))
         Catch ex As Exception
-            Logger.Write(My.Resources.Resources.Err_GetUSFormattedTime & ex.Message, Logger.Severity.[Error])
+            Logger.Write(My.Resources.Resources.Err_GetUSFormattedTime & ex.Message, Logger.Severity.Errors)
         End Try
 
         Return result
@@ -285,16 +285,16 @@ Partial Public Class CoreSettings
 
         Try
             Select Case scheduleMethod
-                Case Enums.SyncScheduleType.Disabled
+                Case Enums.SyncScheduleType.Never
                     Return "disabled"
                 Case Enums.SyncScheduleType.Daily
                     Return "daily"
                 Case Enums.SyncScheduleType.Hourly
                     Return "hourly"
                 ' All four month-based variants report the same name.
-                Case Enums.SyncScheduleType.OnceAMonth, Enums.SyncScheduleType.DayOfTheNthWeek, Enums.SyncScheduleType.LastWeekDayOfTheMonth, Enums.SyncScheduleType.LastDayOfTheMonth
+                Case Enums.SyncScheduleType.Monthly, Enums.SyncScheduleType.DayOfTheNthWeek, Enums.SyncScheduleType.LastWeekDayOfTheMonth, Enums.SyncScheduleType.LastDayOfTheMonth
                     Return "monthly"
-                Case Enums.SyncScheduleType.OnceAWeek
+                Case Enums.SyncScheduleType.Weekly
                     Return "weekly"
                 ' An undefined enum value is returned as its numeric text.
                 Case Else
@@ -372,7 +372,7 @@ Partial Public Class CoreSettings
                 End Try
             Next
         Catch ex As Exception
-            Logger.WriteException("when setting back timestamp server URL", ex, Logger.Severity.[Error], "")
+            Logger.WriteException("when setting back timestamp server URL", ex, Logger.Severity.Errors, "")
         End Try
         ' Reached when no backup qualified or an error ended the search. The flag is set on this
         ' path as well as on the success path.

@@ -190,19 +190,19 @@ Partial Public Class CoreSettings
     Private Shared Function GetSearchPatternParentPath(Of ProductFlag As IProductFlag)(flag As ProductFlag) As String
         Dim xPath As String
         Select Case flag.ProductType
-            Case Enums.ProductType.Wsus
+            Case Enums.ProductType.WsusUpdate
                 ' The leading // searches the whole document, so every container with this name
                 ' anywhere is a candidate. For the Intune paths the tenant predicate narrows the
                 ' search to one tenant.
-                xPath = $"//{If(flag.PackageSource = Enums.PackageSource.Patch, "SearchPatterns", "CustomSearchPatterns")}"
-            Case Enums.ProductType.ConfigMgr
-                xPath = $"//{If(flag.PackageSource = Enums.PackageSource.Patch, "Packages", "CustomPackages")}"
+                xPath = $"//{If(flag.PackageSource = Enums.PackageSource.VELVEREN, "SearchPatterns", "CustomSearchPatterns")}"
+            Case Enums.ProductType.ConfigMgrApp
+                xPath = $"//{If(flag.PackageSource = Enums.PackageSource.VELVEREN, "Packages", "CustomPackages")}"
             Case Enums.ProductType.IntuneApp
                 ' The tenant Id is compared as exact text. The Id attribute must be stored in the
                 ' lowercase hyphenated form Guid.ToString() produces.
-                xPath = $"//Tenant[@Id='{flag.TenantId}']/{If(flag.PackageSource = Enums.PackageSource.Patch, CONFIGMGR_APP_FOLDER_NAME, "CustomApplications")}"
+                xPath = $"//Tenant[@Id='{flag.TenantId}']/{If(flag.PackageSource = Enums.PackageSource.VELVEREN, CONFIGMGR_APP_FOLDER_NAME, "CustomApplications")}"
             Case Enums.ProductType.IntuneUpdate
-                xPath = $"//Tenant[@Id='{flag.TenantId}']/{If(flag.PackageSource = Enums.PackageSource.Patch, "Updates", "CustomUpdates")}"
+                xPath = $"//Tenant[@Id='{flag.TenantId}']/{If(flag.PackageSource = Enums.PackageSource.VELVEREN, "Updates", "CustomUpdates")}"
             Case Else
                 ' An unknown product type yields an empty path. Both finders then return Nothing,
                 ' and no update or reset is written.
@@ -279,7 +279,7 @@ Partial Public Class CoreSettings
                         ' Supersedes is written only for Wsus and RecreateAssignments only for the
                         ' Intune types. ConfigMgr gets neither attribute.
                         Select Case flag.ProductType
-                            Case Enums.ProductType.Wsus
+                            Case Enums.ProductType.WsusUpdate
                                 UpdateFlagAttribute(doc, requestNode, "Supersedes", republishInfo.SupersedesOriginalUpdate.ToString().ToLower())
                             Case Enums.ProductType.IntuneApp, Enums.ProductType.IntuneUpdate
                                 UpdateFlagAttribute(doc, requestNode, "RecreateAssignments", republishInfo.RecreateAssignments.ToString().ToLower())
@@ -303,7 +303,7 @@ Partial Public Class CoreSettings
                 ' raised.
                 Dim recreateDetectionInfo As RecreateDetectionFlag = TryCast(flag, RecreateDetectionFlag)
                 ' Recreate detection is not supported for WSUS products
-                If flag.ProductType <> Enums.ProductType.Wsus AndAlso recreateDetectionInfo IsNot Nothing Then
+                If flag.ProductType <> Enums.ProductType.WsusUpdate AndAlso recreateDetectionInfo IsNot Nothing Then
                     If Not recreateDetectionInfo.RecreateDetection Then
                         RemoveRecreateDetectionFlag(doc, searchPatternNode)
                         Exit Sub
@@ -351,9 +351,9 @@ Partial Public Class CoreSettings
         ' continues from that position.
         Using reader As XmlReader = XmlReader.Create(settingsPath)
             ' Navigate to the SearchPatterns or CustomSearchPatterns node depending on the PackageSource provided
-            If MoveToElement(reader, If(packageSource = Enums.PackageSource.Patch, "SearchPatterns", "CustomSearchPatterns")) Then
+            If MoveToElement(reader, If(packageSource = Enums.PackageSource.VELVEREN, "SearchPatterns", "CustomSearchPatterns")) Then
                 ' Now we can start looking for the productId in our SearchPattern nodes
-                Return ParseProductFlags(reader, productId.Value, Enums.ProductType.Wsus, packageSource, Nothing)
+                Return ParseProductFlags(reader, productId.Value, Enums.ProductType.WsusUpdate, packageSource, Nothing)
             End If
         End Using
 
@@ -375,9 +375,9 @@ Partial Public Class CoreSettings
 
         Using reader As XmlReader = XmlReader.Create(settingsPath)
             ' Navigate to the Packages or CustomPackages node depending on the PackageSource provided
-            If MoveToElement(reader, If(packageSource = Enums.PackageSource.Patch, "Packages", "CustomPackages")) Then
+            If MoveToElement(reader, If(packageSource = Enums.PackageSource.VELVEREN, "Packages", "CustomPackages")) Then
                 ' Now we can start looking for the productId in our package nodes
-                Return ParseProductFlags(reader, productId.Value, Enums.ProductType.ConfigMgr, packageSource, Nothing)
+                Return ParseProductFlags(reader, productId.Value, Enums.ProductType.ConfigMgrApp, packageSource, Nothing)
             End If
         End Using
 
@@ -401,7 +401,7 @@ Partial Public Class CoreSettings
             ' Navigate to the Tenant node, just in case we have multiple tenants
             If MoveToElement(reader, "Tenant", "Id", tenantId.ToString()) Then
                 ' Navigate to the Applications or CustomApplications node depending on the PackageSource provided
-                If MoveToElement(reader, If(packageSource = Enums.PackageSource.Patch, CONFIGMGR_APP_FOLDER_NAME, "CustomApplications")) Then
+                If MoveToElement(reader, If(packageSource = Enums.PackageSource.VELVEREN, CONFIGMGR_APP_FOLDER_NAME, "CustomApplications")) Then
                     ' Now we can start looking for the productId in our SearchPattern nodes
                     Return ParseProductFlags(reader, productId.Value, Enums.ProductType.IntuneApp, packageSource, tenantId)
                 End If
@@ -428,7 +428,7 @@ Partial Public Class CoreSettings
             ' Navigate to the Tenant node, just in case we have multiple tenants
             If MoveToElement(reader, "Tenant", "Id", tenantId.ToString()) Then
                 ' Navigate to the Updates or CustomUpdates node depending on the PackageSource provided
-                If MoveToElement(reader, If(packageSource = Enums.PackageSource.Patch, "Updates", "CustomUpdates")) Then
+                If MoveToElement(reader, If(packageSource = Enums.PackageSource.VELVEREN, "Updates", "CustomUpdates")) Then
                     ' Now we can start looking for the productId in our SearchPattern nodes
                     Return ParseProductFlags(reader, productId.Value, Enums.ProductType.IntuneUpdate, packageSource, tenantId)
                 End If
@@ -689,9 +689,9 @@ Partial Public Class CoreSettings
     ''' <param name="productId">ProductId or TenantId corresponding to the target ProductType.</param>
     Public Shared Function GetProductFlags(ByVal settingsPath As String, ByVal target As Enums.ProductType, ByVal packageSource As Enums.PackageSource, ByVal productId As Guid?, Optional ByVal tenantId As Guid? = Nothing) As ProductFlags
         Select Case target
-            Case Enums.ProductType.Wsus
+            Case Enums.ProductType.WsusUpdate
                 Return GetWsusProductFlags(settingsPath, packageSource, productId)
-            Case Enums.ProductType.ConfigMgr
+            Case Enums.ProductType.ConfigMgrApp
                 Return GetConfigMgrProductFlags(settingsPath, packageSource, productId)
             Case Enums.ProductType.IntuneApp
                 ' Guid.Empty counts as missing, because the tenant decides which Tenant element is
@@ -722,13 +722,13 @@ Partial Public Class CoreSettings
             If settingsReader.NodeType = XmlNodeType.Element AndAlso Not settingsReader.IsEmptyElement Then
                 Select Case settingsReader.Name
                     Case "SearchPatterns"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Patch, Enums.ProductType.Wsus))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.VELVEREN, Enums.ProductType.WsusUpdate))
                     Case "CustomSearchPatterns"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Custom, Enums.ProductType.Wsus))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Customer, Enums.ProductType.WsusUpdate))
                     Case "Packages"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Patch, Enums.ProductType.ConfigMgr))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.VELVEREN, Enums.ProductType.ConfigMgrApp))
                     Case "CustomPackages"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Custom, Enums.ProductType.ConfigMgr))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Customer, Enums.ProductType.ConfigMgrApp))
                     Case "Tenant"
                         ' Tenants carry their Id, which applies to the elements that follow
                         If settingsReader.HasAttributes Then
@@ -740,13 +740,13 @@ Partial Public Class CoreSettings
                     ' Patch Intune apps sit under the "Applications" name held in
                     ' CONFIGMGR_APP_FOLDER_NAME.
                     Case CONFIGMGR_APP_FOLDER_NAME
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Patch, Enums.ProductType.IntuneApp))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.VELVEREN, Enums.ProductType.IntuneApp))
                     Case "CustomApplications"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Custom, Enums.ProductType.IntuneApp))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Customer, Enums.ProductType.IntuneApp))
                     Case "Updates"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Patch, Enums.ProductType.IntuneUpdate))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.VELVEREN, Enums.ProductType.IntuneUpdate))
                     Case "CustomUpdates"
-                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Custom, Enums.ProductType.IntuneUpdate))
+                        elements.Add(New ElementInfo(settingsReader.Name, Enums.PackageSource.Customer, Enums.ProductType.IntuneUpdate))
                 End Select
             End If
         End While

@@ -9,7 +9,7 @@ Imports TordeNia
 Partial Public Class CoreSettings
     Inherits Model(Of CoreSettings)
 
-    Private ReadOnly _velverenRegistryProvider As IRegistry = New VelverenRegistry
+    Private ReadOnly _velverenRegistryProvider As IRegistry = New VelverenServiceRegistry
 
     ''' <summary>
     ''' Field initializers run in declaration order, so the registry provider above must stay
@@ -90,11 +90,11 @@ Partial Public Class CoreSettings
         Get
             Return New Dictionary(Of ProductType, List(Of String)) From {
                 {
-                    ProductType.UpdatableApplication,
+                    ProductType.WsusUpdate,
                     If((From product In Me.UpdatableApplications Where product.PublishNow Select product.Product).ToList(), New List(Of String))
                 },
                 {
-                    ProductType.InstallableApplication,
+                    ProductType.ConfigMgrApp,
                     If((From product In Me.InstallableApplications Where product.PublishNow Select product.Product).ToList(), New List(Of String))
                 }
             }
@@ -397,7 +397,7 @@ Partial Public Class CoreSettings
         End Get
     End Property
 
-    Private _ScanSccmConnectionMethod As ScanSccmAuthMethod = ScanSccmAuthMethod.None
+    Private _ScanSccmConnectionMethod As ScanSccmAuthMethod = ScanSccmAuthMethod.CurrentUser
     Public Property ScanSccmConnectionMethod As ScanSccmAuthMethod
         Get
             Return _ScanSccmConnectionMethod

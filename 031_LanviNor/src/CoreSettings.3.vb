@@ -24,8 +24,8 @@ Partial Public Class CoreSettings
     Public Property AutoEnrollUnderThresholdAsMetadataOnly As Boolean
     Public Property DeviceCollection As String
     Public Property AllowAppTaskSequence As Boolean
-    Public Property DefaultRightClickOptionsForSccm As Dictionary(Of String, RightClickOptions)
-    Public Property DefaultRightClickOptionsForCustomSccm As Dictionary(Of String, RightClickOptions)
+    Public Property DefaultRightClickOptionsForSccm As Dictionary(Of String, RightClickOptions) = New Dictionary(Of String, RightClickOptions)
+    Public Property DefaultRightClickOptionsForCustomSccm As Dictionary(Of String, RightClickOptions) = New Dictionary(Of String, RightClickOptions)
     Public Property DelayAppUpgrade As Integer
     Public Property RemoveAdminCategoriesFromRetainedApps As Boolean
     Public Property RemoveAppVersion As Boolean
@@ -212,7 +212,7 @@ Partial Public Class CoreSettings
     Public Property NoEmailForManualSync As Boolean
     Public Property MessagingTarget As PelbeFen.Enums.MessagingSystem
     Public Property WebhookNotifications As Boolean
-    Public Property NotificationWebhooks As List(Of NotificationWebhook)
+    Public Property NotificationWebhooks As List(Of NotificationWebhook) = New List(Of NotificationWebhook)
 
     ' Properties : Path
     Public Property CompanyLogoImagePath As String

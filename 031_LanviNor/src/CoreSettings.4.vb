@@ -298,7 +298,7 @@ Partial Public Class CoreSettings
             ' On the first save there are no settings files yet. In that case no backup is
             ' made, and nothing is copied to SettingsBackupFolder.
             If settingFiles.Any Then
-                Dim backupSettingsManager As New SettingsBackupManager
+                Dim backupSettingsManager As New AlroRex.Settings.SettingsBackupManager
                 ' The backup is taken before SaveTo overwrites the file, so the cabinet holds
                 ' the previous settings. It is always written next to SettingsPath, even when
                 ' filename points elsewhere. Up to MAX_SETTINGS_FILE_TO_RETAIN (50) copies are

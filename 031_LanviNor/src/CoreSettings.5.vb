@@ -150,17 +150,17 @@ Partial Public Class CoreSettings
                 oXmlWriter.WriteStartElement("Proxy")
                 oXmlWriter.WriteAttributeString("method", Me.ProxyMethod.ToString())
 
-                ' For ProxyMethods.None only the method attribute is kept, and the server name
+                ' For ProxyMethods.NoProxy only the method attribute is kept, and the server name
                 ' and port are dropped.
-                If Me.ProxyMethod <> ProxyMethods.None Then
+                If Me.ProxyMethod <> ProxyMethods.NoProxy Then
                     oXmlWriter.WriteStartElement("Server")
                     oXmlWriter.WriteAttributeString("name", Me.ProxyUrl)
                     oXmlWriter.WriteAttributeString("port", Me.ProxyPort.ToString())
                     oXmlWriter.WriteEndElement()
 
-                    ' Proxy credentials are written only for AutoDetect. For the other methods
+                    ' Proxy credentials are written only for ExpliciteProxyWithAuth. For the other methods
                     ' only the server is stored.
-                    If Me.ProxyMethod = ProxyMethods.AutoDetect Then
+                    If Me.ProxyMethod = ProxyMethods.ExpliciteProxyWithAuth Then
                         oXmlWriter.WriteStartElement("Authentication")
                         oXmlWriter.WriteAttributeString("login", Me.ProxyLogin)
                         oXmlWriter.WriteAttributeString("password", EncryptPassword(Me.ProxyPassword))
@@ -316,7 +316,7 @@ Partial Public Class CoreSettings
                                                     Me.AutoEnrollApplicationsThreshold.ToString())
 
                     ' Username and password are stored only for database authentication.
-                    If (ScanSccmConnectionMethod = ScanSccmAuthMethod.dbType) Then
+                    If (ScanSccmConnectionMethod = ScanSccmAuthMethod.SqlUser) Then
                         oXmlWriter.WriteAttributeString("Password", EncryptPassword(ScanSccmPassword))
                         oXmlWriter.WriteAttributeString("Username", Me.ScanSccmUsername)
                     End If
@@ -417,14 +417,14 @@ Partial Public Class CoreSettings
                     ' repeats for every pattern list below.
                     For Each installableApplication As SearchPattern In Me.InstallableApplications
                         Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                            Function(p) installableApplication.ProductId = p?.ProductId)
+                            Function(p) installableApplication.ProductId = p?.ObjectId)
 
                         If productFlag IsNot Nothing Then
                             installableApplication.UpdateFlags(productFlag)
                         End If
-                        ' Standard and custom installables share ProductType.Installable. Only
+                        ' Standard and custom installables share ProductType.ConfigMgrApp. Only
                         ' the parent element, Packages or CustomPackages, tells them apart.
-                        installableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.Installable)
+                        installableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.ConfigMgrApp)
                     Next
 
                     ' The warning counts standard and custom installables together and is
@@ -441,12 +441,12 @@ Partial Public Class CoreSettings
                     For Each installableApplication As SearchPattern In Me.CustomInstallableApplications
 
                         Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                            Function(p) installableApplication.ProductId = p?.ProductId)
+                            Function(p) installableApplication.ProductId = p?.ObjectId)
 
                         If productFlag IsNot Nothing Then
                             installableApplication.UpdateFlags(productFlag)
                         End If
-                        installableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.Installable)
+                        installableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.ConfigMgrApp)
                     Next
                     oXmlWriter.WriteEndElement()
 
@@ -463,12 +463,12 @@ Partial Public Class CoreSettings
                 For Each updatableApplication As SearchPattern In Me.UpdatableApplications
 
                     Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                        Function(p) updatableApplication.ProductId = p?.ProductId)
+                        Function(p) updatableApplication.ProductId = p?.ObjectId)
 
                     If productFlag IsNot Nothing Then
                         updatableApplication.UpdateFlags(productFlag)
                     End If
-                    updatableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.Updatable)
+                    updatableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.WsusUpdate)
                 Next
                 oXmlWriter.WriteEndElement()
 
@@ -477,12 +477,12 @@ Partial Public Class CoreSettings
                 For Each updatableApplication As SearchPattern In Me.CustomUpdatableApplications
 
                     Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                        Function(p) updatableApplication.ProductId = p?.ProductId)
+                        Function(p) updatableApplication.ProductId = p?.ObjectId)
 
                     If productFlag IsNot Nothing Then
                         updatableApplication.UpdateFlags(productFlag)
                     End If
-                    updatableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.Updatable)
+                    updatableApplication.WriteXmlFormattedPattern(oXmlWriter, ProductType.WsusUpdate)
                 Next
                 oXmlWriter.WriteEndElement()
 
@@ -491,9 +491,9 @@ Partial Public Class CoreSettings
 #Region "Intune Publishing"
 
                 ' The Intune block appears only if at least one tenant passes
-                ' ShouldProcess(False). Once it does, every tenant in IntuneTenants is
+                ' ShouldProcess(). Once it does, every tenant in IntuneTenants is
                 ' written, including those that would not pass.
-                If Me.IntuneTenants.Any(Function(t) t.ShouldProcess(False)) Then
+                If Me.IntuneTenants.Any(Function(t) t.ShouldProcess()) Then
                     oXmlWriter.WriteComment("   Intune Publishing   ")
                     oXmlWriter.WriteStartElement("IntuneTenants")
                     oXmlWriter.WriteAttributeString("RetainCryptoInfo",
@@ -602,13 +602,13 @@ Partial Public Class CoreSettings
                             For Each installableApplication As SearchPattern In tenant.EnabledApplications
 
                                 Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                                    Function(p) installableApplication.ProductId = p?.ProductId)
+                                    Function(p) installableApplication.ProductId = p?.ObjectId)
 
                                 If productFlag IsNot Nothing Then
                                     installableApplication.UpdateFlags(productFlag)
                                 End If
                                 installableApplication.WriteXmlFormattedPattern(oXmlWriter,
-                                                                              ProductType.Intune_Application)
+                                                                              ProductType.IntuneApp)
                             Next
                             oXmlWriter.WriteEndElement()
                         End If
@@ -617,13 +617,13 @@ Partial Public Class CoreSettings
                             For Each installableApplication As SearchPattern In tenant.EnabledCustomApplications
 
                                 Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                                    Function(p) installableApplication.ProductId = p?.ProductId)
+                                    Function(p) installableApplication.ProductId = p?.ObjectId)
 
                                 If productFlag IsNot Nothing Then
                                     installableApplication.UpdateFlags(productFlag)
                                 End If
                                 installableApplication.WriteXmlFormattedPattern(oXmlWriter,
-                                                                              ProductType.Intune_Application)
+                                                                              ProductType.IntuneApp)
                             Next
                             oXmlWriter.WriteEndElement()
                         End If
@@ -633,13 +633,13 @@ Partial Public Class CoreSettings
                             For Each installableApplication As SearchPattern In tenant.EnabledUpdates
 
                                 Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                                    Function(p) installableApplication.ProductId = p?.ProductId)
+                                    Function(p) installableApplication.ProductId = p?.ObjectId)
 
                                 If productFlag IsNot Nothing Then
                                     installableApplication.UpdateFlags(productFlag)
                                 End If
                                 installableApplication.WriteXmlFormattedPattern(oXmlWriter,
-                                                                              ProductType.Intune_Update)
+                                                                              ProductType.IntuneUpdate)
                             Next
                             oXmlWriter.WriteEndElement()
                         End If
@@ -650,13 +650,13 @@ Partial Public Class CoreSettings
                             For Each installableApplication As SearchPattern In tenant.EnabledCustomUpdates
 
                                 Dim productFlag As ProductFlags = productFlagsList?.FirstOrDefault(
-                                    Function(p) installableApplication.ProductId = p?.ProductId)
+                                    Function(p) installableApplication.ProductId = p?.ObjectId)
 
                                 If productFlag IsNot Nothing Then
                                     installableApplication.UpdateFlags(productFlag)
                                 End If
                                 installableApplication.WriteXmlFormattedPattern(oXmlWriter,
-                                                                              ProductType.Intune_Update)
+                                                                              ProductType.IntuneUpdate)
                             Next
                             oXmlWriter.WriteEndElement()
                         End If
@@ -833,7 +833,7 @@ Partial Public Class CoreSettings
 
             File.Move(oTempFile.FullName, oSettingsFile.FullName)
         Else
-            Write("Unable to save the current Settings to a temporary file", Severity.ProcessError)
+            Write("Unable to save the current Settings to a temporary file", Severity.Errors)
             Throw New IOException($"Unable to save the current Settings to a temporary file. {oTempFile.FullName}")
         End If
 

@@ -94,7 +94,7 @@ Partial Public Class CoreSettings
             If options.ConfigMgrAppProgramVisibility <> ProgramVisibility.Normal Then writer.WriteElementString("ProgramVisibility", CStr(options.ConfigMgrAppProgramVisibility))
             If Not options.InheritProgramVisibility Then writer.WriteElementString(NameOf(RightClickOptions.InheritProgramVisibility), CStr(options.InheritProgramVisibility))
             If options.ConfigMgrAppRestartBehavior <> RestartBehavior.BasedOnExitCode Then writer.WriteElementString("RestartBehavior", CStr(options.ConfigMgrAppRestartBehavior))
-            If options.ConfigMgrAppLogonRequirement <> LogonRequirement.WhetherOrNot Then writer.WriteElementString("LogonRequirement", CStr(options.ConfigMgrAppLogonRequirement))
+            If options.ConfigMgrAppLogonRequirement <> LogonRequirement.LoggedOnOrOff Then writer.WriteElementString("LogonRequirement", CStr(options.ConfigMgrAppLogonRequirement))
             If Not options.InheritLogonRequirement Then writer.WriteElementString(NameOf(RightClickOptions.InheritLogonRequirement), CStr(options.InheritLogonRequirement))
 
             If options.ExcludedFromAutoEnroll Then writer.WriteElementString(NameOf(RightClickOptions.ExcludedFromAutoEnroll), CStr(options.ExcludedFromAutoEnroll))
@@ -123,7 +123,7 @@ Partial Public Class CoreSettings
 
             ' SCCM
             If Not String.IsNullOrEmpty(options.SccmFolder) Then writer.WriteElementString(NameOf(RightClickOptions.SccmFolder), options.SccmFolder)
-            If options.SccmAppUpdateMode <> UpdateMode.SupersedeOnly Then _
+            If options.SccmAppUpdateMode <> UpdateMode.Update Then _
                 writer.WriteElementString(NameOf(RightClickOptions.SccmAppUpdateMode), options.SccmAppUpdateMode.ToString())
             ' A null EnableSccmAppRetention writes nothing. When it is True, the range and both
             ' retention flags must have values; otherwise .Value throws and the rest of this

@@ -138,10 +138,10 @@ Partial Public Class CoreSettings
             Dim selectedMethod As String = xElement.Attribute("method").Value
 
             ' Set type
-            If selectedMethod = ProxyMethods.None.ToString Then
-                ProxyMethod = ProxyMethods.None
-            ElseIf selectedMethod = ProxyMethods.UserProvided.ToString Then
-                ProxyMethod = ProxyMethods.UserProvided
+            If selectedMethod = ProxyMethods.NoProxy.ToString Then
+                ProxyMethod = ProxyMethods.NoProxy
+            ElseIf selectedMethod = ProxyMethods.ExpliciteProxyWithAuth.ToString Then
+                ProxyMethod = ProxyMethods.ExpliciteProxyWithAuth
                 ' Set values
                 For Each xNode As XElement In xElement.Elements
                     Select Case xNode.Name
@@ -157,8 +157,8 @@ Partial Public Class CoreSettings
                             ProxyPassword = DecryptPassword(xNode.Attribute("password").Value)
                     End Select
                 Next
-            ElseIf selectedMethod = ProxyMethods.System.ToString Then
-                ProxyMethod = ProxyMethods.System
+            ElseIf selectedMethod = ProxyMethods.ExpliciteProxyWithoutAuth.ToString Then
+                ProxyMethod = ProxyMethods.ExpliciteProxyWithoutAuth
                 ' We might have saved a value for the system proxy port or name
                 For Each xNode As XElement In xElement.Elements
                     If xNode.Name = "Server" Then
@@ -326,9 +326,9 @@ Partial Public Class CoreSettings
                                 ' default, applies.
                                 If IsNothing(targetAttr) AndAlso nodeElement.Attribute("target") IsNot Nothing Then
                                     Dim webhook As New NotificationWebhook(label:=nodeElement.Attribute("label").Value,
-                                                                           uri:=hook,
-                                                                           category:=[Enum].Parse(GetType(NotificationCategory), nodeElement.Attribute("notifyLevel").Value),
-                                                                           id:=[Enum].Parse(GetType(MessagingSystem), nodeElement.Attribute("target").Value))
+                                                                           webHook:=hook,
+                                                                           notifyLevel:=[Enum].Parse(GetType(NotificationCategory), nodeElement.Attribute("notifyLevel").Value),
+                                                                           messagingSystem:=[Enum].Parse(GetType(MessagingSystem), nodeElement.Attribute("target").Value))
 
                                     If Not IsNothing(detailedAttr) Then
                                         webhook.PerProductNotifications = useDetailedNotifications
@@ -366,7 +366,7 @@ Partial Public Class CoreSettings
                                                         ' without a log entry.
                                                         If IntuneTenants.Any Then
                                                             For Each tenantId In subNode.Elements
-                                                                Dim t = IntuneTenants.FirstOrDefault(Function(tenant) tenant.Id = tenantId.Value)
+                                                                Dim t = IntuneTenants.FirstOrDefault(Function(tenant) String.Equals(tenant.Id.ToString(), tenantId.Value, StringComparison.OrdinalIgnoreCase))
                                                                 If t IsNot Nothing Then webhook.Tenants.Add(t)
                                                             Next
                                                         End If

@@ -70,7 +70,7 @@ Partial Public Class CoreSettings
     Private _TotalCVECount As Integer
     Private _TotalWsusCVECount As Integer
     Private _smsSiteId As String
-    Private _proxyMethod As ProxyMethods = ProxyMethods.None
+    Private _proxyMethod As ProxyMethods = ProxyMethods.NoProxy
     Private _proxyUrl As String = String.Empty
     Private _proxyPort As Integer = 8080
     Private _proxyLogin As String = String.Empty

@@ -316,17 +316,17 @@ namespace PelreLix
                 Port = smtpPort,
                 EnableSsl = useTls,
                 DeliveryMethod = SmtpDeliveryMethod.Network,
-                UseDefaultCredentials = authMethod == Enums.SmtpAuthenticationMethod.Windows
+                UseDefaultCredentials = authMethod == Enums.SmtpAuthenticationMethod.System
             };
-            // Credentials are set only for Basic, and UseDefaultCredentials above is true only for
-            // Windows.
-            if (authMethod == Enums.SmtpAuthenticationMethod.Basic)
+            // Credentials are set only for UserCredentials, and UseDefaultCredentials above is true
+            // only for System.
+            if (authMethod == Enums.SmtpAuthenticationMethod.UserCredentials)
             {
                 smtpClient.Credentials = new NetworkCredential(login, password);
             }
             smtpClient.Host = smtpServer;
             // The password is deliberately kept out of this debug line.
-            Logger.Write($"SmtpClient created: [Server: {smtpServer}] [Port: {smtpPort}] [EnableSsl: {useTls}] [AuthMethod: {authMethod}] [UseDefaultCredentials: {authMethod == Enums.SmtpAuthenticationMethod.Windows}]", Logger.Severity.Debug);
+            Logger.Write($"SmtpClient created: [Server: {smtpServer}] [Port: {smtpPort}] [EnableSsl: {useTls}] [AuthMethod: {authMethod}] [UseDefaultCredentials: {authMethod == Enums.SmtpAuthenticationMethod.System}]", Logger.Severity.Debug);
             return smtpClient;
         }
 

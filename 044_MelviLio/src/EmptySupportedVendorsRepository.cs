@@ -1,4 +1,5 @@
 using TordeNia;
+using AlroRex.Repositories.Interfaces;
 using System.Threading.Tasks;
 
 namespace MelviLio

@@ -1,6 +1,7 @@
 using PelbeFen;
 using VellaRix;
 using TordeNia;
+using AlroRex.Factories.Interfaces;
 using System;
 using System.Collections.Generic;
 using System.IO;

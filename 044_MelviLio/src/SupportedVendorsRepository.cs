@@ -7,6 +7,9 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.OpenAPIs.Exceptions;
 using VellaRix;
 using TordeNia;
+using AlroRex.Factories.Interfaces;
+using AlroRex.Repositories.Interfaces;
+using AlroRex.Utilities;
 
 namespace MelviLio
 {

@@ -1,5 +1,6 @@
 using System;
 using TordeNia;
+using AlroRex.Factories.Interfaces;
 
 namespace MelviLio
 {

@@ -37,12 +37,12 @@ namespace Microsoft.UpdateServices.Administration
         }
     }
 
-    public interface IUpdateServer
+    public partial interface IUpdateServer
     {
         IUpdateServerConfiguration GetConfiguration();
     }
 
-    public interface IUpdateServerConfiguration
+    public partial interface IUpdateServerConfiguration
     {
         void SetSigningCertificate(string pfxPath, string password);
 
@@ -60,7 +60,7 @@ namespace Microsoft.UpdateServices.Administration
         }
     }
 
-    internal class FolderUpdateServer : IUpdateServer
+    internal partial class FolderUpdateServer : IUpdateServer
     {
         private readonly string _folder;
 
@@ -79,7 +79,7 @@ namespace Microsoft.UpdateServices.Administration
     /// Keeps the signing certificate (public part, DER) as SigningCertificate.cer in the server folder.
     /// A new certificate only takes effect on Save().
     /// </summary>
-    internal class FolderUpdateServerConfiguration : IUpdateServerConfiguration
+    internal partial class FolderUpdateServerConfiguration : IUpdateServerConfiguration
     {
         private readonly string _certificateFile;
         private byte[] _pendingCertificate;

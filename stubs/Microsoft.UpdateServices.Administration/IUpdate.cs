@@ -5,7 +5,7 @@ using System.Collections.Generic;
 
 namespace Microsoft.UpdateServices.Administration
 {
-    public interface IUpdate
+    public partial interface IUpdate
     {
         IList<Uri> AdditionalInformationUrls { get; }
 
@@ -20,7 +20,7 @@ namespace Microsoft.UpdateServices.Administration
         void ExportPackageMetadata(string path);
     }
 
-    public class UpdateRevisionId
+    public partial class UpdateRevisionId
     {
         public UpdateRevisionId(Guid updateId)
         {
@@ -59,7 +59,8 @@ namespace Microsoft.UpdateServices.Administration
 
     public enum UpdateCategoryType
     {
-        Product
+        Product,
+        Company
     }
 
     public enum CatalogSource

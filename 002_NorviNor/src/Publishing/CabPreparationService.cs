@@ -11,27 +11,19 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using Microsoft.UpdateServices.Administration;
+using AlroRex;
 using AlroRex.Certificate;
 using AlroRex.Net;
 using AlroRex.Notifications;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using AlroRex.SoftwareUpdatePoint;
 using static PelbeFen.Enums;
 using TorriLor;
 using CylaTra;
 using TordeNia;
-using TordeNia.Export.SCCM;
-using TordeNia.Export.SCCM.Publisher;
-using RallaTix_MsiReader.Enums;
-using NorviNor.Core.Constants;
-using NorviNor.Core.Extensions;
-using NorviNor.Core.Helpers;
-using NorviNor.Core.Interfaces;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using StatusTypes = PelbeFen.Enums.StatusTypes;
 
 namespace NorviNor.Publishing
 {

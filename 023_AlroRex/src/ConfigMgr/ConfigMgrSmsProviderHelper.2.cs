@@ -212,7 +212,7 @@ namespace AlroRex.ConfigMgr
             }
             return string.Empty;
         }
-        private Microsoft.ConfigurationManagement.ApplicationManagement.DeploymentType CreateDeploymentType(SmsApplication smsApp)
+        internal Microsoft.ConfigurationManagement.ApplicationManagement.DeploymentType CreateDeploymentType(SmsApplication smsApp)
         {
             var msiInstaller = new Microsoft.ConfigurationManagement.ApplicationManagement.ScriptInstaller();
             msiInstaller.InstallCommandLine = "RallaTix-ScriptRunner.exe /InstallPackage";
@@ -459,7 +459,7 @@ namespace AlroRex.ConfigMgr
             }
         }
 
-        private void UpdateDependencies(List<string> dependentAppList, Microsoft.ConfigurationManagement.ApplicationManagement.ObjectId oldDTID, Microsoft.ConfigurationManagement.ApplicationManagement.ObjectId newDTID)
+        internal void UpdateDependencies(List<string> dependentAppList, Microsoft.ConfigurationManagement.ApplicationManagement.ObjectId oldDTID, Microsoft.ConfigurationManagement.ApplicationManagement.ObjectId newDTID)
         {
             try
             {
@@ -479,7 +479,7 @@ namespace AlroRex.ConfigMgr
             }
         }
 
-        private List<string> GetDependentAppIdList(string appId)
+        internal List<string> GetDependentAppIdList(string appId)
         {
             var appList = new List<string>();
 

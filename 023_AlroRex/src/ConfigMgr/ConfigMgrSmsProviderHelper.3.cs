@@ -28,7 +28,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="oldDeploymentType"></param>
         /// <param name="newDeploymentType"></param>
         /// <seealso cref="https://msdn.microsoft.com/en-us/library/jj667168.aspx" />
-        static void CopySupersedenceRelationships(DeploymentType oldDeploymentType, DeploymentType newDeploymentType)
+        internal static void CopySupersedenceRelationships(DeploymentType oldDeploymentType, DeploymentType newDeploymentType)
         {
             // Old is checked before new, so when both are null the exception names
             // oldDeploymentType.
@@ -216,7 +216,7 @@ namespace AlroRex.ConfigMgr
             return modelNamesRevisions;
         }
 
-        private AppManWrapper GetApplicationFromModelName(string modelName)
+        internal AppManWrapper GetApplicationFromModelName(string modelName)
         {
             // SMS_ApplicationLatest = Get most configured recent version of each application object
             WqlResultObject resultObject = GetInstanceByIdentifier("SMS_ApplicationLatest.ModelName='" + modelName + "'");
@@ -237,7 +237,7 @@ namespace AlroRex.ConfigMgr
         /// An unknown package id gives an empty model name, so the lookup finds nothing and null is
         /// returned.
         /// </summary>
-        private AppManWrapper GetApplicationFromPackageId(string packageId) => GetApplicationFromModelName(GetApplicationModelNameFromPackageId(packageId));
+        internal AppManWrapper GetApplicationFromPackageId(string packageId) => GetApplicationFromModelName(GetApplicationModelNameFromPackageId(packageId));
 
         public AppManWrapper GetApplicationFromCIID(string appCIID)
         {
@@ -336,7 +336,7 @@ namespace AlroRex.ConfigMgr
         /// </summary>
         /// <param name="packageId"></param>
         /// <returns></returns>
-        private string GetApplicationModelNameFromPackageId(string packageId)
+        internal string GetApplicationModelNameFromPackageId(string packageId)
         {
             // SMS_CIContentPackage = Content based on content. Package only.
             Logger.Write("Searching for application model name for " + packageId, Logger.Severity.Debug);
@@ -359,7 +359,7 @@ namespace AlroRex.ConfigMgr
         /// </summary>
         /// <param name="appModelName"></param>
         /// <returns></returns>
-        private string ConvertApplicationModelNameToCIID(string appModelName)
+        internal string ConvertApplicationModelNameToCIID(string appModelName)
         {
             // SMS_Application = Method parameter for class SMS_CIPackageInfo
             // SMS_ApplicationLatest = Get most recent version of each application object

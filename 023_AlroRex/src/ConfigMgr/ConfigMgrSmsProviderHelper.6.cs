@@ -307,7 +307,7 @@ public partial class ConfigMgrSmsProviderHelper
         return result;
     }
 
-    private SmsCategory? GetCategory(string categoryName, string categoryTypeName)
+    internal SmsCategory? GetCategory(string categoryName, string categoryTypeName)
     {
         try
         {

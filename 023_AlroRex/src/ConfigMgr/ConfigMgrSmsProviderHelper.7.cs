@@ -229,7 +229,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="propertyName"></param>
         /// <param name="valueName"></param>
         /// <returns></returns>
-        private string GetEmbeddedPropertyValue(WqlResultObject component, string propertyName, string valueName)
+        internal string GetEmbeddedPropertyValue(WqlResultObject component, string propertyName, string valueName)
         {
             try
             {
@@ -342,7 +342,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="stringToSplit"></param>
         /// <param name="splitChar"></param>
         /// <returns></returns>
-        private List<string> SplitStringByChar(string stringToSplit, char splitChar)
+        internal List<string> SplitStringByChar(string stringToSplit, char splitChar)
         {
             List<string> result = new List<string>();
             try
@@ -396,7 +396,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="methodName">The name of the method to execute</param>
         /// <param name="parameters">The indexed parameters of the method</param>
         /// <returns></returns>
-        private WqlArrayItems ExecuteMethod(string className, string methodName, Dictionary<string, object> parameters)
+        internal WqlArrayItems ExecuteMethod(string className, string methodName, Dictionary<string, object> parameters)
         {
             return ExecuteWithRetry(() => _connectionManager.ExecuteMethod(className, methodName, parameters) as WqlArrayItems, "while executing a WMI method. Will attempt again after reconnecting to the SMS Provider [Class: " + className + "] [Method: " + methodName + "]");
         }
@@ -406,7 +406,7 @@ namespace AlroRex.ConfigMgr
         /// </summary>
         /// <param name="className">The name of the WMI class</param>
         /// <returns></returns>
-        private WqlResultObject CreateInstance(string className)
+        internal WqlResultObject CreateInstance(string className)
         {
             return ExecuteWithRetry(() => _connectionManager.CreateInstance(className) as WqlResultObject, "while creating a new instance of " + className + ". Will attempt again after reconnecting to the SMS Provider");
         }
@@ -417,7 +417,7 @@ namespace AlroRex.ConfigMgr
         /// <example>SMS_Package.PackageID="FRA00030"</example>
         /// <param name="classAndIdentifier"></param>
         /// <returns></returns>
-        private WqlResultObject GetInstanceByIdentifier(string classAndIdentifier)
+        internal WqlResultObject GetInstanceByIdentifier(string classAndIdentifier)
         {
             return ExecuteWithRetry(() => _connectionManager.GetInstance(classAndIdentifier) as WqlResultObject, "while getting an instance of " + classAndIdentifier + ". Will attempt again after reconnecting to the SMS Provider");
 
@@ -428,7 +428,7 @@ namespace AlroRex.ConfigMgr
         /// </summary>
         /// <param name="className">The name of the WMI class</param>
         /// <returns></returns>
-        private List<WqlResultObject> GetAllInstances(string className, string properties = "*")
+        internal List<WqlResultObject> GetAllInstances(string className, string properties = "*")
         {
             List<WqlResultObject> resultObjects = new List<WqlResultObject>();
             // properties is inserted into the query as is and must be valid WQL column text.
@@ -453,7 +453,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="filter">The where clause to filter the instances</param>
         /// <param name="properties">The columns to return</param>
         /// <returns></returns>
-        private WqlResultObject GetFilteredInstance(string classname, string filter, string properties = "*")
+        internal WqlResultObject GetFilteredInstance(string classname, string filter, string properties = "*")
         {
             return GetFilteredInstances(classname, filter, properties).FirstOrDefault();
         }
@@ -465,7 +465,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="filter">The where clause to filter the instances</param>
         /// <param name="properties">The columns to return</param>
         /// <returns></returns>
-        private List<WqlResultObject> GetFilteredInstances(string classname, string filter, string properties = "*")
+        internal List<WqlResultObject> GetFilteredInstances(string classname, string filter, string properties = "*")
         {
             // filter is inserted into the query unescaped. Callers must escape any literals in it
             // themselves.
@@ -493,7 +493,7 @@ namespace AlroRex.ConfigMgr
         /// </summary>
         /// <param name="query"></param>
         /// <returns></returns>
-        private WqlQueryResultsObject ExecuteQuery(string query)
+        internal WqlQueryResultsObject ExecuteQuery(string query)
         {
             return ExecuteWithRetry(() => _connectionManager.QueryProcessor.ExecuteQuery(query) as WqlQueryResultsObject, "while executing a WMI query. Will attempt again after reconnecting to the SMS Provider [Query: " + query + "]");
         }

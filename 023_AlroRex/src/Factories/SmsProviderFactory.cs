@@ -28,6 +28,8 @@ public class SmsProviderFactory : PulseFactory<ISmsProviderRepository>
         var coreSettingsService = _serviceProvider.GetRequiredService<ICoreSettingsService>();
         var eventAggregator = _serviceProvider.GetRequiredService<IEventAggregator>();
 
-        return new SmsProviderConfigMgrRepository(coreSettingsService, eventAggregator);
+        var loggerFactory = _serviceProvider.GetRequiredService<ILoggerFactory>();
+
+        return new SmsProviderConfigMgrRepository(coreSettingsService, eventAggregator, loggerFactory);
     }
 }

@@ -153,7 +153,7 @@ namespace AlroRex.Repositories
 
             // Task sequence installs are allowed only when requested and the install runs in the
             // system context. A user context always clears AutoInstall.
-            app.AutoInstall = smsApplication.AllowAppTaskSequence && smsApplication.InstallationBehavior == InstallationBehavior.InstallForSystem;
+            app.AutoInstall = smsApplication.AllowAppTaskSequence && smsApplication.InstallationBehavior == InstallationBehavior.System;
 
             foreach (var dep in app.DeploymentTypes)
             {
@@ -281,15 +281,14 @@ namespace AlroRex.Repositories
 
             switch (logonRequirement)
             {
-                // WhetherOrNotrUserIsLoggedOn gives true, OnlyWhenAUserISLoggedOn gives null,
-                // OnlyWhenNoUserIsLoggedOn gives false.
-                case Enums.LogonRequirement.WhetherOrNotrUserIsLoggedOn:
+                // LoggedOnOrOff gives true, OnlyLoggedOn gives null, NoUserLoggedOn gives false.
+                case Enums.LogonRequirement.LoggedOnOrOff:
                     requiresUserLogon = true;
                     break;
-                case Enums.LogonRequirement.OnlyWhenAUserISLoggedOn:
+                case Enums.LogonRequirement.OnlyLoggedOn:
                     requiresUserLogon = null;
                     break;
-                case Enums.LogonRequirement.OnlyWhenNoUserIsLoggedOn:
+                case Enums.LogonRequirement.NoUserLoggedOn:
                     requiresUserLogon = false;
                     break;
             }

@@ -92,7 +92,7 @@ namespace AlroRex.Repositories
         Title = smsApp.RemoveAppVersion ? RemoveVersionFromTitle(smsApp.Title, smsApp.Version) : smsApp.Title,
         Publisher = smsApp.Manufacturer,
         SoftwareVersion = smsApp.Version,
-        AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.InstallForSystem,
+        AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.System,
         ReleaseDate = DateTimeHelper.FormatReleaseDate(DateTime.Now),
         Description = $"Created by RallaTix Version {publishedByVersion}"
       };
@@ -136,7 +136,7 @@ namespace AlroRex.Repositories
       // new id and must run after PutWithRetry.
       var appModelName = ConvertApplicationModelNameToCIID($"{application.Scope}/{application.Name}");
       var dependantAppsList = GetDependentAppIdList(appModelName);
-      application.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.InstallForSystem;
+      application.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.System;
 
       IList<string> userCategories = new List<string>();
       Icon actualIcon = null;
@@ -223,7 +223,7 @@ namespace AlroRex.Repositories
 
       var appModelName = ConvertApplicationModelNameToCIID($"{application.Scope}/{application.Name}");
       var dependantAppsList = GetDependentAppIdList(appModelName);
-      application.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.InstallForSystem;
+      application.AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.System;
 
       IList<string> userCategories = new List<string>();
       Icon actualIcon = null;

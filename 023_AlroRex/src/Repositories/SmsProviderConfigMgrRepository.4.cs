@@ -30,7 +30,7 @@ namespace AlroRex.Repositories
             // Only the first deployment type is read and rewritten; any others keep their exit
             // codes.
             ScriptInstaller deploymentInstaller = (ScriptInstaller)app.DeploymentTypes.First().Installer;
-            var currentExitCodes = ((MsiInstaller)deploymentInstaller).ExitCodes;
+            var currentExitCodes = deploymentInstaller.ExitCodes;
 
             if (ReturnCodesChanged(returnCodes, currentExitCodes))
             {
@@ -43,7 +43,7 @@ namespace AlroRex.Repositories
                     _logger.LogInformation($"Setting return code: {returnCode.Code.Value} - Type: {returnCode.Type.GetDescription()}");
                 }
 
-                ((MsiInstaller)deploymentInstaller).ExitCodes = returnCodes.ConvertAll(rc => new ExitCode()
+                deploymentInstaller.ExitCodes = returnCodes.ConvertAll(rc => new ExitCode()
                 {
                     Code = rc.Code.Value,
                     Class = ResolveExitCodeClass(rc.Type),
@@ -139,7 +139,7 @@ namespace AlroRex.Repositories
                     return ExitCodeClass.SoftReboot;
                 case ReturnCodeType.HardReboot:
                     return ExitCodeClass.HardReboot;
-                case ReturnCodeType.Fast:
+                case ReturnCodeType.Retry:
                     return ExitCodeClass.FastRetry;
                 case ReturnCodeType.Success:
                 default:
@@ -258,9 +258,9 @@ namespace AlroRex.Repositories
 
             if (arm64)
             {
-                // osRequirement is not applied to ARM64; passing NotApplicable means server
+                // osRequirement is not applied to ARM64; passing Workstations means server
                 // platforms are always excluded for this architecture.
-                foreach (OSDetails os in GetWindowsSupportedPlatforms("ARM64", OSRequirement.NotApplicable, win10Exclusion))
+                foreach (OSDetails os in GetWindowsSupportedPlatforms("ARM64", OSRequirement.Workstations, win10Exclusion))
                 {
                     if (GetPlatformFromArchitecture(os.UniqueID, ApplicationRequirementArchitecture.ARM64))
                     {
@@ -286,9 +286,9 @@ namespace AlroRex.Repositories
                     archList.Add("All ARM64");
                 }
                 string arch = string.Join(", ", archList);
-                string osReqString = osRequirement != OSRequirement.All ? $" {osRequirement}" : "";
-                // Example: x64 and x86 with ServerOnly give "Operating System One of {All x64, All
-                // x86 ServerOnly}"; with All the suffix is omitted.
+                string osReqString = osRequirement != OSRequirement.None ? $" {osRequirement}" : "";
+                // Example: x64 and x86 with Servers give "Operating System One of {All x64, All
+                // x86 Servers}"; with None the suffix is omitted.
                 string annotationString = $"Operating System One of {{{arch}{osReqString}}}";
                 OperatingSystemExpression osExpression = new OperatingSystemExpression(ExpressionOperator.OneOf, osExpressions);
                 // Each call names the rule from a fresh GUID, so repeated calls add distinct rules
@@ -331,12 +331,12 @@ namespace AlroRex.Repositories
                 // quote is not doubled again; for example a'b becomes a\'b inside the WQL literal.
                 // A null or whitespace architecture adds no platform filter.
                 string platform = !string.IsNullOrWhiteSpace(architecture) ? $" AND OSPlatform='{architecture.Replace("\\", "\\\\").Replace("'", "\\'")}'" : "";
-                // ServerOnly keeps only display texts containing Server, All adds no filter, and
-                // every other value, NotApplicable included, excludes server platforms.
+                // Servers keeps only display texts containing Server, None adds no filter, and
+                // Workstations excludes server platforms.
                 string serverExclusion = osRequirement switch
                 {
-                    OSRequirement.ServerOnly => " AND DisplayText LIKE '%Server%'",
-                    OSRequirement.All => "",
+                    OSRequirement.Servers => " AND DisplayText LIKE '%Server%'",
+                    OSRequirement.None => "",
                     _ => " AND DisplayText NOT LIKE '%Server%'"
                 };
 

@@ -464,12 +464,12 @@ namespace AlroRex.Repositories
 
         public SmsCategory CreateAdminCategory(string name)
         {
-            return CreateCategory(name, SmsCategory.CategoryType.AdminCategory);
+            return CreateCategory(name, SmsCategory.CategoryType.AppCategories);
         }
 
         public SmsCategory CreateUserCategory(string name)
         {
-            return CreateCategory(name, SmsCategory.CategoryType.UserDefined);
+            return CreateCategory(name, SmsCategory.CategoryType.CatalogCategories);
         }
 
         private SmsCategory CreateCategory(string name, SmsCategory.CategoryType categoryType)

@@ -54,7 +54,7 @@ namespace AlroRex.Repositories {
                     Fail(e.Error);
                 }
                 else if (e.Cancelled) {
-                    _ = _logger.LogWarning("Query was cancelled: " + query);
+                    _logger.LogWarning("Query was cancelled: " + query);
                     channel.Writer.TryComplete();
                 }
                 else {
@@ -67,7 +67,8 @@ namespace AlroRex.Repositories {
             // Zero or negative means one consumer per processor.
             var consumerCount = maxQueryThreads > 0 ? maxQueryThreads : Environment.ProcessorCount;
             var consumers = Enumerable.Range(0, consumerCount).Select(_ => Task.Run(async () => {
-                await foreach (var r in channel.Reader.ReadAllAsync()) {
+                while (await channel.Reader.WaitToReadAsync())
+                while (channel.Reader.TryRead(out var r)) {
                     try {
                         var v = map(r);
                         if (v != null) {

@@ -512,12 +512,12 @@ namespace AlroRex.Repositories
 			// are neither added nor protected from removal. The query is deferred and reads
 			// sccmAppRoleScopeTagIds each time it is enumerated.
 			var scopes = SecurityScopes.Where(s => sccmAppRoleScopeTagIds.Contains(s.CategoryId));
-			var missingScopes = GetMissingScopes(applicationModelName, ConfigMgrObjectType.Application, scopes);
+			var missingScopes = GetMissingScopes(applicationModelName, ConfigMgrObjectType.SMS_Application, scopes);
 
 			foreach (var scope in missingScopes)
 			{
 				_logger.LogInformation($"Adding a missing security scope to {aplication.Title}: {scope.CategoryName}");
-				AddObjectToSecurityScope(scope.CategoryId, applicationModelName, ConfigMgrObjectType.Application);
+				AddObjectToSecurityScope(scope.CategoryId, applicationModelName, ConfigMgrObjectType.SMS_Application);
 			}
 
 			if (enforceScopes)
@@ -528,7 +528,7 @@ namespace AlroRex.Repositories
 				// - SCCM was initially defined to have 2 scopes
 				// - 1 scope was removed from the list of selected scopes
 				// - Enforcement was turned on
-				var extraScopes = GetExtraScopes(applicationModelName, ConfigMgrObjectType.Application, scopes);
+				var extraScopes = GetExtraScopes(applicationModelName, ConfigMgrObjectType.SMS_Application, scopes);
 				if (extraScopes.Any())
 				{
 					_logger.LogInformation($"Identified {extraScopes.Count()} unneeded scopes and Enforce Scopes is true.");
@@ -539,7 +539,7 @@ namespace AlroRex.Repositories
 						// scopes.
 						try
 						{
-							RemoveObjectScope(scope.CategoryId, applicationModelName, ConfigMgrObjectType.Application);
+							RemoveObjectScope(scope.CategoryId, applicationModelName, ConfigMgrObjectType.SMS_Application);
 						}
 						catch (Exception ex)
 						{
@@ -704,7 +704,7 @@ namespace AlroRex.Repositories
 			// The application's ModelName is the ObjectKey used for its scope memberships.
 			var applicationModelName = application.InnerResultObject.PropertyList["ModelName"];
 
-			return GetSecurityScopeMemberships(applicationModelName, ConfigMgrObjectType.Application);
+			return GetSecurityScopeMemberships(applicationModelName, ConfigMgrObjectType.SMS_Application);
 		}
 	}
 }

@@ -68,8 +68,8 @@ public partial class PackageService
         {
             if (!product.ProductId.HasValue) continue;
 
-            product.InPublicCatalog = _productIdToSdpLookup.TryGetValue(product.ProductId.Value, out var sdp);
-            product.IsExpired = product.InPublicCatalog && sdp.PublicationState == PackagePublicationState.Expired;
+            product.IsExpired = _productIdToSdpLookup.TryGetValue(product.ProductId.Value, out var sdp)
+                                && sdp.PublicationState == PackagePublicationState.Expired;
             if (product.IsExpired)
             {
                 expiredProductIds.Add(product.ProductId.Value);
@@ -247,13 +247,10 @@ public partial class PackageService
             }
         }
 
-        lock (_productIdToSdpLookup)
+        _productIdToSdpLookup.Clear();
+        foreach (var entry in lookup)
         {
-            _productIdToSdpLookup.Clear();
-            foreach (var entry in lookup)
-            {
-                _productIdToSdpLookup[entry.Key] = entry.Value;
-            }
+            _productIdToSdpLookup[entry.Key] = entry.Value;
         }
     }
 

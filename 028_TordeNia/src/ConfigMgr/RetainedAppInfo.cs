@@ -11,6 +11,8 @@ namespace TordeNia.ConfigMgr
         /// Unset dates hold DateTime.MinValue, which makes such entries sort last.
         /// </summary>
         public DateTime CreationDate { get; set; } = DateTime.MinValue;
+        public int ModelId { get; set; }
+        public int SupersedenceIndex { get; set; }
         public string ModelName { get; set; } = string.Empty;
         public string PackageID { get; set; } = string.Empty;
         public string Path { get; set; } = string.Empty;

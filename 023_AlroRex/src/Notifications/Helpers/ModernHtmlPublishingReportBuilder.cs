@@ -626,6 +626,53 @@ namespace AlroRex.Notifications.Helpers
             _builder.Append(HtmlComponents.SectionEnd());
         }
 
+        /// <summary>
+        /// Failed alerts (disk space, certificates, licence, ...) and a missing ConfigMgr console on
+        /// this server; nothing is written when there are neither.
+        /// </summary>
+        private void BuildEnvironmentErrorsSection(string machineName)
+        {
+            var errors = _notifCollector
+                .GetItems(new[] { PelbeFen.Enums.TaskCategory.Alert },
+                    PelbeFen.Enums.PublishingResult.Failed)
+                .Select(error => HtmlComponents.Escape(error.ErrorMessage))
+                .ToList();
+
+            if (IsMissingSccmConsole)
+                errors.Add(HtmlComponents.Escape($"The ConfigMgr console is not installed on {machineName}."));
+
+            if (errors.Count == 0)
+                return;
+
+            _builder.Append(HtmlComponents.SectionStart("Environment Errors", "#FE7182"));
+            RenderMessageRows(errors);
+            _builder.Append(HtmlComponents.SectionEnd());
+        }
+
+        /// <summary>
+        /// Paused WSUS updates, paused and delayed ConfigMgr applications; the Intune ones follow
+        /// per tenant in BuildIntunePausedSections.
+        /// </summary>
+        private void BuildPausedAndDelayedSection()
+        {
+            RenderTableSection("Paused Updates", "#FFC700", ColumnsPaused("Updates Paused"),
+                _notifCollector.GetItems(PelbeFen.Enums.TaskKind.UpdatePaused,
+                    PelbeFen.Enums.PublishingResult.Warning).ToList(),
+                RowPaused, PausedDetailRows, darkHeaderText: true);
+
+            RenderTableSection("Paused ConfigMgr Applications", "#FFC700",
+                ColumnsPaused("Applications Paused"),
+                _notifCollector.GetItems(PelbeFen.Enums.TaskKind.PackagePaused,
+                    PelbeFen.Enums.PublishingResult.Warning).ToList(),
+                RowPaused, PausedDetailRows, darkHeaderText: true);
+
+            RenderTableSection("Delayed ConfigMgr Applications", "#FFC700",
+                ColumnsPaused("Applications Delayed", "Delay Expiration Date"),
+                _notifCollector.GetItems(PelbeFen.Enums.TaskKind.PackageDelayed,
+                    PelbeFen.Enums.PublishingResult.Warning).ToList(),
+                RowPaused, PausedDetailRows, darkHeaderText: true);
+        }
+
         private void BuildNetworkReachabilitySection()
         {
             var report = _notifCollector.NetworkReachability;

@@ -1,0 +1,108 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Threading;
+using System.Threading.Tasks;
+using AlroRex.Events;
+using AlroRex.Factories;
+using AlroRex.Factories.Interfaces;
+using AlroRex.Services.Interfaces;
+using AlroRex.Settings;
+using NorviNor;
+using NorviNor.Publishing;
+using NSubstitute;
+using TordeNia;
+using TordeNia.Licensing;
+using Xunit;
+using static PelbeFen.Enums;
+
+namespace NorviNor.Tests
+{
+    public class WorkerTests
+    {
+        private readonly EventAggregator _events = new EventAggregator();
+        private readonly ICoreSettingsService _settings = Substitute.For<ICoreSettingsService>();
+        private readonly ISyncScheduleService _schedule = Substitute.For<ISyncScheduleService>();
+        private readonly ILicenseService _license = Substitute.For<ILicenseService>();
+
+        private Worker Build(bool licensed)
+        {
+            _settings.GetCoreSettings().Returns(new CoreSettings());
+            _schedule.GetDueSchedules(Arg.Any<DateTime>()).Returns(Array.Empty<SyncScheduleEntry>());
+            var license = new License { IsActive = licensed, FailedReason = LicenseValidationFailureTypes.Expired };
+            _license.GetLicense().Returns(Task.FromResult(license));
+            _license.ForceRefreshLicense().Returns(Task.FromResult(license));
+            var strategy = new SeverityCvePriorityStrategy(_settings, null);
+            var dispatcher = new PublishingDispatcher(
+                new WsusPublisher(strategy, () => new PriorityPublishingQueue(), null, null),
+                new ConfigMgrPublisher(strategy, () => new PriorityPublishingQueue(), null),
+                new IntunePublisher(strategy, () => new PriorityPublishingQueue(), null),
+                null);
+            return new Worker(_settings, _schedule, _license, Substitute.For<IFactory<IWebProxy>>(),
+                Substitute.For<IFeatureManagerService>(), dispatcher, _events, Substitute.For<ILoggerFactory>(), Substitute.For<IServiceProvider>());
+        }
+
+        private static async Task RunUntil(Worker worker, Func<bool> done, Action trigger = null)
+        {
+            await worker.StartAsync(CancellationToken.None);
+            trigger?.Invoke();
+            for (int i = 0; i < 100 && !done(); i++)
+            {
+                await Task.Delay(100);
+            }
+
+            await worker.StopAsync(CancellationToken.None);
+            Assert.True(done());
+        }
+
+        private bool RunEnded() => _schedule.ReceivedCalls().Any(call => call.GetMethodInfo().Name == nameof(ISyncScheduleService.GetNextDueScheduleAfterRun));
+
+        [Fact]
+        public async Task RunRequestedThroughTheConfigApiIsRefusedWithoutAnActiveLicence()
+        {
+            var worker = Build(licensed: false);
+
+            await RunUntil(worker, RunEnded, () => _events.Publish(new RunNowCommand()));
+
+            Assert.False(worker.RunNow);
+            _schedule.DidNotReceive().SetLastSyncDate(Arg.Any<IEnumerable<Guid>>());
+        }
+
+        [Fact]
+        public async Task DueScheduleRunsAndMovesTheScheduleOn()
+        {
+            _schedule.GetNextDueSchedule(Arg.Any<DateTime>()).Returns(new ScheduledSyncOccurrence { NextSyncDate = DateTime.Now.AddMinutes(-1) });
+            var worker = Build(licensed: true);
+
+            await RunUntil(worker, RunEnded);
+
+            _schedule.Received().SetLastSyncDate(null);
+        }
+
+        [Fact]
+        public async Task MissedScheduleIsCaughtUpAtStart()
+        {
+            var missed = DateTime.Now.AddHours(-2);
+            _schedule.GetMissedScheduledSync().Returns(missed);
+            var worker = Build(licensed: true);
+
+            await RunUntil(worker, RunEnded);
+
+            _schedule.Received().GetDueSchedules(missed);
+            _schedule.Received().SetLastSyncDate(null);
+        }
+
+        [Fact]
+        public async Task ReloadRequestRereadsSettingsAndLicence()
+        {
+            var worker = Build(licensed: true);
+
+            await RunUntil(worker, () => _license.ReceivedCalls().Any(call => call.GetMethodInfo().Name == nameof(ILicenseService.ForceRefreshLicense)) && !worker.ReloadSettings,
+                () => _events.Publish(new ReloadSettingsCommand()));
+
+            _settings.Received(2).GetCoreSettings();
+            Assert.False(RunEnded());
+        }
+    }
+}
