@@ -28,8 +28,8 @@ namespace NorviNor
         public Guid ApplicationID { get; set; } = Guid.Empty;
         public string ApplicationName { get; set; } = string.Empty;
         /// <summary>
-        /// These defaults are kept when the notification policy is not DeferOrRun. GetCommandLine
-        /// writes DeferCount only for UntilXTimes and DeferUntil only for UntilXDays.
+        /// These defaults are kept when the notification policy is not AllowDefer. GetCommandLine
+        /// writes DeferCount only for Count and DeferUntil only for Deadline.
         /// </summary>
         public int DeferCount { get; set; } = 5;
         public int DeferUntil { get; set; } = 5;
@@ -169,7 +169,7 @@ namespace NorviNor
                 PreventConflictingProcessRestart = package.MatchingSearchPattern.BlockingProcessManagementPolicy.PreventConflictingProcessRestart;
                 ApplicationID = package.Sdp.PackageId;
                 ApplicationName = package.MatchingSearchPattern.Product;
-                if (package.MatchingSearchPattern.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndNotifyUser)
+                if (package.MatchingSearchPattern.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                 {
                     var timeoutUseMaxRuntime = package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.TimeOutUseMaxRuntime;
                     // The two timeouts exclude each other. With max runtime,
@@ -186,9 +186,9 @@ namespace NorviNor
                     FocusAssistPolicy = package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.FocusAssistPolicy;
                     PreventConflictingProcessRestart = package.MatchingSearchPattern.BlockingProcessManagementPolicy.PreventConflictingProcessRestart;
                     NotificationPolicy = package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.Policy;
-                    // Defer settings are copied only for DeferOrRun; otherwise DeferCount and
+                    // Defer settings are copied only for AllowDefer; otherwise DeferCount and
                     // DeferUntil stay at 5.
-                    if (package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.DeferOrRun)
+                    if (package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
                         DeferPolicy = package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.DeferPolicy.Policy;
                         DeferPolicyDefaultAction = package.MatchingSearchPattern.BlockingProcessManagementPolicy.NotificationPolicy.DeferPolicy.DefaultAction;
@@ -905,7 +905,7 @@ namespace NorviNor
             if (BlockingProcessPolicy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 argument += GetFormattedArgument(BlockingProcessPolicy.ToString(), "BlockingProcessPolicy", separator);
-                if (BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndNotifyUser)
+                if (BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                 {
                     if (TimeOutUseMaxRuntime == true)
                     {
@@ -921,15 +921,15 @@ namespace NorviNor
                     }
                     argument += GetFormattedArgument(NotificationPolicy.ToString(), "NotificationPolicy", separator);
                     argument += GetFormattedArgument(FocusAssistPolicy.ToString(), "FocusAssistPolicy", separator);
-                    if (NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.DeferOrRun)
+                    if (NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
                         argument += GetFormattedArgument(DeferPolicy.ToString(), "DeferPolicy", separator);
                         argument += GetFormattedArgument(DeferPolicyDefaultAction.ToString(), "DeferPolicyDefaultAction", separator);
-                        if (DeferPolicy == ScriptRunnerEnums.DeferPolicy.UntilXTimes)
+                        if (DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
                             argument += GetFormattedArgument(DeferCount.ToString(), "DeferCount", separator);
                         }
-                        if (DeferPolicy == ScriptRunnerEnums.DeferPolicy.UntilXDays)
+                        if (DeferPolicy == ScriptRunnerEnums.DeferPolicy.Deadline)
                         {
                             argument += GetFormattedArgument(DeferUntil.ToString(), "DeferUntil", separator);
                         }
@@ -942,9 +942,9 @@ namespace NorviNor
                     argument += GetFormattedArgument(ApplicationName, "ApplicationName", separator);
                     argument += GetFormattedArgument(ApplicationID.ToString(), "ApplicationID", separator);
                 }
-                else if (BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndSkipFutureRunAttempts && PreventConflictingProcessRestart)
+                else if (BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill && PreventConflictingProcessRestart)
                 {
-                    // Under KillAndSkipFutureRunAttempts, only the restart flag is written; the
+                    // Under Kill, only the restart flag is written; the
                     // notification and application fields stay out.
                     argument += separator + "/PreventConflictingProcessRestart";
                 }
@@ -1056,10 +1056,10 @@ namespace NorviNor
                 case Enums.PrePostScriptType.PostCommand: return PostCommand;
                 case Enums.PrePostScriptType.PreCommandUninstall: return PreCommandUninstall;
                 case Enums.PrePostScriptType.PostCommandUninstall: return PostCommandUninstall;
-                case Enums.PrePostScriptType.RecommendedPreScript: return RecommendedPreScriptPath;
-                case Enums.PrePostScriptType.RecommendedPostScript: return RecommendedPostScriptPath;
-                case Enums.PrePostScriptType.RequiredPreScript: return RequiredPreScriptPath;
-                case Enums.PrePostScriptType.RequiredPostScript: return RequiredPostScriptPath;
+                case Enums.PrePostScriptType.RecommendedPreCommand: return RecommendedPreScriptPath;
+                case Enums.PrePostScriptType.RecommendedPostCommand: return RecommendedPostScriptPath;
+                case Enums.PrePostScriptType.RequiredPreCommand: return RequiredPreScriptPath;
+                case Enums.PrePostScriptType.RequiredPostCommand: return RequiredPostScriptPath;
                 default: return String.Empty;
             }
         }
@@ -1419,8 +1419,8 @@ namespace NorviNor
             {
                 Guid emptyGuid = Guid.Empty;
                 // ApplicationID is checked only when the new one is set and the published policy
-                // is KillAndNotifyUser, the only policy under which GetCommandLine writes it.
-                if ((emptyGuid.ToString()?? "") != (_newCL.ApplicationID.ToString()?? "") && _actualCL.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndNotifyUser)
+                // is Notify, the only policy under which GetCommandLine writes it.
+                if ((emptyGuid.ToString()?? "") != (_newCL.ApplicationID.ToString()?? "") && _actualCL.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                 {
                     if (isArgumentChangedApplicationId())
                     {
@@ -1713,7 +1713,7 @@ namespace NorviNor
         }
 
         /// <summary>
-        /// With no current policy, only a kill policy with a kill list, or SkipAndDeactivate with a
+        /// With no current policy, only a kill policy with a kill list, or Skip with a
         /// skip list, counts as a change. Otherwise it compares the restart flag, the policy, the
         /// timeout, focus assist, notification and defer settings, then only the list that belongs
         /// to the current policy. DeferCount, DeferUntil and ApplicationName are not compared.
@@ -1729,8 +1729,8 @@ namespace NorviNor
                 // A new policy without its matching list counts as no change.
                 if (!string.IsNullOrWhiteSpace(newCommandLine.KillProcessList))
                 {
-                    if (newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndSkipFutureRunAttempts ||
-                        newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillAndNotifyUser)
+                    if (newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill ||
+                        newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
                     {
                         logger?.LogDebug($"Blocking process policy changed - Kill/Notify policy added with process list: [{newCommandLine.KillProcessList}]");
                         return true;
@@ -1739,7 +1739,7 @@ namespace NorviNor
 
                 if (!string.IsNullOrWhiteSpace(newCommandLine.SkipProcessList))
                 {
-                    if (newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipAndDeactivate)
+                    if (newCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip)
                     {
                         logger?.LogDebug($"Blocking process policy changed - Skip policy added with process list: [{newCommandLine.SkipProcessList}]");
                         return true;
@@ -1789,14 +1789,14 @@ namespace NorviNor
                     logger?.LogDebug($"DeferPolicyDefaultAction changed from [{actualCommandLine.DeferPolicyDefaultAction}] to [{newCommandLine.DeferPolicyDefaultAction}]");
                     return true;
                 }
-                else if (actualCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipAndDeactivate && (actualCommandLine.SkipProcessList ?? "") != (newCommandLine.SkipProcessList ?? ""))
+                else if (actualCommandLine.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip && (actualCommandLine.SkipProcessList ?? "") != (newCommandLine.SkipProcessList ?? ""))
                 {
-                    // Under SkipAndDeactivate only the skip list is compared; under other policies
+                    // Under Skip only the skip list is compared; under other policies
                     // only the kill list. Null and empty count as the same.
                     logger?.LogDebug($"SkipProcessList changed from [{actualCommandLine.SkipProcessList}] to [{newCommandLine.SkipProcessList}]");
                     return true;
                 }
-                else if (actualCommandLine.BlockingProcessPolicy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipAndDeactivate && (actualCommandLine.KillProcessList ?? "") != (newCommandLine.KillProcessList ?? ""))
+                else if (actualCommandLine.BlockingProcessPolicy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip && (actualCommandLine.KillProcessList ?? "") != (newCommandLine.KillProcessList ?? ""))
                 {
                     logger?.LogDebug($"KillProcessList changed from [{actualCommandLine.KillProcessList}] to [{newCommandLine.KillProcessList}]");
                     return true;

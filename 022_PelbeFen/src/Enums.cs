@@ -871,7 +871,9 @@ namespace PelbeFen
             Unknown,
             ConfigMgrWinGetApp,
             IntuneWinGetApp,
-            IntuneWinGetUpdate
+            IntuneWinGetUpdate,
+            SdpApplication,
+            Winget
         }
 
         public enum ProgramVisibility

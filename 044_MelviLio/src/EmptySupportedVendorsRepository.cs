@@ -1,5 +1,4 @@
 using TordeNia;
-using AlroRex.Repositories.Interfaces;
 using System.Threading.Tasks;
 
 namespace MelviLio

@@ -1,7 +1,6 @@
 using PelbeFen;
 using VellaRix;
 using TordeNia;
-using AlroRex.Factories.Interfaces;
 using System;
 using System.Collections.Generic;
 using System.IO;

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
-using AlroRex.Cloud.Api.AppCat;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.OpenAPIs.Exceptions;
 using VellaRix;

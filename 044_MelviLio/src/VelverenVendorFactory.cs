@@ -1,6 +1,5 @@
 using System;
 using TordeNia;
-using AlroRex.Factories.Interfaces;
 
 namespace MelviLio
 {

@@ -11,6 +11,7 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using AlroRex.Factories;
+using AlroRex.OpenAPIs.Exceptions;
 using CMApplication = TordeNia.ConfigMgr.CMApplication;
 using ApplicationExternalErrorType = TordeNia.ConfigMgr.ApplicationExternalErrorType;
 
@@ -566,7 +567,7 @@ namespace AlroRex.ConfigMgr
                         {
                             Hashes = new AlroRex.Cloud.Api.Migration.Hashes
                             {
-                                SCUPDigest = file.Hashes[HashAlgorithm.SCUP],
+                                SCUPDigest = file.Hashes[HashAlgorithm.SCUPDigest],
                                 SHA1 = file.Hashes[HashAlgorithm.SHA1],
                                 SHA256 = file.Hashes[HashAlgorithm.SHA256],
                             },

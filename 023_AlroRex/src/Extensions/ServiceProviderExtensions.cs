@@ -2,6 +2,7 @@ using System;
 using System.Net.Http;
 using Microsoft.Extensions.DependencyInjection;
 using AlroRex.Cloud.Api.AppCat;
+using AlroRex.Cloud.Api.Geo;
 using AlroRex.Cloud.Api.Settings;
 using AlroRex.Cloud.Api.Migration;
 using AlroRex.Cloud.Api.Storage;

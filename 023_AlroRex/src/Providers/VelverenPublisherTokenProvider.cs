@@ -57,7 +57,7 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
     public VelverenPublisherTokenProvider(ICoreSettingsService coreSettingsService, IVelverenAnonAuthUsersService velverenUsersService, IEventAggregator eventAggregator, Func<string, VelverenLogger> loggerFactory)
     {
         _publisherVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString();
-        _machineId = UsageService.GetMachineIdentifier();
+        _machineId = AlroRex.Telemetry.Telemetry.GetMachineIdentifier();
 
         _coreSettingsService = coreSettingsService;
         _usersService = velverenUsersService;

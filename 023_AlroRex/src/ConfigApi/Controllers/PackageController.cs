@@ -42,10 +42,10 @@ namespace AlroRex.ConfigApi.Controllers
         /// </summary>
         private static readonly HashSet<ProductType> _catalogProductTypes = new HashSet<ProductType>
         {
-            ProductType.Microsoft365,
-            ProductType.Dynamics365Finance,
-            ProductType.Dynamics365BusinessCentral,
-            ProductType.UniversalOfficeUtilityToolkit
+            ProductType.WsusUpdate,
+            ProductType.ConfigMgrApp,
+            ProductType.IntuneApp,
+            ProductType.IntuneUpdate
         };
 
         private static bool IsCatalogProductType(ProductType productType) => _catalogProductTypes.Contains(productType);
@@ -88,7 +88,7 @@ namespace AlroRex.ConfigApi.Controllers
                 {
                     // Valid ProductType but not a catalog-supported type: answered with an empty result.
                     _logger?.LogDebug($"GetSupportedProducts: productType '{productType}' is a valid but unsupported (custom/unknown) type for this endpoint; returning an empty result.");
-                    return Ok(new List<Vendor>());
+                    return Ok(new List<TordeNia.Vendor>());
                 }
 
                 _logger?.LogDebug($"GetSupportedProducts: retrieving supported products for catalog productType '{productType}'.");

@@ -1,6 +1,7 @@
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
+using AlroRex.OpenAPIs.Exceptions;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using velveren.Logger.Extensions;

@@ -1,6 +1,7 @@
 namespace AlroRex.Cloud.Api.AppCat
 {
     using System = global::System;
+    using AlroRex.Cloud.Api.StorageUpload;
     
     [System.CodeDom.Compiler.GeneratedCodeAttribute("NJsonSchema", "13.18.2.0 (NJsonSchema v10.8.0.0 (Newtonsoft.Json v13.0.0.0))")]
     public class UpdateDto 

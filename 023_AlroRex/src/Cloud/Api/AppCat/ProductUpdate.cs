@@ -41,7 +41,7 @@ namespace AlroRex.Cloud.Api.AppCat
 		/// omitted on output.
 		/// </summary>
 		[global::Newtonsoft.Json.JsonProperty("product", Required = global::Newtonsoft.Json.Required.Default, NullValueHandling = global::Newtonsoft.Json.NullValueHandling.Ignore)]
-		public Product Product { get; set; }
+		public ProductDto Product { get; set; }
 
 		/// <summary>
 		/// Despite the plural name, this holds a single Approval object, not a collection.

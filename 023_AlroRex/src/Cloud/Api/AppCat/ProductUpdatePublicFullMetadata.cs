@@ -29,7 +29,7 @@ namespace AlroRex.Cloud.Api.AppCat
 	    public CatalogFeedType CatalogFeedType { get; set; }
 
 	    [JsonProperty("product", Required = Required.Default, NullValueHandling = NullValueHandling.Ignore)]
-	    public Product Product { get; set; }
+	    public ProductDto Product { get; set; }
 
 	    [JsonProperty("approvals", Required = Required.Default, NullValueHandling = NullValueHandling.Ignore)]
 	    public Approval Approvals { get; set; }

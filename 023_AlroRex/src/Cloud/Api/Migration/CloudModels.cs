@@ -5,6 +5,7 @@ using System.CodeDom.Compiler;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using AlroRex.Cloud.Api.Migration;
+using AlroRex.Cloud.Api.StorageUpload;
 using Newtonsoft.Json.Linq;
 using System.Runtime.CompilerServices;
 using System.ComponentModel;

@@ -1,4 +1,5 @@
 using AlroRex.Cloud.Api.Storage;
+using AlroRex.Cloud.Api.StorageUpload;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -20,7 +21,7 @@ namespace AlroRex.Cloud.Api.Settings
             }
 
             // Throws when there is no zip and no installer entry.
-            return source.Single(x => x.Type == UpdateFileType.Installer);
+            return source.Single(x => x.Type == UpdateFileType.Installation);
         }
 
         public static bool IsZipped(this ICollection<UpdateFileInfo> source)

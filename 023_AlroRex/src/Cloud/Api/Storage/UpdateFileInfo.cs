@@ -1,6 +1,7 @@
 namespace AlroRex.Cloud.Api.Storage
 {
     using System = global::System;
+    using AlroRex.Cloud.Api.StorageUpload;
     
     [System.CodeDom.Compiler.GeneratedCodeAttribute("NJsonSchema", "13.18.2.0 (NJsonSchema v10.8.0.0 (Newtonsoft.Json v11.0.0.0))")]
     public class UpdateFileInfo

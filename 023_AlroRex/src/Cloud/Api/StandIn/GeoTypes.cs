@@ -1,0 +1,9 @@
+// Plain stand-in for the generated client of the vendor's cloud API (Geo), written for this project: the types its
+// generated DTOs and callers name, with only the members they use. The vendor's cloud service can't be had here.
+namespace AlroRex.Cloud.Api.Geo
+{
+
+    public class UserWithAccessPerRegionModel
+    {
+    }
+}
