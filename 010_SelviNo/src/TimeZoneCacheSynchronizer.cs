@@ -40,6 +40,9 @@ public sealed class TimeZoneCacheSynchronizer : BackgroundService
 
     protected override async Task ExecuteAsync(CancellationToken stoppingToken)
     {
+        // Yields first, so a watch that cannot be armed fails this service alone and not the
+        // host's start.
+        await Task.Yield();
         // Each pass arms a fresh one-shot notification, because the registry signals a registered
         // event only once.
         while (!stoppingToken.IsCancellationRequested)

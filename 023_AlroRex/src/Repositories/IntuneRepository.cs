@@ -12,7 +12,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Threading.Tasks;
-using velveren.Logger;
 using UrlFactory = AlroRex.Intune.UrlFactory;
 
 namespace AlroRex.Repositories

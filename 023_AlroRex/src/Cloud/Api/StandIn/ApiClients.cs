@@ -19,12 +19,9 @@ namespace AlroRex.Cloud.Api
 {
     public abstract class CloudApiClientBase : IApiClient
     {
-        protected readonly HttpClient _httpClient;
-
         protected CloudApiClientBase(string baseUrl, HttpClient httpClient)
         {
             BaseUrl = baseUrl;
-            _httpClient = httpClient;
         }
 
         public string BaseUrl { get; set; }

@@ -49,5 +49,8 @@ namespace AlroRex.Cloud.Api.Users
 
     public class ConnectPublisherResponseModel
     {
+        public string PrimaryServerPublicKey { get; set; }
+        public string SecondaryServerPublicKey { get; set; }
+        public bool MigrationEnabled { get; set; }
     }
 }
