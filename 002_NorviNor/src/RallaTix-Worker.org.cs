@@ -120,7 +120,9 @@ namespace NorviNor.Publishing
     {
         Wsus,
         ConfigMgr,
-        Intune
+        Intune,
+        /// <summary>No single target: the packages of a run that spans the targets.</summary>
+        None
     }
 
     /// <summary>

@@ -4,6 +4,7 @@ using AlroRex.Cloud.Api.Storage;
 using AlroRex.Net;
 using AlroRex.Notifications;
 using AlroRex.Publishing.Intune;
+using AlroRex.Cloud.Api.Settings;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using PelbeFen;
@@ -173,7 +174,7 @@ namespace NorviNor
                 bitmap = DownloadIcon(customLocalizedIcon, tempFolder, downloader, webDomainList, logger);
             }
 
-            if (bitmap == null && application.Sdp.GetInstallableItemType() == InstallableItemType.ExecutableFile)
+            if (bitmap == null && application.Sdp.GetInstallableItemType() == InstallableItemType.EXE)
             {
                 bitmap = ExtractIconFromExe(exeFolderPath, application.Sdp.GetMainFile(), tempFolder, logger);
             }
@@ -372,7 +373,7 @@ namespace NorviNor
         {
             var candidates = packageSource switch
             {
-                PackageSource.Custom => customApplications,
+                PackageSource.Customer => customApplications,
                 PackageSource.WinGet => winGetApplications,
                 _ => velverenApplications
             };
@@ -405,7 +406,7 @@ namespace NorviNor
             {
                 logger.LogInformation(
                     ComposeDelayedProductMessage(productName, delay, resumeDate, alreadyCached),
-                    null);
+                    (Exception)null);
             }
         }
 
@@ -427,7 +428,7 @@ namespace NorviNor
 
         private static Notification NotifyDelayedProduct(Package product, Notificator notifier, DateTime? resumeDate, ConfigMgrDelayResolution delay, bool alreadyCached, bool logConfigMgrDelay, velveren.Logger.VelverenLogger logger)
         {
-            if (!notifier.WarningNotificationExists(TaskKind.ConfigMgrApplicationUpdate, product.Sdp.Title))
+            if (!notifier.WarningNotificationExists(TaskKind.PackageDelayed, product.Sdp.Title))
             {
                 if (logConfigMgrDelay)
                 {
@@ -439,7 +440,7 @@ namespace NorviNor
                     logger?.LogWarning("Product is delayed: " + product.MatchingSearchPattern.Product);
                     logger?.LogWarning("Processing will resume after: " + new DateTimeOffset(resumeDate.Value).ToString("o", CultureInfo.InvariantCulture));
 
-                    Notification newNotif = new Notification(TaskKind.ConfigMgrApplicationUpdate)
+                    Notification newNotif = new Notification(TaskKind.PackageDelayed)
                     {
                         Cause = Enums.Causes.Delayed,
                         Product = product.MatchingSearchPattern.Product,
@@ -448,7 +449,7 @@ namespace NorviNor
                         Classification = product.Sdp.PackageUpdateClassification.ToString(),
                         Vendor = product.MatchingSearchPattern.Vendor,
                         ResumeDate = resumeDate.Value,
-                        Status = PublishingResult.InProgress,
+                        Status = PublishingResult.Warning,
                         Version = product.Sdp.Title.ExtractReleaseNumber()
                     };
                     if (product.MatchingSearchPattern.DisplayInfoCollection.Count > 0)
@@ -485,14 +486,14 @@ namespace NorviNor
 
                 Notification newNotif = new Notification(taskKind)
                 {
-                    Cause = Enums.Causes.Skipped,
+                    Cause = Enums.Causes.Paused,
                     Product = product.MatchingSearchPattern.Product,
                     Title = product.Sdp.Title,
                     Severity = product.Sdp.SecurityRating.ToString(),
                     Classification = product.Sdp.PackageUpdateClassification.ToString(),
                     Vendor = product.MatchingSearchPattern.Vendor,
                     ResumeDate = pauseFlag.PauseTimestamp.Value,
-                    Status = PublishingResult.InProgress
+                    Status = PublishingResult.Warning
                 };
                 if (product.MatchingSearchPattern.DisplayInfoCollection.Count > 0)
                 {
@@ -501,7 +502,7 @@ namespace NorviNor
                         newNotif.IconUrl = product.MatchingSearchPattern.DisplayInfoCollection[0].IconURL;
                     }
                 }
-                if (taskKind == TaskKind.IntuneApplicationUpdate || taskKind == TaskKind.IntuneUpdateUpdate)
+                if (taskKind == TaskKind.IntuneAppPaused || taskKind == TaskKind.IntuneUpdatePaused)
                 {
                     newNotif.TenantFriendlyName = tenantFriendlyName;
                     newNotif.TenantId = tenantId;
@@ -733,7 +734,7 @@ namespace NorviNor
             }
         }
 
-        public static bool UpdateCloudScriptFile(AppSettings packageFile, Package application, string folderPath, Enums.PrePostScriptType position, X509Certificate2 certificate, string storeName, string timestampServerUrl, bool enforceTimestamping, string tempFolderLocation, bool signDetectionSCripts, IDownloader downloader, AlroRex.ICertificateValidationManager certificateValidator, velveren.Logger.VelverenLogger logger = null)
+        public static bool UpdateCloudScriptFile(TordeNia.AppSettings packageFile, Package application, string folderPath, Enums.PrePostScriptType position, X509Certificate2 certificate, string storeName, string timestampServerUrl, bool enforceTimestamping, string tempFolderLocation, bool signDetectionSCripts, IDownloader downloader, AlroRex.ICertificateValidationManager certificateValidator, velveren.Logger.VelverenLogger logger = null)
         {
             logger?.LogDebug($"Looking if {position} needs to be changed for [{application.Sdp.GetCleanTitle()}]");
             var updated = false;
@@ -815,7 +816,7 @@ namespace NorviNor
             var installerType = package.Sdp.GetInstallableItemType();
             if (!string.IsNullOrEmpty(package.MatchingSearchPattern.TransformFile))
             {
-                if (installerType == InstallableItemType.MsiInstallerFile || installerType == InstallableItemType.MspInstallerFile)
+                if (installerType == InstallableItemType.MSI || installerType == InstallableItemType.MSP)
                 {
                     var root = AlroRex.Services.ContentPathResolver.ResolveRootForRead(additionalContentRepository);
                     var transformFile = new TransformFile(AlroRex.Services.ContentPathResolver.Resolve(root, package.MatchingSearchPattern.TransformFile), AlroRex.Services.ContentPathResolver.Resolve(root, package.MatchingSearchPattern.CabTransformFile));
@@ -834,7 +835,7 @@ namespace NorviNor
             string vendor = application.MatchingSearchPattern.Vendor;
             string productName = application.MatchingSearchPattern.Product;
             logger?.LogInformation(Resources.Info_CreatingPackageFileFor + productName + " using source path " + path);
-            var settings = new AppSettings(path)
+            var settings = new TordeNia.AppSettings(path)
             {
                 VendorName = vendor,
                 ProductName = productName,
@@ -901,7 +902,7 @@ namespace NorviNor
                 if (sourceFolder.Exists)
                 {
                     logger?.LogDebug("Copying folder: " + sourceFolder.FullName);
-                    sourceFolder.CopyTo(destination, recurse: false, overwrite: true);
+                    sourceFolder.CopyTo(destination, overwrite: true);
                 }
                 else
                 {
@@ -1012,7 +1013,7 @@ namespace NorviNor
                 case ScriptRunnerEnums.InstallationBehavior.User:
                     hivesToReturn = "'HKCU'";
                     break;
-                case ScriptRunnerEnums.InstallationBehavior.Both:
+                case ScriptRunnerEnums.InstallationBehavior.Any:
                     hivesToReturn = "'HKLM','HKCU'";
                     break;
             }
@@ -1180,8 +1181,8 @@ namespace NorviNor
             {
                 switch (packageType)
                 {
-                    case Enums.IntuneObjectType.IntuneSoftwareUpdate:
-                    case Enums.IntuneObjectType.CustomIntuneSoftwareUpdate:
+                    case Enums.IntuneObjectType.Update:
+                    case Enums.IntuneObjectType.CustomUpdate:
                         return "Detection Method Scripts for External Intune Updates";
                     default:
                         return "Detection Method Scripts for External Intune Apps";
@@ -1190,13 +1191,13 @@ namespace NorviNor
 
             switch (packageType)
             {
-                case Enums.IntuneObjectType.IntuneSoftware:
+                case Enums.IntuneObjectType.Application:
                     return "Detection Method Scripts for Intune";
-                case Enums.IntuneObjectType.CustomIntuneSoftware:
+                case Enums.IntuneObjectType.CustomApplication:
                     return "Detection Method Scripts for Custom Intune Apps";
-                case Enums.IntuneObjectType.IntuneSoftwareUpdate:
+                case Enums.IntuneObjectType.Update:
                     return "Detection Method Scripts for Intune Updates";
-                case Enums.IntuneObjectType.CustomIntuneSoftwareUpdate:
+                case Enums.IntuneObjectType.CustomUpdate:
                     return "Detection Method Scripts for Custom Intune Updates";
                 default:
                     return "Detection Method Scripts for Intune";
@@ -1209,8 +1210,8 @@ namespace NorviNor
             {
                 switch (packageType)
                 {
-                    case Enums.IntuneObjectType.IntuneSoftwareUpdate:
-                    case Enums.IntuneObjectType.CustomIntuneSoftwareUpdate:
+                    case Enums.IntuneObjectType.Update:
+                    case Enums.IntuneObjectType.CustomUpdate:
                         return "RallaTix-ExternalSoftwareUpdateDetectionScript.log";
                     default:
                         return "RallaTix-ExternalSoftwareDetectionScript.log";
@@ -1219,13 +1220,13 @@ namespace NorviNor
 
             switch (packageType)
             {
-                case Enums.IntuneObjectType.IntuneSoftware:
+                case Enums.IntuneObjectType.Application:
                     return "RallaTix-SoftwareDetectionScript.log";
-                case Enums.IntuneObjectType.CustomIntuneSoftware:
+                case Enums.IntuneObjectType.CustomApplication:
                     return "RallaTix-CustomSoftwareDetectionScript.log";
-                case Enums.IntuneObjectType.IntuneSoftwareUpdate:
+                case Enums.IntuneObjectType.Update:
                     return "RallaTix-SoftwareUpdateDetectionScript.log";
-                case Enums.IntuneObjectType.CustomIntuneSoftwareUpdate:
+                case Enums.IntuneObjectType.CustomUpdate:
                     return "RallaTix-CustomSoftwareUpdateDetectionScript.log";
                 default:
                     return "RallaTix-SoftwareDetectionScript.log";
@@ -1527,7 +1528,7 @@ namespace NorviNor
                 expectedDigest = application.Sdp.InstallableItems[0].OriginalSourceFile.Digest;
                 if (zipped)
                 {
-                    foreach (var uploadedFile in packageFileInfo.UpdateFiles.Where(uf => uf.Type != AlroRex.Cloud.Api.Storage.UpdateFileType.ZipArchive))
+                    foreach (var uploadedFile in packageFileInfo.UpdateFiles.Where(uf => uf.Type != AlroRex.Cloud.Api.StorageUpload.UpdateFileType.Zip))
                     {
                         additionalFiles.Add(uploadedFile.FileName, uploadedFile.ScupDigest);
                     }
@@ -1612,8 +1613,8 @@ namespace NorviNor
 
                 var failureReason = "Refusing to package " + payloadFile.Title + ": " + reason;
                 logger?.LogError(failureReason, null);
-                notif.Cause = Enums.Causes.DiscardedDueToInvalidHash;
-                notif.Status = PublishingResult.Error;
+                notif.Cause = Enums.Causes.DigestFailed;
+                notif.Status = PublishingResult.Failed;
                 notif.ErrorMessage = failureReason;
                 return false;
             }
@@ -1621,8 +1622,8 @@ namespace NorviNor
             {
                 var failureReason = "Unable to verify the payload of " + payloadFile.Title + " before packaging it: " + ex.Message;
                 logger?.LogException("while verifying the payload of " + payloadFile.Title + " before packaging it", ex);
-                notif.Cause = Enums.Causes.DiscardedDueToInvalidHash;
-                notif.Status = PublishingResult.Error;
+                notif.Cause = Enums.Causes.DigestFailed;
+                notif.Status = PublishingResult.Failed;
                 notif.ErrorMessage = failureReason;
                 return false;
             }
@@ -1676,8 +1677,8 @@ namespace NorviNor
                         var expectedFilePaths = Directory.GetFiles(cacheFolder.FullName, uploadedFile.Key, SearchOption.AllDirectories);
                         if (!expectedFilePaths.Any()){
                             logger?.LogError("A file is missing from zip [" + zipFile + "] [Expected: " + uploadedFile.Key + "]", null);
-                            notif.Cause = Enums.Causes.ZipFileMissingFile;
-                            notif.Status = PublishingResult.Error;
+                            notif.Cause = Enums.Causes.ZipValidation;
+                            notif.Status = PublishingResult.Failed;
                             notif.ErrorMessage = "A file is missing from zip [" + zipFile + "] [Expected: " + uploadedFile.Key + "]";
                             extractZipFailed = true;
                             break;
@@ -1697,8 +1698,8 @@ namespace NorviNor
                         {
                             var failureReason = "Unable to find a file with name [" + uploadedFile.Key + "] and expected hash [" + uploadedFile.Value + "] in the extracted zip [" + zipFile + "]";
                             logger?.LogError(failureReason, null);
-                            notif.Cause = Enums.Causes.DiscardedDueToInvalidHash;
-                            notif.Status = PublishingResult.Error;
+                            notif.Cause = Enums.Causes.DigestFailed;
+                            notif.Status = PublishingResult.Failed;
                             notif.ErrorMessage = failureReason;
                             extractZipFailed = true;
                             break;
@@ -1729,7 +1730,7 @@ namespace NorviNor
 
         internal static void ResetAllWsusProductFlags(ICoreSettingsService coreSettingsService, Enums.PackageSource source)
         {
-            var resetFlag = new ResetFlag(Enums.ProductType.Windows, source);
+            var resetFlag = new ResetFlag(Enums.ProductType.WsusUpdate, source);
             coreSettingsService.ResetAllProductFlags(resetFlag); //Reset all products
         }
 
@@ -1737,14 +1738,14 @@ namespace NorviNor
         {
             if (wsusUpdate.MatchingSearchPattern.ProductId != null)
             {
-                var resetFlag = new ResetFlag((Guid)wsusUpdate.MatchingSearchPattern.ProductId, Enums.ProductType.Windows, source);
+                var resetFlag = new ResetFlag((Guid)wsusUpdate.MatchingSearchPattern.ProductId, Enums.ProductType.WsusUpdate, source);
                 coreSettingsService.ResetProductFlags(resetFlag); //Reset single product
             }
         }
 
         internal static void ResetAllConfigMgrProductFlags(ICoreSettingsService coreSettingsService, Enums.PackageSource source)
         {
-            var resetFlag = new ResetFlag(Enums.ProductType.ConfigMgr, source);
+            var resetFlag = new ResetFlag(Enums.ProductType.ConfigMgrApp, source);
             coreSettingsService.ResetAllProductFlags(resetFlag); //Reset all products
         }
 
@@ -1752,7 +1753,7 @@ namespace NorviNor
         {
             if (application.MatchingSearchPattern.ProductId != null)
             {
-                var resetFlag = new ResetFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgr, source);
+                var resetFlag = new ResetFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgrApp, source);
                 coreSettingsService.ResetProductFlags(resetFlag); //Reset single product
             }
         }
@@ -1761,7 +1762,7 @@ namespace NorviNor
         {
             if (application.MatchingSearchPattern.ProductId != null)
             {
-                var republishFlag = new RepublishFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgr, source, false);
+                var republishFlag = new RepublishFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgrApp, source, false, false, false, null);
                 coreSettingsService.UpdateRepublishFlag(republishFlag); //Reset republish flag
             }
         }
@@ -1770,20 +1771,20 @@ namespace NorviNor
         {
             if (application.MatchingSearchPattern.ProductId != null)
             {
-                var recreateDetectionFlag = new RecreateDetectionFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgr, source, false);
+                var recreateDetectionFlag = new RecreateDetectionFlag((Guid)application.MatchingSearchPattern.ProductId, Enums.ProductType.ConfigMgrApp, source, false);
                 coreSettingsService.UpdateRecreateDetectionFlag(recreateDetectionFlag); //Reset recreate detection flag
             }
         }
 
         internal static void ResetAllIntuneAppProductFlags(ICoreSettingsService coreSettingsService, Enums.PackageSource source, Guid tenantId)
         {
-            var resetFlag = new ResetFlag(Enums.ProductType.IntuneApps, source, tenantId);
+            var resetFlag = new ResetFlag(Enums.ProductType.IntuneApp, source, tenantId);
             coreSettingsService.ResetAllProductFlags(resetFlag); //Reset all products
         }
 
         internal static void ResetAllIntuneUpdateProductFlags(ICoreSettingsService coreSettingsService, Enums.PackageSource source, Guid tenantId)
         {
-            var resetFlag = new ResetFlag(Enums.ProductType.IntuneUpdates, source, tenantId);
+            var resetFlag = new ResetFlag(Enums.ProductType.IntuneUpdate, source, tenantId);
             coreSettingsService.ResetAllProductFlags(resetFlag); //Reset all products
         }
 
@@ -1809,16 +1810,16 @@ namespace NorviNor
         {
             switch (objectType)
             {
-                case Enums.IntuneObjectType.IntuneSoftware:
-                case Enums.IntuneObjectType.CustomIntuneSoftware:
-                    return Enums.ProductType.IntuneApps;
+                case Enums.IntuneObjectType.Application:
+                case Enums.IntuneObjectType.CustomApplication:
+                    return Enums.ProductType.IntuneApp;
 
-                case Enums.IntuneObjectType.IntuneSoftwareUpdate:
-                case Enums.IntuneObjectType.CustomIntuneSoftwareUpdate:
-                    return Enums.ProductType.IntuneUpdates;
+                case Enums.IntuneObjectType.Update:
+                case Enums.IntuneObjectType.CustomUpdate:
+                    return Enums.ProductType.IntuneUpdate;
 
                 default:
-                    return Enums.ProductType.Undefined;
+                    return Enums.ProductType.Unknown;
             }
         }
     }

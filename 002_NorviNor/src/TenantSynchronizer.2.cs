@@ -41,7 +41,7 @@ namespace NorviNor
             DirectoryInfo cacheFolder = null;
             Notification notification = null;
             bool isUpdate = productType == Enums.ProductType.IntuneUpdate;
-            Enums.TaskKind taskKind = isUpdate ? Enums.TaskKind.CacheIntuneUpdate : Enums.TaskKind.CacheIntuneApplication;
+            Enums.TaskKind taskKind = isUpdate ? Enums.TaskKind.PackageDelayed : Enums.TaskKind.PackageDelayed;
 
             try
             {
@@ -122,7 +122,7 @@ namespace NorviNor
                                     _logger?.LogException("while deleting the cache folder " + cacheFolder.FullName, deleteEx);
                                 }
 
-                                notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.Unknown, "Failed to validate the zip file " + payload.DestinationFile.Name);
+                                notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.Other, "Failed to validate the zip file " + payload.DestinationFile.Name);
                             }
                             else
                             {
@@ -152,23 +152,23 @@ namespace NorviNor
                             };
                             // Only an Internet origin is reported as Internet. Every other origin
                             // is reported as Cache.
-                            notification.ChangeContentSource(downloadJob.Result.ContentSource == DownloadResult.FileOrigin.Internet
-                                ? Enums.ContentSource.Internet
-                                : Enums.ContentSource.Cache);
+                            notification.ChangeContentSource(downloadJob.Result.ContentSource == DownloadResult.FileOrigin.Online
+                                ? Enums.ContentSource.Online
+                                : Enums.ContentSource.Local);
                             notification.Status = Enums.PublishingResult.Failed;
 
                             // The constructor already set DownloadFailed. This refines it, and
                             // causes that are not listed keep DownloadFailed.
                             switch (downloadJob.Result.Cause)
                             {
-                                case DownloadResult.Causes.FileNotFound:
-                                    notification.Cause = Enums.Causes.FileNotFound;
+                                case DownloadResult.Causes.LocalFileMissing:
+                                    notification.Cause = Enums.Causes.LocalFileMissing;
                                     break;
-                                case DownloadResult.Causes.HashMismatch:
-                                    notification.Cause = Enums.Causes.HashMismatch;
+                                case DownloadResult.Causes.DigestsMismatch:
+                                    notification.Cause = Enums.Causes.DigestFailed;
                                     break;
-                                case DownloadResult.Causes.Unknown:
-                                    notification.Cause = Enums.Causes.Unknown;
+                                case DownloadResult.Causes.Other:
+                                    notification.Cause = Enums.Causes.Other;
                                     break;
                                 default:
                                     notification.Cause = Enums.Causes.DownloadFailed;
@@ -180,7 +180,7 @@ namespace NorviNor
                     {
                         _logger?.LogWarning(Resources.Warning_NotEnoughAvailableFreediskspace);
 
-                        notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.NotEnoughDiskSpace, $"{Resources.Warning_NotEnoughAvailableFreediskspace} Folder: [{cacheFolder}]");
+                        notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.LowDiskSpace, $"{Resources.Warning_NotEnoughAvailableFreediskspace} Folder: [{cacheFolder}]");
                     }
                 }
             }
@@ -202,7 +202,7 @@ namespace NorviNor
                 {
                 }
 
-                notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.CustomAppContentMissing, contentMissingEx.Message);
+                notification = new Notification(taskKind, application, Enums.PublishingResult.Failed, Enums.Causes.CloudContentMissing, contentMissingEx.Message);
             }
             catch (Exception ex)
             {
@@ -240,12 +240,12 @@ namespace NorviNor
         {
             if (isUpdate)
             {
-                return source != Enums.PackageSource.Standard
+                return source != Enums.PackageSource.VELVEREN
                     ? _packagesToProcess.CustomUpdatesToPublish
                     : _packagesToProcess.UpdatesToPublish;
             }
 
-            return source != Enums.PackageSource.Standard
+            return source != Enums.PackageSource.VELVEREN
                 ? _packagesToProcess.CustomApplicationsToPublish
                 : _packagesToProcess.ApplicationsToPublish;
         }
@@ -276,13 +276,13 @@ namespace NorviNor
                         string packageGuid;
                         if (isUpdate)
                         {
-                            packageGuid = source == Enums.PackageSource.Standard
+                            packageGuid = source == Enums.PackageSource.VELVEREN
                                 ? IntuneSynchronizationHelper.ExtractFirstUpdateGuid(published.notes, _logger)
                                 : IntuneSynchronizationHelper.ExtractFirstCustomUpdateGuid(published.notes, _logger);
                         }
                         else
                         {
-                            packageGuid = source == Enums.PackageSource.Standard
+                            packageGuid = source == Enums.PackageSource.VELVEREN
                                 ? IntuneSynchronizationHelper.ExtractFirstAppGuid(published.notes, _logger)
                                 : IntuneSynchronizationHelper.ExtractFirstCustomAppGuid(published.notes, _logger);
                         }
@@ -346,7 +346,7 @@ namespace NorviNor
             // content, the main file otherwise.
             string mainFileName = sdp.IsZippedContent() ? sdp.GetZipFile() : sdp.GetMainFile();
             var cachedFile = new FileInfo(Path.Combine(cachedFolder.FullName, mainFileName));
-            Enums.ProductType productType = isUpdate ? Enums.ProductType.IntuneUpdate : Enums.ProductType.IntuneApplication;
+            Enums.ProductType productType = isUpdate ? Enums.ProductType.IntuneUpdate : Enums.ProductType.IntuneApp;
             string productKind = isUpdate ? "update" : "application";
 
             try
@@ -369,7 +369,7 @@ namespace NorviNor
                 }
 
                 ProductFlags productFlags = _coreSettingsService.GetProductFlags(productType, source, pattern.ProductId.Value, _tenant.Id, pattern.ConfigId);
-                bool pauseFeatureEnabled = _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.PauseProducts).GetAwaiter().GetResult();
+                bool pauseFeatureEnabled = _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowPausePublishing).GetAwaiter().GetResult();
 
                 // A pause applies only when both the product flag and the PauseProducts feature
                 // are on. Returning keeps the folder so it resumes once the pause is lifted.
@@ -381,7 +381,7 @@ namespace NorviNor
                         notifier,
                         _tenant.AuthenticationSettings.FriendlyName,
                         _tenant.Id,
-                        isUpdate ? Enums.TaskKind.PublishIntuneUpdate : Enums.TaskKind.PublishIntuneApplication,
+                        isUpdate ? Enums.TaskKind.IntuneUpdatePaused : Enums.TaskKind.IntuneAppPaused,
                         _logger);
                     return;
                 }
@@ -396,13 +396,13 @@ namespace NorviNor
                 List<Win32LoBApp> publishedOfKind;
                 if (isUpdate)
                 {
-                    publishedOfKind = source == Enums.PackageSource.Standard
+                    publishedOfKind = source == Enums.PackageSource.VELVEREN
                         ? IntuneSynchronizationHelper.FilterUpdates(_allPublishedPackages)
                         : IntuneSynchronizationHelper.FilterCustomUpdates(_allPublishedPackages);
                 }
                 else
                 {
-                    publishedOfKind = source == Enums.PackageSource.Standard
+                    publishedOfKind = source == Enums.PackageSource.VELVEREN
                         ? IntuneSynchronizationHelper.FilterApplications(_allPublishedPackages)
                         : IntuneSynchronizationHelper.FilterCustomApplications(_allPublishedPackages);
                 }
@@ -419,12 +419,12 @@ namespace NorviNor
 
                     if (isUpdate)
                     {
-                        if (source == Enums.PackageSource.Standard)
+                        if (source == Enums.PackageSource.VELVEREN)
                             await UpdateIntuneUpdate(cachedPackage, productFlags, latestPublished, notifier, cachedFile).ConfigureAwait(false);
                         else
                             await UpdateIntuneCustomUpdate(cachedPackage, productFlags, latestPublished, notifier, cachedFile).ConfigureAwait(false);
                     }
-                    else if (source == Enums.PackageSource.Standard)
+                    else if (source == Enums.PackageSource.VELVEREN)
                     {
                         await UpdateIntuneApplication(_intuneService, cachedPackage, productFlags, latestPublished, notifier, cachedFile).ConfigureAwait(false);
                     }
@@ -452,7 +452,7 @@ namespace NorviNor
                     else if (publishingOptions.DeleteApplications && publishingOptions.ApplicationRetentionRange >= 0 && cachedPackage.SuccessfullyPublished)
                     {
                         int retentionRange = Convert.ToInt32(publishingOptions.ApplicationRetentionRange);
-                        var appsToDelete = ResolveSupersededAppsToDelete(retentionRange, supersededItems, latestPublished.id, sdp.Title, Enums.ProductType.IntuneApplication, _logger);
+                        var appsToDelete = ResolveSupersededAppsToDelete(retentionRange, supersededItems, latestPublished.id, sdp.Title, Enums.ProductType.IntuneApp, _logger);
                         await DeleteSupersededApps(appsToDelete).ConfigureAwait(false);
                     }
 
@@ -548,7 +548,7 @@ namespace NorviNor
         {
             if (_tenant.EnableApplicationsPublishing)
             {
-                await ProcessPostponedIntuneBinaries(false, Enums.PackageSource.Standard, notifier).ConfigureAwait(false);
+                await ProcessPostponedIntuneBinaries(false, Enums.PackageSource.VELVEREN, notifier).ConfigureAwait(false);
                 foreach (var feed in CustomPipelineFeeds)
                 {
                     await ProcessPostponedIntuneBinaries(false, feed, notifier).ConfigureAwait(false);
@@ -557,7 +557,7 @@ namespace NorviNor
 
             if (_tenant.EnableUpdatesPublishing)
             {
-                await ProcessPostponedIntuneBinaries(true, Enums.PackageSource.Standard, notifier).ConfigureAwait(false);
+                await ProcessPostponedIntuneBinaries(true, Enums.PackageSource.VELVEREN, notifier).ConfigureAwait(false);
                 foreach (var feed in CustomPipelineFeeds)
                 {
                     await ProcessPostponedIntuneBinaries(true, feed, notifier).ConfigureAwait(false);
@@ -566,7 +566,7 @@ namespace NorviNor
 
             if (_tenant.EnableApplicationsPublishing)
             {
-                IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(Enums.PackageSource.Standard, false, _tenant.Id), false, _tenant.PublishingSettings, _logger);
+                IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(Enums.PackageSource.VELVEREN, false, _tenant.Id), false, _tenant.PublishingSettings, _logger);
                 foreach (var feed in CustomPipelineFeeds)
                 {
                     IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(feed, false, _tenant.Id), false, _tenant.PublishingSettings, _logger);
@@ -575,7 +575,7 @@ namespace NorviNor
 
             if (_tenant.EnableUpdatesPublishing)
             {
-                IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(Enums.PackageSource.Standard, true, _tenant.Id), true, _tenant.PublishingSettings, _logger);
+                IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(Enums.PackageSource.VELVEREN, true, _tenant.Id), true, _tenant.PublishingSettings, _logger);
                 foreach (var feed in CustomPipelineFeeds)
                 {
                     IntunePostponedBinaryHelper.CleanPostponedBinaryFolder(IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(feed, true, _tenant.Id), true, _tenant.PublishingSettings, _logger);

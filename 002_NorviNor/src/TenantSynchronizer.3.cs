@@ -22,8 +22,8 @@ namespace NorviNor
     {
         private static readonly Enums.PackageSource[] CustomPipelineFeeds =
         {
-            Enums.PackageSource.local_modified,
-            Enums.PackageSource.remote_modified
+            Enums.PackageSource.Customer,
+            Enums.PackageSource.WinGet
         };
 
         /// <summary>
@@ -38,10 +38,9 @@ namespace NorviNor
             Enums.ProductType type,
             VelverenLogger logger = null)
         {
-            // The type must carry Win32App or StoreApp and never MultiApp, even alongside one of
-            // those. This throw sits outside the try, so the catch below does not log it.
-            if (!type.HasFlag(Enums.ProductType.Win32App) && !type.HasFlag(Enums.ProductType.StoreApp) ||
-                type.HasFlag(Enums.ProductType.MultiApp))
+            // The type must be an Intune app or update. This throw sits outside the try, so the
+            // catch below does not log it.
+            if (type != Enums.ProductType.IntuneApp && type != Enums.ProductType.IntuneUpdate)
                 throw new ArgumentOutOfRangeException("type", type,
                     "Invalid type provided for superseded product retention check");
 
@@ -329,9 +328,9 @@ namespace NorviNor
                 {
                     _logger?.LogInformation("Checking if AppSecret is near expiration");
 
-                    PasswordCredential knownSecret = null;
+                    CyraTia.Passwordcredential knownSecret = null;
 
-                    foreach (var secret in app.passwordCredentials.Items)
+                    foreach (var secret in app.passwordCredentials)
                     {
                         // A secret is identified by its hint being a prefix of the configured
                         // secret, and the first matching credential wins.
@@ -345,22 +344,21 @@ namespace NorviNor
 
                     if (isSameSecret)
                     {
-                        var diff = knownSecret.endDateTime.Value.Subtract(now);
+                        var diff = knownSecret.endDateTime.Subtract(now);
                         // An already expired credential gives a negative difference and is
-                        // reported too. A null endDateTime throws here and ends up in the outer
-                        // catch.
+                        // reported too.
                         if (diff.TotalDays < 30)
                         {
                             _logger?.LogWarning(
-                                $"Your AppSecret {knownSecret.displayName} will expire on {knownSecret.endDateTime.Value}");
+                                $"Your AppSecret {knownSecret.displayName} will expire on {knownSecret.endDateTime}");
 
                             var notifyItem =
-                                new Notification(Enums.TaskKind.TenantPublishingExpiringSecretOrCertificateFound)
+                                new Notification(Enums.TaskKind.IntuneAuthenicationMethodNearExpiration)
                                 {
                                     ErrorMessage = string.Format(
                                         "{0}: Your AppSecret [{1}] will expire after {2} UTC.",
                                         _tenant.AuthenticationSettings.FriendlyName, knownSecret.displayName,
-                                        knownSecret.endDateTime.Value),
+                                        knownSecret.endDateTime),
                                     Status = Enums.PublishingResult.Warning,
                                     TenantFriendlyName = _tenant.AuthenticationSettings.FriendlyName,
                                     TenantId = _tenant.Id
@@ -378,7 +376,7 @@ namespace NorviNor
 
                     KeyCredential knownCert = null;
 
-                    foreach (var cert in app.keyCredentials.Items)
+                    foreach (var cert in app.keyCredentials.Select(item => Newtonsoft.Json.Linq.JToken.FromObject(item).ToObject<KeyCredential>()))
                     {
                         // The match is exact and case-sensitive, and null on either side counts as
                         // empty. So a missing thumbprint matches a key credential with no
@@ -400,7 +398,7 @@ namespace NorviNor
                                 $"Your AppCert {knownCert.customKeyIdentifier} will expire on {knownCert.endDateTime.Value}");
 
                             var notifyItem =
-                                new Notification(Enums.TaskKind.TenantPublishingExpiringSecretOrCertificateFound)
+                                new Notification(Enums.TaskKind.IntuneAuthenicationMethodNearExpiration)
                                 {
                                     ErrorMessage = string.Format(
                                          "{0}: The certificate used to authenticate to this tenant will expire after {1} UTC.",

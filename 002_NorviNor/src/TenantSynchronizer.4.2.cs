@@ -10,17 +10,13 @@ using System.Threading.Tasks;
 using AlroRex.Exceptions;
 using AlroRex.Net;
 using AlroRex.Notifications;
-using AlroRex.Publishing;
 using AlroRex.Publishing.Intune;
+using AlroRex.Services;
 using AlroRex.Services.Interfaces;
-using TallaLin.Providers.SecureToken;
 using NorviNor.My.Resources;
 using AlroRex;
 using TorriLor;
 using CylaTra;
-using RallaTix_MsiReader;
-using RallaTix_MsiReader.Reader;
-using AlroRex.ExtensionMethod;
 using Microsoft.Identity.Client;
 using Microsoft.UpdateServices.Administration;
 using Newtonsoft.Json;
@@ -30,24 +26,19 @@ using AlroRex.Intune;
 using AlroRex.Utilities;
 using PelbeFen;
 using TordeNia;
-using TordeNia.Enum;
 using TordeNia.Intune;
 using TordeNia.Internet;
 using Quartz;
-using NorviNor.Enums;
-using NorviNor.ExtensionMethod;
-using NorviNor.Licensing;
 using NorviNor.Publishing;
-using AlroRex.Utilities.Validation;
 using Enums = PelbeFen.Enums;
 
 namespace NorviNor
 {
     public partial class TenantSynchronizer : IJob
     {
-        private async Task<Win32LoBApp> UploadIntuneApplication(SoftwareDistributionPackage newIntuneObj,
-            Win32LoBApp replacedIntuneObj, Enums.IntuneObjectType intuneObjType, ProductFlags currentFlags,
-            Notifier notifier, FileInfo cachedPayloadFile)
+        private async Task<Win32LoBApp> UploadIntuneApplication(AlroRex.Repositories.Interfaces.IIntuneRepository intuneService, Enums.IntuneObjectType intuneObjType,
+            Package newIntuneObj, ProductFlags currentFlags, Win32LoBApp replacedIntuneObj,
+            Notificator notifier, FileInfo cachedPayloadFile = null)
         {
             Win32LoBApp result = null;
              
@@ -56,15 +47,15 @@ namespace NorviNor
             var productType = SynchronizationHelper.GetProductType(intuneObjType);
             var source = newIntuneObj.Source;
             
-            if(productType == Enums.ProductType.Application)
+            if(productType == Enums.ProductType.IntuneApp)
             {   
-                var evaluateObject = replacedIntuneObj == null ? Enums.TaskKind.AppPublishing : Enums.TaskKind.AppReplacement;
-                notify = new Notification(evaluateObject, newIntuneObj);
+                var evaluateObject = replacedIntuneObj == null ? Enums.TaskKind.IntuneAppCreationWithOnlineContent : Enums.TaskKind.IntuneAppUpdateWithOnlineContent;
+                notify = new Notification(evaluateObject, newIntuneObj, Enums.PublishingResult.Failed);
             }
             else
             {   
-                var evaluateObject = replacedIntuneObj == null ? Enums.TaskKind.UpdatePublishing : Enums.TaskKind.UpdateReplacement;
-                notify = new Notification(evaluateObject, newIntuneObj);
+                var evaluateObject = replacedIntuneObj == null ? Enums.TaskKind.IntuneUpdateCreationWithOnlineContent : Enums.TaskKind.IntuneUpdateUpdateWithOnlineContent;
+                notify = new Notification(evaluateObject, newIntuneObj, Enums.PublishingResult.Failed);
             }
 
             notify.TenantFriendlyName = _tenant.AuthenticationSettings.FriendlyName;
@@ -89,7 +80,7 @@ namespace NorviNor
 
                         downloadResult = new DownloadResult
                         {
-                            ContentSource = DownloadResult.FileOrigin.LocalLfs,
+                            ContentSource = DownloadResult.FileOrigin.Local,
                             Size = cachedPayloadFile.Length
                         };
                     }
@@ -105,12 +96,12 @@ namespace NorviNor
                     if(downloadResult.IsRedirected)
                     {
                         Result.WebDownloads.AddUniqueItem(new WebDownload(newIntuneObj.MatchingSearchPattern.Vendor,
-                            newIntuneObj.MatchingSearchPattern.Product, new Uri(downloadResult.RedirectedURL)));
+                            newIntuneObj.MatchingSearchPattern.Product, new Uri(downloadResult.RedirectedURL), WebDownload.DownloadTarget.Binary));
                     }
 
-                    notify.ChangeContentSource(downloadResult.ContentSource == DownloadResult.FileOrigin.LocalLfs
+                    notify.ChangeContentSource(downloadResult.ContentSource == DownloadResult.FileOrigin.Local
                         ? Enums.ContentSource.Local
-                        : Enums.ContentSource.Web);
+                        : Enums.ContentSource.Online);
 
                     notify.Size = downloadResult.Size;
                     notify.ErrorMessage = downloadResult.ErrorMessage;
@@ -197,7 +188,7 @@ namespace NorviNor
                                         _logger?.LogDebug("Evaluating applicable Inture ADRs");
                                         List<Guid> appliedADRIds = new List<Guid>();
                                         // 5. ADR Rules check for INT-v1-91
-                                        if (_tenant.AutomaticDeploymentRules.Any() && productType == Enums.ProductType.Update)
+                                        if (_tenant.AutomaticDeploymentRules.Any() && productType == Enums.ProductType.IntuneUpdate)
                                         {
                                             appliedADRIds = IntuneADRHelper.GetADRIdsFromRuleEvaluation(newIntuneObj.Sdp, _tenant.AutomaticDeploymentRules, _logger);
                                         }
@@ -241,7 +232,7 @@ namespace NorviNor
                                             {
                                                 _logger?.LogWarning($"{newIntuneObj.MatchingSearchPattern.Product} is marked for republish, but a newer version is in the catalog. The latest version will be published - {newIntuneObj.Sdp.Title}");
                                                 SynchronizationHelper.ResetIntuneRepublishProductFlag(_coreSettingsService, newIntuneObj, intuneObjType, _tenant.Id);
-                                                currentFlags = _coreSettingsService.GetProductFlags(PelbeFen.Enums.ProductType.Application, source, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
+                                                currentFlags = _coreSettingsService.GetProductFlags(PelbeFen.Enums.ProductType.IntuneApp, source, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
                                             }
                                         }
 
@@ -291,7 +282,7 @@ namespace NorviNor
                                         }
 
                                         string installCmdLine;
-                                        if (productType == Enums.ProductType.Application)
+                                        if (productType == Enums.ProductType.IntuneApp)
                                         {
                                             installCmdLine = "RallaTix-ScriptRunner.exe /InstallPackage";
                                         }
@@ -320,7 +311,7 @@ namespace NorviNor
                                         }
 
                                         // Check whether we are supposed to make the application featured.
-                                        var isFeatured = productType == Enums.ProductType.Application &&
+                                        var isFeatured = productType == Enums.ProductType.IntuneApp &&
                                                          (replacedIntuneObj != null
                                                              ? replacedIntuneObj.isFeatured
                                                              : newIntuneObj.MatchingSearchPattern.IsFeatured);
@@ -329,9 +320,9 @@ namespace NorviNor
                                         {
                                             applicableArchitectures = _applicableArchitectureService.CreateFromPackage(newIntuneObj).SupportedArchitectures,
                                             allowedArchitectures = _applicableArchitectureService.CreateFromPackage(newIntuneObj).SupportedArchitectures,
-                                            description = IntuneSynchronizationHelper.ApplyNamingConvention(productType == Enums.ProductType.Application ? SynchronizationHelper.GetDescriptionFromApp(newIntuneObj) : newIntuneObj.Sdp.Description, newIntuneObj, _logger),
+                                            description = IntuneSynchronizationHelper.ApplyNamingConvention(productType == Enums.ProductType.IntuneApp ? SynchronizationHelper.GetDescriptionFromApp(newIntuneObj) : newIntuneObj.Sdp.Description, newIntuneObj, _logger),
                                             detectionRules = GetIntuneDetectionRules(newIntuneObj, intuneObjType),
-                                            displayName = (productType == Enums.ProductType.Update ? "Update for " : "") + newIntuneObj.Sdp.Title,
+                                            displayName = (productType == Enums.ProductType.IntuneUpdate ? "Update for " : "") + newIntuneObj.Sdp.Title,
                                             displayVersion = newIntuneObj.Sdp.Title.ExtractReleaseNumber(),
                                             fileName = intuneWinInfo.FileName,
                                             notes = notifyNotes,
@@ -379,7 +370,7 @@ namespace NorviNor
 
                                                 if (!string.IsNullOrWhiteSpace(customName))
                                                 {
-                                                    var prefix = productType == Enums.ProductType.Update ? "Update for " : "";
+                                                    var prefix = productType == Enums.ProductType.IntuneUpdate ? "Update for " : "";
                                                     win32LobApp.displayName = $"{prefix}{newIntuneObj.Sdp.Title} - {customName}";
                                                     _logger?.LogInformation($"Configuration has no explicit Intune naming convention; defaulted displayName to: {win32LobApp.displayName}");
                                                 }
@@ -430,7 +421,7 @@ namespace NorviNor
 
                                         // Only updates get generated requirement rules. The
                                         // requirement copy below depends on them being set first.
-                                        if (productType == Enums.ProductType.Update)
+                                        if (productType == Enums.ProductType.IntuneUpdate)
                                         {
                                             win32LobApp.requirementRules = GetIntuneRequirementRules(newIntuneObj);
                                         }
@@ -459,7 +450,7 @@ namespace NorviNor
                                             // for a created app below, because the app id does not
                                             // change on this path.
                                             _encryptionInfo.PackageEncryptionInfos.UpdateItem(new Guid(result.id), intuneWinInfo.EncryptionKey, intuneWinInfo.InitializationVector);
-                                            if (productType == Enums.ProductType.Application && replacedIntuneObj.isFeatured != newIntuneObj.MatchingSearchPattern.IsFeatured)
+                                            if (productType == Enums.ProductType.IntuneApp && replacedIntuneObj.isFeatured != newIntuneObj.MatchingSearchPattern.IsFeatured)
                                             {
                                                 await _intuneService.UpdateApplicationPropertiesAsync(result, new Dictionary<string, string>
                                                 {
@@ -519,7 +510,7 @@ namespace NorviNor
                                                 }
                                                 catch (Exception ex)
                                                 {
-                                                    if (productType == Enums.ProductType.Application)
+                                                    if (productType == Enums.ProductType.IntuneApp)
                                                     {
                                                         Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                                     }
@@ -544,7 +535,7 @@ namespace NorviNor
                                                 }
                                                 catch (Exception ex)
                                                 {
-                                                    if (productType == Enums.ProductType.Application)
+                                                    if (productType == Enums.ProductType.IntuneApp)
                                                     {
                                                         Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                                     }
@@ -569,7 +560,7 @@ namespace NorviNor
                                         {
                                             // ADR assignments
                                             var updateADRAssignments = new MobileAppAssignmentCollection();
-                                            if (productType == Enums.ProductType.Update && _tenant.AutomaticDeploymentRules.Any())
+                                            if (productType == Enums.ProductType.IntuneUpdate && _tenant.AutomaticDeploymentRules.Any())
                                             {
                                                 updateADRAssignments = IntuneADRHelper.GetAssignmentsFromADRIds(appliedADRIds, _tenant.AutomaticDeploymentRules, _logger);
                                             }
@@ -579,30 +570,30 @@ namespace NorviNor
                                                 // Create Assignments
                                                 var assignmentCollection =
                                                     IntuneADRHelper.ResolveAssignmentsToPublish(updateADRAssignments, newIntuneObj.MatchingSearchPattern.IntuneAssignments, _logger);
-                                                if (productType == Enums.ProductType.Update)
+                                                if (productType == Enums.ProductType.IntuneUpdate)
                                                 {
-                                                    var addedADRAssignments = await _intuneService.AddAssignment(result.id, assignmentCollection[Enums.IntuneAssignmentSource.ADR]).ConfigureAwait(false);
+                                                    var addedADRAssignments = await _intuneService.AddAssignment(result.id, assignmentCollection[Enums.IntuneAssignmentSource.Dynamic]).ConfigureAwait(false);
                                                     foreach (var assignment in addedADRAssignments)
                                                     {
-                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.ADR, assignment.target.TargetType));
+                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Dynamic, assignment.target.TargetType));
                                                     }
                                                 }
 
-                                                var addedMatchingAssignments = await _intuneService.AddAssignment(result.id, assignmentCollection[Enums.IntuneAssignmentSource.RallaTix]).ConfigureAwait(false);
+                                                var addedMatchingAssignments = await _intuneService.AddAssignment(result.id, assignmentCollection[Enums.IntuneAssignmentSource.Static]).ConfigureAwait(false);
                                                 foreach (var assignment in addedMatchingAssignments)
                                                 {
-                                                    notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.RallaTix, assignment.target.TargetType));
+                                                    notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Static, assignment.target.TargetType));
                                                 }
                                             }
                                             else
                                             {
                                                 // Even if we don't have any assignments from the config, there might be ADR ones that need to be created.
-                                                if (productType == Enums.ProductType.Update && updateADRAssignments.Items.Any())
+                                                if (productType == Enums.ProductType.IntuneUpdate && updateADRAssignments.Items.Any())
                                                 {
                                                     var addedADRAssignments = await _intuneService.AddAssignment(result.id, updateADRAssignments).ConfigureAwait(false);
                                                     foreach (var assignment in addedADRAssignments)
                                                     {
-                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.ADR, assignment.target.TargetType));
+                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Dynamic, assignment.target.TargetType));
                                                     }
                                                 }
                                             }
@@ -660,7 +651,7 @@ namespace NorviNor
 
                                                 var requirementsToUpdate = new List<RequirementRule>();
                                                 
-                                                if (productType == Enums.ProductType.Update)
+                                                if (productType == Enums.ProductType.IntuneUpdate)
                                                 {
                                                     requirementsToUpdate.AddRange(win32LobApp.requirementRules);
                                                 }
@@ -692,32 +683,32 @@ namespace NorviNor
                                                 var replacedIntunepObjAssignment = await _intuneService.GetAssignmentCollection(replacedIntuneObj.id).ConfigureAwait(false);
                                                 var replaceIntuneObjAssignmentArray = replacedIntunepObjAssignment.Items;
                                                 var publishUpdateADRToRemove = new MobileAppAssignmentCollection();
-                                                if (_tenant.AutomaticDeploymentRules.Any() && productType == Enums.ProductType.Update)
+                                                if (_tenant.AutomaticDeploymentRules.Any() && productType == Enums.ProductType.IntuneUpdate)
                                                 {
                                                     publishUpdateADRToRemove = IntuneADRHelper.GetAssignmentsFromRuleEvaluation(newIntuneObj.Sdp, _tenant.AutomaticDeploymentRules, _logger);
                                                 }
                                                 var publishUpdateMatchingPatternToRemove = IntuneADRHelper.ResolveAssignmentsToPublish(publishUpdateADRToRemove, newIntuneObj.MatchingSearchPattern.IntuneAssignments, _logger);
                                                 
-                                                if (productType == Enums.ProductType.Update)
+                                                if (productType == Enums.ProductType.IntuneUpdate)
                                                 {
-                                                    var updateAssignmentADR = await _intuneService.AddAssignment(result.id, publishUpdateMatchingPatternToRemove[Enums.IntuneAssignmentSource.ADR]).ConfigureAwait(false);
+                                                    var updateAssignmentADR = await _intuneService.AddAssignment(result.id, publishUpdateMatchingPatternToRemove[Enums.IntuneAssignmentSource.Dynamic]).ConfigureAwait(false);
                                                     foreach (var assignment in updateAssignmentADR)
                                                     {
-                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.ADR, assignment.target.TargetType));
+                                                        notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Dynamic, assignment.target.TargetType));
                                                     }
                                                 }
 
-                                                var updateAssignmentApp = await _intuneService.AddAssignment(result.id, publishUpdateMatchingPatternToRemove[Enums.IntuneAssignmentSource.RallaTix]).ConfigureAwait(false);
+                                                var updateAssignmentApp = await _intuneService.AddAssignment(result.id, publishUpdateMatchingPatternToRemove[Enums.IntuneAssignmentSource.Static]).ConfigureAwait(false);
                                                 foreach (var assignment in updateAssignmentApp)
                                                 {
-                                                    notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.RallaTix, assignment.target.TargetType));
+                                                    notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Static, assignment.target.TargetType));
                                                 }
 
                                                 if (performCopyAssignments)
                                                 {
                                                     var intuneObjAssignmentsToApply = new MobileAppAssignmentCollection();
 
-                                                    if (productType == Enums.ProductType.Update)
+                                                    if (productType == Enums.ProductType.IntuneUpdate)
                                                     {
                                                         var replacedADRAssignmentsToIgnore = IntuneADRHelper.ExtractADRGuid(replacedIntuneObj.notes);
 
@@ -792,7 +783,7 @@ namespace NorviNor
                                                         var finalExtraOldAssignemnts = await _intuneService.AddAssignment(result.id, replacedExtraAssignments).ConfigureAwait(false);
                                                         foreach (var assignment in finalExtraOldAssignemnts)
                                                         {
-                                                            notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.Retained, assignment.target.TargetType));
+                                                            notify.IntuneAssignments.Add(new Notification.IntuneAssignment(assignment.target.groupName, assignment.intent.ToString(), Enums.IntuneAssignmentSource.CustomerCreated, assignment.target.TargetType));
                                                         }
                                                     }
                                                 }
@@ -807,7 +798,7 @@ namespace NorviNor
                                                 }
 
                                                 var publishedUpdates = new List<Win32LoBApp>();
-                                                if (source == Enums.PackageSource.RallaTix)
+                                                if (source == Enums.PackageSource.VELVEREN)
                                                 {
                                                     publishedUpdates = IntuneSynchronizationHelper.FilterUpdates(_allPublishedPackages);
                                                     _logger?.LogInformation($"{publishedUpdates.Count} updates are already published in Intune.");
@@ -828,7 +819,7 @@ namespace NorviNor
                                                 {   
                                                     await _intuneService.DeleteAssignment(replacedIntuneObj.id).ConfigureAwait(false);
                                                 }
-                                                else if (currentFlags?.RepublishProduct == false && productType == Enums.ProductType.Update && findSupersededPackagesToDelete.Any() && publishUpdateADRToRemove.Items.Any())
+                                                else if (currentFlags?.RepublishProduct == false && productType == Enums.ProductType.IntuneUpdate && findSupersededPackagesToDelete.Any() && publishUpdateADRToRemove.Items.Any())
                                                 {
                                                     _logger?.LogInformation("Checking for any superseded updates that need to be processed.");
 
@@ -906,7 +897,7 @@ namespace NorviNor
                                                 // with the new app id. The new id is added only if
                                                 // it is not already there, so the profile never
                                                 // lists it twice.
-                                                if (productType == Enums.ProductType.Application && publishingOptionsForReplacedApp.UpdateEspAssociation)
+                                                if (productType == Enums.ProductType.IntuneApp && publishingOptionsForReplacedApp.UpdateEspAssociation)
                                                 {
                                                     var replacedIntuneObjId = replacedIntuneObj.id;
                                                     var profilesToChange = (await _intuneService.GetEspProfiles(false).ConfigureAwait(false))?
@@ -940,8 +931,8 @@ namespace NorviNor
                                                 // in place. A delete failure is recorded but does
                                                 // not fail the publish.
                                                 if (currentFlags?.RepublishProduct == false &&
-                                                    (productType == Enums.ProductType.Application && publishingOptionsForReplacedApp.DeleteApplications && publishingOptionsForReplacedApp.ApplicationRetentionRange == 0 ||
-                                                     productType == Enums.ProductType.Update && publishingOptionsForReplacedApp.DeleteUpdates && publishingOptionsForReplacedApp.UpdateRetentionRange == 0))
+                                                    (productType == Enums.ProductType.IntuneApp && publishingOptionsForReplacedApp.DeleteApplications && publishingOptionsForReplacedApp.ApplicationRetentionRange == 0 ||
+                                                     productType == Enums.ProductType.IntuneUpdate && publishingOptionsForReplacedApp.DeleteUpdates && publishingOptionsForReplacedApp.UpdateRetentionRange == 0))
                                                 {   
                                                     // no replacement, just delete
                                                     _logger?.LogInformation($"Deleting {replacedIntuneObj.displayName}");
@@ -951,7 +942,7 @@ namespace NorviNor
                                                     }
                                                     catch (Exception ex)
                                                     {
-                                                        if (productType == Enums.ProductType.Application)
+                                                        if (productType == Enums.ProductType.IntuneApp)
                                                         {
                                                             Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                                         }
@@ -975,7 +966,7 @@ namespace NorviNor
                                     }
                                     catch(Exception ex)
                                     {
-                                        if (productType == Enums.ProductType.Application)
+                                        if (productType == Enums.ProductType.IntuneApp)
                                         {
                                             Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                         }
@@ -985,14 +976,14 @@ namespace NorviNor
                                         }
 
                                         notify.Status = Enums.PublishingResult.Failed;
-                                        notify.Cause = Enums.Causes.IntuneWinFileCreateIssue;
+                                        notify.Cause = Enums.Causes.PackageFileCreationFailed;
                                         notify.ErrorMessage = $"An error occurred while creating an IntuneWinFile: {ex.Message}";
                                         _logger?.LogException("while creating an IntuneWinFile", ex);
                                     }
                                 }
                                 catch(Exception ex)
                                 {
-                                    if (productType == Enums.ProductType.Application)
+                                    if (productType == Enums.ProductType.IntuneApp)
                                     {
                                         Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                     }
@@ -1002,7 +993,7 @@ namespace NorviNor
                                     }
 
                                     notify.Status = Enums.PublishingResult.Failed;
-                                    notify.Cause = Enums.Causes.PackageFileCreateIssue;
+                                    notify.Cause = Enums.Causes.PackageFileCreationFailed;
                                     notify.ErrorMessage = $"An error occurred while creating a package file - Error: {ex.GetBaseException().Message} ErrorType: {ex.GetTypeFullNameTag()}";
                                     _logger?.LogException("while creating a package file", ex);
                                 }
@@ -1013,12 +1004,12 @@ namespace NorviNor
                                 Result.LastIntuneAppsErrorMessage = ex.Message;
                                 notify.Status = Enums.PublishingResult.Failed;
                                 notify.ErrorMessage = $"An error occurred {Resources.Err_CopyingScripts} {ex.Message}";
-                                notify.Cause = Enums.Causes.MissingSigningCertificate;
+                                notify.Cause = Enums.Causes.CodeSigningFailed;
                                 _logger?.LogException("while copying Pre/Post Script", ex);
                             }
                             catch(Exception ex)
                             {
-                                if (productType == Enums.ProductType.Application)
+                                if (productType == Enums.ProductType.IntuneApp)
                                 {
                                     Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                                 }
@@ -1028,7 +1019,7 @@ namespace NorviNor
                                 }
 
                                 notify.Status = Enums.PublishingResult.Failed;
-                                notify.Cause = Enums.Causes.MissingSigningCertificate;
+                                notify.Cause = Enums.Causes.CodeSigningFailed;
                                 notify.ErrorMessage = $"An error occurred {Resources.Err_CopyingScripts} {ex.Message}";
                                 _logger?.LogException("while copying Pre/Post Script", ex);
                             }
@@ -1036,9 +1027,9 @@ namespace NorviNor
                         catch(Exception ex)
                         {   
                             notify.Status = Enums.PublishingResult.Failed;
-                            notify.Cause = Enums.Causes.ScriptRunnerFileCopyIssue;
+                            notify.Cause = Enums.Causes.CopyScriptRunnerFailed;
                             notify.ErrorMessage = $"An error occurred {Resources.Err_CopyingScriptRunner}";
-                            if (productType == Enums.ProductType.Application)
+                            if (productType == Enums.ProductType.IntuneApp)
                             {
                                 Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                             }
@@ -1064,7 +1055,7 @@ namespace NorviNor
             }
             catch (CustomAppContentMissingException ex)
             {
-                if (productType == Enums.ProductType.Application)
+                if (productType == Enums.ProductType.IntuneApp)
                 {
                     Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                 }
@@ -1074,7 +1065,7 @@ namespace NorviNor
                 }
 
                 notify.Status = Enums.PublishingResult.Failed;
-                notify.Cause = Enums.Causes.CustomContentDownloadFailed;
+                notify.Cause = Enums.Causes.DownloadFailed;
                 notify.ErrorMessage = ex.Message;
                 _logger?.LogWarning(
                     $"Skipping Intune publishing of {newIntuneObj.Sdp.GetCleanTitle()} because its cloud source file is missing. " +
@@ -1084,7 +1075,7 @@ namespace NorviNor
             }
             catch (AuthenticodeSignatureException ex)
             {
-                if (productType == Enums.ProductType.Application)
+                if (productType == Enums.ProductType.IntuneApp)
                 {
                     Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                 }
@@ -1099,7 +1090,7 @@ namespace NorviNor
             }
             catch (Exception ex)
             {
-                if (productType == Enums.ProductType.Application)
+                if (productType == Enums.ProductType.IntuneApp)
                 {
                     Result.LastIntuneAppsErrorMessage = $"{ex.Message}. [UploadIntuneApplication] {ex.GetTypeFullNameTag()}";
                 }

@@ -13,12 +13,10 @@ using AlroRex;
 using AlroRex.ConfigApi.Client;
 using AlroRex.Events;
 using AlroRex.Factories;
-using AlroRex.FileSystem;
 using AlroRex.Helpers;
 using AlroRex.Notifications;
 using AlroRex.Publishing.Intune;
 using AlroRex.Repositories.Interfaces;
-using AlroRex.Scripting;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using PelbeFen;
@@ -26,7 +24,6 @@ using TorriLor;
 using TordeNia;
 using TordeNia.Intune;
 using TordeNia.Internet;
-using TordeNia.Results;
 using NorviNor.Publishing;
 using velveren.Logger.Extensions;
 using Quartz;
@@ -50,7 +47,7 @@ namespace NorviNor
             var index = 0;
             // Patch sources map to Update objects, and every other source maps to CustomUpdate.
             // This mapping drives the product type used for tracking and the flag resets.
-            var intuneObjType = source == Enums.PackageSource.Patch
+            var intuneObjType = source == Enums.PackageSource.VELVEREN
                 ? Enums.IntuneObjectType.Update
                 : Enums.IntuneObjectType.CustomUpdate;
 
@@ -61,7 +58,7 @@ namespace NorviNor
                 var alreadyPublishedUpdates = new List<Win32LoBApp>();
 
                 // Use the stored packages list instead of fetching anew.
-                if (source == Enums.PackageSource.Patch)
+                if (source == Enums.PackageSource.VELVEREN)
                 {
                     // Published apps come from the list gathered earlier in the run, so changes
                     // made in Intune during this loop are not seen except for apps added at the
@@ -104,14 +101,14 @@ namespace NorviNor
                         break;
                     }
 
-                    var currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.Intune,
+                    var currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.IntuneUpdate,
                                                                         source,
                                                                         intuneUpdate.MatchingSearchPattern.ProductId.Value,
                                                                         _tenant.Id,
                                                                         intuneUpdate.MatchingSearchPattern.ConfigId);
 
                     var isConfigurationToolEnabled = _featureManagerService.
-                            GetFeatureEnablement(Enums.FeatureFlags.IntuneConfiguration).
+                            GetFeatureEnablement(Enums.FeatureFlags.AllowPausePublishing).
                             GetAwaiter().GetResult();
 
                     // A pause is honoured only while the configuration feature is enabled. With
@@ -123,7 +120,7 @@ namespace NorviNor
                                                                     notifier,
                                                                     _tenant.AuthenticationSettings.FriendlyName,
                                                                     _tenant.Id,
-                                                                    Enums.TaskKind.PausedIntuneUpdate,
+                                                                    Enums.TaskKind.IntuneUpdatePaused,
                                                                     _logger);
                         continue;
                     }
@@ -134,7 +131,7 @@ namespace NorviNor
                         _coreSettingsService.UpdatePauseFlag(currentFlags.PauseFlag))
                     {
                         // Refresh flags after PausedUntil have been reset
-                        currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.Intune, source, intuneUpdate.MatchingSearchPattern.ProductId.Value, _tenant.Id, intuneUpdate.MatchingSearchPattern.ConfigId);
+                        currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.IntuneUpdate, source, intuneUpdate.MatchingSearchPattern.ProductId.Value, _tenant.Id, intuneUpdate.MatchingSearchPattern.ConfigId);
                         _logger?.LogInformation("Pause has expired for update: " + intuneUpdate.MatchingSearchPattern.Product);
                     }
                     
@@ -142,7 +139,7 @@ namespace NorviNor
                     Result.WebDownloads.AddUniqueItem(new WebDownload(intuneUpdate.MatchingSearchPattern.Vendor,
                                                                         intuneUpdate.MatchingSearchPattern.Product,
                                                                         intuneUpdate.Sdp.InstallableItems[0].OriginalSourceFile.OriginUri,
-                                                                        WebDownload.DownloadTarget.Download));
+                                                                        WebDownload.DownloadTarget.Binary));
                     try
                     {
                         // Failures while reading or parsing the icon URL are logged and do not
@@ -189,7 +186,7 @@ namespace NorviNor
                         try
                         {
                             var publishedUpdateGuidString = "";
-                            if (source == Enums.PackageSource.Patch)
+                            if (source == Enums.PackageSource.VELVEREN)
                             {
                                 publishedUpdateGuidString = IntuneSynchronizationHelper.ExtractFirstUpdateGuid(publishedUpdate.notes, _logger);
                             }
@@ -244,7 +241,7 @@ namespace NorviNor
                         {
                             // Report progress on Intune Update
                             index++;
-                            _workerSyncHubClient.NotifySyncProgress(new SyncProgressChanged(Enums.ProductType.Intune,
+                            _workerSyncHubClient.NotifySyncProgress(new SyncProgressChanged(Enums.ProductType.IntuneUpdate,
                                                                                             intuneUpdate.Sdp.Title,
                                                                                             index,
                                                                                             intuneUpdates.Count));
@@ -255,7 +252,7 @@ namespace NorviNor
                             // recreation below even when both flags are set.
                             if (isAlreadyPublished && currentFlags?.RepublishProduct == true)
                             {
-                                if (source == Enums.PackageSource.Patch)
+                                if (source == Enums.PackageSource.VELVEREN)
                                 {
                                     await UpdateIntuneUpdateContent(intuneUpdate, currentFlags, alreadyPublishedUpdate, notifier).ConfigureAwait(false);
                                 }
@@ -295,7 +292,7 @@ namespace NorviNor
                                         try
                                         {
                                             var publishedUpdateGuidString = "";
-                                            if (source == Enums.PackageSource.Patch)
+                                            if (source == Enums.PackageSource.VELVEREN)
                                             {
                                                 publishedUpdateGuidString = IntuneSynchronizationHelper.ExtractFirstUpdateGuid(publishedUpdate.notes, _logger);
                                             }
@@ -362,7 +359,7 @@ namespace NorviNor
 
                                     var cachePath = IntunePostponedBinaryHelper.ResolveIntunePostponedBinariesFolder(
                                         source,
-                                        isIntuneDelayedPublishingDedicatedFolderEnabled: true,
+                                        isUpdate: true,
                                         _tenant.Id);
                                     // Delay is measured in whole days since catalog creation, and
                                     // the cast truncates. Example: UpdateDelayRange 7 with a
@@ -396,7 +393,7 @@ namespace NorviNor
                                                 cachePath,
                                                 intuneUpdate.Sdp.PackageId,
                                                 intuneUpdate.MatchingSearchPattern.ConfigId,
-                                                isIntuneDelayedPublishingDedicatedFolderEnabled: true,
+                                                isUpdate: true,
                                                 _tenant.PublishingSettings,
                                                 _logger),
                                             _logger);
@@ -410,12 +407,12 @@ namespace NorviNor
                                         _logger?.LogInformation(
                                             $"The updating of the Intune update for {intuneUpdate.MatchingSearchPattern.Product} is delayed by {baseDelayUpdates} day(s). " +
                                             "Caching content for later publishing. Processing will resume after: " + resumeDateTime.ToShortDateString());
-                                        await CacheIntunePostponedBinary(cachePath, intuneUpdate, Enums.ProductType.Intune, notifier).ConfigureAwait(false);
+                                        await CacheIntunePostponedBinary(cachePath, intuneUpdate, Enums.ProductType.IntuneUpdate, notifier).ConfigureAwait(false);
 
                                     }
                                     else
                                     {
-                                        if (source == Enums.PackageSource.Patch)
+                                        if (source == Enums.PackageSource.VELVEREN)
                                         {
                                             await UpdateIntuneUpdate(intuneUpdate, currentFlags, supersededUpdate, notifier).ConfigureAwait(false);
                                         }
@@ -442,7 +439,7 @@ namespace NorviNor
                                                     supersededUpdates,
                                                     supersededUpdate.id,
                                                     intuneUpdate.Sdp.Title,
-                                                    Enums.ProductType.Intune,
+                                                    Enums.ProductType.IntuneUpdate,
                                                     _logger);
 
                                                 await DeleteSupersededApps(supersededAppsToDelete).ConfigureAwait(false);
@@ -471,10 +468,10 @@ namespace NorviNor
 
                                     if (settingsUpdated)
                                     {
-                                        currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.Intune, source, intuneUpdate.MatchingSearchPattern.ProductId.Value, _tenant.Id, intuneUpdate.MatchingSearchPattern.ConfigId);
+                                        currentFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.IntuneUpdate, source, intuneUpdate.MatchingSearchPattern.ProductId.Value, _tenant.Id, intuneUpdate.MatchingSearchPattern.ConfigId);
                                     }
 
-                                    if (source == Enums.PackageSource.Patch)
+                                    if (source == Enums.PackageSource.VELVEREN)
                                     {
                                         var newIntuneUpdate = await CreateNewIntuneUpdate(intuneUpdate, currentFlags, notifier).ConfigureAwait(false);
                                         // Adding the app just created lets later entries in this
@@ -508,10 +505,10 @@ namespace NorviNor
             {
                 // This catch spans the whole loop, not only the connect call. Any
                 // ArgumentException escaping it is reported to the tenant as a connection error.
-                Notification notification = new(Enums.TaskKind.FilteringProducts)
+                Notification notification = new(Enums.TaskKind.Other)
                 {
                     Status = Enums.PublishingResult.Failed,
-                    Cause = Enums.Causes.ConnectionError,
+                    Cause = Enums.Causes.NetworkIssue,
                     TenantFriendlyName = _tenant.AuthenticationSettings.FriendlyName,
                     TenantId = _tenant.Id,
                 };
@@ -532,10 +529,10 @@ namespace NorviNor
             }
             catch (MsalServiceException ex)
             {
-                Notification notification = new(Enums.TaskKind.FilteringProducts)
+                Notification notification = new(Enums.TaskKind.Other)
                 {
                     Status = Enums.PublishingResult.Failed,
-                    Cause = Enums.Causes.ConnectionError,
+                    Cause = Enums.Causes.NetworkIssue,
                     TenantFriendlyName = _tenant.AuthenticationSettings.FriendlyName,
                     TenantId = _tenant.Id,
                 };

@@ -13,6 +13,7 @@ using CylaTra;
 using TordeNia.Internet;
 using NorviNor.Publishing;
 using Enums = PelbeFen.Enums;
+using velveren.Logger.Extensions;
 
 namespace NorviNor
 {
@@ -80,7 +81,7 @@ namespace NorviNor
                             preparedCab.Package.MatchingSearchPattern.Vendor,
                             preparedCab.Package.MatchingSearchPattern.Product,
                             new Uri(preparedCab.RedirectedUrl),
-                            WebDownload.DownloadTarget.Content));
+                            WebDownload.DownloadTarget.Binary));
                     }
 
                     if (preparedCab.CompressedFileDetected != null)
@@ -89,21 +90,21 @@ namespace NorviNor
                     }
                 }
 
-                // Starts as Failed with no cause, and only the success path below switches it to
+                // Starts as Failed with cause Other, and only the success path below switches it to
                 // Success. Any path that exits early reports a failure.
                 var notification = new Notification(
-                    Enums.TaskKind.Publish,
+                    Enums.TaskKind.UpdateFullPublicationWithOnlineContent,
                     preparedCab.Package,
                     Enums.PublishingResult.Failed,
-                    Enums.Causes.None,
+                    Enums.Causes.Other,
                     string.Empty);
 
                 if (preparedCab.DownloadResult != null)
                 {
                     notification.ChangeContentSource(
-                        preparedCab.DownloadResult.ContentSource == DownloadResult.FileOrigin.Internet
-                            ? Enums.ContentSource.Internet
-                            : Enums.ContentSource.Cache);
+                        preparedCab.DownloadResult.ContentSource == DownloadResult.FileOrigin.Online
+                            ? Enums.ContentSource.Online
+                            : Enums.ContentSource.Local);
                     notification.Size = preparedCab.DownloadResult.Size;
                     notification.ErrorMessage = preparedCab.DownloadResult.ErrorMessage;
                 }
@@ -139,7 +140,7 @@ namespace NorviNor
 
                         LastWsusErrorMessage = errorMessage;
                         notification.Status = Enums.PublishingResult.Failed;
-                        notification.Cause = Enums.Causes.CabCreation;
+                        notification.Cause = Enums.Causes.PackageFileCreationFailed;
                         notification.ErrorMessage = errorMessage;
                         notifier.AddNotification(notification);
                         continue;
@@ -163,8 +164,7 @@ namespace NorviNor
                         Publisher.PublishSignedPackage(
                             preparedCab.SdpFilePath,
                             preparedCab.SignedCabPath,
-                            preparedCab.PackageId.ToString(),
-                            _logger);
+                            preparedCab.PackageId.ToString()).GetAwaiter().GetResult();
                     }
                     finally
                     {
@@ -194,7 +194,7 @@ namespace NorviNor
                         }
                     }
 
-                    notification.Cause = Enums.Causes.Published;
+                    notification.Cause = Enums.Causes.Success;
                     notification.Status = Enums.PublishingResult.Success;
                     notification.ErrorMessage = string.Empty;
                     notifier.AddNotification(notification);

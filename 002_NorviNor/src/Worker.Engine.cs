@@ -73,6 +73,10 @@ namespace NorviNor
             _publishingDispatcher = publishingDispatcher;
             _services = services;
             _logger = loggerFactory?.CreateInstance(nameof(Worker));
+            _loggerFactory = loggerFactory;
+            _syncResultRepository = services.GetService<AlroRex.Repositories.Interfaces.ISyncResultRepository>();
+            _wsusAdministrationToolsChecker = services.GetService<IWsusAdministrationToolsChecker>();
+            _settingsLockSlimProvider = services.GetService<TallaLin.Implementations.ReaderWriterLockSlimProvider<CoreSettings>>();
             Settings = _coreSettingsService.GetCoreSettings();
 
             // The Config API's service actions reach the engine through these commands.
@@ -281,6 +285,23 @@ namespace NorviNor
                     var plan = _publishingDispatcher.OrderForPublishing(target, scoped);
                     summary.RecordCandidatePackages(target, candidates.Count, plan.Count);
                     _logger?.LogInformation($"{target}: {plan.Count} of {candidates.Count} catalog packages are in this run's scope.");
+                    if (target == PublishingTarget.Wsus)
+                    {
+                        using (var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory))
+                        {
+                            int published = PublishToWsus(plan, notifier);
+                            summary.ForTarget(target).Published += published;
+                            summary.ForTarget(target).Failed += plan.Count - published;
+                        }
+                    }
+
+                    if (target == PublishingTarget.Intune)
+                    {
+                        using (var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory))
+                        {
+                            summary.ForTarget(target).Published += PublishToIntune(scope, request.PriorityOptions, notifier);
+                        }
+                    }
                 }
 
                 // ConfigMgr's software update point picks up what this run published to WSUS.

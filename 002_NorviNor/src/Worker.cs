@@ -2,44 +2,32 @@ using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging;
 using Newtonsoft.Json;
 using AlroRex.Audit;
-using AlroRex.Backup;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
-using AlroRex.Models.Microsoft.Graph;
 using AlroRex.Net;
 using AlroRex.Notifications;
 using AlroRex.Reporting;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using TallaLin.Extensions;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
 using static PelbeFen.Enums;
-using TorriLor.Configurations;
 using CylaTra;
-using CylaTra.FileOperations;
 using TordeNia;
 using TordeNia.Intune;
-using TordeNia.Scripts.Scripts;
 using TordeNia.Telemetry;
-using NorviNor.Extensions;
 using NorviNor.Publishing;
 using NorviNor.Services;
-using NorviNor.Services.Omadm;
-using NorviNor.Services.Wsus;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using velveren.Usage.Common;
 using Quartz.Impl;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Runtime.CompilerServices;
-using static AlroRex.Models.Microsoft.Graph.DetectionRulesStructs;
-using static TordeNia.Scripts.Scripts.Navigation;
 
 namespace NorviNor
 {
@@ -200,12 +188,12 @@ namespace NorviNor
         {
             // BuildScopeSummary dereferences scope, so a null scope falls back to Full here.
             scope = scope ?? SyncScope.Full;
-            summary = summary ?? new SyncRunSummary(scope);
+            summary = summary ?? new SyncRunSummary(scope, Array.Empty<Guid>());
 
             // Any FAILED notification marks the result unsuccessful even when isSyncFailed is
             // false.
             var failedNotifications = notifier?.GetItems()
-                .Where(notification => notification.Status == PublishingResult.FAILED)
+                .Where(notification => notification.Status == PublishingResult.Failed)
                 .ToList()
                 ?? new List<Notification>();
 
@@ -421,14 +409,14 @@ namespace NorviNor
             // The notifier is disposed only after the reports have been generated from it.
             using (var notifier = new Notificator(Settings, new Uploader(_proxyFactory.CreateInstance()), _loggerFactory))
             {
-                AddWsusAdministrationToolsNotification(notifier, errorMessage, "WSUS Administration Tools Prerequisite Failed", PublishingResult.FAILED);
+                AddWsusAdministrationToolsNotification(notifier, errorMessage, "WSUS Administration Tools Prerequisite Failed", PublishingResult.Failed);
                 GenerateReports(notifier, false, null);
             }
         }
 
         private void AddWsusAdministrationToolsNotification(Notificator notifier, string message, string title, PublishingResult result)
         {
-            notifier.Add(new Notification(TaskKind.WsusAdministrationTools, title, result, Causes.MissingPrerequisite, message));
+            notifier.Add(new Notification(TaskKind.EnvironmentWarning, title, result, Causes.Other, message));
 
             // The webhook alert is sent only when webhook notifications are enabled in Settings.
             if (Settings.WebhookNotifications)
@@ -444,12 +432,12 @@ namespace NorviNor
         {
             WriteEventLog("Start of synchronization", EventLogEntryType.Information, VelverenEventIds.StartOfSync);
             RecordAudit(new AuditRecord(
-                moduleName: "Synchronization started",
+                action: "Synchronization started",
                 actor: actor,
                 eventId: VelverenEventIds.StartOfSync,
                 outcome: AuditOutcome.Information,
-                category: "Sync",
-                target: null,
+                targetType: "Sync",
+                targetId: null,
                 correlationId: correlationId,
                 details: "Trigger=" + trigger));
         }
@@ -486,24 +474,24 @@ namespace NorviNor
             if (intuneApps > 0)
             {
                 RecordAudit(new AuditRecord(
-                    moduleName: "Intune applications changed",
+                    action: "Intune applications changed",
                     actor: actor,
                     eventId: VelverenEventIds.SuccessfullyChangedIntuneApp,
                     outcome: AuditOutcome.Information,
-                    category: "IntuneApp",
-                    target: null,
+                    targetType: "IntuneApp",
+                    targetId: null,
                     correlationId: correlationId,
                     details: $"{intuneApps} Intune application(s) changed."));
             }
             if (intuneUpdates > 0)
             {
                 RecordAudit(new AuditRecord(
-                    moduleName: "Intune updates changed",
+                    action: "Intune updates changed",
                     actor: actor,
                     eventId: VelverenEventIds.SuccessfullyChangedIntuneUpdate,
                     outcome: AuditOutcome.Information,
-                    category: "IntuneUpdate",
-                    target: null,
+                    targetType: "IntuneUpdate",
+                    targetId: null,
                     correlationId: correlationId,
                     details: $"{intuneUpdates} Intune update(s) changed."));
             }
@@ -512,12 +500,12 @@ namespace NorviNor
             WriteEventLog(message, logType, eventId);
 
             RecordAudit(new AuditRecord(
-                moduleName: "Synchronization ended",
+                action: "Synchronization ended",
                 actor: actor,
                 eventId: VelverenEventIds.EndOfSync,
                 outcome: isSyncFailed ? AuditOutcome.Error : AuditOutcome.Information,
-                category: "Sync",
-                target: null,
+                targetType: "Sync",
+                targetId: null,
                 correlationId: correlationId,
                 details: BuildSyncEndAuditDetails(trigger, isSyncFailed, elapsed, publishedApps, publishedUpdates, publishedCves, intuneApps, intuneUpdates)));
         }

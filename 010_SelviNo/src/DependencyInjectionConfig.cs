@@ -42,6 +42,7 @@ using CylaTra;
 using IxnoVik;
 using NorviNor;
 using NorviNor.Publishing;
+using MelviLio;
 using Factories = AlroRex.Factories;
 
 namespace SelviNo

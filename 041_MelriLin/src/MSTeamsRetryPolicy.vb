@@ -44,8 +44,9 @@ Public Class MSTeamsRetryPolicy
 
     Public Function ShouldRetry(ex As Exception) As Boolean Implements IRetryPolicy.ShouldRetry
 
-        ' Only HTTP 429 (too many requests) is retried.
-        If ex.Message.Contains("429") AndAlso (_retryCount < _maxRetry) Then
+        ' Only HTTP 429 (too many requests) is retried: the uploader reports it as
+        ' TooManyRequestsException, other senders with "429" in the message.
+        If (TypeOf ex Is AlroRex.TooManyRequestsException OrElse ex.Message.Contains("429")) AndAlso (_retryCount < _maxRetry) Then
 
             Return True
         End If

@@ -4,7 +4,7 @@ Imports TorriLor
 Imports PriraLix.Markdown
 
 Public Class Notification
-    Inherits TordeNia.Model(Of Notification)
+    Inherits evlaDex.Shared.Models.Model(Of Notification)
     Implements IComparable
 
 #Region "Trim Characters"
@@ -202,9 +202,9 @@ Public Class Notification
         Public _mode As TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType
 
         ''' <summary>
-        ''' Source defaults to AutoEnrolment and Mode to include when they are omitted.
+        ''' Source defaults to Dynamic (auto-enrolment) and Mode to IncludedGroup when they are omitted.
         ''' </summary>
-        Public Sub New(groupName As String, intent As String, Optional source As IntuneAssignmentSource = IntuneAssignmentSource.AutoEnrolment, Optional mode As TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.include)
+        Public Sub New(groupName As String, intent As String, Optional source As IntuneAssignmentSource = IntuneAssignmentSource.Dynamic, Optional mode As TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup)
             Me.GroupName = groupName
             Me.Intent = intent
             Me.Source = source
@@ -531,7 +531,7 @@ Public Class Notification
         Try
             ' Source tags are added to every entry as soon as any one assignment is not
             ' AutoEnrolment. If all are AutoEnrolment, no entry gets a tag.
-            Dim intuneAssignmentWithoutAE = IntuneAssignments.Any(Function(ia) ia.Source <> IntuneAssignmentSource.AutoEnrolment)
+            Dim intuneAssignmentWithoutAE = IntuneAssignments.Any(Function(ia) ia.Source <> IntuneAssignmentSource.Dynamic)
             Dim boldWrapper = GetBoldWrapper(provider)
             For Each assignment In IntuneAssignments
                 If String.IsNullOrEmpty(intent) Then
@@ -555,13 +555,13 @@ Public Class Notification
                     alldeviceTargets = String.Empty
                 End If
                 ' Modes other than these four are left out of the output.
-                If assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.include Then
+                If assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup Then
                     includedTargets &= $"[Group {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.exclude Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                     excludedTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.allDevices Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.AllDevices Then
                     alldeviceTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsers Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.AllUsers Then
                     alluserTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
                 End If
 
@@ -593,7 +593,7 @@ Public Class Notification
         Dim alldeviceTargets As String = String.Empty
 
         Try
-            Dim intuneAssignmentWithoutAE = IntuneAssignments.Any(Function(ia) ia.Source <> IntuneAssignmentSource.AutoEnrolment)
+            Dim intuneAssignmentWithoutAE = IntuneAssignments.Any(Function(ia) ia.Source <> IntuneAssignmentSource.Dynamic)
             For Each assignment In IntuneAssignments
                 If String.IsNullOrEmpty(intent) Then
                     intent = assignment.Intent
@@ -614,13 +614,13 @@ Public Class Notification
 
                     fullString &= $"<br/><b>{Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(assignment.Intent)}</b> "
                 End If
-                If assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.include Then
+                If assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup Then
                     includedTargets &= $"[Group {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.exclude Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                     excludedTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.allDevices Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.AllDevices Then
                     alldeviceTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
-                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsers Then
+                ElseIf assignment.Mode = TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.AllUsers Then
                     alluserTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
                 End If
             Next
@@ -699,7 +699,7 @@ Public Class Notification
     ''' </summary>
     Private Function GetBoldWrapper(provider As Enums.MessagingSystem) As String
         Select Case provider
-            Case MessagingSystem.Markdown
+            Case MessagingSystem.Slack
                 Return "*"
             Case Else
                 Return "**"

@@ -15,7 +15,7 @@ Public Class RateLimitEnforcerFactory
     ''' </summary>
     Public Function GetInstance() As IRateLimitEnforcer
         Select Case _messagingTarget
-            Case Enums.MessagingSystem.MicrosoftTeams
+            Case Enums.MessagingSystem.MSTeams
                 ' Each threshold caps requests per period, e.g. 4 within 1 second and 60 within 30
                 ' seconds.
                 Return New MSTeamsRateLimitEnforcer(New List(Of RateLimitThreshold) From {

@@ -6,7 +6,7 @@ Public Class RetryPolicyFactory
     ''' </summary>
     Public Shared Function GetInstance(ByVal messagingTarget As Enums.MessagingSystem) As IRetryPolicy
         Select Case messagingTarget
-            Case Enums.MessagingSystem.MicrosoftTeams
+            Case Enums.MessagingSystem.MSTeams
                 Return New MSTeamsRetryPolicy(
                   TimeSpan.FromSeconds(4),
                   TimeSpan.FromSeconds(604),

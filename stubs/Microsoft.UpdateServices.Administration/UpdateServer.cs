@@ -116,6 +116,8 @@ namespace Microsoft.UpdateServices.Administration
     {
         void MetadataOnlyPublishPackage();
 
+        void PublishSignedPackage(string signedCabFile, string packageDirectoryName);
+
         void ResignPackage();
     }
 
@@ -200,6 +202,8 @@ namespace Microsoft.UpdateServices.Administration
         internal string StoredFile(Guid updateId) => Path.Combine(UpdatesFolder, updateId.ToString("D") + ".xml");
 
         internal string CertificateFile => Path.Combine(_folder, "SigningCertificate.cer");
+
+        internal string ContentFolder => Path.Combine(_folder, "WsusContent");
     }
 
     internal partial class FolderUpdateServerConfiguration
@@ -378,6 +382,24 @@ namespace Microsoft.UpdateServices.Administration
             string stateFile = Path.ChangeExtension(stored, ".state");
             Dictionary<string, string> state = FolderUpdate.ReadState(stateFile);
             state["Revision"] = ((int.TryParse(state.TryGetValue("Revision", out string r) ? r : null, out int revision) ? revision : 1) + 1).ToString();
+            File.Copy(_sdpFile, stored, true);
+            File.WriteAllLines(stateFile, state.Select(p => p.Key + "=" + p.Value));
+        }
+
+        /// <summary>
+        /// Publishes a new update: its metadata is stored at revision 1 (a known update gets the next revision) and the
+        /// CAB, which WsusCabSigning must have signed with the current signing certificate, under
+        /// WsusContent/UpdateServicesPackages/packageDirectoryName.
+        /// </summary>
+        public void PublishSignedPackage(string signedCabFile, string packageDirectoryName)
+        {
+            WsusCabSigning.Verify(_server.CertificateFile, signedCabFile);
+            string contentFolder = Directory.CreateDirectory(Path.Combine(_server.ContentFolder, "UpdateServicesPackages", packageDirectoryName)).FullName;
+            File.Copy(signedCabFile, Path.Combine(contentFolder, Path.GetFileName(signedCabFile)), true);
+            string stored = _server.StoredFile(_package.PackageId);
+            string stateFile = Path.ChangeExtension(stored, ".state");
+            Dictionary<string, string> state = FolderUpdate.ReadState(stateFile);
+            state["Revision"] = File.Exists(stored) && int.TryParse(state.TryGetValue("Revision", out string r) ? r : null, out int revision) ? (revision + 1).ToString() : "1";
             File.Copy(_sdpFile, stored, true);
             File.WriteAllLines(stateFile, state.Select(p => p.Key + "=" + p.Value));
         }

@@ -390,7 +390,7 @@ namespace NorviNor.Publishing
                 // there is no logger.
                 using (_logger == null ? null : new VelverenPerfTimerLogger(
                     _logger,
-                    $"Preparing CAB for {package.Sdp.Title}"))
+                    $"Preparing CAB for {package.Sdp.Title}", 0, true, true, true))
                 {
                     // Create temp folder
                     var settings = _coreSettingsService.GetCoreSettings();
@@ -431,7 +431,7 @@ namespace NorviNor.Publishing
                     }
 
                     // Set return codes
-                    if (sdp.GetInstallableItemType() == InstallableItemType.Exe)
+                    if (sdp.GetInstallableItemType() == InstallableItemType.EXE)
                     {
                         // Return codes are set only for Exe items. Customer codes replace the
                         // standard set rather than extending it. A duplicate Code value makes
@@ -575,7 +575,7 @@ namespace NorviNor.Publishing
         {
             using (_logger == null ? null : new VelverenPerfTimerLogger(
                     _logger,
-                    $"Downloading and staging binary for {package.Sdp.Title}"))
+                    $"Downloading and staging binary for {package.Sdp.Title}", 0, true, true, true))
             {
                 var fileToDownload = SynchronizationHelper.GetPayloadFile(
                     ref package,
@@ -623,12 +623,12 @@ namespace NorviNor.Publishing
                 if (isZip)
                 {
                     var extractedFolder = new DirectoryInfo(Path.Combine(binFolder.FullName, "Extracted Files"));
-                    var notification = new Notification(TaskKind.ZipValidation, package, PublishingResult.NoActionTaken);
+                    var notification = new Notification(TaskKind.UpdateFullPublicationWithOnlineContent, package, PublishingResult.Success);
 
                     // Archives are unpacked into "Extracted Files" under bin, then copied up into
                     // bin and the subfolder deleted. The CAB thus holds the archive contents at
                     // its root instead of the archive.
-                    if (!SynchronizationHelper.ValidateZip(extractedFolder, filePath, fileToDownload, ref notification, _logger, compressedArchiveOnly: true))
+                    if (!SynchronizationHelper.ValidateZip(extractedFolder, filePath, fileToDownload, ref notification, _logger))
                     {
                         throw new InvalidOperationException($"ZIP validation failed: {notification.ErrorMessage}");
                     }
@@ -709,7 +709,7 @@ namespace NorviNor.Publishing
 
             using (_logger == null ? null : new VelverenPerfTimerLogger(
                     _logger,
-                    $"Compressing {filesToCompress.Count} file(s) into CAB: {Path.GetFileName(cabFilePath)}"))
+                    $"Compressing {filesToCompress.Count} file(s) into CAB: {Path.GetFileName(cabFilePath)}", 0, true, true, true))
             {
                 FileSystem.CompressFiles(binFolderPath, filesToCompress, cabFilePath);
             }
@@ -734,7 +734,7 @@ namespace NorviNor.Publishing
 
             using (_logger == null ? null : new VelverenPerfTimerLogger(
                     _logger,
-                    $"Signing CAB file: {Path.GetFileName(cabFilePath)} (Timestamp server: {(bypassTimestamping ? "Disabled" : timeStampServerUrl)})"))
+                    $"Signing CAB file: {Path.GetFileName(cabFilePath)} (Timestamp server: {(bypassTimestamping ? "Disabled" : timeStampServerUrl)})", 0, true, true, true))
             {
                 // Sign the CAB using WSUS method (SignCabExForPublishingWithTimeStamp)
                 var flag = await _wsusCabPublisher.SignCabExForPublishingWithTimeStamp(

@@ -815,6 +815,28 @@ namespace AlroRex.Notifications
             return _notifCollector.GetItems().ToList();
         }
 
+        /// <summary>ConfigMgr applications created or updated in this run.</summary>
+        public int GetPublishedAppCount() => CountSuccessful(TaskKind.PackageCreationWithLocalContent, TaskKind.PackageCreationWithOnlineContent,
+            TaskKind.PackageUpdateWithLocalContent, TaskKind.PackageUpdateWithOnlineContent);
+
+        /// <summary>WSUS updates published in this run, with content or as metadata.</summary>
+        public int GetPublishedUpdateCount() => CountSuccessful(TaskKind.UpdateFullPublicationWithLocalContent, TaskKind.UpdateFullPublicationWithOnlineContent,
+            TaskKind.UpdateMetaPublication);
+
+        /// <summary>The distinct CVEs that the successful items of this run address.</summary>
+        public int GetPublishedCveCount() => GetItems().Where(item => item.Status == PublishingResult.Success)
+            .SelectMany(item => item.CVEids).Distinct(StringComparer.OrdinalIgnoreCase).Count();
+
+        public List<Notification> GetSuccessfullyChangedIntuneAppNotifications() => GetSuccessful(TaskKind.IntuneAppCreationWithLocalContent,
+            TaskKind.IntuneAppCreationWithOnlineContent, TaskKind.IntuneAppUpdateWithLocalContent, TaskKind.IntuneAppUpdateWithOnlineContent);
+
+        public List<Notification> GetSuccessfullyChangedIntuneUpdateNotifications() => GetSuccessful(TaskKind.IntuneUpdateCreationWithLocalContent,
+            TaskKind.IntuneUpdateCreationWithOnlineContent, TaskKind.IntuneUpdateUpdateWithLocalContent, TaskKind.IntuneUpdateUpdateWithOnlineContent);
+
+        private int CountSuccessful(params TaskKind[] kinds) => kinds.Sum(kind => Count(kind, PublishingResult.Success));
+
+        private List<Notification> GetSuccessful(params TaskKind[] kinds) => kinds.SelectMany(kind => GetItems(kind, PublishingResult.Success)).ToList();
+
         /// <summary>
         /// Uses the cached converter.
         /// </summary>

@@ -20,7 +20,7 @@ namespace AlroRex.Repositories;
 /// Talks to the update server directly through its administration API (AdminProxy); the update
 /// server's own database (SUSDB) is reached with the SQL credentials of the core settings.
 /// </summary>
-public class SdkWsusRepository : IWsusRepository
+public class SdkWsusRepository : IWsusRepository, IWsusCabPublisher
 {
     /// <summary>The company under which the service publishes its updates.</summary>
     private const string CompanyName = "RallaTix";
@@ -267,6 +267,13 @@ public class SdkWsusRepository : IWsusRepository
             File.Delete(file);
         }
     });
+
+    /// <summary>Signs the CAB with the update server's signing certificate; the timestamp server is left out when timestamping is disabled.</summary>
+    public Task<uint> SignCabExForPublishingWithTimeStamp(string cabFilePath, string timestampServerUrl, bool disableTimestamping = false, bool enforceTimestamping = false) =>
+        Task.Run(() => WsusCabSigning.SignCabExForPublishingWithTimeStamp(cabFilePath, disableTimestamping ? null : timestampServerUrl));
+
+    public Task PublishSignedPackage(string sdpFilePath, string signedCabFilePath, string packageDirectoryName) =>
+        Task.Run(() => Server.GetPublisher(sdpFilePath).PublishSignedPackage(signedCabFilePath, packageDirectoryName));
 
     public Task RestartWsusService() => Task.Run(() =>
     {

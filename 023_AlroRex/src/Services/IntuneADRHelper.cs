@@ -10,7 +10,7 @@ namespace AlroRex.Services;
 /// <summary>
 /// Evaluates an Intune dynamic assignment rule against a catalog package.
 /// </summary>
-public static class IntuneADRHelper
+public static partial class IntuneADRHelper
 {
     /// <summary>
     /// Every enabled filter of the rule must match; a filter matches when any of its enabled values

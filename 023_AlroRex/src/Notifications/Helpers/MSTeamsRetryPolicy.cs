@@ -48,9 +48,10 @@ namespace AlroRex.Notifications.Helpers
 
         public bool ShouldRetry(Exception ex)
         {
-            // Only a message containing "429" is retried. The count must be raised by the caller,
-            // or this keeps returning true.
-            if (ex.Message.Contains("429") && _retryCount < _maxRetry)
+            // Only HTTP 429 is retried: the uploader reports it as TooManyRequestsException, other
+            // senders with "429" in the message. The count must be raised by the caller, or this
+            // keeps returning true.
+            if ((ex is AlroRex.TooManyRequestsException || ex.Message.Contains("429")) && _retryCount < _maxRetry)
             {
                 return true; ;
             }

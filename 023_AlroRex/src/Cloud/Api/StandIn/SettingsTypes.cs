@@ -164,5 +164,6 @@ namespace AlroRex.Cloud.Api.Settings
 
     public class AddProductSelectionDto
     {
+        public System.Guid ProductId { get; set; }
     }
 }

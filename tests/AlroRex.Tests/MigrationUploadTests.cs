@@ -1,0 +1,79 @@
+using AlroRex.ConfigApi.DTOs;
+using AlroRex.ConfigMgr;
+using AlroRex.Events;
+using AlroRex.Factories;
+using AlroRex.Resiliency;
+using AlroRex.Services;
+using AlroRex.Services.Interfaces;
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+using System.Threading.Tasks;
+using TordeNia.ConfigMgr;
+using velveren.Logger;
+using Xunit;
+
+namespace AlroRex.Tests
+{
+    public class MigrationUploadTests
+    {
+        private sealed class TestLoggerFactory : ILoggerFactory
+        {
+            public VelverenLogger CreateInstance(string param) =>
+                new VelverenLogger(param, () => new VelverenLoggerConfiguration());
+        }
+
+        private sealed class RecordingStorage : IVelverenStorageUploadService
+        {
+            public readonly List<string> Uploaded = new List<string>();
+            public bool Fail;
+            private Task Record(string path) { if (Fail) throw new IOException("storage unavailable"); Uploaded.Add(path); return Task.CompletedTask; }
+            public Task UploadMultiFile(TriggerMultiFileUploadEvent e, string zipFile, CancellationToken c) => Record(zipFile);
+            public Task UploadSingleFile(TriggerSingleFileUploadEvent e, string filePath, CancellationToken c) => Record(filePath);
+            public Task UploadAdditionalFile(TriggerAdditionalFileUploadEvent e, string filePath, CancellationToken c) => Record(filePath);
+            public Task<bool> IsConnected(CancellationToken c) => Task.FromResult(true);
+            public Task RefreshToken(CancellationToken c) => Task.CompletedTask;
+            public void ClearToken() { }
+            public void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto) { }
+            public void SetBaseUri(string baseUrl) { }
+        }
+
+        [Fact]
+        public async Task TheStoredContentOfTheDeploymentTypeIsUploadedAndFailuresAreRetriedUntilTheFinalAttempt()
+        {
+            var loggers = new TestLoggerFactory();
+            var db = new AppMigrationDbHelper(loggers);
+            string folder = Path.Combine(Path.GetTempPath(), "migration-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "setup.msi"), "msi");
+            string modelName = "ScopeId_" + Guid.NewGuid().ToString("N") + "/Application_1";
+            await db.AddApplicationAsync(new CMApplication
+            {
+                ModelName = modelName,
+                Id = new CMAppObjectId(modelName + "/1"),
+                DeploymentTypes = new List<CMDeploymentType>
+                {
+                    new CMDeploymentType
+                    {
+                        Id = new CMAppObjectId("ScopeId_1/DeploymentType_1/1"),
+                        Installer = new Installer { Contents = new List<CMContent> { new CMContent { Location = folder, Files = new List<CMContentFile> { new CMContentFile { Name = "setup.msi" } } } } }
+                    }
+                }
+            });
+            var storage = new RecordingStorage();
+            var service = new MigrationUploadService(db, storage, loggers);
+            var upload = new TriggerSingleFileUploadEvent { ApplicationUniqueId = modelName, DeploymentTypeUniqueId = "ScopeId_1/DeploymentType_1" };
+
+            Assert.Equal(InboxProcessOutcome.Completed, (await service.UploadSingleFileAsync(upload, false, CancellationToken.None)).Outcome);
+            Assert.Equal(new[] { Path.Combine(folder, "setup.msi") }, storage.Uploaded);
+
+            var unknown = new TriggerSingleFileUploadEvent { ApplicationUniqueId = modelName, DeploymentTypeUniqueId = "ScopeId_1/Other" };
+            Assert.Equal(InboxProcessOutcome.PermanentFailure, (await service.UploadSingleFileAsync(unknown, false, CancellationToken.None)).Outcome);
+
+            storage.Fail = true;
+            Assert.Equal(InboxProcessOutcome.RetryableFailure, (await service.UploadSingleFileAsync(upload, false, CancellationToken.None)).Outcome);
+            Assert.Equal(InboxProcessOutcome.PermanentFailure, (await service.UploadSingleFileAsync(upload, true, CancellationToken.None)).Outcome);
+        }
+    }
+}

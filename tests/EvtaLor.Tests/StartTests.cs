@@ -1,0 +1,74 @@
+using AlroRex.ConfigApi.Server;
+using AlroRex.Events;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Hosting;
+using System;
+using System.IO;
+using System.Linq;
+using System.Net.Http;
+using System.Reflection;
+using System.Threading.Tasks;
+using velveren.Logger;
+using Xunit;
+
+namespace EvtaLor.Tests
+{
+    public class StartTests
+    {
+        private static void Call(EvtaLor service, string method, params object[] args)
+        {
+            typeof(EvtaLor).GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(service, args);
+        }
+
+        private static async Task<bool> WaitFor(Func<bool> condition)
+        {
+            for (int i = 0; i < 120 && !condition(); i++)
+            {
+                await Task.Delay(500);
+            }
+            return condition();
+        }
+
+        private static bool LogsContain(string folder, string text)
+        {
+            return Directory.Exists(folder) && Directory.GetFiles(folder, "*.log").Any(file =>
+            {
+                using (var reader = new StreamReader(new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete)))
+                {
+                    return reader.ReadToEnd().Contains(text);
+                }
+            });
+        }
+
+        [Fact]
+        public async Task TheStartersHostServesTheConfigApiRefusesAnUnlicensedRunAndStops()
+        {
+            var starter = new EvtaLorStarter();
+            var host = (IHost)typeof(EvtaLorStarter).GetField("_host", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(starter);
+            var service = new EvtaLor(host);
+            var configApi = host.Services.GetRequiredService<ConfigApiBackgroundService>();
+            var events = host.Services.GetRequiredService<IEventAggregator>();
+            var logConfig = host.Services.GetRequiredService<VelverenLoggerConfiguration>();
+
+            Call(service, "OnStart", new object[] { new string[0] });
+            try
+            {
+                Assert.True(await WaitFor(() => configApi.Url != null), "the Config API did not start");
+                using (var client = new HttpClient())
+                {
+                    var heartbeat = await client.GetAsync(configApi.Url.Replace("localhost", "127.0.0.1") + "/api/heartbeat");
+                    Assert.True(heartbeat.IsSuccessStatusCode);
+                }
+
+                // The Config API's run route publishes this command.
+                events.Publish(new RunNowCommand());
+                Assert.True(await WaitFor(() => LogsContain(IxnoVik.PublisherUiLogPaths.GetEffectiveLogDirectory(logConfig.LogPath), "Synchronization stopped: the licence is not active")));
+            }
+            finally
+            {
+                Call(service, "OnStop");
+            }
+            Assert.Null(configApi.Url);
+        }
+    }
+}
