@@ -73,7 +73,24 @@ namespace PelbeFen
         /// portal URL.
         /// </summary>
         public static string CustomerPortalApiBaseUri => IsUsingStagingLicenseServer ? STAGING_CUSTOMER_PORTAL_API_URL : PRODUCTION_CUSTOMER_PORTAL_API_URL;
-        public static bool AllowLocalIntuneEndpoints { get; } = false;
+        /// <summary>
+        /// Set by the registry value AllowLocalIntuneEndpoints under REGISTRY_BASE_KEY (any non-empty value), read on each access.
+        /// </summary>
+        public static bool AllowLocalIntuneEndpoints
+        {
+            get
+            {
+                try
+                {
+                    using (var key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REGISTRY_BASE_KEY))
+                        return !string.IsNullOrEmpty(key?.GetValue(nameof(AllowLocalIntuneEndpoints))?.ToString());
+                }
+                catch (Exception)
+                {
+                    return false;
+                }
+            }
+        }
 
         /// <summary>
         /// Builds the allowed list from LocalContentFileType, using each member's Description (for
@@ -661,7 +678,15 @@ namespace PelbeFen
             Partner,
             NfrNfu,
             Advanced,
-            Expired
+            Expired,
+            Unknown,
+            PublishingNone,
+            PublishingProfessional,
+            PublishingEnterprise,
+            AutoUpdate,
+            WebhookScoping,
+            IntunePublishing,
+            IntuneMultitenancy
         }
 
         public enum HashAlgorithm

@@ -50,6 +50,14 @@ namespace EvtaLor.Tests
             var events = host.Services.GetRequiredService<IEventAggregator>();
             var logConfig = host.Services.GetRequiredService<VelverenLoggerConfiguration>();
 
+            // Every outbound call goes through the proxy setting: a closed port on this machine.
+            var settingsService = host.Services.GetRequiredService<AlroRex.Services.Interfaces.ICoreSettingsService>();
+            var settings = settingsService.GetCoreSettings();
+            settings.ProxyMethod = PelbeFen.Enums.ProxyMethods.ExpliciteProxyWithoutAuth;
+            settings.ProxyUrl = "127.0.0.1";
+            settings.ProxyPort = 9;
+            settingsService.SaveCoreSettings(settings);
+
             Call(service, "OnStart", new object[] { new string[0] });
             try
             {

@@ -8,6 +8,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Threading.Tasks;
+using Region = AlroRex.Cloud.Api.Geo.Region;
 
 namespace AlroRex.Cloud
 {

@@ -11,6 +11,8 @@ using System.Reflection;
 using System.Threading.Tasks;
 using System.Web;
 using System.Web.Http;
+using CryptographyProvider = AlroRex.Crypto.CryptographyProvider;
+using AlroRex.Settings;
 
 namespace AlroRex.Api.Controllers
 {
@@ -20,6 +22,9 @@ namespace AlroRex.Api.Controllers
     /// </summary>
     public class CloudConnectionController : VelverenApiController
     {
+        // The key name that the Config API's CloudConnectionController gives the same key provider.
+        private const string _keyName = "Velveren";
+
         public CloudConnectionController() : base()
         {
         }
@@ -41,12 +46,12 @@ namespace AlroRex.Api.Controllers
             {
                 // Creating the provider from the configured key provider makes the key pair that
                 // backs PublicKey; the response carries only the public half.
-                using (CryptographyProvider keys = new CryptographyProvider(ServiceLocator.Settings.KeyProvider))
+                using (CryptographyProvider keys = new CryptographyProvider(CoreSettings.KeyProvider, _keyName, null))
                 {
                     CloudConnectionDto cloudConnection = new CloudConnectionDto
                     {
                         PublisherVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString(),
-                        Id = Telemetry.GetMachineIdentifier(),
+                        Id = Telemetry.Telemetry.GetMachineIdentifier(),
                         LicenseId = _settings.LicenseKey,
                         PublicKey = keys.PublicKey
                     };
@@ -140,7 +145,7 @@ namespace AlroRex.Api.Controllers
                 Logger.Write("Removing cloud connection keys");
                 // The key is deleted before the settings lock is taken, so a later failure can
                 // leave settings in place with the key already gone.
-                CryptographyProvider.DeleteKey(_settings.KeyProvider);
+                CryptographyProvider.DeleteKey(CoreSettings.KeyProvider, _keyName, null);
 
                 Logger.Write("Clearing cloud connection settings");
 

@@ -17,6 +17,7 @@ using System.Web.Http;
 
 using CyraTia;
 using TordeNia.Intune;
+using AlroRex.Intune;
 
 namespace AlroRex.Api.Controllers
 {
@@ -73,10 +74,10 @@ namespace AlroRex.Api.Controllers
                 var intuneSrv = IntuneServerBuilder.Create(tenant.AuthenticationSettings)
                                                    .WithSettings(_settings)
                                                    .WithInternetProxy(ServiceLocator.InternetProxy)
-                                                   .BuildWithoutContentUploadCapability();
+                                                   .BuildWithoutContentUploadCapability(connect: false);
 
                 // Authenticate to the Intune tenant
-                await intuneSrv.ConnectAsync(tenant.AuthenticationSettings);
+                await Task.Run(() => intuneSrv.ConnectAndGetRoles(tenant.AuthenticationSettings));
 
                 // Get the tenant Id
                 if (Guid.TryParse(intuneSrv.IntuneProxy.IntuneTenantId, out Guid intuneTenantId)

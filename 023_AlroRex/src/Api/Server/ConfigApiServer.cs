@@ -22,16 +22,16 @@ namespace AlroRex.Api.Server
         /// </summary>
         public override int ResolvePort()
         {
-            if (_settings.ConfigApiPort > 0)
+            if (CoreSettings.ConfigApiPort > 0)
             {
-                if (!PortInUse(_settings.ConfigApiPort))
+                if (!PortInUse(CoreSettings.ConfigApiPort))
                 {
-                    Logger.Write($"Using defined port {_settings.ConfigApiPort} for the Config API");
-                    return _settings.ConfigApiPort;
+                    Logger.Write($"Using defined port {CoreSettings.ConfigApiPort} for the Config API");
+                    return CoreSettings.ConfigApiPort;
                 }
                 else
                 {
-                    throw new CloudApiException($"The port {_settings.ConfigApiPort} is already in use. Please configure a different port in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}].");
+                    throw new CloudApiException($"The port {CoreSettings.ConfigApiPort} is already in use. Please configure a different port in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(CoreSettings.ConfigApiPort)}].");
                 }
             }
             else
@@ -45,14 +45,14 @@ namespace AlroRex.Api.Server
                         Logger.Write($"Identified unused port {port} for the Config API. This will be saved for future use.");
                         // Storing the chosen port makes later starts use it as the defined port,
                         // so that path applies from then on.
-                        _settings.ConfigApiPort = port;
+                        CoreSettings.ConfigApiPort = port;
                         return port;
                     }
                 }
             }
             // Reached only when all ten candidate ports are in use.
-            Logger.Write($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]", Logger.Severity.Errors);
-            throw new CloudApiException($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(_settings.ConfigApiPort)}]");
+            Logger.Write($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(CoreSettings.ConfigApiPort)}]", Logger.Severity.Errors);
+            throw new CloudApiException($"Unable to identify an unused port for the ConfigApi. Please define an unused port and set it in the registry as a DWORD [HKEY_LOCAL_MACHINE\\SOFTWARE\\RallaTix Publishing Service: {nameof(CoreSettings.ConfigApiPort)}]");
         }
     }
 

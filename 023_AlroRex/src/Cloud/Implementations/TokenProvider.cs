@@ -9,7 +9,10 @@ using System.Linq;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Security.Claims;
+using System.Threading;
 using System.Threading.Tasks;
+using AlroRex.Net;
+using Logger = VellaRix.Logger;
 
 namespace AlroRex.Cloud.Implementations
 {
@@ -63,7 +66,7 @@ namespace AlroRex.Cloud.Implementations
                 .WithAuthority("https://login.microsoftonline.com/common", true)
                 .WithExperimentalFeatures(true)
                 .WithLogging(new MicrosoftIdentityLogger(), false)
-                .WithHttpClientFactory(new MsalHttpClientFactory());
+                .WithHttpClientFactory(new MsalHttpClientFactory(ServiceLocator.AnonymousHttpClient));
 
             if (_useEmbeddedWebView)
             {
@@ -210,7 +213,7 @@ namespace AlroRex.Cloud.Implementations
                 // refreshes would overwrite each other's header.
                 _userAccTokHttpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", userAadToken);
                 // Trades the Azure AD token for the cloud token scoped to CustomerId.
-                var token = await _userAccTokApiClient.InternalTokenAsync(CustomerId, _apiVersion).ConfigureAwait(false);
+                var token = await _userAccTokApiClient.InternalTokenAsync(Guid.Parse(CustomerId), _apiVersion, CancellationToken.None).ConfigureAwait(false);
                 _userAccessToken = token;
 
                 if (!string.IsNullOrWhiteSpace(_userAccessToken))
