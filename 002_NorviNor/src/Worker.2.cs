@@ -10,9 +10,7 @@ using Microsoft.Extensions.Hosting;
 using Microsoft.Extensions.Logging.Abstractions;
 using Newtonsoft.Json;
 using velveren.Logger.Extensions;
-using RallaTix;
 using AlroRex;
-using AlroRex.ConfigIntegration.Services;
 using AlroRex.Reporting;
 using AlroRex.Repositories;
 using AlroRex.Services;
@@ -111,7 +109,7 @@ namespace NorviNor
                             Settings,
                             _configMgrService,
                             _publisherTelemToPost,
-                            ConfigMgr.AssemblyResolver.GetConsoleAdminPath,
+                            AlroRex.ConfigMgr.AssemblyResolver.GetConsoleAdminPath,
                             publisherConnection?.IsConfigured ?? false,
                             out configMgrBuild,
                             out configMgrConsoleBuild);
@@ -153,7 +151,7 @@ namespace NorviNor
                             Settings,
                             _wsusService,
                             _publisherTelemToPost,
-                            UsageService.GetMachineIdentifier,
+                            AlroRex.Telemetry.Telemetry.GetMachineIdentifier,
                             version => currentWsusVersion = version,
                             _logger).ConfigureAwait(false);
                     }
@@ -247,7 +245,7 @@ namespace NorviNor
                                     _publisherTelemToPost.ProductSelections.Add(new ProductSelection
                                     {
                                         ProductId = setupDefinition.ProductId.Value,
-                                        ProductType = ProductType.OfflineScope,
+                                        ProductType = ProductType.IntuneApp,
                                         EnvironmentId = intuneSettingTenant.Id.ToString()
                                     });
                                 }
@@ -280,7 +278,7 @@ namespace NorviNor
                                     _publisherTelemToPost.ProductSelections.Add(new ProductSelection
                                     {
                                         ProductId = setupDefinition.ProductId.Value,
-                                        ProductType = ProductType.RecommendedScope,
+                                        ProductType = ProductType.IntuneUpdate,
                                         EnvironmentId = intuneSettingTenant.Id.ToString()
                                     });
                                 }
@@ -303,7 +301,7 @@ namespace NorviNor
                     _publisherTelemToPost.AutoUpdate = !Settings.DisableSelfUpdate;
                     _publisherTelemToPost.SmtpAlertEnabled = Settings.SendEmailReport;
                     _publisherTelemToPost.TeamsWebhookEnabled = Settings.WebhookNotifications;
-                    _publisherTelemToPost.ProxyEnabled = Settings.ProxyMethod != ProxyMethodType.DoNotUse;
+                    _publisherTelemToPost.ProxyEnabled = Settings.ProxyMethod != ProxyMethods.NoProxy;
                     // The flag is set when any notification webhook URL contains logic.azure.com.
                     if (Settings.NotificationWebhooks.Where(x => x.WebHook.Contains("logic.azure.com")).Any())
                     {
@@ -332,26 +330,26 @@ namespace NorviNor
                     }
                     try
                     {
-                        if (_compressedFilesDetected.Any())
+                        if (_compressedFiles.Any())
                         {
                             var compressedFilesBuilder = new System.Text.StringBuilder();
                             
                             compressedFilesBuilder.AppendLine("File Source URL,Compression Type"); // CSV header
 
                             // Build CSV content with thread-safe access
-                            lock (_compressedFilesDetected)
+                            lock (_compressedFiles)
                             {
-                                foreach (var fileInfo in _compressedFilesDetected)
+                                foreach (var fileInfo in _compressedFiles)
                                 {
                                     // Escape commas in URLs
-                                    var escapedUrl = fileInfo.Item1.Contains(",") ? $"\"{fileInfo.Item1}\"" : fileInfo.Item1;
-                                    compressedFilesBuilder.AppendLine($"{escapedUrl},{fileInfo.Item2}");
+                                    var escapedUrl = fileInfo.Key.Contains(",") ? $"\"{fileInfo.Key}\"" : fileInfo.Key;
+                                    compressedFilesBuilder.AppendLine($"{escapedUrl},{fileInfo.Value}");
                                 }
                             }
                             
                             // The whole CSV, header included, goes into a single extra property.
                             _publisherTelemToPost.AdditionalProperties.Add("CompressedFilesDetected", compressedFilesBuilder.ToString());
-                            _logger?.LogDebug($"Reporting {_compressedFilesDetected.Count} compressed file(s) to telemetry");
+                            _logger?.LogDebug($"Reporting {_compressedFiles.Count} compressed file(s) to telemetry");
                         }
                     }
                     catch (Exception ex)
@@ -413,7 +411,8 @@ namespace NorviNor
                         // Short-circuiting means the feature check runs only when a snapshot
                         // exists.
                         if (velverenUsageSnapshot != null &&
-                            await UsageTelemetryRegistration.IsUsageEnabledAsync(_featureManagerService).ConfigureAwait(false))
+                            await UsageTelemetryRegistration.IsUsageEnabledAsync(_featureManagerService).ConfigureAwait(false) &&
+                            !await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowLimitedTelemetry).ConfigureAwait(false))
                         {
                             LogUsageTelemetryTarget();
 
@@ -523,12 +522,12 @@ namespace NorviNor
                                 var environmentEvent = UsageTelemetryPayload.BuildEnvironmentPayload(
                                     Settings,
                                     velverenUsageSnapshot.VersionReported,
-                                    wsusBuild: hasWsus ? currentWsusVersion : null,
+                                    wsusVersion: hasWsus ? currentWsusVersion : null,
                                     wsusDatabaseType: hasWsus ? velverenUsageSnapshot.WsusDatabaseType.ToString() : null,
                                     configMgrSites: configMgrSites,
                                     intuneDeviceCountActive,
                                     intuneDeviceCountRaw,
-                                    intuneTenants: configMgrUsageData?.Select(t => new UsageTelemetryPayload.IntuneTenantDeviceCount
+                                    intuneTenantDeviceCounts: configMgrUsageData?.Select(t => new UsageTelemetryPayload.IntuneTenantDeviceCount
                                     {
                                         TenantId = t.TenantID,
                                         TenantFriendlyName = t.TenantFriendlyName,

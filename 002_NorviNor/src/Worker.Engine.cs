@@ -266,6 +266,7 @@ namespace NorviNor
                     return;
                 }
 
+                SelectiveSync = request.SelectiveSync;
                 var scope = SyncRunScopePolicy.ResolveEffectiveScope(request.Scope, IsMultiScheduleEnabled(), request.RunNow, request.SelectiveSync, request.IsManualScheduleRun);
                 var summary = new SyncRunSummary(scope, request.TriggerScheduleIds);
                 var enabledFeatures = Enum.GetValues(typeof(FeatureFlags)).Cast<FeatureFlags>()
@@ -311,6 +312,7 @@ namespace NorviNor
                 }
 
                 _syncScheduleService.SetLastSyncDate(request.TriggerScheduleIds.Count > 0 ? request.TriggerScheduleIds : null);
+                SendTelemetry().GetAwaiter().GetResult();
             }
             catch (OperationCanceledException) when (_cancellationMgr.IsCancellationRequested)
             {

@@ -24,7 +24,6 @@ using NorviNor.My.Resources;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using MsiReader;
-using evlaDex.Shared.Models;
 using Task = System.Threading.Tasks.Task;
 using Tasks = System.Threading.Tasks;
 
@@ -65,7 +64,7 @@ namespace NorviNor
             configMgrAppContentResolver.Resolve();
 
             // Prepare notification object
-            Notification notification = new Notification(Enums.TaskKind.Upgrade, updateApplication, Enums.PublishingResult.Warning);
+            Notification notification = new Notification(Enums.TaskKind.PackageUpdateWithLocalContent, updateApplication, Enums.PublishingResult.Warning);
 
             _logger?.LogInformation($"Binary file: {updatefile.FullName}");
 
@@ -84,14 +83,14 @@ namespace NorviNor
 
                 if (appToPostpone != null)
                 {
-                    var postponeAppFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.ConfigMgr, appToPostpone.Source, appInfo.ProductId.Value, null, appInfo.ConfigId);
+                    var postponeAppFlags = _coreSettingsService.GetProductFlags(Enums.ProductType.ConfigMgrApp, appToPostpone.Source, appInfo.ProductId.Value, null, appInfo.ConfigId);
 
                     // Every early return below skips the cache deletion at the end of the method.
                     // The postponed folder therefore survives until a later run or until age-based
                     // cleanup removes it.
                     if (postponeAppFlags.IsPaused)
                     {
-                        SynchronizationHelper.NotifyPausedProduct(appToPostpone, postponeAppFlags.PauseFlag, notifier, Enums.TaskKind.CheckPauseFlag, _logger);
+                        SynchronizationHelper.NotifyPausedProduct(appToPostpone, postponeAppFlags.PauseFlag, notifier, Enums.TaskKind.PackagePaused, _logger);
                         return;
                     }
 
@@ -296,7 +295,7 @@ namespace NorviNor
                         CopyStagedScriptFiles(stagedScriptsFolder, newPath, true);
 
                         // Get guid of installer
-                        if (updateSdp.GetInstallableItemType() == Enums.InstallableItemType.InstallableItemMsi)
+                        if (updateSdp.GetInstallableItemType() == Enums.InstallableItemType.MSI)
                         {
                             // The product code is read from the copy in the new package folder,
                             // after the file copy above.
@@ -331,14 +330,14 @@ namespace NorviNor
                         using (var downloadingDirectory = new DisposableFolder(Settings.TemporaryFolderLocation))
                         {
                             appToDelay.Icon = SynchronizationHelper.GetAppIcon(
-                                installableApplicationPackage: new Package(updateSdp, appInfo, appToPostpone.Source),
-                                downloadFolder: newPath,
-                                downloadingDirectory: downloadingDirectory,
+                                application: new Package(updateSdp, appInfo, appToPostpone.Source),
+                                exeFolderPath: newPath,
+                                tempFolder: downloadingDirectory,
                                 downloader: syncDownloader,
-                                whiteListedDomains: WebDomainList,
+                                webDomainList: WebDomainList,
                                 velverenStorageService: _velverenStorageService,
                                 cancellationToken: CancellationMgr.CancellationToken,
-                                additionalContentRepo: Settings.AdditionalContentRepository,
+                                additionalContentRepository: Settings.AdditionalContentRepository,
                                 logger: _logger);
                         }
 
@@ -430,14 +429,14 @@ namespace NorviNor
 
                         // Distribution points are refreshed only when the package update option
                         // asks for it.
-                        if (Settings.PackageUpdateOption == Enums.PackageUpdateOptions.UpdateDistributionPoints)
+                        if (Settings.PackageUpdateOption == Enums.PackageUpdateOptions.UpdateAndDistribute)
                         {
                             RefreshPackageSource(packageId);
                         }
 
-                        notification.Cause = Enums.Causes.Successfully_Published;
+                        notification.Cause = Enums.Causes.Success;
                         notification.ErrorMessage = string.Empty;
-                        notification.Status = Enums.PublishingResult.Published;
+                        notification.Status = Enums.PublishingResult.Success;
                         notification.Size = size;
 
                         _logger?.LogInformation(Resources.Info_UpdateSmsPackageSuccess + " " + appToUpdate + " -> " + updateSdp.GetCleanTitle() + " ");
@@ -473,7 +472,7 @@ namespace NorviNor
                     }
                     else
                     {
-                        notification.Cause = Enums.Causes.Failed_to_download_and_publish_exception;
+                        notification.Cause = Enums.Causes.Other;
                         notification.ErrorMessage = Resources.Warning_CantCreateAppWithoutFilterOrVersion;
                         notification.Status = Enums.PublishingResult.Warning;
                         _logger?.LogWarning(Resources.Warning_CantCreateAppWithoutFilterOrVersion + $" [{updateSdp.GetCleanTitle()}]");
@@ -483,7 +482,7 @@ namespace NorviNor
             else
             {
                 // This is just informational, as the catalog is likely updated slower than the respective vendor site.
-                notification.Cause = Enums.Causes.Failed_to_download_and_publish_exception;
+                notification.Cause = Enums.Causes.Other;
                 // No superseded release was found, so nothing is updated. The cache is still
                 // deleted and a warning is sent.
                 notification.ErrorMessage = Resources.Warning_PostponedAppNotFound;
