@@ -151,28 +151,7 @@ namespace AlroRex.Repositories
             Directory.CreateDirectory(folder);
 
             string target = Path.Combine(folder, fileName);
-            string temporary = target + ".uploading";
-            try
-            {
-                long written;
-                using (var output = new FileStream(temporary, FileMode.Create, FileAccess.Write, FileShare.None, 81920, useAsync: true))
-                {
-                    await content.CopyToAsync(output, 81920, cancellationToken).ConfigureAwait(false);
-                    written = output.Length;
-                }
-
-                if (expectedSizeBytes > 0 && written != expectedSizeBytes)
-                    throw new InvalidDataException($"'{fileName}' arrived with {written} bytes, {expectedSizeBytes} were announced.");
-
-                if (File.Exists(target))
-                    File.Delete(target);
-                File.Move(temporary, target);
-            }
-            finally
-            {
-                if (File.Exists(temporary))
-                    File.Delete(temporary);
-            }
+            await LocalContentRepository.WriteUploadAsync(content, target, fileName, expectedSizeBytes, cancellationToken).ConfigureAwait(false);
 
             string relativePath = GetRelativePath(root, target);
             lock (_metadataLock)

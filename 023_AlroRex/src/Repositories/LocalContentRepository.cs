@@ -123,6 +123,17 @@ namespace AlroRex.Repositories
             Directory.CreateDirectory(folder);
 
             string target = Path.Combine(folder, fileName);
+            await WriteUploadAsync(content, target, fileName, expectedSizeBytes, cancellationToken).ConfigureAwait(false);
+
+            return Describe(root, target, withDigest: true);
+        }
+
+        /// <summary>
+        /// Writes an upload beside its target first and moves it into place only when the announced size
+        /// (if any) matches, so a broken upload never replaces the file.
+        /// </summary>
+        internal static async Task WriteUploadAsync(Stream content, string target, string fileName, long expectedSizeBytes, CancellationToken cancellationToken)
+        {
             string temporary = target + ".uploading";
             try
             {
@@ -145,8 +156,6 @@ namespace AlroRex.Repositories
                 if (File.Exists(temporary))
                     File.Delete(temporary);
             }
-
-            return Describe(root, target, withDigest: true);
         }
 
         /// <summary>
