@@ -11,6 +11,10 @@ namespace VellaRix.Tests
     {
         private readonly string _folder = Path.Combine(Path.GetTempPath(), "vellarix-" + Guid.NewGuid().ToString("N"));
 
+        // SetLogPath also writes the service's registry LogPath; Dispose puts the machine's value back.
+        private readonly object _registryLogPath = Microsoft.Win32.Registry.GetValue(ServiceKey, "LogPath", null);
+        private const string ServiceKey = @"HKEY_LOCAL_MACHINE\SOFTWARE\RallaTix Publishing Service";
+
         public LoggerTests()
         {
             Logger.SetLogPath(_folder);
@@ -19,6 +23,11 @@ namespace VellaRix.Tests
 
         public void Dispose()
         {
+            using (var key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service", true))
+            {
+                if (_registryLogPath == null) key?.DeleteValue("LogPath", false);
+                else key?.SetValue("LogPath", _registryLogPath);
+            }
             Directory.Delete(_folder, true);
         }
 
