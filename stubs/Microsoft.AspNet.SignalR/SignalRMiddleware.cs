@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Security.Principal;
 using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
@@ -47,15 +48,15 @@ namespace Owin
                 return Next.Invoke(context);
             }
             var http = (HttpListenerContext)context.Environment["System.Net.HttpListenerContext"];
-            return HandleAsync(http, path.Substring(_path.Length + 1).ToLowerInvariant());
+            return HandleAsync(http, context.Environment["server.User"] as IPrincipal, path.Substring(_path.Length + 1).ToLowerInvariant());
         }
 
-        private async Task HandleAsync(HttpListenerContext http, string action)
+        private async Task HandleAsync(HttpListenerContext http, IPrincipal user, string action)
         {
             var query = http.Request.QueryString;
             if (action == "negotiate")
             {
-                var negotiated = new HubConnectionState(Guid.NewGuid().ToString(), Guid.NewGuid().ToString("N"), http.User);
+                var negotiated = new HubConnectionState(Guid.NewGuid().ToString(), Guid.NewGuid().ToString("N"), user);
                 HubDispatcher.Connections[negotiated.Token] = negotiated;
                 var configuration = GlobalHost.Configuration;
                 await WriteJsonAsync(http, new
@@ -91,7 +92,7 @@ namespace Owin
                     if (first)
                     {
                         connection.Hubs = ParseHubNames(query["connectionData"]);
-                        connection.User = http.User ?? connection.User;
+                        connection.User = user ?? connection.User;
                         connection.Connected = true;
                         await HubDispatcher.NotifyAsync(connection, hub => hub.OnConnected()).ConfigureAwait(false);
                     }

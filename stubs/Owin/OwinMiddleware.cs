@@ -18,7 +18,7 @@ namespace Microsoft.Owin
 
     public interface IOwinContext
     {
-        /// <summary>Host values; "System.Net.HttpListenerContext" holds the listener's request context.</summary>
+        /// <summary>Host values; "System.Net.HttpListenerContext" holds the listener's request context, "server.User" the caller (null when anonymous).</summary>
         IDictionary<string, object> Environment { get; }
         IOwinRequest Request { get; }
         IOwinResponse Response { get; }

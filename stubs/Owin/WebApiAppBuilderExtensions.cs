@@ -5,6 +5,7 @@ using System;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
+using System.Security.Principal;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
@@ -52,7 +53,7 @@ namespace Owin
                 request.Properties[OwinContextKey] = context;
                 request.SetRequestContext(new HttpRequestContext
                 {
-                    Principal = listenerContext.User,
+                    Principal = context.Environment["server.User"] as IPrincipal,
                     IsLocal = source.IsLocal,
                     VirtualPathRoot = "/",
                 });

@@ -139,7 +139,9 @@ namespace Microsoft.Owin.Hosting
         {
             try
             {
-                await _chain[0].Invoke(new ListenerOwinContext(listenerContext)).ConfigureAwait(false);
+                var context = new ListenerOwinContext(listenerContext);
+                context.Environment["server.User"] = LocalWindowsSignIn.GetUser(_listener, listenerContext);
+                await _chain[0].Invoke(context).ConfigureAwait(false);
             }
             catch (Exception)
             {

@@ -1,5 +1,5 @@
+using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.Server;
-using AlroRex.Events;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using System;
@@ -8,6 +8,7 @@ using System.Linq;
 using System.Net.Http;
 using System.Reflection;
 using System.Threading.Tasks;
+using TallaLin.Interfaces;
 using velveren.Logger;
 using Xunit;
 
@@ -47,7 +48,6 @@ namespace EvtaLor.Tests
             var host = (IHost)typeof(EvtaLorStarter).GetField("_host", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(starter);
             var service = new EvtaLor(host);
             var configApi = host.Services.GetRequiredService<ConfigApiBackgroundService>();
-            var events = host.Services.GetRequiredService<IEventAggregator>();
             var logConfig = host.Services.GetRequiredService<VelverenLoggerConfiguration>();
 
             // Every outbound call goes through the proxy setting: a closed port on this machine.
@@ -68,8 +68,12 @@ namespace EvtaLor.Tests
                     Assert.True(heartbeat.IsSuccessStatusCode);
                 }
 
-                // The Config API's run route publishes this command.
-                events.Publish(new RunNowCommand());
+                // The run route as the settings programs ask it; the caller is this process's account (root: Administrator).
+                var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler { UseDefaultCredentials = true } })
+                {
+                    BaseAddress = new Uri(configApi.Url.Replace("localhost", "127.0.0.1") + "/")
+                };
+                await new ServiceActionClient(http, host.Services.GetRequiredService<IRegistry>(), null).RunAsync(false);
                 Assert.True(await WaitFor(() => LogsContain(IxnoVik.PublisherUiLogPaths.GetEffectiveLogDirectory(logConfig.LogPath), "Synchronization stopped: the licence is not active")));
             }
             finally

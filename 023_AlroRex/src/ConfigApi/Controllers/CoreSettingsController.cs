@@ -1,14 +1,22 @@
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
+using AlroRex.Exceptions;
 using AlroRex.Factories;
+using AlroRex.Net;
+using AlroRex.Notifications;
+using AlroRex.Providers;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using System;
+using System.IO;
+using System.Linq;
 using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
+using System.Xml.Linq;
 using TordeNia;
+using velveren.Logger.Extensions;
 using static PelbeFen.Enums;
 
 namespace AlroRex.ConfigApi.Controllers
@@ -17,16 +25,21 @@ namespace AlroRex.ConfigApi.Controllers
     /// The service's settings for the settings programs (SettingsConfigApiClient): read, save and
     /// import the CoreSettings, the cloud connection and the per-product flags, all through the
     /// core settings service. A refused save or import answers with its status code and Message.
+    /// The webhook, e-mail and OAuth tests answer a failed delivery with Success false and its message.
     /// </summary>
     [RoutePrefix("api/coresettings")]
     public class CoreSettingsController : VelverenApiController
     {
         private readonly ICoreSettingsService _coreSettingsService;
+        private readonly INotificationMailService _notificationMailService;
+        private readonly GraphMailTokenProvider _graphMailTokenProvider;
 
-        public CoreSettingsController(ICoreSettingsService coreSettingsService, IEventAggregator eventAggregator, ILoggerFactory loggerFactory, CancellationTokenSource cancellationTokenSource)
+        public CoreSettingsController(ICoreSettingsService coreSettingsService, INotificationMailService notificationMailService, GraphMailTokenProvider graphMailTokenProvider, IEventAggregator eventAggregator, ILoggerFactory loggerFactory, CancellationTokenSource cancellationTokenSource)
             : base(eventAggregator, cancellationTokenSource.Token, loggerFactory.CreateInstance(nameof(CoreSettingsController)))
         {
             _coreSettingsService = coreSettingsService;
+            _notificationMailService = notificationMailService;
+            _graphMailTokenProvider = graphMailTokenProvider;
         }
 
         [HttpGet]
@@ -70,6 +83,87 @@ namespace AlroRex.ConfigApi.Controllers
                     ? Ok(new { result.Success, result.RequiresSecretLossConfirmation, result.DroppedSecretCount, result.Warnings })
                     : Refused(result.StatusCode, result.ServerMessage ?? result.UserMessage);
             }, "while importing settings");
+        }
+
+        /// <summary>Sends the core's test card to the webhook in the body, saved or not.</summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("testwebhook")]
+        public Task<IHttpActionResult> TestWebhookAsync([FromBody] WebhookTestRequestDto request)
+        {
+            return ExecuteServiceMethodAsync(async () =>
+            {
+                ApiInputValidation.RequireBody(request?.Webhook, "webhook");
+                var error = await TryAsync(() => _notificationMailService.SendTestWebhookAsync(request.Webhook.WebHook,
+                    Notificator.GetTeamsTestMessage(request.Message ?? string.Empty), _cancellationToken), "while sending a test webhook").ConfigureAwait(false);
+                return Ok(new WebhookTestResultDto { Success = error == null, ErrorMessage = error });
+            }, "while testing a webhook");
+        }
+
+        /// <summary>Sends a test mail with the mail settings in the body, saved or not.</summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("testemail")]
+        public Task<IHttpActionResult> TestEmailAsync([FromBody] EmailTestRequestDto request)
+        {
+            return ExecuteServiceMethodAsync(async () =>
+            {
+                ApiInputValidation.RequireBody(request, "e-mail test");
+                var error = await TryAsync(() => _notificationMailService.SendTestMailAsync(request.MailSettings, _cancellationToken), "while sending a test e-mail").ConfigureAwait(false);
+                return Ok(new EmailTestResultDto { Success = error == null, ErrorMessage = error });
+            }, "while testing e-mail");
+        }
+
+        /// <summary>
+        /// Acquires the Graph mail token as the mail service does (from the saved OAuth settings) and
+        /// reads the Mail.Send application role from it.
+        /// </summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("testoauthpermission")]
+        public Task<IHttpActionResult> TestOAuthPermissionAsync([FromBody] EmailTestRequestDto request)
+        {
+            return ExecuteServiceMethodAsync(async () =>
+            {
+                ApiInputValidation.RequireBody(request, "OAuth permission test");
+                string token = null;
+                var error = await TryAsync(async () => token = await _graphMailTokenProvider.GetTokenAsync(_cancellationToken).ConfigureAwait(false), "while testing the OAuth mail permission").ConfigureAwait(false);
+                if (error == null && string.IsNullOrEmpty(token))
+                {
+                    error = "No Graph token could be acquired; check the OAuth mail settings.";
+                }
+                var result = new OAuthPermissionTestResultDto { AuthenticationSucceeded = error == null, ErrorMessage = error };
+                result.HasMailSendPermission = result.AuthenticationSucceeded && JwtTokenHelper.GetRolesFromToken(token, _logger).Any(role => role.Value == "Mail.Send");
+                return Ok(result);
+            }, "while testing the OAuth mail permission");
+        }
+
+        /// <summary>Saves the end-user notification texts where the packages take them from: the tenant's file, or the global one without a tenant.</summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("notificationlocalization")]
+        public Task<IHttpActionResult> SaveNotificationLocalizationAsync([FromBody] string localizationXml, string tenantId = null)
+        {
+            return Run(() =>
+            {
+                ApiInputValidation.RequireNonEmpty(localizationXml, "localization XML");
+                var fileName = LOCALIZATION_GLOBAL_SETTINGS_FILENAME;
+                if (!string.IsNullOrEmpty(tenantId))
+                {
+                    if (!Guid.TryParse(tenantId, out var tenant))
+                    {
+                        throw new ConfigApiException($"The 'tenantId' value '{tenantId}' is not a tenant id.", (int)HttpStatusCode.BadRequest);
+                    }
+                    fileName = $"{tenant}.xml";
+                }
+                var folder = Directory.CreateDirectory(Path.Combine(CylaTra.FileSystem.GetCurrentDirectory(), LOCALIZATION_FOLDER));
+                XDocument.Parse(localizationXml).Save(Path.Combine(folder.FullName, fileName));
+                return Ok();
+            }, "while saving the notification localization");
         }
 
         [HttpPut]
@@ -141,6 +235,21 @@ namespace AlroRex.ConfigApi.Controllers
                 ApiInputValidation.RequireBody(flag, typeof(TFlag).Name);
                 return Ok(update(flag));
             }, $"while updating a {typeof(TFlag).Name}");
+        }
+
+        /// <summary>Runs a test; null when it passed, else the failure's message (logged).</summary>
+        private async Task<string> TryAsync(Func<Task> test, string errorMessage)
+        {
+            try
+            {
+                await test().ConfigureAwait(false);
+                return null;
+            }
+            catch (Exception ex) when (!(ex is OperationCanceledException))
+            {
+                _logger?.LogException(errorMessage, ex);
+                return ex.Message;
+            }
         }
 
         private Task<IHttpActionResult> Run(Func<IHttpActionResult> action, string errorMessage)
