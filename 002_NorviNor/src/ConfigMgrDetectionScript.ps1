@@ -23,12 +23,15 @@ function ConvertTo-Version([string]$text) {
 
 function Test-Compare($left, [string]$operator, $right) {
     switch ($operator) {
-        '=' { return $left -eq $right }
-        '!=' { return $left -ne $right }
-        '>' { return $left -gt $right }
-        '>=' { return $left -ge $right }
-        '<' { return $left -lt $right }
-        '<=' { return $left -le $right }
+        '-eq' { return $left -eq $right }
+        '-ne' { return $left -ne $right }
+        '-gt' { return $left -gt $right }
+        '-ge' { return $left -ge $right }
+        '-lt' { return $left -lt $right }
+        '-le' { return $left -le $right }
+        '-like' { return $left -like $right }
+        '-match' { return $left -match $right }
+        '-notmatch' { return $left -notmatch $right }
     }
     return $false
 }

@@ -182,6 +182,8 @@ namespace NorviNor
             foreach (var request in requests)
             {
                 request.SelectiveSync = runNow && command != null && command.SelectiveSync;
+                request.RequestedBy = command?.RequestedBy;
+                request.CorrelationId = command?.CorrelationId;
             }
 
             return requests;
@@ -243,16 +245,28 @@ namespace NorviNor
         /// <summary>
         /// One sync run. It stops when the licence is not active; otherwise it publishes to each
         /// target that the licence and the run's scope allow, then moves the schedule on. A failed
-        /// run is retried once, 15 minutes later.
+        /// run is retried once, 15 minutes later. Every run, a refused one too, ends with its
+        /// result row, its end entries and its reports, all from the run's one notifier.
         /// </summary>
         internal void RunOnce(SyncRunRequest request)
         {
+            var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory);
             int countOnEnter = WorkerSharedLocks.EnterRun();
             var stopwatch = Stopwatch.StartNew();
+            DateTime startUtc = DateTime.UtcNow;
             bool isSyncFailed = false;
+            string trigger = request.RunNow ? "Manual" : "Scheduled";
+            string correlationId = request.CorrelationId ?? request.RequestId.ToString();
+            SyncScope scope = null;
+            SyncRunSummary summary = null;
             try
             {
-                WriteEventLog("Start of synchronization", EventLogEntryType.Information, VelverenEventIds.StartOfSync);
+                if (request.SelectiveSync)
+                {
+                    trigger = $"Manual (selective, {_coreSettingsService.GetSelectiveSyncProducts().Count} items)";
+                }
+
+                RecordSyncStart(request.RequestedBy, trigger, correlationId);
                 _logger?.LogInformation($"Synchronization started (request {request.RequestId}, RunNow={request.RunNow}, CatchUp={request.IsCatchUp}, attempt {request.Attempt}, sole run: {WorkerSharedLocks.IsSoleRun(countOnEnter)}).");
 
                 CustomerLicense = _licenseService.GetLicense().GetAwaiter().GetResult();
@@ -263,12 +277,13 @@ namespace NorviNor
                         : $"{CustomerLicense.FailedReason} {CustomerLicense.GetStatusDescription()}".Trim();
                     _logger?.LogWarning($"Synchronization stopped: the licence is not active ({reason}).");
                     WriteEventLog($"Synchronization stopped: the licence is not active ({reason}).", EventLogEntryType.Warning, VelverenEventIds.LicenseProblem);
+                    isSyncFailed = true;
                     return;
                 }
 
                 SelectiveSync = request.SelectiveSync;
-                var scope = SyncRunScopePolicy.ResolveEffectiveScope(request.Scope, IsMultiScheduleEnabled(), request.RunNow, request.SelectiveSync, request.IsManualScheduleRun);
-                var summary = new SyncRunSummary(scope, request.TriggerScheduleIds);
+                scope = SyncRunScopePolicy.ResolveEffectiveScope(request.Scope, IsMultiScheduleEnabled(), request.RunNow, request.SelectiveSync, request.IsManualScheduleRun);
+                summary = new SyncRunSummary(scope, request.TriggerScheduleIds);
                 var enabledFeatures = Enum.GetValues(typeof(FeatureFlags)).Cast<FeatureFlags>()
                     .Where(feature => _featureManagerService.GetFeatureEnablement(feature).GetAwaiter().GetResult());
                 var targets = _publishingDispatcher.GetEnabledTargets(new PublishGate(CustomerLicense, enabledFeatures))
@@ -288,20 +303,14 @@ namespace NorviNor
                     _logger?.LogInformation($"{target}: {plan.Count} of {candidates.Count} catalog packages are in this run's scope.");
                     if (target == PublishingTarget.Wsus)
                     {
-                        using (var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory))
-                        {
-                            int published = PublishToWsus(plan, notifier);
-                            summary.ForTarget(target).Published += published;
-                            summary.ForTarget(target).Failed += plan.Count - published;
-                        }
+                        int published = PublishToWsus(plan, notifier);
+                        summary.ForTarget(target).Published += published;
+                        summary.ForTarget(target).Failed += plan.Count - published;
                     }
 
                     if (target == PublishingTarget.Intune)
                     {
-                        using (var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory))
-                        {
-                            summary.ForTarget(target).Published += PublishToIntune(scope, request.PriorityOptions, notifier);
-                        }
+                        summary.ForTarget(target).Published += PublishToIntune(scope, request.PriorityOptions, notifier);
                     }
                 }
 
@@ -334,9 +343,13 @@ namespace NorviNor
                 WorkerSharedLocks.ExitRun();
                 _nextSyncDate = _syncScheduleService.GetNextDueScheduleAfterRun(DateTime.Now, request.TriggerScheduleIds)?.NextSyncDate
                                 ?? _syncScheduleService.GetNextSyncDate(true);
-                string end = $"End of synchronization{(isSyncFailed ? " (failed)" : string.Empty)} after {stopwatch.Elapsed:hh\\:mm\\:ss}.";
-                _logger?.LogInformation(end);
-                WriteEventLog(end, isSyncFailed ? EventLogEntryType.Error : EventLogEntryType.Information, VelverenEventIds.EndOfSync);
+                _logger?.LogInformation($"End of synchronization{(isSyncFailed ? " (failed)" : string.Empty)} after {stopwatch.Elapsed:hh\\:mm\\:ss}.");
+                PersistSyncResult(startUtc, DateTime.UtcNow, trigger, scope, summary, notifier, isSyncFailed);
+                RecordSyncEnd(request.RequestedBy, trigger, correlationId, isSyncFailed, notifier, stopwatch.Elapsed);
+                using (notifier)
+                {
+                    GenerateReports(notifier, request.SelectiveSync, CustomerLicense);
+                }
             }
         }
 

@@ -50,7 +50,7 @@ namespace AlroRex.Tests
         private static readonly IRegistry TestRegistry = new Registry(@"SOFTWARE\AlroRex.Tests");
 
         private static ServiceActionController NewServiceActionController(IEventAggregator events) =>
-            new ServiceActionController(TestRegistry, null, null, null, events, Loggers, new CancellationTokenSource());
+            new ServiceActionController(TestRegistry, null, null, null, events, Loggers, new CancellationTokenSource(), null);
 
         private static int FreePort()
         {

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Net;
 using System.Threading;
@@ -7,6 +8,9 @@ using System.Threading.Tasks;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
+using AlroRex.Reporting;
+using AlroRex.Repositories;
+using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using NorviNor;
@@ -14,6 +18,7 @@ using NorviNor.Publishing;
 using NSubstitute;
 using TordeNia;
 using TordeNia.Licensing;
+using velveren.Logger;
 using Xunit;
 using static PelbeFen.Enums;
 
@@ -25,6 +30,7 @@ namespace NorviNor.Tests
         private readonly ICoreSettingsService _settings = Substitute.For<ICoreSettingsService>();
         private readonly ISyncScheduleService _schedule = Substitute.For<ISyncScheduleService>();
         private readonly ILicenseService _license = Substitute.For<ILicenseService>();
+        private readonly IServiceProvider _services = Substitute.For<IServiceProvider>();
 
         private Worker Build(bool licensed)
         {
@@ -40,7 +46,7 @@ namespace NorviNor.Tests
                 new IntunePublisher(strategy, () => new PriorityPublishingQueue(), null),
                 null);
             return new Worker(_settings, _schedule, _license, Substitute.For<IFactory<IWebProxy>>(),
-                Substitute.For<IFeatureManagerService>(), dispatcher, _events, Substitute.For<ILoggerFactory>(), Substitute.For<IServiceProvider>());
+                Substitute.For<IFeatureManagerService>(), dispatcher, _events, Substitute.For<ILoggerFactory>(), _services);
         }
 
         private static async Task RunUntil(Worker worker, Func<bool> done, Action trigger = null)
@@ -78,6 +84,25 @@ namespace NorviNor.Tests
             await RunUntil(worker, RunEnded);
 
             _schedule.Received().SetLastSyncDate(null);
+        }
+
+        [Fact]
+        public async Task ScheduledRunLeavesItsResultForTheDigestAndStatusRoutes()
+        {
+            string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName;
+            var loggers = Substitute.For<ILoggerFactory>();
+            loggers.CreateInstance(Arg.Any<string>()).Returns(new VelverenLogger("test", () => new VelverenLoggerConfiguration { LogPath = dir }));
+            var results = new SyncResultRepository(loggers, Path.Combine(dir, "SyncResults.db"));
+            _services.GetService(typeof(ISyncResultRepository)).Returns(results);
+            _schedule.GetNextDueSchedule(Arg.Any<DateTime>()).Returns(new ScheduledSyncOccurrence { NextSyncDate = DateTime.Now.AddMinutes(-1) });
+            var worker = Build(licensed: true);
+
+            await RunUntil(worker, () => results.GetLatestSyncResults(1).Count == 1);
+
+            SyncResult result = results.GetLatestSyncResults(1).Single();
+            Directory.Delete(dir, true);
+            Assert.Equal("Scheduled", result.TriggerType);
+            Assert.True(result.Succeeded);
         }
 
         [Fact]

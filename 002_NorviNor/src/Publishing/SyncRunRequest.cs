@@ -42,6 +42,10 @@ namespace NorviNor.Publishing
         public bool IsCatchUp { get; }
         public bool SkipIfOverlapping { get; set; }
         public bool SelectiveSync { get; set; }
+        /// <summary>The operator who asked for a manual run (RunNowCommand.RequestedBy); null for the engine's own runs.</summary>
+        public string RequestedBy { get; set; }
+        /// <summary>The Config API's correlation id of a manual run (RunNowCommand.CorrelationId).</summary>
+        public string CorrelationId { get; set; }
         public bool IsManualScheduleRun { get; private set; }
         public PublishPriorityOptions PriorityOptions { get; private set; } = PublishPriorityOptions.Disabled;
 

@@ -29,6 +29,7 @@ public static class ServiceProviderExtensions
 		services.AddTransient<ConfigMgrController>();
 		services.AddTransient<CoreSettingsController>();
 		services.AddTransient<FeatureManagerController>();
+		services.AddTransient<FilterController>();
 		services.AddTransient<HeartbeatController>();
 		services.AddTransient<IntuneController>();
 		services.AddTransient<JobsController>();

@@ -12,9 +12,10 @@ using velveren.Logger.Extensions;
 namespace AlroRex.Services
 {
     /// <summary>
-    /// Refreshes the cached Intune reports (install status and application list) of every Intune
+    /// Refreshes the cached Intune reports (install status and app inventory) of every Intune
     /// tenant in the settings on the background interval (60 minutes, registry value
-    /// IntuneReportBackgroundServiceInterval overrides it), or at once when asked.
+    /// IntuneReportBackgroundServiceInterval overrides it), or at once when asked, also through a
+    /// GenerateTenantReportRequest.
     /// </summary>
     public class IntuneReportBackgroundService : BaseBackgroundService, IIntuneReportBackgroundService
     {
@@ -44,9 +45,28 @@ namespace AlroRex.Services
             return GenerateCachedReports(cancellationToken);
         }
 
+        protected override void SubscribeToEarlyEvents(CancellationToken cancellationToken)
+        {
+            // The Intune report repository awaits this request's completion, so it is answered
+            // whether or not the refresh loop's pre-condition holds.
+            _disposables.Add(_eventAggregator.Subscribe<GenerateTenantReportRequest>(async request =>
+            {
+                try
+                {
+                    await GenerateReportForTenantAsync(request.TenantId, request.UseCache, cancellationToken).ConfigureAwait(false);
+                    request.Completion.TrySetResult(true);
+                }
+                catch (Exception ex)
+                {
+                    request.Completion.TrySetException(ex);
+                }
+            }));
+        }
+
         public async Task GenerateCachedReports(CancellationToken cancellationToken)
         {
-            var tenants = _coreSettingsService.GetCoreSettings()?.IntuneTenants?.ToList();
+            // Only tenants whose sign-in is configured can be connected to.
+            var tenants = _coreSettingsService.GetCoreSettings()?.IntuneTenants?.Where(tenant => tenant.AuthenticationSettings.IsProperlyConfigured()).ToList();
             if (tenants == null)
             {
                 return;
@@ -73,9 +93,11 @@ namespace AlroRex.Services
             try
             {
                 await _reportRepository.Connect(tenantId).ConfigureAwait(false);
-                var installStatus = await _reportRepository.GetCachedAppInstallStatus(useCache, tenantId).ConfigureAwait(false);
-                var applications = await _reportRepository.GetCachedApplicationListAsync(useCache, tenantId).ConfigureAwait(false);
-                _baseBackgroundServiceLogger.LogDebug($"Intune reports of tenant {tenantId} refreshed: {installStatus?.Count ?? 0} install status items, {applications?.Count ?? 0} applications.");
+                // The reports run in Graph here: the repository's cached reads would ask this
+                // service again for the report.
+                var installStatus = await _reportRepository.GetAppInstallStatus(useCache).ConfigureAwait(false);
+                var inventory = await _reportRepository.GetAppInventoryRawData(useCache).ConfigureAwait(false);
+                _baseBackgroundServiceLogger.LogDebug($"Intune reports of tenant {tenantId} refreshed: {installStatus?.Count() ?? 0} install status items, {inventory?.Count ?? 0} detected apps.");
             }
             finally
             {

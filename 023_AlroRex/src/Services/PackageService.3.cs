@@ -222,6 +222,22 @@ public partial class PackageService : BaseBackgroundService, IPackageService
             // changes.
             await RefreshPackageDataAsync(e, cancellationToken).ConfigureAwait(false);
         }));
+        // The Intune report repository awaits this request's completion, so it is answered with
+        // the product type's supported products, or failed.
+        _disposables.Add(_eventAggregator.Subscribe<GetSupportedProductsRequest>(async request =>
+        {
+            try
+            {
+                await WaitForSupportedProductsToBeReady(cancellationToken).ConfigureAwait(false);
+                request.Completion.TrySetResult(GetSupportedProducts(request.ProductType)
+                    .SelectMany(vendor => vendor.Products.Select(product => new ManagedApp(product, vendor.Name)))
+                    .ToList());
+            }
+            catch (Exception ex)
+            {
+                request.Completion.TrySetException(ex);
+            }
+        }));
         _baseBackgroundServiceLogger.LogDebug("Successfully subscribed to early events for the PackageService.");
     }
 

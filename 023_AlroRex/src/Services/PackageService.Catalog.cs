@@ -196,19 +196,7 @@ public partial class PackageService
         UpdatePackageDtos(GeneratePackageDtos(_supportedProductsService.SupportedProductsForIntuneApps.ToList(), ProductType.IntuneApp, cancellationToken), ref _intuneAppPackageDtos);
         UpdatePackageDtos(GeneratePackageDtos(_supportedProductsService.SupportedProductsForIntuneUpdates.ToList(), ProductType.IntuneUpdate, cancellationToken), ref _intuneUpdatePackageDtos);
 
-        var enabledProductIds = new HashSet<Guid>(settings.UpdatableApplications
-            .Concat(settings.InstallableApplications)
-            .Concat(settings.IntuneTenants.SelectMany(t => t.EnabledApplications.Concat(t.EnabledUpdates)))
-            .Where(sp => sp.ProductId.HasValue)
-            .Select(sp => sp.ProductId.Value));
-        var pausedProductIds = new HashSet<Guid>(_coreSettingsService.GetAllProductsFlags()
-            .Where(f => f.IsPaused && f.ObjectId.HasValue)
-            .Select(f => f.ObjectId.Value));
-        _unifiedFilterIndex = _filterIndexBuilder.BuildUnified(wsusProducts,
-            _supportedProductsService.SupportedProductsForInstallation,
-            _supportedProductsService.SupportedProductsForIntuneApps,
-            _supportedProductsService.SupportedProductsForIntuneUpdates,
-            enabledProductIds, pausedProductIds);
+        BuildUnifiedFilterIndex(wsusProducts, settings);
 
         UpdateSettingsFromSupportedProducts();
 

@@ -11,7 +11,7 @@ namespace AlroRex.ConfigApi.Controllers
 {
     /// <summary>
     /// The product filter indices of api/filters (FilterClient), built by the package service from
-    /// its catalog cache, per product type and, for a tenant, per environment.
+    /// its catalog cache, per product type and, for a tenant, per environment, and rebuilt on request.
     /// </summary>
     [RoutePrefix("api/filters")]
     public class FilterController : VelverenApiController
@@ -49,6 +49,20 @@ namespace AlroRex.ConfigApi.Controllers
                 EnumParameterValidator.EnsureDefined(productType, nameof(productType));
                 return Task.FromResult<IHttpActionResult>(Ok(GetIndex(productType, environmentId).Id != currentFilterIndexId));
             }, "while checking for a new product filter index");
+        }
+
+        /// <summary>The package service builds the index anew from its current caches and flags.</summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.PackageRead)]
+        [Route("rebuild")]
+        public Task<IHttpActionResult> RebuildFilterIndicesAsync()
+        {
+            return ExecuteServiceMethodAsync(async () =>
+            {
+                await _packageService.RebuildProductFilterIndexAsync(_cancellationToken).ConfigureAwait(false);
+                return (IHttpActionResult)Ok();
+            }, "while rebuilding the product filter indices");
         }
 
         private Services.ProductTree.ProductFilterIndex GetIndex(ProductType productType, string environmentId)

@@ -1,14 +1,18 @@
 using AlroRex.Audit;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
+using AlroRex.Exceptions;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
 using TallaLin.Interfaces;
+using velveren.Logger.Extensions;
 using static PelbeFen.Enums;
 
 namespace AlroRex.ConfigApi.Controllers
@@ -16,15 +20,19 @@ namespace AlroRex.ConfigApi.Controllers
     /// <summary>
     /// Service actions of api/service that the settings programs call (ServiceActionClient): the
     /// service's state, the run requests that the sync engine takes as commands from the event
-    /// aggregator, the service's registry values and a few facts about the service's machine.
+    /// aggregator, the service's registry values, a few facts about the service's machine, its
+    /// restart and the export of its settings.
     /// </summary>
     [RoutePrefix("api/service")]
     public class ServiceActionController : VelverenApiController
     {
+        private const string ServiceName = "EvtaLor";
+
         private readonly IRegistry _registry;
         private readonly IWsusAdministrationToolsChecker _wsusAdministrationToolsChecker;
         private readonly IDiagnosticsService _diagnosticsService;
         private readonly IFeatureManagerService _featureManagerService;
+        private readonly ICoreSettingsService _coreSettingsService;
 
         public ServiceActionController(
             IRegistry registry,
@@ -33,13 +41,15 @@ namespace AlroRex.ConfigApi.Controllers
             IFeatureManagerService featureManagerService,
             IEventAggregator eventAggregator,
             ILoggerFactory loggerFactory,
-            CancellationTokenSource cancellationTokenSource)
+            CancellationTokenSource cancellationTokenSource,
+            ICoreSettingsService coreSettingsService)
             : base(eventAggregator, cancellationTokenSource.Token, loggerFactory.CreateInstance(nameof(ServiceActionController)))
         {
             _registry = registry;
             _wsusAdministrationToolsChecker = wsusAdministrationToolsChecker;
             _diagnosticsService = diagnosticsService;
             _featureManagerService = featureManagerService;
+            _coreSettingsService = coreSettingsService;
         }
 
         [HttpGet]
@@ -89,6 +99,57 @@ namespace AlroRex.ConfigApi.Controllers
         public Task<IHttpActionResult> ReloadSettingsAsync()
         {
             return PublishAsync(new ReloadSettingsCommand(), "while requesting a settings reload");
+        }
+
+        /// <summary>
+        /// A service can't start itself again: the service control manager stops and starts it,
+        /// asked by a process of its own that outlives this one, as the tray and the settings
+        /// program restart it. The answer goes out before the stop reaches the service.
+        /// </summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.ServiceActionWrite)]
+        [Route("restart")]
+        public Task<IHttpActionResult> RestartServiceAsync()
+        {
+            return ExecuteServiceMethodAsync(() =>
+            {
+                _logger?.LogInformation($"Service restart requested by {User?.Identity?.Name}");
+                Process.Start(new ProcessStartInfo("cmd.exe", $"/c net stop \"{ServiceName}\" && net start \"{ServiceName}\"")
+                {
+                    UseShellExecute = false,
+                    CreateNoWindow = true
+                })?.Dispose();
+                return Task.FromResult<IHttpActionResult>(Ok());
+            }, "while restarting the service");
+        }
+
+        /// <summary>
+        /// The settings files (relative to the install folder) in one cabinet, the form that a
+        /// settings import reads. The temporary cabinet goes when the answer has been sent.
+        /// </summary>
+        [HttpGet]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsRead)]
+        [Route("exportsettings")]
+        public Task<IHttpActionResult> ExportSettingsAsync()
+        {
+            return ExecuteServiceMethodAsync(() =>
+            {
+                var files = _coreSettingsService.GetCoreSettings().GetSettingsFileSet();
+                var cabinet = Path.Combine(Path.GetTempPath(), $"Settings_{Guid.NewGuid():N}.cab");
+                // An empty file set writes no cabinet at all.
+                CylaTra.FileSystem.CompressFiles(_registry.GetRegistryValue("Path"), files, cabinet);
+                if (!File.Exists(cabinet))
+                {
+                    throw new ConfigApiException("There are no settings files to export.", (int)HttpStatusCode.NotFound);
+                }
+
+                _logger?.LogEvent($"{files.Count} settings files exported for {User?.Identity?.Name}.", EventLogEntryType.Information, VelverenEventIds.SettingsExported);
+                return Task.FromResult<IHttpActionResult>(new StreamResult(
+                    new FileStream(cabinet, FileMode.Open, FileAccess.Read, FileShare.Read, 81920, FileOptions.DeleteOnClose),
+                    "application/vnd.ms-cab-compressed"));
+            }, "while exporting the settings");
         }
 
         [HttpPost]

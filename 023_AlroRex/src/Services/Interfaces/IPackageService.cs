@@ -98,4 +98,10 @@ public interface IPackageService : IHostedService
     /// <param name="environmentId">The tenant/environment key. Pass an empty or default value to keep the global behavior.</param>
     /// <returns>A <see cref="ProductFilterIndex"/> containing one <see cref="ProductComparison"/> per package.</returns>
     ProductFilterIndex GetProductFilterIndex(ProductType productType, string environmentId);
+
+    /// <summary>
+    /// Builds the filter index anew from the current package caches and product flags, once any
+    /// running package processing has finished.
+    /// </summary>
+    Task RebuildProductFilterIndexAsync(CancellationToken cancellationToken);
 }

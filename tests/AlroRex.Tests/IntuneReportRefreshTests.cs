@@ -1,0 +1,75 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+using System.Threading.Tasks;
+using AlroRex.Events;
+using AlroRex.Factories;
+using AlroRex.Repositories;
+using AlroRex.Repositories.Interfaces;
+using AlroRex.Services;
+using AlroRex.Settings;
+using TallaLin.Implementations;
+using TordeNia;
+using TordeNia.ApplicationDiscovery;
+using TordeNia.Intune;
+using velveren.Logger;
+using Xunit;
+using static PelbeFen.Enums;
+
+namespace AlroRex.Tests
+{
+    public class IntuneReportRefreshTests : IDisposable
+    {
+        private const string PrivateKey = "test-private-key", Salt = "test-salt-value", Iv = "0123456789abcdef";
+        private readonly string _dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AlroRexReports_" + Guid.NewGuid().ToString("N"))).FullName;
+
+        public void Dispose() => Directory.Delete(_dir, true);
+
+        private sealed class Loggers : ILoggerFactory
+        {
+            public VelverenLogger CreateInstance(string param) => new VelverenLogger(param, () => new VelverenLoggerConfiguration());
+        }
+
+        /// <summary>Records the tenants it is connected to and answers with empty reports.</summary>
+        private sealed class ReportRepository : IIntuneReportRepository
+        {
+            public readonly List<Guid> Connected = new List<Guid>();
+            public Task<IEnumerable<string>> Connect(Guid tenantId) { Connected.Add(tenantId); return Task.FromResult<IEnumerable<string>>(new string[0]); }
+            public Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(bool useCache, Guid tenantId) => Task.FromResult(new List<AppInstallationStatusItem>());
+            public Task<List<Win32LoBApp>> GetCachedApplicationListAsync(bool useCache, Guid tenantId) => Task.FromResult(new List<Win32LoBApp>());
+            public void ClearCache() => throw new NotSupportedException();
+            public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => throw new NotSupportedException();
+            public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => throw new NotSupportedException();
+            public Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
+            public Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
+            public Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
+            public Task<List<Win32LoBApp>> GetApplicationListAsync(string requestFilter) => throw new NotSupportedException();
+        }
+
+        [Fact]
+        public async Task Report_refresh_skips_the_placeholder_tenant_and_connects_to_a_configured_one()
+        {
+            string path = Path.Combine(_dir, "Settings.xml");
+            // A missing settings file gives the defaults: one placeholder tenant without sign-in.
+            var settings = new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv));
+            var loggers = new Loggers();
+            var events = new EventAggregator();
+            var reports = new ReportRepository();
+            var settingsService = new CoreSettingsService(new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv), events, loggers, null);
+            var service = new IntuneReportBackgroundService(reports, new Registry(@"SOFTWARE\AlroRexTests"), events, settingsService, loggers);
+
+            await service.GenerateCachedReports(CancellationToken.None);
+            Assert.Empty(reports.Connected);
+
+            var configured = new Tenant
+            {
+                AuthenticationSettings = new TenantAuth { ApplicationId = "app", ApplicationSecret = "secret", FriendlyName = "Contoso", Authority = "https://login.microsoftonline.com/contoso.onmicrosoft.com" }
+            };
+            settings.IntuneTenants.Add(configured);
+            Assert.True(settingsService.SaveCoreSettings(settings).Success);
+            await service.GenerateCachedReports(CancellationToken.None);
+            Assert.Equal(new[] { configured.Id }, reports.Connected);
+        }
+    }
+}
