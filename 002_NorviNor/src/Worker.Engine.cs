@@ -250,7 +250,12 @@ namespace NorviNor
         /// </summary>
         internal void RunOnce(SyncRunRequest request)
         {
-            var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory);
+            // The reports' header names who asked for the run and the schedules that triggered it.
+            var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory)
+            {
+                UserName = request.RequestedBy,
+                ScheduleContext = string.Join(", ", GetTriggeredSchedules(request.TriggerScheduleIds).Select(schedule => schedule.Name))
+            };
             int countOnEnter = WorkerSharedLocks.EnterRun();
             var stopwatch = Stopwatch.StartNew();
             DateTime startUtc = DateTime.UtcNow;

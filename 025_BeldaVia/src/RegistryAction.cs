@@ -1,7 +1,6 @@
 using System;
 using Microsoft.Win32;
 using BeldaVia;
-using BeldaViaShared;
 
 namespace BeldaVia
 {

@@ -58,19 +58,19 @@ namespace BeldaVia
                     writer.WriteElementString("Timeout", arg.UserNotificationTimeOut.ToString());
                     writer.WriteElementString("NotificationPolicy", arg.NotificationPolicy.ToString());
                     writer.WriteElementString("FocusAssistPolicy", arg.FocusAssistPolicy.ToString());
-                    // Defer elements are written only for AskToContinue.
-                    if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AskToContinue)
+                    // Defer elements are written only for AllowDefer.
+                    if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
                         writer.WriteElementString("DeferPolicy", arg.DeferPolicy.ToString());
                         writer.WriteElementString("DeferPolicyDefaultAction", arg.DeferPolicyDefaultAction.ToString());
 
-                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.NumberOfTimes)
+                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
                             // The value written is the remaining deferrals. For example,
                             // DeferCount 3 with a stored CurrentCount of 1 writes 2.
                             writer.WriteElementString("DeferCount", (arg.DeferCount - GetCurrentDeferCount(arg.ApplicationID, isSystem)).ToString());
                         }
-                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Until)
+                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Deadline)
                         {
                             // Only the date part is written, in invariant format. DeferUntilDate
                             // is derived in CreateUINotificationRegKey.
@@ -143,9 +143,9 @@ namespace BeldaVia
                         arg.DeferUntilDate = snzdate.AddDays(arg.DeferUntil);
                     }
 
-                    if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AskToContinue)
+                    if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                     {
-                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.NumberOfTimes)
+                        if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count)
                         {
                                 // The counter is set to 0 only once, so deferrals add up across
                                 // runs.
@@ -154,9 +154,9 @@ namespace BeldaVia
                                     regKey.SetValue("CurrentCount", 0);
                                 }
                         }
-                        else if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Until)
+                        else if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Deadline)
                         {
-                            // Switching to the Until policy drops any stored count. A missing
+                            // Switching to the Deadline policy drops any stored count. A missing
                             // value is not an error.
                             regKey.DeleteValue("CurrentCount",false);
                         }

@@ -30,6 +30,8 @@ namespace System.Management
             set => _properties[propertyName] = value;
         }
 
+        public PropertyDataCollection Properties => new PropertyDataCollection(this);
+
         public object GetPropertyValue(string propertyName)
         {
             if (!_properties.TryGetValue(propertyName, out object value))

@@ -6,6 +6,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
 using System.Web.Http.Results;
+using System.Xml.Linq;
 using AlroRex.ConfigApi.Controllers;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
@@ -16,6 +17,8 @@ using AlroRex.Repositories;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
+using BeldaVia;
+using evlaDex.Shared.Enums;
 using Microsoft.Extensions.DependencyInjection;
 using TallaLin.Implementations;
 using TordeNia;
@@ -134,6 +137,37 @@ namespace AlroRex.Tests
 
             var refused = await Controller().SaveNotificationLocalizationAsync(xml, "..\\Settings");
             Assert.Equal(HttpStatusCode.BadRequest, (HttpStatusCode)refused.GetType().GetProperty("StatusCode").GetValue(refused));
+        }
+
+        [Fact]
+        public async Task Notification_preview_writes_the_session_settings_and_the_tenant_test_texts_despite_a_missing_logo()
+        {
+            var tenantId = Guid.NewGuid().ToString();
+            var settings = Path.Combine(UiNotificationHelper.CreateUiSettingsFolder().FullName, "UINotificationSettings-4242.xml");
+            var texts = Path.Combine(Environment.CurrentDirectory, LOCALIZATION_FOLDER, $"{tenantId}.xml");
+            var testCopy = Path.Combine(Environment.CurrentDirectory, "Test_NotificationLocalization.xml");
+            try
+            {
+                Assert.IsType<OkResult>(await Controller().SaveNotificationLocalizationAsync("<Languages default=\"de\" />", tenantId));
+                // A logo that is not there is logged; the preview is still readied.
+                Assert.IsType<OkResult>(await Controller().PrepareNotificationPreviewAsync(new NotificationPreviewRequestDto
+                {
+                    SessionId = 4242, OrganizationName = "Example Org", CompanyLogoPath = Path.Combine(_dir, "missing.png"), TenantId = tenantId,
+                    DeferPolicy = ScriptRunnerEnums.DeferPolicy.Count, DeferCount = 3
+                }));
+
+                var written = XDocument.Load(settings).Root;
+                Assert.Equal("Notification", written.Element("InstallationMode").Value);
+                Assert.Equal("Example Org", written.Element("OrganizationName").Value);
+                Assert.Equal("3", written.Element("DeferCount").Value);
+                Assert.Equal(File.ReadAllText(texts), File.ReadAllText(testCopy));
+            }
+            finally
+            {
+                File.Delete(settings);
+                File.Delete(texts);
+                File.Delete(testCopy);
+            }
         }
     }
 }

@@ -36,7 +36,8 @@ namespace evlaDex.Shared.Enums {
             AppInstallation, [Description("Application Uninstallation")]
             AppUninstallation, [Description("Clear Stale Registry Hooks")]
             ClearStaledRegistryHooks, [Description("Update Installation")]
-            UpdateInstallation
+            UpdateInstallation,
+            Notification
         }
 
         /// <summary>

@@ -7,10 +7,14 @@ using AlroRex.Notifications;
 using AlroRex.Providers;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
+using BeldaVia;
+using evlaDex.Shared.Enums;
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Reflection;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
@@ -151,19 +155,84 @@ namespace AlroRex.ConfigApi.Controllers
             return Run(() =>
             {
                 ApiInputValidation.RequireNonEmpty(localizationXml, "localization XML");
-                var fileName = LOCALIZATION_GLOBAL_SETTINGS_FILENAME;
-                if (!string.IsNullOrEmpty(tenantId))
-                {
-                    if (!Guid.TryParse(tenantId, out var tenant))
-                    {
-                        throw new ConfigApiException($"The 'tenantId' value '{tenantId}' is not a tenant id.", (int)HttpStatusCode.BadRequest);
-                    }
-                    fileName = $"{tenant}.xml";
-                }
+                var fileName = LocalizationFileName(tenantId);
                 var folder = Directory.CreateDirectory(Path.Combine(CylaTra.FileSystem.GetCurrentDirectory(), LOCALIZATION_FOLDER));
                 XDocument.Parse(localizationXml).Save(Path.Combine(folder.FullName, fileName));
                 return Ok();
             }, "while saving the notification localization");
+        }
+
+        /// <summary>
+        /// Readies the end-user notification's preview as the settings program's form did: this session's
+        /// notification settings with the defer policy in the body, the company logo beside the program
+        /// (removed when none is set) and the test copy of the tenant's, or the global, notification texts.
+        /// A failed logo or test copy is logged and the preview still goes on.
+        /// </summary>
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("notificationpreview")]
+        public Task<IHttpActionResult> PrepareNotificationPreviewAsync([FromBody] NotificationPreviewRequestDto request)
+        {
+            return Run(() =>
+            {
+                ApiInputValidation.RequireBody(request, "notification preview");
+                var localization = LocalizationFileName(request.TenantId);
+                UiNotificationHelper.WriteNotificationSettings(new Arguments(new[] { "/ApplicationName=*ApplicationName*" })
+                {
+                    ApplicationName = "*ApplicationName*",
+                    OrganizationName = string.IsNullOrWhiteSpace(request.OrganizationName) ? string.Empty : request.OrganizationName,
+                    KillProcessList = new List<string> { "*Test*" },
+                    UserNotificationTimeOut = 30,
+                    NotificationPolicy = ScriptRunnerEnums.NotificationPolicy.AllowDefer,
+                    DeferPolicy = request.DeferPolicy,
+                    DeferCount = request.DeferCount,
+                    DeferUntil = request.DeferUntil,
+                    DeferPolicyDefaultAction = request.DeferPolicyDefaultAction
+                }, ScriptRunnerEnums.EngineMode.Notification, request.SessionId, false);
+
+                var logo = new FileInfo(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "CompanyLogo"));
+                try
+                {
+                    if (!string.IsNullOrWhiteSpace(request.CompanyLogoPath))
+                    {
+                        new FileInfo(request.CompanyLogoPath).CopyTo(logo.FullName, true);
+                    }
+                    else if (logo.Exists)
+                    {
+                        logo.Delete();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    _logger?.LogException("while copying the company logo for the notification preview", ex);
+                }
+
+                try
+                {
+                    var directory = CylaTra.FileSystem.GetCurrentDirectory();
+                    new FileInfo(Path.Combine(directory, LOCALIZATION_FOLDER, localization)).CopyTo(Path.Combine(directory, "Test_NotificationLocalization.xml"), true);
+                }
+                catch (Exception ex)
+                {
+                    _logger?.LogException("while copying the localized strings for the notification preview", ex);
+                }
+                return Ok();
+            }, "while preparing the notification preview");
+        }
+
+        /// <summary>The tenant's notification texts file, or the global one without a tenant; an id that is no tenant id is refused.</summary>
+        private static string LocalizationFileName(string tenantId)
+        {
+            if (string.IsNullOrEmpty(tenantId))
+            {
+                return LOCALIZATION_GLOBAL_SETTINGS_FILENAME;
+            }
+            if (!Guid.TryParse(tenantId, out var tenant))
+            {
+                throw new ConfigApiException($"The 'tenantId' value '{tenantId}' is not a tenant id.", (int)HttpStatusCode.BadRequest);
+            }
+            return $"{tenant}.xml";
         }
 
         [HttpPut]
