@@ -31,7 +31,7 @@ namespace AlroRex.Tests
             public VelverenLogger CreateInstance(string param) => new VelverenLogger(param, () => new VelverenLoggerConfiguration());
         }
 
-        /// <summary>Records the tenants it is connected to and answers with empty reports.</summary>
+        /// <summary>Records the tenants it is connected to and answers with a one-app install status report.</summary>
         private sealed class ReportRepository : IIntuneReportRepository
         {
             public readonly List<Guid> Connected = new List<Guid>();
@@ -39,8 +39,8 @@ namespace AlroRex.Tests
             public Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(bool useCache, Guid tenantId) => Task.FromResult(new List<AppInstallationStatusItem>());
             public Task<List<Win32LoBApp>> GetCachedApplicationListAsync(bool useCache, Guid tenantId) => Task.FromResult(new List<Win32LoBApp>());
             public void ClearCache() => throw new NotSupportedException();
-            public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => throw new NotSupportedException();
-            public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => throw new NotSupportedException();
+            public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => Task.FromResult<IEnumerable<AppInstallationStatusItem>>(new[] { new AppInstallationStatusItem { DisplayName = "Foo Reader" } });
+            public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => Task.FromResult(new List<DetectedApp>());
             public Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
@@ -57,7 +57,8 @@ namespace AlroRex.Tests
             var events = new EventAggregator();
             var reports = new ReportRepository();
             var settingsService = new CoreSettingsService(new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv), events, loggers, null);
-            var service = new IntuneReportBackgroundService(reports, new Registry(@"SOFTWARE\AlroRexTests"), events, settingsService, loggers);
+            var databases = new IntuneReportDatabaseFactory(loggers);
+            var service = new IntuneReportBackgroundService(reports, new Registry(@"SOFTWARE\AlroRexTests"), events, settingsService, loggers, databases);
 
             await service.GenerateCachedReports(CancellationToken.None);
             Assert.Empty(reports.Connected);
@@ -70,6 +71,9 @@ namespace AlroRex.Tests
             Assert.True(settingsService.SaveCoreSettings(settings).Success);
             await service.GenerateCachedReports(CancellationToken.None);
             Assert.Equal(new[] { configured.Id }, reports.Connected);
+            // The refreshed install status is what the repository's cached reads find.
+            var stored = Assert.Single(databases.GetOrCreate(configured.Id).GetCollection<AppInstallationStatusItem>("AppInstallStatus").FindAll());
+            Assert.Equal("Foo Reader", stored.DisplayName);
         }
     }
 }

@@ -40,8 +40,9 @@ namespace AlroRex.Tests
             settings.GetCoreSettings().CustomSupportedProducts = supported;
             var packages = new PackageService(null, new SupportedProductsService(new HttpClient(), settings, null, loggers), null, null, registry, null, events, settings, loggers, null);
             // One report repository for the request's publisher and for the report service, as the service's DI shares it.
-            var repository = new IntuneReportRepository(settings, null, null, registry, loggers, events, new IntuneReportDatabaseFactory(loggers));
-            var reports = new IntuneReportBackgroundService(repository, registry, events, settings, loggers);
+            var databases = new IntuneReportDatabaseFactory(loggers);
+            var repository = new IntuneReportRepository(settings, null, null, registry, loggers, events, databases);
+            var reports = new IntuneReportBackgroundService(repository, registry, events, settings, loggers, databases);
             await packages.StartAsync(CancellationToken.None);
             await reports.StartAsync(CancellationToken.None);
             try

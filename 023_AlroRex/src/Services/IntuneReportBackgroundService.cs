@@ -1,8 +1,11 @@
 using AlroRex.Events;
 using AlroRex.Factories;
+using AlroRex.Factories.Interfaces;
+using AlroRex.Helpers;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
+using TordeNia.Intune;
 using System;
 using System.Linq;
 using System.Threading;
@@ -20,6 +23,7 @@ namespace AlroRex.Services
     public class IntuneReportBackgroundService : BaseBackgroundService, IIntuneReportBackgroundService
     {
         private readonly IIntuneReportRepository _reportRepository;
+        private readonly IIntuneReportDatabaseFactory _databaseFactory;
         // The report repository is shared and connects to one tenant at a time.
         private readonly SemaphoreSlim _reportLock = new SemaphoreSlim(1, 1);
 
@@ -28,10 +32,12 @@ namespace AlroRex.Services
             IRegistry registry,
             IEventAggregator eventAggregator,
             ICoreSettingsService coreSettingsService,
-            ILoggerFactory loggerFactory) :
+            ILoggerFactory loggerFactory,
+            IIntuneReportDatabaseFactory databaseFactory) :
             base(registry, eventAggregator, coreSettingsService, loggerFactory)
         {
             _reportRepository = reportRepository;
+            _databaseFactory = databaseFactory;
         }
 
         protected override Task<bool> CheckPreConditionAsync(CancellationToken cancellationToken)
@@ -97,6 +103,10 @@ namespace AlroRex.Services
                 // service again for the report.
                 var installStatus = await _reportRepository.GetAppInstallStatus(useCache).ConfigureAwait(false);
                 var inventory = await _reportRepository.GetAppInventoryRawData(useCache).ConfigureAwait(false);
+                // The install status is what the repository's cached reads take from the tenant's database.
+                var installStatusCollection = _databaseFactory.GetOrCreate(tenantId).GetCollection<AppInstallationStatusItem>(IntuneReportDatabaseHelper.AppInstallStatusCollection);
+                installStatusCollection.DeleteAll();
+                installStatusCollection.InsertBulk(installStatus ?? Enumerable.Empty<AppInstallationStatusItem>());
                 _baseBackgroundServiceLogger.LogDebug($"Intune reports of tenant {tenantId} refreshed: {installStatus?.Count() ?? 0} install status items, {inventory?.Count ?? 0} detected apps.");
             }
             finally
