@@ -83,6 +83,7 @@ namespace NorviNor
                                     "WaitForNextRun: reloaded schedule ScheduleMethod={0}, ScheduleTime={1:HH:mm}, ScheduleDay={2}, HourlyInterval={3}. NextSync {4} -> {5}.",
                                     Settings.ScheduleMethod, Settings.ScheduleTime, Settings.ScheduleDay, Settings.HourlyInterval,
                                     prevDateStr, newDateStr));
+                                NotifyScheduleRecalculated();
                                 Uploader = new Uploader(_proxyFactory.CreateInstance());
                                 _logger?.LogDebug("WaitForNextRun: refreshing license after settings reload.");
                                 TordeNia.Licensing.License refreshedLicense = await _licenseService.ForceRefreshLicense().ConfigureAwait(false);

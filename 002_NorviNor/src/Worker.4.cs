@@ -91,7 +91,8 @@ namespace NorviNor
                 }
 
                 // Starts as Failed with cause Other, and only the success path below switches it to
-                // Success. Any path that exits early reports a failure.
+                // Success. A paused product is reported as paused; any other path that exits early
+                // reports a failure.
                 var notification = new Notification(
                     Enums.TaskKind.UpdateFullPublicationWithOnlineContent,
                     preparedCab.Package,
@@ -111,6 +112,12 @@ namespace NorviNor
 
                 try
                 {
+                    if (preparedCab.Flags?.IsPaused == true)
+                    {
+                        SynchronizationHelper.NotifyPausedProduct(preparedCab.Package, preparedCab.Flags.PauseFlag, notifier, Enums.TaskKind.UpdatePaused, _logger);
+                        continue;
+                    }
+
                     if (!preparedCab.IsSuccessful)
                     {
                         // A failed download takes priority over a preparation error. The HTTP

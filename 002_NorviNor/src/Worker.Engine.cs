@@ -87,6 +87,9 @@ namespace NorviNor
             }));
             _subscriptions.Add(eventAggregator.Subscribe<ReloadSettingsCommand>(_ => ReloadSettings = true));
             _subscriptions.Add(eventAggregator.Subscribe<PublishCvePatchesCommand>(_ => RunNow = true));
+            _subscriptions.Add(eventAggregator.Subscribe<CertValidationEvent>(SendCertValidationAlert));
+            _subscriptions.Add(eventAggregator.Subscribe<CancelSyncRunCommand>(OnCancelSyncRun));
+            _eventAggregator = eventAggregator;
         }
 
         public bool RunNow { get => _runNow; set => _runNow = value; }
@@ -106,6 +109,7 @@ namespace NorviNor
                 // Leaves the host's start path at once; the loop itself blocks between time slices.
                 await Task.Yield();
                 Uploader = new Uploader(_proxyFactory.CreateInstance());
+                ReportCompletedSelfUpgrade();
                 _nextSyncDate = _syncScheduleService.GetNextDueSchedule(DateTime.Now)?.NextSyncDate ?? _syncScheduleService.GetNextSyncDate();
                 DateTime? missed = _syncScheduleService.GetMissedScheduledSync();
                 if (missed.HasValue)
@@ -122,6 +126,7 @@ namespace NorviNor
                 }
 
                 _logger?.LogInformation(_nextSyncDate.HasValue ? $"Next scheduled run: {_nextSyncDate.Value}" : "The schedule is set to never run.");
+                SyncHub?.NotifySyncReset();
                 await Task.Run(WaitForNextRun).ConfigureAwait(false);
             }
         }
@@ -184,6 +189,7 @@ namespace NorviNor
                 request.SelectiveSync = runNow && command != null && command.SelectiveSync;
                 request.RequestedBy = command?.RequestedBy;
                 request.CorrelationId = command?.CorrelationId;
+                ReportQueued(request);
             }
 
             return requests;
@@ -250,6 +256,11 @@ namespace NorviNor
         /// </summary>
         internal void RunOnce(SyncRunRequest request)
         {
+            if (!ReportStarted(request))
+            {
+                return;
+            }
+
             // The reports' header names who asked for the run and the schedules that triggered it.
             var notifier = new AlroRex.Notifications.Notificator(Settings, Uploader, _loggerFactory)
             {
@@ -264,6 +275,7 @@ namespace NorviNor
             string correlationId = request.CorrelationId ?? request.RequestId.ToString();
             SyncScope scope = null;
             SyncRunSummary summary = null;
+            string errorMessage = null;
             try
             {
                 if (request.SelectiveSync)
@@ -282,11 +294,27 @@ namespace NorviNor
                         : $"{CustomerLicense.FailedReason} {CustomerLicense.GetStatusDescription()}".Trim();
                     _logger?.LogWarning($"Synchronization stopped: the licence is not active ({reason}).");
                     WriteEventLog($"Synchronization stopped: the licence is not active ({reason}).", EventLogEntryType.Warning, VelverenEventIds.LicenseProblem);
+                    errorMessage = $"Synchronization stopped: the licence is not active ({reason}).";
                     isSyncFailed = true;
+                    if (CustomerLicense?.FailedReason.HasFlag(LicenseValidationFailureTypes.Suspended) == true)
+                    {
+                        notifier.SendLicenseSuspendedMessage(CustomerLicense);
+                    }
+                    else if (CustomerLicense?.FailedReason.HasFlag(LicenseValidationFailureTypes.Expired) == true && !CustomerLicense.FailedReason.HasFlag(LicenseValidationFailureTypes.Invalid_ID))
+                    {
+                        notifier.SendLicenseExpiredMessage(CustomerLicense);
+                    }
                     return;
                 }
 
+                if (CustomerLicense.FailedReason.HasFlag(LicenseValidationFailureTypes.At_Risk))
+                {
+                    notifier.SendLicenseAtRiskMessage(CustomerLicense);
+                }
+
                 SelectiveSync = request.SelectiveSync;
+                SynchronizationHelper.ResetCustomAppContentPreflight();
+                notifier.SetNetworkReachability(_services.GetService<IEndpointReachabilityService>()?.LastReport);
                 scope = SyncRunScopePolicy.ResolveEffectiveScope(request.Scope, IsMultiScheduleEnabled(), request.RunNow, request.SelectiveSync, request.IsManualScheduleRun);
                 summary = new SyncRunSummary(scope, request.TriggerScheduleIds);
                 var enabledFeatures = Enum.GetValues(typeof(FeatureFlags)).Cast<FeatureFlags>()
@@ -303,7 +331,13 @@ namespace NorviNor
                     _cancellationMgr.CancellationToken.ThrowIfCancellationRequested();
                     var candidates = packageService?.GetPackages(ProductTypeOf(target)) ?? new List<Package>();
                     var scoped = SyncScopePackageFilter.Instance.Filter(candidates, scope, request.PriorityOptions, _logger);
+                    if (request.SelectiveSync)
+                    {
+                        NarrowToPublishNowProducts(scoped, null, ProductTypeOf(target));
+                    }
+
                     var plan = _publishingDispatcher.OrderForPublishing(target, scoped);
+                    SynchronizationHelper.PreflightCustomAppContent(plan, _services.GetService<IVelverenCloudCatalogService>(), _services.GetService<IVelverenStorageService>(), _cancellationMgr.CancellationToken, _logger);
                     summary.RecordCandidatePackages(target, candidates.Count, plan.Count);
                     _logger?.LogInformation($"{target}: {plan.Count} of {candidates.Count} catalog packages are in this run's scope.");
                     if (target == PublishingTarget.Wsus)
@@ -311,6 +345,7 @@ namespace NorviNor
                         int published = PublishToWsus(plan, notifier);
                         summary.ForTarget(target).Published += published;
                         summary.ForTarget(target).Failed += plan.Count - published;
+                        ClearWsusPublishNowFlags(scope, plan);
                     }
 
                     if (target == PublishingTarget.Intune)
@@ -327,6 +362,7 @@ namespace NorviNor
 
                 _syncScheduleService.SetLastSyncDate(request.TriggerScheduleIds.Count > 0 ? request.TriggerScheduleIds : null);
                 SendTelemetry().GetAwaiter().GetResult();
+                ReportPublisherStatisticsRefreshed();
             }
             catch (OperationCanceledException) when (_cancellationMgr.IsCancellationRequested)
             {
@@ -335,6 +371,7 @@ namespace NorviNor
             catch (Exception ex)
             {
                 isSyncFailed = true;
+                errorMessage = ex.Message;
                 _logger?.LogException("while synchronizing", ex);
                 if (request.Attempt < SyncRunRequest.MaxAttempts)
                 {
@@ -349,6 +386,7 @@ namespace NorviNor
                 _nextSyncDate = _syncScheduleService.GetNextDueScheduleAfterRun(DateTime.Now, request.TriggerScheduleIds)?.NextSyncDate
                                 ?? _syncScheduleService.GetNextSyncDate(true);
                 _logger?.LogInformation($"End of synchronization{(isSyncFailed ? " (failed)" : string.Empty)} after {stopwatch.Elapsed:hh\\:mm\\:ss}.");
+                ReportCompleted(request, isSyncFailed, errorMessage);
                 PersistSyncResult(startUtc, DateTime.UtcNow, trigger, scope, summary, notifier, isSyncFailed);
                 RecordSyncEnd(request.RequestedBy, trigger, correlationId, isSyncFailed, notifier, stopwatch.Elapsed);
                 using (notifier)

@@ -67,6 +67,13 @@ namespace NorviNor
             packages.CustomApplicationsToPublish.AddRange(Scoped(ProductType.IntuneCustomApp, ProductType.IntuneWinGetApp));
             packages.UpdatesToPublish.AddRange(Scoped(ProductType.IntuneUpdate));
             packages.CustomUpdatesToPublish.AddRange(Scoped(ProductType.IntuneCustomUpdate, ProductType.IntuneWinGetUpdate));
+            if (SelectiveSync)
+            {
+                NarrowToPublishNowProducts(packages.ApplicationsToPublish, tenant.Id, ProductType.IntuneApp);
+                NarrowToPublishNowProducts(packages.CustomApplicationsToPublish, tenant.Id, ProductType.IntuneApp);
+                NarrowToPublishNowProducts(packages.UpdatesToPublish, tenant.Id, ProductType.IntuneUpdate);
+                NarrowToPublishNowProducts(packages.CustomUpdatesToPublish, tenant.Id, ProductType.IntuneUpdate);
+            }
 
             return new TenantSynchronizer(tenant, Settings, packages, encryptionInfo, notifier,
                 _services.GetRequiredService<IIntuneRepository>(),

@@ -78,6 +78,27 @@ namespace NorviNor
         private ProductFlags GetWsusProductFlags(Package package) =>
             _coreSettingsService.GetProductFlags(ProductType.WsusUpdate, package.Source, package.MatchingSearchPattern.ProductId, null, package.MatchingSearchPattern.ConfigId);
 
+        /// <summary>
+        /// Clears the publish-now flags that this run's WSUS plan processed; a full run clears every
+        /// WSUS product's flags.
+        /// </summary>
+        private void ClearWsusPublishNowFlags(SyncScope scope, IEnumerable<Package> plan)
+        {
+            lock (WorkerSharedLocks.PublishNowClear)
+            {
+                if (SyncRunScopePolicy.ShouldClearAllPublishNowFlags(scope))
+                {
+                    SynchronizationHelper.ResetAllWsusProductFlags(_coreSettingsService, PackageSource.VELVEREN);
+                    SynchronizationHelper.ResetAllWsusProductFlags(_coreSettingsService, PackageSource.Customer);
+                    return;
+                }
+
+                var processed = new List<ProductFlags>();
+                AddProcessedPublishNowFlags(processed, plan, null, _coreSettingsService.GetAllProductsFlags().Where(flag => flag.ProductType == ProductType.WsusUpdate).ToList());
+                processed.ForEach(flag => _coreSettingsService.UpdatePublishNowFlag(new PublishNowFlag(flag, false)));
+            }
+        }
+
         /// <summary>Writes the package's CVE ids as CVE-YYYY-NNNN, without blanks or repeats.</summary>
         internal static void FixCveFormat(ref Package package, VelverenLogger logger)
         {

@@ -364,6 +364,15 @@ namespace NorviNor
             packages.AddRange(flagged);
         }
 
+        /// <summary>Narrows a selective run's packages to the products flagged publish-now for these product types (and tenant, when given).</summary>
+        private void NarrowToPublishNowProducts(List<Package> packages, Guid? tenantId, params ProductType[] productTypes)
+        {
+            var flagged = _coreSettingsService.GetAllProductsFlags()
+                .Where(flag => flag.PublishNow && productTypes.Contains(flag.ProductType) && (tenantId == null || flag.TenantId == tenantId))
+                .ToList();
+            FilterToFlaggedProducts(packages, flagged.Where(flag => flag.PackageSource != PackageSource.WinGet).ToList(), flagged.Where(flag => flag.PackageSource == PackageSource.WinGet).ToList());
+        }
+
         private static bool IsFlaggedForPublishNow(Package package, List<ProductFlags> flaggedProducts)
         {
             var productId = package.MatchingSearchPattern?.ProductId;

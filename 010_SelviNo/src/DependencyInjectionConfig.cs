@@ -431,6 +431,7 @@ namespace SelviNo
             services.AddSingleton<IAuditService, EventLogAuditService>();
             services.AddSingleton<IFactory<IDownloader>, DownloaderFactory>();
             services.AddTransient<IFileCacheManager, FileCacheManager>();
+            services.AddSingleton<ISharedInstallerCache, SharedInstallerCache>();
             services.AddSingleton<VelverenSecurity>();
             services.AddSingleton<IEventAggregator, EventAggregator>();
             services.AddConfigApiHttpClient<IHeartbeatClient, HeartbeatClient>();

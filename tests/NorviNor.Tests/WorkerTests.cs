@@ -5,12 +5,16 @@ using System.Linq;
 using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Web.Http.Results;
+using AlroRex.ConfigApi.Controllers;
+using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Reporting;
 using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
+using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using NorviNor;
@@ -31,6 +35,7 @@ namespace NorviNor.Tests
         private readonly ISyncScheduleService _schedule = Substitute.For<ISyncScheduleService>();
         private readonly ILicenseService _license = Substitute.For<ILicenseService>();
         private readonly IServiceProvider _services = Substitute.For<IServiceProvider>();
+        private readonly IFeatureManagerService _features = Substitute.For<IFeatureManagerService>();
 
         private Worker Build(bool licensed)
         {
@@ -46,7 +51,7 @@ namespace NorviNor.Tests
                 new IntunePublisher(strategy, () => new PriorityPublishingQueue(), null),
                 null);
             return new Worker(_settings, _schedule, _license, Substitute.For<IFactory<IWebProxy>>(),
-                Substitute.For<IFeatureManagerService>(), dispatcher, _events, Substitute.For<ILoggerFactory>(), _services);
+                _features, dispatcher, _events, Substitute.For<ILoggerFactory>(), _services);
         }
 
         private static async Task RunUntil(Worker worker, Func<bool> done, Action trigger = null)
@@ -128,6 +133,40 @@ namespace NorviNor.Tests
 
             _settings.Received(2).GetCoreSettings();
             Assert.False(RunEnded());
+        }
+
+        [Fact]
+        public async Task RunShowsInTheSyncStatusRouteAndItsCancelRouteStopsIt()
+        {
+            var monitor = new SyncRunMonitor();
+            _services.GetService(typeof(ISyncRunMonitor)).Returns(monitor);
+            _features.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing).Returns(Task.FromResult(true));
+            var worker = Build(licensed: true);
+            var licence = new TaskCompletionSource<License>();
+            _license.GetLicense().Returns(licence.Task);
+            var routes = new SyncStatusController(null, _schedule, _events, Substitute.For<ILoggerFactory>(), new CancellationTokenSource(), runMonitor: monitor);
+            SyncRunInfoDto run = null;
+
+            await worker.StartAsync(CancellationToken.None);
+            _events.Publish(new RunNowCommand());
+            for (int i = 0; i < 50 && run == null; i++)
+            {
+                await Task.Delay(100);
+                run = ((OkNegotiatedContentResult<SyncStatusDto>)await routes.GetStatus()).Content.ActiveRuns.SingleOrDefault();
+            }
+
+            Assert.IsType<OkResult>(await routes.CancelRun(run.RunId));
+            licence.SetResult(new License { IsActive = true });
+            for (int i = 0; i < 50 && monitor.Snapshot().Count > 0; i++)
+            {
+                await Task.Delay(100);
+            }
+
+            Assert.False(worker.CancellationMgr.IsCancellationRequested);
+            await worker.StopAsync(CancellationToken.None);
+            Assert.Empty(monitor.Snapshot());
+            Assert.True(run.RunNow);
+            _schedule.DidNotReceive().SetLastSyncDate(Arg.Any<IEnumerable<Guid>>());
         }
     }
 }

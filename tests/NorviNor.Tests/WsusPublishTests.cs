@@ -29,10 +29,12 @@ namespace NorviNor.Tests
     public class WsusPublishTests : IDisposable
     {
         private readonly string _root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "wsus-publish-" + Guid.NewGuid().ToString("N"))).FullName;
+        private readonly ICoreSettingsService _settingsService = Substitute.For<ICoreSettingsService>();
 
         public WsusPublishTests()
         {
             Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, Path.Combine(_root, "wsus"));
+            _settingsService.GetProductFlags(default, default, default).ReturnsForAnyArgs(new ProductFlags());
         }
 
         public void Dispose()
@@ -67,9 +69,8 @@ namespace NorviNor.Tests
                 UseLocalContentRepositoryAsPrimarySource = true,
                 TemporaryFolderLocation = Directory.CreateDirectory(Path.Combine(_root, "temp")).FullName,
             };
-            var settingsService = Substitute.For<ICoreSettingsService>();
+            var settingsService = _settingsService;
             settingsService.GetCoreSettings().Returns(settings);
-            settingsService.GetProductFlags(default, default, default).ReturnsForAnyArgs(new ProductFlags());
             var license = Substitute.For<ILicenseService>();
             license.GetLicense().Returns(Task.FromResult(new License { IsActive = true }));
             var features = Substitute.For<IFeatureManagerService>();
@@ -100,32 +101,57 @@ namespace NorviNor.Tests
             return new Worker(settingsService, schedule, license, Substitute.For<IFactory<IWebProxy>>(), features, dispatcher, events, loggerFactory, services);
         }
 
-        [Fact]
-        public async Task RequestedRunPublishesTheCatalogUpdateToWsus()
+        /// <summary>Runs the worker once on the command over the catalog, against a signing update server.</summary>
+        private async Task<Worker> RunAsync(RunNowCommand command, params Package[] catalog)
         {
-            var server = AdminProxy.GetUpdateServer();
-            var configuration = server.GetConfiguration();
+            var configuration = AdminProxy.GetUpdateServer().GetConfiguration();
             configuration.SetSigningCertificate();
             configuration.Save();
-            Package update = StageUpdate();
             var events = new EventAggregator();
             var schedule = Substitute.For<ISyncScheduleService>();
             schedule.GetDueSchedules(Arg.Any<DateTime>()).Returns(Array.Empty<SyncScheduleEntry>());
-            var worker = BuildWorker(new[] { update }, events, schedule);
+            var worker = BuildWorker(catalog, events, schedule);
 
             await worker.StartAsync(CancellationToken.None);
-            events.Publish(new RunNowCommand());
+            events.Publish(command);
             for (int i = 0; i < 300 && !schedule.ReceivedCalls().Any(call => call.GetMethodInfo().Name == nameof(ISyncScheduleService.GetNextDueScheduleAfterRun)); i++)
             {
                 await Task.Delay(100);
             }
 
             await worker.StopAsync(CancellationToken.None);
+            return worker;
+        }
+
+        [Fact]
+        public async Task RequestedRunPublishesTheCatalogUpdateToWsus()
+        {
+            Package update = StageUpdate();
+            var worker = await RunAsync(new RunNowCommand(), update);
+
             Assert.True(update.SuccessfullyPublished, worker.LastWsusErrorMessage);
-            IUpdate published = server.GetUpdate(new UpdateRevisionId(update.Sdp.PackageId));
+            IUpdate published = AdminProxy.GetUpdateServer().GetUpdate(new UpdateRevisionId(update.Sdp.PackageId));
             Assert.Equal("Tool 1.0", published.Title);
             Assert.Equal(1, published.Id.RevisionNumber);
             Assert.True(File.Exists(Path.Combine(_root, "wsus", "WsusContent", "UpdateServicesPackages", update.Sdp.PackageId.ToString(), update.Sdp.PackageId + ".cab")));
+        }
+
+        [Fact]
+        public async Task SelectiveRunPublishesOnlyTheFlaggedUnpausedProductAndClearsTheFlags()
+        {
+            Package flagged = StageUpdate(), paused = StageUpdate(), other = StageUpdate();
+            _settingsService.GetAllProductsFlags().Returns(new[] { flagged, paused }
+                .Select(package => new ProductFlags(package.MatchingSearchPattern.ProductId.Value, ProductType.WsusUpdate, PackageSource.VELVEREN, null) { PublishNow = true }).ToList());
+            _settingsService.GetSelectiveSyncProducts().Returns(new List<SelectiveSyncDisplay>());
+            _settingsService.GetProductFlags(ProductType.WsusUpdate, PackageSource.VELVEREN, paused.MatchingSearchPattern.ProductId, null, null)
+                .Returns(new ProductFlags { PauseFlag = new PauseFlag { PauseTimestamp = DateTime.Today.AddDays(2) } });
+
+            var worker = await RunAsync(new RunNowCommand(selectiveSync: true), flagged, paused, other);
+
+            Assert.True(flagged.SuccessfullyPublished, worker.LastWsusErrorMessage);
+            Assert.False(paused.SuccessfullyPublished);
+            Assert.False(other.SuccessfullyPublished);
+            _settingsService.Received().ResetAllProductFlags(Arg.Is<ResetFlag>(flag => flag.ProductType == ProductType.WsusUpdate && flag.PackageSource == PackageSource.VELVEREN));
         }
     }
 }

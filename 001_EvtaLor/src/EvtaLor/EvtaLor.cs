@@ -75,6 +75,8 @@ namespace EvtaLor
                 // start.
                 await _host.StartAsync();
                 VelverenLogger logger = StartupTimer.TryCreateLogger(_host.Services.GetService<ILoggerFactory>());
+                new AlroRex.Services.ContentRepositoryPathComplianceReporter(_host.Services.GetService<AlroRex.Audit.IAuditService>(), logger)
+                    .ReportAtStartup(_host.Services.GetService<ICoreSettingsService>()?.GetCoreSettings());
                 StartupTimer.LogSummary(logger, $"Service host started");
             }
             catch (Exception ex)

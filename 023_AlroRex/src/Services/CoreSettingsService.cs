@@ -426,6 +426,7 @@ namespace AlroRex.Services
         {
             try
             {
+                _eventAggregator.Publish(new CloudConnectionDisconnectingEvent());
                 return _repository.UpdateCloudConfig(new CloudConfigDto { AutoCleared = automatic });
             }
             catch(Exception ex)

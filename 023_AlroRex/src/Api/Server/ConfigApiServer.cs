@@ -16,13 +16,15 @@ namespace AlroRex.Api.Server
         {
         }
 
+        public override int ResolvePort() => ResolveConfigApiPort();
+
         /// <summary>
         /// Uses the configured port if it is free, and throws if it is taken, with no fallback.
         /// When no port is configured it scans 9001 through 9010.
         /// </summary>
-        public override int ResolvePort()
+        public static int ResolveConfigApiPort()
         {
-            if (CoreSettings.ConfigApiPort > 0)
+            if (CoreSettings.IsConfigApiPortConfigured)
             {
                 if (!PortInUse(CoreSettings.ConfigApiPort))
                 {

@@ -14,7 +14,8 @@ namespace AlroRex.ConfigApi.Server
 {
     /// <summary>
     /// Hosts the Config API (Web API and the SignalR hubs at /VelverenRealtime, set up by
-    /// <see cref="ConfigApiServerStartup"/>) on http://localhost at <see cref="CoreSettings.ConfigApiPort"/>,
+    /// <see cref="ConfigApiServerStartup"/>) on http://localhost at the configured port, else the first free one of 9001-9010
+    /// (<see cref="AlroRex.Api.Server.ConfigApiServer.ResolveConfigApiPort"/>, which saves it),
     /// the address the Config API clients resolve for a service on this machine, and on http://127.0.0.1.
     /// </summary>
     public class ConfigApiBackgroundService : IHostedService, IDisposable
@@ -41,10 +42,11 @@ namespace AlroRex.ConfigApi.Server
             GlobalHost.DependencyResolver.Register(typeof(SelfUpdateHub), () => new SelfUpdateHub(
                 (ILoggerFactory)_serviceProvider.GetService(typeof(ILoggerFactory))));
 
-            var url = $"http://localhost:{CoreSettings.ConfigApiPort}";
+            int port = AlroRex.Api.Server.ConfigApiServer.ResolveConfigApiPort();
+            var url = $"http://localhost:{port}";
             // A listener matches the Host header: 127.0.0.1 is a second name that it answers to.
             var options = new StartOptions(url);
-            options.Urls.Add($"http://127.0.0.1:{CoreSettings.ConfigApiPort}");
+            options.Urls.Add($"http://127.0.0.1:{port}");
             _server = WebApp.Start(options, builder => new ConfigApiServerStartup(_serviceProvider).Configuration(builder));
             Url = url;
             _logger?.LogInformation($"The Config API is listening on {string.Join(" and ", options.Urls)}");

@@ -32,6 +32,11 @@ public interface ISyncRunMonitor
     void Completed(Guid runId);
 
     /// <summary>
+    /// Ends a run: a successful run is removed, a failed one is kept with its error message.
+    /// </summary>
+    void Completed(Guid runId, bool succeeded, string errorMessage = null);
+
+    /// <summary>
     /// Removes the run from tracking. Intended for queued runs that never reached Running
     /// (client disconnect, aborted before execution). If no entry is tracked, this is a no-op.
     /// </summary>
