@@ -326,6 +326,7 @@ namespace NorviNor
                     ? "No publishing target is enabled by the licence and the run's scope."
                     : $"Publishing targets of this run: {string.Join(", ", targets)}.");
                 var packageService = _services.GetService<IPackageService>();
+                AutoEnrollFromConfigMgrScan(scope, packageService, notifier);
                 foreach (var target in targets)
                 {
                     _cancellationMgr.CancellationToken.ThrowIfCancellationRequested();

@@ -37,9 +37,9 @@ namespace NorviNor.Tests
         private readonly IServiceProvider _services = Substitute.For<IServiceProvider>();
         private readonly IFeatureManagerService _features = Substitute.For<IFeatureManagerService>();
 
-        private Worker Build(bool licensed)
+        private Worker Build(bool licensed, CoreSettings settings = null)
         {
-            _settings.GetCoreSettings().Returns(new CoreSettings());
+            _settings.GetCoreSettings().Returns(settings ?? new CoreSettings());
             _schedule.GetDueSchedules(Arg.Any<DateTime>()).Returns(Array.Empty<SyncScheduleEntry>());
             var license = new License { IsActive = licensed, FailedReason = LicenseValidationFailureTypes.Expired };
             _license.GetLicense().Returns(Task.FromResult(license));
@@ -167,6 +167,32 @@ namespace NorviNor.Tests
             Assert.Empty(monitor.Snapshot());
             Assert.True(run.RunNow);
             _schedule.DidNotReceive().SetLastSyncDate(Arg.Any<IEnumerable<Guid>>());
+        }
+
+        [Fact]
+        public async Task RunAutoEnablesTheUpdatesThatConfigMgrDetectsAsTheThresholdSays()
+        {
+            var widespread = new Product(Guid.NewGuid(), null, "Reader", "Reader%", "") { VendorName = "Contoso" };
+            var rare = new Product(Guid.NewGuid(), null, "Viewer", "Viewer%", "") { VendorName = "Contoso" };
+            var vendor = new Vendor("Contoso");
+            vendor.Products.AddRange(new[] { widespread, rare });
+            var packages = Substitute.For<IPackageService>();
+            packages.GetSupportedProducts(ProductType.WsusUpdate).Returns(new List<Vendor> { vendor });
+            var configMgr = Substitute.For<IConfigMgrService>();
+            configMgr.SearchManagedApplicationsInConfigMgr(Arg.Any<IEnumerable<ManagedApp>>()).Returns(call =>
+                call.Arg<IEnumerable<ManagedApp>>().Select(app => new ManagedApp { ProductId = app.ProductId, Count = app.ProductId == widespread.ProductId ? 5 : 1 }).ToList());
+            _services.GetService(typeof(IPackageService)).Returns(packages);
+            _services.GetService(typeof(IConfigMgrService)).Returns(configMgr);
+            _services.GetService(typeof(TallaLin.Implementations.ReaderWriterLockSlimProvider<CoreSettings>)).Returns(new TallaLin.Implementations.ReaderWriterLockSlimProvider<CoreSettings>());
+            _schedule.GetNextDueSchedule(Arg.Any<DateTime>()).Returns(new ScheduledSyncOccurrence { NextSyncDate = DateTime.Now.AddMinutes(-1) });
+            var settings = new CoreSettings { AutoEnrollUpdatesBasedOnSCCM = true, AutoEnrollUpdatesThreshold = 3, AutoEnrollUnderThresholdAsMetadataOnly = true };
+            var worker = Build(licensed: true, settings);
+
+            await RunUntil(worker, RunEnded);
+
+            Assert.False(settings.UpdatableApplications.Single(pattern => pattern.ProductId == widespread.ProductId).MetaData);
+            Assert.True(settings.UpdatableApplications.Single(pattern => pattern.ProductId == rare.ProductId).MetaData);
+            _settings.Received().SaveCoreSettings(settings);
         }
     }
 }
