@@ -338,7 +338,8 @@ namespace NorviNor
                     }
 
                     var plan = _publishingDispatcher.OrderForPublishing(target, scoped);
-                    SynchronizationHelper.PreflightCustomAppContent(plan, _services.GetService<IVelverenCloudCatalogService>(), _services.GetService<IVelverenStorageService>(), _cancellationMgr.CancellationToken, _logger);
+                    var missingContent = SynchronizationHelper.PreflightCustomAppContent(plan, _services.GetService<IVelverenCloudCatalogService>(), _services.GetService<IVelverenStorageService>(), _cancellationMgr.CancellationToken, _logger);
+                    packageService?.MarkProductsWithMissingCloudContent(missingContent.Where(problem => problem.ProductId.HasValue).Select(problem => problem.ProductId.Value).ToList());
                     summary.RecordCandidatePackages(target, candidates.Count, plan.Count);
                     _logger?.LogInformation($"{target}: {plan.Count} of {candidates.Count} catalog packages are in this run's scope.");
                     if (target == PublishingTarget.Wsus)

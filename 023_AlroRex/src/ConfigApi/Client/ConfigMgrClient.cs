@@ -201,7 +201,7 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 	{
 		// deleteContent defaults to true, so content is removed unless the caller passes false.
 		// The bool is sent as "True" or "False".
-		await ExecuteRequest<object>(_httpClient.DeleteAsync, $"{_baseRoute}/applications?modelName={Uri.EscapeUriString(modelName)}&delete={deleteContent}").ConfigureAwait(false);
+		await ExecuteRequest<object>(_httpClient.DeleteAsync, $"{_baseRoute}/applications?modelName={Uri.EscapeUriString(modelName)}&deleteContent={deleteContent}").ConfigureAwait(false);
 	}
 
 	public async Task<int> DeleteApplicationDeploymentsAsync(string modelName)
