@@ -1,3 +1,5 @@
+using System;
+using System.IO;
 using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
@@ -100,6 +102,59 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 Content = new StringContent(serialized, Encoding.UTF8, "application/json")
             };
+        }
+
+        /// <summary>Streams ConfigMgr's <c>wsyncmgr.log</c> for diagnostics.</summary>
+        [HttpGet]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.VelverenAdministrator, VelverenRole.VelverenReader, VelverenRole.CoreSettingsRead)]
+        [Route("api/diagnostics/wsyncmgr")]
+        public HttpResponseMessage GetWsyncmgrLog()
+        {
+            _logger.LogDebug("Received request for the ConfigMgr wsyncmgr.log.");
+
+            var logPath = _diagnosticsService.GetWsyncmgrLogPath();
+            // An unset path or a missing file is a 404, not a 500, because an absent log is an
+            // expected state.
+            if (string.IsNullOrWhiteSpace(logPath) || !File.Exists(logPath))
+            {
+                _logger.LogDebug("The ConfigMgr wsyncmgr.log is unavailable.");
+                return new HttpResponseMessage(HttpStatusCode.NotFound)
+                {
+                    ReasonPhrase = "The ConfigMgr wsyncmgr.log is unavailable.",
+                };
+            }
+
+            // A file deleted between the existence check and the open lands here as a 500.
+            // Access-denied errors do too.
+            try
+            {
+                // FileShare.ReadWrite lets the open succeed while another process still holds the
+                // log open for writing. The response content disposes the stream once it is sent.
+                var fileStream = new FileStream(
+                    logPath,
+                    FileMode.Open,
+                    FileAccess.Read,
+                    FileShare.ReadWrite);
+                var response = new HttpResponseMessage(HttpStatusCode.OK)
+                {
+                    Content = new StreamContent(fileStream),
+                };
+                response.Content.Headers.ContentType = new MediaTypeHeaderValue("text/plain");
+                response.Content.Headers.ContentDisposition = new ContentDispositionHeaderValue("attachment")
+                {
+                    FileName = "wsyncmgr.log",
+                };
+                return response;
+            }
+            catch (Exception ex)
+            {
+                _logger.LogException("while opening the ConfigMgr wsyncmgr.log", ex);
+                return new HttpResponseMessage(HttpStatusCode.InternalServerError)
+                {
+                    ReasonPhrase = "The ConfigMgr wsyncmgr.log could not be opened.",
+                };
+            }
         }
     }
 }
