@@ -27,17 +27,19 @@ namespace AlroRex.Tests
                 new VelverenLogger(param, () => new VelverenLoggerConfiguration());
         }
 
+        private static ServiceProvider NewServices(ILoggerFactory loggers) => new ServiceCollection()
+            .AddSingleton(loggers)
+            .AddSingleton<IRegistry>(new Registry(@"SOFTWARE\AlroRex.Tests"))
+            .AddSingleton<IEventAggregator>(new EventAggregator())
+            .AddSingleton(new CancellationTokenSource())
+            .AddTransient<HeartbeatController>()
+            .BuildServiceProvider();
+
         [Fact]
         public async Task TheConfigApiAnswersOnBothLoopbackNames()
         {
             ILoggerFactory loggers = new TestLoggerFactory();
-            var services = new ServiceCollection()
-                .AddSingleton(loggers)
-                .AddSingleton<IRegistry>(new Registry(@"SOFTWARE\AlroRex.Tests"))
-                .AddSingleton<IEventAggregator>(new EventAggregator())
-                .AddSingleton(new CancellationTokenSource())
-                .AddTransient<HeartbeatController>()
-                .BuildServiceProvider();
+            var services = NewServices(loggers);
 
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
@@ -59,6 +61,54 @@ namespace AlroRex.Tests
             }
             finally
             {
+                await server.StopAsync(CancellationToken.None);
+                if (string.IsNullOrEmpty(previousPort))
+                {
+                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
+                }
+                else
+                {
+                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
+                }
+            }
+        }
+
+        [Fact]
+        public async Task ConfigApi_WithNoPortSet_TakesTheNextFreePortOfItsRangeAndSavesIt()
+        {
+            ILoggerFactory loggers = new TestLoggerFactory();
+            var services = NewServices(loggers);
+            var serviceRegistry = new VelverenServiceRegistry();
+            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            serviceRegistry.DeleteRegistryValue("ConfigApiPort");
+
+            // Another program holds the first free port of 9001-9010.
+            TcpListener held = null;
+            for (int candidate = 9001; candidate <= 9010 && held == null; candidate++)
+            {
+                try
+                {
+                    held = new TcpListener(IPAddress.Loopback, candidate);
+                    held.Start();
+                }
+                catch (SocketException)
+                {
+                    held = null;
+                }
+            }
+
+            var heldPort = ((IPEndPoint)held.LocalEndpoint).Port;
+            var server = new ConfigApiBackgroundService(services, loggers);
+            try
+            {
+                await server.StartAsync(CancellationToken.None);
+                int port = new Uri(server.Url).Port;
+                Assert.InRange(port, heldPort + 1, 9010);
+                Assert.Equal(port.ToString(), serviceRegistry.GetRegistryValue("ConfigApiPort"));
+            }
+            finally
+            {
+                held.Stop();
                 await server.StopAsync(CancellationToken.None);
                 if (string.IsNullOrEmpty(previousPort))
                 {
