@@ -292,9 +292,9 @@ namespace NorviNor
                     string reason = CustomerLicense == null
                         ? "no licence could be read"
                         : $"{CustomerLicense.FailedReason} {CustomerLicense.GetStatusDescription()}".Trim();
-                    _logger?.LogWarning($"Synchronization stopped: the licence is not active ({reason}).");
-                    WriteEventLog($"Synchronization stopped: the licence is not active ({reason}).", EventLogEntryType.Warning, VelverenEventIds.LicenseProblem);
                     errorMessage = $"Synchronization stopped: the licence is not active ({reason}).";
+                    _logger?.LogWarning(errorMessage);
+                    WriteEventLog(errorMessage, EventLogEntryType.Warning, VelverenEventIds.LicenseProblem);
                     isSyncFailed = true;
                     if (CustomerLicense?.FailedReason.HasFlag(LicenseValidationFailureTypes.Suspended) == true)
                     {
