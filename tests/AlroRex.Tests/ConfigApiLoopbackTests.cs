@@ -27,6 +27,20 @@ namespace AlroRex.Tests
                 new VelverenLogger(param, () => new VelverenLoggerConfiguration());
         }
 
+        /// <summary>Puts a machine-wide service registry value back as a test found it (absent when it was empty).</summary>
+        internal static void RestoreServiceValue(string name, string previous)
+        {
+            var serviceRegistry = new VelverenServiceRegistry();
+            if (string.IsNullOrEmpty(previous))
+            {
+                serviceRegistry.DeleteRegistryValue(name);
+            }
+            else
+            {
+                serviceRegistry.SetRegistryValue(name, previous);
+            }
+        }
+
         private static ServiceProvider NewServices(ILoggerFactory loggers) => new ServiceCollection()
             .AddSingleton(loggers)
             .AddSingleton<IRegistry>(new Registry(@"SOFTWARE\AlroRex.Tests"))
@@ -62,14 +76,7 @@ namespace AlroRex.Tests
             finally
             {
                 await server.StopAsync(CancellationToken.None);
-                if (string.IsNullOrEmpty(previousPort))
-                {
-                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
-                }
-                else
-                {
-                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
-                }
+                RestoreServiceValue("ConfigApiPort", previousPort);
             }
         }
 
@@ -110,14 +117,7 @@ namespace AlroRex.Tests
             {
                 held.Stop();
                 await server.StopAsync(CancellationToken.None);
-                if (string.IsNullOrEmpty(previousPort))
-                {
-                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
-                }
-                else
-                {
-                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
-                }
+                RestoreServiceValue("ConfigApiPort", previousPort);
             }
         }
     }

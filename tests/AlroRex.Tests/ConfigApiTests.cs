@@ -98,14 +98,7 @@ namespace AlroRex.Tests
             finally
             {
                 await server.StopAsync(CancellationToken.None);
-                if (string.IsNullOrEmpty(previousPort))
-                {
-                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
-                }
-                else
-                {
-                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
-                }
+                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
             }
         }
 

@@ -71,14 +71,7 @@ namespace AlroRex.Tests
             }
             finally
             {
-                if (string.IsNullOrEmpty(previousPath))
-                {
-                    serviceRegistry.DeleteRegistryValue("Path");
-                }
-                else
-                {
-                    serviceRegistry.SetRegistryValue("Path", previousPath);
-                }
+                ConfigApiLoopbackTests.RestoreServiceValue("Path", previousPath);
             }
         }
 
