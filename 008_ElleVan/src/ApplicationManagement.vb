@@ -65,7 +65,7 @@ Public Class SmsApplication
 
     Public Property Language As String = "en"
 
-    Public Property LogonRequirement As LogonRequirement = LogonRequirement.WhetherOrNotUserLoggedOn
+    Public Property LogonRequirement As LogonRequirement = LogonRequirement.LoggedOnOrOff
 
     Public Property Manufacturer As String = String.Empty
 
@@ -73,7 +73,7 @@ Public Class SmsApplication
 
     Public Property MsiProductCode As String = String.Empty
 
-    Public Property OSRequirement As OSRequirement = OSRequirement.All
+    Public Property OSRequirement As OSRequirement = OSRequirement.None
 
     Public Property PackageID As String = String.Empty
 
@@ -89,7 +89,7 @@ Public Class SmsApplication
 
     Public Property ReturnCodes As New List(Of ReturnCodeEntry)
 
-    Public Property RestartBehavior As RestartBehavior = RestartBehavior.BasedOnReturnCode
+    Public Property RestartBehavior As RestartBehavior = RestartBehavior.BasedOnExitCode
 
     Public Property RunAs32On64 As Boolean = False
 

@@ -91,9 +91,9 @@ Partial Public Class SccmHelper
                     ' Writes back only when there is something to clear, so applications with no
                     ' categories trigger no save.
                     If app.CategoryIds.Length > 0 Then
-                        Logger.Write(String.Format("Identified {0} Administrative Categories to be removed from {1}.", app.CategoryIds.Length, app.InnerAppManObject.Name), Logger.Severity.Appended)
+                        Logger.Write(String.Format("Identified {0} Administrative Categories to be removed from {1}.", app.CategoryIds.Length, app.InnerAppManObject.Name), Logger.Severity.Information)
                         For Each cat In app.CategoryIds
-                            Logger.Write(String.Format("Will remove category with ID {0}", cat), Logger.Severity.Appended)
+                            Logger.Write(String.Format("Will remove category with ID {0}", cat), Logger.Severity.Information)
                         Next
 
                         app.CategoryIds = New String() {}

@@ -110,11 +110,11 @@ Partial Public Class SccmHelper
         Dim logonReq As Boolean? = Nothing
 
         Select Case logonRequirement
-        Case Enums.LogonRequirement.UserLogonRequired
+        Case Enums.LogonRequirement.OnlyLoggedOn
             logonReq = True
-        Case Enums.LogonRequirement.UserOrSystemLogonRequired
+        Case Enums.LogonRequirement.LoggedOnOrOff
             logonReq = Nothing
-        Case Enums.LogonRequirement.SystemLogonRequired
+        Case Enums.LogonRequirement.NoUserLoggedOn
             logonReq = False
         End Select
 
@@ -258,13 +258,13 @@ Partial Public Class SccmHelper
         Select Case returnCodyType
             Case ReturnCodeType.Success
                 Return ExitCodeClass.Success
-            Case ReturnCodeType.SuccessSoftRestartRequired
+            Case ReturnCodeType.SoftReboot
                 Return ExitCodeClass.SoftReboot
-            Case ReturnCodeType.SuccessHardRestartRequired
+            Case ReturnCodeType.HardReboot
                 Return ExitCodeClass.HardReboot
-            Case ReturnCodeType.SuccessImmediateRestartRequired
+            Case ReturnCodeType.Retry
                 Return ExitCodeClass.FastRetry
-            Case ReturnCodeType.SuccessRestartRequired
+            Case ReturnCodeType.Failed
                 Return ExitCodeClass.Failure
             Case Else
                 Return ExitCodeClass.Failure

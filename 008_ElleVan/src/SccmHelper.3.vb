@@ -83,7 +83,7 @@ Partial Public Class SccmHelper
                             ' "Tool" with version "2.0" becomes "Tool [v2.0]".
                             If Not app.Title.Contains(app.SoftwareVersion) Then
 
-                                Logger.Write($"Appending software version {app.SoftwareVersion} to {app.Title}", Logger.Severity.DETAILED)
+                                Logger.Write($"Appending software version {app.SoftwareVersion} to {app.Title}", Logger.Severity.Debug)
 
                                 Dim newName As String = $"{app.Title} [v{app.SoftwareVersion}]"
                                 app.Title = newName
@@ -185,7 +185,7 @@ Partial Public Class SccmHelper
 
         Catch ex As Exception
             Logger.WriteException("while getting all security scopes", ex,
-                                  url:="https://docs.example/ui-doc-sms-provider-permissions")
+                                  kbUrl:="https://docs.example/ui-doc-sms-provider-permissions")
         End Try
 
         Return items
@@ -297,7 +297,7 @@ Partial Public Class SccmHelper
 
         ' An application's membership ObjectKey is its ModelName, not its PackageID.
         Dim modelName As String = application.InnerResultObject.PropertyList("ModelName")
-        Return GetSecurityScopeMemberships(modelName, Enums.ConfigMgrObjectType.Application)
+        Return GetSecurityScopeMemberships(modelName, Enums.ConfigMgrObjectType.SMS_Application)
     End Function
 
     Public Sub RemoveObjectScope(scopeId As String, objectKey As String, objectType As Enums.ConfigMgrObjectType)
@@ -344,11 +344,11 @@ Partial Public Class SccmHelper
 
         ' Missing scopes are added before the extras are worked out. Extras are measured against
         ' scopesToProcess, so the scopes just added are never removed.
-        Dim missingScopes = GetMissingScopes(modelName, Enums.ConfigMgrObjectType.Application, scopesToProcess)
+        Dim missingScopes = GetMissingScopes(modelName, Enums.ConfigMgrObjectType.SMS_Application, scopesToProcess)
 
         For Each scope In missingScopes
-            Logger.Write($"Adding a missing security scope to {app.Title}: {scope.CategoryName}", Logger.Severity.DETAILED)
-            AddObjectToSecurityScope(scope.CategoryId, modelName, Enums.ConfigMgrObjectType.Application)
+            Logger.Write($"Adding a missing security scope to {app.Title}: {scope.CategoryName}", Logger.Severity.Debug)
+            AddObjectToSecurityScope(scope.CategoryId, modelName, Enums.ConfigMgrObjectType.SMS_Application)
         Next
 
         If enforceScopes Then
@@ -356,17 +356,17 @@ Partial Public Class SccmHelper
             Logger.Write($"Product is configured to enforce selected scopes. Checked for unexpected scopes",
                       Logger.Severity.Information)
 
-            Dim extraScopes As List(Of SmsSecuredCategory) = GetExtraScopes(modelName, Enums.ConfigMgrObjectType.Application, scopesToProcess)
+            Dim extraScopes As List(Of SmsSecuredCategory) = GetExtraScopes(modelName, Enums.ConfigMgrObjectType.SMS_Application, scopesToProcess)
 
             If extraScopes.Any() Then
-                Logger.Write($"Identified {extraScopes.Count} unneeded scopes and Enforce Scopes is true.", Logger.Severity.DETAILED)
+                Logger.Write($"Identified {extraScopes.Count} unneeded scopes and Enforce Scopes is true.", Logger.Severity.Debug)
 
                 For Each scope In extraScopes
-                    Logger.Write($"Removing {scope.CategoryName} from {app.Name}", Logger.Severity.DETAILED)
+                    Logger.Write($"Removing {scope.CategoryName} from {app.Name}", Logger.Severity.Debug)
                     ' A failed removal is logged and the loop goes on to the next scope. Failures
                     ' while adding are not caught and reach the caller.
                     Try
-                        RemoveObjectScope(scope.CategoryId, modelName, Enums.ConfigMgrObjectType.Application)
+                        RemoveObjectScope(scope.CategoryId, modelName, Enums.ConfigMgrObjectType.SMS_Application)
                     Catch ex As Exception
                         Logger.WriteException($"while trying to remove scope {scope.CategoryName} from {app.Name}", ex)
                     End Try

@@ -81,7 +81,7 @@ Partial Public Class SccmHelper
             ' have".
             If i > 0 Then Logger.Write($"{i} dependenc{If(i > 1, "ies have", "y has")} been carried from the previous deployment type.")
         Catch ex As Exception
-            Logger.Write($"Unable to preserve the dependencies from the previous release: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Err)
+            Logger.Write($"Unable to preserve the dependencies from the previous release: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         'Add Additional categories
@@ -107,7 +107,7 @@ Partial Public Class SccmHelper
             Try
                 UpdateSecurityScopes(smsApp.PackageID, smsApp.SecurityScopes, smsApp.EnforceSecurityScopes)
             Catch ex As Exception
-                Logger.WriteException($"while updating Security Scopes for {smsApp.Title}", ex, Logger.Severity.Err, "https://rallatix.example/ui-doc-sms-provider-permissions")
+                Logger.WriteException($"while updating Security Scopes for {smsApp.Title}", ex, Logger.Severity.Errors, "https://rallatix.example/ui-doc-sms-provider-permissions")
             End Try
         End If
 
@@ -183,7 +183,7 @@ Partial Public Class SccmHelper
             Next
             If currentCount > 0 Then Logger.Write($"{currentCount} requirement{If(currentCount > 1, "s have", " has")} been carried from the previous deployment type.", Logger.Severity.Debug)
         Catch exception As Exception
-            Logger.WriteException($"while preserving the requirements from the previous deployment type", exception, Logger.Severity.Err)
+            Logger.WriteException($"while preserving the requirements from the previous deployment type", exception, Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -271,7 +271,7 @@ Partial Public Class SccmHelper
         oldScript.Contents.Add(newContent)
         ' This works only when the installer is an MsiInstaller; otherwise CType throws
         ' InvalidCastException.
-        Dim msiOldScript As MsiInstaller = CType(oldScript, MsiInstaller)
+        Dim msiOldScript As MsiInstaller.MsiInstaller = CType(oldScript, MsiInstaller.MsiInstaller)
         ' InstallContent must reference the new content, or it would still point at the content
         ' removed above.
         msiOldScript.InstallContent = New ContentRef(newContent)
@@ -306,7 +306,7 @@ Partial Public Class SccmHelper
         scriptInstaller.Contents.Clear()
         scriptInstaller.Contents.Add(copyContent)
 
-        Dim msiInstaller As MsiInstaller = CType(scriptInstaller, MsiInstaller)
+        Dim msiInstaller As MsiInstaller.MsiInstaller = CType(scriptInstaller, MsiInstaller.MsiInstaller)
         msiInstaller.InstallContent = New ContentRef(copyContent)
 
         copyOfApplication.Validate()
@@ -347,7 +347,7 @@ Partial Public Class SccmHelper
                 Next
             End If
         Catch ex As Exception
-            Logger.Write($"An error occurred while updating dependencies for an updated application: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Err)
+            Logger.Write($"An error occurred while updating dependencies for an updated application: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
     End Sub
 

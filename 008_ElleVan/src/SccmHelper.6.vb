@@ -54,7 +54,7 @@ Partial Public Class SccmHelper
             newApp.PutWithRetry()
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller gets no sign that the save failed.
-            Logger.Write($"An error occurred while updating a dependency in application {appCIID}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ErrorMsg)
+            Logger.Write($"An error occurred while updating a dependency in application {appCIID}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -76,7 +76,7 @@ Partial Public Class SccmHelper
             Next
 
         Catch ex As Exception
-            Logger.Write($"Can't get ID of applications dependent of {appId}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ErrorMsg)
+            Logger.Write($"Can't get ID of applications dependent of {appId}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         Return result
@@ -115,7 +115,7 @@ Partial Public Class SccmHelper
             Next
 
         Catch ex As Exception
-            Logger.Write(ex.Message, Logger.Severity.ErrorMsg)
+            Logger.Write(ex.Message, Logger.Severity.Errors)
         End Try
     End Function
 
@@ -253,7 +253,7 @@ Partial Public Class SccmHelper
             End If
 
         Catch ex As Exception
-            Logger.Write($"{ex.Message}", Logger.Severity.ErrorMsg)
+            Logger.Write($"{ex.Message}", Logger.Severity.Errors)
         End Try
     End Function
 
@@ -282,7 +282,7 @@ Partial Public Class SccmHelper
             Return parentNodeId
 
         Catch ex As Exception
-            Logger.Write(ex.Message, Logger.Severity.ErrorMsg)
+            Logger.Write(ex.Message, Logger.Severity.Errors)
         End Try
 
         Return 0 ' Application folder
@@ -316,7 +316,7 @@ Partial Public Class SccmHelper
             Return CreateConsoleFolder(folderName, parentNodeId)
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while getting console folder ID for {folderName}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ErrorMsg)
+            Logger.Write($"An error occurred while getting console folder ID for {folderName}: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         Return 0 ' Folder lookup failed
@@ -343,7 +343,7 @@ Partial Public Class SccmHelper
             Return GetConsoleFolderId(folderName, parentNodeId)
 
         Catch ex As Exception
-            Logger.Write($"An error occurred while creating a console folder: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.ErrorMsg)
+            Logger.Write($"An error occurred while creating a console folder: {ex.Message} {GetExceptionTypeFullName(ex)}", Logger.Severity.Errors)
         End Try
 
         Return 0 ' Folder creation failed
@@ -356,7 +356,7 @@ Partial Public Class SccmHelper
             Return GetConsoleFolderIDForApplicationByModelName(modelName)
 
         Catch ex As Exception
-            Logger.Write($"{ex.Message}", Logger.Severity.ErrorMsg)
+            Logger.Write($"{ex.Message}", Logger.Severity.Errors)
         End Try
 
         ' Returns -1 on error, which keeps it apart from 0, the root application folder.
@@ -386,7 +386,7 @@ Partial Public Class SccmHelper
             Return 0 ' Application folder
 
         Catch ex As Exception
-            Logger.Write($"{ex.Message}", Logger.Severity.ErrorMsg)
+            Logger.Write($"{ex.Message}", Logger.Severity.Errors)
         End Try
 
         Return -1
@@ -415,20 +415,10 @@ Partial Public Class SccmHelper
             Return 0 ' Application folder
 
         Catch ex As Exception
-            Logger.Write($"{ex.Message}", Logger.Severity.ErrorMsg)
+            Logger.Write($"{ex.Message}", Logger.Severity.Errors)
         End Try
 
         Return -1
-    End Function
-
-    ''' <summary>
-    ''' Escapes a value for use inside a quoted WQL string literal
-    ''' </summary>
-    Private Shared Function EscapeWqlValue(value As String) As String
-        ' Backslashes are doubled before quotes are escaped, so the backslash added in front of a
-        ' quote is not doubled again. For example, O'Brien\x becomes O\'Brien\\x. A null value
-        ' becomes an empty literal.
-        Return If(value, "").Replace("\", "\\").Replace("'", "\'")
     End Function
 
 #End Region

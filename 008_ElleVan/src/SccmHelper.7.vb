@@ -25,7 +25,7 @@ Partial Public Class SccmHelper
 
             Logger.Write($"Can't find the name of the folder with ID: {folderID}")
         Catch ex As Exception
-            Logger.Write($"{ex.Message}", Logger.Severity.ErrorMsg)
+            Logger.Write($"{ex.Message}", Logger.Severity.Errors)
         End Try
         Return String.Empty
     End Function
@@ -36,7 +36,7 @@ Partial Public Class SccmHelper
             MoveApplicationByModelName(modelName, destinationFolderPath, sourceFolderID)
         Catch ex As Exception
             Logger.Write($"An error occurred while moving the ConfigMgr application to {destinationFolderPath}. {ex.Message} {GetExceptionTypeFullName(ex)}",
-                          Logger.Severity.ErrorMsg)
+                          Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -68,14 +68,14 @@ Partial Public Class SccmHelper
                 If (responseValue = "0") Then
                     Logger.Write($"Application moved to [{destinationFolderID}] {destinationFolderPath}", Logger.Severity.Information)
                 Else
-                    Logger.Write($"Failed to move the application to [{destinationFolderPath}], error code:{responseValue}", Logger.Severity.ErrorMsg)
+                    Logger.Write($"Failed to move the application to [{destinationFolderPath}], error code:{responseValue}", Logger.Severity.Errors)
                 End If
             Else
                 Logger.Write($"{My.Resources.Debug_ApplicationAlreadyInDestFolder}")
             End If
         Catch ex As Exception
             Logger.Write($"An error occurred while moving the ConfigMgr application to {destinationFolderPath}. {ex.Message} {GetExceptionTypeFullName(ex)}",
-                          Logger.Severity.ErrorMsg)
+                          Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -125,9 +125,9 @@ Partial Public Class SccmHelper
         ' "D:\Src\Updates\Office" conflicts and "D:\Src\UpdatesOld" does not. A path identical to
         ' the argument is excluded, so re-checking a package's own path does not flag it.
         Return deploymentPackages.
-            Where(Function(p) p.SourcePath.Value <> sourcePath AndAlso
-                               (p.SourcePath.Value.StartsWith(sourcePathRoot, StringComparison.InvariantCultureIgnoreCase) OrElse
-                                sourcePathRoot.StartsWith(p.SourcePath.Value.Trim, StringComparison.InvariantCultureIgnoreCase))).
+            Where(Function(p) p.PkgSourcePath <> sourcePath AndAlso
+                               (p.PkgSourcePath.StartsWith(sourcePathRoot, StringComparison.InvariantCultureIgnoreCase) OrElse
+                                sourcePathRoot.StartsWith(p.PkgSourcePath.Trim, StringComparison.InvariantCultureIgnoreCase))).
             ToList()
     End Function
 
@@ -262,7 +262,7 @@ Partial Public Class SccmHelper
         Catch ex As Exception
             Logger.Write(
                 $"An error occurred while querying for the package name: [PackageID: {If(packageID Is Nothing, "null", packageID)}] {ex.Message}",
-                Logger.Severity.ErrorMsg)
+                Logger.Severity.Errors)
             ' Callers get this placeholder rather than an exception when the lookup fails.
             Return "Unknown package"
         End Try
@@ -288,11 +288,11 @@ Partial Public Class SccmHelper
         Try
             Dim requirementFilter As String
             Select Case osRequirement
-                Case OSRequirement.Server
+                Case OSRequirement.Servers
                     requirementFilter = " AND DisplayText LIKE '%Server%'"
-                Case OSRequirement.Both
+                Case OSRequirement.None
                     requirementFilter = ""
-                ' Any value other than Server or Both, including Client, excludes server
+                ' Any value other than Servers or None, including Workstations, excludes server
                 ' platforms.
                 Case Else
                     requirementFilter = " AND DisplayText NOT LIKE '%Server%'"

@@ -14,8 +14,6 @@ Imports TordeNia.ConfigMgr
 
 Partial Public Class SccmHelper
 
-    Private Property SwbemServices
-
     ''' <summary>
     ''' On a COMException this reconnects and retries once. A second failure propagates to the
     ''' caller.
@@ -294,12 +292,11 @@ Partial Public Class SccmHelper
                 Dim syncStatus As SUPLastSyncState = [Enum].Parse(GetType(SUPLastSyncState), supLastSyncStatus)
                 Logger.Write($"Identified SUP [Name: {supName}] [LastSyncStatus: {syncStatus}]", Logger.Severity.Debug)
 
-                ' Returns True as soon as any update point is pending or syncing.
-                If {SUPLastSyncState.SyncPending,
-                    SUPLastSyncState.SyncInProgressInternetWsus,
-                    SUPLastSyncState.SyncInProgressSiteDatabase,
-                    SUPLastSyncState.SyncInProgressWsus,
-                    SUPLastSyncState.SyncStarted}.Contains(syncStatus) Then
+                ' Returns True as soon as any update point is syncing.
+                If {SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingInternetFacingWSUSServer,
+                    SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingSMSDatabase,
+                    SUPLastSyncState.WSUSSynchronizationInProgressPhaseSynchronizingWSUSServer,
+                    SUPLastSyncState.WSUSSynchronizationStarted}.Contains(syncStatus) Then
                     Return True
                 End If
             Next

@@ -228,7 +228,7 @@ Partial Public Class SccmHelper
         Dim app As Application = appMgr.InnerAppManObject
         ' Only the first deployment type is updated, and First throws if the application has none.
         Dim installer = DirectCast(app.DeploymentTypes.First.Installer, ScriptInstaller)
-        Dim exitCodes = DirectCast(installer, MsiInstaller).ExitCodes
+        Dim exitCodes = DirectCast(installer, MsiInstaller.MsiInstaller).ExitCodes
 
         ' The application is written only when the codes differ, which avoids a put when nothing
         ' changed.
@@ -245,7 +245,7 @@ Partial Public Class SccmHelper
 
             ' The whole exit code list is replaced by the given entries, not merged with the
             ' existing ones.
-            DirectCast(installer, MsiInstaller).ExitCodes = returnCodes.ConvertAll(Function(rc) New ExitCode With {
+            DirectCast(installer, MsiInstaller.MsiInstaller).ExitCodes = returnCodes.ConvertAll(Function(rc) New ExitCode With {
                                                             .Code = rc.Code.Value,
                                                             .Class = ResolveExitCodeClass(rc.Type),
                                                             .Description = $"{If(rc.IsCustomerDefined, "Customer", "RallaTix")} defined"

@@ -53,6 +53,9 @@ namespace TorvaDex
 
         public string DatabaseName { get; set; }
 
+        /// <summary>The connection that Connect opens; the queries of other parts run on it.</summary>
+        public SqlConnection Connection => _sqlConnection;
+
         public ConnectionState ConnectionState
         {
             get

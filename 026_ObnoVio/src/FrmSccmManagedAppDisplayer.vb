@@ -36,7 +36,7 @@ Public Class FrmSccmManagedAppDisplayer
 #Region "Enumeration"
 
     ''' <summary>
-    ''' Kept separate from CoreSettings.ScanSccmAuthMethod; the constructor and SaveConnectionInfo
+    ''' Kept separate from Enums.ScanSccmAuthMethod; the constructor and SaveConnectionInfo
     ''' map between the two through the radio buttons.
     ''' </summary>
     Public Enum AuthenticationMethod
@@ -100,7 +100,7 @@ Public Class FrmSccmManagedAppDisplayer
         txtBxDbName.Text = settings.ScanSccmDatabaseName
         ' Any method other than ConnectedUser selects SQL credentials. Login and password are
         ' loaded only in that case; otherwise the login box keeps its designer default.
-        If settings.ScanSccmConnectionMethod = CoreSettings.ScanSccmAuthMethod.ConnectedUser Then
+        If settings.ScanSccmConnectionMethod = Enums.ScanSccmAuthMethod.CurrentUser Then
             rdBtnConnectAsCurrentUser.Checked = True
             rdBtnWithCredentials.Checked = False
         Else
@@ -363,14 +363,14 @@ Public Class FrmSccmManagedAppDisplayer
                     ' to IsAlreadyEnabled and earlier manual ticks are lost when this box is
                     ' toggled.
                     If ChkBxExcludeAlreadyEnabledProducts.Checked Then
-                        If mApp.IsAlreadyEnabled Then
+                        If mApp.IsSelected Then
                             Continue For
                         End If
                     End If
                     ' Rows.Add returns the new row's index, which stays valid while filling
                     ' because sorting only happens after the loop.
                     rowIndex = Me.dgvProducts.Rows.Add()
-                    Me.dgvProducts.Rows(rowIndex).Cells("Selected").Value = mApp.IsAlreadyEnabled
+                    Me.dgvProducts.Rows(rowIndex).Cells("Selected").Value = mApp.IsSelected
                     Me.dgvProducts.Rows(rowIndex).Cells("Product").Value = mApp.ApplicationName
                     Me.dgvProducts.Rows(rowIndex).Cells("Vendor").Value = mApp.VendorName
                     Me.dgvProducts.Rows(rowIndex).Cells("Count").Value = mApp.Count
@@ -444,7 +444,7 @@ Public Class FrmSccmManagedAppDisplayer
             If ConnectionSuccessfull Then
                 ScanSettings.ScanSccmServerName = txtBxServerName.Text
                 ScanSettings.ScanSccmDatabaseName = txtBxDbName.Text
-                ScanSettings.ScanSccmConnectionMethod = If(rdBtnConnectAsCurrentUser.Checked, CoreSettings.ScanSccmAuthMethod.ConnectedUser, CoreSettings.ScanSccmAuthMethod.ProvidedCredentials)
+                ScanSettings.ScanSccmConnectionMethod = If(rdBtnConnectAsCurrentUser.Checked, Enums.ScanSccmAuthMethod.CurrentUser, Enums.ScanSccmAuthMethod.SqlUser)
                 If rdBtnWithCredentials.Checked Then
                     ScanSettings.ScanSccmUsername = txtBxLogin.Text
                     ScanSettings.ScanSccmPassword = txtBxPassword.Text
@@ -476,7 +476,7 @@ Public Class FrmSccmManagedAppDisplayer
             End If
         Catch ex As Exception
             ' Logged only; the user sees no message when the collection query fails.
-            Logger.Write($"An error occurred while querying SCCM for a list of Computer collection: {ex.Message}", Logger.Severity.Fatal)
+            Logger.Write($"An error occurred while querying SCCM for a list of Computer collection: {ex.Message}", Logger.Severity.Errors)
         End Try
     End Sub
 
@@ -511,7 +511,7 @@ Public Class FrmSccmManagedAppDisplayer
                 ' is True, and nothing resets it afterwards.
                 ConnectionSuccessfull = True
             Catch ex As Exception
-                Logger.Write($"{My.Resources.Err_ScanSCCM}{ex.Message}", Logger.Severity.Fatal)
+                Logger.Write($"{My.Resources.Err_ScanSCCM}{ex.Message}", Logger.Severity.Errors)
                 MessageBox.Show($"{My.Resources.Err_ScanSCCM}{ex.Message}", String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         Else

@@ -28,9 +28,9 @@ Public Class FrmAssignmentEditor
         _InstallTimeMethod = installTimeManagementMethod
         ' Only these two methods are handled. Any other leaves InstallTimeSettings as Nothing.
         Select Case installTimeManagementMethod
-            Case mobileAppAssignmentSettingsInstallTime.useLocalTime
+            Case mobileAppAssignmentSettingsInstallTime.fixe
                 _InstallTimeSettings = New InstallTimeFixe(assignment.installTimeSettings, isAvailableIntent)
-            Case mobileAppAssignmentSettingsInstallTime.useLocalTimeOffset
+            Case mobileAppAssignmentSettingsInstallTime.offset
                 _InstallTimeSettings = New InstallTimeOffset(assignment.installTimeSettings, isAvailableIntent)
         End Select
 

@@ -42,7 +42,7 @@ Public Class FrmAzureGroupMembersDisplayer
                           Next
                           LblCount.Text = $"Count: {DgvMembers.Rows.Count}"
                       Catch ex As Exception
-                          Logger.Write($"An error occurred while showing the group members: {ex.Message}", Logger.Severity.ErrorMsg)
+                          Logger.Write($"An error occurred while showing the group members: {ex.Message}", Logger.Severity.Errors)
                       End Try
                       ' Kept outside the Try so errors still leave a way out; ControlBox is off.
                       BtnClose.Enabled = True

@@ -26,11 +26,11 @@ Public Class FrmAzureGroupSelector
         ' Group and exclusion targets both go into the already-selected ids, so those groups never
         ' appear in the list.
         For Each assignment In alreadySelectedAssignment
-            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget OrElse assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignmentTarget Then
+            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup OrElse assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                 AlreadySelectedGroupIds.Add(assignment.target.groupId)
-            ElseIf assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget Then
+            ElseIf assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllUsers Then
                 _IsAllUsersAlreadySelected = True
-            ElseIf assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget Then
+            ElseIf assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllDevices Then
                 _IsAllDevicesAlreadySelected = True
             End If
         Next
@@ -178,7 +178,7 @@ Public Class FrmAzureGroupSelector
         Try
             ' Index 0 is "Contains" and any other index is "Starts with", in the same order as the
             ' combo items.
-            Dim searchOperator As FilterDisplayName.Operator = If(CmbBxStringOperators.SelectedIndex = 0, FilterDisplayName.Operator.Contains, FilterDisplayName.Operator.StartWith)
+            Dim searchOperator As FilterDisplayName.Operator = If(CmbBxStringOperators.SelectedIndex = 0, FilterDisplayName.Operator.Contains, FilterDisplayName.Operator.StartsWith)
             Dim allGroups As AzureGroupCollection = _intuneSrv.SearchSecurityGroup(TxtBxSearch.Text, searchOperator)
             LoadGroups(allGroups)
         Catch ex As Exception
@@ -272,7 +272,7 @@ Public Class FrmAzureGroupSelector
                 End If
 
                 ' Administrative units are left out; only groups are offered.
-                If group.GroupType = AzureGroup.AzureGroupType.administrativeUnit Then
+                If group.odataType = "#microsoft.graph.administrativeUnit" Then
                     Continue For
                 End If
 

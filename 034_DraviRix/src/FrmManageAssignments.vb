@@ -165,11 +165,11 @@ Public Class FrmManageAssignments
     ''' </summary>
     Private Function ResolveIntent(intent As IntuneAssignmentIntentType) As MobileAppAssignment.installIntent
         Select Case intent
-            Case IntuneAssignmentIntentType.Available
+            Case IntuneAssignmentIntentType.AvailableAssignment
                 Return MobileAppAssignment.installIntent.available
-            Case IntuneAssignmentIntentType.Required
+            Case IntuneAssignmentIntentType.RequiredAssignment
                 Return MobileAppAssignment.installIntent.required
-            Case IntuneAssignmentIntentType.Uninstall
+            Case IntuneAssignmentIntentType.UninstallAssignment
                 Return MobileAppAssignment.installIntent.uninstall
             Case Else
                 Throw New ArgumentOutOfRangeException(NameOf(intent), $"Unable to map provided {NameOf(IntuneAssignmentIntentType)} to {NameOf(MobileAppAssignment.installIntent)}")
@@ -186,7 +186,7 @@ Public Class FrmManageAssignments
         For Each item As DataGridViewRow In dgvView.Rows
             Dim assignment = CType(item.Cells($"{intentName}Assignment").Value, MobileAppAssignment)
             ' At most one All Devices row is added per grid. A second selection is ignored.
-            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedDevices Then
+            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllDevices Then
                 isAllDevicesAlreadyAdded = True
                 Exit For
             End If
@@ -197,7 +197,7 @@ Public Class FrmManageAssignments
                            .intent = ResolveIntent(intent),
                            .settings = New mobileAppAssignmentSettings,
                            .target = New deviceAndAppManagementAssignmentTarget With {
-                                 .TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedDevices
+                                 .TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllDevices
                            }
 }
 
@@ -216,7 +216,7 @@ Public Class FrmManageAssignments
         For Each item As DataGridViewRow In dgvView.Rows
             Dim assignment = CType(item.Cells($"{intentName}Assignment").Value, MobileAppAssignment)
             ' At most one All Users row is added per grid.
-            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allAssignedUsers Then
+            If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllUsers Then
                 isAllUsersAlreadyAdded = True
                 Exit For
             End If
@@ -227,7 +227,7 @@ Public Class FrmManageAssignments
                            .intent = ResolveIntent(intent),
                            .settings = New mobileAppAssignmentSettings(),
                            .target = New deviceAndAppManagementAssignmentTarget With {
-                                 .TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allAssignedUsers
+                                 .TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllUsers
                            }
 }
             ' When targeting updates, a new All Users row starts with "Show restarts"
@@ -262,7 +262,7 @@ Public Class FrmManageAssignments
             ' exclusion.
             For Each item As DataGridViewRow In dgvView.Rows
                 Dim assignment = CType(item.Cells($"{intentName}Assignment").Value, MobileAppAssignment)
-                If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment OrElse assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.groupAssignment Then
+                If assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup OrElse assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup Then
                     If String.Compare(item.Cells($"{intentName}GroupId").Value.ToString(), group.id) = 0 Then
                         isGroupAlreadyAdded = True
                         Exit For
@@ -283,7 +283,7 @@ Public Class FrmManageAssignments
 
                 ' Exclusion targets get no settings. PopulateRow then shows an empty notification
                 ' and "n/a" for priority, availability and deadline.
-                assignment.settings = CType(IIf(assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment, Nothing, New mobileAppAssignmentSettings), mobileAppAssignmentSettings)
+                assignment.settings = CType(IIf(assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup, Nothing, New mobileAppAssignmentSettings), mobileAppAssignmentSettings)
 
                 Dim newRow = AddAssignment(dgvView, assignment)
                 newRow.Cells($"{intentName}GroupName").Value = group.displayName
@@ -294,45 +294,45 @@ Public Class FrmManageAssignments
     Private Sub BtnAddAvailableAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddAvailableAssignment.Click
         ' The selector receives this intent's rows plus every All Devices and All Users row from
         ' any grid.
-        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.Available))
+        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.AvailableAssignment))
 
         If dlgGroupSelector.ShowDialog() = DialogResult.OK Then
             ' Groups are added first, then All Users, then All Devices, so rows appear in that
             ' order.
-            AddAssignments(IntuneAssignmentIntentType.Available, dlgGroupSelector.SelectedGroups)
+            AddAssignments(IntuneAssignmentIntentType.AvailableAssignment, dlgGroupSelector.SelectedGroups)
             If dlgGroupSelector.IsAllUserSelected Then
-                AddAllUserAssignments(IntuneAssignmentIntentType.Available, dlgGroupSelector.SelectedGroups)
+                AddAllUserAssignments(IntuneAssignmentIntentType.AvailableAssignment, dlgGroupSelector.SelectedGroups)
             End If
             If dlgGroupSelector.IsAllDevicesSelected Then
-                AddAllDeviceAssignments(IntuneAssignmentIntentType.Available, dlgGroupSelector.SelectedGroups)
+                AddAllDeviceAssignments(IntuneAssignmentIntentType.AvailableAssignment, dlgGroupSelector.SelectedGroups)
             End If
         End If
     End Sub
 
     Private Sub BtnAddRequiredAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddRequiredAssignment.Click
-        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.Required))
+        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.RequiredAssignment))
 
         If dlgGroupSelector.ShowDialog() = DialogResult.OK Then
-            AddAssignments(IntuneAssignmentIntentType.Required, dlgGroupSelector.SelectedGroups)
+            AddAssignments(IntuneAssignmentIntentType.RequiredAssignment, dlgGroupSelector.SelectedGroups)
             If dlgGroupSelector.IsAllUserSelected Then
-                AddAllUserAssignments(IntuneAssignmentIntentType.Required, dlgGroupSelector.SelectedGroups)
+                AddAllUserAssignments(IntuneAssignmentIntentType.RequiredAssignment, dlgGroupSelector.SelectedGroups)
             End If
             If dlgGroupSelector.IsAllDevicesSelected Then
-                AddAllDeviceAssignments(IntuneAssignmentIntentType.Required, dlgGroupSelector.SelectedGroups)
+                AddAllDeviceAssignments(IntuneAssignmentIntentType.RequiredAssignment, dlgGroupSelector.SelectedGroups)
             End If
         End If
     End Sub
 
     Private Sub BtnAddUninstallAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddUninstallAssignment.Click
-        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.Uninstall))
+        Dim dlgGroupSelector As New FrmAzureGroupSelector(_intuneSrv, GetSelectedGroupList(IntuneAssignmentIntentType.UninstallAssignment))
 
         If dlgGroupSelector.ShowDialog() = DialogResult.OK Then
-            AddAssignments(IntuneAssignmentIntentType.Uninstall, dlgGroupSelector.SelectedGroups)
+            AddAssignments(IntuneAssignmentIntentType.UninstallAssignment, dlgGroupSelector.SelectedGroups)
             If dlgGroupSelector.IsAllUserSelected Then
-                AddAllUserAssignments(IntuneAssignmentIntentType.Uninstall, dlgGroupSelector.SelectedGroups)
+                AddAllUserAssignments(IntuneAssignmentIntentType.UninstallAssignment, dlgGroupSelector.SelectedGroups)
             End If
             If dlgGroupSelector.IsAllDevicesSelected Then
-                AddAllDeviceAssignments(IntuneAssignmentIntentType.Uninstall, dlgGroupSelector.SelectedGroups)
+                AddAllDeviceAssignments(IntuneAssignmentIntentType.UninstallAssignment, dlgGroupSelector.SelectedGroups)
             End If
         End If
     End Sub
@@ -444,7 +444,7 @@ Public Class FrmManageAssignments
     Private Sub EditAssignment(columnIndex As Integer, currentCell As DataGridViewCell, assignment As MobileAppAssignment)
         Select Case columnIndex
             Case 2, 6, 7, 8
-                If assignment.target IsNot Nothing AndAlso Not assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment Then
+                If assignment.target IsNot Nothing AndAlso Not assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                     Dim dlgAssignmentEditor = New FrmAssignmentEditor(assignment.settings, assignment.intent = MobileAppAssignment.installIntent.available, InstallTimeManagementMethod)
                     If dlgAssignmentEditor.ShowDialog() = DialogResult.OK Then
                         ' Only install time and restart settings are copied back. Notifications
@@ -463,14 +463,14 @@ Public Class FrmManageAssignments
                     Case "Included"
                         ' Exclusion rows carry no settings, so any edited notification,
                         ' availability, deadline or restart values are dropped here.
-                        assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment
+                        assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup
                         assignment.settings = Nothing
                     Case "Excluded"
                         ' Switching back is not guaranteed. If another row in a shown grid already
                         ' includes this group, the row stays excluded, and in either case the
                         ' settings restart from defaults.
                         assignment.target.TargetType = SetAvailableTargetType(assignment.target.groupId)
-                        assignment.settings = CType(IIf(assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment, Nothing, New mobileAppAssignmentSettings), mobileAppAssignmentSettings)
+                        assignment.settings = CType(IIf(assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup, Nothing, New mobileAppAssignmentSettings), mobileAppAssignmentSettings)
                 End Select
             Case 4
                 ' Each click moves to the next value in the cycle Show all, Show restarts, Hide
@@ -533,9 +533,9 @@ Public Class FrmManageAssignments
 
             ' Without GroupMember.Read.All the dialog closes at once. Closing from Shown is used
             ' because the form is already visible by then.
-            If IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"GroupMember.Read.All"}), False) Then
+            If Not IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"GroupMember.Read.All"}), False).Any() Then
 
-                _filterApiState = IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"DeviceManagementConfiguration.Read.All"}), False)
+                _filterApiState = Not IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"DeviceManagementConfiguration.Read.All"}), False).Any()
                 ' Column visibility depends only on the license flag passed to the constructor,
                 ' not on the API permission checked above.
                 DgvAvailable.Columns("AvailableFilterMode").Visible = _filterVisibleLicenseState
@@ -572,13 +572,13 @@ Public Class FrmManageAssignments
         Dim dgvView As DataGridView = Nothing
 
         Select Case intent
-            Case IntuneAssignmentIntentType.Available
+            Case IntuneAssignmentIntentType.AvailableAssignment
                 intentName = "Available"
                 dgvView = DgvAvailable
-            Case IntuneAssignmentIntentType.Required
+            Case IntuneAssignmentIntentType.RequiredAssignment
                 intentName = "Required"
                 dgvView = DgvRequired
-            Case IntuneAssignmentIntentType.Uninstall
+            Case IntuneAssignmentIntentType.UninstallAssignment
                 intentName = "Uninstall"
                 dgvView = DgvUninstall
         End Select
@@ -593,8 +593,8 @@ Public Class FrmManageAssignments
     Private Function GetSelectedGroupList(intent As IntuneAssignmentIntentType) As List(Of MobileAppAssignment)
         Dim alreadySelectedGroups As New List(Of MobileAppAssignment)
         alreadySelectedGroups.AddRange(Assignments.Items.Where(Function(x) x.intent = intent))
-        alreadySelectedGroups.AddRange(Assignments.Items.Where(Function(x) x.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedDevices))
-        alreadySelectedGroups.AddRange(Assignments.Items.Where(Function(x) x.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allAssignedUsers))
+        alreadySelectedGroups.AddRange(Assignments.Items.Where(Function(x) x.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllDevices))
+        alreadySelectedGroups.AddRange(Assignments.Items.Where(Function(x) x.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllUsers))
 
         Return alreadySelectedGroups
     End Function
@@ -618,15 +618,15 @@ Public Class FrmManageAssignments
             row.Cells(2).Value = If(Not String.IsNullOrEmpty(CStr(row.Cells(2).Value)), row.Cells(2).Value, assignment.target.groupId)
 
             Select Case assignment.target.TargetType
-                Case deviceAndAppManagementAssignmentTarget.GroupType.allLicensedDevices
+                Case deviceAndAppManagementAssignmentTarget.GroupType.AllDevices
                     row.Cells(2).Value = "All Devices"
                     row.Cells(3).Value = "All Devices"
-                Case deviceAndAppManagementAssignmentTarget.GroupType.allAssignedUsers
+                Case deviceAndAppManagementAssignmentTarget.GroupType.AllUsers
                     row.Cells(2).Value = "All Users"
                     row.Cells(3).Value = "All Users"
-                Case deviceAndAppManagementAssignmentTarget.GroupType.groupAssignment
+                Case deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup
                     row.Cells(3).Value = "Included"
-                Case deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment
+                Case deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup
                     row.Cells(3).Value = "Excluded"
             End Select
 
@@ -650,9 +650,9 @@ Public Class FrmManageAssignments
             End If
 
             Dim isAvailableSet = False
-            ' In dateTime mode availability comes from startDateTime, otherwise from the day and
+            ' In fixe mode availability comes from startDateTime, otherwise from the day and
             ' time offsets.
-            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.dateTime Then
+            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
                 If assignment.settings IsNot Nothing AndAlso assignment.settings.installTimeSettings IsNot Nothing Then
                     If assignment.settings.installTimeSettings.startDateTime.HasValue Then
                         isAvailableSet = True
@@ -667,7 +667,7 @@ Public Class FrmManageAssignments
             End If
 
             If isAvailableSet Then
-                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.dateTime Then
+                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
                     row.Cells(6).Value = assignment.settings.installTimeSettings.startDateTime.Value
                 Else
                     ' Example: a start offset of 2 days at 14:30 is shown as "+2 Days at
@@ -675,7 +675,7 @@ Public Class FrmManageAssignments
                     row.Cells(6).Value = $"+{assignment.settings.installTimeSettings.startDateOffset.Value} Days at {assignment.settings.installTimeSettings.startTimeOffset.Value.TimeOfDay}"
                 End If
             Else
-                If assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment Then
+                If assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                     row.Cells(6).Value = "n/a"
                 Else
                     row.Cells(6).Value = "ASAP"
@@ -683,7 +683,7 @@ Public Class FrmManageAssignments
             End If
 
             Dim isDeadlineSet = False
-            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.dateTime Then
+            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
                 If assignment.settings IsNot Nothing AndAlso assignment.settings.installTimeSettings IsNot Nothing Then
                     If assignment.settings.installTimeSettings.deadlineDateTime.HasValue Then
                         isDeadlineSet = True
@@ -701,10 +701,10 @@ Public Class FrmManageAssignments
             ' unset deadline reads "ASAP".
             If assignment.intent = MobileAppAssignment.installIntent.available Then
                 row.Cells(7).Value = "n/a"
-            ElseIf assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment Then
+            ElseIf assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                 row.Cells(7).Value = "n/a"
             ElseIf isDeadlineSet Then
-                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.dateTime Then
+                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
                     row.Cells(7).Value = assignment.settings.installTimeSettings.deadlineDateTime.Value
                 Else
                     row.Cells(7).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.Value} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.Value.TimeOfDay}"
@@ -859,11 +859,11 @@ Public Class FrmManageAssignments
     ''' if group G is included under Required, adding G under Uninstall gives an "Excluded" row.
     ''' </summary>
     Private Function SetAvailableTargetType(groupId As String) As deviceAndAppManagementAssignmentTarget.GroupType
-        If Assignments.Items.Where(Function(x) x.target.groupId = groupId).Any(Function(y) y.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.groupAssignment) Then
+        If Assignments.Items.Where(Function(x) x.target.groupId = groupId).Any(Function(y) y.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup) Then
 
-            Return deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignment
+            Return deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup
         Else
-            Return deviceAndAppManagementAssignmentTarget.GroupType.groupAssignment
+            Return deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup
         End If
     End Function
 

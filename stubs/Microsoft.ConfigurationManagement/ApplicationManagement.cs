@@ -415,7 +415,7 @@ namespace Microsoft.ConfigurationManagement.ApplicationManagement
 
 namespace Microsoft.ConfigurationManagement.ApplicationManagement.MsiInstaller
 {
-    public class MsiInstaller : Installer
+    public class MsiInstaller : ScriptInstaller
     {
     }
 }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net.Http;
 using System.Threading;
 using System.Threading.Tasks;
@@ -32,16 +33,17 @@ namespace AlroRex.Tests
             public VelverenLogger CreateInstance(string param) => new VelverenLogger(param, () => new VelverenLoggerConfiguration());
         }
 
-        /// <summary>Records the tenants it is connected to and answers with a one-app install status report.</summary>
+        /// <summary>Records the tenants it is connected to and answers with a one-app install status report and the inventory rows that a test sets.</summary>
         private sealed class ReportRepository : IIntuneReportRepository
         {
             public readonly List<Guid> Connected = new List<Guid>();
+            public readonly List<DetectedApp> Inventory = new List<DetectedApp>();
             public Task<IEnumerable<string>> Connect(Guid tenantId) { Connected.Add(tenantId); return Task.FromResult<IEnumerable<string>>(new string[0]); }
             public Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(bool useCache, Guid tenantId) => Task.FromResult(new List<AppInstallationStatusItem>());
             public Task<List<Win32LoBApp>> GetCachedApplicationListAsync(bool useCache, Guid tenantId) => Task.FromResult(new List<Win32LoBApp>());
             public void ClearCache() => throw new NotSupportedException();
             public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => Task.FromResult<IEnumerable<AppInstallationStatusItem>>(new[] { new AppInstallationStatusItem { DisplayName = "Foo Reader" } });
-            public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => Task.FromResult(new List<DetectedApp>());
+            public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => Task.FromResult(Inventory);
             public Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
@@ -75,6 +77,48 @@ namespace AlroRex.Tests
             // The refreshed install status is what the repository's cached reads find.
             var stored = Assert.Single(databases.GetOrCreate(configured.Id).GetCollection<AppInstallationStatusItem>("AppInstallStatus").FindAll());
             Assert.Equal("Foo Reader", stored.DisplayName);
+        }
+
+        private static AppInventoryRowDataItem Row(string key, string name, string version, string device) => new AppInventoryRowDataItem
+        {
+            ApplicationKey = key, ApplicationName = name, ApplicationVersion = version, deviceName = device, platform = "Windows"
+        };
+
+        private static ManagedApp Product(string name, string vendor) => new ManagedApp { ApplicationName = name, VendorName = vendor, SqlIncludeFilter = name + "%", SqlVersionInclude = "%" };
+
+        [Fact]
+        public async Task Refresh_stores_one_entry_per_key_split_by_the_catalogues_and_an_empty_report_clears_them()
+        {
+            var loggers = new Loggers();
+            var events = new EventAggregator();
+            var databases = new IntuneReportDatabaseFactory(loggers);
+            var tenantId = Guid.NewGuid();
+            // The catalogues of the two product types: the scan's apps and its updates.
+            using var catalogues = events.Subscribe<GetSupportedProductsRequest>(request => request.Completion.TrySetResult(
+                request.ProductType == ProductType.IntuneUpdate ? new List<ManagedApp> { Product("Bar Tool", "Fabrikam") } : new List<ManagedApp> { Product("Foo Reader", "Contoso") }));
+            var reader = new IntuneReportRepository(null, null, null, new Registry(@"SOFTWARE\AlroRexTests"), loggers, events, databases);
+            var inventory = new ReportRepository();
+            var service = new IntuneReportBackgroundService(inventory, new Registry(@"SOFTWARE\AlroRexTests"), events, null, loggers, databases);
+
+            // Two versions of one app on two devices; a device reported twice for one key counts once.
+            inventory.Inventory.AddRange(new[] { Row("k1", "Foo Reader 1.0", "1.0", "DEV1"), Row("k1", "Foo Reader 1.0", "1.0", "dev1"), Row("k2", "Foo Reader 2.0", "2.0", "DEV2"), Row("k3", "Bar Tool", "3.1", "DEV2"), Row("k4", "Unlisted", "1", "DEV1") });
+            await service.GenerateReportForTenantAsync(tenantId, false, CancellationToken.None);
+
+            var app = Assert.Single(await reader.GetDetectedApps(true, tenantId, ProductType.IntuneApp));
+            Assert.Equal(("Foo Reader", "Contoso", 2), (app.ApplicationName, app.VendorName, app.Count));
+            var devices = await reader.GetDeviceInstancesAsync(tenantId, "Foo Reader", ProductType.IntuneApp);
+            Assert.Equal(new[] { "DEV1 Foo Reader 1.0 1.0 k1", "DEV2 Foo Reader 2.0 2.0 k2" },
+                devices.Select(d => $"{d.DeviceName} {d.ApplicationName} {d.ApplicationVersion} {d.ApplicationKey}").OrderBy(d => d));
+            var update = Assert.Single(await reader.GetDetectedApps(true, tenantId, ProductType.IntuneUpdate));
+            Assert.Equal(("Bar Tool", "Fabrikam", 1), (update.ApplicationName, update.VendorName, update.Count));
+            Assert.Empty(await reader.GetDeviceInstancesAsync(tenantId, "Bar Tool", ProductType.IntuneApp));
+
+            // An empty report leaves nothing of the earlier one.
+            inventory.Inventory.Clear();
+            await service.GenerateReportForTenantAsync(tenantId, false, CancellationToken.None);
+            var database = databases.GetOrCreate(tenantId);
+            Assert.Equal(new[] { 0, 0, 0, 0 }, new[] { "AppInventoryApps", "AppInventoryAppsDevices", "AppInventoryUpdates", "AppInventoryUpdatesDevices" }.Select(name => database.GetCollection(name).Count()));
+            Assert.Empty(await reader.GetDeviceInstancesAsync(tenantId, "Foo Reader", ProductType.IntuneApp));
         }
 
         [Fact]

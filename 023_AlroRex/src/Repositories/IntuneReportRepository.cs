@@ -227,6 +227,54 @@ namespace AlroRex.Repositories
         }
 
         /// <summary>
+        /// Aggregates the app inventory rows into one entry per application key, with the key's
+        /// device instances and their count, for the keys whose name, version and platform match a
+        /// product of the supported-products catalogue. The entry takes the name and vendor of the
+        /// first matching product, which is the name the cached reads are asked for; rows that
+        /// match no product are left out.
+        /// </summary>
+        /// <param name="inventory">The rows of <see cref="GetAppInventoryRawData"/>.</param>
+        /// <param name="catalogue">The supported products of one product type.</param>
+        public static List<AggregatedAppInventoryEntry> AggregateAppInventory(IEnumerable<TordeNia.Intune.DetectedApp> inventory, List<ManagedApp> catalogue)
+        {
+            var entries = new List<AggregatedAppInventoryEntry>();
+            // Keys are grouped ignoring case, as the device instance reads match them.
+            foreach (var rows in inventory.OfType<AppInventoryRowDataItem>().GroupBy(row => row.ApplicationKey, StringComparer.OrdinalIgnoreCase))
+            {
+                var first = rows.First();
+                var product = ManagedApp.TestIsManagedApp(catalogue, first.ApplicationName, first.ApplicationVersion, first.platform).FirstOrDefault();
+                if (product == null)
+                {
+                    continue;
+                }
+
+                var devices = rows.Select(row => new DeviceAppInstance
+                {
+                    ApplicationKey = rows.Key,
+                    DeviceName = row.deviceName,
+                    ApplicationName = row.ApplicationName,
+                    ApplicationVersion = row.ApplicationVersion,
+                    OSVersion = row.OSVersion,
+                    EmailAddress = row.EmailAddress,
+                    Platform = row.platform
+                }).Distinct(new DeviceAppInstanceComparer()).ToList();
+
+                entries.Add(new AggregatedAppInventoryEntry
+                {
+                    ApplicationKey = rows.Key,
+                    ApplicationName = product.ApplicationName,
+                    ApplicationVersion = first.ApplicationVersion,
+                    VendorName = product.VendorName,
+                    Platform = first.platform,
+                    DeviceCount = devices.Count,
+                    Devices = devices
+                });
+            }
+
+            return entries;
+        }
+
+        /// <summary>
         /// Method to capture detected apps information.
         /// </summary>
         /// <param name="useCache">Indicates whether to use the cache or not.</param>

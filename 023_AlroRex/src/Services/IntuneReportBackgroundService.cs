@@ -2,15 +2,21 @@ using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
 using AlroRex.Helpers;
+using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using TallaLin.Interfaces;
+using LiteDB;
+using TordeNia;
+using TordeNia.ApplicationDiscovery;
 using TordeNia.Intune;
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using velveren.Logger.Extensions;
+using static PelbeFen.Enums;
 
 namespace AlroRex.Services
 {
@@ -104,15 +110,46 @@ namespace AlroRex.Services
                 var installStatus = await _reportRepository.GetAppInstallStatus(useCache).ConfigureAwait(false);
                 var inventory = await _reportRepository.GetAppInventoryRawData(useCache).ConfigureAwait(false);
                 // The install status is what the repository's cached reads take from the tenant's database.
-                var installStatusCollection = _databaseFactory.GetOrCreate(tenantId).GetCollection<AppInstallationStatusItem>(IntuneReportDatabaseHelper.AppInstallStatusCollection);
+                var database = _databaseFactory.GetOrCreate(tenantId);
+                var installStatusCollection = database.GetCollection<AppInstallationStatusItem>(IntuneReportDatabaseHelper.AppInstallStatusCollection);
                 installStatusCollection.DeleteAll();
                 installStatusCollection.InsertBulk(installStatus ?? Enumerable.Empty<AppInstallationStatusItem>());
-                _baseBackgroundServiceLogger.LogDebug($"Intune reports of tenant {tenantId} refreshed: {installStatus?.Count() ?? 0} install status items, {inventory?.Count ?? 0} detected apps.");
+                // The app inventory is what the scan reads: the apps and updates collections take
+                // the rows that match the Intune apps and Intune updates catalogues.
+                var apps = await StoreAppInventoryAsync(database, inventory, ProductType.IntuneApp, IntuneReportDatabaseHelper.AppInventoryAppsCollection, IntuneReportDatabaseHelper.AppInventoryAppsDevicesCollection).ConfigureAwait(false);
+                var updates = await StoreAppInventoryAsync(database, inventory, ProductType.IntuneUpdate, IntuneReportDatabaseHelper.AppInventoryUpdatesCollection, IntuneReportDatabaseHelper.AppInventoryUpdatesDevicesCollection).ConfigureAwait(false);
+                _baseBackgroundServiceLogger.LogDebug($"Intune reports of tenant {tenantId} refreshed: {installStatus?.Count() ?? 0} install status items, {inventory?.Count ?? 0} detected apps, {apps} supported apps and {updates} supported updates.");
             }
             finally
             {
                 _reportLock.Release();
             }
+        }
+
+        /// <summary>
+        /// Replaces a product type's app inventory collections with the report rows aggregated
+        /// against that product type's supported-products catalogue, and returns the number of
+        /// entries stored.
+        /// </summary>
+        private async Task<int> StoreAppInventoryAsync(LiteDatabase database, List<DetectedApp> inventory, ProductType productType, string entriesCollectionName, string devicesCollectionName)
+        {
+            var catalogue = new List<ManagedApp>();
+            // An empty report matches nothing, so the catalogue is asked for only when there are rows.
+            if (inventory?.Count > 0)
+            {
+                var request = new GetSupportedProductsRequest(productType);
+                _eventAggregator.Publish(request);
+                catalogue = await request.Completion.Task.ConfigureAwait(false);
+            }
+
+            var entries = IntuneReportRepository.AggregateAppInventory(inventory ?? new List<DetectedApp>(), catalogue);
+            var entriesCollection = database.GetCollection<AggregatedAppInventoryEntry>(entriesCollectionName);
+            var devicesCollection = database.GetCollection<DeviceAppInstance>(devicesCollectionName);
+            entriesCollection.DeleteAll();
+            devicesCollection.DeleteAll();
+            entriesCollection.InsertBulk(entries);
+            devicesCollection.InsertBulk(entries.SelectMany(entry => entry.Devices));
+            return entries.Count;
         }
     }
 }

@@ -357,6 +357,11 @@ public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     }
 
     /// <summary>
+    /// The lowest severity the settings program writes to its log.
+    /// </summary>
+    public VellaRix.Logger.Severity MinimumSeverity { get; set; } = VellaRix.Logger.Severity.Debug;
+
+    /// <summary>
     /// Gets the maximum limit for log size retrieved from the registry.
     /// </summary>
     public int LogMaxSizeLimit => ReadLogLimitFromRegistry("MaxLogSize");
@@ -451,6 +456,21 @@ public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     /// Gets or Sets whether items under the threshold should be enrolled as metadata only.
     /// </summary>
     public bool AutoEnrollUnderThresholdAsMetadataOnly { get; set; }
+
+    /// <summary>
+    /// The options given to products that the SCCM database scan enrols, as the scan dialogs read them.
+    /// </summary>
+    public bool AutoEnrollDeleteShortcutsForUpdates { get; set; }
+    public bool AutoEnrollDisableUpdaterForUpdates { get; set; }
+    public bool AutoEnrollCreateLogForUpdates { get; set; }
+    public bool AutoEnrollKillProcessForUpdates { get; set; }
+    public bool AutoEnrollSkipInstallForUpdates { get; set; }
+    public bool AutoEnrollDeleteShortcutsForApplications { get; set; }
+    public bool AutoEnrollDisableUpdaterForApplications { get; set; }
+    public bool AutoEnrollCreateLogForApplications { get; set; }
+    public bool AutoEnrollAddProcessForApplications { get; set; }
+    public bool AutoEnrollKillProcessForApplications { get; set; }
+    public bool AutoEnrollSkipInstallForApplications { get; set; }
 
     /// <summary>
     /// Gets or Sets a delay for application upgrades.

@@ -1,5 +1,5 @@
-using VelbeMex.DataAccess;
-using VelbeMex.Model;
+using AlroRex.ConfigMgr;
+using TordeNia.ConfigMgr;
 using VelbeMex.View.Services;
 using VelbeMex.Wrapper;
 using static PelbeFen.Enums;
@@ -58,7 +58,7 @@ namespace VelbeMex.ViewModel
     }
     private async Task LoadAsync()
     {
-      _configMgrDbHelper = new ConfigMgrDbHelper( _settings );
+      _configMgrDbHelper = new ConfigMgrDbHelper( _settings.Model );
       // A connection that is not Open shows the error and sets DialogResult to false.
       if(_configMgrDbHelper.ConnectionState != ConnectionState.Open )
       {

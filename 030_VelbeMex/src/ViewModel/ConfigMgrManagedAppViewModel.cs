@@ -1,7 +1,7 @@
 using VelbeMex.Model;
 using VelbeMex.View.Services;
 using VelbeMex.Wrapper;
-using LanviNor;
+using AlroRex.Settings;
 using RallaTix_CsvFactory;
 using PelbeFen;
 using Prism.Commands;
@@ -13,7 +13,8 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Data;
 using System.Windows.Input;
-using VelbeMex.DataAccess;
+using AlroRex.ConfigMgr;
+using TordeNia;
 using Microsoft.Win32;
 using VelbeMex.View;
 using static PelbeFen.Enums;
@@ -23,7 +24,7 @@ namespace VelbeMex.ViewModel
 	public class ConfigMgrManagedAppViewModel : ViewModelBase
 	{
 		#region Fields
-		private readonly IEnumerable<ConfigMgrManagedApp> currentManagedApps;
+		private readonly IEnumerable<ManagedApp> currentManagedApps;
 		private readonly ICollectionView managedAppView;
 		private bool? _allAppsSelected = false;
 		private bool? _dialogResult;
@@ -33,7 +34,7 @@ namespace VelbeMex.ViewModel
 		#endregion
 
 		#region Constructors
-		public ConfigMgrManagedAppViewModel(IEnumerable<ConfigMgrManagedApp> configMgrManagedApps, CoreSettings settings)
+		public ConfigMgrManagedAppViewModel(IEnumerable<ManagedApp> configMgrManagedApps, CoreSettings settings)
 		{
 			this.MessageDialogService = new MessageDialogService();
 
@@ -46,7 +47,7 @@ namespace VelbeMex.ViewModel
 
 			// The filter wrapper must exist before the view's Filter predicate is attached,
 			// because that predicate reads it.
-			this.Filter = new ConfigMgrManagedAppFilterWrapper(new ConfigMgrManagedAppFilter());
+			this.Filter = new ConfigMgrManagedAppFilterWrapper(new ManagedAppFilter());
 			this.Filter.PropertyChanged += Wrapper_PropertyChanged;
 
 			// Set the variable on
@@ -286,7 +287,7 @@ namespace VelbeMex.ViewModel
 			// both a username and a password that are not blank.
 			return (!string.IsNullOrWhiteSpace(Settings.ScanSccmServerName)
 				&& !string.IsNullOrWhiteSpace(Settings.ScanSccmDatabaseName)
-				&& (Settings.ScanSccmConnectionMethod == CoreSettings.ScanSccmAuthMethod.WindowsAuth ||
+				&& (Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.CurrentUser ||
 				 ((!(string.IsNullOrWhiteSpace(Settings.ScanSccmUsername))) &&
 				  (!(string.IsNullOrWhiteSpace(Settings.ScanSccmPassword))))));
 		}
@@ -436,7 +437,7 @@ namespace VelbeMex.ViewModel
 			// return below.
 			Mouse.OverrideCursor = Cursors.Wait;
 
-			this.configMgrDbHelper = new ConfigMgrDbHelper(this.Settings);
+			this.configMgrDbHelper = new ConfigMgrDbHelper(this.Settings.Model);
 
 			// The connection is checked before the using block, so a failed helper is never
 			// queried.
@@ -504,7 +505,7 @@ namespace VelbeMex.ViewModel
 						{
 							Enabled = (bool)this.Settings.GetType().GetProperty(option.ToString()).GetValue(this.Settings, null),
 							Option = option.ToString(),
-							OptionDescription = GetEnumDescription(option)
+							OptionDescription = option.GetDescription()
 						}));
 			}
 
@@ -522,7 +523,7 @@ namespace VelbeMex.ViewModel
 						{
 							Enabled = (bool)this.Settings.GetType().GetProperty(option.ToString()).GetValue(this.Settings, null),
 							Option = option.ToString(),
-							OptionDescription = GetEnumDescription(option)
+							OptionDescription = option.GetDescription()
 						}));
 			}
 

@@ -1,4 +1,4 @@
-using VelbeMex.Model;
+using TordeNia.ConfigMgr;
 
 namespace VelbeMex.Wrapper
 {

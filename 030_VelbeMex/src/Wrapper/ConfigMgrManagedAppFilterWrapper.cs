@@ -1,6 +1,6 @@
 namespace VelbeMex.Wrapper
 {
-    public class ConfigMgrManagedAppFilterWrapper : ModelWrapper<Model.ConfigMgrManagedAppFilter>
+    public class ConfigMgrManagedAppFilterWrapper : ModelWrapper<TordeNia.ManagedAppFilter>
     {        
         #region Public Properties
 
@@ -32,7 +32,7 @@ namespace VelbeMex.Wrapper
 
         #region Constructor
 
-        public ConfigMgrManagedAppFilterWrapper(Model.ConfigMgrManagedAppFilter model) : base(model)
+        public ConfigMgrManagedAppFilterWrapper(TordeNia.ManagedAppFilter model) : base(model)
         {
 
         }

@@ -6,7 +6,7 @@ namespace VelbeMex.Wrapper
     /// Wraps ConfigMgrManagedApp. The Sql properties and SqlSearchTarget pass straight through to
     /// the model properties of the same names.
     /// </summary>
-    public class ConfigMgrManagedAppWrapper : ModelWrapper<Model.ConfigMgrManagedApp>
+    public class ConfigMgrManagedAppWrapper : ModelWrapper<TordeNia.ManagedApp>
     {
         #region Public Properties
 
@@ -24,8 +24,8 @@ namespace VelbeMex.Wrapper
 
         public bool IsAlreadyEnabled
         {
-            get { return GetValue<bool>(); }
-            set { SetValue(value); }
+            get { return GetValue<bool>(nameof(TordeNia.ManagedApp.IsSelected)); }
+            set { SetValue(value, nameof(TordeNia.ManagedApp.IsSelected)); OnPropertyChanged(); }
         }
 
         public string SqlExcludeFilter
@@ -40,9 +40,9 @@ namespace VelbeMex.Wrapper
             set { SetValue(value); }
         }
 
-        public Enums.SQLSearchTargets SqlSearchTarget
+        public evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets SqlSearchTarget
         {
-            get { return GetValue<Enums.SQLSearchTargets>(); }
+            get { return GetValue<evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets>(); }
             set { SetValue(value); }
         }
 
@@ -81,7 +81,7 @@ namespace VelbeMex.Wrapper
 
         #region Constructor
 
-        public ConfigMgrManagedAppWrapper(Model.ConfigMgrManagedApp model) : base(model)
+        public ConfigMgrManagedAppWrapper(TordeNia.ManagedApp model) : base(model)
         {
 
         }

@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using static LanviNor.CoreSettings;
+using static PelbeFen.Enums;
 
 namespace VelbeMex.Wrapper
 {
@@ -7,7 +7,7 @@ namespace VelbeMex.Wrapper
     /// Wraps CoreSettings for the database scan and auto-enrol options. Property names must match
     /// CoreSettings members exactly for the reflection lookup in ModelWrapper.
     /// </summary>
-    public class DbScanSettingWrapper : ModelWrapper<LanviNor.CoreSettings>
+    public class DbScanSettingWrapper : ModelWrapper<AlroRex.Settings.CoreSettings>
     {
         #region Public Properties
 
@@ -147,7 +147,7 @@ namespace VelbeMex.Wrapper
 
         #region Constructor
 
-        public DbScanSettingWrapper(LanviNor.CoreSettings model) : base(model)
+        public DbScanSettingWrapper(AlroRex.Settings.CoreSettings model) : base(model)
         {
 
         }
@@ -206,7 +206,7 @@ namespace VelbeMex.Wrapper
                 // Username and password are required only for Sql authentication. Under any other
                 // method a blank value is accepted.
                 case nameof(ScanSccmUsername):
-                    if (ScanSccmConnectionMethod == ScanSccmAuthMethod.Sql)
+                    if (ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser)
                     {
                         if (string.IsNullOrWhiteSpace(ScanSccmUsername))
                         {
@@ -216,7 +216,7 @@ namespace VelbeMex.Wrapper
                     break;
 
                 case nameof(ScanSccmPassword):                    
-                    if (ScanSccmConnectionMethod == ScanSccmAuthMethod.Sql)
+                    if (ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser)
                     {
                         if (string.IsNullOrWhiteSpace(ScanSccmPassword))
                         {

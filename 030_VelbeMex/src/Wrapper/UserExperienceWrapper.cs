@@ -1,6 +1,7 @@
 using static PelbeFen.Enums;
 using System.Collections.Generic;
-using VelbeMex.Model;
+using TordeNia.ConfigMgr;
+using InstallationBehavior = evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior;
 
 namespace VelbeMex.Wrapper
 {
@@ -141,7 +142,7 @@ namespace VelbeMex.Wrapper
         // Any read of a per-user install also locks logon requirement and user interaction
         // editing, including reads made from the LogonRequirement getter and from validation.
         var tempValue = GetValue<InstallationBehavior>(nameof(InstallationBehavior));
-        if(tempValue == InstallationBehavior.InstallForUser)
+        if(tempValue == InstallationBehavior.User)
         {
           CanEditLogonRequirement = false;
           CanEditUserInteraction = false;
@@ -156,13 +157,13 @@ namespace VelbeMex.Wrapper
       {
         var tempValue = GetValue<LogonRequirement>(nameof(LogonRequirement));
         // Reading these two combinations turns user interaction off and locks it.
-        if( tempValue == LogonRequirement.WhetherOrNotUserIsLoggedOn && InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser)
+        if( tempValue == LogonRequirement.LoggedOnOrOff && InstallationBehavior == InstallationBehavior.Any)
         {
           CanEditUserInteraction = false;
           AllowUserInteraction = false;
         }
 
-        if( tempValue == LogonRequirement.OnlyWhenNoUserIsLoggedOn && InstallationBehavior == InstallationBehavior.InstallForSystem )
+        if( tempValue == LogonRequirement.NoUserLoggedOn && InstallationBehavior == InstallationBehavior.System )
         {
           CanEditUserInteraction = false;
           AllowUserInteraction = false;
@@ -191,15 +192,15 @@ namespace VelbeMex.Wrapper
     #region Validation
         /// <summary>
         /// Runs when the install context changes. A per-user install fixes logon to
-        /// OnlyWhenUserIsLoggedOn, allows interaction but locks it, and sets all three inherit
+        /// OnlyLoggedOn, allows interaction but locks it, and sets all three inherit
         /// flags.
         /// </summary>
         private void ValidateInstallationBehavior()
         {
             switch (InstallationBehavior)
             {
-                case InstallationBehavior.InstallForUser:
-                    LogonRequirement = LogonRequirement.OnlyWhenUserIsLoggedOn;
+                case InstallationBehavior.User:
+                    LogonRequirement = LogonRequirement.OnlyLoggedOn;
                     CanEditLogonRequirement = false;
                     AllowUserInteraction = true;
                     CanEditUserInteraction = false;
@@ -208,12 +209,12 @@ namespace VelbeMex.Wrapper
                     InheritAllowUserInteraction = true;
                     break;
 
-                case InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser:
+                case InstallationBehavior.Any:
                     CanEditLogonRequirement = true;
 
                     switch( LogonRequirement )
                     {
-                        case LogonRequirement.WhetherOrNotUserIsLoggedOn:
+                        case LogonRequirement.LoggedOnOrOff:
                             AllowUserInteraction = false;
                             CanEditUserInteraction = false;
                             InheritLogonRequirement = true;
@@ -221,9 +222,9 @@ namespace VelbeMex.Wrapper
                             break;
 
                         // This combination is not kept: it is switched to
-                        // WhetherOrNotUserIsLoggedOn.
-                        case LogonRequirement.OnlyWhenNoUserIsLoggedOn:
-                            LogonRequirement = LogonRequirement.WhetherOrNotUserIsLoggedOn;
+                        // LoggedOnOrOff.
+                        case LogonRequirement.NoUserLoggedOn:
+                            LogonRequirement = LogonRequirement.LoggedOnOrOff;
                             break;
 
                         default:
@@ -244,27 +245,27 @@ namespace VelbeMex.Wrapper
             }
         }
     /// <summary>
-    /// Returns an error text only for OnlyWhenNoUserIsLoggedOn with a system-or-user install. Every
+    /// Returns an error text only for NoUserLoggedOn with a system-or-user install. Every
     /// other case adjusts the interaction flags and returns null.
     /// </summary>
     private string ValidateLogonRequirement()
     {
       switch( LogonRequirement )
       {
-        case LogonRequirement.OnlyWhenUserIsLoggedOn:
-          if( InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser )
+        case LogonRequirement.OnlyLoggedOn:
+          if( InstallationBehavior == InstallationBehavior.Any )
           {
             AllowUserInteraction = false;
             CanEditUserInteraction = true;
           }
-          else if( InstallationBehavior == InstallationBehavior.InstallForSystem )
+          else if( InstallationBehavior == InstallationBehavior.System )
           {
             AllowUserInteraction = false;
             CanEditUserInteraction = true;
           }
           break;
-        case LogonRequirement.WhetherOrNotUserIsLoggedOn:
-          if( InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser )
+        case LogonRequirement.LoggedOnOrOff:
+          if( InstallationBehavior == InstallationBehavior.Any )
           {
             AllowUserInteraction = false;
             CanEditUserInteraction = false;
@@ -275,8 +276,8 @@ namespace VelbeMex.Wrapper
             CanEditUserInteraction = true;
           }
           break;
-        case LogonRequirement.OnlyWhenNoUserIsLoggedOn:
-          if(InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser)
+        case LogonRequirement.NoUserLoggedOn:
+          if(InstallationBehavior == InstallationBehavior.Any)
           {
             CanEditUserInteraction = true;
             return "Not a valid User Experience configuration";
@@ -323,7 +324,7 @@ namespace VelbeMex.Wrapper
         // Under a per-user install, changing the inherited install setting clears the two
         // dependent inherit flags. Other install contexts leave them untouched.
         case nameof( InheritInstallationBehavior ):
-          if( InstallationBehavior != InstallationBehavior.InstallForUser )
+          if( InstallationBehavior != InstallationBehavior.User )
             break;
           InheritLogonRequirement = false;
           InheritAllowUserInteraction = false;
@@ -333,13 +334,13 @@ namespace VelbeMex.Wrapper
           // These two checks require different install contexts, so at most one message is
           // yielded.
           if( InheritInstallationBehavior && !InheritAllowUserInteraction 
-              && InstallationBehavior == InstallationBehavior.InstallForUser )
+              && InstallationBehavior == InstallationBehavior.User )
           {
             yield return "You must inherit User Interaction if a User based install is selected";           
           }
           if( InheritInstallationBehavior && !InheritAllowUserInteraction
-             && InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser
-              && LogonRequirement == LogonRequirement.WhetherOrNotUserIsLoggedOn )
+             && InstallationBehavior == InstallationBehavior.Any
+              && LogonRequirement == LogonRequirement.LoggedOnOrOff )
           {
             yield return "You must inherit User Interaction if system or user install is selected";
           }
@@ -349,12 +350,12 @@ namespace VelbeMex.Wrapper
         case nameof( InheritLogonRequirement ):
           // Only a per-user or a system-or-user install demands an inherited logon requirement.
           if( InheritInstallationBehavior && !InheritLogonRequirement 
-              && InstallationBehavior == InstallationBehavior.InstallForUser )
+              && InstallationBehavior == InstallationBehavior.User )
           {
             yield return "You must inherit Logon Requirement if a User based install is selected";
           }
           else if( InheritInstallationBehavior && !InheritLogonRequirement 
-              && InstallationBehavior == InstallationBehavior.InstallForSystemIfResourceIsDeviceOtherwiseInstallForUser )
+              && InstallationBehavior == InstallationBehavior.Any )
           {
             yield return "You must inherit Logon Requirement if system or user install is selected";
           }
