@@ -1,5 +1,6 @@
 using Microsoft.AspNet.SignalR;
 using Microsoft.Owin;
+using Newtonsoft.Json.Serialization;
 
 using Owin;
 
@@ -64,6 +65,8 @@ namespace AlroRex.ConfigApi
 
             // Configure Web API
             var config = new HttpConfiguration();
+            // Read and write [Serializable] types (CoreSettings) by their properties, as the clients' JsonConvert does.
+            ((DefaultContractResolver)config.Formatters.JsonFormatter.SerializerSettings.ContractResolver).IgnoreSerializableAttribute = true;
 
             // Override the default controller activator to resolve controllers from ASP.NET Core's service provider
             config.Services.Replace(

@@ -101,8 +101,8 @@ namespace AlroRex.ConfigApi.Controllers
                     nextSync = _syncScheduleService?.GetNextSyncDate();
                 }
 
-                // One snapshot feeds both lists, so a run can't show up as both active and queued
-                // from two separate reads.
+                // One snapshot feeds the three lists, so a run can't show up in two of them from
+                // separate reads.
                 var snapshot = _runMonitor?.Snapshot() ?? Array.Empty<SyncRunInfoDto>();
 
                 return Ok(new SyncStatusDto
@@ -111,10 +111,17 @@ namespace AlroRex.ConfigApi.Controllers
                     LastSettingsSavedIso = string.IsNullOrWhiteSpace(lastSaved) ? null : lastSaved,
                     NextSyncDateIso = nextSync.HasValue ? nextSync.Value.ToString("s", CultureInfo.InvariantCulture) : null,
                     ActiveRuns = snapshot.Where(r => r.State == SyncRunState.Active).ToList(),
-                    QueuedRuns = snapshot.Where(r => r.State == SyncRunState.Queued).ToList()
+                    QueuedRuns = snapshot.Where(r => r.State == SyncRunState.Queued).ToList(),
+                    FailedRuns = snapshot.Where(r => r.State == SyncRunState.Failed).ToList()
                 });
             }, "while getting sync status").ConfigureAwait(false);
         }
+
+        [HttpPost]
+        [Authorize]
+        [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
+        [Route("status/recalculate")]
+        public Task<IHttpActionResult> RecalculateStatus() => GetStatus(recalculate: true);
 
         /// <summary>
         /// Requests cancellation of an Active or Queued executed sync run.
