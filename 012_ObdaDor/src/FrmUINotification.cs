@@ -29,8 +29,8 @@ namespace ObdaDor
         /// This seven-day default applies only when the settings file has no DeferUntil.
         /// </summary>
         private DateTime DeferUntil { get; set; } = DateTime.Now.AddDays(7);
-        private ScriptRunnerEnums.EngineMode ExpliciteIntent { get; set; } = ScriptRunnerEnums.EngineMode.Detect;
-        private ScriptRunnerEnums.EngineMode InstallationMode { get; set; } = ScriptRunnerEnums.EngineMode.Detect;
+        private ScriptRunnerEnums.EngineMode ExpliciteIntent { get; set; } = ScriptRunnerEnums.EngineMode.UpdateInstallation;
+        private ScriptRunnerEnums.EngineMode InstallationMode { get; set; } = ScriptRunnerEnums.EngineMode.UpdateInstallation;
         private string Language { get; set; } = Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName;
         private NotificationPolicy NotificationPolicy { get; } = new NotificationPolicy();
         private string OrganizationName { get; set; } = "Your organization";
@@ -53,12 +53,12 @@ namespace ObdaDor
 
             IsForTesting = true;
             Language = expliciteLanguage;
-            // EngineMode.None stands for install here, matching InstallationModeShortName.
+            // EngineMode.AppInstallation stands for install here, matching InstallationModeShortName.
             ExpliciteIntent = expliciteIntent switch
             {
-                "Install" => ScriptRunnerEnums.EngineMode.None,
-                "Uninstall" => ScriptRunnerEnums.EngineMode.Uninstall,
-                _ => ScriptRunnerEnums.EngineMode.Detect,
+                "Install" => ScriptRunnerEnums.EngineMode.AppInstallation,
+                "Uninstall" => ScriptRunnerEnums.EngineMode.AppUninstallation,
+                _ => ScriptRunnerEnums.EngineMode.UpdateInstallation,
             };
             SessionId = Process.GetCurrentProcess().SessionId;
         }
@@ -70,10 +70,10 @@ namespace ObdaDor
             {
                 return InstallationMode switch
                 {
-                    ScriptRunnerEnums.EngineMode.None => "Install",
-                    ScriptRunnerEnums.EngineMode.Uninstall => "Uninstall",
-                    ScriptRunnerEnums.EngineMode.RegCleanup => "Registry Cleanup",
-                    ScriptRunnerEnums.EngineMode.Detect => "Update",
+                    ScriptRunnerEnums.EngineMode.AppInstallation => "Install",
+                    ScriptRunnerEnums.EngineMode.AppUninstallation => "Uninstall",
+                    ScriptRunnerEnums.EngineMode.ClearStaledRegistryHooks => "Registry Cleanup",
+                    ScriptRunnerEnums.EngineMode.UpdateInstallation => "Update",
                     _ => "Unknown",
                 };
             }
@@ -87,7 +87,7 @@ namespace ObdaDor
         {
             get
             {
-                if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.Defer)
+                if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                 {
                     if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count)
                     {
@@ -96,7 +96,7 @@ namespace ObdaDor
                             return true;
                         }
                     }
-                    else if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Date)
+                    else if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline)
                     {
                         if (DeferUntil <= DateTime.Now)
                         {
@@ -285,7 +285,7 @@ namespace ObdaDor
 
             TxtBxPolicy.Text = ReplaceToken(_intentStrings.MainText);
 
-            if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.Defer)
+            if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
             {
                 if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count && NotificationPolicy.DeferPolicy.DeferCount > 0)
                 {
@@ -297,7 +297,7 @@ namespace ObdaDor
                         TxtBxPolicyDeferCount.Text = TxtBxPolicyDeferCount.Text + " ";
                     }
                 }
-                else if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Date && DeferUntil > DateTime.Now)
+                else if (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline && DeferUntil > DateTime.Now)
                 {
                     TxtBxPolicyDeferCount.Text = ReplaceToken(_intentStrings.DeferralPolicyDate);
                     if (!TxtBxPolicyDeferCount.Text.EndsWith(" "))
@@ -322,7 +322,7 @@ namespace ObdaDor
 
             // The defer wording is shown only while deferral remains. This matches Timer_Tick,
             // which proceeds on timeout once deferral is used up.
-            if (NotificationPolicy.DeferPolicy.DefaultAction == ScriptRunnerEnums.DeferPolicyDefaultAction.Defer && !IsLastNotification)
+            if (NotificationPolicy.DeferPolicy.DefaultAction == ScriptRunnerEnums.DeferPolicyDefaultAction.Snooze && !IsLastNotification)
             {
                 // This notification has a Defer/Snooze default action
                 TxtBxPolicyDeferCount.Text += ReplaceToken(_intentStrings.DefaultActionDefer);
@@ -360,12 +360,12 @@ namespace ObdaDor
                 Application.Exit();
             }
 
-            // IgnoreFocusAssist always shows the form. RespectFocusAssist always cancels it. Any
+            // ShowNotification always shows the form. DiscardNotification always cancels it. Any
             // other policy cancels only while deferral remains, so the last notification is shown
             // even when Focus Assist is on.
-            if (IsFocusAssistEnabled() && !IsForTesting && (NotificationPolicy.FocusAssistPolicy != ScriptRunnerEnums.FocusAssistPolicy.IgnoreFocusAssist))
+            if (IsFocusAssistEnabled() && !IsForTesting && (NotificationPolicy.FocusAssistPolicy != ScriptRunnerEnums.FocusAssistPolicy.ShowNotification))
             {
-                if (NotificationPolicy.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.RespectFocusAssist || !IsLastNotification)
+                if (NotificationPolicy.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.DiscardNotification || !IsLastNotification)
                 {
                     WriteResult(GetUINotificationResultFolder(), SessionId, ErrorCode.DoNotDisturb);
                     UILogger.Write("Notification cancelled due to Focus Assist policy.", UILogger.Severity.Information);
@@ -383,15 +383,15 @@ namespace ObdaDor
             // RegCleanup and any unlisted mode use the install strings.
             switch (InstallationMode)
             {
-                case ScriptRunnerEnums.EngineMode.None:
+                case ScriptRunnerEnums.EngineMode.AppInstallation:
                     _intentStrings = _localizedStrings.InstallStrings;
                     break;
 
-                case ScriptRunnerEnums.EngineMode.Uninstall:
+                case ScriptRunnerEnums.EngineMode.AppUninstallation:
                     _intentStrings = _localizedStrings.UninstallStrings;
                     break;
 
-                case ScriptRunnerEnums.EngineMode.Detect:
+                case ScriptRunnerEnums.EngineMode.UpdateInstallation:
                     _intentStrings = _localizedStrings.UpdateStrings;
                     break;
 
@@ -499,11 +499,11 @@ namespace ObdaDor
         {
             return installationMode switch
             {
-                ScriptRunnerEnums.EngineMode.None => ScriptRunnerEnums.LocalizableString.CloseAndInstallButton,
-                ScriptRunnerEnums.EngineMode.Uninstall => ScriptRunnerEnums.LocalizableString.CloseAndUninstallButton,
-                ScriptRunnerEnums.EngineMode.RegCleanup => ScriptRunnerEnums.LocalizableString.CloseAndInstallButton,
-                ScriptRunnerEnums.EngineMode.Detect => ScriptRunnerEnums.LocalizableString.CloseAndUpdateButton,
-                _ => ScriptRunnerEnums.LocalizableString.CloseAndInstallButton,
+                ScriptRunnerEnums.EngineMode.AppInstallation => ScriptRunnerEnums.LocalizableString.closeandinstall,
+                ScriptRunnerEnums.EngineMode.AppUninstallation => ScriptRunnerEnums.LocalizableString.closeanduninstall,
+                ScriptRunnerEnums.EngineMode.ClearStaledRegistryHooks => ScriptRunnerEnums.LocalizableString.closeandinstall,
+                ScriptRunnerEnums.EngineMode.UpdateInstallation => ScriptRunnerEnums.LocalizableString.closeandupdate,
+                _ => ScriptRunnerEnums.LocalizableString.closeandinstall,
             };
         }
 
@@ -511,11 +511,11 @@ namespace ObdaDor
         {
             return installationMode switch
             {
-                ScriptRunnerEnums.EngineMode.None => ScriptRunnerEnums.LocalizableString.IgnoreAndInstallButton,
-                ScriptRunnerEnums.EngineMode.Uninstall => ScriptRunnerEnums.LocalizableString.IgnoreAndUninstallButton,
-                ScriptRunnerEnums.EngineMode.RegCleanup => ScriptRunnerEnums.LocalizableString.IgnoreAndInstallButton,
-                ScriptRunnerEnums.EngineMode.Detect => ScriptRunnerEnums.LocalizableString.IgnoreAndUpdateButton,
-                _ => ScriptRunnerEnums.LocalizableString.IgnoreAndInstallButton,
+                ScriptRunnerEnums.EngineMode.AppInstallation => ScriptRunnerEnums.LocalizableString.snoozeinstall,
+                ScriptRunnerEnums.EngineMode.AppUninstallation => ScriptRunnerEnums.LocalizableString.snoozeuninstall,
+                ScriptRunnerEnums.EngineMode.ClearStaledRegistryHooks => ScriptRunnerEnums.LocalizableString.snoozeinstall,
+                ScriptRunnerEnums.EngineMode.UpdateInstallation => ScriptRunnerEnums.LocalizableString.snoozeupdate,
+                _ => ScriptRunnerEnums.LocalizableString.snoozeinstall,
             };
         }
 
@@ -770,7 +770,7 @@ namespace ObdaDor
 
             // The snooze button is removed when no deferral is possible: the policy is not Defer,
             // the count is below 1, or DeferUntil has passed.
-            if (NotificationPolicy.Policy != ScriptRunnerEnums.NotificationPolicy.Defer || (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count && NotificationPolicy.DeferPolicy.DeferCount < 1) || NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Date && DeferUntil < DateTime.Now)
+            if (NotificationPolicy.Policy != ScriptRunnerEnums.NotificationPolicy.AllowDefer || (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count && NotificationPolicy.DeferPolicy.DeferCount < 1) || NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline && DeferUntil < DateTime.Now)
             {
                 BtnIgnore.Enabled = false;
                 tableLayoutPanel1.Controls.Remove(BtnIgnore);
@@ -807,7 +807,7 @@ namespace ObdaDor
                 BtnIgnore.Image = global::ObdaDor.Properties.Resources.snooze_white;
             }
 
-            LblConflictingApps.Text = evlaDex.Shared.Translator.Translate(Language, ScriptRunnerEnums.LocalizableString.AllConflictingApps);
+            LblConflictingApps.Text = evlaDex.Shared.Translator.Translate(Language, ScriptRunnerEnums.LocalizableString.allconflictingapps);
 
             string closeAndUpdateString = evlaDex.Shared.Translator.Translate(Language, GetCloseAndUpdateLocalizableString(InstallationMode));
             Graphics closeGraphics = BtnCloseAndUpdate.CreateGraphics();
@@ -868,11 +868,11 @@ namespace ObdaDor
                     UILogger.Write("The notification has timed out.", UILogger.Severity.Information);
                     // On timeout the form proceeds when the policy is Continue or no deferral is
                     // left. Otherwise it applies the configured default action.
-                    if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.Continue || (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count && NotificationPolicy.DeferPolicy.DeferCount < 1) || NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Date && DeferUntil < DateTime.Now)
+                    if (NotificationPolicy.Policy == ScriptRunnerEnums.NotificationPolicy.AutoClose || (NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Count && NotificationPolicy.DeferPolicy.DeferCount < 1) || NotificationPolicy.DeferPolicy.Policy == ScriptRunnerEnums.DeferPolicy.Deadline && DeferUntil < DateTime.Now)
                     {
                         CloseAndUpdate();
                     }
-                    else if (NotificationPolicy.DeferPolicy.DefaultAction == ScriptRunnerEnums.DeferPolicyDefaultAction.Defer)
+                    else if (NotificationPolicy.DeferPolicy.DefaultAction == ScriptRunnerEnums.DeferPolicyDefaultAction.Snooze)
                     {
                         SnoozeUpdate();
                     }
@@ -897,10 +897,10 @@ namespace ObdaDor
             try
             {
                 string formatted = string.Format("{0}{1}{2}{3}",
-                    span.Duration().Days > 0 ? string.Format("{0:0} {1}, ", span.Days, evlaDex.Shared.Translator.Translate(Language, span.Days == 1 ? ScriptRunnerEnums.LocalizableString.Day : ScriptRunnerEnums.LocalizableString.Days)) : string.Empty,
-                    span.Duration().Hours > 0 ? string.Format("{0:0} {1}, ", span.Hours, evlaDex.Shared.Translator.Translate(Language, span.Hours == 1 ? ScriptRunnerEnums.LocalizableString.Hour : ScriptRunnerEnums.LocalizableString.Hours)) : string.Empty,
-                    span.Duration().Minutes > 0 ? string.Format("{0:0} {1}, ", span.Minutes, evlaDex.Shared.Translator.Translate(Language, span.Minutes == 1 ? ScriptRunnerEnums.LocalizableString.Minute : ScriptRunnerEnums.LocalizableString.Minutes)) : string.Empty,
-                    span.Duration().Seconds > 0 ? string.Format("{0:0} {1}", span.Seconds, evlaDex.Shared.Translator.Translate(Language, span.Seconds == 1 ? ScriptRunnerEnums.LocalizableString.Second : ScriptRunnerEnums.LocalizableString.Seconds)) : string.Empty);
+                    span.Duration().Days > 0 ? string.Format("{0:0} {1}, ", span.Days, evlaDex.Shared.Translator.Translate(Language, span.Days == 1 ? ScriptRunnerEnums.LocalizableString.day : ScriptRunnerEnums.LocalizableString.days)) : string.Empty,
+                    span.Duration().Hours > 0 ? string.Format("{0:0} {1}, ", span.Hours, evlaDex.Shared.Translator.Translate(Language, span.Hours == 1 ? ScriptRunnerEnums.LocalizableString.hour : ScriptRunnerEnums.LocalizableString.hours)) : string.Empty,
+                    span.Duration().Minutes > 0 ? string.Format("{0:0} {1}, ", span.Minutes, evlaDex.Shared.Translator.Translate(Language, span.Minutes == 1 ? ScriptRunnerEnums.LocalizableString.minute : ScriptRunnerEnums.LocalizableString.minutes)) : string.Empty,
+                    span.Duration().Seconds > 0 ? string.Format("{0:0} {1}", span.Seconds, evlaDex.Shared.Translator.Translate(Language, span.Seconds == 1 ? ScriptRunnerEnums.LocalizableString.second : ScriptRunnerEnums.LocalizableString.seconds)) : string.Empty);
 
                 if (formatted.EndsWith(", "))
                 {

@@ -1,7 +1,7 @@
 using Microsoft.Win32;
 using BeldaVia.Exceptions;
-using velveren.ScriptRunner.Shared.Enums;
-using velveren.ScriptRunner.Shared.Models;
+using evlaDex.Shared.Enums;
+using evlaDex.Shared.Models;
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -260,7 +260,7 @@ namespace BeldaVia
                 case ".bat":
                     return ScriptRunnerEnums.FileType.BAT;
                 default:
-                    return ScriptRunnerEnums.FileType.Unknown;
+                    return ScriptRunnerEnums.FileType.UNSUPPORTED;
             }
         }
 
@@ -287,7 +287,7 @@ namespace BeldaVia
             {
                 Logger.Write("Creating a PSADT notification displayer.", Logger.Severity.Information);
                 var settings = new AdtSessionSettings(arg, PsadtHelper.GetDeploymentType(WorkMode), PsadtInstallPhase.PreInstallation, null);
-                var psadtRunner = _powerShellScriptRunnerFactory.GetPsadtInstance(ScriptRunnerEnums.PsadtContentVersion.V4, settings);
+                var psadtRunner = _powerShellScriptRunnerFactory.GetPsadtInstance(ScriptRunnerEnums.PsadtContentVersion.PsadtV4, settings);
                 var instance = _notificationDisplayerFactory.GetInstance(psadtRunner);
                 return instance;
             }
@@ -328,7 +328,7 @@ namespace BeldaVia
         /// </summary>
         protected void DisplayPostInstallationNotification(Arguments arg, bool isSystem, bool isAdmin, int exitCode)
         {
-            if (WorkMode == ScriptRunnerEnums.EngineMode.Update && arg.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
+            if (WorkMode == ScriptRunnerEnums.EngineMode.UpdateInstallation && arg.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Notify)
             {
                 DisplayPostInstallationNotification(arg, IsInstallationSuccessful(exitCode), isSystem);
             }
@@ -394,7 +394,7 @@ namespace BeldaVia
                 else
                 {
                     Logger.Write($"User has blocked the {WorkModeDescription} process (A conflicting process is still running).", Logger.Severity.Information);
-                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Limited)
+                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count)
                     {
                         notificationDisplayer.IncreaseDeferCount(arg.ApplicationID, isSystem);
                     }

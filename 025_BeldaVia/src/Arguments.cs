@@ -129,6 +129,8 @@ namespace BeldaVia
         public List<string> ShortcutFileName { get; set; } = new List<string>();
         public List<string> SkipProcessList { get; set; } = new List<string>();
         public string TransformFile { get; set; } = string.Empty;
+        public string InstallScriptArgument { get; set; } = string.Empty;
+        public string InstallScriptPath { get; set; } = string.Empty;
         public string UninstallScriptArgument { get; set; } = string.Empty;
         public string UninstallScriptPath { get; set; } = string.Empty;
         public Guid UpdateId { get; set; } = Guid.Empty;

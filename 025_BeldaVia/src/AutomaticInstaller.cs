@@ -1,7 +1,7 @@
 using System;
 using System.Threading;
-using velveren.ScriptRunner.Shared.Enums;
-using velveren.ScriptRunner.Shared.Models;
+using evlaDex.Shared.Enums;
+using evlaDex.Shared.Models;
 
 namespace BeldaVia
 {
@@ -36,7 +36,7 @@ namespace BeldaVia
                 // Applies only to fresh installs that reported success (0 or 3010). A success
                 // returned this fast may come from a launcher whose child processes are still
                 // installing.
-                if (workMode == ScriptRunnerEnums.EngineMode.Install && timer.Elapsed.TotalSeconds < _actionValidationThreshold)
+                if (workMode == ScriptRunnerEnums.EngineMode.AppInstallation && timer.Elapsed.TotalSeconds < _actionValidationThreshold)
                 {
                     if (exitCode == 0 || exitCode == 3010)
                     {

@@ -22,8 +22,8 @@ namespace BeldaVia
             int shortcutsDeleted = 0;
             // Only the two machine-wide behaviours read the public desktop. This label has to stay
             // in step with the switch in GetDesktopShortcuts.
-            string deletionType = installationBehavior == ScriptRunnerEnums.InstallationBehavior.AlwaysInstallWithoutDetectionForAnyUsers
-                || installationBehavior == ScriptRunnerEnums.InstallationBehavior.AlwaysInstallWithoutDetectionForAdmin ? "public" : "user";
+            string deletionType = installationBehavior == ScriptRunnerEnums.InstallationBehavior.System
+                || installationBehavior == ScriptRunnerEnums.InstallationBehavior.Any ? "public" : "user";
             try
             {
                 Logger.Write($"Searching for shortcuts in {deletionType} profile desktop", Logger.Severity.Information);
@@ -101,11 +101,11 @@ namespace BeldaVia
 
             switch (installationBehavior)
             {
-                case ScriptRunnerEnums.InstallationBehavior.AlwaysInstallWithoutDetectionForUserOnly:
+                case ScriptRunnerEnums.InstallationBehavior.User:
                     desktopShortcuts.AddRange(new DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)).GetFiles("*.lnk", SearchOption.TopDirectoryOnly));
                     break;
-                case ScriptRunnerEnums.InstallationBehavior.AlwaysInstallWithoutDetectionForAdmin:
-                case ScriptRunnerEnums.InstallationBehavior.AlwaysInstallWithoutDetectionForAnyUsers:
+                case ScriptRunnerEnums.InstallationBehavior.Any:
+                case ScriptRunnerEnums.InstallationBehavior.System:
                     desktopShortcuts.AddRange(new DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.CommonDesktopDirectory)).GetFiles("*.lnk", SearchOption.TopDirectoryOnly));
                     break;
                 default:

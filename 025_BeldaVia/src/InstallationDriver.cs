@@ -2,9 +2,7 @@ using System;
 using System.Linq;
 using System.ServiceProcess;
 using BeldaVia.Exceptions;
-using BeldaVia.Installation;
 using evlaDex.Shared.Enums;
-using evlaDex.Shared.Helpers;
 using evlaDex.Shared.Models;
 using Enums = evlaDex.Shared.Enums.ScriptRunnerEnums;
 
@@ -67,11 +65,11 @@ namespace BeldaVia
         {
             // Only install and uninstall are accepted, so WorkMode always holds one of these two
             // after construction.
-            if (workMode != Enums.EngineMode.Install && workMode != Enums.EngineMode.UnInstall)
+            if (workMode != Enums.EngineMode.AppInstallation && workMode != Enums.EngineMode.AppUninstallation)
             {
                 throw new ArgumentException(
-                    string.Format("Invalid work mode: {0}. Expected {1} or {2}.", workMode, Enums.EngineMode.Install,
-                        Enums.EngineMode.UnInstall));
+                    string.Format("Invalid work mode: {0}. Expected {1} or {2}.", workMode, Enums.EngineMode.AppInstallation,
+                        Enums.EngineMode.AppUninstallation));
             }
 
             WorkMode = workMode;
@@ -224,7 +222,7 @@ namespace BeldaVia
                 Logger.Severity.Information);
             // The run is skipped only under the SkipOrKill policy and only if a listed process is
             // running.
-            if (arg.BlockingProcessPolicy == Enums.BlockingProcessMgmtPolicy.SkipOrKill && arg.SkipProcessList.Count > 0 &&
+            if (arg.BlockingProcessPolicy == Enums.BlockingProcessMgmtPolicy.Skip && arg.SkipProcessList.Count > 0 &&
                 ProcessHelper.IsProcessPresent(arg.SkipProcessList))
             {
                 Logger.Write("Aborting " + WorkModeDescription + " process due to running process",
@@ -333,9 +331,9 @@ namespace BeldaVia
 
             // Executables and scripts start directly. MSI and MSP start only if IsMsiExecAvailable
             // returns true. Any other file type also reaches the else branch and returns 1618.
-            if (fileType == Enums.FileType.EXE || fileType == Enums.FileType.Batch ||
-                fileType == Enums.FileType.VBScript || fileType == Enums.FileType.PowerShellM ||
-                fileType == Enums.FileType.PowerShellP ||
+            if (fileType == Enums.FileType.EXE || fileType == Enums.FileType.BAT ||
+                fileType == Enums.FileType.VBS || fileType == Enums.FileType.PS1 ||
+                fileType == Enums.FileType.CMD ||
                 (fileType == Enums.FileType.MSI || fileType == Enums.FileType.MSP) && IsMsiExecAvailable())
             {
                 exitCode = StartInstallFlow(appSettings, arg);

@@ -1,5 +1,3 @@
-using evlaDex.Shared.Helpers;
-
 namespace BeldaVia
 {
     /// <summary>

@@ -64,17 +64,17 @@ namespace BeldaVia
 
             if (!bit2 && !bit3)
             {
-                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.KillPolicy;
+                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.Kill;
             }
             else if (!bit2 && bit3)
             {
-                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.SkipPolicy;
+                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.Skip;
                 
                 arguments.PreventConflictingProcessRestart = minifiedCommandLine.PullBoolean();
             }
             else if (bit2 && !bit3)
             {
-                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.SnoozePolicy;
+                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.Skip;
                 
                 // The restart flag and notification settings follow only when the delay is
                 // positive. A delay of zero or less ends this block.
@@ -89,7 +89,7 @@ namespace BeldaVia
             }
             else if (bit2 && bit3)
             {
-                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.UserNotificationPolicy;
+                arguments.BlockingProcessPolicy = BlockingProcessMgmtPolicy.Notify;
                 
                 arguments.PreventConflictingProcessRestart = minifiedCommandLine.PullBoolean();
 
@@ -148,7 +148,7 @@ namespace BeldaVia
             arguments.TimeOutUseMaxRuntime = mcl.PullBoolean();
             arguments.UserNotificationTimeOut = mcl.PullInteger();
 
-            arguments.NotificationPolicy = mcl.PullBoolean() ? NotificationPolicy.SilentPolicy : NotificationPolicy.Interactive;
+            arguments.NotificationPolicy = mcl.PullBoolean() ? NotificationPolicy.AutoClose : NotificationPolicy.AllowDefer;
 
             var bit5 = mcl.PullBoolean();
             var bit6 = mcl.PullBoolean();
@@ -157,15 +157,15 @@ namespace BeldaVia
             // Only 000, 001 and 010 are valid. Any other combination throws.
             if (!bit5 && !bit6 && !bit7)
             {
-                arguments.FocusAssistPolicy = FocusAssistPolicy.PromptFocusAssistEnabled;
+                arguments.FocusAssistPolicy = FocusAssistPolicy.DiscardNotification;
             }
             else if (!bit5 && !bit6 && bit7)
             {
-                arguments.FocusAssistPolicy = FocusAssistPolicy.PromptFocusAssistDisabled;
+                arguments.FocusAssistPolicy = FocusAssistPolicy.ShowNotification;
             }
             else if (!bit5 && bit6 && !bit7)
             {
-                arguments.FocusAssistPolicy = FocusAssistPolicy.IgnoreFocusAssist;
+                arguments.FocusAssistPolicy = FocusAssistPolicy.ShowIfLastChance;
             }
             else
             {
@@ -173,18 +173,18 @@ namespace BeldaVia
             }
 
             // A silent policy has no deferral bits in the stream.
-            if (arguments.NotificationPolicy == NotificationPolicy.Interactive)
+            if (arguments.NotificationPolicy == NotificationPolicy.AllowDefer)
             {
                 var bit8 = mcl.PullBoolean();
                 var bit9 = mcl.PullBoolean();
                 
                 if (!bit8 && !bit9)
                 {
-                    arguments.DeferPolicyDefaultAction = DeferPolicyDefaultAction.Install;
+                    arguments.DeferPolicyDefaultAction = DeferPolicyDefaultAction.CloseAndUpdate;
                 }
                 else if (!bit8 && bit9)
                 {
-                    arguments.DeferPolicyDefaultAction = DeferPolicyDefaultAction.Defer;
+                    arguments.DeferPolicyDefaultAction = DeferPolicyDefaultAction.Snooze;
                 }
                 else
                 {
@@ -197,17 +197,17 @@ namespace BeldaVia
                 
                 if (!bit10 && !bit11 && !bit12)
                 {
-                    arguments.DeferPolicy = DeferPolicy.AlwaysAllowed;
+                    arguments.DeferPolicy = DeferPolicy.Indefinitely;
                 }
                 else if (!bit10 && !bit11 && bit12)
                 {
-                    arguments.DeferPolicy = DeferPolicy.FinitelyAllowed;
+                    arguments.DeferPolicy = DeferPolicy.Count;
 
                     arguments.DeferCount = mcl.PullInteger();
                 }
                 else if (!bit10 && bit11 && !bit12)
                 {
-                    arguments.DeferPolicy = DeferPolicy.TimeBoundAllowed;
+                    arguments.DeferPolicy = DeferPolicy.Deadline;
 
                     arguments.DeferUntil = mcl.PullInteger();
                 }

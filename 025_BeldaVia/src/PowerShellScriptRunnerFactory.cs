@@ -21,11 +21,11 @@ namespace BeldaVia
             // Checks the value of _psadtVersion to determine the type of instance to create and return.
             switch (_psadtVersion)
             {
-                case ScriptRunnerEnums.PsadtContentVersion.NotUsed:
+                case ScriptRunnerEnums.PsadtContentVersion.None:
                     return new ClassicPsScriptRunner();
 
-                case ScriptRunnerEnums.PsadtContentVersion.LTS:
-                case ScriptRunnerEnums.PsadtContentVersion.Latest:
+                case ScriptRunnerEnums.PsadtContentVersion.PsadtV3:
+                case ScriptRunnerEnums.PsadtContentVersion.PsadtV4:
 
                     // Falls back to the ClassicPsScriptRunner instance when the PSADT module is missing.
                     if (!PsadtHelper.IsPsadtModulePresent())

@@ -47,18 +47,18 @@ namespace BeldaVia
             {
                 switch (arg.DeferPolicy)
                 {
-                    case ScriptRunnerEnums.DeferPolicy.Unlimited:
-                    case ScriptRunnerEnums.DeferPolicy.DeferCountValue:
+                    case ScriptRunnerEnums.DeferPolicy.Indefinitely:
+                    case ScriptRunnerEnums.DeferPolicy.Count:
 
                         // Unlimited is stored as -1 so the value still fits a DWord.
                         // DeferCountValue stores the configured count as given.
-                        var value = arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.DeferCountValue ? arg.DeferCount : -1;
+                        var value = arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count ? arg.DeferCount : -1;
 
                         key.SetValue(deferTimesValueName, value, RegistryValueKind.DWord);
                         di.DeferTimesRemaining = value;
                         break;
 
-                    case ScriptRunnerEnums.DeferPolicy.DeferUntil:
+                    case ScriptRunnerEnums.DeferPolicy.Deadline:
 
                         key.SetValue(deferDeadlineValueName, arg.DeferUntilDate.ToString(CultureInfo.CurrentCulture), RegistryValueKind.String); // Must use string here, otherwise we run into locale (culture) issues!
                         di.DeferDeadline = arg.DeferUntilDate;
@@ -103,10 +103,10 @@ namespace BeldaVia
             var di = new DeferHistoryItem(target, installName);
             switch (arg.DeferPolicy)
             {
-                case ScriptRunnerEnums.DeferPolicy.DeferCountValue:
+                case ScriptRunnerEnums.DeferPolicy.Count:
                     di.DeferTimesRemaining = arg.DeferCount;
                     break;
-                case ScriptRunnerEnums.DeferPolicy.DeferUntil:
+                case ScriptRunnerEnums.DeferPolicy.Deadline:
                     // DeferUntil here counts days from now. CreateInitialDeferHistoryItem uses the
                     // fixed DeferUntilDate instead.
                     di.DeferDeadline = DateTime.Now.AddDays(arg.DeferUntil);

@@ -66,8 +66,8 @@ namespace BeldaVia
                 // - Focus Assist IS enabled AND policy is ShowEvenInFocusAssist AND it's the last chance to defer, or
                 // - policy is ShowAlways.
                 if (!IsFocusAssistEnabled() ||
-                     (arg.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.ShowEvenInFocusAssist && isLastChance) ||
-                      arg.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.ShowAlways)
+                     (arg.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.ShowIfLastChance && isLastChance) ||
+                      arg.FocusAssistPolicy == ScriptRunnerEnums.FocusAssistPolicy.ShowNotification)
                 {
                     // The UI notification folder has to exist before the prompt command runs.
                     Setup(isSystem, isUserAdmin);
@@ -82,7 +82,7 @@ namespace BeldaVia
                 // This condition prevents decreasing the defer count when the user is asked to close the application
                 // even if they set the VELVEREN notification policy to "Silent".
                 // This senario occurs when the defer deadline is reached but the user hasn't deferred the update.
-                else if (!isLastChance && arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.ByCount)
+                else if (!isLastChance && arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count)
                 {
                     try
                     {
@@ -245,16 +245,16 @@ namespace BeldaVia
             {
                 var action = deploymentType switch
                 {
-                    ScriptRunnerEnums.EngineMode.Install => text.Install,
-                    ScriptRunnerEnums.EngineMode.Uninstall => text.Uninstall,
-                    ScriptRunnerEnums.EngineMode.RallaTix => text.Update, // For PSADT, RallaTix is the same as Update
+                    ScriptRunnerEnums.EngineMode.AppInstallation => text.Install,
+                    ScriptRunnerEnums.EngineMode.AppUninstallation => text.Uninstall,
+                    ScriptRunnerEnums.EngineMode.UpdateInstallation => text.Update, // For PSADT, RallaTix is the same as Update
                     _ => throw new ArgumentOutOfRangeException(nameof(deploymentType), $"Unsupported deployment type: {deploymentType}")
                 };
                 var psadtDeploymentType = deploymentType switch
                 {
-                    ScriptRunnerEnums.EngineMode.Install => "Install",
-                    ScriptRunnerEnums.EngineMode.Uninstall => "Uninstall",
-                    ScriptRunnerEnums.EngineMode.RallaTix => "Install", // For PSADT, RallaTix is the same as Install
+                    ScriptRunnerEnums.EngineMode.AppInstallation => "Install",
+                    ScriptRunnerEnums.EngineMode.AppUninstallation => "Uninstall",
+                    ScriptRunnerEnums.EngineMode.UpdateInstallation => "Install", // For PSADT, RallaTix is the same as Install
                     _ => throw new ArgumentOutOfRangeException(nameof(deploymentType), $"Unsupported deployment type: {deploymentType}")
                 };
                 // Doubles single quotes in place so each value can sit inside the single-quoted
@@ -377,7 +377,7 @@ namespace BeldaVia
         private static string GetDeferSwitch(Arguments arg)
         {
             // Deferral is offered only under the Normal notification policy.
-            if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.Normal)
+            if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                 return " -AllowDefer";
             return string.Empty;
         }
@@ -393,7 +393,7 @@ namespace BeldaVia
         private static string GetForceCountdownSwitch(Arguments arg)
         {
             // When force countdown is enabled, the prompt will close the blocking application(s) and proceed with the update process after the countdown expires.
-            if ((arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.Normal))
+            if ((arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer))
             {
                 return $" -ForceCountDown {arg.UserNotificationTimeOut}";
             }
@@ -412,14 +412,14 @@ namespace BeldaVia
         /// </returns>
         private static string GetDeferLimitSwitch(Arguments arg)
         {
-            if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.Normal)
+            if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
             {
                 // With DeferPolicy None or any other value, no defer limit switch is added.
                 string deferSwitchFlag =
                     arg.DeferPolicy switch
                     {
-                        ScriptRunnerEnums.DeferPolicy.ByCount => $" -DeferTimes {arg.DeferCount}",
-                        ScriptRunnerEnums.DeferPolicy.ByDeadline => $" -DeferDays {arg.DeferUntil}",
+                        ScriptRunnerEnums.DeferPolicy.Count => $" -DeferTimes {arg.DeferCount}",
+                        ScriptRunnerEnums.DeferPolicy.Deadline => $" -DeferDays {arg.DeferUntil}",
                         _ => string.Empty //ScriptRunnerEnums.DeferPolicy.None
                     };
                 return deferSwitchFlag;
@@ -503,16 +503,16 @@ namespace BeldaVia
 
                 // Only the Normal policy can make this the last chance. A missing count or
                 // deadline also yields false.
-                if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.Normal)
+                if (arg.NotificationPolicy == ScriptRunnerEnums.NotificationPolicy.AllowDefer)
                 {
-                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.ByCount &&
+                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Count &&
                           deferHistoryItem.DeferTimesRemaining != null)
                     {
                         Logger.Write($"Defer times remaining: {deferHistoryItem.DeferTimesRemaining.Value}", Logger.Severity.Information);
                         // A count of zero or less means no deferral is left.
                         return deferHistoryItem.DeferTimesRemaining.Value <= 0;
                     }
-                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.ByDeadline &&
+                    if (arg.DeferPolicy == ScriptRunnerEnums.DeferPolicy.Deadline &&
                           deferHistoryItem.DeferDeadline != null)
                     {
                         Logger.Write($"Defer deadline: {deferHistoryItem.DeferDeadline.Value}, Current time: {DateTime.Now}", Logger.Severity.Information);

@@ -284,7 +284,7 @@ namespace BeldaVia
                     // These variables are assigned before the compatibility script is dot-sourced
                     // so they already exist in scope while it loads. DirFiles and installPhase are
                     // assigned after it.
-                    case PsadtContentVersion.V3:
+                    case PsadtContentVersion.PsadtV3:
                         sb.AppendLine($"[string]$AppVendor = '{EscapeSingleQuotes(adtSessionSettings.VendorName)}'");
                         sb.AppendLine($"[string]$AppName = '{EscapeSingleQuotes(adtSessionSettings.AppName)}'");
                         sb.AppendLine($"[string]$AppVersion = '{EscapeSingleQuotes(adtSessionSettings.AppVersion)}'");
@@ -301,7 +301,7 @@ namespace BeldaVia
                         sb.AppendLine($"(Get-ADTConfig).MSI.LogPathNoAdminRights = '{EscapeSingleQuotes(adtSessionSettings.MsiLogPath)}'");
 
                         break;
-                    case PsadtContentVersion.V4:
+                    case PsadtContentVersion.PsadtV4:
                         // The hashtable is splatted into Open-ADTSession. -PassThru replaces it in
                         // $adtSession with the session object that IsAdtSessionClosed and
                         // CloseAdtSession call into.

@@ -1,6 +1,6 @@
 using System.IO;
-using TordeNia;
-using ObdaDor;
+using evlaDex.Shared.Enums;
+using evlaDex.Shared.Models;
 
 namespace BeldaVia
 {
@@ -18,7 +18,7 @@ namespace BeldaVia
         /// Returns the script's exit code unchanged; isSystem and isIntuneDeployment are not read
         /// here.
         /// </summary>
-        public int Install(AppSettings appSettings, Arguments arg, bool isSystem, bool isIntuneDeployment)
+        public int Install(ScriptRunnerEnums.EngineMode workMode, AppSettings appSettings, Arguments arg, bool isSystem, bool isIntuneDeployment)
         {
           
             Logger.Write($"Ready to install: [{ arg.VendorName }] - [{ arg.ProductName }] - [Package ID: { appSettings.PackageID }]");

@@ -73,7 +73,7 @@ namespace BeldaVia
             List<UninstallKey> uninstallKeysFound = new List<UninstallKey>();
 
             // Passing true makes GetAllUninstallKeys read the 32-bit view of the machine hive.
-            if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.X64 || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Both)
+            if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target64Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
             {
                 var arp32UninstallKeys = GetAppUninstallKeys(appSettings.ApplicationNameFilter,
                 appSettings.ApplicationNameExclude,
@@ -88,7 +88,7 @@ namespace BeldaVia
             // The second pass, which reads the 64-bit view, runs only on a 64-bit OS.
             if (Environment.Is64BitOperatingSystem)
             {
-                if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.X86 || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Both)
+                if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target32Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
                 {
                     var arp64UninstallKeys = GetAppUninstallKeys(appSettings.ApplicationNameFilter,
                         appSettings.ApplicationNameExclude,
@@ -126,7 +126,7 @@ namespace BeldaVia
         {
             List<RegistryKey> uninstallKeys = new List<RegistryKey>();
 
-            if (installationBehavior == ScriptRunnerEnums.InstallationBehavior.UserAccount || installationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+            if (installationBehavior == ScriptRunnerEnums.InstallationBehavior.User || installationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
             {
                 // The user hive always uses the 64-bit view. When both passes run, the same
                 // current-user entries are read twice and can appear twice in the result.
@@ -138,7 +138,7 @@ namespace BeldaVia
                 }
             }
 
-            if (installationBehavior == ScriptRunnerEnums.InstallationBehavior.LocalComputerAccount || installationBehavior == ScriptRunnerEnums.InstallationBehavior.Both)
+            if (installationBehavior == ScriptRunnerEnums.InstallationBehavior.System || installationBehavior == ScriptRunnerEnums.InstallationBehavior.Any)
             {
                 using (RegistryKey computerHive = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, isWow6432Node ? RegistryView.Registry32 : RegistryView.Registry64))
                 {

@@ -1,12 +1,9 @@
 using System;
 using System.IO;
 using System.Xml.XPath;
-using evlaDex.Shared.IO;
 using BeldaVia.Exceptions;
 using evlaDex.Shared.Models;
-using BeldaVia.Services.Interfaces;
 using evlaDex.Shared.Enums;
-using BeldaVia.Services.Interfaces.PowerShell;
 
 namespace BeldaVia
 {
@@ -39,7 +36,7 @@ namespace BeldaVia
             _isSystem = isSystem;
             _isAdmin = isAdmin;
             _isIntuneDeployment = isIntuneDeployment;
-            WorkMode = ScriptRunnerEnums.EngineMode.Uninstall;
+            WorkMode = ScriptRunnerEnums.EngineMode.AppUninstallation;
         }
 
         /// <summary>
@@ -85,12 +82,12 @@ namespace BeldaVia
         {
             int returnCode;
             var mainFileType = GetFileType(arg.MainFile);
-            // 1618 is returned only when the main file is not a PowerShell runner and no uninstall
+            // 1618 is returned only when the main file is not an executable and no uninstall
             // script file exists. It also needs the main file to be neither MSI nor MSP, or
             // IsMsiExecAvailable to return false.
-            if (mainFileType != ScriptRunnerEnums.FileType.PowerShellScriptRunner && 
+            if (mainFileType != ScriptRunnerEnums.FileType.EXE && 
                 !File.Exists(arg.UninstallScriptPath) && 
-                (mainFileType!=ScriptRunnerEnums.FileType.Msi && mainFileType!=ScriptRunnerEnums.FileType.Msp
+                (mainFileType!=ScriptRunnerEnums.FileType.MSI && mainFileType!=ScriptRunnerEnums.FileType.MSP
                  || !IsMsiExecAvailable()))
             {
                 Logger.Write("MsiExec is already running (1618).", Logger.Severity.Warning);
@@ -158,7 +155,7 @@ namespace BeldaVia
             Logger.Write($"Looking if {WorkModeDescription} process need to be aborted due to running process", Logger.Severity.Information);
             // The skip list only aborts under the KillBlockingProcesses policy, and then with
             // 1618.
-            if (arg.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillBlockingProcesses && 
+            if (arg.BlockingProcessPolicy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip && 
                 arg.SkipProcessList.Count>0 && ProcessHelper.IsProcessPresent(arg.SkipProcessList))
             {
                 Logger.Write($"Aborting {WorkModeDescription} process due to running process", Logger.Severity.Information);

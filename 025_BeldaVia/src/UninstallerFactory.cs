@@ -1,5 +1,4 @@
 using System.IO;
-using BeldaVia.Services.Interfaces;
 
 namespace BeldaVia
 {

@@ -105,6 +105,16 @@ namespace VellaRix
         /// <summary>
         /// Reloads the log path from the registry.
         /// </summary>
+        /// <summary>
+        /// Writes this process's log to the given folder; the LogPath in the registry stays as it is.
+        /// </summary>
+        [MethodImpl(MethodImplOptions.Synchronized)]
+        public static void Initialize(string logPath)
+        {
+            _logPath = Environment.ExpandEnvironmentVariables(logPath);
+            _isInitialized = true;
+        }
+
         [MethodImpl(MethodImplOptions.Synchronized)]
         public static void ReloadLogPath()
         {

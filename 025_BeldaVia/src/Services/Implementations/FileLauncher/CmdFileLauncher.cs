@@ -1,5 +1,4 @@
 using System.Diagnostics;
-using BeldaVia.Services.Interfaces;
 
 namespace BeldaVia.Services.Implementations.FileLauncher
 {
