@@ -36,17 +36,21 @@ namespace RallaTix_CsvFactory
     }
 
     /// <summary>
-    /// One row of the managed-application export: the product, its vendor, how many devices have it
-    /// and whether it is enabled.
+    /// One row of the managed-application export, in this column order: whether the product is
+    /// enabled, the product, its vendor and how many devices have it.
     /// </summary>
     public class ExportedData
     {
+        [CsvHelper(Order = 1)]
         public bool IsSelected { get; set; }
 
+        [CsvHelper(Order = 2)]
         public string Product { get; set; }
 
+        [CsvHelper(Order = 3)]
         public string Vendor { get; set; }
 
+        [CsvHelper(Order = 4)]
         public int Count { get; set; }
     }
 }

@@ -687,6 +687,44 @@ Partial Public Class FrmAppManager
     ''' every selected app through the view model. The success message appears whenever that second
     ''' dialog returns True.
     ''' </summary>
+    ''' <summary>
+    ''' The bulk form of ReplaceAssignments: the assignments picked once, starting from none, replace those of every
+    ''' selected app. An app that fails is reported at the end and the others go on.
+    ''' </summary>
+    Private Sub UpdateSelectedAppAssignments()
+
+        Dim apps = DgvApplications.SelectedRows.Cast(Of DataGridViewRow)().Select(Function(row) CType(row.DataBoundItem, DataRowView).Row).ToList()
+        If Not apps.Any Then Return
+
+        Dim assignmentDialog As New FrmManageAssignments(DisplayedTenant, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none, New List(Of MobileAppAssignment), WebProxy, $"{apps.Count} Win32 apps", False, apps.All(Function(app) CBool(app("IsUpdate").ToString)), True, ShowAzureFilterState)
+        If assignmentDialog.ShowDialog(Me) <> DialogResult.OK Then Return
+
+        Me.Cursor = Cursors.WaitCursor
+        ChangeUIState(False)
+        DisplayWaitingMessage("Updating assignments…")
+        Dim failures As New List(Of String)
+        For Each app In apps
+            Try
+                Dim appId = app("AppId").ToString
+                IntuneSrv.UpdateAssignments(appId, IntuneSrv.GetAssignmentCollection(appId).Items, assignmentDialog.Assignments.Items)
+                UpdateAssignmentStatus(app, IntuneSrv.GetAssignmentCollection(appId).Items)
+            Catch ex As Exception
+                Logger.Write($"An error occurred while replacing the assignments of {app("AppName")}: {ex.Message}", Logger.Severity.Errors)
+                failures.Add($"{app("AppName")}: {ex.Message}")
+            End Try
+        Next
+        Me.Cursor = Cursors.Default
+        DisplayWaitingMessage()
+        ChangeUIState(True)
+
+        If failures.Any Then
+            MessageBox.Show($"The assignments of these applications could not be replaced:{Environment.NewLine}{String.Join(Environment.NewLine, failures)}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Else
+            MessageBox.Show("The new assignments have been applied.", String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+
+    End Sub
+
     Private Sub UpdateSelectedAppEspAssociations()
 
         Dim multiSelectEspsList As New MultiSelectListView With {
@@ -925,7 +963,7 @@ Partial Public Class FrmAppManager
             DisplayWaitingMessage("Connecting to the server…")
 
             ' Check that the user can get apps
-            If Not IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False) Then
+            If IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False).Any() Then
                 MessageBox.Show(My.Resources.Err_GetIntuneAppsPermissions, "Error while querying for Apps", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://rallatix.com/ui-doc-intune-authentication")
                 Me.Close()
                 Exit Try

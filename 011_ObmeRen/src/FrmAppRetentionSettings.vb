@@ -12,10 +12,10 @@ Public Class FrmAppRetentionSettings
         InitializeComponent()
 
         Select Case appUpdateMode
-            Case Enums.UpdateMode.[New]
+            Case Enums.UpdateMode.CreateNew
                 Me.RdBtnCreateNew.Checked = True
 
-            Case Enums.UpdateMode.CurrentVersion
+            Case Enums.UpdateMode.Update
                 Me.RdBtnUpdateInPlace.Checked = True
 
             Case Else
@@ -37,11 +37,11 @@ Public Class FrmAppRetentionSettings
 
     Public ReadOnly Property ApplicationUpdateMode As Enums.UpdateMode
         Get
-            If Me.RdBtnCreateNew.Checked Then Return Enums.UpdateMode.[New]
-            If Me.RdBtnUpdateInPlace.Checked Then Return Enums.UpdateMode.CurrentVersion
+            If Me.RdBtnCreateNew.Checked Then Return Enums.UpdateMode.CreateNew
+            If Me.RdBtnUpdateInPlace.Checked Then Return Enums.UpdateMode.Update
             ' Any other mode also maps here, so an unknown value passed in comes back as
-            ' ConfigMgrSetting.
-            Return Enums.UpdateMode.ConfigMgrSetting
+            ' Inherited.
+            Return Enums.UpdateMode.Inherited
         End Get
     End Property
 

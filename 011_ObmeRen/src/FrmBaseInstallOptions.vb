@@ -31,9 +31,9 @@ Public Class FrmBaseInstallOptions
 
     Private ReadOnly _coreSettingsService As ICoreSettingsService
     Private ReadOnly _subFormFactory As ISubWinFormFactory
-    Private ReadOnly _subWPFFormFactory As ISubFormFactory
+    Private ReadOnly _subWPFFormFactory As CalteVan.DI.ISubFormFactory
 
-    Sub New(coreSettingsService As ICoreSettingsService, configMgrService As IConfigMgrService, subFormFactory As ISubWinFormFactory, subWPFFormFactory As ISubFormFactory)
+    Sub New(coreSettingsService As ICoreSettingsService, configMgrService As IConfigMgrService, subFormFactory As ISubWinFormFactory, subWPFFormFactory As CalteVan.DI.ISubFormFactory)
         InitializeComponent()
 
         _coreSettingsService = coreSettingsService
@@ -204,30 +204,30 @@ Public Class FrmBaseInstallOptions
 
     Public Property PackageUpdateOption As Enums.PackageUpdateOptions
         Get
-            ' Reading never yields UpdateApp. A loaded UpdateApp is written back as
-            ' UpdateAppDeployment, and if neither radio button is checked the result is also
-            ' UpdateAppDeployment.
+            ' Reading never yields UpdateOnly. A loaded UpdateOnly is written back as
+            ' UpdateAndDistribute, and if neither radio button is checked the result is also
+            ' UpdateAndDistribute.
             If rdobtn_UpdateApp.Checked Then
-                Return Enums.PackageUpdateOptions.UpdateAppDeployment
+                Return Enums.PackageUpdateOptions.UpdateAndDistribute
             ElseIf rdobtn_CreateApp.Checked Then
-                Return Enums.PackageUpdateOptions.NewApp
+                Return Enums.PackageUpdateOptions.CreateNewOne
             End If
-            Return Enums.PackageUpdateOptions.UpdateAppDeployment
+            Return Enums.PackageUpdateOptions.UpdateAndDistribute
         End Get
         Set(value As Enums.PackageUpdateOptions)
 
             Select Case value
-                Case Enums.PackageUpdateOptions.UpdateAppDeployment
+                Case Enums.PackageUpdateOptions.UpdateAndDistribute
                     ChkBxDelayAppUpgrade.Enabled = True
                     NupDelayUpgradeApp.Enabled = True
                     Label4.Enabled = True
                     rdobtn_UpdateApp.Checked = True
-                Case Enums.PackageUpdateOptions.UpdateApp
+                Case Enums.PackageUpdateOptions.UpdateOnly
                     ChkBxDelayAppUpgrade.Enabled = True
                     NupDelayUpgradeApp.Enabled = True
                     Label4.Enabled = True
                     rdobtn_UpdateApp.Checked = True
-                Case Enums.PackageUpdateOptions.NewApp
+                Case Enums.PackageUpdateOptions.CreateNewOne
                     ' The delay box is unchecked before it is disabled, so a disabled box can't
                     ' still report a delay.
                     ChkBxDelayAppUpgrade.Checked = False

@@ -4,6 +4,8 @@ Imports TordeNia.Intune
 Imports TordeNia.Localization
 Imports PelbeFen
 Imports PelbeFen.Enums
+Imports evlaDex.Shared.Enums.ScriptRunnerEnums
+Imports Enums = evlaDex.Shared.Enums.ScriptRunnerEnums
 Imports System.ComponentModel
 Imports System.ServiceProcess
 Imports System.IO
@@ -81,11 +83,11 @@ Public Class FrmConflictingProcessOptions
                 Case RdBtnNone.Checked
                     Return BlockingProcessMgmtPolicy.None
                 Case RdBtnKillProcesses.Checked
-                    Return BlockingProcessMgmtPolicy.KillConflictingProcess
+                    Return BlockingProcessMgmtPolicy.Kill
                 Case RdBtnSkipInstallation.Checked
-                    Return BlockingProcessMgmtPolicy.SkipInstallation
+                    Return BlockingProcessMgmtPolicy.Skip
                 Case RdBtnNotifyUser.Checked
-                    Return BlockingProcessMgmtPolicy.NotifyUser
+                    Return BlockingProcessMgmtPolicy.Notify
                 Case Else
                     Return BlockingProcessMgmtPolicy.None
             End Select
@@ -98,7 +100,7 @@ Public Class FrmConflictingProcessOptions
     Public ReadOnly Property PolicySettings As BlockingProcessManagementPolicy
         Get
             Dim deferPolicy = New TordeNia.DeferPolicy() With {
-                .Policy = If(RdBtnDeferInstallationIndefinitely.Checked, Enums.DeferPolicy.indefinite,
+                .Policy = If(RdBtnDeferInstallationIndefinitely.Checked, Enums.DeferPolicy.Indefinitely,
                     If(RdBtnDeferInstallationUpTo.Checked, Enums.DeferPolicy.count, Enums.DeferPolicy.deadline)),
                 .DefaultAction = CType(CmbBxDefaultAction.SelectedIndex, DeferPolicyDefaultAction),
                 .Deadline = Convert.ToInt32(NupDeferUntil.Value),
@@ -107,7 +109,7 @@ Public Class FrmConflictingProcessOptions
             Dim notifyPolicy = New TordeNia.NotificationPolicy With {
                     .TimeOut = Convert.ToInt32(NupNotificationTimeOut.Value),
                     .TimeOutUseMaxRuntime = RdBtnTimeoutUseMaxRuntime.Checked,
-                    .Policy = If(RdBtnAllowUserToDeferInstallation.Checked, Enums.NotificationPolicy.allowDefer, Enums.NotificationPolicy.notAllowDefer),
+                    .Policy = If(RdBtnAllowUserToDeferInstallation.Checked, Enums.NotificationPolicy.allowDefer, Enums.NotificationPolicy.AutoClose),
                     .FocusAssistPolicy = CType(CmbBxFocusAssistPolicy.SelectedIndex, FocusAssistPolicy),
                     .DeferPolicy = deferPolicy
                 }
@@ -126,12 +128,12 @@ Public Class FrmConflictingProcessOptions
         Select Case currentPolicy.Policy
             Case BlockingProcessMgmtPolicy.None
                 RdBtnNone.Checked = True
-            Case BlockingProcessMgmtPolicy.KillConflictingProcess
+            Case BlockingProcessMgmtPolicy.Kill
                 RdBtnKillProcesses.Checked = True
                 ChkBxPreventRestartConflictingProcesses.Checked = currentPolicy.PreventConflictingProcessRestart
-            Case BlockingProcessMgmtPolicy.SkipInstallation
+            Case BlockingProcessMgmtPolicy.Skip
                 RdBtnSkipInstallation.Checked = True
-            Case BlockingProcessMgmtPolicy.NotifyUser
+            Case BlockingProcessMgmtPolicy.Notify
                 RdBtnNotifyUser.Checked = True
                 ' With WSUS and max runtime, the timeout is set to 5, which is the WSUS maximum in
                 ' minutes.
@@ -145,10 +147,10 @@ Public Class FrmConflictingProcessOptions
                 NupNotificationTimeOut.Enabled = Not RdBtnTimeoutUseMaxRuntime.Checked
                 RdBtnTimeoutUseMaxRuntime.Checked = currentPolicy.NotificationPolicy.TimeOutUseMaxRuntime
                 RdBtnAllowUserToDeferInstallation.Checked = If(currentPolicy.NotificationPolicy.Policy = Enums.NotificationPolicy.allowDefer, True, False)
-                RdBtnDoNotAllowDeferInstallation.Checked = If(currentPolicy.NotificationPolicy.Policy = Enums.NotificationPolicy.notAllowDefer, True, False)
+                RdBtnDoNotAllowDeferInstallation.Checked = If(currentPolicy.NotificationPolicy.Policy = Enums.NotificationPolicy.AutoClose, True, False)
                 ' The stored value must be 0 to 2, or setting SelectedIndex throws.
                 CmbBxFocusAssistPolicy.SelectedIndex = CInt(currentPolicy.NotificationPolicy.FocusAssistPolicy)
-                RdBtnDeferInstallationIndefinitely.Checked = If(currentPolicy.NotificationPolicy.DeferPolicy.Policy = Enums.DeferPolicy.indefinite, True, False)
+                RdBtnDeferInstallationIndefinitely.Checked = If(currentPolicy.NotificationPolicy.DeferPolicy.Policy = Enums.DeferPolicy.Indefinitely, True, False)
                 RdBtnDeferInstallationUpTo.Checked = If(currentPolicy.NotificationPolicy.DeferPolicy.Policy = Enums.DeferPolicy.count, True, False)
                 RdBtnDeferInstallationUntil.Checked = If(currentPolicy.NotificationPolicy.DeferPolicy.Policy = Enums.DeferPolicy.deadline, True, False)
                 ' The designer range is 1 to 100, and a value outside it throws.
@@ -345,9 +347,9 @@ Public Class FrmConflictingProcessOptions
     Private Sub BtnManageDefaultSettings_Click(sender As Object, e As EventArgs) Handles BtnManageDefaultSettings.Click
         ' Combo index 0 maps to deferring. Any other index maps to proceeding.
         Dim defaultPolicy = If(RdBtnDeferInstallationUpTo.Checked, Enums.DeferPolicy.count,
-                               If(RdBtnDeferInstallationUntil.Checked, Enums.DeferPolicy.deadline, Enums.DeferPolicy.indefinite)),
+                               If(RdBtnDeferInstallationUntil.Checked, Enums.DeferPolicy.deadline, Enums.DeferPolicy.Indefinitely)),
             count = NupDeferXTimes.Value, deadline = NupDeferUntil.Value,
-            defaultAction = If(CmbBxDefaultAction.SelectedIndex = 0, DeferPolicyDefaultAction.deferIfTimeoutExpired, DeferPolicyDefaultAction.proceedIfTimeoutExpired)
+            defaultAction = If(CmbBxDefaultAction.SelectedIndex = 0, DeferPolicyDefaultAction.Snooze, DeferPolicyDefaultAction.CloseAndUpdate)
 
         ' The file is read only while the collection is empty. Later opens reuse the edited copy
         ' in memory.
@@ -369,9 +371,9 @@ Public Class FrmConflictingProcessOptions
 
     Private Sub BtnManageTenantSettings_Click(sender As Object, e As EventArgs) Handles BtnManageTenantSettings.Click
         Dim defaultPolicy = If(RdBtnDeferInstallationUpTo.Checked, Enums.DeferPolicy.count,
-                               If(RdBtnDeferInstallationUntil.Checked, Enums.DeferPolicy.deadline, Enums.DeferPolicy.indefinite)),
+                               If(RdBtnDeferInstallationUntil.Checked, Enums.DeferPolicy.deadline, Enums.DeferPolicy.Indefinitely)),
             count = NupDeferXTimes.Value, deadline = NupDeferUntil.Value,
-            defaultAction = If(CmbBxDefaultAction.SelectedIndex = 0, DeferPolicyDefaultAction.deferIfTimeoutExpired, DeferPolicyDefaultAction.proceedIfTimeoutExpired)
+            defaultAction = If(CmbBxDefaultAction.SelectedIndex = 0, DeferPolicyDefaultAction.Snooze, DeferPolicyDefaultAction.CloseAndUpdate)
 
         If LocalizedStrings.Count = 0 Then
             ' The tenant file is named after Tenant.Id and sits in the same folder as

@@ -285,7 +285,7 @@ Public Class FrmSccmConnectionOptions
             Using stream As Stream = ass.GetManifestResourceStream(roleResource)
                 Using reader As StreamReader = New StreamReader(stream)
                     xmlConfigString = reader.ReadToEnd()
-                    adminRoleName = SmsProviderConfigMgrRepository.GetAdminRoleNameFromXML(xmlConfigString)
+                    adminRoleName = AlroRex.ConfigMgr.ConfigMgrSmsProviderHelper.GetAdminRoleNameFromXML(xmlConfigString)
                     If Not String.IsNullOrWhiteSpace(adminRoleName) Then
                         If Me._configMgrSmsProviderHelper.TestAdminRoleExists(adminRoleName) Then
                             ' If the role already exists, it is only overwritten after a Yes. The

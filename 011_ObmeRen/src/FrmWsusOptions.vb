@@ -387,11 +387,11 @@ Public Class FrmWsusOptions
                     'Color the field with a substantial color. 
                     Select Case componentState
                         ' States not listed here keep the previous label colour.
-                        Case Enums.SmsComponentState.RequestFailed, Enums.SmsComponentState.StateUnknown
+                        Case Enums.SmsComponentState.FailedToQuery
                             lblWCMComponentStatus.ForeColor = Color.Red
-                        Case Enums.SmsComponentState.RequestPending, Enums.SmsComponentState.StartPending
+                        Case Enums.SmsComponentState.Starting
                             lblWCMComponentStatus.ForeColor = Color.Yellow
-                        Case Enums.SmsComponentState.Started
+                        Case Enums.SmsComponentState.Running
                             lblWCMComponentStatus.ForeColor = Color.Green
                     End Select
 
@@ -465,7 +465,7 @@ Public Class FrmWsusOptions
             MessageBox.Show(String.Format("WSUS not detected on this computer. {0}", exNoWsus.Message), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         Catch ex As Exception
-            FrmSettings.DisplayExceptionMessage(ex)
+            AlroRex.Helpers.ExceptionDisplayHelper.DisplayExceptionMessage(ex)
         End Try
     End Sub
 
@@ -476,7 +476,7 @@ Public Class FrmWsusOptions
         Catch exNoWsus As WsusInvalidServerException
             MessageBox.Show(String.Format("WSUS not detected on this computer. {0}", exNoWsus.Message), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Catch ex As Exception
-            FrmSettings.DisplayExceptionMessage(ex)
+            AlroRex.Helpers.ExceptionDisplayHelper.DisplayExceptionMessage(ex)
         End Try
     End Sub
 
@@ -633,7 +633,7 @@ Public Class FrmWsusOptions
 
         If _wsusService IsNot Nothing Then
             'Get list of all wsus products
-            Dim installedProducts As List(Of UpdateCategoryDto) = Await _wsusService.GetWsusProducts("RallaTix", UpdateCategoryType.Product)
+            Dim installedProducts As List(Of UpdateCategoryDto) = Await _wsusService.GetWsusProducts("RallaTix")
             For Each product As UpdateCategoryDto In installedProducts
                 ' A ConfigMgr row matches a WSUS product when its ConfigMgrId ends with the WSUS
                 ' Id, ignoring case. WSUS-only rows carry an empty ConfigMgrId, so they never

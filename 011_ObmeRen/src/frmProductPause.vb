@@ -18,7 +18,7 @@ Public Class frmProductPause
         ChkBxEnabled.Checked = pauseTimeStamp.HasValue
         NewProductPause = If(pauseTimeStamp.HasValue, pauseTimeStamp, Date.Today)
         DTPckCustomDate.Value = NewProductPause.Value
-        cmbBxResume.SelectedItem = Enums.ResumeRanges.CustomDateCleared
+        cmbBxResume.SelectedItem = Enums.ResumeRanges.Custom
 
         ' When the box is unchecked, this selects Disabled, and that handler sets NewProductPause
         ' back to Nothing.
@@ -60,7 +60,7 @@ Public Class frmProductPause
                 ' Counts from today's midnight; for example, 31 January plus one month gives the
                 ' last day of February.
                 NewProductPause = Date.Today.AddMonths(1)
-            Case Enums.ResumeRanges.TwoMonth
+            Case Enums.ResumeRanges.TwoMonths
                 NewProductPause = Date.Today.AddMonths(2)
         End Select
 
@@ -83,7 +83,7 @@ Public Class frmProductPause
                 NewProductPause = dt
             End If
 
-            cmbBxResume.SelectedItem = Enums.ResumeRanges.CustomDateCleared
+            cmbBxResume.SelectedItem = Enums.ResumeRanges.Custom
         End If
     End Sub
 
@@ -100,7 +100,7 @@ Public Class frmProductPause
             Exit Sub
         End If
 
-        cmbBxResume.SelectedItem = Enums.ResumeRanges.CustomDateCleared
+        cmbBxResume.SelectedItem = Enums.ResumeRanges.Custom
     End Sub
 End Class
 End Namespace

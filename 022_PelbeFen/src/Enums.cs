@@ -540,7 +540,12 @@ namespace PelbeFen
             NotFound = 1 << 1,
             Invalid = 1 << 2,
             ExpiringSoon = 1 << 3,
-            NotTested = 1 << 4
+            NotTested = 1 << 4,
+            NoCertificates = 1 << 5,
+            CertificateAuthorityExpired = 1 << 6,
+            CertificateAuthorityUntrusted = 1 << 7,
+            N365CodesignFileCertExpired = 1 << 8,
+            N365CodesignFileCertInvalid = 1 << 9
         }
 
         public enum ComparisonOperator
@@ -762,6 +767,11 @@ namespace PelbeFen
             /// The subscription is has been suspended
             /// </summary>
             Suspended = 1 << 7,
+
+            LicensedForUnregisteredDevice = 1 << 8,
+            NoCAD = 1 << 9,
+            DaysRemaining = 1 << 10,
+            InvalidOrExpired = 1 << 11,
 
             /// <summary>
             /// Expired_Or_Suspended = Expired | Suspended

@@ -16,6 +16,13 @@ namespace TordeNia
     private List<Vendor> _allVendorList = new List<Vendor>();
 
     /// <summary>
+    /// The right-click defaults for all vendors while the VB settings form edits them; the settings
+    /// keep them under AllVendorsKey.
+    /// </summary>
+    [Newtonsoft.Json.JsonIgnore]
+    public RightClickOptions DefaultRightClickOptions { get; set; } = new RightClickOptions();
+
+    /// <summary>
     /// Each Support flag is true when at least one vendor supports it. With no vendors it is false.
     /// </summary>
     public bool SupportDeleteDesktopShortcut => Vendors.Any(v => v.SupportDeleteDesktopShortcut());

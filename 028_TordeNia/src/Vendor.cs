@@ -41,6 +41,13 @@ namespace TordeNia
         public Guid? VendorId { get; set; }
 
         /// <summary>
+        /// The vendor's right-click defaults while the VB settings form edits them. The settings keep
+        /// them per vendor name, so they are not serialized with the vendor.
+        /// </summary>
+        [Newtonsoft.Json.JsonIgnore]
+        public RightClickOptions DefaultRightClickOptions { get; set; } = new RightClickOptions();
+
+        /// <summary>
         /// Products are cloned one by one, so edits to the clone's products leave the original
         /// untouched. Name and VendorId are copied by MemberwiseClone.
         /// </summary>

@@ -1,7 +1,8 @@
 // Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine):
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
 // queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
-// Server methods are not run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only
+// The connected site's code, version and support ID are read from the SMS_ProviderLocation and SMS_Site instances
+// stored for the server. Server methods are not run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only
 // the two methods that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
 // Not the vendor's code.
 using System;
@@ -37,7 +38,29 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
         {
             _store = InstanceStore.For(server);
             NamedValueDictionary["ProviderMachineName"] = server;
+
+            // The connected site's values come from the SMS_ProviderLocation instance stored for this machine and the
+            // SMS_Site instance of its site code; without them they stay missing.
+            InstanceStore.Record provider = _store.All("SMS_ProviderLocation")
+                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("Machine"), CultureInfo.InvariantCulture), server, StringComparison.OrdinalIgnoreCase));
+            if (provider != null)
+            {
+                SetFound("ConnectedSiteCode", provider.Get("SiteCode"));
+                SetFound("SupportID", provider.Get("SupportID"));
+                InstanceStore.Record site = _store.All("SMS_Site")
+                    .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("SiteCode"), CultureInfo.InvariantCulture), Convert.ToString(provider.Get("SiteCode"), CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase));
+                SetFound("ConnectedSiteVersion", site?.Get("Version"));
+            }
+
             return true;
+        }
+
+        private void SetFound(string name, object value)
+        {
+            if (value != null)
+            {
+                NamedValueDictionary[name] = value;
+            }
         }
 
         public override IResultObject CreateInstance(string className)

@@ -11,7 +11,6 @@ using TordeNia.Dtos;
 using TordeNia.Intune;
 using TordeNia.Wsus;
 using CalteVan.View;
-using CalteVan.View.ApplicationDiscovery;
 using CalteVan.View.Certificates;
 using CalteVan.View.ConflictingProcess;
 using CalteVan.View.Intune;
@@ -21,15 +20,12 @@ using CalteVan.View.Settings.Advanced;
 using CalteVan.View.Settings.General;
 using CalteVan.View.Wsus;
 using CalteVan.ViewModel;
-using CalteVan.ViewModel.ApplicationDiscovery;
 using CalteVan.ViewModel.ConflictingProcess;
 using CalteVan.ViewModel.Settings.Tabs;
 using CalteVan.ViewModel.Wsus;
 using CalteVan.Wrapper.ConfigMgr;
 using CalteVan.Wrapper.Intune;
 using static CalteVan.ViewModel.Wsus.UpdatesModificationWizardViewModel;
-using SecurityDashboardView = CalteVan.View.Settings.Advanced.SecurityDashboardView;
-using SecurityDashboardViewModel = CalteVan.ViewModel.Settings.Tabs.SecurityDashboardViewModel;
 
 namespace CalteVan.DI;
 
@@ -217,7 +213,7 @@ public interface ISubFormFactory
         bool? showAppExperienceTab = null,
         bool? showConfigMgrCustomAppPropertiesTab = null,
         System.Func<Guid?, ViewModel.ConfigurationWizard.ConfigurationWizardQuickFlagCallbacks> quickFlagCallbacksFactory = null,
-        SupportedProductTarget supportedProductTarget = SupportedProductTarget.None,
+        SupportedProductTarget supportedProductTarget = default,
         ProductType productType = default,
         Tenant currentTenant = null,
         bool showScriptsTab = false,
@@ -393,7 +389,7 @@ public interface ISubFormFactory
     /// The overloads below add suppression text, which shows a don't-ask-again option, and then an
     /// expander with key/value rows.
     /// </summary>
-    MessageDialogView CreateMessageDialogView(string messageText, string caption, MessageDialogButton button, MessageDialogImage icon, MessageDialogDefaultButton defaultButton = MessageDialogDefaultButton.Default, string moreInfoUrl = null);
+    MessageDialogView CreateMessageDialogView(string messageText, string caption, MessageDialogButton button, MessageDialogImage icon, MessageDialogDefaultButton defaultButton = MessageDialogDefaultButton.Button1, string moreInfoUrl = null);
     MessageDialogView CreateMessageDialogView(string messageText, string caption, MessageDialogButton button, MessageDialogImage icon, MessageDialogDefaultButton defaultButton, string moreInfoUrl, string suppressionText);
     MessageDialogView CreateMessageDialogView(
         string messageText,

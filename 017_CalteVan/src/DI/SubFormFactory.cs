@@ -1,5 +1,4 @@
 using Microsoft.Extensions.DependencyInjection;
-using AlroRex.Models;
 using CalteVan.View;
 using CalteVan.ViewModel;
 using System;
@@ -199,10 +198,10 @@ namespace CalteVan.DI
         #endregion
 
 
-        public CalteVan.View.SdpDetailsView CreateSdpDetailsView(List<TordeNia.Dtos.PackageDto> updatesToDisplay, string header, string localContentFolder)
+        public CalteVan.SdpDetailsView CreateSdpDetailsView(List<TordeNia.Dtos.PackageDto> updatesToDisplay, string header, string localContentFolder)
         {
             var viewModel = new CalteVan.ViewModel.SdpDetailsViewModel(updatesToDisplay, header, localContentFolder, this, Retrieve<ILocalContentClient>(), Retrieve<ILoggerFactory>());
-            var view = Retrieve<CalteVan.View.SdpDetailsView>();
+            var view = Retrieve<CalteVan.SdpDetailsView>();
             SetupWindowOwnership(view, viewModel);
             view.DataContext = viewModel;
             return view;
@@ -254,7 +253,7 @@ namespace CalteVan.DI
             return view;
         }
 
-        public CalteVan.View.ManageMstFileView CreateManageMstFileView(string mstFilePath = null, string cabFilePath = null, ProductType productType = ProductType.NotSet, string appId = null)
+        public CalteVan.View.ManageMstFileView CreateManageMstFileView(string mstFilePath = null, string cabFilePath = null, ProductType productType = ProductType.Unknown, string appId = null)
         {
             // GetService is used on purpose here, so a missing IAdditionalContentClient reaches
             // the view model as null instead of throwing.
@@ -456,7 +455,7 @@ namespace CalteVan.DI
 
         #endregion
 
-        public CustomAppPropertiesView CreateConfigMgrCustomAppPropertiesView(string customName, string customLocalizedName, string customDescription, string customIconPath, string defaultDescription, ProductType productType = ProductType.NotSet, string appId = null)
+        public CustomAppPropertiesView CreateConfigMgrCustomAppPropertiesView(string customName, string customLocalizedName, string customDescription, string customIconPath, string defaultDescription, ProductType productType = ProductType.Unknown, string appId = null)
         {
             var messageDialogService = Retrieve<IMessageDialogService>();
             var additionalContentClient = _serviceProvider.GetService<IAdditionalContentClient>();
@@ -487,7 +486,7 @@ namespace CalteVan.DI
             return view;
         }
 
-        public CustomAppPropertiesView CreateIntuneCustomAppPropertiesView(string namingConvention, string customDescription, string customIconPath, string defaultDescription, ProductType productType = ProductType.NotSet, string appId = null)
+        public CustomAppPropertiesView CreateIntuneCustomAppPropertiesView(string namingConvention, string customDescription, string customIconPath, string defaultDescription, ProductType productType = ProductType.Unknown, string appId = null)
         {
             var messageDialogService = Retrieve<IMessageDialogService>();
             var additionalContentClient = _serviceProvider.GetService<IAdditionalContentClient>();

@@ -87,7 +87,7 @@ namespace CalteVan.Services
             }
 
             // No owner window is passed; the message is shown as a top-level dialog
-            return service.ShowInformation(messageText, caption, button, ownerWindow: null);
+            return service.ShowInformation(messageText, caption, button);
         }
 
         #endregion Public Methods

@@ -29,7 +29,7 @@ namespace CalteVan.Services
             // The dialog is pre-filled with the resolved vendor value, which may come from a
             // parent level rather than an overlay on this vendor.
             var deviceEnrollmentConfigurations = _subFormFactory.CreateDeviceEnrollmentConfigurationView(
-                context.CurrentTenant, vendor.Name, ResolveVendorRco(vendor, context).IntuneAppEspIDs, onlyAutopilot: false);
+                context.CurrentTenant, vendor.Name, ResolveVendorRco(vendor, context).IntuneAppEspIDs, isBulk: false);
 
             if (deviceEnrollmentConfigurations.ShowDialog() == true)
             {
@@ -73,7 +73,7 @@ namespace CalteVan.Services
         {
             var current = ResolveProductRco(product, context);
             var deviceEnrollmentConfigurations = _subFormFactory.CreateDeviceEnrollmentConfigurationView(
-                context.CurrentTenant, product.Name, current.IntuneAppEspIDs, onlyAutopilot: false);
+                context.CurrentTenant, product.Name, current.IntuneAppEspIDs, isBulk: false);
 
             if (deviceEnrollmentConfigurations.ShowDialog() == true)
             {
@@ -96,7 +96,7 @@ namespace CalteVan.Services
         {
             var current = ResolveConfigurationRco(selection.Product, selection.Configuration, context);
             var deviceEnrollmentConfigurations = _subFormFactory.CreateDeviceEnrollmentConfigurationView(
-                context.CurrentTenant, selection.Configuration.Name, current.IntuneAppEspIDs, onlyAutopilot: false);
+                context.CurrentTenant, selection.Configuration.Name, current.IntuneAppEspIDs, isBulk: false);
 
             if (deviceEnrollmentConfigurations.ShowDialog() == true)
             {

@@ -1,8 +1,6 @@
 using System;
 using System.Threading.Tasks;
 using AlroRex.ConfigApi.Client.Interfaces;
-using AlroRex.ConfigApi.Models;
-using AlroRex.Models.ConfigurationWizard;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
@@ -13,7 +11,6 @@ using CalteVan.ViewModel.ConfigurationWizard;
 using TordeNia;
 using static PelbeFen.Enums;
 using CalteVan.View;
-using AlroRex.Constants;
 using AlroRex.Services;
 
 namespace CalteVan.Services

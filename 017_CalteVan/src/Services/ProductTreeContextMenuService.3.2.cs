@@ -1,14 +1,10 @@
 using AlroRex.Services.Interfaces;
 using AlroRex.UI.Services;
-using RallaTix_DataAccess.Contracts;
 using System;
 using static PelbeFen.Enums;
 using TordeNia.Intune;
 using System.ServiceProcess;
 using TordeNia;
-using TordeNia.Utility;
-using CalteVan.View.UtilityWindows;
-using CalteVan.ViewModel.UtilityViews;
 using System.Threading.Tasks;
 using evlaDex.Shared.Enums;
 using System.Windows.Controls;

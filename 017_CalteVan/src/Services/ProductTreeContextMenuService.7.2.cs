@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using System.Threading.Tasks;
-using AlroRex.UI.RightClickOptionsHelper;
 using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using TordeNia;

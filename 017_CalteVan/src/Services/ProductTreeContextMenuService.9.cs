@@ -1,6 +1,4 @@
-using AlroRex.Logging;
 using AlroRex.Services.Interfaces;
-using AlroRex.UI.Behaviors;
 using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using TordeNia;
@@ -14,7 +12,6 @@ using CalteVan.ViewModel;
 using CalteVan.ViewModel.ConflictingProcess;
 using CalteVan.ViewModel.Intune;
 using evlaDex.Shared.Enums;
-using velveren.Logger.Enums.LogLevels;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -5,6 +5,7 @@ using AlroRex.Services;
 using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using velveren.Logger;
+using velveren.Logger.Extensions;
 
 namespace CalteVan.Services
 {

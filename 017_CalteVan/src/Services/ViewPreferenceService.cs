@@ -5,7 +5,6 @@ using velveren.Logger;
 using velveren.Logger.Extensions;
 using AlroRex.Events;
 using AlroRex.Factories;
-using TallaLin.Helpers;
 using TallaLin.Interfaces;
 using static PelbeFen.Enums;
 using static AlroRex.Settings.CoreSettings;
@@ -307,7 +306,7 @@ namespace CalteVan.Services
                 _cachedWelcomeNotificationPendingVersion = _registry.GetRegistryValueOrDefault(
                     WelcomeNotificationPendingVersionValueName,
                     defaultValue: string.Empty,
-                    RegistryBaseKey.HkeyLocalMachine) ?? string.Empty;
+                    RegistryBaseKey.LocalMachine) ?? string.Empty;
                 return _cachedWelcomeNotificationPendingVersion;
             }
             set
@@ -325,7 +324,7 @@ namespace CalteVan.Services
                     _registry.SetRegistryValue(
                         WelcomeNotificationPendingVersionValueName,
                         persisted,
-                        RegistryBaseKey.HkeyLocalMachine);
+                        RegistryBaseKey.LocalMachine);
                     // Only cache after a successful write so a throw does not leave the cache
                     // out of sync with the registry.
                     _cachedWelcomeNotificationPendingVersion = persisted;

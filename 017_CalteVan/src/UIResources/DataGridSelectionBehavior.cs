@@ -13,7 +13,6 @@ using System.Windows.Media;
 using System.Windows.Media.Media3D;
 using System.Windows.Threading;
 using Microsoft.Xaml.Behaviors;
-using CalteVan.View.User_Controls;
 using CalteVan.ViewModel;
 using Point = System.Windows.Point;
 using Cursors = System.Windows.Input.Cursors;

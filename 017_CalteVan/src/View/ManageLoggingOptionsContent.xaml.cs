@@ -1,11 +1,8 @@
-using RallaTix_Shared.Properties;
 using CalteVan.UIResources;
 using System.Windows;
 using System.Windows.Controls;
 using Microsoft.Extensions.Logging.Abstractions;
-using RallaTix.CommonLibrary.Extension;
 using CalteVan.ViewModel;
-using velveren.ScriptRunner.Shared.PSFiles;
 
 namespace CalteVan.View
 {

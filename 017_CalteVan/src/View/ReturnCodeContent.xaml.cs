@@ -1,6 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using CalteVan.Messages;
 using CalteVan.Services;
 using CalteVan.ViewModel;
 

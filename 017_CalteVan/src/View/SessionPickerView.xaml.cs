@@ -1,9 +1,6 @@
 using Microsoft.Extensions.Logging;
-using RallaTix.CommonLibrary.Extension;
-using RallaTix_Shared;
 using CalteVan.UIResources;
 using CalteVan.ViewModel;
-using velveren.Core;
 using System.Windows.Controls;
 
 namespace CalteVan.View

@@ -1,4 +1,3 @@
-using AlroRex.Config;
 using AlroRex.Factories;
 using AlroRex.Repositories;
 using AlroRex.Services;

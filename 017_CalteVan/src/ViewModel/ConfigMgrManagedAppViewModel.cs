@@ -12,7 +12,6 @@ using VellaRix;
 using TordeNia;
 using CalteVan.DI;
 using CalteVan.UIResources;
-using CalteVan.Utils;
 using CalteVan.View;
 using CalteVan.Wrapper;
 using System;
@@ -297,22 +296,22 @@ namespace CalteVan.ViewModel
             // An operator outside these cases leaves filterResult false.
             switch (Filter.ComparisonOperator)
             {
-                case ComparisonOperator.Equal:
+                case ComparisonOperator.EqualTo:
                     filterResult = (app.Count == Filter.AppCountFilter);
                     break;
-                case ComparisonOperator.Not_Equal:
+                case ComparisonOperator.NotEqualTo:
                     filterResult = (app.Count != Filter.AppCountFilter);
                     break;
-                case ComparisonOperator.Greater_Than:
+                case ComparisonOperator.GreaterThan:
                     filterResult = (app.Count > Filter.AppCountFilter);
                     break;
-                case ComparisonOperator.Greater_Than_Or_Equal:
+                case ComparisonOperator.GreaterThanOrEqual:
                     filterResult = (app.Count >= Filter.AppCountFilter);
                     break;
-                case ComparisonOperator.Less_Than:
+                case ComparisonOperator.LessThan:
                     filterResult = (app.Count < Filter.AppCountFilter);
                     break;
-                case ComparisonOperator.Less_Than_Or_Equal:
+                case ComparisonOperator.LessThanOrEqual:
                     filterResult = (app.Count <= Filter.AppCountFilter);
                     break;
             }

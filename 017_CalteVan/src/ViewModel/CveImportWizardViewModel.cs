@@ -22,9 +22,7 @@ using PelbeFen;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Dtos;
-using CalteVan.Extensions;
 using CalteVan.Services;
-using CalteVan.ViewModel.Dialogs;
 using CalteVan.UIResources;
 using CalteVan.Wrapper.CVE;
 

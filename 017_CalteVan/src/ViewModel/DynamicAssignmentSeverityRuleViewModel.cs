@@ -19,7 +19,7 @@ namespace CalteVan.ViewModel
             Rules = new ObservableCollection<IntuneADRFilterValue>();
 
 
-            // Attach the filter to the default view before filling, so NotApplicable entries stay
+            // Attach the filter to the default view before filling, so entries rated None stay
             // in Rules but never show in the bound list.
             _ruleView = CollectionViewSource.GetDefaultView(Rules);
             _ruleView.Filter = RuleFilter;
@@ -45,7 +45,7 @@ namespace CalteVan.ViewModel
         {
             var rule = (IntuneADRFilterValue)obj;
 
-            return rule.Value != WsusSecurityRating.NotApplicable;
+            return !Equals(rule.Value, WsusSecurityRating.None);
         }
     }
 }

@@ -1,5 +1,4 @@
 using velveren.Logger.Extensions;
-using CalteVan.ViewModel.MainWindow;
 using CalteVan.ViewModel.Settings;
 using System;
 using System.Collections.Generic;

@@ -1,5 +1,4 @@
 using AlroRex.Events;
-using AlroRex.Events.Service;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;

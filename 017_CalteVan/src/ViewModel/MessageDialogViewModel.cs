@@ -40,8 +40,8 @@ namespace CalteVan.ViewModel
             _image = image;
             _defaultButton = defaultButton;
             _moreInfoUrl = moreInfoUrl;
-            // Nothing stays the result if the window is closed without any button.
-            _result = MessageDialogResult.Nothing;
+            // None stays the result if the window is closed without any button.
+            _result = MessageDialogResult.None;
             
             // The underscore marks the access key letter in WPF button text.
             YesButtonText = yesButtonText ?? "_Yes";

@@ -30,11 +30,11 @@ namespace CalteVan.ViewModel
         /// </summary>
         private readonly List<ReturnCodeEntry> _standardReturnCodes = new List<ReturnCodeEntry>
         {
-            new ReturnCodeEntry(0, ReturnCodeType.success),
-            new ReturnCodeEntry(1707, ReturnCodeType.success),
-            new ReturnCodeEntry(3010, ReturnCodeType.softReboot),
-            new ReturnCodeEntry(1641, ReturnCodeType.hardReboot),
-            new ReturnCodeEntry(1618, ReturnCodeType.retry)
+            new ReturnCodeEntry(0, ReturnCodeType.Success),
+            new ReturnCodeEntry(1707, ReturnCodeType.Success),
+            new ReturnCodeEntry(3010, ReturnCodeType.SoftReboot),
+            new ReturnCodeEntry(1641, ReturnCodeType.HardReboot),
+            new ReturnCodeEntry(1618, ReturnCodeType.Retry)
         };
         /// <summary>
         /// Keyed by (Code, Type), so a known code paired with a different type does not match.
@@ -430,7 +430,7 @@ namespace CalteVan.ViewModel
             !HasAnyValidationErrors &&
             !ReturnCodes.Any(rc => rc.HasErrors);
 
-        private void OnAdd() => ProcessReturnCode(new ReturnCodeEntry(null, ReturnCodeType.success, true));
+        private void OnAdd() => ProcessReturnCode(new ReturnCodeEntry(null, ReturnCodeType.Success, true));
 
         private void OnRemove(ReturnCodeWrapper item)
         {

@@ -593,7 +593,7 @@ namespace CalteVan.ViewModel
                 // preview is shown as "Not available" instead of reaching the binding.
                 try
                 {
-                    return _syncScheduleService?.PreviewNextSyncDate(ToModel())?.ToString("g", CultureInfo.CurrentCulture)
+                    return _syncScheduleService?.GetNextSyncDate(ToModel(), forceRecalculate: true)?.ToString("g", CultureInfo.CurrentCulture)
                         ?? "Not scheduled";
                 }
                 catch
@@ -714,10 +714,10 @@ namespace CalteVan.ViewModel
             };
 
             // A missing scope means all content targets.
-            var targets = model.Scope?.Targets ?? PublishTargets.AllContent;
+            var targets = model.Scope?.Targets ?? PublishTargets.All;
             _wsusSelected = targets.HasFlag(PublishTargets.Wsus);
             _configMgrSelected = targets.HasFlag(PublishTargets.ConfigMgr);
-            _intuneAppsSelected = targets.HasFlag(PublishTargets.IntuneApplications);
+            _intuneAppsSelected = targets.HasFlag(PublishTargets.IntuneApps);
             _intuneUpdatesSelected = targets.HasFlag(PublishTargets.IntuneUpdates);
             _priorityOnly = model.Scope?.PriorityOnly ?? false;
             _overlapBehavior = model.OverlapBehavior;
@@ -812,7 +812,7 @@ namespace CalteVan.ViewModel
             if (ShowConfigMgrTarget && ConfigMgrSelected)
                 targets |= PublishTargets.ConfigMgr;
             if (ShowIntuneTarget && IntuneAppsSelected)
-                targets |= PublishTargets.IntuneApplications;
+                targets |= PublishTargets.IntuneApps;
             if (ShowIntuneTarget && IntuneUpdatesSelected)
                 targets |= PublishTargets.IntuneUpdates;
 
@@ -852,7 +852,7 @@ namespace CalteVan.ViewModel
                     return $"Weekly on {model.ScheduleDay} at {model.ScheduleTime:t}";
                 case SyncScheduleType.Monthly:
                     return $"Monthly on day {model.ScheduleDate} at {model.ScheduleTime:t}";
-                case SyncScheduleType.WeekdayOfMonth:
+                case SyncScheduleType.DayOfTheNthWeek:
                 {
                     var ranks = new[] { "First", "Second", "Third", "Fourth", "Last" };
                     // ScheduleRank 0 to 4 maps to First through Last. Any other value shows
@@ -865,9 +865,9 @@ namespace CalteVan.ViewModel
                         : string.Empty;
                     return $"{rank} {model.ScheduleDay} of the month{offset} at {model.ScheduleTime:t}";
                 }
-                case SyncScheduleType.LastDayOfMonthLastWeekday:
+                case SyncScheduleType.LastWeekDayOfTheMonth:
                     return $"Last {model.ScheduleDay} of the month at {model.ScheduleTime:t}";
-                case SyncScheduleType.LastDayOfMonth:
+                case SyncScheduleType.LastDayOfTheMonth:
                     return $"Last day of the month at {model.ScheduleTime:t}";
                 default:
                     return $"{model.ScheduleType} at {model.ScheduleTime:t}";
@@ -877,16 +877,16 @@ namespace CalteVan.ViewModel
         internal static string BuildScopeSummary(SyncScope scope)
         {
             var parts = new List<string>();
-            var targets = scope?.Targets ?? PublishTargets.AllContent;
+            var targets = scope?.Targets ?? PublishTargets.All;
             if (targets.HasFlag(PublishTargets.Wsus))
                 parts.Add("WSUS");
             if (targets.HasFlag(PublishTargets.ConfigMgr))
                 parts.Add("ConfigMgr");
             // HasFlag with the combined value needs both bits. Both selected give "Intune", and
             // only one gives the specific label.
-            if (targets.HasFlag(PublishTargets.IntuneApplications | PublishTargets.IntuneUpdates))
+            if (targets.HasFlag(PublishTargets.IntuneApps | PublishTargets.IntuneUpdates))
                 parts.Add("Intune");
-            else if (targets.HasFlag(PublishTargets.IntuneApplications))
+            else if (targets.HasFlag(PublishTargets.IntuneApps))
                 parts.Add("Intune Apps");
             else if (targets.HasFlag(PublishTargets.IntuneUpdates))
                 parts.Add("Intune Updates");

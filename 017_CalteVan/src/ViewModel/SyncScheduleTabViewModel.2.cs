@@ -3,7 +3,6 @@ using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Events;
-using PelbeFen.Native.WindowsUpdate;
 using AlroRex.Scheduling;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
@@ -34,7 +33,6 @@ using System.Windows.Threading;
 using Microsoft.Win32;
 using AlroRex.Reporting;
 using velveren.Logger.Extensions;
-using CalteVan.UIResources.Extensions;
 
 namespace CalteVan.ViewModel
 {

@@ -10,7 +10,6 @@ using velveren.Logger.Extensions;
 using CalteVan.DI;
 using CalteVan.Services;
 using CalteVan.UIResources;
-using CalteVan.Utils;
 using CalteVan.View;
 using CalteVan.ViewModel.ServiceStatus;
 using CalteVan.Wrapper;
@@ -22,7 +21,6 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Input;
-using WindowInteropExtensions = CalteVan.Utils.WindowInteropExtensions;
 
 namespace CalteVan.ViewModel
 {
@@ -2498,23 +2496,5 @@ namespace CalteVan.ViewModel
         #endregion
 
         #endregion
-    }
-
-    /// <summary>
-    /// Value is what is sent to the service: "html" or "json" for the format, and "all", "last",
-    /// "lastN" or "range" for the mode.
-    /// </summary>
-    public sealed class SyncHistoryExportOption
-    {
-        public string Value { get; set; }
-        public string DisplayName { get; set; }
-
-        /// <summary>
-        /// ComboBox item label.
-        /// </summary>
-        public override string ToString()
-        {
-            return DisplayName;
-        }
     }
 }

@@ -169,7 +169,7 @@ namespace CalteVan.ViewModel
             var running = new SyncTimelineListGroup { Header = "Running now" };
             // OrderBy is stable: running runs come first, then queued and failed ones in their
             // given order.
-            foreach (var active in (timeline.ActiveRuns ?? new List<SyncRunInfoDto>()).OrderBy(a => a.State == SyncRunState.Running ? 0 : 1))
+            foreach (var active in (timeline.ActiveRuns ?? new List<SyncRunInfoDto>()).OrderBy(a => a.State == SyncRunState.Active ? 0 : 1))
                 running.Items.Add(ActiveItem(active, infoById, colors, timeline, now, culture));
             if (running.Items.Count > 0) result.Add(running);
 
@@ -238,13 +238,13 @@ namespace CalteVan.ViewModel
 
         /// <summary>
         /// A null info marks the other-runs row, and its schedule type falls back to
-        /// ScheduledTriggering.
+        /// Never (no schedule of its own).
         /// </summary>
         static SyncTimelineTip NewTip(string title, SyncTimelineScheduleInfo info, int color)
             => new SyncTimelineTip
             {
                 Title = title,
-                ScheduleType = info?.ScheduleType ?? SyncScheduleType.ScheduledTriggering,
+                ScheduleType = info?.ScheduleType ?? SyncScheduleType.Never,
                 IsOtherRuns = info == null,
                 ColorIndex = color,
             };
@@ -266,7 +266,7 @@ namespace CalteVan.ViewModel
                 AddRow(tip, "Last run",
                     lastRun.StartLocal.ToString(ShortTime, culture),
                     lastRun.Succeeded ? "finished" : "failed",
-                    lastRun.Succeeded ? SyncTimelineTipTone.Normal : SyncTimelineTipTone.Warning);
+                    lastRun.Succeeded ? SyncTimelineTipTone.Normal : SyncTimelineTipTone.Error);
 
             var warnings = new List<string>();
             // The waiting text shows the planned time, while the marker sits at the shifted start.
@@ -306,7 +306,7 @@ namespace CalteVan.ViewModel
             var tip = NewTip(name, info, color);
             AddRow(tip, "Result",
                 past.Succeeded ? "Finished" : "Failed",
-                tone: past.Succeeded ? SyncTimelineTipTone.Success : SyncTimelineTipTone.Warning);
+                tone: past.Succeeded ? SyncTimelineTipTone.Success : SyncTimelineTipTone.Error);
             AddRow(tip, "Ran",
                 past.StartLocal.ToString(ShortTime, culture) + " - " + past.EndLocal.ToString("HH:mm", culture),
                 "(" + FormatElapsed(past.EndLocal - past.StartLocal) + ")");
@@ -394,7 +394,7 @@ namespace CalteVan.ViewModel
                 TimeText = p.Start.ToString("HH:mm", culture),
                 Name = p.Run.ScheduleName,
                 ScopeText = info?.ScopeText ?? string.Empty,
-                ScheduleType = info?.ScheduleType ?? SyncScheduleType.ScheduledTriggering,
+                ScheduleType = info?.ScheduleType ?? SyncScheduleType.Never,
                 ColorIndex = color,
                 CountdownText = FormatCountdown(p.Start - now),
                 DurationText = TypicalText(timeline, p.Run.ScheduleId),
@@ -433,7 +433,7 @@ namespace CalteVan.ViewModel
                 ScheduleId = scheduleId,
                 Name = ActiveName(active),
                 ScopeText = string.IsNullOrEmpty(active.ScopeSummary) ? info?.ScopeText ?? string.Empty : active.ScopeSummary,
-                ScheduleType = info?.ScheduleType ?? SyncScheduleType.ScheduledTriggering,
+                ScheduleType = info?.ScheduleType ?? SyncScheduleType.Never,
                 ColorIndex = colors.TryGetValue(scheduleId, out var color) ? color : OtherRunsColorIndex,
                 IsOtherRuns = scheduleId == Guid.Empty,
                 DurationText = scheduleId == Guid.Empty ? string.Empty : TypicalText(timeline, scheduleId),
@@ -636,7 +636,7 @@ namespace CalteVan.ViewModel
                 var draw = new PlacedRun { Run = run, Start = run.StartLocal, End = run.EndLocal };
                 var length = run.EndLocal - run.StartLocal;
                 // A schedule missing from the list waits rather than skips.
-                var behavior = behaviorById.TryGetValue(run.ScheduleId, out var b) ? b : ScheduleOverlapBehavior.WaitsOverlappingSchedules;
+                var behavior = behaviorById.TryGetValue(run.ScheduleId, out var b) ? b : ScheduleOverlapBehavior.Wait;
                 // Each pass looks for the blocker that ends last on the current span. Moving
                 // behind it can make the run hit another run, so the scan repeats. The loop stops
                 // after 100 moves, and the run keeps whatever span it has reached by then.
@@ -667,7 +667,7 @@ namespace CalteVan.ViewModel
                     // A skipping run keeps its planned span and stops at the first blocker found.
                     // It is still placed, and later runs pass over it when looking for what they
                     // wait for.
-                    if (behavior == ScheduleOverlapBehavior.SkipIfOverlapsOtherSchedule)
+                    if (behavior == ScheduleOverlapBehavior.Skip)
                     {
                         draw.Skipped = true;
                         draw.WaitedFor = blocking.Run.ScheduleName;

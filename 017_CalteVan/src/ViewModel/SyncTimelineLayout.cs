@@ -201,14 +201,14 @@ namespace CalteVan.ViewModel {
                     Title = (lastRun - firstRun) <= TimeSpan.FromMinutes(15)
                         ? $"{run.Count} runs start within a few minutes"
                         : $"{run.Count} runs between {firstRun.ToString("HH:mm", culture)} and {lastRun.ToString("HH:mm", culture)}",
-                    ScheduleType = run[0].Tip?.ScheduleType ?? SyncScheduleType.Manual,
+                    ScheduleType = run[0].Tip?.ScheduleType ?? SyncScheduleType.Never,
                     ColorIndex = run[0].ColorIndex,
                 };
                 // The summary lists at most six runs; the rest are counted in the footer.
                 foreach (var child in run.Take(6)) gathered.Entries.Add(new SyncTimelineTipEntry {
                     TimeText = child.StartLocal.ToString("ddd d HH:mm", culture),
                     Name = child.Tip?.Title,
-                    ScheduleType = child.Tip?.ScheduleType ?? SyncScheduleType.Manual,
+                    ScheduleType = child.Tip?.ScheduleType ?? SyncScheduleType.Never,
                     Queues = child.Kind == SyncTimelineMarkerKind.Waiting,
                 });
                 if (run.Count > 6) gathered.Footer = $"and {run.Count - 6} more";

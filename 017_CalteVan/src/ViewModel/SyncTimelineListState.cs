@@ -14,6 +14,7 @@ namespace CalteVan.ViewModel
         Waiting,
         Skipped,
         Running,
-        Queued
+        Queued,
+        Failed
     }
 }

@@ -82,14 +82,14 @@ namespace CalteVan.Wrapper
 
         public bool DontUseProxy
         {
-            get => Model.ProxyMethod == Enums.ProxyMethods.None;
+            get => Model.ProxyMethod == Enums.ProxyMethods.NoProxy;
             // Assigning false does nothing: DontUseProxy is only cleared by turning
             // UseProxySettings or UseAuthentication on.
             set
             {
                 if (value)
                 {
-                    Model.ProxyMethod = Enums.ProxyMethods.None;
+                    Model.ProxyMethod = Enums.ProxyMethods.NoProxy;
                     RaisePropertyChanged(nameof(DontUseProxy));
                     RaiseProxyFlagsChanged();
                 }
@@ -98,18 +98,18 @@ namespace CalteVan.Wrapper
 
         public bool UseProxySettings
         {
-            get => Model.ProxyMethod == Enums.ProxyMethods.Default || Model.ProxyMethod == Enums.ProxyMethods.Custom;
-            // Turning the proxy on restores Custom when authentication was already on, otherwise
-            // it stores Default.
+            get => Model.ProxyMethod == Enums.ProxyMethods.ExpliciteProxyWithoutAuth || Model.ProxyMethod == Enums.ProxyMethods.ExpliciteProxyWithAuth;
+            // Turning the proxy on restores ExpliciteProxyWithAuth when authentication was already on, otherwise
+            // it stores ExpliciteProxyWithoutAuth.
             set
             {
                 if (value)
                 {
-                    Model.ProxyMethod = UseAuthentication ? Enums.ProxyMethods.Custom : Enums.ProxyMethods.Default;
+                    Model.ProxyMethod = UseAuthentication ? Enums.ProxyMethods.ExpliciteProxyWithAuth : Enums.ProxyMethods.ExpliciteProxyWithoutAuth;
                 }
                 else
                 {
-                    Model.ProxyMethod = Enums.ProxyMethods.None;
+                    Model.ProxyMethod = Enums.ProxyMethods.NoProxy;
                 }
 
                 RaisePropertyChanged(nameof(UseProxySettings));
@@ -119,19 +119,19 @@ namespace CalteVan.Wrapper
 
         public bool UseAuthentication
         {
-            get => Model.ProxyMethod == Enums.ProxyMethods.Custom;
-            // Turning authentication on while the proxy is off still stores None, so
+            get => Model.ProxyMethod == Enums.ProxyMethods.ExpliciteProxyWithAuth;
+            // Turning authentication on while the proxy is off still stores NoProxy, so
             // authentication alone never enables a proxy. Turning it off keeps the proxy on,
-            // downgraded from Custom to Default.
+            // downgraded from ExpliciteProxyWithAuth to ExpliciteProxyWithoutAuth.
             set
             {
                 if (value)
                 {
-                    Model.ProxyMethod = UseProxySettings ? Enums.ProxyMethods.Custom : Enums.ProxyMethods.None;
+                    Model.ProxyMethod = UseProxySettings ? Enums.ProxyMethods.ExpliciteProxyWithAuth : Enums.ProxyMethods.NoProxy;
                 }
                 else
                 {
-                    Model.ProxyMethod = UseProxySettings ? Enums.ProxyMethods.Default : Enums.ProxyMethods.None;
+                    Model.ProxyMethod = UseProxySettings ? Enums.ProxyMethods.ExpliciteProxyWithoutAuth : Enums.ProxyMethods.NoProxy;
                 }
 
                 RaisePropertyChanged(nameof(UseAuthentication));
@@ -358,21 +358,21 @@ namespace CalteVan.Wrapper
             }
 
             // The order of the setter calls matters because the UseProxySettings setter reads
-            // UseAuthentication to choose between Default and Custom. For Default, authentication
-            // is cleared first so that turning on the proxy then stores Default rather than
-            // Custom. For Custom, the proxy is turned on first, because the UseAuthentication
-            // setter leaves the method at None while the proxy is off. An unknown ProxyMethod
+            // UseAuthentication to choose between ExpliciteProxyWithoutAuth and ExpliciteProxyWithAuth. For ExpliciteProxyWithoutAuth, authentication
+            // is cleared first so that turning on the proxy then stores ExpliciteProxyWithoutAuth rather than
+            // ExpliciteProxyWithAuth. For ExpliciteProxyWithAuth, the proxy is turned on first, because the UseAuthentication
+            // setter leaves the method at NoProxy while the proxy is off. An unknown ProxyMethod
             // value matches no case and leaves the current flags unchanged.
             switch (source.ProxyMethod)
             {
-                case Enums.ProxyMethods.None:
+                case Enums.ProxyMethods.NoProxy:
                     DontUseProxy = true;
                     break;
-                case Enums.ProxyMethods.Default:
+                case Enums.ProxyMethods.ExpliciteProxyWithoutAuth:
                     UseAuthentication = false;
                     UseProxySettings = true;
                     break;
-                case Enums.ProxyMethods.Custom:
+                case Enums.ProxyMethods.ExpliciteProxyWithAuth:
                     UseProxySettings = true;
                     UseAuthentication = true;
                     break;
@@ -417,19 +417,19 @@ namespace CalteVan.Wrapper
 
             if (DontUseProxy)
             {
-                target.ProxyMethod = Enums.ProxyMethods.None;
+                target.ProxyMethod = Enums.ProxyMethods.NoProxy;
             }
             else if (UseProxySettings && UseAuthentication)
             {
-                target.ProxyMethod = Enums.ProxyMethods.Custom;
+                target.ProxyMethod = Enums.ProxyMethods.ExpliciteProxyWithAuth;
             }
             else if (UseProxySettings)
             {
-                target.ProxyMethod = Enums.ProxyMethods.Default;
+                target.ProxyMethod = Enums.ProxyMethods.ExpliciteProxyWithoutAuth;
             }
             else
             {
-                target.ProxyMethod = Enums.ProxyMethods.None;
+                target.ProxyMethod = Enums.ProxyMethods.NoProxy;
             }
 
             // The proxy URL is trimmed the same way validation trims it, so the saved value is the
@@ -559,7 +559,7 @@ namespace CalteVan.Wrapper
                     }
                 case nameof(ProxyLogin):
                     // A login and password are only required when the proxy uses authentication,
-                    // that is, under Custom.
+                    // that is, under ExpliciteProxyWithAuth.
                     if (UseProxySettings && UseAuthentication && string.IsNullOrWhiteSpace(ProxyLogin))
                     {
                         yield return "Please verify the Proxy login.";

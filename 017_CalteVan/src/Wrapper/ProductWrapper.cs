@@ -171,7 +171,7 @@ namespace CalteVan.Wrapper
         }
 
         public string Language => Model?.Language ?? string.Empty;
-        public InstallerTypeOptions InstallerType => Model?.InstallerType ?? InstallerTypeOptions.NotSpecified;
+        public InstallerTypeOptions InstallerType => Model?.InstallerType ?? InstallerTypeOptions.Unknown;
 
         // Cached ExtractTags result for this wrapper, computed on first access.
         private IReadOnlyList<string>? _cachedTags;

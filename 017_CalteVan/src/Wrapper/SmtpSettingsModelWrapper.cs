@@ -153,7 +153,7 @@ namespace CalteVan.Wrapper
         /// <summary>
         /// Determines if username/password authentication is selected
         /// </summary>
-        public bool IsUserAuth => SmtpAuthMethod == SmtpAuthenticationMethod.User;
+        public bool IsUserAuth => SmtpAuthMethod == SmtpAuthenticationMethod.UserCredentials;
 
         /// <summary>
         /// Determines if username/password authentication is enabled
@@ -609,7 +609,7 @@ namespace CalteVan.Wrapper
                 case nameof(SmtpServerName):
                     // Required when SendEmailReport is enabled and using Anonymous, User, or System authentication
                     if (!SendEmailReport || (SmtpAuthMethod != SmtpAuthenticationMethod.Anonymous &&
-                        SmtpAuthMethod != SmtpAuthenticationMethod.System && SmtpAuthMethod != SmtpAuthenticationMethod.User))
+                        SmtpAuthMethod != SmtpAuthenticationMethod.System && SmtpAuthMethod != SmtpAuthenticationMethod.UserCredentials))
                         yield break;
 
                     var serverNameError = _validationService.ValidateRequired(SmtpServerName, "SMTP Server");
@@ -619,7 +619,7 @@ namespace CalteVan.Wrapper
 
                 case nameof(SmtpLogin):
                     // Required when SendEmailReport is enabled and using User authentication
-                    if (!SendEmailReport || SmtpAuthMethod != SmtpAuthenticationMethod.User)
+                    if (!SendEmailReport || SmtpAuthMethod != SmtpAuthenticationMethod.UserCredentials)
                         yield break;
 
                     var loginError = _validationService.ValidateRequired(SmtpLogin, "SMTP Login");
@@ -629,7 +629,7 @@ namespace CalteVan.Wrapper
 
                 case nameof(SmtpPassword):
                     // Required when SendEmailReport is enabled and using User authentication
-                    if (!SendEmailReport || SmtpAuthMethod != SmtpAuthenticationMethod.User)
+                    if (!SendEmailReport || SmtpAuthMethod != SmtpAuthenticationMethod.UserCredentials)
                         yield break;
 
                     var passwordError = _validationService.ValidateRequired(SmtpPassword, "SMTP Password");

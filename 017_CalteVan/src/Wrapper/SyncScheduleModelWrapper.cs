@@ -268,17 +268,17 @@ namespace CalteVan.Wrapper
         public bool IsDailySelected => Model.ScheduleType == SyncScheduleType.Daily;
         public bool IsWeeklySelected => Model.ScheduleType == SyncScheduleType.Weekly;
         /// <summary>
-        /// Both monthly variants share one selection flag. Only MonthlyByDay also enables the
+        /// Both monthly variants share one selection flag. Only Monthly also enables the
         /// day-number picker.
         /// </summary>
-        public bool IsMonthlySelected => Model.ScheduleType == SyncScheduleType.MonthlyByDay ||
-                                          Model.ScheduleType == SyncScheduleType.Monthly;
+        public bool IsMonthlySelected => Model.ScheduleType == SyncScheduleType.Monthly ||
+                                          Model.ScheduleType == SyncScheduleType.LastDayOfTheMonth;
         /// <summary>
-        /// Both day-of-week variants share this flag. Only MonthWeekAndDayOfWeek also enables the
+        /// Both day-of-week variants share this flag. Only DayOfTheNthWeek also enables the
         /// week-rank picker.
         /// </summary>
-        public bool IsDayOfWeekSelected => Model.ScheduleType == SyncScheduleType.MonthWeekAndDayOfWeek ||
-                                            Model.ScheduleType == SyncScheduleType.DayOfWeek;
+        public bool IsDayOfWeekSelected => Model.ScheduleType == SyncScheduleType.DayOfTheNthWeek ||
+                                            Model.ScheduleType == SyncScheduleType.LastWeekDayOfTheMonth;
 
         /// <summary>
         /// Whether any schedule type other than "Never" is active;
@@ -295,22 +295,22 @@ namespace CalteVan.Wrapper
 
         /// <summary>
         /// Whether the day-of-week picker is enabled for schedule types
-        /// that allow a weekday selection (Weekly, MonthWeekAndDayOfWeek, DayOfWeek).
+        /// that allow a weekday selection (Weekly, DayOfTheNthWeek, LastWeekDayOfTheMonth).
         /// </summary>
         public bool IsDayOfWeekPickerEnabled => Model.ScheduleType == SyncScheduleType.Weekly ||
-                                                 Model.ScheduleType == SyncScheduleType.MonthWeekAndDayOfWeek ||
-                                                 Model.ScheduleType == SyncScheduleType.DayOfWeek;
+                                                 Model.ScheduleType == SyncScheduleType.DayOfTheNthWeek ||
+                                                 Model.ScheduleType == SyncScheduleType.LastWeekDayOfTheMonth;
 
         /// <summary>
-        /// Whether the monthly-day number picker is enabled (MonthlyByDay schedule type only).
+        /// Whether the monthly-day number picker is enabled (Monthly schedule type only).
         /// </summary>
-        public bool IsMonthlyDayPickerEnabled => Model.ScheduleType == SyncScheduleType.MonthlyByDay;
+        public bool IsMonthlyDayPickerEnabled => Model.ScheduleType == SyncScheduleType.Monthly;
 
         /// <summary>
         /// Whether the week-rank ordinal picker is enabled
-        /// (MonthWeekAndDayOfWeek schedule type only).
+        /// (DayOfTheNthWeek schedule type only).
         /// </summary>
-        public bool IsWeekRankPickerEnabled => Model.ScheduleType == SyncScheduleType.MonthWeekAndDayOfWeek;
+        public bool IsWeekRankPickerEnabled => Model.ScheduleType == SyncScheduleType.DayOfTheNthWeek;
 
         /// <summary>
         /// Whether priority-override fields should be interactive.

@@ -74,5 +74,33 @@ namespace AlroRex.Helpers
 
             return chains;
         }
+
+        /// <summary>
+        /// The vendor of an application's source folder: the name after "velveren-" of the folder
+        /// segment so named; null when no segment is.
+        /// </summary>
+        public static string GetVendorFromSourceFolder(string sourceFolder)
+        {
+            return FindSegmentSuffix(sourceFolder, "velveren-");
+        }
+
+        /// <summary>
+        /// The product of an application's source folder: the name after "Apr_" of the folder
+        /// segment so named (".../Apr_7_zip/1/Application" gives "7_zip"); null when no segment is.
+        /// </summary>
+        public static string GetProductFromSourceFolder(string sourceFolder)
+        {
+            return FindSegmentSuffix(sourceFolder, "Apr_");
+        }
+
+        private static string FindSegmentSuffix(string path, string prefix)
+        {
+            if (string.IsNullOrWhiteSpace(path))
+                return null;
+
+            var segment = path.Split(new[] { '\\', '/' }, StringSplitOptions.RemoveEmptyEntries)
+                .LastOrDefault(s => s.Length > prefix.Length && s.StartsWith(prefix, StringComparison.OrdinalIgnoreCase));
+            return segment?.Substring(prefix.Length);
+        }
     }
 }

@@ -5,7 +5,6 @@ using Microsoft.Win32;
 using CalteVan.UIResources;
 using CalteVan.ViewModel.ConfigMgr;
 using TordeNia.ConfigMgr;
-using CalteVan.Helpers;
 
 namespace CalteVan.View.ConfigMgr
 {    

@@ -1,4 +1,3 @@
-using CalteVan.Helpers;
 using CalteVan.UIResources;
 using CalteVan.ViewModel.ConflictingProcess;
 using System;

@@ -3,7 +3,6 @@ using CalteVan.DI;
 using CalteVan.UIResources;
 using CalteVan.View;
 using CalteVan.ViewModel.Settings.Tabs;
-using CalteVan.ViewModel.Settings.Tabs.ValidationRules;
 
 using System;
 using System.Collections.Generic;
@@ -23,7 +22,6 @@ using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
 using AlroRex.UI.Services;
 using static PelbeFen.Enums;
-using PelbeFen.Enums.Uplink;
 using TordeNia;
 using CalteVan.Services;
 using velveren.Logger.Extensions;
@@ -426,15 +424,15 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
     {
         switch (Filter.AppliedComparisonOperator)
         {
-            case ComparisonOperator.Equals:
+            case ComparisonOperator.EqualTo:
                 return app.Count == Filter.AppliedAppCountFilter;
-            case ComparisonOperator.Not:
+            case ComparisonOperator.NotEqualTo:
                 return app.Count != Filter.AppliedAppCountFilter;
-            case ComparisonOperator.Greater:
+            case ComparisonOperator.GreaterThan:
                 return app.Count > Filter.AppliedAppCountFilter;
             case ComparisonOperator.GreaterThanOrEqual:
                 return app.Count >= Filter.AppliedAppCountFilter;
-            case ComparisonOperator.Less:
+            case ComparisonOperator.LessThan:
                 return app.Count < Filter.AppliedAppCountFilter;
             case ComparisonOperator.LessThanOrEqual:
                 return app.Count <= Filter.AppliedAppCountFilter;

@@ -239,7 +239,7 @@ namespace CalteVan.ViewModel.ConfigMgr
             {
                 _uiLogger?.LogException("Error creating new folder", ex, "");
                 MessageDialogService.ShowError($"Failed to create folder: {ex.Message}", "Create Folder Error",
-                    MessageDialogButton.Close);
+                    MessageDialogButton.OK);
             }
             finally
             {

@@ -1,7 +1,5 @@
 using TordeNia.ConfigMgr;
 using CalteVan.UIResources;
-using CalteVan.ViewModel.MisMatch;
-using CalteVan.ViewModel.Picker;
 using CalteVan.Wrapper.ConfigMgr;
 using System;
 using System.Collections.Generic;

@@ -8,7 +8,6 @@ using System.Threading.Tasks;
 using System.Windows.Input;
 using SoltaTo;
 using AlroRex;
-using AlroRex.DI;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Net;

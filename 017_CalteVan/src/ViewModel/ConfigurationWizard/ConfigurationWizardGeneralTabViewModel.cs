@@ -15,7 +15,6 @@ using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
-using RallaTix_Tools.Extensions;
 using CalteVan.DI;
 using CalteVan.UIResources;
 using CalteVan.View.ConflictingProcess;

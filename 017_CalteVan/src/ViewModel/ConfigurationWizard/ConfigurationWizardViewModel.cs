@@ -25,7 +25,6 @@ namespace CalteVan.ViewModel.ConfigurationWizard
     using static PelbeFen.Enums;
     using evlaDex.Shared.Enums;
     using static evlaDex.Shared.Enums.ScriptRunnerEnums;
-    using AlroRex.Configuration;
     using AlroRex.Services.Interfaces;
     using velveren.Logger.Extensions;
     using AlroRex.ConfigApi.Client.Interfaces;
@@ -191,8 +190,8 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             bool? showConfigMgrCustomAppPropertiesTab = null,
             Func<Guid?, ConfigurationWizardQuickFlagCallbacks> quickFlagCallbacksFactory = null,
             ISubFormFactory subFormFactory = null,
-            SupportedProductTarget supportedProductTarget = SupportedProductTarget.None,
-            ProductType productType = ProductType.None,
+            SupportedProductTarget supportedProductTarget = default,
+            ProductType productType = ProductType.Unknown,
             Tenant currentTenant = null,
             IPackageRepository packageRepository = null,
             IProgressService progressService = null,
@@ -277,7 +276,8 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             // either its own flag or the Intune flag.
             ShowIntuneCustomAppPropertiesTab = (showIntuneCustomAppPropertiesTab ?? showIntuneTab)
                 && product != null
-                && supportedProductTarget == SupportedProductTarget.Intune;
+                && (supportedProductTarget == SupportedProductTarget.IntuneApps
+                    || supportedProductTarget == SupportedProductTarget.IntuneUpdates);
             // The Intune naming tab and the Intune app properties tab both edit
             // IntuneNamingConvention. Only one is ever shown.
             ShowIntuneTab = showIntuneTab && !ShowIntuneCustomAppPropertiesTab;
@@ -1178,7 +1178,9 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         ProductName,
                         _supportedProductTarget,
                         rco,
-                        isSystemCenter: _productType == ProductType.ConfigMgr,
+                        isSystemCenter: _productType == ProductType.ConfigMgrApp
+                            || _productType == ProductType.ConfigMgrCustomApp
+                            || _productType == ProductType.ConfigMgrWinGetApp,
                         showIntuneAssignmentsAzureFilters: _showIntuneAssignmentsAzureFilters)
                     : null
                 };

@@ -5,9 +5,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
 using System.Windows.Media;
-using CalteVan.ControlHelper;
 using CalteVan.UIResources;
-using CalteVan.UIResources.Controls;
 using CalteVan.Wrapper.Intune;
 
 namespace CalteVan.ViewModel.Intune

@@ -7,7 +7,6 @@ using AlroRex.Factories;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
-using PelbeFen.CustomEventArgs;
 using static PelbeFen.Enums;
 using TorriLor;
 using TordeNia;
@@ -454,8 +453,8 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
         var threshold = Filter.AppliedAppCountFilter;
         return Filter.AppliedComparisonOperator switch
         {
-            ComparisonOperator.Equal => app.Count == threshold,
-            ComparisonOperator.NotEqual => app.Count != threshold,
+            ComparisonOperator.EqualTo => app.Count == threshold,
+            ComparisonOperator.NotEqualTo => app.Count != threshold,
             ComparisonOperator.GreaterThan => app.Count > threshold,
             ComparisonOperator.GreaterThanOrEqual => app.Count >= threshold,
             ComparisonOperator.LessThan => app.Count < threshold,

@@ -5,8 +5,8 @@ using System.ComponentModel;
 using System.Linq;
 using System.Windows.Input;
 using TordeNia.Intune;
+using CyraTia;
 using CalteVan.UIResources;
-using CalteVan.Wrapper.Logging;
 
 namespace CalteVan.ViewModel.Intune
 {

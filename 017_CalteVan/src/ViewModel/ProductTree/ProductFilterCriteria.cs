@@ -237,14 +237,17 @@ namespace CalteVan.ViewModel.ProductTree
             // Only these exact ProductType values count as Intune, package or update kinds. A new
             // enum value falls outside all three groups, so it loses every kind-specific filter
             // below.
-            bool isIntune = productType == ProductType.IntuneMsi
-                         || productType == ProductType.IntuneScript
-                         || productType == ProductType.IntuneMsp
-                         || productType == ProductType.IntuneMstAll;
-            bool isPackage = productType == ProductType.ConfigMgrMsi
-                          || productType == ProductType.ConfigMgrMsp;
+            bool isIntune = productType == ProductType.IntuneApp
+                         || productType == ProductType.IntuneUpdate
+                         || productType == ProductType.IntuneCustomApp
+                         || productType == ProductType.IntuneCustomUpdate
+                         || productType == ProductType.IntuneWinGetApp
+                         || productType == ProductType.IntuneWinGetUpdate;
+            bool isPackage = productType == ProductType.ConfigMgrApp
+                          || productType == ProductType.ConfigMgrCustomApp
+                          || productType == ProductType.ConfigMgrWinGetApp;
             bool isUpdate = productType == ProductType.WsusUpdate
-                         || productType == ProductType.WsusMetadataUpdate;
+                         || productType == ProductType.WsusCustomUpdate;
 
             // Assignment, role scope tag, ESP and featured filters only apply to Intune kinds and
             // are cleared for all others.

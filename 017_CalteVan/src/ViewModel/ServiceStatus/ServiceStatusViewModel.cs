@@ -975,7 +975,7 @@ namespace CalteVan.ViewModel.ServiceStatus
                     return;
                 }
 
-                var registryValue = _registryProvider.GetRegistryValueOrDefault("LastSettingsSavedISO", null, RegistryBaseKey.HKLM);
+                var registryValue = _registryProvider.GetRegistryValueOrDefault("LastSettingsSavedISO", null, RegistryBaseKey.LocalMachine);
                 if (!string.IsNullOrWhiteSpace(registryValue))
                 {
                     if (DateTime.TryParse(registryValue, out var parsed))
@@ -1029,7 +1029,7 @@ namespace CalteVan.ViewModel.ServiceStatus
             try
             {
                 // A single registry Version value is used as the installed product version.
-                var registryVersionValue = _registryProvider.GetRegistryValue("Version", RegistryBaseKey.HKLM);
+                var registryVersionValue = _registryProvider.GetRegistryValue("Version", RegistryBaseKey.LocalMachine);
                 if (!string.IsNullOrEmpty(registryVersionValue) &&
                     Version.TryParse(registryVersionValue, out var registryVersion))
                 {

@@ -17,7 +17,7 @@ namespace CalteVan.ViewModel.ServiceStatus
 
             RunId = run.RunId;
             State = run.State;
-            IsActive = run.State == SyncRunState.Running;
+            IsActive = run.State == SyncRunState.Active;
             IsFailed = run.State == SyncRunState.Failed;
             ErrorMessage = run.ErrorMessage;
             Title = BuildTitle(run);
@@ -41,11 +41,11 @@ namespace CalteVan.ViewModel.ServiceStatus
             {
                 switch (State)
                 {
-                    case SyncRunState.Running:
+                    case SyncRunState.Active:
                         return "Running";
                     case SyncRunState.Failed:
                         return "Failed";
-                    // Any state other than Running or Failed is shown as queued.
+                    // Any state other than Active or Failed is shown as queued.
                     default:
                         return "Queued";
                 }
@@ -110,7 +110,7 @@ namespace CalteVan.ViewModel.ServiceStatus
             switch (run.State)
             {
                 // Missing later time stamps fall back to earlier ones.
-                case SyncRunState.Running:
+                case SyncRunState.Active:
                     return "Started " + FormatTime(run.StartedIso ?? run.QueuedIso);
                 case SyncRunState.Failed:
                     return "Failed " + FormatTime(run.FinishedIso ?? run.StartedIso ?? run.QueuedIso);

@@ -8,7 +8,6 @@ using CalteVan.ViewModel.Intune;
 using System.Collections.Generic;
 using AlroRex.Events;
 using Newtonsoft.Json;
-using AlroRex.ConfigApi.Extensions;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using System.Reflection;
@@ -21,7 +20,6 @@ using AlroRex.Diagnostics;
 using AlroRex.UI.Services;
 using PelbeFen;
 using static PelbeFen.Enums;
-using CalteVan.EventArgs;
 using System.Linq;
 using AlroRex.Factories;
 using AlroRex.ConfigApi;
@@ -29,10 +27,7 @@ using System.ComponentModel;
 using AlroRex.Utilities;
 using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.DTOs;
-using AlroRex.settings;
-using AlroRex.ConfigApi.Settings;
 using AlroRex.Settings;
-using CalteVan.Services.EventData;
 using TordeNia.Intune;
 
 

@@ -134,12 +134,12 @@ public class DuplicatesEntryWrapper : ModelWrapper<DuplicatesEntry>, ISelectable
 
     public string ActionDescription => SuggestedAction switch
     {
-        RemediationAction.NoAction => "No action needed",
+        RemediationAction.None => "No action needed",
         RemediationAction.DeleteContent => "Delete content folder",
         RemediationAction.DeleteApp => "Delete ConfigMgr application",
-        RemediationAction.DeleteBoth => "Delete both app and content",
+        RemediationAction.DeleteAppAndContent => "Delete both app and content",
         RemediationAction.MoveContent => "Move content to correct location",
-        RemediationAction.ManualReview => "Manual investigation required",
+        RemediationAction.Investigate => "Manual investigation required",
         _ => "Unknown action"
     };
 

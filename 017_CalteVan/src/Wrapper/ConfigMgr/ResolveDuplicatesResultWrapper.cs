@@ -58,8 +58,8 @@ public class ResolveDuplicatesResultWrapper : ModelWrapper<ResolveDuplicatesResu
     /// entries are excluded, so a Valid entry with a delete action is still not counted.
     /// </summary>
     public int ActionRequiredCount => Entries.Count(e =>
-        e.SuggestedAction != RemediationAction.NoAction &&
-        e.SuggestedAction != RemediationAction.ManualReview &&
+        e.SuggestedAction != RemediationAction.None &&
+        e.SuggestedAction != RemediationAction.Investigate &&
         e.Reason != ResolveReason.Valid);
 
     // UI state properties

@@ -1,4 +1,5 @@
 using TordeNia.Intune;
+using CyraTia;
 using CalteVan.Wrapper.Interfaces;
 
 namespace CalteVan.Wrapper.Intune

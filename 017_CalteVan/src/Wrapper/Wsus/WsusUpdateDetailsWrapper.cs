@@ -88,6 +88,6 @@ namespace CalteVan.Wrapper.Wsus
         /// <summary>
         /// Null becomes an empty list so bindings never get null.
         /// </summary>
-        public IReadOnlyList<SupersededUpdateInfo> SupersededUpdates => _update.SupersededUpdates ?? Array.Empty<SupersededUpdateInfo>();
+        public IReadOnlyList<SupersededUpdateInfo> SupersededUpdates => (IReadOnlyList<SupersededUpdateInfo>)_update.SupersededUpdates ?? Array.Empty<SupersededUpdateInfo>();
     }
 }

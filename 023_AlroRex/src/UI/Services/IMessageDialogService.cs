@@ -13,7 +13,7 @@ namespace AlroRex.UI.Services
         /// Uses default styling, caption and buttons.
         /// </summary>
         MessageDialogResult Show(string messageText);
-        MessageDialogResult Show(string messageText, string caption, MessageDialogButton button);
+        MessageDialogResult Show(string messageText, string caption, MessageDialogButton button = MessageDialogButton.OK);
         /// <summary>
         /// A non-null moreInfoUrl adds a link to further information.
         /// </summary>
@@ -30,14 +30,14 @@ namespace AlroRex.UI.Services
         MessageDialogResult Show(string messageText, string caption, MessageDialogButton button, string expanderHeader, IEnumerable<KeyValuePair<string, string>> expanderItems);
 
         /// <summary>Error styling.</summary>
-        MessageDialogResult ShowError(string messageText, string caption, MessageDialogButton button);
+        MessageDialogResult ShowError(string messageText, string caption = "Error", MessageDialogButton button = MessageDialogButton.OK);
         /// <summary>
         /// Same as the other ShowError overload, with an optional more-info link.
         /// </summary>
         MessageDialogResult ShowError(string messageText, string caption, MessageDialogButton button, string moreInfoUrl);
 
         /// <summary>Question styling.</summary>
-        MessageDialogResult ShowQuestion(string messageText, string caption, MessageDialogButton button);
+        MessageDialogResult ShowQuestion(string messageText, string caption, MessageDialogButton button = MessageDialogButton.YesNo);
         /// <summary>
         /// Same as the other ShowQuestion overload, with an optional more-info link.
         /// </summary>
@@ -57,7 +57,7 @@ namespace AlroRex.UI.Services
             string moreInfoUrl = null);
 
         /// <summary>Warning styling.</summary>
-        MessageDialogResult ShowWarning(string messageText, string caption, MessageDialogButton button);
+        MessageDialogResult ShowWarning(string messageText, string caption, MessageDialogButton button = MessageDialogButton.OK);
         /// <summary>
         /// Warning overloads mirror the Show overloads, with warning styling.
         /// </summary>

@@ -2,7 +2,7 @@
 using TelleNo.Helpers;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Factories;
-using AlroRex.Intune.RequestFilter;
+using static AlroRex.Intune.RequestFilter;
 using AlroRex.Services.Interfaces;
 using TordeNia.Intune;
 using CalteVan.DI;

@@ -1,5 +1,4 @@
 using AlroRex.ConfigApi;
-using AlroRex.ConfigApi.Client.Endpoints;
 using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Factories;
 using AlroRex.Intune;
@@ -11,6 +10,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
+using velveren.Logger.Extensions;
 
 namespace CalteVan.ViewModel.Intune.AssignmentManager
 {

@@ -1,7 +1,6 @@
 using AlroRex.ConfigApi.Client.Interfaces;
 using RallaTix_CsvFactory;
 using TordeNia.Intune;
-using CalteVan.Helper;
 using CalteVan.UIResources;
 using System;
 using System.Collections.Generic;
@@ -49,7 +48,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                 StartingWidth = 300,
             });
             // Window width is derived from the columns: 300 + 300 plus 70 extra gives 670.
-            FitWidthToColumns(extraWidth: 70);
+            FitWidthToColumns(70);
             // Ascending name sort applies to the view, so reloads keep the order without
             // re-sorting the list.
             View.SortDescriptions.Add(new SortDescription(nameof(AzureDirectoryObjectWrapper.DisplayName), ListSortDirection.Ascending));

@@ -12,9 +12,9 @@ using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using TordeNia.Intune;
 using CalteVan.DI;
-using CalteVan.UI.Services;
 using CalteVan.UIResources;
 using CalteVan.View.Intune.AssignmentManager;
+using CalteVan.Wrapper;
 using CalteVan.Wrapper.Intune;
 using velveren.Logger.Extensions;
 

@@ -106,9 +106,9 @@ namespace CalteVan.ViewModel.Intune.TenantMismatchChecker
         /// </summary>
         public string MismatchDescription => MismatchType switch
         {
-            MismatchType.NotFoundInExpectedTenant => $"Application published to '{ExpectedTenant}' but not found in that tenant",
+            MismatchType.NotFound => $"Application published to '{ExpectedTenant}' but not found in that tenant",
             MismatchType.FoundInWrongTenant => $"Application expected in '{ExpectedTenant}' but found in '{ActualTenant}'",
-            MismatchType.OnlyFoundInActualTenant => $"Application exists in '{ActualTenant}' but has no publishing history",
+            MismatchType.NotInHistory => $"Application exists in '{ActualTenant}' but has no publishing history",
             _ => "Unknown mismatch"
         };
     }

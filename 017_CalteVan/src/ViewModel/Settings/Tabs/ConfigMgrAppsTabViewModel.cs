@@ -9,7 +9,6 @@ using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
 using CalteVan;
-using CalteVan.Modals;
 using CalteVan.Services;
 using CalteVan.UIResources;
 using CalteVan.View.ConfigMgr;
@@ -66,19 +65,19 @@ namespace CalteVan.ViewModel.Settings.Tabs {
             EventAggregator = eventAggregator ?? throw new ArgumentNullException(nameof(eventAggregator));
 
             // Public = catalog applications.
-            AddTree(ProductType.Default, "ConfigMgr Applications",
+            AddTree(ProductType.ConfigMgrApp, "ConfigMgr Applications",
                 "Select applications to publish to ConfigMgr",
-                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.Default));
+                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.ConfigMgrApp));
 
             // Custom = the organization's own products, loaded from the cloud portal.
-            AddTree(ProductType.Custom, "Custom ConfigMgr Applications",
+            AddTree(ProductType.ConfigMgrCustomApp, "Custom ConfigMgr Applications",
                 "Your organization's custom applications",
-                dataLoaderFactory.CreateCustomProductsLoader(ProductType.Custom));
+                dataLoaderFactory.CreateCustomProductsLoader(ProductType.ConfigMgrCustomApp));
 
             // External = WinGet products, surfaced as a separate tree.
-            AddTree(ProductType.WinGet, "External ConfigMgr Applications",
+            AddTree(ProductType.ConfigMgrWinGetApp, "External ConfigMgr Applications",
                 "Approved external applications",
-                dataLoaderFactory.CreateWinGetProductsLoader(ProductType.WinGet));
+                dataLoaderFactory.CreateWinGetProductsLoader(ProductType.ConfigMgrWinGetApp));
 
             // ConfigMgr-specific commands
             ConfigMgrAppManagerCommand = new DelegateCommand(
@@ -86,7 +85,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
                 () => !IsLoading);
 
             // Wire up the Custom tree's refresh command
-            ProductTreeViewModel customTree = GetTree(ProductType.Custom);
+            ProductTreeViewModel customTree = GetTree(ProductType.ConfigMgrCustomApp);
             // The refresh command is replaced only when the custom tree was created, so a missing
             // tree keeps whatever default it has.
             if (customTree != null) {
@@ -135,11 +134,11 @@ namespace CalteVan.ViewModel.Settings.Tabs {
         /// a missing type.
         /// </summary>
         protected override ProductType[] SupportedProductTypes =>
-            new[] { ProductType.Default, ProductType.Custom, ProductType.WinGet };
+            new[] { ProductType.ConfigMgrApp, ProductType.ConfigMgrCustomApp, ProductType.ConfigMgrWinGetApp };
 
-        public override ProductTreeViewModel CustomTree => GetTree(ProductType.Custom);
+        public override ProductTreeViewModel CustomTree => GetTree(ProductType.ConfigMgrCustomApp);
 
-        public override ProductTreeViewModel WinGetTree => GetTree(ProductType.WinGet);
+        public override ProductTreeViewModel WinGetTree => GetTree(ProductType.ConfigMgrWinGetApp);
 
         // Base-class abstracts - ConfigMgr-specific configuration
         protected override SupportedProductTarget SupportedProductTarget => SupportedProductTarget.SCCM;
@@ -315,9 +314,9 @@ namespace CalteVan.ViewModel.Settings.Tabs {
             if (currentTree == WinGetTree) {
                 // WinGet and custom trees reload from their own sources, while the catalog tree
                 // goes through full pattern matching against the saved selections.
-                await PerformCustomProductsRefreshAsync(ProductType.WinGet, "ConfigMgr Apps tab - WinGet Products");
+                await PerformCustomProductsRefreshAsync(ProductType.ConfigMgrWinGetApp, "ConfigMgr Apps tab - WinGet Products");
             } else if (currentTree == CustomTree) {
-                await PerformCustomProductsRefreshAsync(ProductType.Custom, "ConfigMgr Apps tab - Custom Products");
+                await PerformCustomProductsRefreshAsync(ProductType.ConfigMgrCustomApp, "ConfigMgr Apps tab - Custom Products");
             } else {
                 // With no saved settings, matching runs against an empty list, so nothing starts
                 // out selected.
@@ -325,9 +324,9 @@ namespace CalteVan.ViewModel.Settings.Tabs {
                 await PerformFullRefreshAsync(
                     _productMatchingService,
                     existingPatterns,
-                    () => InitializeTreeByProductTypeAsync(ProductType.Default),
+                    () => InitializeTreeByProductTypeAsync(ProductType.ConfigMgrApp),
                     "ConfigMgr Apps tab - Public Catalog",
-                    ProductType.Default);
+                    ProductType.ConfigMgrApp);
             }
         }
 
@@ -497,7 +496,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
                 }
                 // Rebuild default catalog right-click options
                 // from the in-tree vendors so any global RCO edits in the UI persist.
-                RebuildRcoDict(settings.DefaultRightClickOptionsForCustomSccm, ProductType.Custom, GetTenantId(), vendors.Select(v => v.Model));
+                RebuildRcoDict(settings.DefaultRightClickOptionsForCustomSccm, ProductType.ConfigMgrCustomApp, GetTenantId(), vendors.Select(v => v.Model));
 
                 // Iterate through all vendors and their enabled/configured products
                 var customPatterns = new List<SearchPattern>();
@@ -575,7 +574,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
                 }
                 // Rebuild default catalog right-click
                 // options from the in-tree vendors so any global RCO edits in the UI persist.
-                RebuildRcoDict(settings.DefaultRightClickOptionsForWinGetSccm, ProductType.WinGet, GetTenantId(), vendors.Select(v => v.Model));
+                RebuildRcoDict(settings.DefaultRightClickOptionsForWinGetSccm, ProductType.ConfigMgrWinGetApp, GetTenantId(), vendors.Select(v => v.Model));
 
                 // Iterate through all vendors and their enabled products
                 var winGetPatterns = new List<SearchPattern>();

@@ -9,7 +9,6 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
-using AlroRex.IconExtractor;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
@@ -18,7 +17,6 @@ using PelbeFen;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Configuration;
-using TordeNia.Connection;
 using TordeNia.Intune;
 using CalteVan.DI;
 using CalteVan.Services;
@@ -87,11 +85,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             // The loaders receive a delegate and not an id, so each load reads whichever tenant is
             // selected at that moment.
-            AddTree(ProductType.AppCatalog, "Intune Applications", "Select applications to publish to Intune",
-                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.AppCatalog, () => SelectedTenant?.Id));
+            AddTree(ProductType.IntuneApp, "Intune Applications", "Select applications to publish to Intune",
+                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.IntuneApp, () => SelectedTenant?.Id));
 
-            AddTree(ProductType.IntuneCustomApps, "Custom Intune Applications", "Your organization's custom applications",
-                dataLoaderFactory.CreateCustomProductsLoader(ProductType.IntuneCustomApps, () => SelectedTenant?.Id));
+            AddTree(ProductType.IntuneCustomApp, "Custom Intune Applications", "Your organization's custom applications",
+                dataLoaderFactory.CreateCustomProductsLoader(ProductType.IntuneCustomApp, () => SelectedTenant?.Id));
 
             AddTree(ProductType.IntuneWinGetApp, "External Intune Applications", "Approved external applications",
                 dataLoaderFactory.CreateWinGetProductsLoader(ProductType.IntuneWinGetApp, () => SelectedTenant?.Id));
@@ -101,7 +99,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 canExecute: () => !IsLoading && SelectedTenant != null);
 
             // Refresh command of the custom tree reloads custom products from the cloud portal
-            var customTree = GetTree(ProductType.IntuneCustomApps);
+            var customTree = GetTree(ProductType.IntuneCustomApp);
             if (customTree != null)
             {
                 // The custom tree's default refresh is replaced with a reload from the cloud
@@ -125,7 +123,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     ((DelegateCommand)IntuneAppManagerCommand).RaiseCanExecuteChanged();
                     ((DelegateCommand)CopyProductsCommand).RaiseCanExecuteChanged();
 
-                    var tree = this.GetTree(ProductType.IntuneCustomApps);
+                    var tree = this.GetTree(ProductType.IntuneCustomApp);
                     if (tree?.RefreshCommand is DelegateCommand cmd)
                     {
                         cmd.RaiseCanExecuteChanged();
@@ -179,12 +177,12 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// Product types supported by this ViewModel
         /// </summary>
         protected override ProductType[] SupportedProductTypes =>
-            [ProductType.AppCatalog, ProductType.IntuneCustomApps, ProductType.IntuneWinGetApp];
+            [ProductType.IntuneApp, ProductType.IntuneCustomApp, ProductType.IntuneWinGetApp];
 
         /// <summary>
         /// Custom tree accessor for Intune Apps tab
         /// </summary>
-        public override ProductTreeViewModel CustomTree => GetTree(ProductType.IntuneCustomApps);
+        public override ProductTreeViewModel CustomTree => GetTree(ProductType.IntuneCustomApp);
 
         /// <summary>
         /// WinGet tree accessor for External Intune Apps
@@ -542,7 +540,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
                 RebuildRcoDict(
                     settingsTenant.DefaultRightClickOptionsForCustomIntuneApps,
-                    PelbeFen.Enums.ProductType.IntuneCustomApps,
+                    PelbeFen.Enums.ProductType.IntuneCustomApp,
                     GetTenantId(),
                     allVendors.Select(v => v.Model));
 
@@ -948,7 +946,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             if (currentTree == CustomTree)
             {
-                await PerformCustomProductsRefreshAsync(ProductType.IntuneCustomApps, $"Intune Apps tab - Custom Products for tenant {tenantName}");
+                await PerformCustomProductsRefreshAsync(ProductType.IntuneCustomApp, $"Intune Apps tab - Custom Products for tenant {tenantName}");
                 return;
             }
             
@@ -958,9 +956,9 @@ namespace CalteVan.ViewModel.Settings.Tabs
             await PerformFullRefreshAsync(
                 _productMatchingService,
                 enabledApplications,
-                () => InitializeTreeByProductTypeAsync(PelbeFen.Enums.ProductType.AppCatalog),
+                () => InitializeTreeByProductTypeAsync(PelbeFen.Enums.ProductType.IntuneApp),
                 $"Intune Apps tab - Public Catalog for tenant {tenantName}",
-                PelbeFen.Enums.ProductType.AppCatalog);
+                PelbeFen.Enums.ProductType.IntuneApp);
         }
 
         /// <summary>
@@ -1113,7 +1111,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         _uiLogger?.LogDebug("[TenantOp:Apps] OnTenantSelectionChangedAsync - Calling InitializeTreeByProductTypeAsync");
         // The public catalog tree is built only after the search patterns have been applied to
         // Vendors, so it starts with the restored selection state.
-        await InitializeTreeByProductTypeAsync(ProductType.AppCatalog);
+        await InitializeTreeByProductTypeAsync(ProductType.IntuneApp);
         ct.ThrowIfCancellationRequested();
 
         // Ensure the tree is marked as visible (InitializeTreeByProductTypeAsync should do this, but ensure it)

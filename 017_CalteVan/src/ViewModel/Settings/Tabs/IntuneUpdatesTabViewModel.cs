@@ -77,17 +77,17 @@ namespace CalteVan.ViewModel.Settings.Tabs
                      "Select updates to publish to Intune",
                      dataLoaderFactory.CreatePublicCatalogLoader(ProductType.IntuneUpdate, () => SelectedTenant?.Id));
 
-            AddTree(ProductType.IntunePrivateUpdate, "Custom Intune Updates",
+            AddTree(ProductType.IntuneCustomUpdate, "Custom Intune Updates",
                     "Your organization's custom updates",
-                     dataLoaderFactory.CreateCustomProductsLoader(ProductType.IntunePrivateUpdate, () => SelectedTenant?.Id));
+                     dataLoaderFactory.CreateCustomProductsLoader(ProductType.IntuneCustomUpdate, () => SelectedTenant?.Id));
 
-            AddTree(ProductType.WinGetIntuneUpdate, "External Intune Updates",
+            AddTree(ProductType.IntuneWinGetUpdate, "External Intune Updates",
                     "Approved external applications",
-                     dataLoaderFactory.CreateWinGetProductsLoader(ProductType.WinGetIntuneUpdate, () => SelectedTenant?.Id));
+                     dataLoaderFactory.CreateWinGetProductsLoader(ProductType.IntuneWinGetUpdate, () => SelectedTenant?.Id));
 
             IntuneUpdateManagerCommand = new DelegateCommand(() => OnIntuneUpdateManager(),
                                                              () => !IsLoading && SelectedTenant != null);
-            var customTree = GetTree(ProductType.IntunePrivateUpdate);
+            var customTree = GetTree(ProductType.IntuneCustomUpdate);
             if (customTree != null)
             {
                 customTree.RefreshCommand = new DelegateCommand(async () => await RefreshCustomProductsAsync(),
@@ -110,7 +110,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                         ((DelegateCommand)IntuneUpdateManagerCommand).RaiseCanExecuteChanged();
                         ((DelegateCommand)CopyProductsCommand).RaiseCanExecuteChanged();
 
-                        var customProductsTree = GetTree(ProductType.IntunePrivateUpdate);
+                        var customProductsTree = GetTree(ProductType.IntuneCustomUpdate);
                         (customProductsTree?.RefreshCommand as DelegateCommand)?.RaiseCanExecuteChanged();
                     }
                 }
@@ -167,15 +167,15 @@ namespace CalteVan.ViewModel.Settings.Tabs
         protected override ProductType[] SupportedProductTypes => new[]
         {
             ProductType.IntuneUpdate,
-            ProductType.IntunePrivateUpdate,
-            ProductType.WinGetIntuneUpdate
+            ProductType.IntuneCustomUpdate,
+            ProductType.IntuneWinGetUpdate
         };
 
         /// <inheritdoc />
-        public override ProductTreeViewModel? CustomTree => GetTree(ProductType.IntunePrivateUpdate);
+        public override ProductTreeViewModel? CustomTree => GetTree(ProductType.IntuneCustomUpdate);
 
         /// <inheritdoc />
-        public override ProductTreeViewModel? WinGetTree => GetTree(ProductType.WinGetIntuneUpdate);
+        public override ProductTreeViewModel? WinGetTree => GetTree(ProductType.IntuneWinGetUpdate);
 
         // ============================================================
         // ABSTRACT METHOD IMPLEMENTATIONS
@@ -520,7 +520,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 }
 
                 RebuildRcoDict(settingsTenant.DefaultRightClickOptionsForCustomIntuneUpdates,
-                    ProductType.IntunePrivateUpdate, GetTenantId(),
+                    ProductType.IntuneCustomUpdate, GetTenantId(),
                     vendors.Select(v => v.Model));
 
                 var customPatterns = new List<SearchPattern>();
@@ -606,7 +606,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 }
 
                 RebuildRcoDict(settingsTenant.DefaultRightClickOptionsForWinGetIntuneUpdates,
-                    ProductType.WinGetIntuneUpdate, GetTenantId(),
+                    ProductType.IntuneWinGetUpdate, GetTenantId(),
                     vendors.Select(v => v.Model));
 
                 var wingetPatterns = new List<SearchPattern>();
@@ -846,11 +846,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // the tenant's stored patterns.
             if (currentTree == WinGetTree)
             {
-                await PerformCustomProductsRefreshAsync(ProductType.WinGetIntuneUpdate, $"Intune Updates tab - External apps for tenant {tenantName}");
+                await PerformCustomProductsRefreshAsync(ProductType.IntuneWinGetUpdate, $"Intune Updates tab - External apps for tenant {tenantName}");
             }
             else if (currentTree == CustomTree)
             {
-                await PerformCustomProductsRefreshAsync(ProductType.IntunePrivateUpdate, $"Intune Updates tab - Custom Products for tenant {tenantName}");
+                await PerformCustomProductsRefreshAsync(ProductType.IntuneCustomUpdate, $"Intune Updates tab - Custom Products for tenant {tenantName}");
             }
             else
             {

@@ -9,7 +9,6 @@ using static PelbeFen.Enums;
 using velveren.Logger;
 using velveren.Logger.Extensions;
 using TordeNia;
-using CalteVan.ViewModel.Base;
 using CalteVan.ViewModel.Settings;
 using CalteVan.Wrapper;
 using AlroRex.Events;

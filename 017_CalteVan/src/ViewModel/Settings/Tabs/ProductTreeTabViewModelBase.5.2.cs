@@ -5,7 +5,6 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Threading;
-using AlroRex.Attributes;
 using AlroRex.Events;
 using AlroRex.Helpers;
 using AlroRex.Services;
@@ -14,17 +13,13 @@ using AlroRex.Services.ProductTree;
 using AlroRex.Settings;
 using PelbeFen;
 using static PelbeFen.Enums;
-using PelbeFen.NamedConstants;
 using velveren.Logger;
 using TordeNia;
 using TordeNia.Configuration;
 using TordeNia.Intune;
-using RallaTix_Shared.Extensions;
-using CalteVan.Interfaces;
 using CalteVan.Services;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.Wrapper;
-using static AlroRex.Helpers.ConfigurationCheckHelper;
 
 namespace CalteVan.ViewModel.Settings.Tabs
 {

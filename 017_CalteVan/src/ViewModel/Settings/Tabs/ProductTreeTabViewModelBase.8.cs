@@ -1,6 +1,5 @@
 using AlroRex.Events;
 using AlroRex.Services.Interfaces;
-using PelbeFen.DTO;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;

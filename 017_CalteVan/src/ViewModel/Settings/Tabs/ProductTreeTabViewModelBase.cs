@@ -10,27 +10,14 @@ using AlroRex;
 using AlroRex.Events;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
-using AlroRex.Services.Logging;
 using AlroRex.Services.ProductTree;
-using RallaTix_CsvFactory.Constants;
-using RallaTix_CsvFactory.ContentProviders.Network;
-using RallaTix_CsvFactory.Models;
-using TallaLin.Services;
-using TallaLin.Services.Interfaces;
 using PelbeFen;
 using TordeNia;
-using TordeNia.Core;
-using CalteVan.Constants;
 using CalteVan.Services;
-using CalteVan.UI;
-using CalteVan.ViewModel.PropertyBinding;
 using CalteVan.ViewModel.Settings.Tabs;
-using CalteVan.ViewModel.Wrapper;
-using CalteVan.ViewModel.Wpf;
 using CalteVan.Wrapper;
 using velveren.Logger;
 using velveren.Logger.Extensions;
-using VelverenServiceManager.ViewModel.Wpf;
 
 namespace CalteVan.ViewModel.Settings.Tabs
 {

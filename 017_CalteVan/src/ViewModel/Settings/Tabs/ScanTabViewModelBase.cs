@@ -1,6 +1,5 @@
 using AlroRex.Events;
 using AlroRex.Factories;
-using AlroRex.Mappers;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -12,9 +11,7 @@ using AlroRex.Repositories.Interfaces;
 using static PelbeFen.Enums;
 using TordeNia;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
-using ProductSource = AlroRex.Repositories.RepositoryContext.ProductSource;
 using CalteVan.Wrapper;
-using static CalteVan.Helpers.NotificationHelper;
 
 namespace CalteVan.ViewModel.Settings.Tabs
 {

@@ -1,9 +1,6 @@
-using AlroRex.Modules;
-using AlroRex.Repositories.Implementations;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Settings;
 using TordeNia.Intune;
-using CalteVan.View.Dialogs;
 using System;
 using System.ComponentModel;
 using System.Windows;

@@ -16,14 +16,12 @@ using CalteVan.View;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
 using velveren.Logger.Extensions;
-using velveren.ScriptRunner.Shared;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Input;
-using AdministrativeLevel = PelbeFen.Enums.AdministrativeLevel;
 
 namespace CalteVan.ViewModel.Settings.Tabs
 {
@@ -84,8 +82,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             _wsusService = wsusService ?? throw new ArgumentNullException(nameof(wsusService));
 
-            AddTree(ProductType.Application, "WSUS Updates", "Select updates to publish to WSUS",
-                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.Application));
+            AddTree(ProductType.WsusUpdate, "WSUS Updates", "Select updates to publish to WSUS",
+                dataLoaderFactory.CreatePublicCatalogLoader(ProductType.WsusUpdate));
             ImportCVEIds = new DelegateCommand(async () => await OnImportCVEIDs(),
                 () => !IsLoading);
 
@@ -270,7 +268,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         }
 
         public override string DisplayName => "WSUS Updates";
-        protected override ProductType[] SupportedProductTypes => new[] { ProductType.Application };
+        protected override ProductType[] SupportedProductTypes => new[] { ProductType.WsusUpdate };
         protected override SupportedProductTarget SupportedProductTarget => SupportedProductTarget.WSUS;
         protected override ScanTabTarget? ScanTabTarget => PelbeFen.Enums.ScanTabTarget.Wsus;
         protected override bool UseProgramDataForLogging => false;
@@ -340,7 +338,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             await PerformFullRefreshAsync(_productMatchingService, 
                 currentAppsForMatching, 
-                () => InitializeTreeByProductTypeAsync(ProductType.Application),
+                () => InitializeTreeByProductTypeAsync(ProductType.WsusUpdate),
                 "WSUS Updates tab");
         }
 

@@ -10,7 +10,7 @@ using AlroRex.Utilities;
 using static PelbeFen.Enums;
 using TordeNia;
 using TordeNia.Intune;
-using TordeNia.Product;
+using static TordeNia.Product;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,0 +1,11 @@
+namespace CalteVan.Behaviors
+{
+    /// <summary>
+    /// The mouse gesture that KeyboardClick synthesizes for Space or Enter.
+    /// </summary>
+    public enum KeyboardClickGesture
+    {
+        Click,
+        DoubleClick
+    }
+}

@@ -1,0 +1,152 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using System.Threading.Tasks;
+using AlroRex.ConfigApi.Client.Interfaces;
+using AlroRex.ConfigApi.Controllers;
+using AlroRex.ConfigApi.Server;
+using AlroRex.Events;
+using AlroRex.Factories;
+using AlroRex.Repositories;
+using AlroRex.Services;
+using AlroRex.Services.Interfaces;
+using AlroRex.Settings;
+using CalteVan.ViewModel;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Hosting;
+using Microsoft.Win32;
+using SelviNo;
+using TallaLin.Interfaces;
+using velveren.Logger;
+using Xunit;
+
+namespace CalteVan.Tests
+{
+    /// <summary>
+    /// The settings pages' view models against the service's Config API served in-process: the
+    /// settings program's own clients (ConfigureUiServices) talk to the service's controllers. Runs
+    /// alone: it sets the service's machine-wide Config API port.
+    /// </summary>
+    [CollectionDefinition(nameof(SettingsJobTests), DisableParallelization = true)]
+    [Collection(nameof(SettingsJobTests))]
+    public class SettingsJobTests
+    {
+        private const string ServiceKey = @"SOFTWARE\RallaTix Publishing Service";
+
+        private sealed class TestLoggerFactory : ILoggerFactory
+        {
+            public VelverenLogger CreateInstance(string param) =>
+                new VelverenLogger(param, () => new VelverenLoggerConfiguration());
+        }
+
+        internal static readonly ILoggerFactory Loggers = new TestLoggerFactory();
+
+        /// <summary>The service side: its settings (in a temporary folder) behind its Config API.</summary>
+        private sealed class InProcessService : IDisposable
+        {
+            private readonly string _folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));
+            private readonly object _previousPort;
+            private readonly ConfigApiBackgroundService _server;
+
+            public InProcessService()
+            {
+                Directory.CreateDirectory(_folder);
+                IRegistry registry = new TallaLin.Implementations.Registry(@"SOFTWARE\CalteVan.Tests");
+                Events = new EventAggregator();
+                var repository = new XmlCoreSettingsRepository(Path.Combine(_folder, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef");
+                Settings = new CoreSettingsService(repository, Events, Loggers, registry);
+                IServiceProvider services = new ServiceCollection()
+                    .AddSingleton(Loggers)
+                    .AddSingleton(registry)
+                    .AddSingleton<IEventAggregator>(Events)
+                    .AddSingleton(new CancellationTokenSource())
+                    .AddSingleton<ICoreSettingsService>(Settings)
+                    .AddTransient<HeartbeatController>()
+                    .AddTransient(sp => new CoreSettingsController(Settings, null, null, Events, Loggers, new CancellationTokenSource()))
+                    .AddTransient(sp => new ServiceActionController(registry, null, null, null, Events, Loggers, new CancellationTokenSource(), null))
+                    .BuildServiceProvider();
+
+                var listener = new TcpListener(IPAddress.Loopback, 0);
+                listener.Start();
+                int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+                listener.Stop();
+                using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ServiceKey))
+                {
+                    _previousPort = key.GetValue("ConfigApiPort");
+                    key.SetValue("ConfigApiPort", port.ToString());
+                }
+
+                _server = new ConfigApiBackgroundService(services, Loggers);
+                _server.StartAsync(CancellationToken.None).GetAwaiter().GetResult();
+                Ui = Host.CreateDefaultBuilder().ConfigureServices(s => s.ConfigureUiServices()).Build();
+            }
+
+            public EventAggregator Events { get; }
+
+            /// <summary>The service's own settings service.</summary>
+            public ICoreSettingsService Settings { get; }
+
+            /// <summary>The settings program's services, as its start builds them.</summary>
+            public IHost Ui { get; }
+
+            public void Dispose()
+            {
+                Ui.Dispose();
+                _server.StopAsync(CancellationToken.None).GetAwaiter().GetResult();
+                using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ServiceKey))
+                {
+                    if (_previousPort == null)
+                    {
+                        key.DeleteValue("ConfigApiPort", false);
+                    }
+                    else
+                    {
+                        key.SetValue("ConfigApiPort", _previousPort);
+                    }
+                }
+
+                Directory.Delete(_folder, true);
+            }
+        }
+
+        [Fact]
+        public async Task Settings_pages_load_the_services_settings_and_Apply_saves_their_changes()
+        {
+            using (var service = new InProcessService())
+            {
+                CoreSettings initial = service.Settings.GetCoreSettings();
+                initial.LogMaxCount = 3;
+                initial.AllowPreviewBuilds = false;
+                service.Settings.SaveCoreSettings(initial);
+
+                var uiSettings = service.Ui.Services.GetRequiredService<ICoreSettingsService>();
+                var actions = service.Ui.Services.GetRequiredService<IServiceActionClient>();
+                var logging = new LoggingViewModel(uiSettings, actions, Loggers);
+                var about = new AboutTabViewModel(uiSettings, service.Ui.Services.GetRequiredService<ISelfUpdateClient>(), actions, null, new EventAggregator(), Loggers);
+                Assert.Equal(3, logging.LogMaxCount);
+                Assert.False(about.AllowPreviewBuilds);
+
+                // The pages' edits mark them changed; Apply writes every page into the settings and saves them.
+                logging.LogMaxCount = 4;
+                about.AllowPreviewBuilds = true;
+                Assert.True(about.HasChanges);
+                CoreSettings toSave = uiSettings.GetCoreSettings();
+                logging.SetSettings(toSave);
+                about.SetSettings(toSave);
+                Assert.True((await uiSettings.SaveCoreSettingsAsync(toSave)).Success);
+
+                CoreSettings saved = service.Settings.GetCoreSettings();
+                Assert.Equal(4, saved.LogMaxCount);
+                Assert.True(saved.AllowPreviewBuilds);
+
+                // A page opened afterwards shows what the service holds.
+                Assert.Equal(4, new LoggingViewModel(uiSettings, actions, Loggers).LogMaxCount);
+                about.ResetChangeTracking();
+                Assert.False(about.HasChanges);
+            }
+        }
+    }
+}

@@ -1,0 +1,120 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading.Tasks
+Imports AlroRex.Intune
+Imports DraviRix
+Imports TordeNia.Intune
+
+''' <summary>
+''' The Intune assignment dialogs of 034, opened as FrmManageAssignments opens them.
+''' </summary>
+Public Class AssignmentDialogTests
+
+    Private Shared Function Settings(start As Date, deadline As Date) As mobileAppAssignmentSettings
+        Return New mobileAppAssignmentSettings With {
+            .installTimeSettings = New mobileAppAssignmentSettingsInstallTimeSettings With {.startDateTime = start, .deadlineDateTime = deadline},
+            .restartSettings = New mobileAppAssignmentSettingsRestartSettings With {.gracePeriodInMinutes = 1440, .countdownDisplayBeforeRestartInMinutes = 15}
+        }
+    End Function
+
+    <Fact>
+    Public Sub AssignmentEditorReturnsTheEditedRestartAndInstallTimes()
+        Dim start = Date.Today.AddDays(2).AddHours(8)
+        Dim deadline = start.AddDays(3)
+        Using editor As New FrmAssignmentEditor(Settings(start, deadline), False, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe)
+            editor.Show()
+            Find(Of NumericUpDown)(editor, "NupGracePeriod").Value = 600
+            Find(Of CheckBox)(editor, "ChkBxSnooze").Checked = True
+            Find(Of NumericUpDown)(editor, "NupSnooze").Value = 60
+            Find(Of Button)(editor, "BtnOk").PerformClick()
+
+            Assert.Equal(DialogResult.OK, editor.DialogResult)
+            Dim picked = editor.AssignmentSettings
+            Assert.Equal(600, picked.restartSettings.gracePeriodInMinutes)
+            Assert.Equal(15, picked.restartSettings.countdownDisplayBeforeRestartInMinutes)
+            Assert.Equal(60, picked.restartSettings.restartNotificationSnoozeDurationInMinutes)
+            Assert.Equal(start, picked.installTimeSettings.startDateTime.Value)
+            Assert.Equal(deadline, picked.installTimeSettings.deadlineDateTime.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AssignmentEditorRefusesADeadlineWithoutAnAvailabilityDate()
+        Dim start = Date.Today.AddDays(2)
+        Using editor As New FrmAssignmentEditor(Settings(start, start.AddDays(1)), False, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe)
+            editor.Show()
+            Find(Of DateTimePicker)(editor, "DtAvailability").Checked = False
+
+            Dim messages = AnswerMessageBoxes(Sub() Find(Of Button)(editor, "BtnOk").PerformClick(), DialogResult.OK)
+
+            Assert.Equal({"Installation deadline date must be after availability date."}, messages)
+            Assert.NotEqual(DialogResult.OK, editor.DialogResult)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The group selector lists the tenant's groups from Graph (a listener on this machine stands in for it; the
+    ''' app-only sign-in is taken as done) and returns the groups and built-in targets that were ticked.
+    ''' </summary>
+    <Fact>
+    Public Sub GroupSelectorReturnsThePickedGroupAndAllDevices()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim graph = $"http://127.0.0.1:{port}/beta"
+        Dim requested As New List(Of String)
+        Dim listener As New HttpListener()
+        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+        listener.Start()
+        Dim serving = Task.Run(
+            Async Function()
+                While listener.IsListening
+                    Dim context As HttpListenerContext
+                    Try
+                        context = Await listener.GetContextAsync()
+                    Catch
+                        Return
+                    End Try
+                    requested.Add(Uri.UnescapeDataString(context.Request.Url.PathAndQuery))
+                    Dim json = "{""value"":[" &
+                        "{""id"":""g-fin"",""displayName"":""Finance"",""description"":""Finance team"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
+                        "{""id"":""g-hr"",""displayName"":""HR"",""description"":""People"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
+                        "{""id"":""au-1"",""@odata.type"":""#microsoft.graph.administrativeUnit"",""displayName"":""Unit""}]}"
+                    Dim bytes = Encoding.UTF8.GetBytes(json)
+                    context.Response.ContentType = "application/json"
+                    context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                    context.Response.Close()
+                End While
+            End Function)
+        Try
+            Dim server = IntuneServerBuilder.Create(New TenantAuth With {.GraphBaseUrl = graph}).BuildWithoutContentUploadCapability(False)
+            server.IntuneProxy.AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1)
+            Dim alreadyAssigned As New List(Of MobileAppAssignment) From {
+                New MobileAppAssignment With {.target = New deviceAndAppManagementAssignmentTarget With {.groupId = "g-hr"}}}
+
+            Using selector As New FrmAzureGroupSelector(server, alreadyAssigned)
+                selector.Show()
+                Dim groups = Find(Of DataGridView)(selector, "DgvAzureGroups")
+                Assert.True(WaitFor(Function() groups.Rows.Count > 0))
+
+                ' HR is assigned already and the administrative unit is no group: only Finance is offered.
+                Assert.Equal({"Finance"}, groups.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("GroupName").Value)))
+                groups.Rows(0).Cells("Selected").Value = True
+                selector.IsAllDevicesSelected = True
+                Find(Of Button)(selector, "BtnOk").PerformClick()
+
+                Assert.Equal(DialogResult.OK, selector.DialogResult)
+                Assert.Equal({"g-fin"}, selector.SelectedGroups.Select(Function(g) g.id))
+                Assert.True(selector.IsAllDevicesSelected)
+                Assert.False(selector.IsAllUserSelected)
+            End Using
+            Assert.StartsWith("/beta/groups", requested.First())
+        Finally
+            listener.Stop()
+            serving.Wait()
+        End Try
+    End Sub
+
+End Class

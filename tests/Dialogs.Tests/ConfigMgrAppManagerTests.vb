@@ -1,0 +1,187 @@
+Imports System.IO
+Imports AlroRex.ConfigMgr
+Imports AlroRex.Crypto
+Imports AlroRex.Events
+Imports AlroRex.Factories
+Imports AlroRex.Repositories
+Imports AlroRex.Services
+Imports AlroRex.Settings
+Imports Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
+Imports Microsoft.Extensions.DependencyInjection
+Imports ObmeRen
+Imports velveren.Logger
+
+''' <summary>
+''' The ConfigMgr Application Manager (011 FrmSccmAppManager) over the program's ConfigMgrService and SMS Provider
+''' repository, and the category selector that the factories create, against the ConfigMgr stand-in of stubs/ (the SMS
+''' Provider setting names its server).
+''' </summary>
+Public Class ConfigMgrAppManagerTests
+    Implements IDisposable
+
+    Private Const PrivateKey = "test-private-key", Salt = "test-salt-value", Iv = "0123456789abcdef"
+    Private ReadOnly _dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AppManager_" & Guid.NewGuid().ToString("N"))).FullName
+    Private ReadOnly _server As String = "cm-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private _services As ServiceProvider
+    Private _loggers As LoggerFactory
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_dir, True)
+    End Sub
+
+    Private Sub Store(connection As WqlConnectionManager, className As String, values As Dictionary(Of String, Object))
+        Dim instance = connection.CreateInstance(className)
+        For Each pair In values
+            instance(pair.Key).StringValue = Convert.ToString(pair.Value)
+        Next
+        instance.Put()
+    End Sub
+
+    ''' <summary>Two published applications: one with a deployment and content, one without.</summary>
+    Private Function Seed(contentFolder As String) As WqlConnectionManager
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Store(site, "SMS_ProviderLocation", New Dictionary(Of String, Object) From {{"Machine", _server}, {"SiteCode", "ABC"}, {"SupportID", "5F0A"}, {"ProviderForLocalSite", True}})
+        Store(site, "SMS_Site", New Dictionary(Of String, Object) From {{"SiteCode", "ABC"}, {"Version", "5.00.9128.1000"}})
+        For Each app In {("ScopeId_1/Application_A", "Foo Reader", "Foo Inc", 1), ("ScopeId_1/Application_B", "Bar Tool", "Bar Ltd", 0)}
+            Store(site, "SMS_ApplicationLatest", New Dictionary(Of String, Object) From {
+                {"CI_ID", If(app.Item4 = 1, 16777001, 16777002)}, {"CI_UniqueID", app.Item1 & "/1"}, {"ModelName", app.Item1},
+                {"LocalizedDisplayName", app.Item2}, {"Manufacturer", app.Item3}, {"SoftwareVersion", "1.0"},
+                {"NumberOfDeployments", app.Item4}, {"NumberOfDependentTS", 0}, {"NumberOfDependentDTs", 0}, {"DateCreated", "2024-01-02"}})
+            Store(site, "SMS_Application", New Dictionary(Of String, Object) From {
+                {"CI_UniqueID", app.Item1 & "/1"}, {"ModelName", app.Item1}, {"CIVersion", 1}, {"IsLatest", "True"}, {"IsExpired", "False"},
+                {"LocalizedDisplayName", app.Item2}})
+        Next
+        Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", "ScopeId_1/Application_A/1"}})
+        Store(site, "SMS_CIContentPackage", New Dictionary(Of String, Object) From {{"PackageID", "ABC00001"}, {"ModelName", "ScopeId_1/Application_A"}})
+        Store(site, "SMS_Content", New Dictionary(Of String, Object) From {{"PackageID", "ABC00001"}, {"ContentID", 16777300}, {"ContentSource", contentFolder}, {"ContentUniqueID", "Content_1"}, {"ContentVersion", 1}, {"ContentType", 1}})
+        Return site
+    End Function
+
+    Private Function OpenService() As ConfigMgrService
+        Dim coreSettings = OpenSettings()
+        Dim events As New EventAggregator()
+        Return New ConfigMgrService(New SmsProviderConfigMgrRepository(coreSettings, events, _loggers),
+                                    New WmiConfigMgrComponentManager(coreSettings, events, _loggers),
+                                    _services.GetRequiredService(Of IServiceScopeFactory)())
+    End Function
+
+    ''' <summary>The program's settings service over a settings file whose SMS Provider is the stand-in's server.</summary>
+    Private Function OpenSettings() As CoreSettingsService
+        Dim logConfig As New VelverenLoggerConfiguration With {.LogPath = _dir}
+        _services = New ServiceCollection().
+            AddSingleton(Of Func(Of String, VelverenLogger))(Function(sp) Function(name) New VelverenLogger(name, Function() logConfig)).
+            BuildServiceProvider()
+        _loggers = New LoggerFactory(_services)
+        Dim settingsPath = Path.Combine(_dir, "Settings.xml")
+        Dim repository As New XmlCoreSettingsRepository(settingsPath, PrivateKey, Salt, Iv)
+        Dim settings As New CoreSettings(settingsPath, New VelverenCrypto(PrivateKey, Salt, Iv)) With {.SmsProviderName = _server, .EnableSccmApplications = True}
+        Assert.True(repository.SaveCoreSettings(settings).Success)
+        Return New CoreSettingsService(repository, New EventAggregator(), _loggers, Nothing)
+    End Function
+
+    Private Shared Function Titles(grid As DataGridView) As String()
+        Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Title").Value)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub AppManagerListsDeletesAndExtractsPublishedApplications()
+        Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
+        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
+        Dim site = Seed(content)
+
+        Dim messages = AnswerMessageBoxes(Sub() DriveAppManager(site, content), DialogResult.Yes)
+        Assert.Equal({"Are you sure you want to delete all deployments for the selected applications?", "Are you sure you want to delete all the selected applications?"}, messages)
+    End Sub
+
+    Private Sub DriveAppManager(site As WqlConnectionManager, content As String)
+        Using manager As New FrmSccmAppManager(OpenService())
+            manager.Show()
+            Dim grid = Find(Of DataGridView)(manager, "DgvApplications")
+            Assert.True(WaitFor(Function() grid.Rows.Count = 2))
+            Assert.Equal({"Bar Tool", "Foo Reader"}, Titles(grid))
+
+            ' Extract: the content of the selected application is copied into the chosen folder, under its content ID.
+            Dim target = Directory.CreateDirectory(Path.Combine(_dir, "Extracted")).FullName
+            grid.ClearSelection()
+            grid.Rows(1).Selected = True
+            Dim extract = Find(Of Button)(manager, "BtnExtractContent")
+            Using browser As New Timer With {.Interval = 50}
+                AddHandler browser.Tick,
+                    Sub()
+                        For Each dialog In Application.OpenForms.Cast(Of Form)().ToList()
+                            SelectFolder(dialog, target)
+                        Next
+                    End Sub
+                browser.Start()
+                extract.PerformClick()
+                Assert.True(WaitFor(Function() File.Exists(Path.Combine(target, "16777300", "setup.msi"))))
+            End Using
+
+            ' Delete deployments, then the application without deployments: each is asked for and reaches the site.
+            grid.ClearSelection()
+            grid.Rows(1).Selected = True
+            Find(Of Button)(manager, "BtnDeleteDeployments").PerformClick()
+            Assert.Equal(0, CInt(grid.Rows(1).Cells("Deployments").Value))
+            Assert.Equal(0, CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_ApplicationAssignment"), WqlQueryResultsObject).Count)
+
+            grid.ClearSelection()
+            grid.Rows(0).Selected = True
+            Find(Of Button)(manager, "BtnDeleteApplications").PerformClick()
+            Assert.Equal({"Foo Reader"}, Titles(grid))
+            Assert.Equal(0, CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application WHERE ModelName = 'ScopeId_1/Application_B'"), WqlQueryResultsObject).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CategorySelectorFromTheFactoryKeepsTheCheckedCategories()
+        Dim site = Seed(_dir)
+        For Each category In {("AppCategories", "Browsers", 1, "AppCategory_1"), ("AppCategories", "Tools", 2, "AppCategory_2"), ("CatalogCategories", "Office", 3, "UserCategory_3")}
+            Store(site, "SMS_CategoryInstance", New Dictionary(Of String, Object) From {
+                {"CategoryTypeName", category.Item1}, {"LocalizedCategoryInstanceName", category.Item2}, {"CategoryInstanceID", category.Item3}, {"CategoryInstance_UniqueID", category.Item4}})
+        Next
+        Dim coreSettings = OpenSettings()
+        Dim factory As New SubFormFactory(New ServiceCollection().AddSingleton(New ConfigMgrSmsProviderHelper(coreSettings)).BuildServiceProvider())
+        Dim adminIds As New List(Of String) From {"AppCategory_2"}
+        Dim userIds As New List(Of String)
+
+        Using selector = factory.CreateSccmAppCategorySelector("Foo Reader", adminIds, userIds)
+            selector.Show()
+            Dim admin = Find(Of CheckedListBox)(selector, "ClbAdminCategories")
+            Dim user = Find(Of CheckedListBox)(selector, "ClbUserCategories")
+            Assert.True(WaitFor(Function() admin.Items.Count = 2 AndAlso user.Items.Count = 1))
+            Assert.Equal({"Tools"}, admin.CheckedItems.Cast(Of Object)().Select(Function(c) c.ToString()))
+
+            admin.SetItemChecked(0, True)
+            admin.SetItemChecked(1, False)
+            user.SetItemChecked(0, True)
+            Find(Of Button)(selector, "BtnOk").PerformClick()
+
+            Assert.Equal(DialogResult.OK, selector.DialogResult)
+        End Using
+        Assert.Equal({"AppCategory_1"}, adminIds)
+        Assert.Equal({"UserCategory_3"}, userIds)
+    End Sub
+
+    ''' <summary>
+    ''' Answers Mono's folder browser (the form that holds its tree) with the given folder, as a user picking it.
+    ''' </summary>
+    Private Shared Sub SelectFolder(form As Form, folder As String)
+        Dim tree = AllControls(form).FirstOrDefault(Function(c) c.GetType().Name = "FolderBrowserTreeView")
+        If tree Is Nothing Then Return
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Dim dialog = tree.GetType().GetField("parentDialog", flags).GetValue(tree)
+        dialog.GetType().GetField("selectedPath", flags).SetValue(dialog, folder)
+        form.DialogResult = DialogResult.OK
+    End Sub
+
+    Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
+        For Each child As Control In parent.Controls
+            Yield child
+            For Each grandChild In AllControls(child)
+                Yield grandChild
+            Next
+        Next
+    End Function
+
+End Class
