@@ -62,17 +62,11 @@ namespace BriteLin
 
             foreach (WsusUpdateDto update in allLocallyPublishedUpdates)
             {
-                IUpdate update2 = (IUpdate)(object)update;
-                // An update whose metadata cannot be exported or loaded is skipped without
+                // An update whose metadata cannot be read or loaded is skipped without
                 // logging. The count logged below covers only the packages that loaded.
                 try
                 {
-                    using (DisposableFile sdpFile = new DisposableFile())
-                    {
-                        update2.ExportPackageMetadata(sdpFile.FullName);
-                        SoftwareDistributionPackage sdp = new SoftwareDistributionPackage(sdpFile.FullName);
-                        WsusUpdates.Add(sdp);
-                    }
+                    WsusUpdates.Add(_wsusService.GetSdpFromUpdate(update.ID, update.RevisionNumber).GetAwaiter().GetResult());
                 }
                 catch
                 {
