@@ -473,7 +473,7 @@ Public Class FrmConflictingProcessGlobalSettings
 														   .DeferPolicyDefaultAction = DeferPolicyDefaultAction
 														   },
 														   Enums.EngineMode.Notification,
-														   Process.GetCurrentProcess.SessionId)
+														   Process.GetCurrentProcess.SessionId, False)
 
 			' The logo is copied to a file named "CompanyLogo" next to the executable. An empty
 			' path removes that file so the default logo shows. A failure here is reported, but

@@ -31,9 +31,9 @@ Public Class FrmDistributionPointGroupSelector
             Else
                 sccm = New SccmHelper(Me.SmsProviderName, String.Empty, String.Empty)
             End If
-            Dim dpGroups As List(Of SmsDistributionPoint) = sccm.GetAllDPGroups
+            Dim dpGroups As List(Of TordeNia.ConfigMgr.SmsDistributionPointGroup) = sccm.GetAllDPGroups
             Me.dgvDpGroups.Rows.Clear()
-            For Each dpg As SmsDistributionPoint In dpGroups
+            For Each dpg As TordeNia.ConfigMgr.SmsDistributionPointGroup In dpGroups
                 Dim index As Integer = Me.dgvDpGroups.Rows.Add
                 Me.dgvDpGroups.Rows(index).Cells("GroupName").Value = dpg.Name
                 Me.dgvDpGroups.Rows(index).Cells("GroupDescription").Value = dpg.Description

@@ -1,20 +1,20 @@
 Imports CyraTia
+Imports AlroRex.Intune
+Imports TordeNia.Intune
 
 Namespace ObmeRen
 Public Class FrmIntuneAppCategorySelector
     Private Property AllCategories As MobileAppCategoryCollection
     Private ReadOnly Property IntuneSrv As IntuneServer
-    Private ReadOnly Property AppId As String
-    Private ReadOnly Property AppSecret As String
+    Private ReadOnly Property AuthenticationSettings As TenantAuth
     Public ReadOnly Property SelectedCategories As New List(Of String)
     Public Property Target As String = String.Empty
 
-    Public Sub New(target As String, selectedCategories As List(Of String), authority As String, authenticationUrl As String, baseUrl As String, applicationId As String, applicationSecret As String)
+    Public Sub New(target As String, selectedCategories As List(Of String), tenant As Tenant, webProxy As Net.IWebProxy)
         InitializeComponent()
         Me.Target = target
-        _IntuneSrv = New IntuneServer(New IntuneProxy(authority, authenticationUrl), baseUrl)
-        _AppId = applicationId
-        _AppSecret = applicationSecret
+        _IntuneSrv = IntuneServerBuilder.Create(tenant.AuthenticationSettings).WithInternetProxy(webProxy).BuildWithoutContentUploadCapability(False)
+        _AuthenticationSettings = tenant.AuthenticationSettings
 
         ' Copies the ids so that rebuilding this list on Ok never changes the caller's list.
         For Each selCat In selectedCategories
@@ -63,7 +63,7 @@ Public Class FrmIntuneAppCategorySelector
     End Sub
 
     Private Sub GetAllCategories()
-        Call IntuneSrv.Connect(Me.AppId, Me.AppSecret)
+        Call IntuneSrv.ConnectAndGetRoles(Me.AuthenticationSettings)
         AllCategories = IntuneSrv.AppCategories
     End Sub
 

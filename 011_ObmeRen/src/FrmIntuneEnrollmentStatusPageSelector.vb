@@ -1,20 +1,21 @@
 Imports CyraTia
+Imports AlroRex.Intune
+Imports TordeNia.Intune
 
 Namespace ObmeRen
 Public Class FrmIntuneEnrollmentStatusPageSelector
 
 #Region " Construction "
 
-    Public Sub New(target As String, selectedEsp As List(Of String), authority As String, authenticationUrl As String, baseUrl As String, applicationId As String, applicationSecret As String)
+    Public Sub New(target As String, selectedEsp As List(Of String), tenant As Tenant, webProxy As Net.IWebProxy)
 
         ' This call is required by the designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
         Me.Target = target
 
-        _IntuneSrv = New IntuneServer(New IntuneProxy(authority, authenticationUrl), baseUrl)
-        _AppId = applicationId
-        _AppSecret = applicationSecret
+        _IntuneSrv = IntuneServerBuilder.Create(tenant.AuthenticationSettings).WithInternetProxy(webProxy).BuildWithoutContentUploadCapability(False)
+        _AuthenticationSettings = tenant.AuthenticationSettings
 
         ' Copied into a separate list, so clearing and refilling SelectedEsp on Ok leaves the
         ' caller's list untouched.
@@ -29,9 +30,7 @@ Public Class FrmIntuneEnrollmentStatusPageSelector
 
 #Region " Properties "
 
-    Private ReadOnly Property AppId As String
-
-    Private ReadOnly Property AppSecret As String
+    Private ReadOnly Property AuthenticationSettings As TenantAuth
 
     Private Property AllEsp As New List(Of DeviceEnrollmentConfiguration)
 
@@ -199,7 +198,7 @@ Public Class FrmIntuneEnrollmentStatusPageSelector
 
     Private Async Function GetAllEsp() As Task
 
-        IntuneSrv.Connect(AppId, AppSecret)
+        IntuneSrv.ConnectAndGetRoles(AuthenticationSettings)
         Await IntuneSrv.RefreshEspProfilesAsync()
 
         AllEsp = IntuneSrv.EspProfiles

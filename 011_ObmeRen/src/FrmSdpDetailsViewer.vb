@@ -56,7 +56,7 @@ Public Class FrmSdpDetailsViewer
     Catch ex As Exception
       ' On failure, such as a package with no installable items, the error is logged and whatever
       ' text was built so far is returned.
-      Logger.WriteException("getting the commandLine of an SDP", ex, Logger.Severity.ErrorMsg, "", False)
+      Logger.WriteException("getting the commandLine of an SDP", ex, Logger.Severity.Errors, "", False)
     End Try
 
     Return commandLineText
@@ -105,7 +105,7 @@ Public Class FrmSdpDetailsViewer
                                                    ByVal packageFileName As String,
                                                    ByVal expectedDigest As String) As String
     If Not String.IsNullOrEmpty(rootFolder) Then
-      Logger.Write($"Searching {packageFileName} in {rootFolder} or one of its subfolders…", Logger.Severity.InfoMsg)
+      Logger.Write($"Searching {packageFileName} in {rootFolder} or one of its subfolders…", Logger.Severity.Information)
       Dim di As New IO.DirectoryInfo(rootFolder)
       Dim foundFiles() As IO.FileInfo = di.GetFiles(packageFileName, IO.SearchOption.AllDirectories)
       If foundFiles.Length = 1 Then
@@ -115,35 +115,35 @@ Public Class FrmSdpDetailsViewer
           Return foundFiles(0).FullName
         Else
           Logger.Write($"Digest of {foundFiles(0).FullName} doesn't match the expected digest.",
-                       Logger.Severity.WarningMsg)
+                       Logger.Severity.Warning)
           Logger.Write($"Actual digest: [{actualDigest}], expected digest: [{expectedDigest}]", Logger.Severity.Debug)
         End If
       ElseIf foundFiles.Length = 0 Then
         Logger.Write($"Can not find {packageFileName} in local content repository, will download instead",
-                     Logger.Severity.InfoMsg)
+                     Logger.Severity.Information)
       Else
         Logger.Write($"{foundFiles.Length} files have been found in local content repository. Trying to identify the right file with the digest…",
-                     Logger.Severity.InfoMsg)
+                     Logger.Severity.Information)
         For Each foundFile As IO.FileInfo In foundFiles
           ' There are several files that match the filename. Parse them, see if we can guess which is the right one.
           Dim actualDigest As String = VelverenSecurity.GetDigest(foundFile.FullName)
           If actualDigest = expectedDigest Then
             ' OK, we've found the right one. Use it.
-            Logger.Write($"{foundFile.FullName} has a matching digest.", Logger.Severity.InfoMsg)
+            Logger.Write($"{foundFile.FullName} has a matching digest.", Logger.Severity.Information)
             Return foundFile.FullName
           Else
             Logger.Write($"Digest of {foundFile.FullName} doesn't match the expected digest.",
-                         Logger.Severity.WarningMsg)
+                         Logger.Severity.Warning)
             Logger.Write($"Actual digest: [{actualDigest}], expected digest: [{expectedDigest}]", Logger.Severity.Debug)
           End If
         Next
 
         ' At this point, we have not been able to guess the right file.
         Logger.Write("Unable to guess which file is the right one (based on digest). Will download instead.",
-                     Logger.Severity.WarningMsg)
+                     Logger.Severity.Warning)
       End If
     Else
-      Logger.Write("The local content folder has not been specified.", Logger.Severity.WarningMsg)
+      Logger.Write("The local content folder has not been specified.", Logger.Severity.Warning)
     End If
 
     Return String.Empty
@@ -171,7 +171,7 @@ Public Class FrmSdpDetailsViewer
 
   Private Sub ShowError(ex As Exception)
     MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-    Logger.Write(ex.Message, Logger.Severity.ErrorMsg)
+    Logger.Write(ex.Message, Logger.Severity.Errors)
   End Sub
 
   Private Sub BuildContextMenu()
@@ -197,7 +197,7 @@ Public Class FrmSdpDetailsViewer
         End If
       Next
     Catch ex As Exception
-      Logger.WriteException("while building context menu", ex, Logger.Severity.ErrorMsg, "", False)
+      Logger.WriteException("while building context menu", ex, Logger.Severity.Errors, "", False)
     End Try
   End Sub
 
@@ -216,7 +216,7 @@ Public Class FrmSdpDetailsViewer
         CtxMnuCopy.Tag = Tuple.Create(rowIndex, ColumnIndex)
       End If
     Catch ex As Exception
-      Logger.WriteException("while building context menu", ex, Logger.Severity.ErrorMsg, "", False)
+      Logger.WriteException("while building context menu", ex, Logger.Severity.Errors, "", False)
     End Try
   End Sub
 
@@ -386,7 +386,7 @@ Public Class FrmSdpDetailsViewer
           newRow("SdpObj") = sdp
           _sdpTable.Rows.Add(newRow)
         Catch ex As Exception
-          Logger.WriteException("while displaying an SDP package", ex, Logger.Severity.ErrorMsg, "", False)
+          Logger.WriteException("while displaying an SDP package", ex, Logger.Severity.Errors, "", False)
         End Try
       Next sdp
 
