@@ -124,15 +124,15 @@ Partial Public Class FrmSettings
                                             sp.Exclude = .ExcludeRule
                                             sp.MetaData = .RightClickOptions.MetaData
                                             ' The kill list is kept for every policy except None
-                                            ' and SkipOnExist, and the skip list only for
-                                            ' SkipOnExist, so at most one of them is non-empty.
+                                            ' and Skip, and the skip list only for Skip, so at
+                                            ' most one of them is non-empty.
                                             sp.KillProcessList = If(
                                                 .RightClickOptions.BlockingProcessManagementPolicy.Policy <> BlockingProcessMgmtPolicy.None AndAlso
-                                                .RightClickOptions.BlockingProcessManagementPolicy.Policy <> BlockingProcessMgmtPolicy.SkipOnExist,
+                                                .RightClickOptions.BlockingProcessManagementPolicy.Policy <> BlockingProcessMgmtPolicy.Skip,
                                                 .KillProcessList, String.Empty)
 
                                             sp.CustomizedKillProcessList = .RightClickOptions.CustomizedKillProcessList
-                                            sp.SkipProcessList = If(.RightClickOptions.BlockingProcessManagementPolicy.Policy = BlockingProcessMgmtPolicy.SkipOnExist, .SkipProcessList, String.Empty)
+                                            sp.SkipProcessList = If(.RightClickOptions.BlockingProcessManagementPolicy.Policy = BlockingProcessMgmtPolicy.Skip, .SkipProcessList, String.Empty)
                                             sp.CustomizedSkipProcessList = .RightClickOptions.CustomizedSkipProcessList
                                             ' A clone is stored rather than the product's own
                                             ' policy object.
@@ -266,7 +266,7 @@ Partial Public Class FrmSettings
         ' If the flag is off or no custom vendors exist, CustomInstallableApplications and
         ' DefaultRightClickOptionsForCustomSccm keep their earlier contents, since they are only
         ' cleared inside this branch.
-        If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.CustomSccmApps) AndAlso
+        If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowCustomProducts) AndAlso
             currentCustomPackagesNode IsNot Nothing AndAlso currentCustomPackagesNode.Nodes.Count > 0 Then 'At least one vendor that has selected packages
 
             'Default custom SCCM settings
@@ -388,7 +388,7 @@ Partial Public Class FrmSettings
     ''' not a CloudView.
     ''' </summary>
     Private Async Function UpdateMigrationVisibility() As Task
-        If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.ShowMigration) Then
+        If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowMigration) Then
             CType(cloudElementHost.Child, CloudView).BottomView.Visibility = System.Windows.Visibility.Visible
         Else
             CType(cloudElementHost.Child, CloudView).BottomView.Visibility = System.Windows.Visibility.Collapsed

@@ -25,7 +25,7 @@ Partial Public Class FrmSettings
     Private Async Function UpdateIntuneCustomApplicationsSettingsFromUI(tenant As Tenant) As Task
 
         If Not AutoSelectingTenant Then
-            If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.EnableVendorLegacyDefaultRightClickOptions) Then
+            If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowCustomProducts) Then
                 Dim cn As TreeNode = TreeviewHelper.GetCustomProductsNode(TrvIntuneApps)
                 ' This exit comes before the clears and before the publishing flag is set, so with
                 ' no custom products the tenant keeps its previous entries and flag.
@@ -106,9 +106,9 @@ Partial Public Class FrmSettings
                             ' Under None, both are "". Under any other policy, KillProcessList is
                             ' the product's list and SkipProcessList is "". The customized lists
                             ' are copied under every policy.
-                            sp.KillProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip OrElse p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None, String.Empty, p.KillProcessList)
+                            sp.KillProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip OrElse p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.None, String.Empty, p.KillProcessList)
                             sp.CustomizedKillProcessList = p.RightClickOptions.CustomizedKillProcessList
-                            sp.SkipProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip, p.SkipProcessList, String.Empty)
+                            sp.SkipProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip, p.SkipProcessList, String.Empty)
                             sp.CustomizedSkipProcessList = p.RightClickOptions.CustomizedSkipProcessList
                             sp.BlockingProcessManagementPolicy = p.RightClickOptions.BlockingProcessManagementPolicy.Clone
                             sp.PreCommand = p.RightClickOptions.PreCommand
@@ -204,7 +204,7 @@ Partial Public Class FrmSettings
     Private Async Function UpdateIntuneCustomUpdatesSettingsFromUI(tenant As Tenant) As Task
 
         If Not AutoSelectingTenant Then
-            If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.EnableVendorLegacyDefaultRightClickOptions) Then
+            If Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowCustomProducts) Then
                 Dim cn As TreeNode = TreeviewHelper.GetCustomProductsNode(TrvIntuneUpdates)
                 ' As in the applications method, this exit leaves the previous update entries and
                 ' EnableUpdatesPublishing unchanged.
@@ -278,9 +278,9 @@ Partial Public Class FrmSettings
                             sp.SqlSearchExclude = p.SqlSearchExclude
                             ' Under Skip, only the skip list is kept. Under None, both lists are
                             ' "". Under any other policy, only the kill list is kept.
-                            sp.KillProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip OrElse p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.None, String.Empty, p.KillProcessList)
+                            sp.KillProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip OrElse p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.None, String.Empty, p.KillProcessList)
                             sp.CustomizedKillProcessList = p.RightClickOptions.CustomizedKillProcessList
-                            sp.SkipProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = Enums.ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip, p.SkipProcessList, String.Empty)
+                            sp.SkipProcessList = If(p.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip, p.SkipProcessList, String.Empty)
                             sp.CustomizedSkipProcessList = p.RightClickOptions.CustomizedSkipProcessList
                             sp.BlockingProcessManagementPolicy = p.RightClickOptions.BlockingProcessManagementPolicy.Clone
                             sp.PreCommand = p.RightClickOptions.PreCommand

@@ -29,13 +29,13 @@ Partial Public Class FrmSettings
 
         ' The flag is read once and passed to both fills, so the update tree and the install tree
         ' use the same setting.
-        Dim supportsShouldUpdate As Boolean = _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.ApplicationsNeedingUpdate).GetAwaiter().GetResult()
+        Dim supportsShouldUpdate As Boolean = _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport).GetAwaiter().GetResult()
         FillVendorsTreeView(trvVendors, _supportedProductsForUpdate, Settings.UpdatableApplications, Settings.DefaultRightClickOptionsForWsus, True, supportsShouldUpdate, Nothing)
-        ' The ConfigMgr install tree is filled only while the Sccm lock is held; ReleaseSlim must
+        ' The ConfigMgr install tree is filled only while the ConfigMgr lock is held; ReleaseSlim must
         ' follow with the same product type.
-        Await LockSlim(Enums.ProductType.Sccm)
+        Await LockSlim(Enums.ProductType.ConfigMgrApp)
         FillVendorsTreeView(trvBaseInstall, _supportedProductsForInstallation, Settings.InstallableApplications, Settings.DefaultRightClickOptionsForSccm, False, supportsShouldUpdate, Nothing)
-        ReleaseSlim(Enums.ProductType.Sccm)
+        ReleaseSlim(Enums.ProductType.ConfigMgrApp)
 
     End Function
 
@@ -44,9 +44,9 @@ Partial Public Class FrmSettings
     ''' </summary>
     Private Async Function FillCustomSccmTreeview() As Task
         ' When no vendors come back, the custom group is cleared rather than filled.
-        Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.IntuneSupport, False)
+        Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.Install, False)
         If supportedVendors.Count > 0 Then
-            Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.ApplicationsNeedingUpdate)
+            Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport)
             Dim customNode As TreeNode = TreeviewHelper.GetCustomProductsNode(trvBaseInstall)
             Dim allCustomVendors As AllCustomVendors = New AllCustomVendors()
             ' The custom group is inserted at index 0 so it sits above the vendor nodes; an
@@ -82,9 +82,9 @@ Partial Public Class FrmSettings
     Private Async Function FillCustomIntuneAppTreeview(tenant As Tenant, Optional productSelections As IDictionary(Of String, Boolean) = Nothing) As Task
         ' With no tenant the method does nothing and the tree keeps its current nodes.
         If tenant IsNot Nothing Then
-            Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.IntuneSupport, False)
+            Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.Install, False)
             If supportedVendors.Count > 0 Then
-                Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.ApplicationsNeedingUpdate)
+                Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport)
                 Dim customNode As TreeNode = TreeviewHelper.GetCustomProductsNode(TrvIntuneApps)
                 Dim allCustomVendors As AllCustomVendors = New AllCustomVendors()
                 If customNode Is Nothing Then
@@ -117,9 +117,9 @@ Partial Public Class FrmSettings
         If tenant IsNot Nothing Then
             ' The second argument is True here but False for the app tree, so the two trees can
             ' list different vendors.
-            Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.IntuneSupport, True)
+            Dim supportedVendors As SupportedVendorCollection = Await _customProductsRepo.GetSupportedVendors(Product.Capabilities.Install, True)
             If supportedVendors.Count > 0 Then
-                Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.ApplicationsNeedingUpdate)
+                Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport)
                 Dim customNode As TreeNode = TreeviewHelper.GetCustomProductsNode(TrvIntuneUpdates)
                 Dim allCustomVendors As AllCustomVendors = New AllCustomVendors()
                 If customNode Is Nothing Then

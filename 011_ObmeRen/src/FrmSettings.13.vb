@@ -52,10 +52,10 @@ Partial Public Class FrmSettings
         End If
         ' The license is fetched once and cached in CustomerLicense. Task.Run keeps the awaited
         ' call off the UI thread, which GetResult blocks until the license arrives.
-        If CustomerLicense Is Nothing Then CustomerLicense = Task.Run(Async Function() Await _licenseService.GetLicense(False)).GetAwaiter().GetResult
-        ' WrongLicenseLevel still counts as usable here; feature limits are judged later from
-        ' SubscriptionLevel. A missing license is unusable unless validation is disabled.
-        Dim isLicenseUsable = settingValidationDisabled OrElse (CustomerLicense IsNot Nothing AndAlso (CustomerLicense.FailedReason = LicenseValidationFailureTypes.Valid OrElse CustomerLicense.FailedReason = LicenseValidationFailureTypes.WrongLicenseLevel))
+        If CustomerLicense Is Nothing Then CustomerLicense = Task.Run(Async Function() Await _licenseService.GetLicense()).GetAwaiter().GetResult
+        ' Feature limits are judged later from SubscriptionLevel. A missing license is unusable unless
+        ' validation is disabled.
+        Dim isLicenseUsable = settingValidationDisabled OrElse (CustomerLicense IsNot Nothing AndAlso CustomerLicense.FailedReason = LicenseValidationFailureTypes.None)
         If Not isLicenseUsable AndAlso validCatalogUsed Then
             result.Add(New MisconfiguredItem(My.Resources.WarningMsg_InvalidLicenseKeyFormat, SettingTab.General))
         End If
@@ -67,9 +67,9 @@ Partial Public Class FrmSettings
         ' WSUS is fine when it is switched off, or when the subscription is one of these three
         ' levels. A missing license falls through to the vendor tree check below.
         If Not ChkBxEnableWsusUpdates.Checked OrElse (CustomerLicense IsNot Nothing AndAlso
-                (CustomerLicense.SubscriptionLevel = FeatureLevel.WSUSUpdate OrElse
-                CustomerLicense.SubscriptionLevel = FeatureLevel.AppAndPackage OrElse
-                CustomerLicense.SubscriptionLevel = FeatureLevel.FullFunction)) Then
+                (CustomerLicense.SubscriptionLevel = FeatureLevel.Basic OrElse
+                CustomerLicense.SubscriptionLevel = FeatureLevel.Enterprise OrElse
+                CustomerLicense.SubscriptionLevel = FeatureLevel.Enterprise_Plus)) Then
             validWsusConfiguration = True
             trvVendors.BackColor = If(validWsusConfiguration, _normalColor, _highlightingColor)
             ' An existing custom supported products file overrides the tree colour with dark gray.
@@ -84,17 +84,17 @@ Partial Public Class FrmSettings
             End If
         End If
         'This cannot be extra highlighted, as you do not have a license handy
-        If Not validWsusConfiguration Then result.Add(New MisconfiguredItem(My.Resources.WarningMsg_NoUpdateEnabled, SettingTab.Wsus))
+        If Not validWsusConfiguration Then result.Add(New MisconfiguredItem(My.Resources.WarningMsg_NoUpdateEnabled, SettingTab.Updates))
         'Check standalone
         Dim validSqlLoginSpecified = settingValidationDisabled OrElse (Not UseExternalSql OrElse Not Settings.ShowUpdates OrElse Settings.UseSystemAccount OrElse (Not String.IsNullOrWhiteSpace(Settings.SqlLogin)))
         ' Credentials are demanded only for external SQL with updates shown and no system account.
         ' For example, external SQL with the system account needs neither login nor password.
         Dim validSqlPasswordSpecified = settingValidationDisabled OrElse Not UseExternalSql OrElse Not Settings.ShowUpdates OrElse Settings.UseSystemAccount OrElse Not String.IsNullOrWhiteSpace(Settings.SqlPassword)
         Dim hasValidStanaloneWsusConfiguration = validSqlLoginSpecified AndAlso validSqlPasswordSpecified
-        If Not hasValidStanaloneWsusConfiguration Then result.Add(New MisconfiguredItem(My.Resources.WarninMsg_StandaloneWsusMode, SettingTab.Wsus))
+        If Not hasValidStanaloneWsusConfiguration Then result.Add(New MisconfiguredItem(My.Resources.WarninMsg_StandaloneWsusMode, SettingTab.Updates))
         BtnShowWsusOptions.BackColor = If(hasValidStanaloneWsusConfiguration AndAlso validSqlLoginSpecified AndAlso validSqlPasswordSpecified, _buttonNormalColor, _highlightingColor)
         ' CVE import is enabled here as a side effect of the validation pass.
-        BtnCveImport.Enabled = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.CveImport)
+        BtnCveImport.Enabled = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing)
 
         'Installable App
         'Is at least one Installable product selected
@@ -103,7 +103,7 @@ Partial Public Class FrmSettings
             ' custom node decides.
             Dim hasSelectedProduct = If(settingValidationDisabled OrElse Settings.DisableSccmFeature OrElse Not chkBxCreateSccmApps.Checked, True, If(patchMyBasePackageNode Is Nothing OrElse Not patchMyBasePackageNode.Checked, If(customSccmNode IsNot Nothing AndAlso customSccmNode.Checked, True, False), True))
             If Not hasSelectedProduct Then
-                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_InstallableApp, SettingTab.SCCM))
+                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_InstallableApp, SettingTab.ConfigMgr_Apps))
             End If
             trvBaseInstall.BackColor = If(hasSelectedProduct, _normalColor, _highlightingColor)
             If Not String.IsNullOrEmpty(CustomSupportedProducts) AndAlso File.Exists(CustomSupportedProducts) Then
@@ -116,7 +116,7 @@ Partial Public Class FrmSettings
         'Intune
         'Check Cloud connection data (only if it's needed)
         Dim hasValidTenant = If(settingValidationDisabled OrElse (Not ChkBxCreateIntuneApps.Checked AndAlso Not ChkBxCreateIntuneUpdates.Checked), True, If(tenantMgr?.SelectedTenant IsNot Nothing, If(tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured AndAlso tenantMgr.SelectedTenant.PublishingSettings.IsProperlyConfigured(), True, False), True))
-        If Not hasValidTenant Then result.Add(New MisconfiguredItem(My.Resources.WarningMsg_InvalidIntuneOptions, SettingTab.PatchCloud))
+        If Not hasValidTenant Then result.Add(New MisconfiguredItem(My.Resources.WarningMsg_InvalidIntuneOptions, SettingTab.Intune_Apps))
 
         'Intune Apps
         'Check Cloud catalog form configuration
@@ -124,7 +124,7 @@ Partial Public Class FrmSettings
         If patchMyIntunePackagesNode IsNot Nothing Then
             Dim hasSelectedProductIntune = If(settingValidationDisabled OrElse Not ChkBxCreateIntuneApps.Checked OrElse patchMyIntunePackagesNode.Checked OrElse (customIntuneAppsNode IsNot Nothing AndAlso customIntuneAppsNode.Checked), True, False)
             If Not hasSelectedProductIntune Then
-                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_IntuneProducts, SettingTab.PatchCloud))
+                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_IntuneProducts, SettingTab.Intune_Apps))
             End If
             TrvIntuneApps.BackColor = If(hasSelectedProductIntune, _normalColor, _highlightingColor)
             If Not String.IsNullOrEmpty(CustomSupportedProducts) AndAlso File.Exists(CustomSupportedProducts) Then
@@ -137,7 +137,7 @@ Partial Public Class FrmSettings
         If patchMyIntuneUpdatesNode IsNot Nothing Then
             Dim hasSelectedUpdateIntune = If(settingValidationDisabled OrElse Not ChkBxCreateIntuneUpdates.Checked OrElse patchMyIntuneUpdatesNode.Checked OrElse (customIntuneUpdatesNode IsNot Nothing AndAlso customIntuneUpdatesNode.Checked), True, False)
             If Not hasSelectedUpdateIntune Then
-                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_IntuneUpdates, SettingTab.PatchCloud))
+                result.Add(New MisconfiguredItem(My.Resources.WarningMsg_IntuneUpdates, SettingTab.Intune_Updates))
             End If
             TrvIntuneUpdates.BackColor = If(hasSelectedUpdateIntune, _normalColor, _highlightingColor)
             If Not String.IsNullOrEmpty(CustomSupportedProducts) AndAlso File.Exists(CustomSupportedProducts) Then
@@ -157,7 +157,7 @@ Partial Public Class FrmSettings
     Private Async Function AlignUIWithSubscriptionLevel() As Task
         'Cloud Catalog
         Try
-            Dim cloudCatalogAvailable = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.PatchCloud)
+            Dim cloudCatalogAvailable = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowCloudConnection)
             If cloudCatalogAvailable AndAlso _configApiAvailable Then
                 btnRefreshTreeviewsIntuneApps.Visible = True
                 btnRefreshTreeviewsIntuneApps.Enabled = True
@@ -181,7 +181,7 @@ Partial Public Class FrmSettings
             End If
             Await UpdateMigrationVisibility()
             'Standalone WSUS
-            Dim enableWsus = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.Wsus)
+            Dim enableWsus = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing)
             Dim isWsusAvailable = Await _wsusService.IsConnected()
 
             ' When WSUS is unavailable the checkbox is only cleared; its Enabled state is left
@@ -196,13 +196,13 @@ Partial Public Class FrmSettings
             BtnShowWsusOptions.Enabled = enableWsus AndAlso ChkBxEnableWsusUpdates.Checked
             trvVendors.Enabled = enableWsus AndAlso ChkBxEnableWsusUpdates.Checked
             'SCCM
-            Dim enableSccm = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.Sccm)
+            Dim enableSccm = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowSccmPublishing)
             If Not enableSccm Then
                 chkBxCreateSccmApps.Checked = False
             End If
             trvBaseInstall.Enabled = enableSccm AndAlso chkBxCreateSccmApps.Checked AndAlso _configMgrService.IsConnected()
             'Cloud apps
-            Dim enableCloudApps = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneApps)
+            Dim enableCloudApps = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing)
             If Not enableCloudApps Then ChkBxCreateIntuneApps.Checked = False
             TrvIntuneApps.Enabled = enableCloudApps AndAlso ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
             ' Cloud updates
@@ -211,8 +211,8 @@ Partial Public Class FrmSettings
             tenantMgr.Enabled = enableCloudApps
 
             Dim tenantManager As TenantManager = tenantMgr
-            ' The tenant manager talks to Graph when the flag is on, otherwise WMI.
-            tenantManager.Mode = If(Await _featureManagerService.GetFeatureEnablement(FeatureFlags.PatchTenantGraph), TenantManager.WorkingMode.Graph, TenantManager.WorkingMode.Wmi)
+            ' The tenant manager lists several tenants when multitenancy is licensed, otherwise one.
+            tenantManager.Mode = If(Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneMultitenancy), TenantManager.WorkingMode.MultiTenant, TenantManager.WorkingMode.SingleTenant)
         Catch
             'not able to load config
         End Try

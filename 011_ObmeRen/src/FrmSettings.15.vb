@@ -31,7 +31,7 @@ Partial Public Class FrmSettings
 
             ' Each LockSlim must be matched by a ReleaseSlim of the same product type. The tree is
             ' cleared and refilled between them.
-            Await LockSlim(Enums.ProductType.CustomIntune)
+            Await LockSlim(Enums.ProductType.IntuneCustomApp)
             TrvIntuneApps.Nodes.Clear()
             ' SelectedTenant is read again after RemoveTenant, so both trees and checkboxes
             ' reflect whichever tenant the manager selects next.
@@ -41,15 +41,15 @@ Partial Public Class FrmSettings
             If TypeOf _customProductsRepo Is SupportedVendorsRepository Then
                 Await FillCustomIntuneAppTreeview(tenantMgr.SelectedTenant, Nothing)
             End If
-            ReleaseSlim(Enums.ProductType.CustomIntune)
+            ReleaseSlim(Enums.ProductType.IntuneCustomApp)
 
-            Await LockSlim(Enums.ProductType.CustomIntuneUpdate)
+            Await LockSlim(Enums.ProductType.IntuneCustomUpdate)
             TrvIntuneUpdates.Nodes.Clear()
             FillIntuneUpdateTreeview(tenantMgr.SelectedTenant, Nothing)
             If TypeOf _customProductsRepo Is SupportedVendorsRepository Then
                 Await FillCustomIntuneUpdateTreeview(tenantMgr.SelectedTenant, Nothing)
             End If
-            ReleaseSlim(Enums.ProductType.CustomIntuneUpdate)
+            ReleaseSlim(Enums.ProductType.IntuneCustomUpdate)
 
             ChkBxCreateIntuneApps.Checked = tenantMgr.SelectedTenant.EnableApplicationsPublishing
             ChkBxCreateIntuneUpdates.Checked = tenantMgr.SelectedTenant.EnableUpdatesPublishing

@@ -192,10 +192,10 @@ Partial Public Class FrmSettings
     ''' </summary>
     Private Async Function LockSlim(productType As Enums.ProductType) As Task(Of SemaphoreSlim)
         Select Case productType
-            Case Enums.ProductType.ConfigMgrApplication, Enums.ProductType.ConfigMgrUpdate
+            Case Enums.ProductType.ConfigMgrApp, Enums.ProductType.ConfigMgrCustomApp
                 Await _semaphoreSlimConfigMgrTreeview.WaitAsync()
                 Return _semaphoreSlimConfigMgrTreeview
-            Case Enums.ProductType.IntuneApplication, Enums.ProductType.IntuneCustomApplication
+            Case Enums.ProductType.IntuneApp, Enums.ProductType.IntuneCustomApp
                 Await _semaphoreSlimIntuneAppTreeview.WaitAsync()
                 Return _semaphoreSlimIntuneAppTreeview
             Case Enums.ProductType.IntuneUpdate, Enums.ProductType.IntuneCustomUpdate

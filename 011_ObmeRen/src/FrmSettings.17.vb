@@ -20,7 +20,7 @@ Partial Public Class FrmSettings
             ' A nonzero Count is treated as True, so the warning is shown only when at least one
             ' item is misconfigured.
             If misconfiguredItemCollection.Count Then
-                If DisplayWarningMessage(misconfiguredItemCollection) <> Enums.MessageDialogResult.Ok Then
+                If AlroRex.Helpers.UIHelper.DisplayWarningMessage(misconfiguredItemCollection, _messageDialogService, "Some settings need your attention:") <> Enums.MessageDialogResult.Ok Then
                     ' Declining the warning skips saving and closing, and the form stays open. The
                     ' cursor is still reset after End Try.
                     Exit Try
@@ -81,7 +81,7 @@ Partial Public Class FrmSettings
         Try
             Dim misconfiguredItemCollection As MisconfiguredItemCollection = Await GetMisconfiguredItems()
             If misconfiguredItemCollection.Count Then
-                If DisplayWarningMessage(misconfiguredItemCollection) <> Enums.MessageDialogResult.Ok Then
+                If AlroRex.Helpers.UIHelper.DisplayWarningMessage(misconfiguredItemCollection, _messageDialogService, "Some settings need your attention:") <> Enums.MessageDialogResult.Ok Then
                     ' The trees are refreshed even though nothing was applied.
                     Await RefreshTreeViewsAsync()
                     Exit Try
@@ -123,7 +123,7 @@ Partial Public Class FrmSettings
     End Function
 
     Private Async Sub CfgMgr_HideUnSelected_CheckedChanged(sender As Object, e As EventArgs) Handles CfgMgr_HideUnSelected.CheckedChanged
-        Await HideShowUnSelected(CfgMgr_HideUnSelected, trvBaseInstall, Enums.ProductType.Traditional, btnCopyUpdatableProductsToSccm, My.Resources.ToolTipCopyUpdatableProducts)
+        Await HideShowUnSelected(CfgMgr_HideUnSelected, trvBaseInstall, Enums.ProductType.ConfigMgrApp, btnCopyUpdatableProductsToSccm, My.Resources.ToolTipCopyUpdatableProducts)
     End Sub
 
     Private Async Sub Intune_HideUnSelected_CheckedChanged(sender As Object, e As EventArgs) Handles Intune_HideUnSelected.CheckedChanged

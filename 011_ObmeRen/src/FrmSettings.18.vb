@@ -1,6 +1,7 @@
 Imports Microsoft.Extensions.Hosting
 Imports SelviNo
 Imports PelbeFen
+Imports PelbeFen.Enums
 Imports VellaRix
 Imports TordeNia
 Imports TordeNia.Intune
@@ -42,7 +43,7 @@ Partial Public Class FrmSettings
             Dim selectedProductType = ResolveProductType()
             ' Only Intune and IntuneScript product types read tenantMgr.SelectedTenant. All other
             ' types pass the default Guid, so they never depend on a tenant being selected.
-            Dim tenantId As Guid = If((selectedProductType = ProductType.Intune OrElse selectedProductType = ProductType.IntuneScript), tenantMgr.SelectedTenant.Id, Nothing)
+            Dim tenantId As Guid = If((selectedProductType = Enums.ProductType.IntuneApp OrElse selectedProductType = Enums.ProductType.IntuneUpdate), tenantMgr.SelectedTenant.Id, Nothing)
             ' Matched against the menu item's Name. Nothing follows End Select, so Exit Select and
             ' Exit Sub have the same effect in every case.
             Select Case clickedItem.Name

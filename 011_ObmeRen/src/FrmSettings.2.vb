@@ -68,7 +68,7 @@ Partial Public Class FrmSettings
                 rootNode.Nodes.Add(vendorNode)
                 allVendors.Vendors.Add(vendor)
             Catch ex As Exception
-                Logger.Write($"{My.Resources.Err_FillVendorsTreeView}{ex.Message}", Logger.Severity.Severe)
+                Logger.Write($"{My.Resources.Err_FillVendorsTreeView}{ex.Message}", Logger.Severity.Errors)
             End Try
         Next
 
@@ -125,7 +125,7 @@ Partial Public Class FrmSettings
                 rootNode.Nodes.Add(vendorNode)
                 allVendors.Vendors.Add(vendor)
             Catch ex As Exception
-                Logger.Write($"{My.Resources.Err_FillVendorsTreeView}{ex.Message}", Logger.Severity.Severe)
+                Logger.Write($"{My.Resources.Err_FillVendorsTreeView}{ex.Message}", Logger.Severity.Errors)
             End Try
         Next
 
@@ -151,14 +151,14 @@ Partial Public Class FrmSettings
         ' Kill and Skip are used only when the product has the matching process list. For example,
         ' vendor Kill with an empty KillProcessList and McpDefaultEnabled gives Skip. The Kill and
         ' Skip branches change only Policy, but the other branches replace the whole policy.
-        If selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillProductProcess AndAlso Not String.IsNullOrEmpty(selectedProduct.KillProcessList) Then
-            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.KillProductProcess
-        ElseIf selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipProductProcess AndAlso Not String.IsNullOrEmpty(selectedProduct.SkipProcessList) Then
-            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipProductProcess
-        ElseIf selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.IgnoreProcess AndAlso Not String.IsNullOrEmpty(selectedProduct.KillProcessList) Then
+        If selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill AndAlso Not String.IsNullOrEmpty(selectedProduct.KillProcessList) Then
+            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Kill
+        ElseIf selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip AndAlso Not String.IsNullOrEmpty(selectedProduct.SkipProcessList) Then
+            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip
+        ElseIf selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.None AndAlso Not String.IsNullOrEmpty(selectedProduct.KillProcessList) Then
             selectedProduct.RightClickOptions.BlockingProcessManagementPolicy = selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Clone()
         ElseIf selectedProduct.McpDefaultEnabled Then
-            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.SkipProductProcess
+            selectedProduct.RightClickOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip
         Else
             selectedProduct.RightClickOptions.BlockingProcessManagementPolicy = selectedVendor.DefaultRightClickOptions.BlockingProcessManagementPolicy.Clone()
         End If

@@ -127,11 +127,11 @@ Partial Public Class FrmSettings
 
                                 ' Saved return codes are merged into the product's list rather
                                 ' than replacing it. An entry counts as present only when code,
-                                ' behavior and product ID all match, so the same code with a
-                                ' different behavior gets a second entry.
-                                If Not curProduct.RightClickOptions.ReturnCodes.Exists(Function(returnCodeEntry) returnCodeEntry.ReturnCode = returnCode.ReturnCode AndAlso
-                                                                                                                 returnCodeEntry.ReturnCodeBehavior = returnCode.ReturnCodeBehavior AndAlso
-                                                                                                                 returnCodeEntry.ProductId = returnCode.ProductId) Then
+                                ' type and customer-defined flag all match, so the same code with a
+                                ' different type gets a second entry.
+                                If Not curProduct.RightClickOptions.ReturnCodes.Exists(Function(returnCodeEntry) returnCodeEntry.Code = returnCode.Code AndAlso
+                                                                                                                 returnCodeEntry.Type = returnCode.Type AndAlso
+                                                                                                                 returnCodeEntry.IsCustomerDefined = returnCode.IsCustomerDefined) Then
 
                                     curProduct.RightClickOptions.ReturnCodes.Add(returnCode)
 
@@ -157,15 +157,15 @@ Partial Public Class FrmSettings
                             curProduct.RightClickOptions.EstimatedRuntime = searchPattern.EstimatedRuntime
 
                             ' Apply settings for product-installed behavior
-                            If curProduct.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.InstallForSystem Then
+                            If curProduct.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.System Then
 
                                 ' Optimal behavior [ConfigMgr-default]
                                 curProduct.RightClickOptions.ConfigMgrAllowUserInteraction = True
                                 ' For system installs these three values are fixed whatever the
                                 ' pattern holds. The pattern's values are used only for other
                                 ' install behaviors.
-                                curProduct.RightClickOptions.AppInstallBehavior = ScriptRunnerEnums.InstallationBehavior.InstallForSystem
-                                curProduct.RightClickOptions.ConfigMgrAppLogonRequirement = PelbeFen.Enums.LogonRequirement.WhetherOrNotUserLoggedOn
+                                curProduct.RightClickOptions.AppInstallBehavior = ScriptRunnerEnums.InstallationBehavior.System
+                                curProduct.RightClickOptions.ConfigMgrAppLogonRequirement = PelbeFen.Enums.LogonRequirement.LoggedOnOrOff
                             Else
 
                                 ' > Loading settings from .json (= [searchPattern] here)

@@ -121,7 +121,7 @@ Partial Public Class FrmSettings
 
             ' A missing license and a cloud client that could not be created are both shown as
             ' untested rather than as failures.
-            If CustomerLicense Is Nothing OrElse CustomerLicense.FailedReason = LicenseValidationFailureTypes.CannotCreateCloudClient Then
+            If CustomerLicense Is Nothing OrElse CustomerLicense.FailedReason = LicenseValidationFailureTypes.License_Server_Unreachable Then
                 pctBxLicenseStatus.BackgroundImage = My.Resources.EmptyOrUnkown_Catalog_Expiration
                 ' A blank key shows the empty status. Any other key shows "not tested".
                 lblLicenseStatus.Text = If(String.IsNullOrWhiteSpace(txtBxLicenseKey.Text), License_StatusEmpty, License_StatusNotTested)
@@ -141,10 +141,10 @@ Partial Public Class FrmSettings
                         Dim remainingDays = CustomerLicense.RemainingDays
 
                         Select Case CustomerLicense.FailedReason
-                            Case LicenseValidationFailureTypes.SubscriptionExpired
+                            Case LicenseValidationFailureTypes.Expired
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expired_Catalog
                                 lblLicenseStatus.Text = CustomerLicense.GetStatusDescription()
-                            Case LicenseValidationFailureTypes.InvalidCloudLicense
+                            Case LicenseValidationFailureTypes.Invalid_ID
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expired_Catalog
                                 lblLicenseStatus.Text = CustomerLicense.GetStatusDescription()
                                 ' This flag is shared with the other failure branches, so a
@@ -155,7 +155,7 @@ Partial Public Class FrmSettings
                                 End If
                             ' A failure reason that matches no case here falls to the final
                             ' branch, which shows the empty status.
-                            Case LicenseValidationFailureTypes.DevicesCountExceeded Or LicenseValidationFailureTypes.TenantSubscriptionSuspended Or LicenseValidationFailureTypes.LicenseKeyRevoked
+                            Case LicenseValidationFailureTypes.Suspended
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expired_Catalog
                                 Dim errorDesc = CustomerLicense.GetStatusDescription()
                                 lblLicenseStatus.Text = errorDesc
@@ -168,7 +168,7 @@ Partial Public Class FrmSettings
                                     End If
                                 Catch
                                 End Try
-                            Case LicenseValidationFailureTypes.LicenseKeyCouldNotBeParsed
+                            Case LicenseValidationFailureTypes.Not_Subscribed
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expired_Catalog
                                 lblLicenseStatus.Text = CustomerLicense.GetStatusDescription()
                                 Try
@@ -178,7 +178,7 @@ Partial Public Class FrmSettings
                                     End If
                                 Catch
                                 End Try
-                            Case LicenseValidationFailureTypes.MaxEndpointsReached
+                            Case LicenseValidationFailureTypes.Expired_Or_Suspended
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expired_Catalog
                                 Dim errorDesc = CustomerLicense.GetStatusDescription()
                                 lblLicenseStatus.Text = errorDesc
@@ -189,7 +189,7 @@ Partial Public Class FrmSettings
                                     End If
                                 Catch
                                 End Try
-                            Case LicenseValidationFailureTypes.LicenseInGracePeriod
+                            Case LicenseValidationFailureTypes.At_Risk
                                 ' Thirty days or fewer selects the expiring image, so 30 shows
                                 ' expiring and 31 shows at-risk. IIf returns Object, hence the
                                 ' CType.
@@ -200,7 +200,7 @@ Partial Public Class FrmSettings
                             Case LicenseValidationFailureTypes.None
                                 pctBxLicenseStatus.BackgroundImage = CType(IIf(remainingDays <= 30, My.Resources.Expiring_Within_30_Days, My.Resources.Active_Catalog), Bitmap)
                                 lblLicenseStatus.Text = $"Licensed to {CustomerLicense.CompanyName}"
-                            Case LicenseValidationFailureTypes.NextSyncNotSet
+                            Case LicenseValidationFailureTypes.Unknown
                                 pctBxLicenseStatus.BackgroundImage = My.Resources.Expiring_Within_30_Days
                                 lblLicenseStatus.Text = License_StatusNotTested
                             Case Else
@@ -242,13 +242,13 @@ Partial Public Class FrmSettings
             LblPublishedAppCount.Text = CustomerLicense.PublishedApplicationCount.ToString("0,0")
             LblPublishedUpdateCount.Text = CustomerLicense.PublishedUpdateCount.ToString("0,0")
             LblPublishedCveCount.Text = CustomerLicense.PublishedCveCount.ToString("0,0")
-            ' MANAGED_CLOUD is shown as "Cloud". Other levels have underscores replaced by spaces,
-            ' so MANAGED_ONPREM becomes "MANAGED ONPREM".
-            Dim subLevel As String = If(CustomerLicense.SubscriptionLevel = FeatureLevel.MANAGED_CLOUD, "Cloud", CustomerLicense.SubscriptionLevel.ToString().Replace("_"c, " "c))
+            ' CloudConnected is shown as "Cloud". Other levels have underscores replaced by spaces,
+            ' so Enterprise_Plus becomes "Enterprise Plus".
+            Dim subLevel As String = If(CustomerLicense.SubscriptionLevel = FeatureLevel.CloudConnected, "Cloud", CustomerLicense.SubscriptionLevel.ToString().Replace("_"c, " "c))
             LblSubscriptionLevel.Text = subLevel
-            ' MANAGED_ONPREM and DIALTONE show no expiry. Other levels show the short date, then "
+            ' SelfHosted and Unlicensed show no expiry. Other levels show the short date, then "
             ' | ", then the day count, for example "… | 1,200 days".
-            LblExpirationDate.Text = If(CustomerLicense.SubscriptionLevel = FeatureLevel.MANAGED_ONPREM OrElse CustomerLicense.SubscriptionLevel = FeatureLevel.DIALTONE, String.Empty, $"{CustomerLicense.ExpirationDate.ToShortDateString} | {CustomerLicense.RemainingDays:0,0} days")
+            LblExpirationDate.Text = If(CustomerLicense.SubscriptionLevel = FeatureLevel.SelfHosted OrElse CustomerLicense.SubscriptionLevel = FeatureLevel.Unlicensed, String.Empty, $"{CustomerLicense.ExpirationDate.ToShortDateString} | {CustomerLicense.RemainingDays:0,0} days")
             LblDeviceCount.Text = CustomerLicense.DevicesCount.ToString("0,0")
             LblLastSyncDate.Text = GetLastSyncDate()
             ' Left blank for trials and whenever NextSync has no value.
@@ -335,31 +335,31 @@ Partial Public Class FrmSettings
     ''' A selected tab that matches none of the four product tabs gives Unknown.
     ''' </summary>
     Private Function ResolveProductType() As ProductType
-        Dim productType = ProductType.Unknown
+        Dim productType = PelbeFen.Enums.ProductType.Unknown
         If tabSettings.SelectedTab Is TabSccm Then
-            productType = ProductType.Configmgr
+            productType = PelbeFen.Enums.ProductType.ConfigMgrApp
         ElseIf tabSettings.SelectedTab Is tabWsus Then
-            productType = ProductType.WSUS
+            productType = PelbeFen.Enums.ProductType.WsusUpdate
         ElseIf tabSettings.SelectedTab Is TabIntuneApps Then
-            productType = ProductType.Intune_Apps
+            productType = PelbeFen.Enums.ProductType.IntuneApp
         ElseIf tabSettings.SelectedTab Is TabIntuneUpdates Then
-            productType = ProductType.Intune_Updates
+            productType = PelbeFen.Enums.ProductType.IntuneUpdate
         End If
         Return productType
     End Function
 
     ''' <summary>
     ''' The source is decided by the type of node.Tag, so node must not be Nothing. Any other Tag,
-    ''' including Nothing, gives Velveren_Catalog, the same as the explicit Velveren case.
+    ''' including Nothing, gives VELVEREN, the same as the explicit Velveren case.
     ''' </summary>
     Private Function ResolvePackageSource(node As TreeNode) As PackageSource
         Select Case True
             Case TypeOf node.Tag Is TordeNia.CustomProduct, TypeOf node.Tag Is TordeNia.CustomVendor, TypeOf node.Tag Is TordeNia.AllCustomVendors
-                Return PackageSource.CustomCatalog
+                Return PackageSource.Customer
             Case TypeOf node.Tag Is TordeNia.VelverenProduct, TypeOf node.Tag Is TordeNia.VelverenVendor, TypeOf node.Tag Is TordeNia.AllVelverenVendors
-                Return PackageSource.Velveren_Catalog
+                Return PackageSource.VELVEREN
         End Select
-        Return PackageSource.Velveren_Catalog
+        Return PackageSource.VELVEREN
     End Function
 
 #End Region

@@ -23,7 +23,6 @@ Imports CalteVan.ViewModel.CloudManagement
 Imports CalteVan.ViewModel.ConfigMgr
 Imports CalteVan.ViewModel.Intune
 Imports CalteVan.ViewModel.Intune.AssignmentManager
-Imports TordeNia = TordeNia
 Imports TordeNia.Intune
 Imports CalteVan.Wrapper
 Imports CalteVan.Wrapper.Intune
@@ -291,13 +290,13 @@ Partial Public Class FrmSettings
             ' rethrows its original exception, which the Catch below reports.
             Dim view As ManageAssignmentsView = _subFormFactory.CreateIntuneAssignmentManagerView(
                                                                                         tenantMgr.SelectedTenant,
-                                                                                        TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.available,
+                                                                                        TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                                                                                         allVendorNode.DefaultRightClickOptions.IntuneAssignments.Clone().Items,
                                                                                         "All Vendors",
                                                                                         hideAvailableTab,
                                                                                         allVendorNode.DefaultRightClickOptions.EnforceIntuneAssignments,
                                                                                         False,
-                                                                                        _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAssignmentFilters).GetAwaiter().GetResult(),
+                                                                                        _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters).GetAwaiter().GetResult(),
                                                                                         hideAvailableTab,
                                                                                         False).OwnedBy(Me)
             Dim result = view.ShowDialog()
@@ -327,7 +326,7 @@ Partial Public Class FrmSettings
 
     Private Sub ManageAssignmentsForVendor(selectedVendor As TordeNia.Vendor, hideAvailableTab As Boolean)
         Try
-            Dim view As ManageAssignmentsView = _subFormFactory.CreateIntuneAssignmentManagerView(tenantMgr.SelectedTenant, TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.available, selectedVendor.DefaultRightClickOptions.IntuneAssignments.Clone().Items, selectedVendor.Name, hideAvailableTab, selectedVendor.DefaultRightClickOptions.EnforceIntuneAssignments, False, _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAssignmentFilters).GetAwaiter().GetResult(), hideAvailableTab, False).OwnedBy(Me)
+            Dim view As ManageAssignmentsView = _subFormFactory.CreateIntuneAssignmentManagerView(tenantMgr.SelectedTenant, TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none, selectedVendor.DefaultRightClickOptions.IntuneAssignments.Clone().Items, selectedVendor.Name, hideAvailableTab, selectedVendor.DefaultRightClickOptions.EnforceIntuneAssignments, False, _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters).GetAwaiter().GetResult(), hideAvailableTab, False).OwnedBy(Me)
             Dim result = view.ShowDialog()
 
             If result = True Then
@@ -351,13 +350,13 @@ Partial Public Class FrmSettings
     Private Sub ManageAssignmentsForProduct(selectedProduct As TordeNia.Product, hideAvailableTab As Boolean)
         Try
             Dim view As ManageAssignmentsView = _subFormFactory.CreateIntuneAssignmentManagerView(tenantMgr.SelectedTenant,
-                                                                                       TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.available,
+                                                                                       TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                                                                                        selectedProduct.RightClickOptions.IntuneAssignments.Clone().Items,
                                                                                        selectedProduct.Name,
                                                                                        hideAvailableTab,
                                                                                        selectedProduct.RightClickOptions.EnforceIntuneAssignments,
                                                                                        False,
-                                                                                       _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAssignmentFilters).GetAwaiter().GetResult(),
+                                                                                       _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters).GetAwaiter().GetResult(),
                                                                                        hideAvailableTab,
                                                                                        False).OwnedBy(Me)
             Dim result = view.ShowDialog()

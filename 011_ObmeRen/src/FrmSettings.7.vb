@@ -27,12 +27,6 @@ Partial Public Class FrmSettings
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' 50 MiB is 50 * 1024 * 1024 = 52,428,800 bytes. Below this much free space on the working
-    ''' directory, a warning is shown.
-    ''' </summary>
-    Private Const FIFTY_MEGABYTES As Long = 52428800L
-
-    ''' <summary>
     ''' The node's Tag must hold a Product. Each call flips the exclusion. Excluding also unchecks
     ''' the node, but including it again leaves the node unchecked until the user checks it.
     ''' </summary>
@@ -79,7 +73,8 @@ Partial Public Class FrmSettings
             Dim manageScriptsView As ManageScriptsView =
                     _subFormFactory.CreateManageScriptsView(selectedProduct,
                                                             isUninstallControlVisible,
-                                                            ScriptManagementMode.CustomScripts).OwnedBy(Me)
+                                                            ScriptManagementMode.CustomScriptsOnly,
+                                                            ResolveProductType(), selectedProduct.ProductId?.ToString()).OwnedBy(Me)
 
             Dim manageScriptsDialogResult As Boolean? = manageScriptsView.ShowDialog()
             If manageScriptsDialogResult = True Then
@@ -109,8 +104,10 @@ Partial Public Class FrmSettings
         Try
             ' Uninstall is always hidden in predefined-script mode, whatever the product supports.
             Dim manageScriptsView As ManageScriptsView = _subFormFactory.CreateManageScriptsView(selectedProduct,
-                                                                                                 showUninstall:=False,
-                                                                                                 scriptMode:=ScriptManagementMode.PredefinedScripts) _
+                                                                                                 uninstallAllowed:=False,
+                                                                                                 scriptManagementMode:=ScriptManagementMode.CatalogScriptsOnly,
+                                                                                                 productType:=ResolveProductType(),
+                                                                                                 appId:=selectedProduct.ProductId?.ToString()) _
                                                                         .OwnedBy(Me)
 
             Dim manageScriptsDialogResult As Boolean? = manageScriptsView.ShowDialog()
@@ -189,13 +186,13 @@ Partial Public Class FrmSettings
 
     Private Sub ManageLoggingOptionsForAllVendors(ByRef allVendors As AllVendors, ByRef target As SupportedProductTarget)
         Try
-            Dim loggingOptionsView As LoggingOptionsView =
+            Dim loggingOptionsView As ManageLoggingOptionsView =
             _subFormFactory.CreateLoggingOptionsView(allVendors.DefaultRightClickOptions.LoggingOptions,
                                                      target = SupportedProductTarget.IntuneApps OrElse target = SupportedProductTarget.IntuneUpdates).OwnedBy(Me)
 
             Dim loggingOptionsDialogResult As Boolean? = loggingOptionsView.ShowDialog
             If loggingOptionsDialogResult = True Then
-                Dim loggingOptionsViewModel As LoggingOptionsViewModel = loggingOptionsView.DataContext
+                Dim loggingOptionsViewModel As ManageLoggingOptionsViewModel = loggingOptionsView.DataContext
                 ' CloneModel is called for every assignment so each vendor and product holds its
                 ' own copy. Editing one later does not change the others.
                 allVendors.DefaultRightClickOptions.LoggingOptions = loggingOptionsViewModel.ProductLoggingOptions.CloneModel()
@@ -219,13 +216,13 @@ Partial Public Class FrmSettings
 
     Private Sub ManageLoggingOptionsForVendor(ByRef selectedVendor As Vendor, ByRef target As SupportedProductTarget)
         Try
-            Dim loggingOptionsView As LoggingOptionsView =
+            Dim loggingOptionsView As ManageLoggingOptionsView =
             _subFormFactory.CreateLoggingOptionsView(selectedVendor.DefaultRightClickOptions.LoggingOptions,
                                                      target = SupportedProductTarget.IntuneApps OrElse target = SupportedProductTarget.IntuneUpdates).OwnedBy(Me)
 
             Dim loggingOptionsDialogResult As Boolean? = loggingOptionsView.ShowDialog
             If loggingOptionsDialogResult = True Then
-                Dim loggingOptionsViewModel As LoggingOptionsViewModel = loggingOptionsView.DataContext
+                Dim loggingOptionsViewModel As ManageLoggingOptionsViewModel = loggingOptionsView.DataContext
                 selectedVendor.DefaultRightClickOptions.LoggingOptions = loggingOptionsViewModel.ProductLoggingOptions.CloneModel()
                 ' Apply the default logging options
                 For Each product As Product In selectedVendor.Products
@@ -241,13 +238,13 @@ Partial Public Class FrmSettings
 
     Private Sub ManageLoggingOptionsForProduct(ByRef selectedProduct As Product, ByRef target As SupportedProductTarget)
         Try
-            Dim loggingOptionsView As LoggingOptionsView =
+            Dim loggingOptionsView As ManageLoggingOptionsView =
             _subFormFactory.CreateLoggingOptionsView(selectedProduct.RightClickOptions.LoggingOptions,
                                                      target = SupportedProductTarget.IntuneApps OrElse target = SupportedProductTarget.IntuneUpdates).OwnedBy(Me)
 
             Dim loggingOptionsDialogResult As Boolean? = loggingOptionsView.ShowDialog
             If loggingOptionsDialogResult = True Then
-                Dim loggingOptionsViewModel As LoggingOptionsViewModel = loggingOptionsView.DataContext
+                Dim loggingOptionsViewModel As ManageLoggingOptionsViewModel = loggingOptionsView.DataContext
                 ' Unlike the vendor and all-vendor paths, there is no SupportsLogging check at
                 ' product level.
                 selectedProduct.RightClickOptions.LoggingOptions = loggingOptionsViewModel.ProductLoggingOptions.CloneModel()
@@ -334,13 +331,28 @@ Partial Public Class FrmSettings
         Return String.Empty
     End Function
 
-    Private Sub StartNewProcess(ByRef url As String)
+    Friend Shared Sub StartNewProcess(ByRef url As String)
         Try
             ' On .NET Framework Process.Start uses shell execution by default, so a URL opens in
             ' the default browser. Failures go to an error dialog instead of propagating.
             Process.Start(url)
         Catch ex As Exception
-            _messageDialogService.ShowError(ex.Message, "Error", Enums.MessageDialogButton.OK)
+            MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sends one of the service's custom commands (named for the log) through the service control manager; the service
+    ''' runs it in OnCustomCommand. Failures go to an error dialog.
+    ''' </summary>
+    Friend Shared Sub SendSmartCommand(commandName As String, commandCode As Integer)
+        Try
+            Logger.Write($"Sending the command {commandName} ({commandCode}) to the service", Logger.Severity.Information)
+            Using controller As New ServiceController(_serviceName)
+                controller.ExecuteCommand(commandCode)
+            End Using
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

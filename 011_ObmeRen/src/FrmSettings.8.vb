@@ -82,8 +82,8 @@ Partial Public Class FrmSettings
                 Dim text As String = Await CylaTra.FileSystem.ReadAllTextAsync(CustomSupportedProducts)
                 Logger.Write($"{My.Resources.Info_UsingLocalSupportedProducts} {CustomSupportedProducts}", Logger.Severity.Information)                     'This is not a translatable logentry, its for us to recognize the custom file easier
                 _supportedProductsForUpdate = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Update, False)
-                _supportedProductsForInstallation = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Installation, False)
-                _supportedProductsForIntuneApps = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Installation, False)  'Applications that are suitable for deployment via Intune.
+                _supportedProductsForInstallation = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Install, False)
+                _supportedProductsForIntuneApps = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Install, False)  'Applications that are suitable for deployment via Intune.
                 ' The same text is parsed four times. This call differs from the first only by its
                 ' final True argument.
                 _supportedProductsForIntuneUpdates = Utilities.SupportedProductHandler.GetSupportedProducts(vendorFactory, text, Product.Capabilities.Update, True)
@@ -91,14 +91,14 @@ Partial Public Class FrmSettings
                 ' Reading from the repository waits until it reports the supported products as
                 ' ready. This wait can be cancelled through the form's token.
                 Await WaitForSupportedProductsReadyAsync()
-                _supportedProductsForUpdate = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.BaseUpdate)
-                _supportedProductsForInstallation = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.Installation)
-                _supportedProductsForIntuneApps = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.Application)
+                _supportedProductsForUpdate = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.WsusUpdate)
+                _supportedProductsForInstallation = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.ConfigMgrApp)
+                _supportedProductsForIntuneApps = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.IntuneApp)
                 _supportedProductsForIntuneUpdates = Await _packageRepository.GetSupportedProducts(PelbeFen.Enums.ProductType.IntuneUpdate)
             End If
 
             ' Enable controls based on checkbox states
-            trvVendors.Enabled = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.WsusPublisher) AndAlso ChkBxEnableWsusUpdates.Checked
+            trvVendors.Enabled = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing) AndAlso ChkBxEnableWsusUpdates.Checked
             ' Needs both the option and a live ConfigMgr connection, unlike the Intune trees
             ' below.
             trvBaseInstall.Enabled = chkBxCreateSccmApps.Checked AndAlso _configMgrService.IsConnected()

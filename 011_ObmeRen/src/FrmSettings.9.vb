@@ -27,9 +27,9 @@ Partial Public Class FrmSettings
                                                          Nothing) 'We don't need the wholistic product selection object here.
 
             ' Each Intune tree fills while holding the lock for its own product type.
-            Await LockSlim(ProductType.IntuneApplication)
+            Await LockSlim(ProductType.IntuneApp)
             FillIntuneAppTreeview(tenantMgr.SelectedTenant, _productSelections.Item(tenantMgr.SelectedTenant.Id))
-            ReleaseSlim(ProductType.IntuneApplication)
+            ReleaseSlim(ProductType.IntuneApp)
 
             Await LockSlim(ProductType.IntuneUpdate)
             FillIntuneUpdateTreeview(tenantMgr.SelectedTenant, _productSelections.Item(tenantMgr.SelectedTenant.Id))
@@ -56,8 +56,8 @@ Partial Public Class FrmSettings
 
                 ' IntuneUpdate reads Application capabilities with optWithUpdates set. Application
                 ' reads Application only, and every other type reads Updates.
-                Dim userSelection = If(productTye = ProductType.Application OrElse productTye = ProductType.IntuneUpdate,
-                       Product.Capabilities.Application, Product.Capabilities.Updates)
+                Dim userSelection = If(productTye = ProductType.IntuneApp OrElse productTye = ProductType.IntuneUpdate,
+                       Product.Capabilities.Install, Product.Capabilities.Update)
 
                 Dim optWithUpdates = productTye = ProductType.IntuneUpdate
 
@@ -112,7 +112,7 @@ Partial Public Class FrmSettings
 
             ' The vendor tree is enabled only when the WSUS feature flag is on and WSUS updates
             ' are checked.
-            trvVendors.Enabled = If(Await _featureManagerService.GetFeatureEnablement(FeatureFlags.Wsus), ChkBxEnableWsusUpdates.Checked, False)
+            trvVendors.Enabled = If(Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing), ChkBxEnableWsusUpdates.Checked, False)
 
             Try
                 cmbBxLogLevel.SelectedItem = Settings.MinimumSeverity.ToString()
@@ -120,7 +120,7 @@ Partial Public Class FrmSettings
                 ' Maximum must be set before Value, because NumericUpDown throws when Value is
                 ' outside its range. If the registry value does not parse, the size and count
                 ' values are also skipped.
-                NupLogMaxCount.Maximum = Int32.Parse(_registryHelper.GetRegistryValueOrDefault("MaxLogCount", CStr(10), RegistryBaseKey.SYSTEM))
+                NupLogMaxCount.Maximum = Int32.Parse(_registryHelper.GetRegistryValueOrDefault("MaxLogCount", CStr(10), RegistryBaseKey.LocalMachine))
                 NupLogMaxSize.Value = Settings.LogMaxSize
                 NupLogMaxCount.Value = Settings.LogMaxCount
             Catch ex As Exception

@@ -192,7 +192,7 @@ Partial Public Class FrmSettings : Inherits Form
 #Region "Dependencies"
 
     Private ReadOnly _progressService As IProgressService
-    Private ReadOnly _subFormFactory As ISubFormFactory
+    Private ReadOnly _subFormFactory As CalteVan.DI.ISubFormFactory
     Private ReadOnly _certificateValidator As ICertificateValidationManager
     Private ReadOnly _cloudConnectionApiClient As ICloudConnectionApiClient
     Private ReadOnly _heartbeatClient As IHeartbeatClient
@@ -294,9 +294,9 @@ Partial Public Class FrmSettings : Inherits Form
     Private _ManualDownloadList As List(Of String)
     Private _IsManualDownloadRequired As Boolean
     Private _advancedOptions As AdvancedOptions
-    Private _advancedOptionsVM As AdvancedOptionsViewModel
+    Private _advancedOptionsVM As AdvancedTabViewModel
     Private _smtpViewModel As SmtpSettingsViewModel
-    Private _syncScheduleViewModel As SyncScheduleViewModel
+    Private _syncScheduleViewModel As SyncScheduleTabViewModel
 
 #End Region
 

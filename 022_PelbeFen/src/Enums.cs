@@ -447,7 +447,14 @@ namespace PelbeFen
             /// </summary>
             None = 0,
             Servers = 1,
-            Workstations = 2
+            Workstations = 2,
+
+            /// <summary>
+            /// Machine and User are the install contexts the settings program offers beside the OS
+            /// kinds: the app installs for the device, or in the user's context.
+            /// </summary>
+            Machine = 1 << 2,
+            User = 1 << 3
         }
 
         // Value corrosponds to Win32Lob.ApplicableArchitectures
@@ -770,8 +777,16 @@ namespace PelbeFen
 
             LicensedForUnregisteredDevice = 1 << 8,
             NoCAD = 1 << 9,
+
+            /// <summary>
+            /// The settings program's own state for an active licence that expires within 30 days
+            /// </summary>
             DaysRemaining = 1 << 10,
-            InvalidOrExpired = 1 << 11,
+
+            /// <summary>
+            /// InvalidOrExpired = Invalid_ID | Expired
+            /// </summary>
+            InvalidOrExpired = Invalid_ID | Expired,
 
             /// <summary>
             /// Expired_Or_Suspended = Expired | Suspended

@@ -35,6 +35,7 @@ namespace AlroRex.Tests
             saved.SmsProviderName = "cm01.example.test";
             saved.PackageUpdateOption = PackageUpdateOptions.CreateNewOne;
             saved.UnknownCVEs.Add("CVE-2020-0001");
+            saved.MinimumSeverity = VellaRix.Logger.Severity.Warning;
             saved.Save();
 
             var text = File.ReadAllText(path);
@@ -51,6 +52,7 @@ namespace AlroRex.Tests
             Assert.Equal("proxy-secret", loaded.ProxyPassword);
             Assert.Equal(PackageUpdateOptions.CreateNewOne, loaded.PackageUpdateOption);
             Assert.Equal(new[] { "CVE-2020-0001" }, loaded.UnknownCVEs.ToArray());
+            Assert.Equal(VellaRix.Logger.Severity.Warning, loaded.MinimumSeverity);
         }
 
         [Fact]

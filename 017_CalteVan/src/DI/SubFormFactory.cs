@@ -649,10 +649,10 @@ namespace CalteVan.DI
                 // an exception, leaves the cloud view model limited rather than stopping the
                 // settings window from opening.
                 var license = licenseService.GetLicense().GetAwaiter().GetResult();
-                // Only the Unlimited and Demo levels count as unlimited. A null license or any
-                // other level gives false.
+                // Only the MSP and MSP_Plus levels count, as in CloudViewModel's own licence check
+                // (the value is its isMspLicense). A null license or any other level gives false.
                 isSubscriptionLevelUnlimited = license != null && 
-                    (license.SubscriptionLevel == FeatureLevel.Unlimited || license.SubscriptionLevel == FeatureLevel.Demo);
+                    (license.SubscriptionLevel == FeatureLevel.MSP || license.SubscriptionLevel == FeatureLevel.MSP_Plus);
             }
             catch
             {
@@ -710,7 +710,7 @@ namespace CalteVan.DI
                 // feature lookup throws, ApplyCloudFeatureState is never called and the view model
                 // keeps its default cloud state. The error is logged and the view is still
                 // returned.
-                var syncAllowed = featureManagerService.GetFeatureEnablement(FeatureFlags.CloudSyncAllowed).GetAwaiter().GetResult();
+                var syncAllowed = featureManagerService.GetFeatureEnablement(FeatureFlags.AllowCloudConnection).GetAwaiter().GetResult();
                 viewModel.ApplyCloudFeatureState(syncAllowed);
             }
             catch (Exception ex)
@@ -1502,7 +1502,7 @@ namespace CalteVan.DI
             // The core settings are read once, at the moment the view model is built, so later
             // changes are not seen by this wizard instance. The service provider is passed as null
             // explicitly.
-            var viewModel = new UpdatesModificationWizardViewModel(coreSettings, enabledProducts, enableResign, Retrieve<IWsusService>(), this, Retrieve<IProgressService>(), Retrieve<ILoggerFactory>(), Retrieve<IEventAggregator>(), serviceProvider: null, registry: Retrieve<IRegistry>());
+            var viewModel = new CalteVan.ViewModel.Wsus.UpdatesModificationWizardViewModel(coreSettings, enabledProducts, enableResign, Retrieve<IWsusService>(), this, Retrieve<IProgressService>(), Retrieve<ILoggerFactory>(), Retrieve<IEventAggregator>(), serviceProvider: null, registry: Retrieve<IRegistry>());
             var view = Retrieve<UpdatesModificationWizardView>();
             SetupWindowOwnership(view, viewModel);
             view.DataContext = viewModel;
@@ -1546,7 +1546,7 @@ namespace CalteVan.DI
             return view;
         }
 
-        public BulkExtractView CreateWsusExtractUpdateView(List<UpdatesModificationWizardViewModel.UpdateItemWrapper> selectedUpdates, IWsusService wsusService)
+        public BulkExtractView CreateWsusExtractUpdateView(List<CalteVan.ViewModel.Wsus.UpdatesModificationWizardViewModel.UpdateItemWrapper> selectedUpdates, IWsusService wsusService)
         {
             var validationService = Retrieve<IValidationService>();
             var progressService = Retrieve<IProgressService>();

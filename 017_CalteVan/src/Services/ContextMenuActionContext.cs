@@ -115,6 +115,12 @@ namespace CalteVan.Services
         /// </summary>
         public Func<Product, bool>? IsProductEnabled { get; set; }
 
+        /// <summary>
+        /// Optional save of the pending settings, for actions that need the product saved first;
+        /// true when the settings were saved.
+        /// </summary>
+        public Func<System.Threading.Tasks.Task<bool>>? RequestSettingsSaveAsync { get; set; }
+
         #endregion Optional Dependencies (for JSON migration)
     }
 }

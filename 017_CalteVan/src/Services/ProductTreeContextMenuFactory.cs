@@ -245,16 +245,16 @@ namespace CalteVan.Services
             // A target not listed here leaves every item visible.
             switch (productTarget)
             {
-                case SupportedProductTarget.Intune:
+                case SupportedProductTarget.IntuneApps:
                     ConfigureVisibilityForIntuneApps();
                     break;
                 case SupportedProductTarget.IntuneUpdates:
                     ConfigureVisibilityForIntuneUpdates();
                     break;
-                case SupportedProductTarget.ConfigMgr:
+                case SupportedProductTarget.SCCM:
                     ConfigureVisibilityForConfigMgrApps();
                     break;
-                case SupportedProductTarget.Wsus:
+                case SupportedProductTarget.WSUS:
                     ConfigureVisibilityForWsus();
                     break;
             }
@@ -560,7 +560,7 @@ namespace CalteVan.Services
                 : new ProductFlags(product.ProductId ?? Guid.Empty, _currentProductType, _currentPackageSource, _currentTenant?.Id, product.Name);
 
             // Update for Dependency Payloads
-            var isDependencyPayload = _currentPackageSource != PackageSource.Regular;
+            var isDependencyPayload = _currentPackageSource != PackageSource.VELVEREN;
             SetVisible(ProductTreeContextMenuAction.ShowPackageInfo, !isDependencyPayload);
             SetEnabled(ProductTreeContextMenuAction.ShowPackageInfo, !isDependencyPayload);
             SetChecked(ProductTreeContextMenuAction.ShowPackageInfo, false);
@@ -586,9 +586,9 @@ namespace CalteVan.Services
             SetEnabled(ProductTreeContextMenuAction.ManageBlockingProcesses, true);
             // Ticked whenever any policy other than NoBlockingProcesses is set. This includes the
             // MCP default written during option resolution.
-            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses);
+            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None);
 
-            if (productTarget == SupportedProductTarget.Wsus || productTarget == SupportedProductTarget.IntuneUpdates)
+            if (productTarget == SupportedProductTarget.WSUS || productTarget == SupportedProductTarget.IntuneUpdates)
             {
                 // Hide for WSUS and Intune Updates
                 SetVisible(ProductTreeContextMenuAction.SetApplicationRequirements, false);
@@ -766,7 +766,7 @@ namespace CalteVan.Services
 
             SetVisible(ProductTreeContextMenuAction.ManageBlockingProcesses, true);
             SetEnabled(ProductTreeContextMenuAction.ManageBlockingProcesses, true);
-            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses);
+            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None);
 
             // Configure command visibility based on configuration's command
             var hasCommandConfigured = !string.IsNullOrEmpty(options.PreCommand) ||
@@ -860,7 +860,7 @@ namespace CalteVan.Services
             var options = ResolveProductOptionsForDisplay(product);
             switch (productTarget)
             {
-                case SupportedProductTarget.Intune:
+                case SupportedProductTarget.IntuneApps:
                 case SupportedProductTarget.IntuneUpdates:
                     // Enable Intune-specific items
                     SetChecked(ProductTreeContextMenuAction.ManageAssignments, options.IntuneAssignments?.Items?.Count > 0);
@@ -902,7 +902,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.CustomIntuneAppProperties, isCustomIntuneAppsEnabled);
                     SetChecked(ProductTreeContextMenuAction.ManageIntuneNamingConvention, !string.IsNullOrEmpty(options.IntuneNamingConvention));
 
-                    if (productTarget == SupportedProductTarget.Intune)
+                    if (productTarget == SupportedProductTarget.IntuneApps)
                     {
                         SetVisible(ProductTreeContextMenuAction.IsFeaturedApp, true);
                         SetEnabled(ProductTreeContextMenuAction.IsFeaturedApp, isNodeChecked);
@@ -917,7 +917,7 @@ namespace CalteVan.Services
                     SetVisible(ProductTreeContextMenuAction.ManageDynamicAssignments, false);
                     break;
 
-                case SupportedProductTarget.ConfigMgr:
+                case SupportedProductTarget.SCCM:
                     var sccmCategoriesItem = GetMenuItem(ProductTreeContextMenuAction.ManageSccmCategories);
                     if (sccmCategoriesItem != null)
                     {
@@ -953,10 +953,10 @@ namespace CalteVan.Services
                                                     options.InheritEstimatedRuntime &&
                                                     options.InheritRestartBehavior &&
                                                     options.ConfigMgrAllowUserInteraction == false &&
-                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.SystemUser &&
-                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.WhetherOrNotUserLoggedOn &&
+                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.System &&
+                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.LoggedOnOrOff &&
                                                     options.ConfigMgrAppProgramVisibility == ProgramVisibility.Normal &&
-                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnReturnCodes &&
+                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnExitCode &&
                                                     options.MaxRuntime == 120 &&
                                                     options.EstimatedRuntime == 5);
                     SetChecked(ProductTreeContextMenuAction.ManageAppExperience, hasAppExperienceOverride);
@@ -978,7 +978,7 @@ namespace CalteVan.Services
 
                     // Ticked when the update mode is not UserChoice, or when retention has any
                     // value, even false.
-                    var hasAppUpdateOverride = options.SccmAppUpdateMode != UpdateMode.UserChoice || options.EnableSccmAppRetention.HasValue;
+                    var hasAppUpdateOverride = options.SccmAppUpdateMode != UpdateMode.Inherited || options.EnableSccmAppRetention.HasValue;
                     SetChecked(ProductTreeContextMenuAction.SccmAppUpdateAndRetention, hasAppUpdateOverride);
 
                     // Featured Application — applies to SCCM too.
@@ -986,7 +986,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.IsFeaturedApp, options.IsFeatured);
                     break;
 
-                case SupportedProductTarget.Wsus:
+                case SupportedProductTarget.WSUS:
                     SetChecked(ProductTreeContextMenuAction.SwitchToFullContent, !options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.SwitchToMetadataOnly, options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.ManageWsusNamingConvention, !string.IsNullOrEmpty(options.CustomName));
@@ -1009,7 +1009,7 @@ namespace CalteVan.Services
             var options = ResolveConfigurationOptionsForDisplay(product, configuration);
             switch (productTarget)
             {
-                case SupportedProductTarget.Intune:
+                case SupportedProductTarget.IntuneApps:
                 case SupportedProductTarget.IntuneUpdates:
                     // Configuration-specific Intune items
                     SetChecked(ProductTreeContextMenuAction.ManageAssignments, options.IntuneAssignments?.Items?.Count > 0);
@@ -1045,7 +1045,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.CustomIntuneAppProperties, isCustomIntuneAppsEnabled);
                     SetChecked(ProductTreeContextMenuAction.ManageIntuneNamingConvention, !string.IsNullOrEmpty(options.IntuneNamingConvention));
 
-                    if (productTarget == SupportedProductTarget.Intune)
+                    if (productTarget == SupportedProductTarget.IntuneApps)
                     {
                         SetVisible(ProductTreeContextMenuAction.IsFeaturedApp, true);
                         SetEnabled(ProductTreeContextMenuAction.IsFeaturedApp, configuration.Enabled);
@@ -1056,7 +1056,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.OverrideWin32Options, hasIntunePublishingOverride);
                     break;
 
-                case SupportedProductTarget.ConfigMgr:
+                case SupportedProductTarget.SCCM:
                     var sccmCategoriesItem = GetMenuItem(ProductTreeContextMenuAction.ManageSccmCategories);
                     if (sccmCategoriesItem != null)
                     {
@@ -1088,10 +1088,10 @@ namespace CalteVan.Services
                                                     options.InheritEstimatedRuntime &&
                                                     options.InheritRestartBehavior &&
                                                     options.ConfigMgrAllowUserInteraction == false &&
-                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.SystemUser &&
-                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.WhetherOrNotUserLoggedOn &&
+                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.System &&
+                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.LoggedOnOrOff &&
                                                     options.ConfigMgrAppProgramVisibility == ProgramVisibility.Normal &&
-                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnReturnCodes &&
+                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnExitCode &&
                                                     options.MaxRuntime == 120 &&
                                                     options.EstimatedRuntime == 5);
                     SetChecked(ProductTreeContextMenuAction.ManageAppExperience, hasAppExperienceOverride);
@@ -1109,7 +1109,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.SetInstallBehavior, options.EnableInstallBehavior);
 
 
-                    var configAppUpdateChecked = options.SccmAppUpdateMode != UpdateMode.UserChoice || options.EnableSccmAppRetention.HasValue;
+                    var configAppUpdateChecked = options.SccmAppUpdateMode != UpdateMode.Inherited || options.EnableSccmAppRetention.HasValue;
                     SetChecked(ProductTreeContextMenuAction.SccmAppUpdateAndRetention, configAppUpdateChecked);
 
                     // Featured Application — applies to SCCM too.
@@ -1118,7 +1118,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.IsFeaturedApp, options.IsFeatured);
                     break;
 
-                case SupportedProductTarget.Wsus:
+                case SupportedProductTarget.WSUS:
                     SetChecked(ProductTreeContextMenuAction.SwitchToFullContent, !options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.SwitchToMetadataOnly, options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.ManageWsusNamingConvention, !string.IsNullOrEmpty(options.CustomName));
@@ -1160,13 +1160,13 @@ namespace CalteVan.Services
             SetVisible(ProductTreeContextMenuAction.ShowDependencies, false);
 
             // Show options applicable to vendors
-            var isDependencyPayload = _currentPackageSource != PackageSource.Regular;
+            var isDependencyPayload = _currentPackageSource != PackageSource.VELVEREN;
             SetVisible(ProductTreeContextMenuAction.ShowPackageInfo, !isDependencyPayload);
             SetChecked(ProductTreeContextMenuAction.ShowPackageInfo, false);
             SetVisible(ProductTreeContextMenuAction.ExcludeFromAutoEnroll, !isDependencyPayload);
             SetChecked(ProductTreeContextMenuAction.ExcludeFromAutoEnroll, options.ExcludedFromAutoEnroll && !isDependencyPayload);
             SetEnabled(ProductTreeContextMenuAction.ManageBlockingProcesses, true);
-            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses);
+            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None);
 
             var supportsDeleteShortcut = vendor.SupportDeleteDesktopShortcut() && !isDependencyPayload;
             SetEnabled(ProductTreeContextMenuAction.DeleteShortcut, supportsDeleteShortcut);
@@ -1209,7 +1209,7 @@ namespace CalteVan.Services
             var options = ResolveForDisplay(vendor.Name);
             switch (productTarget)
             {
-                case SupportedProductTarget.Intune:
+                case SupportedProductTarget.IntuneApps:
                 case SupportedProductTarget.IntuneUpdates:
                     SetChecked(ProductTreeContextMenuAction.ManageAssignments, options.IntuneAssignments?.Items?.Count > 0);
                     // Automatic deployment rules are hidden on vendor nodes for both Intune
@@ -1242,7 +1242,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.OverrideWin32Options, options.PublishingOptionsOverride != null);
                     break;
 
-                case SupportedProductTarget.ConfigMgr:
+                case SupportedProductTarget.SCCM:
                     var sccmCategoriesItem = GetMenuItem(ProductTreeContextMenuAction.ManageSccmCategories);
                     if (sccmCategoriesItem != null)
                     {
@@ -1272,10 +1272,10 @@ namespace CalteVan.Services
                                                     options.InheritEstimatedRuntime &&
                                                     options.InheritRestartBehavior &&
                                                     options.ConfigMgrAllowUserInteraction == false &&
-                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.SystemUser &&
-                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.WhetherOrNotUserLoggedOn &&
+                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.System &&
+                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.LoggedOnOrOff &&
                                                     options.ConfigMgrAppProgramVisibility == ProgramVisibility.Normal &&
-                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnReturnCodes &&
+                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnExitCode &&
                                                     options.MaxRuntime == 120 &&
                                                     options.EstimatedRuntime == 5);
                     SetChecked(ProductTreeContextMenuAction.ManageAppExperience, hasAppExperienceOverride);
@@ -1284,11 +1284,11 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.MoveApplication, !string.IsNullOrEmpty(options.SccmFolder));
                     SetChecked(ProductTreeContextMenuAction.SetInstallBehavior, options.EnableInstallBehavior);
 
-                    var appUpdateChecked = options.SccmAppUpdateMode != UpdateMode.UserChoice || options.EnableSccmAppRetention.HasValue;
+                    var appUpdateChecked = options.SccmAppUpdateMode != UpdateMode.Inherited || options.EnableSccmAppRetention.HasValue;
                     SetChecked(ProductTreeContextMenuAction.SccmAppUpdateAndRetention, appUpdateChecked);
                     break;
 
-                case SupportedProductTarget.Wsus:
+                case SupportedProductTarget.WSUS:
                     SetChecked(ProductTreeContextMenuAction.SwitchToFullContent, !options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.SwitchToMetadataOnly, options.MetaData);
                     break;
@@ -1327,14 +1327,14 @@ namespace CalteVan.Services
             SetVisible(ProductTreeContextMenuAction.ShowDependencies, false);
 
             // Show options applicable to All Vendors
-            var isDependencyPayload = _currentPackageSource != PackageSource.Regular;
+            var isDependencyPayload = _currentPackageSource != PackageSource.VELVEREN;
             SetVisible(ProductTreeContextMenuAction.ShowPackageInfo, !isDependencyPayload);
             SetChecked(ProductTreeContextMenuAction.ShowPackageInfo, false);
             // Exclude from auto-enrolment is never offered on the all-vendors node.
             SetVisible(ProductTreeContextMenuAction.ExcludeFromAutoEnroll, false);
             SetChecked(ProductTreeContextMenuAction.ExcludeFromAutoEnroll, false);
             SetEnabled(ProductTreeContextMenuAction.ManageBlockingProcesses, true);
-            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses);
+            SetChecked(ProductTreeContextMenuAction.ManageBlockingProcesses, options.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None);
 
             var supportsDeleteShortcut = allVendors.SupportDeleteDesktopShortcut && !isDependencyPayload;
             SetEnabled(ProductTreeContextMenuAction.DeleteShortcut, supportsDeleteShortcut);
@@ -1375,7 +1375,7 @@ namespace CalteVan.Services
 
             switch (productTarget)
             {
-                case SupportedProductTarget.Intune:
+                case SupportedProductTarget.IntuneApps:
                     SetChecked(ProductTreeContextMenuAction.ManageAssignments, options.IntuneAssignments?.Items?.Count > 0);
                     SetVisible(ProductTreeContextMenuAction.ManageDynamicAssignments, false);
 
@@ -1437,7 +1437,7 @@ namespace CalteVan.Services
                     SetChecked(ProductTreeContextMenuAction.ManageIntuneNamingConvention, !string.IsNullOrEmpty(options.IntuneNamingConvention));
                     break;
 
-                case SupportedProductTarget.ConfigMgr:
+                case SupportedProductTarget.SCCM:
                     var sccmCategoriesItem = GetMenuItem(ProductTreeContextMenuAction.ManageSccmCategories);
                     if (sccmCategoriesItem != null)
                     {
@@ -1467,21 +1467,21 @@ namespace CalteVan.Services
                                                     options.InheritEstimatedRuntime &&
                                                     options.InheritRestartBehavior &&
                                                     options.ConfigMgrAllowUserInteraction == false &&
-                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.SystemUser &&
-                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.WhetherOrNotUserLoggedOn &&
+                                                    options.AppInstallBehavior == ScriptRunnerEnums.InstallationBehavior.System &&
+                                                    options.ConfigMgrAppLogonRequirement == LogonRequirement.LoggedOnOrOff &&
                                                     options.ConfigMgrAppProgramVisibility == ProgramVisibility.Normal &&
-                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnReturnCodes &&
+                                                    options.ConfigMgrAppRestartBehavior == RestartBehavior.BasedOnExitCode &&
                                                     options.MaxRuntime == 120 &&
                                                     options.EstimatedRuntime == 5);
                     SetChecked(ProductTreeContextMenuAction.ManageAppExperience, hasAppExperienceOverride);
 
                     SetChecked(ProductTreeContextMenuAction.SetInstallBehavior, options.EnableInstallBehavior);
 
-                    var appUpdateChecked = options.SccmAppUpdateMode != UpdateMode.UserChoice || options.EnableSccmAppRetention.HasValue;
+                    var appUpdateChecked = options.SccmAppUpdateMode != UpdateMode.Inherited || options.EnableSccmAppRetention.HasValue;
                     SetChecked(ProductTreeContextMenuAction.SccmAppUpdateAndRetention, appUpdateChecked);
                     break;
 
-                case SupportedProductTarget.Wsus:
+                case SupportedProductTarget.WSUS:
                     SetChecked(ProductTreeContextMenuAction.SwitchToFullContent, !options.MetaData);
                     SetChecked(ProductTreeContextMenuAction.SwitchToMetadataOnly, options.MetaData);
                     break;
@@ -1520,10 +1520,10 @@ namespace CalteVan.Services
                 // policy shows through. A resolved snapshot is shown exactly as captured and never
                 // gets this fallback.
                 if (!isResolvedSnapshot &&
-                    uiOptions.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses)
+                    uiOptions.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
                 {
                     var vendorOptions = ResolveForDisplay(product.VendorName ?? string.Empty);
-                    if (vendorOptions.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses)
+                    if (vendorOptions.BlockingProcessManagementPolicy.Policy != ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
                     {
                         // Cloned so that later edits to the displayed options cannot write into
                         // the vendor entry.
@@ -1538,12 +1538,12 @@ namespace CalteVan.Services
 
             // Apply MCP default only when the product has no explicit selection at either level.
             if (product.McpDefaultEnabled && !isResolvedSnapshot &&
-                uiOptions.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.NoBlockingProcesses)
+                uiOptions.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
                 // This mutates uiOptions in place. On the path through the vendor options (line
                 // 1437) without a resolver, that object is the one stored in the core settings
                 // dictionary, not a clone.
-                uiOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Obsolete;
+                uiOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip;
             }
 
             return uiOptions;
@@ -1571,28 +1571,28 @@ namespace CalteVan.Services
 
             switch (_currentProductType)
             {
-                case ProductType.WSUS:
-                case ProductType.Onlinexml:
+                case ProductType.WsusUpdate:
+                case ProductType.WsusCustomUpdate:
                     optionsDict = settings.DefaultRightClickOptionsForWsus;
                     break;
-                case ProductType.SCCM:
+                case ProductType.ConfigMgrApp:
                     optionsDict = settings.DefaultRightClickOptionsForSccm;
                     break;
-                case ProductType.SCCM_CUSTOM:
+                case ProductType.ConfigMgrCustomApp:
                     optionsDict = settings.DefaultRightClickOptionsForCustomSccm;
                     break;
-                case ProductType.IntuneMicrosoft:
+                case ProductType.IntuneApp:
                     // With no current tenant, or an id not found in IntuneTenants, the dictionary
                     // is null and defaults are returned.
                     optionsDict = FindTenantById(settings, tenantId)?.DefaultRightClickOptionsForIntuneApps;
                     break;
-                case ProductType.IntuneCustom:
+                case ProductType.IntuneCustomApp:
                     optionsDict = FindTenantById(settings, tenantId)?.DefaultRightClickOptionsForCustomIntuneApps;
                     break;
-                case ProductType.IntuneUpdates:
+                case ProductType.IntuneUpdate:
                     optionsDict = FindTenantById(settings, tenantId)?.DefaultRightClickOptionsForIntuneUpdates;
                     break;
-                case ProductType.IntuneUpdatesCustom:
+                case ProductType.IntuneCustomUpdate:
                     optionsDict = FindTenantById(settings, tenantId)?.DefaultRightClickOptionsForCustomIntuneUpdates;
                     break;
                 default:

@@ -384,25 +384,25 @@ namespace CalteVan.Services
             try
             {
                 // Vendor and all-vendors levels treat every type
-                // IntuneProductTypeHelper.IsIntuneUpdate accepts as an update; the configuration
-                // level only compares against ProductType.Updates.
+                // IntuneProductTypeHelper.IsIntuneUpdate accepts as an update, as the configuration
+                // level does.
                 bool isTargetingUpdates = IntuneProductTypeHelper.IsIntuneUpdate(context.ProductType);
-                // The reinstall flag is read from the feature manager on every invocation, so
+                // The Azure filters flag is read from the feature manager on every invocation, so
                 // toggling the feature applies the next time the menu opens without a restart.
-                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAllowReinstallMode);
+                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters);
                 var current = ResolveAllVendorsRco(allVendors, context);
                 var intuneAssignment = _subFormFactory.CreateIntuneAssignmentManagerView(
                     context.CurrentTenant,
-                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.OnAvailableAtNoDeadline,
+                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                     current.IntuneAssignments.Clone().Items,
                     "All Vendors",
                     hideAvailableTab,
                     current.EnforceIntuneAssignments,
-                    isWingetApp: false,
-                    isReinstall: isReinstall,
-                    isIntuneUpdate: isTargetingUpdates,
-                    isWaasUpdate: false,
-                    isWSUS: false);
+                    hideAdditionalOptions: false,
+                    showAzureFilters: isReinstall,
+                    isTargetingUpdates: isTargetingUpdates,
+                    showDeliveryOptimizationPriority: false,
+                    fillAvailableSpace: false);
 
                 if (intuneAssignment.ShowDialog() == true)
                 {
@@ -488,20 +488,20 @@ namespace CalteVan.Services
             try
             {
                 bool isTargetingUpdates = IntuneProductTypeHelper.IsIntuneUpdate(context.ProductType);
-                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAllowReinstallMode);
+                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters);
                 var current = ResolveVendorRco(vendor, context);
                 var intuneAssignment = _subFormFactory.CreateIntuneAssignmentManagerView(
                     context.CurrentTenant,
-                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.OnAvailableAtNoDeadline,
+                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                     current.IntuneAssignments.Clone().Items,
                     vendor.Name,
                     hideAvailableTab,
                     current.EnforceIntuneAssignments,
-                    isWingetApp: false,
-                    isReinstall: isReinstall,
-                    isIntuneUpdate: isTargetingUpdates,
-                    isWaasUpdate: false,
-                    isWSUS: false);
+                    hideAdditionalOptions: false,
+                    showAzureFilters: isReinstall,
+                    isTargetingUpdates: isTargetingUpdates,
+                    showDeliveryOptimizationPriority: false,
+                    fillAvailableSpace: false);
 
                 if (intuneAssignment.ShowDialog() == true)
                 {
@@ -541,23 +541,21 @@ namespace CalteVan.Services
         {
             try
             {
-                // Only ProductType.Updates counts as an update here, so this flag can differ from
-                // the vendor-level check for the same product type.
-                bool isTargetingUpdates = context.ProductType == ProductType.Updates;
-                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAllowReinstallMode);
+                bool isTargetingUpdates = IntuneProductTypeHelper.IsIntuneUpdate(context.ProductType);
+                bool isReinstall = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters);
                 var current = ResolveConfigurationRco(selection.Product, selection.Configuration, context);
                 var intuneAssignment = _subFormFactory.CreateIntuneAssignmentManagerView(
                     context.CurrentTenant,
-                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.OnAvailableAtNoDeadline,
+                    TordeNia.Intune.mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                     current.IntuneAssignments.Clone().Items,
                     selection.Configuration.Name,
                     hideAvailableTab,
                     current.EnforceIntuneAssignments,
-                    isWingetApp: false,
-                    isReinstall: isReinstall,
-                    isIntuneUpdate: isTargetingUpdates,
-                    isWaasUpdate: false,
-                    isWSUS: false);
+                    hideAdditionalOptions: false,
+                    showAzureFilters: isReinstall,
+                    isTargetingUpdates: isTargetingUpdates,
+                    showDeliveryOptimizationPriority: false,
+                    fillAvailableSpace: false);
 
                 if (intuneAssignment.ShowDialog() == true)
                 {

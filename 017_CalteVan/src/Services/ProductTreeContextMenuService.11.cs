@@ -35,7 +35,7 @@ namespace CalteVan.Services
             try
             {
                 bool isIntuneUpdate = IntuneProductTypeHelper.IsIntuneUpdate(context.ProductType);
-                bool featureEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneAssignmentManager);
+                bool featureEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneFilters);
 
                 RightClickOptions productRco = ResolveProductRco(product, context);
 
@@ -72,17 +72,16 @@ namespace CalteVan.Services
                         + string.Format("type={0}, tenant={1}): overlayHit={2}, ", context?.ProductType, context?.TenantId, overlayHit)
                         + string.Format("resolverCount={0}, seedCount={1}, seedByIntent=[{2}], ", resolverCount, seedCount, seedByIntent)
                         + string.Format("enforce={0}. ", productRco?.EnforceIntuneAssignments)
-                        + "If checkmark is ON but seedCount<=0, the seed path diverged from the resolver (checkmark) path.",
-                        null);
+                        + "If checkmark is ON but seedCount<=0, the seed path diverged from the resolver (checkmark) path.");
                 }
                 catch (Exception ex)
                 {
-                    _logger?.LogDebug("[ADO-51589] Seed diagnostic failed: " + ex.Message, null);
+                    _logger?.LogDebug("[ADO-51589] Seed diagnostic failed: " + ex.Message);
                 }
 
                 ManageAssignmentsView view = _subFormFactory.CreateIntuneAssignmentManagerView(
                     context.CurrentTenant,
-                    mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.LocalTime,
+                    mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                     productRco.IntuneAssignments.Clone().Items,
                     product.Name,
                     hideAvailableTab,

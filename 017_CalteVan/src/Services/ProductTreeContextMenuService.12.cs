@@ -290,7 +290,7 @@ namespace CalteVan.Services
                 if (selectedItem is TordeNia.Product product)
                 {
                     // When the feature flag is on, delegate to the embedded wizard Retention tab.
-                    bool wizardEnabled = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.ConnectorConfigurationWizard);
+                    bool wizardEnabled = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.AllowMultipleConfigurations);
                     // The wizard gate exists only on the product and configuration branches.
                     // Vendor and all-vendors selections always get the standalone dialog, whatever
                     // the flag says.
@@ -429,7 +429,7 @@ namespace CalteVan.Services
                 else if (selectedItem is ProductConfigurationSelection configSelection)
                 {
                     // When the feature flag is on, delegate to the embedded wizard Retention tab.
-                    bool wizardEnabled = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.ConnectorConfigurationWizard);
+                    bool wizardEnabled = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.AllowMultipleConfigurations);
                     if (wizardEnabled)
                     {
                         return await OpenConfigurationWizard(configSelection.Product,

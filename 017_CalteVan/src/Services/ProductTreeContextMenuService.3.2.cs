@@ -30,7 +30,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
                 return ContextMenuActionResult.Cancelled();
             }
             // With the wizard flag off, nothing is shown and the action reports Cancelled.
-            bool isFeatureEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions);
+            bool isFeatureEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations);
             if (!isFeatureEnabled)
             {
                 return ContextMenuActionResult.Cancelled();
@@ -39,22 +39,22 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
             // starting value.
             int globalDelay = _coreSettingsService.GetCoreSettings().DelayAppUpgrade;
             // Tab visibility comes entirely from the context. For example, a target of
-            // IntuneAndWsus shows the Intune tab but not the WSUS tab, because showWsusTab needs
-            // exactly Wsus.
-            bool showConfigMgrTab = context.ProductType == ProductType.ConfigMgr || context.ProductType == ProductType.WsusConfigMgr || context.ProductType == ProductType.IntuneConfigMgrHybrid;
-            bool showWsusTab = context.SupportedProductTarget == SupportedProductTarget.Wsus;
-            bool showIntuneTab = context.SupportedProductTarget == SupportedProductTarget.Intune || context.SupportedProductTarget == SupportedProductTarget.IntuneAndWsus;
+            // IntuneUpdates shows the Intune tab but not the WSUS tab, because showWsusTab needs
+            // exactly WSUS.
+            bool showConfigMgrTab = context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp;
+            bool showWsusTab = context.SupportedProductTarget == SupportedProductTarget.WSUS;
+            bool showIntuneTab = context.SupportedProductTarget == SupportedProductTarget.IntuneApps || context.SupportedProductTarget == SupportedProductTarget.IntuneUpdates;
             // The Intune assignments tab needs both an Intune target and a second feature flag.
             // That flag is read only when showIntuneTab is already true.
             var showIntuneAppTab = showIntuneTab
-                               && await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneStandaloneEnableAppUpdate);
+                               && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing);
             // When packages come from the app catalogue, the shortcut, self-update and logging
             // tabs stay disabled even if all vendors support them.
-            bool isAppDeployByAppCatalogue = context.PackageSource == PackageSource.AppCatalogue;
+            bool isAppDeployByAppCatalogue = context.PackageSource == PackageSource.VELVEREN;
             // The right-click-options resolver ignores the configuration id and always resolves
-            // the all-vendors options. App names pass through unchanged, and MST mode is turned
-            // off at this level.
-            ConfigurationWizardView configurationWizardView = _subFormFactory.CreateConfigurationWizardView(null!, null!, initialTab, resolveRightClickOptions: (configId) => ResolveAllVendorsRco(allVendors, context), getFormattedAppName: (appName) => appName, globalDelay: globalDelay, showConfigMgrTab: showConfigMgrTab, showWsusTab: showWsusTab, showIntuneTab: showIntuneTab, useProgramDataForLogging: context.UseProgramDataForLogging, selectedCustomerName: "All Vendors", installationBehavior: allVendors.SupportsUserInstall, showConfigMgrMstTab: showConfigMgrTab, isMstModeSupported: false, certificate: null, supportedProductTarget: context.SupportedProductTarget, productType: context.ProductType, currentTenant: context.CurrentTenant, isConfigMgrAssignmentListNullOrEmpty: false, isConfigMgrMetricAndLoudSoundTabVisible: showConfigMgrTab, isIntuneMetricAndLoudSoundTabVisible: showIntuneTab, isIntuneAssignmentsTabVisible: showIntuneAppTab, isMultitenantEnabled: context.IsMultitenantEnabled, enableShortcutHandlingTab: allVendors.SupportDeleteDesktopShortcut && !isAppDeployByAppCatalogue, enableSelfUpdateHandling: allVendors.SupportDisableSelfUpdate && !isAppDeployByAppCatalogue, enableLoggingTab: allVendors.SupportsLogging && !isAppDeployByAppCatalogue, vendor: null);
+            // the all-vendors options. No configuration name is checked at this level, and MST
+            // mode is turned off.
+            ConfigurationWizardView configurationWizardView = _subFormFactory.CreateConfigurationWizardView(null!, null!, initialTab, resolveRco: (configId) => ResolveAllVendorsRco(allVendors, context), validateExistingName: (name) => null, globalDelayValue: globalDelay, showConfigMgrTab: showConfigMgrTab, isMstFileApplicable: false, showWsusTab: showWsusTab, showIntuneTab: showIntuneTab, useProgramDataForLogging: context.UseProgramDataForLogging, scopeDisplayName: "All Vendors", installationBehaviorOverride: allVendors.SupportsUserInstall, supportedProductTarget: context.SupportedProductTarget, productType: context.ProductType, currentTenant: context.CurrentTenant, showSccmAdvancedTab: showConfigMgrTab, showIntuneAdvancedTab: showIntuneAppTab, isMultitenantEnabled: context.IsMultitenantEnabled, deleteShortcutApplicableOverride: allVendors.SupportDeleteDesktopShortcut && !isAppDeployByAppCatalogue, disableSelfUpdaterApplicableOverride: allVendors.SupportDisableSelfUpdate && !isAppDeployByAppCatalogue, loggingApplicableOverride: allVendors.SupportsLogging && !isAppDeployByAppCatalogue);
             // The factory is expected to set a ConfigurationWizardViewModel as DataContext. Any
             // other type throws InvalidCastException, which the catch below turns into a Failed
             // result.
@@ -153,7 +153,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // A configuration selection opens the wizard only when the flag is on. With the flag off
         // it drops to the configuration-specific dialog below, not the product one.
         if (selectedItem is ProductConfigurationSelection configSelection &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.General, context: context);
         }
@@ -166,7 +166,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // Products get the same gate. Any other selection type, such as Vendor, is cancelled here.
         if (selectedItem is Product product)
         {
-            if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.General, context: context);
             }
@@ -180,7 +180,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageMstFileWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.MstFile, context: context);
         }
@@ -188,7 +188,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // Product is tested after the configuration selection. Each test reads the flag
         // separately, so one call can query it more than once.
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.MstFile, context: context);
         }
@@ -212,7 +212,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageReturnCodesWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.ReturnCodes, context: context);
         }
@@ -221,7 +221,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // because only products have an older return-code dialog.
         if (selectedItem is Product product)
         {
-            if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.ReturnCodes, context: context);
             }
@@ -235,7 +235,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageLoggingWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Logging, context: context);
         }
@@ -243,7 +243,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // With the flag off, every selection type, including Vendor and AllVendors, goes to the
         // older ManageLogging handler. With the flag on, types not matched below still reach it at
         // the end.
-        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return ManageLogging(selectedItem, context);
         }
@@ -269,13 +269,13 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageWsusNamingConventionWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Wsus, context: context);
         }
 
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Wsus, context: context);
         }
@@ -287,20 +287,20 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
 
     private async Task<ContextMenuActionResult> ManageIntuneNamingConventionWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
-        // A target of exactly Intune opens on the IntuneDetection tab, and every other target
-        // opens on the Intune tab. Vendor and AllVendors selections below always use the Intune
+        // A target of IntuneApps opens on the Intune app properties tab (the wizard's other
+        // editor of the Intune naming convention), and every other target opens on the Intune tab. Vendor and AllVendors selections below always use the Intune
         // tab, whatever the target.
-        var namingConventionTab = context.SupportedProductTarget == SupportedProductTarget.Intune
-            ? CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneDetection
+        var namingConventionTab = context.SupportedProductTarget == SupportedProductTarget.IntuneApps
+            ? CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneCustomAppProperties
             : CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Intune;
 
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, namingConventionTab, context: context);
         }
 
-        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return ManageIntuneNamingConvention(selectedItem, context);
         }
@@ -326,13 +326,13 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageAppExperienceWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.AppExperience, context: context);
         }
 
         // With the flag off, the older handler receives every selection type unchanged.
-        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return OnManageAppExperience(selectedItem, context);
         }
@@ -358,13 +358,13 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> CustomAppPropertiesWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.ConfigMgrCustomAppProperties, context: context);
         }
 
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.ConfigMgrCustomAppProperties, context: context);
         }
@@ -376,13 +376,13 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ModifyCommandLineWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.CommandLine, context: context);
         }
 
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.CommandLine, context: context);
         }
@@ -394,7 +394,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
 
         if (selectedItem is ProductConfigurationSelection configSelection)
         {
-            return ModifyCommandLineForConfiguration(configSelection, context);
+            return ModifyCommandLineForConfiguration(configSelection, context, CommandLineDialogSection.None);
         }
 
         return ContextMenuActionResult.Cancelled();
@@ -405,7 +405,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // Only products are handled. Configuration selections and other types are cancelled
         // whether or not the flag is on.
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Requirements, context: context);
         }
@@ -416,13 +416,13 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> ManageScriptsWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection configSelection &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Scripts, context: context);
         }
 
         if (selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Scripts, context: context);
         }
@@ -445,7 +445,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     /// </summary>
     private async Task<ContextMenuActionResult> PredefinedScriptsWithWizardGate(Product product, ContextMenuActionContext context)
     {
-        if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+        if (await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.Scripts, context: context);
         }
@@ -455,19 +455,19 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
 
     private async Task<ContextMenuActionResult> CustomIntuneAppPropertiesWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
-        // The wizard is used for Intune custom properties only when the target is exactly Intune.
-        // IntuneAndWsus and other targets fall through to the older dialogs even when the flag is
+        // The wizard is used for Intune custom properties only when the target is IntuneApps.
+        // IntuneUpdates and other targets fall through to the older dialogs even when the flag is
         // on.
-        if (context.SupportedProductTarget == SupportedProductTarget.Intune &&
+        if (context.SupportedProductTarget == SupportedProductTarget.IntuneApps &&
             selectedItem is ProductConfigurationSelection configSelection &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneCustomAppProperties, context: context);
         }
 
-        if (context.SupportedProductTarget == SupportedProductTarget.Intune &&
+        if (context.SupportedProductTarget == SupportedProductTarget.IntuneApps &&
             selectedItem is Product product &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(product, null, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneCustomAppProperties, context: context);
         }
@@ -488,7 +488,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     private async Task<ContextMenuActionResult> MoveApplicationWithWizardGate(object selectedItem, ContextMenuActionContext context)
     {
         if (selectedItem is ProductConfigurationSelection config &&
-            await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return await OpenConfigurationWizard(config.Product, config.Configuration, CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.SccmMoveApplication, context: context);
         }
@@ -496,7 +496,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // Move application follows the logging pattern. With the flag off, every selection uses
         // the older move dialog. With the flag on, the wizard covers product, vendor and
         // all-vendors levels.
-        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.FeatureManagementConfigWizardOptions))
+        if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
         {
             return OnMoveApplication(selectedItem, context);
         }

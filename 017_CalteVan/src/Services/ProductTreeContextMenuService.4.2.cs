@@ -25,14 +25,14 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> ManageSccmCategoriesWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.SccmCategories, context);
             }
 
             // The flag is read a second time here. When it is off, every selection type,
             // configuration selections included, goes to the older dialog.
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return OnManageSccmCategories(selectedItem, context);
             }
@@ -66,7 +66,7 @@ namespace CalteVan.Services
                 return ContextMenuActionResult.Cancelled();
 
             // Gate off → standalone dialog (no wizard)
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 // With the flag off, every selection type, configuration selections included, uses
                 // the standalone dialog below.
@@ -224,12 +224,12 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> ManageSccmRoleScopeTagsWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.SccmRoleScopeTags, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return OnManageSccmRoleScopeTags(selectedItem, context);
             }
@@ -259,12 +259,12 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> ManageIntuneCategoriesWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneCategories, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return ManageIntuneCategories(selectedItem, context);
             }
@@ -293,12 +293,12 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> ManageIntuneAppEspWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneAppEsp, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return ManageIntuneAppEsp(selectedItem, context);
             }
@@ -327,12 +327,12 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> ManageIntuneAppRoleScopeTagWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneAppRoleScopeTag, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return ManageIntuneAppRoleScopeTag(selectedItem, context);
             }
@@ -365,12 +365,12 @@ namespace CalteVan.Services
             }
 
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneAssignments, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 // The older assignments path is asynchronous, unlike the other fallbacks in this
                 // file, so it is awaited.
@@ -402,12 +402,12 @@ namespace CalteVan.Services
         private async Task<ContextMenuActionResult> OverrideWin32OptionsWithWizardGate(object selectedItem, ContextMenuActionContext context)
         {
             // Handle ProductConfigurationSelection for multi-config
-            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (selectedItem is ProductConfigurationSelection configSelection && await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return await OpenConfigurationWizard(configSelection.Product, configSelection.Configuration, ViewModel.ConfigurationWizard.ConfigurationWizardTab.IntuneWin32Overrides, context);
             }
 
-            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+            if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
                 return OverrideWin32OptionsFallback(selectedItem, context);
             }
@@ -470,9 +470,9 @@ namespace CalteVan.Services
     ContextMenuActionContext context)
         {
             if (selectedItem is ProductConfigurationSelection configSelection &&
-                await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+                await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
             {
-                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
                 {
                     return ManageBlockingProcessesForConfiguration(configSelection, context);
                 }
@@ -490,7 +490,7 @@ namespace CalteVan.Services
             {
                 // For products the flag is read inside the branch. With the flag off, the product
                 // goes to the product-specific dialog instead of the general handler.
-                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.UseConfigurationWizard))
+                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations))
                 {
                     return ManageBlockingProcessesForProduct(product, context);
                 }

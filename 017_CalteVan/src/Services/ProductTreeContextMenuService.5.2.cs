@@ -108,7 +108,7 @@ namespace CalteVan.Services
             // TryCommitWizardPart, so an exception here would escape the method.
             if (product.IsRecommendedPreScriptAccepted || product.IsRecommendedPostScriptAccepted)
             {
-                if (context.SupportedProductTarget == SupportedProductTarget.Client)
+                if (context.SupportedProductTarget == SupportedProductTarget.WSUS)
                 {
                     product.RightClickOptions.MetaData = false;
                 }
@@ -465,9 +465,8 @@ namespace CalteVan.Services
             Product product = selection.Product;
             ProductConfiguration configuration = selection.Configuration;
             CoreSettings coreSettings = _coreSettingsService.GetCoreSettings();
-            // True only when the installation behavior is Script. Other behaviors are treated as
-            // app-based by the dialog.
-            bool appOrScriptBased = product.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.Script;
+            // True only when the product installs for the user; the dialog receives it as isUserBasedApp.
+            bool appOrScriptBased = product.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.User;
 
             var rco = ResolveConfigurationRco(product, configuration, context);
 
@@ -475,7 +474,7 @@ namespace CalteVan.Services
             // override, falling back to the tenant default.
             int maxRuntime = 0;
             PublishingOptions publishingOptionsOverride = null;
-            if (context.ProductType == ProductType.ConfigMgr)
+            if (context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
             {
                 maxRuntime = rco.MaxRuntime;
             }
@@ -543,7 +542,7 @@ namespace CalteVan.Services
                     // Per-app max runtime: ConfigMgr on the RCO, Intune on the publishing override.
                     if (adjustedMaxRuntime > 0)
                     {
-                        if (context.ProductType == ProductType.ConfigMgr)
+                        if (context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
                         {
                             configurationRco.MaxRuntime = adjustedMaxRuntime;
                         }

@@ -366,7 +366,7 @@ namespace CalteVan.Services
 
             // Updates ask for confirmation and then whether to supersede. Intune products ask
             // about assignments. Every other type clears both options.
-            if (context.ProductType == ProductType.Update)
+            if (context.ProductType == ProductType.WsusUpdate)
             {
                 if (!republishProduct)
                 {
@@ -591,7 +591,7 @@ namespace CalteVan.Services
                 var manageScriptsView = _subFormFactory.CreateManageScriptsView(
                     product,
                     product.CanBeUninstalled,
-                    ScriptManagementMode.FullScriptColumns,
+                    ScriptManagementMode.All,
                     context.ProductType,
                     product.ProductId?.ToString());
 
@@ -627,7 +627,7 @@ namespace CalteVan.Services
                 var manageScriptsView = _subFormFactory.CreateManageScriptsView(
                     product,
                     false, // Predefined scripts don't allow uninstall
-                    ScriptManagementMode.RecommendedOnly,
+                    ScriptManagementMode.CatalogScriptsOnly,
                     context.ProductType,
                     product.ProductId?.ToString());
 
@@ -638,7 +638,7 @@ namespace CalteVan.Services
                     // This is written straight to the product's options, not through an overlay.
                     if (product.IsRecommendedPreScriptAccepted || product.IsRecommendedPostScriptAccepted)
                     {
-                        if (context.SupportedProductTarget == SupportedProductTarget.BuiltInProducts)
+                        if (context.SupportedProductTarget == SupportedProductTarget.WSUS)
                         {
                             product.RightClickOptions.MetaData = false;
                         }

@@ -440,7 +440,7 @@ namespace CalteVan.Services
                 var rco = ResolveProductRco(product, context);
 
                 var isWin32Target = context.SupportedProductTarget ==
-                                    SupportedProductTarget.IntuneWin32App;
+                                    SupportedProductTarget.IntuneApps;
 
                 // Non-Win32 targets only see the naming convention field; both views are read back
                 // through the same view model type, so both must expose
@@ -449,7 +449,7 @@ namespace CalteVan.Services
                     ? _subFormFactory.CreateNamingConventionView(
                         product.Name,
                         rco.IntuneNamingConvention,
-                        isMicrosoftStoreApp: false)
+                        requireAtLeastOneToken: false)
                     : _subFormFactory.CreateIntuneCustomAppPropertiesView(
                         rco.IntuneNamingConvention,
                         product.DisplayInfoCollection[0].CustomLocalizedDescription,
@@ -519,13 +519,13 @@ namespace CalteVan.Services
                 var rco = ResolveConfigurationRco(product, config, context);
 
                 var isWin32Target = context.SupportedProductTarget ==
-                                    SupportedProductTarget.IntuneWin32App;
+                                    SupportedProductTarget.IntuneApps;
 
                 var valueDialog = !isWin32Target
                     ? _subFormFactory.CreateNamingConventionView(
                         config.Name,
                         rco.IntuneNamingConvention,
-                        isMicrosoftStoreApp: false)
+                        requireAtLeastOneToken: false)
                     : _subFormFactory.CreateIntuneCustomAppPropertiesView(
                         rco.IntuneNamingConvention,
                         product.DisplayInfoCollection[0].CustomLocalizedDescription,

@@ -15,6 +15,7 @@ using CalteVan.ViewModel.ConflictingProcess;
 using CalteVan.ViewModel.Intune;
 using evlaDex.Shared.Enums;
 using System.Windows.Controls;
+using velveren.Logger.Extensions;
 
 namespace CalteVan.Services;
 
@@ -295,7 +296,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         // For Updates, prompts appear only when marking. If the product is already marked, no
         // prompt is shown, markAsRepublish stays false, and the flag is cleared. The stored
         // reassign and supersede values are written back unchanged.
-        if ((ProductType)context.ProductType == ProductType.Updates)
+        if (context.ProductType == ProductType.WsusUpdate)
         {
             if (!currentlyMarked)
             {
@@ -390,7 +391,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         bool reassignApps = false;
         bool supersedeUpdates = false;
 
-        if ((ProductType)context.ProductType == ProductType.Updates)
+        if (context.ProductType == ProductType.WsusUpdate)
         {
             var result = _messageDialogService.ShowQuestion(
                 "Are you sure you want to mark these update(s) for republishing?\n\nScenarios for republishing:\n" +
@@ -454,7 +455,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         bool reassignApps = false;
         bool supersedeUpdates = false;
 
-        if ((ProductType)context.ProductType == ProductType.Updates)
+        if (context.ProductType == ProductType.WsusUpdate)
         {
             var result = _messageDialogService.ShowQuestion(
                 "Are you sure you want to mark these update(s) for republishing?\n\nScenarios for republishing:\n" +
@@ -607,19 +608,18 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     {
         var coreSettings = _coreSettingsService.GetCoreSettings();
 
-        // Custom process configuration is offered only for products with the Default installation
-        // behavior. Any other behavior opens the dialog with configuration disabled.
-        bool cpConfigAllowed = product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.Default;
+        // The dialog receives this as isUserBasedApp: true only for products that install for the user.
+        bool cpConfigAllowed = product.InstallationBehavior == ScriptRunnerEnums.InstallationBehavior.User;
 
         // The effective settings merge the overlays, so the dialog opens with inherited values
         // when the product has none of its own.
         var effective = ResolveProductRco(product, context);
-        // The runtime stays 0 for types that are neither Win32Apps nor Intune.
+        // The runtime stays 0 for types that are neither ConfigMgr nor Intune.
         int currentMaxRuntime = 0;
         PublishingOptions? currentIntune = null;
-        // Win32Apps is tested before the Intune check, so it always reads MaxRuntime from the
+        // ConfigMgr is tested before the Intune check, so it always reads MaxRuntime from the
         // overlay rather than from the publishing options.
-        if (context.ProductType == ProductType.Win32Apps)
+        if (context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
         {
             currentMaxRuntime = effective.MaxRuntime;
         }
@@ -643,10 +643,10 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
             context.CurrentTenant,
             context.IsMultitenantEnabled,
             context.ProductType,
-            showCustomProcessesMode: true,
-            cpConfigurationAllowed: cpConfigAllowed,
+            allowProcessBlock: true,
+            isUserBasedApp: cpConfigAllowed,
             currentMaxRuntime: currentMaxRuntime,
-            intuneUpdatedWin32Options: currentIntune);
+            publishingOptionsOverride: currentIntune);
 
         if (view.ShowDialog() == true)
         {
@@ -708,7 +708,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
                 // value overrides it.
                 if (adjustedMaxRuntime > 0)
                 {
-                    if (context.ProductType == ProductType.Win32Apps)
+                    if (context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
                     {
                         rco.MaxRuntime = adjustedMaxRuntime;
                     }
@@ -739,7 +739,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     {
         var coreSettings = _coreSettingsService.GetCoreSettings();
         // At vendor level no process lists are shown or edited. Only the policy and branding can
-        // change, and per-product configuration is disabled.
+        // change, and the dialog treats the vendor's products as installed for the system.
         var view = _subFormFactory.CreateConflictingProcessOptionsView(
             ResolveVendorRco(vendor, context).BlockingProcessManagementPolicy,
             coreSettings.CompanyLogoImagePath,
@@ -747,8 +747,8 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
             context.CurrentTenant,
             context.IsMultitenantEnabled,
             context.ProductType,
-            showCustomProcessesMode: false,
-            cpConfigurationAllowed: false);
+            allowProcessBlock: true,
+            isUserBasedApp: false);
 
         if (view.ShowDialog() == true)
         {

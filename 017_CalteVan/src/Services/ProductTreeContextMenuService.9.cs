@@ -36,7 +36,9 @@ namespace CalteVan.Services
                 coreSettings.OrganizationName,
                 context.CurrentTenant,
                 context.IsMultitenantEnabled,
-                productType: context.ProductType);
+                productType: context.ProductType,
+                allowProcessBlock: true,
+                isUserBasedApp: false);
 
             bool? dialogResult = conflictingProcessOptionsView.ShowDialog();
             // A closed or cancelled dialog returns null or false. Only an explicit true proceeds,
@@ -64,19 +66,19 @@ namespace CalteVan.Services
         }
         private void ApplyBlockingProcessPolicyToProduct(Product product, ConflictingProcessOptionsViewModel viewmodel, ContextMenuActionContext context)
         {
-            // A product flagged McpDefaultEnabled is forced to VELVEREN_None whenever the chosen
-            // policy is VELVEREN_All or VELVEREN_None. It then returns early and never receives
+            // A product flagged McpDefaultEnabled is set back to None (following the MCP default,
+            // Skip) whenever the chosen policy is that default or None. It then returns early and never receives
             // the full policy clone or the runtime adjustment below.
             if (product.McpDefaultEnabled)
             {
-                if (viewmodel.Policy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.VELVEREN_All ||
-                    viewmodel.Policy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.VELVEREN_None)
+                if (viewmodel.Policy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip ||
+                    viewmodel.Policy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
                 {
                     // Only the Policy field of the product's existing
                     // BlockingProcessManagementPolicy is changed. The rest of that object is left
                     // as the overlay already holds it.
                     WriteProductOverlay(product, context,
-                        rco => rco.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.VELVEREN_None);
+                        rco => rco.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.None);
                     return;
                 }
             }
@@ -99,7 +101,7 @@ namespace CalteVan.Services
                     // only the policy is written.
                     if (adjustedMaxRuntime > 0)
                     {
-                        if (context.ProductType == ProductType.ipm)
+                        if (context.ProductType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
                         {
                             // This only ever raises MaxRuntime. For example, with a current value
                             // of 60 and an adjusted value of 45, 60 is kept; with an adjusted

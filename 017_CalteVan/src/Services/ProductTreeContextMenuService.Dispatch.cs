@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading;
 using System.Threading.Tasks;
 using CalteVan.ViewModel.ConfigMgr;
 using CalteVan.ViewModel.ConfigurationWizard;
@@ -392,6 +393,91 @@ namespace CalteVan.Services
             }
 
             return viewModel.HasAppliedChanges ? ContextMenuActionResult.SuccessWithChanges() : ContextMenuActionResult.Cancelled();
+        }
+
+        // ==================== Help, new configuration, waits and comparisons ====================
+
+        /// <summary>
+        /// Opens the help page on custom right-click options in the default browser.
+        /// </summary>
+        private void LearnMoreAboutRightClick()
+        {
+            try
+            {
+                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("https://docs.example/ui-doc-custom-right-click-options") { UseShellExecute = true });
+            }
+            catch (Exception ex)
+            {
+                _messageDialogService.ShowError(ex.Message, "Error");
+            }
+        }
+
+        /// <summary>
+        /// Asks for a name and adds a new, empty configuration under the product.
+        /// </summary>
+        private Task<ContextMenuActionResult> NewConfiguration(Product product, ContextMenuActionContext context)
+        {
+            try
+            {
+                if (product == null)
+                    return Task.FromResult(ContextMenuActionResult.Cancelled());
+
+                var name = _messageDialogService.ShowInput(
+                    "New Configuration",
+                    "Enter a name for the new configuration. This name is also used as the published display name for this variant.",
+                    string.Empty,
+                    value => ValidateConfigurationName(value, product));
+
+                // An empty result means the prompt was cancelled.
+                if (string.IsNullOrEmpty(name))
+                    return Task.FromResult(ContextMenuActionResult.Cancelled());
+
+                _productConfigurationService.CreateConfiguration(product, name);
+                return Task.FromResult(ContextMenuActionResult.SuccessWithChanges());
+            }
+            catch (Exception ex)
+            {
+                _messageDialogService.ShowError("Error creating configuration: " + ex.Message);
+                return Task.FromResult(ContextMenuActionResult.Failed(ex.Message));
+            }
+        }
+
+        /// <summary>
+        /// Waits until the package repository has loaded its packages, with the progress dialog up
+        /// while it waits.
+        /// </summary>
+        private async Task WaitForPackagesWithProgress(CancellationToken cancellationToken)
+        {
+            using (_progressService?.BeginScope())
+            {
+                _progressService?.SetMessage("Waiting for packages to be ready...");
+                await _packageRepository.WaitForPackagesToBeReady(cancellationToken);
+            }
+        }
+
+        /// <summary>
+        /// The publishing and pause flags of a product or configuration can be set only once it is
+        /// saved, that is once the settings hold a flags record for it.
+        /// </summary>
+        private static bool AreConfigurationWizardQuickFlagsAvailable(Product product, Guid? configId, ProductFlags flags, ContextMenuActionContext context)
+        {
+            return product?.ProductId != null && flags != null;
+        }
+
+        private static bool AreApplicableArchitecturesEqual(ApplicableArchitectures first, ApplicableArchitectures second)
+        {
+            if (first == null || second == null)
+                return first == null && second == null;
+
+            return first.SupportedArchitectures == second.SupportedArchitectures
+                && first.DefinedApplicableArchitectures == second.DefinedApplicableArchitectures
+                && first.RequirementArchitecture == second.RequirementArchitecture
+                && first.OSRequirement == second.OSRequirement;
+        }
+
+        private static bool AreLoggingOptionsEqual(LoggingOptions first, LoggingOptions second)
+        {
+            return first == null ? second == null : first.Equals(second);
         }
     }
 }

@@ -142,11 +142,17 @@ namespace CalteVan.Services
             ReadOnlyChanged?.Invoke(this, isReadOnly);
         }
 
+        public event System.EventHandler<bool>? WsusPrerequisiteMissingChanged;
+
         public void SetWsusPrerequisiteMissing(bool isMissing)
         {
-            // Set without a change check and without raising an event, so readers must poll this
-            // property.
+            if (IsWsusPrerequisiteMissing == isMissing)
+            {
+                return;
+            }
+
             IsWsusPrerequisiteMissing = isMissing;
+            WsusPrerequisiteMissingChanged?.Invoke(this, isMissing);
         }
 
         /// <summary>

@@ -43,7 +43,7 @@ namespace CalteVan.ViewModel
             // warning records that existing references were left pointing at the old folder.
             if (_additionalContentClient == null)
             {
-                _uiLogger?.LogWarning("The Additional Content folder changed but the service client is unavailable; existing content was not " + "migrated and references were left unchanged.", null);
+                _uiLogger?.LogWarning("The Additional Content folder changed but the service client is unavailable; existing content was not " + "migrated and references were left unchanged.");
                 return true;
             }
 
@@ -102,13 +102,13 @@ namespace CalteVan.ViewModel
                     return saveAnyway == MessageDialogResult.Yes;
                 }
 
-                _uiLogger?.LogInformation($"Migrated {migrate.FileCount} additional content file(s) to '{migrate.NewRoot}'.", null);
+                _uiLogger?.LogInformation($"Migrated {migrate.FileCount} additional content file(s) to '{migrate.NewRoot}'.");
                 return true;
             }
             catch (ConfigApiException exception2) when (exception2.StatusCode == 400)
             {
                 _uiLogger?.LogException("while validating the new Additional Content folder", exception2);
-                MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception2.Message + "\n\n" + "Choose a different empty local folder and try again.", "Additional Content", MessageDialogButton.Ok);
+                MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception2.Message + "\n\n" + "Choose a different empty local folder and try again.", "Additional Content", MessageDialogButton.OK);
                 return false;
             }
             catch (Exception exception3)
@@ -170,7 +170,7 @@ namespace CalteVan.ViewModel
                         _uiLogger?.LogException("while closing the staged content viewer after a load failure", closeEx);
                     }
 
-                    MessageDialogService?.ShowError($"Unable to retrieve the Staged Content Repository file list.\n\n{ex.Message}", "Staged Content", MessageDialogButton.Ok);
+                    MessageDialogService?.ShowError($"Unable to retrieve the Staged Content Repository file list.\n\n{ex.Message}", "Staged Content", MessageDialogButton.OK);
                 });
             }
         }
@@ -213,7 +213,7 @@ namespace CalteVan.ViewModel
                         _uiLogger?.LogException("while closing the additional content viewer after a load failure", closeEx);
                     }
 
-                    MessageDialogService?.ShowError($"Unable to retrieve the Additional Content Repository inventory.\n\n{ex.Message}", "Additional Content", MessageDialogButton.Ok);
+                    MessageDialogService?.ShowError($"Unable to retrieve the Additional Content Repository inventory.\n\n{ex.Message}", "Additional Content", MessageDialogButton.OK);
                 });
             }
         }

@@ -114,7 +114,7 @@ namespace CalteVan.ViewModel
 
                 // A locked ARM64 wrapper is deselected again while the User requirement is selected
                 if (wrapper != null && wrapper.IsReadOnly && wrapper.IsSelected
-                    && wrapper.SupportedArchitectures == ApplicationRequirementArchitecture.Arm64)
+                    && wrapper.SupportedArchitectures == ApplicationRequirementArchitecture.ARM64)
                 {
                     bool hasActiveUserRequirement = Items.Cast<ApplicableArchitectureWrapper>()
                         .Any(x => x.OSRequirement == OSRequirement.User && x.IsSelected);
@@ -140,15 +140,15 @@ namespace CalteVan.ViewModel
                         ?? ApplicationRequirementArchitecture.None;
 
                     // Only apply the warning when a concrete default architecture is known.
-                    // None (-- None --) and Any both mean "no restriction" — never warn for those.
-                    if (defaultArch != ApplicationRequirementArchitecture.None && defaultArch != ApplicationRequirementArchitecture.Any
+                    // None (-- None --) and Unspecified both mean "no restriction" — never warn for those.
+                    if (defaultArch != ApplicationRequirementArchitecture.None && defaultArch != ApplicationRequirementArchitecture.Unspecified
                         && !defaultArch.HasFlag(wrapper.SupportedArchitectures))
                     {
                         // Collect the active default architectures for a readable message
                         var defaultArchs = new List<string>();
-                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.X86)) defaultArchs.Add("x86");
-                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.X64)) defaultArchs.Add("x64");
-                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.Arm64)) defaultArchs.Add("ARM64");
+                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.x86)) defaultArchs.Add("x86");
+                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.x64)) defaultArchs.Add("x64");
+                        if (defaultArch.HasFlag(ApplicationRequirementArchitecture.ARM64)) defaultArchs.Add("ARM64");
 
                         // If the default holds none of the three listed flags, the raw enum name
                         // is shown instead.
@@ -159,11 +159,11 @@ namespace CalteVan.ViewModel
                             $"Default architecture(s): {defaultArchDisplay}\n\n" +
                             $"Do you want to continue with this selection?";
 
-                        var result = MessageDialogService.ShowWarning(message, "Architecture Selection Warning", MessageDialogButton.OkCancel);
+                        var result = MessageDialogService.ShowWarning(message, "Architecture Selection Warning", MessageDialogButton.OKCancel);
 
                         // Any answer other than OK, including closing the dialog, reverts the
                         // tick.
-                        if (result != MessageDialogResult.Ok)
+                        if (result != MessageDialogResult.OK)
                         {
                             wrapper.PropertyChanged -= OnWrapperPropertyChanged;
                             wrapper.IsSelected = false;
@@ -220,7 +220,7 @@ namespace CalteVan.ViewModel
                         // active.
                         foreach (var archWrapper in Items.Cast<ApplicableArchitectureWrapper>().ToList())
                         {
-                            if (archWrapper.SupportedArchitectures != ApplicationRequirementArchitecture.Arm64) continue;
+                            if (archWrapper.SupportedArchitectures != ApplicationRequirementArchitecture.ARM64) continue;
                             archWrapper.PropertyChanged -= OnWrapperPropertyChanged;
                             archWrapper.IsSelected = false;
                             archWrapper.IsReadOnly = true;
@@ -229,7 +229,7 @@ namespace CalteVan.ViewModel
 
                         var otherArchs = Items.Cast<ApplicableArchitectureWrapper>()
                             .Where(x => x.SupportedArchitectures != ApplicationRequirementArchitecture.None
-                                     && x.SupportedArchitectures != ApplicationRequirementArchitecture.Arm64)
+                                     && x.SupportedArchitectures != ApplicationRequirementArchitecture.ARM64)
                             .ToList();
 
                         // If none of the remaining architectures are checked, check them all
@@ -253,11 +253,11 @@ namespace CalteVan.ViewModel
                         bool allArchitecturesArePureARM = applicableArchCount == 1
                             && Items.Cast<ApplicableArchitectureWrapper>()
                                 .All(x => x.SupportedArchitectures == ApplicationRequirementArchitecture.None
-                                       || x.SupportedArchitectures == ApplicationRequirementArchitecture.Arm64);
+                                       || x.SupportedArchitectures == ApplicationRequirementArchitecture.ARM64);
 
                         foreach (var archWrapper in Items.Cast<ApplicableArchitectureWrapper>())
                         {
-                            if (archWrapper.SupportedArchitectures == ApplicationRequirementArchitecture.Arm64
+                            if (archWrapper.SupportedArchitectures == ApplicationRequirementArchitecture.ARM64
                                 && archWrapper.IsReadOnly && !allArchitecturesArePureARM)
                             {
                                 archWrapper.PropertyChanged -= OnWrapperPropertyChanged;
@@ -276,7 +276,7 @@ namespace CalteVan.ViewModel
                 {
                     foreach (var archWrapper in Items.Cast<ApplicableArchitectureWrapper>())
                     {
-                        if (archWrapper.SupportedArchitectures != ApplicationRequirementArchitecture.Arm64) continue;
+                        if (archWrapper.SupportedArchitectures != ApplicationRequirementArchitecture.ARM64) continue;
 
                         archWrapper.PropertyChanged -= OnWrapperPropertyChanged;
                         archWrapper.IsReadOnly = false;
@@ -311,17 +311,17 @@ namespace CalteVan.ViewModel
             // view shows the full default.
             bool noneSelectedBefore = !_selectedArchitectures.Any();
 
-            // Candidate architectures: every concrete architecture except None, Arm and Any.
+            // Candidate architectures: every concrete architecture except None, Both and Unspecified.
             var targetArchs = Enum.GetValues(typeof(ApplicationRequirementArchitecture))
                 .Cast<ApplicationRequirementArchitecture>()
                 .Where(a => a != ApplicationRequirementArchitecture.None
-                         && a != ApplicationRequirementArchitecture.Arm
-                         && a != ApplicationRequirementArchitecture.Any)
+                         && a != ApplicationRequirementArchitecture.Both
+                         && a != ApplicationRequirementArchitecture.Unspecified)
                 .ToList();
 
             // Each candidate is decided by the first source that gives a concrete value, in this
             // order: defined architectures, a user override, the WinGet name or include-rule
-            // inference, then the SQL search target. None and Any count as not concrete at every
+            // inference, then the SQL search target. None and Unspecified count as not concrete at every
             // step.
             ApplicationRequirementArchitecture? userHasOverridenArchitecture = _product.ApplicableArchitectures?.RequirementArchitecture;
 
@@ -342,14 +342,14 @@ namespace CalteVan.ViewModel
                 bool isReadOnly = false;
 
                 // Use the defined applicable architectures first.
-                if (definedArchitecture != null && definedArchitecture != ApplicationRequirementArchitecture.None && definedArchitecture != ApplicationRequirementArchitecture.Any)
+                if (definedArchitecture != null && definedArchitecture != ApplicationRequirementArchitecture.None && definedArchitecture != ApplicationRequirementArchitecture.Unspecified)
                 {
                     // A defined mask may hold several flags. Each candidate applies when its bit
                     // is present, and the user can still change it.
                     canApply = ((ApplicationRequirementArchitecture)definedArchitecture).HasFlag(architecture);
                 }
                 // Check if user has overridden the architecture
-                else if (userHasOverridenArchitecture != null && userHasOverridenArchitecture != ApplicationRequirementArchitecture.None && userHasOverridenArchitecture != ApplicationRequirementArchitecture.Any)
+                else if (userHasOverridenArchitecture != null && userHasOverridenArchitecture != ApplicationRequirementArchitecture.None && userHasOverridenArchitecture != ApplicationRequirementArchitecture.Unspecified)
                 {
                     // An override applies only to the matching architecture. That architecture is
                     // read-only and therefore always selected on load.
@@ -361,7 +361,7 @@ namespace CalteVan.ViewModel
                     switch (inferredWingetArchitecture)
                     {
                         case ApplicationRequirementArchitecture.None:
-                        case ApplicationRequirementArchitecture.Any: break;
+                        case ApplicationRequirementArchitecture.Unspecified: break;
                         default:
                             // The inference is treated as the lowest supported architecture. For
                             // example, inferred X86 makes X86, X64 and ARM64 applicable, inferred
@@ -369,17 +369,17 @@ namespace CalteVan.ViewModel
                             // ARM64 applicable. Any other concrete value leaves canApply false.
                             switch (architecture)
                             {
-                                case ApplicationRequirementArchitecture.X86:
-                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.X86;
+                                case ApplicationRequirementArchitecture.x86:
+                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.x86;
                                     break;
-                                case ApplicationRequirementArchitecture.X64:
-                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.X86
-                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.X64;
+                                case ApplicationRequirementArchitecture.x64:
+                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.x86
+                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.x64;
                                     break;
-                                case ApplicationRequirementArchitecture.Arm64:
-                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.X86
-                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.X64
-                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.Arm64;
+                                case ApplicationRequirementArchitecture.ARM64:
+                                    canApply = inferredWingetArchitecture == ApplicationRequirementArchitecture.x86
+                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.x64
+                                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.ARM64;
                                     break;
                             }
                             break;
@@ -387,12 +387,12 @@ namespace CalteVan.ViewModel
 
                     // Evaluate the SQL search target only when the inferred architecture is not concrete.
                     if (inferredWingetArchitecture == ApplicationRequirementArchitecture.None
-                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.Any)
+                        || inferredWingetArchitecture == ApplicationRequirementArchitecture.Unspecified)
                     {
                         switch (inferredSqlArchitecture)
                         {
                             case ApplicationRequirementArchitecture.None:
-                            case ApplicationRequirementArchitecture.Any:
+                            case ApplicationRequirementArchitecture.Unspecified:
                                 // A search target that names no architecture makes every candidate
                                 // applicable.
                                 canApply = true; // If the query doesn't explicitly mention an architecture, any is available.
@@ -400,14 +400,14 @@ namespace CalteVan.ViewModel
                             default:
                                 switch (architecture)
                                 {
-                                    case ApplicationRequirementArchitecture.X86:
-                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.X86;
+                                    case ApplicationRequirementArchitecture.x86:
+                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.x86;
                                         break;
-                                    case ApplicationRequirementArchitecture.X64:
-                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.X86 || inferredSqlArchitecture == ApplicationRequirementArchitecture.X64;
+                                    case ApplicationRequirementArchitecture.x64:
+                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.x86 || inferredSqlArchitecture == ApplicationRequirementArchitecture.x64;
                                         break;
-                                    case ApplicationRequirementArchitecture.Arm64:
-                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.X86 || inferredSqlArchitecture == ApplicationRequirementArchitecture.X64 || inferredSqlArchitecture == ApplicationRequirementArchitecture.Arm64;
+                                    case ApplicationRequirementArchitecture.ARM64:
+                                        canApply = inferredSqlArchitecture == ApplicationRequirementArchitecture.x86 || inferredSqlArchitecture == ApplicationRequirementArchitecture.x64 || inferredSqlArchitecture == ApplicationRequirementArchitecture.ARM64;
                                         break;
                                 }
                                 break;
@@ -440,11 +440,11 @@ namespace CalteVan.ViewModel
             }
 
             // Lock selection if applicable with ARM
-            bool architectureIsSingleARM = _architectureCount == 1 && Items.Cast<ApplicableArchitectureWrapper>().All(x => x.SupportedArchitectures == ApplicationRequirementArchitecture.Arm64);
+            bool architectureIsSingleARM = _architectureCount == 1 && Items.Cast<ApplicableArchitectureWrapper>().All(x => x.SupportedArchitectures == ApplicationRequirementArchitecture.ARM64);
             if (architectureIsSingleARM)
             {
                 // Keep the only applicable architecture selected and locked.
-                var armWrapper = Items.Cast<ApplicableArchitectureWrapper>().FirstOrDefault(x => x.SupportedArchitectures == ApplicationRequirementArchitecture.Arm64);
+                var armWrapper = Items.Cast<ApplicableArchitectureWrapper>().FirstOrDefault(x => x.SupportedArchitectures == ApplicationRequirementArchitecture.ARM64);
                 if (armWrapper != null)
                 {
                     armWrapper.PropertyChanged -= OnWrapperPropertyChanged;
@@ -460,7 +460,7 @@ namespace CalteVan.ViewModel
             CanSelectNone = _architectureCount == 1;
 
             // Build machine only & user only options.
-            if (_productType == SupportedProductTarget.Win32App)
+            if (_productType == SupportedProductTarget.IntuneApps)
             {
                 var machineOption = new ApplicableArchitectures { OSRequirement = OSRequirement.Machine };
                 var machineWrapper = new ApplicableArchitectureWrapper(machineOption);

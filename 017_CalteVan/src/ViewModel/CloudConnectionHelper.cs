@@ -63,8 +63,8 @@ namespace CalteVan.ViewModel
 
                         if (companyWindow.ShowDialog() == true)
                         {
-                            customerId = companyViewModel.SelectedItem.Id;
-                            customerRegionId = ((CustomerModelWrapper)companyViewModel.SelectedItem).RegionId;
+                            customerId = companyViewModel.SelectedCustomer.Id;
+                            customerRegionId = companyViewModel.SelectedCustomer.RegionId;
                         }
                         else
                         {
@@ -105,7 +105,7 @@ namespace CalteVan.ViewModel
                         // calls go to the customer's region.
                         eventAggregator.Publish(new CloudConfigUpdatedEvent(new CloudConfigDto { RegionUrl = customerRegion.Urls }));
 
-                        var connectionResponseModel = await velverenUsersService.CreatePublisherConnectionAsync(Guid.Parse(customerId), PublisherCloudConfig.ConnectionName, cloudConnectionDto.Id,
+                        var connectionResponseModel = await velverenUsersService.CreatePublisherConnectionAsync(Guid.Parse(customerId), PublisherCloudConfig.CloudConnectionName, cloudConnectionDto.Id,
                             scopeId, cloudConnectionDto.PublisherVersion, cloudConnectionDto.LicenseId, cloudConnectionDto.PublicKey, migrationEligible, cancellationTokenSource.Token).ConfigureAwait(false);
 
                         // The server may refuse migration if another connection already has it;
@@ -118,7 +118,7 @@ namespace CalteVan.ViewModel
                         var cloudConfigDto = new CloudConfigDto
                         {
                             CustomerId = Guid.Parse(customerId),
-                            ConnectionName = PublisherCloudConfig.ConnectionName,
+                            ConnectionName = PublisherCloudConfig.CloudConnectionName,
                             PublicKey1 = connectionResponseModel.PrimaryServerPublicKey,
                             PublicKey2 = connectionResponseModel.SecondaryServerPublicKey,
                             RegionUrl = customerRegion.Urls,
@@ -166,8 +166,8 @@ namespace CalteVan.ViewModel
                     }
                     catch (Exception ex)
                     {
-                        Logger.WriteException("while creating a publisher connection with name " + PublisherCloudConfig.ConnectionName, ex);
-                        _ = msd.ShowError("An error occurred while creating a publisher connection with name " + PublisherCloudConfig.ConnectionName + ". Please check the RallaTix.log for more information.", "Cloud Connection Error", MessageDialogButton.OK);
+                        Logger.WriteException("while creating a publisher connection with name " + PublisherCloudConfig.CloudConnectionName, ex);
+                        _ = msd.ShowError("An error occurred while creating a publisher connection with name " + PublisherCloudConfig.CloudConnectionName + ". Please check the RallaTix.log for more information.", "Cloud Connection Error", MessageDialogButton.OK);
                         PublisherCloudConfig.ClearConnection();
                         //Publish my changes
                         eventAggregator.Publish(PublisherCloudConfig.Model);

@@ -177,7 +177,7 @@ namespace CalteVan.ViewModel
                 Settings.ScanSccmDatabaseName);
 
             // Validate SQL Username and Password (only in authentication mode)
-            if (Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlAuthentication)
+            if (Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser)
             {
                 // Username and password are required only for SQL authentication. Other methods
                 // clear their errors in the else branch.

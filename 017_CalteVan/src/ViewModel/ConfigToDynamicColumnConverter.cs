@@ -24,7 +24,7 @@ public class ConfigToDynamicColumnConverter : IValueConverter
 
             foreach (var column in columnConfiguration.Columns)
             {
-                if (column.CellType == CellType.CheckBoxColumn)
+                if (column.CellType == CellType.SelectedColumn)
                 {
                     var header = new GridViewColumnHeader
                     {

@@ -143,6 +143,15 @@ namespace CalteVan.ViewModel
         public void ApplyToConfigMgrProduct(TordeNia.Product product)
         {
             product.RightClickOptions.CustomName = CustomName;
+            ApplyDisplayInfoToConfigMgrProduct(product);
+        }
+
+        /// <summary>
+        /// Writes the edited localized name, description and icon onto a ConfigMgr product, leaving
+        /// its name alone (a configuration keeps its own name).
+        /// </summary>
+        public void ApplyDisplayInfoToConfigMgrProduct(TordeNia.Product product)
+        {
             product.DisplayInfoCollection[0].CustomLocalizedName = CustomLocalizedName;
             product.DisplayInfoCollection[0].CustomLocalizedDescription = CustomDescription;
             product.DisplayInfoCollection[0].CustomLocalizedIcon = CustomIconPath;

@@ -357,7 +357,7 @@ private string _csvFilePath = string.Empty;
             RaisePropertyChanged(nameof(StatusText));
             // Waits for the package repository to be ready before reading it.
             await _packageRepository.WaitForPackagesToBeReady(_cancellationToken);
-            var packages = await _packageRepository.GetPackageDtos( );
+            var packages = await _packageRepository.GetPackageDtos(PelbeFen.Enums.ProductType.WsusUpdate);
 
             // When there are no packages, parsing is skipped and the list stays empty rather than
             // showing every CVE as not found.
@@ -443,7 +443,7 @@ private string _csvFilePath = string.Empty;
 
             foreach (var wrapper in _cveWrappers)
             {
-                if (wrapper.Status == CvePatchStatus.NotFound)
+                if (wrapper.Status == CvePatchStatus.Unavailable)
                     _settings.UnknownCVEs.Add(wrapper.CveID);
             }
 

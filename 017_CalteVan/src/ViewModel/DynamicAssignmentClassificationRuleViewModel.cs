@@ -52,7 +52,7 @@ namespace CalteVan.ViewModel
                 WsusPackageUpdateClassification.ExcludeStandardProductUpdates
             };
 
-            return !excludeMe.Contains(rule.Value);
+            return !(rule.Value is WsusPackageUpdateClassification classification && excludeMe.Contains(classification));
         }
     }
 }

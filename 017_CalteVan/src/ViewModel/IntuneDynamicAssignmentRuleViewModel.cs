@@ -122,7 +122,7 @@ namespace CalteVan.ViewModel
 
         private async Task ManageAssignmentsExecute()
         {
-            var view = _subFormFactory.CreateIntuneAssignmentManagerView(_tenant, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.available, Assignments.ToList(), IntuneDeploymentRule.Name, true, false, false, true, true, false, false).OwnedBy(this);
+            var view = _subFormFactory.CreateIntuneAssignmentManagerView(_tenant, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none, Assignments.ToList(), IntuneDeploymentRule.Name, true, false, false, true, true, false, false).OwnedBy(this);
 
             if (view.ShowDialog() == true)
             {
@@ -194,12 +194,12 @@ namespace CalteVan.ViewModel
 
                 // The built-in all-users and all-devices targets have no group id, so they get
                 // fixed names and skip the online lookup.
-                if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget)
+                if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllUsers)
                 {
                     assignment.target.groupName = "All Users";
                     continue;
                 }
-                if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget)
+                if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllDevices)
                 {
                     assignment.target.groupName = "All Devices";
                     continue;
@@ -249,7 +249,7 @@ namespace CalteVan.ViewModel
                     }
 
                     break;
-                case IntuneADRFilterType.Classification:
+                case IntuneADRFilterType.UpdateClassification:
                     var classificationView = _subFormFactory.CreateIntuneDynamicAssignmentClassificationRuleView(filter.Values).OwnedBy(this);
 
                     if (classificationView.ShowDialog() == true)
@@ -262,8 +262,8 @@ namespace CalteVan.ViewModel
                         }
                     }
                     break;
-                case IntuneADRFilterType.Age:
-                    // Age has no dialog; clicking it flips every value's Enabled flag.
+                case IntuneADRFilterType.HasCVE:
+                    // HasCVE (true/false) has no dialog; clicking it flips every value's Enabled flag.
                     foreach (var filterValue in filter.Values)
                     {
                         filterValue.Enabled = !filterValue.Enabled;

@@ -393,7 +393,7 @@ namespace CalteVan.ViewModel
 					LicenseStatusText = "Trial mode enabled";
 					// The same flag combination is set by the trial branch of
 					// OnUseTrialCatalogChanged; keep the two alike.
-					LicenseFailedReason = LicenseValidationFailureTypes.LicenseAccessSuspended | LicenseValidationFailureTypes.ValidationFailed;
+					LicenseFailedReason = LicenseValidationFailureTypes.IsTrial;
 					SubscriptionLevel = "Trial";
 					ExpirationDate = string.Empty;
 					DeviceCount = string.Empty;
@@ -407,7 +407,7 @@ namespace CalteVan.ViewModel
 				else if (string.IsNullOrWhiteSpace(_storedLicenseKey))
 				{
 					LicenseStatusText = "No license key entered, unable to show subscription status information.";
-					LicenseFailedReason = LicenseValidationFailureTypes.LicenseActivationFailed;
+					LicenseFailedReason = LicenseValidationFailureTypes.Invalid_ID;
 					SubscriptionLevel = string.Empty;
 					ExpirationDate = string.Empty;
 					DeviceCount = string.Empty;
@@ -428,36 +428,34 @@ namespace CalteVan.ViewModel
 						// Handle nullable properties safely
 						var isSuspended = license?.SuspendedState == 1;
 						// A null license is reported as a validation error.
-						var failureReason = license?.FailedReason ?? LicenseValidationFailureTypes.LicenseValidationError;
+						var failureReason = license?.FailedReason ?? LicenseValidationFailureTypes.Unknown;
 
 						// Check if the failure is due to invalid license or expired license:
 						// a validation failure with no bits set other than the validation ones.
-						var invalidLicenseCheckMask = LicenseValidationFailureTypes.ValidationFailed |
-							LicenseValidationFailureTypes.ValidationSucceeded;
-						// Example: ValidationFailed alone, or ValidationFailed with
-						// ValidationSucceeded, counts as invalid or expired. Any bit outside those
-						// two makes the masked result differ from Unknown, and the general branch
-						// below is used instead.
-						bool isInvalidOrExpired = failureReason != LicenseValidationFailureTypes.Unknown &&
-												  (failureReason & LicenseValidationFailureTypes.ValidationFailed) != 0 &&
-												  (failureReason & ~(invalidLicenseCheckMask)) == LicenseValidationFailureTypes.Unknown;
+						var invalidLicenseCheckMask = LicenseValidationFailureTypes.InvalidOrExpired;
+						// Example: Expired alone, or Invalid_ID with Expired, counts as invalid or
+						// expired. Any bit outside those two makes the masked result differ from
+						// None, and the general branch below is used instead.
+						bool isInvalidOrExpired = failureReason != LicenseValidationFailureTypes.None &&
+												  (failureReason & LicenseValidationFailureTypes.InvalidOrExpired) != 0 &&
+												  (failureReason & ~(invalidLicenseCheckMask)) == LicenseValidationFailureTypes.None;
 
 						// Suspension takes precedence over an invalid or expired reason.
 						if (isSuspended)
 						{
 							LicenseStatusText = "License is suspended";
-							LicenseFailedReason = LicenseValidationFailureTypes.LicenseAccessSuspended;
+							LicenseFailedReason = LicenseValidationFailureTypes.Suspended;
 						}
 						else if (isInvalidOrExpired)
 						{
 							LicenseStatusText = "Invalid or expired license";
-							LicenseFailedReason = LicenseValidationFailureTypes.ValidationFailed;
+							LicenseFailedReason = LicenseValidationFailureTypes.InvalidOrExpired;
 						}
 						else
 						{
-							// When the license is null, failureReason is LicenseValidationError,
+							// When the license is null, failureReason is Unknown,
 							// so GetStatusDescription is only reached with a non-null license.
-							LicenseStatusText = failureReason == LicenseValidationFailureTypes.LicenseValidationError ? "Error loading license information" : license.GetStatusDescription();
+							LicenseStatusText = failureReason == LicenseValidationFailureTypes.Unknown ? "Error loading license information" : license.GetStatusDescription();
 							LicenseFailedReason = failureReason;
 						}
 
@@ -517,23 +515,23 @@ namespace CalteVan.ViewModel
 						if (IsSuspended)
 						{
 							LicenseStatusText = "License is suspended";
-							LicenseFailedReason = LicenseValidationFailureTypes.LicenseAccessSuspended;
+							LicenseFailedReason = LicenseValidationFailureTypes.Suspended;
 						}
 						else if (daysRemaining < 0)
 						{
 							LicenseStatusText = "License has expired";
-							LicenseFailedReason = LicenseValidationFailureTypes.LicenseExpired;
+							LicenseFailedReason = LicenseValidationFailureTypes.Expired;
 						}
 						// Determine status based on remaining days
 						else if (daysRemaining <= 30)
 						{
 							LicenseStatusText = $"License expires in {daysRemaining} days";
-							LicenseFailedReason = LicenseValidationFailureTypes.ExpiresWithin30Days;
+							LicenseFailedReason = LicenseValidationFailureTypes.DaysRemaining;
 						}
 						else
 						{
 							LicenseStatusText = "License is active";
-							LicenseFailedReason = LicenseValidationFailureTypes.Unknown;
+							LicenseFailedReason = LicenseValidationFailureTypes.None;
 						}
 
 						RaisePropertyChanged(nameof(IsTrialCatalogAvailable));
@@ -546,7 +544,7 @@ namespace CalteVan.ViewModel
 				_uiLogger?.LogException("while loading license information and usage statistics", ex);
 
 				LicenseStatusText = "Error loading license information";
-				LicenseFailedReason = LicenseValidationFailureTypes.LicenseValidationError;
+				LicenseFailedReason = LicenseValidationFailureTypes.Unknown;
 
 				// Clear error information in UI.
 				SubscriptionLevel = string.Empty;
@@ -588,7 +586,7 @@ namespace CalteVan.ViewModel
 				_uiLogger?.LogException("while initializing license information and usage statistics", ex);
 
 				LicenseStatusText = "Error initializing license information";
-				LicenseFailedReason = LicenseValidationFailureTypes.LicenseValidationError;
+				LicenseFailedReason = LicenseValidationFailureTypes.Unknown;
 				ClearUsageStatistics();
 			}
 			finally
@@ -1051,7 +1049,7 @@ namespace CalteVan.ViewModel
 						if (UseTrialCatalog)
 						{
 							LicenseStatusText = "Trial mode enabled";
-							LicenseFailedReason = LicenseValidationFailureTypes.LicenseAccessSuspended | LicenseValidationFailureTypes.ValidationFailed;
+							LicenseFailedReason = LicenseValidationFailureTypes.IsTrial;
 							SubscriptionLevel = "Trial";
 							ExpirationDate = string.Empty;
 							DeviceCount = string.Empty;
@@ -1130,7 +1128,7 @@ namespace CalteVan.ViewModel
 						RaisePropertyChanged(nameof(IsTrialCatalogAvailable));
 						MessageDialogService.Show("Trial mode enabled successfully!", "Trial Mode", MessageDialogButton.OK);
 					}
-					else if (license != null && license.IsActive && license.HasValidID && license.FailedReason == LicenseValidationFailureTypes.Unknown)
+					else if (license != null && license.IsActive && license.HasValidID && license.FailedReason == LicenseValidationFailureTypes.None)
 					{
 						await LoadLicenseInformationAsync();
 						RaisePropertyChanged(nameof(IsTrialCatalogAvailable));

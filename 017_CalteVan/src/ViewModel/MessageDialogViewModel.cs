@@ -32,7 +32,7 @@ namespace CalteVan.ViewModel
         {
         }
 
-        public MessageDialogViewModel(string messageText, string caption, MessageDialogButton button, MessageDialogImage image, MessageDialogDefaultButton defaultButton, string? moreInfoUrl, string? yesButtonText, string? noButtonText, string? cancelButtonText, string? okButtonText) : base(null)
+        public MessageDialogViewModel(string messageText, string caption, MessageDialogButton button, MessageDialogImage image, MessageDialogDefaultButton defaultButton, string? moreInfoUrl, string? yesButtonText, string? noButtonText, string? cancelButtonText = null, string? okButtonText = null) : base(null)
         {
             _messageText = messageText;
             _caption = caption;

@@ -212,7 +212,7 @@ namespace CalteVan.ViewModel
             {
                 // Previews only the legacy editor. Multi-schedule rows are not part of the
                 // settings built below.
-                if (ScheduleSettings.ScheduleType == SyncScheduleType.Disabled) return "Schedule disabled";
+                if (ScheduleSettings.ScheduleType == SyncScheduleType.Never) return "Schedule disabled";
                 var testSettings = CreateCoreSettingsFromWrapper();
                 var nextRun = _syncScheduleService.GetSchedulePreview(DateTime.Now, testSettings);
                 // DateTime.MaxValue is the preview's "no run found" result.
@@ -226,9 +226,9 @@ namespace CalteVan.ViewModel
             {
                 // Multi-schedule counts as configured when any enabled row has a recurrence that
                 // is not Disabled. A row without a recurrence also counts.
-                var multiScheduleConfigured = IsMultiScheduleEnabled && ScheduleEntries.Any(entry => entry.Enabled && entry.Recurrence?.ScheduleType != SyncScheduleType.Disabled);
+                var multiScheduleConfigured = IsMultiScheduleEnabled && ScheduleEntries.Any(entry => entry.Enabled && entry.Recurrence?.ScheduleType != SyncScheduleType.Never);
 
-                if (ScheduleSettings.ScheduleType == SyncScheduleType.Disabled && !multiScheduleConfigured)
+                if (ScheduleSettings.ScheduleType == SyncScheduleType.Never && !multiScheduleConfigured)
                 {
                     return "Not Configured";
                 }
@@ -389,7 +389,7 @@ namespace CalteVan.ViewModel
             }
         }
 
-        public bool IsDailyDigestSelected => SelectedSyncReportMode == SyncReportMode.DailyDigest;
+        public bool IsDailyDigestSelected => SelectedSyncReportMode == SyncReportMode.Daily;
 
         private DateTime _syncReportDailyTime;
         public DateTime SyncReportDailyTime
@@ -769,7 +769,7 @@ namespace CalteVan.ViewModel
             var recurrence = entry.Recurrence ?? new SyncScheduleModel();
             // Disabling through the legacy method only clears Enabled. The entry's ScheduleType
             // keeps its last real type, so re-enabling restores it.
-            entry.Enabled = settings.ScheduleMethod != SyncScheduleType.Disabled;
+            entry.Enabled = settings.ScheduleMethod != SyncScheduleType.Never;
             if (entry.Enabled)
             {
                 recurrence.ScheduleType = settings.ScheduleMethod;
@@ -1108,7 +1108,7 @@ namespace CalteVan.ViewModel
             switch (newModel.ScheduleType)
             {
             // Disabled before and after, so there is nothing to recalculate.
-            case SyncScheduleType.Disabled:
+            case SyncScheduleType.Never:
                 return false;
             case SyncScheduleType.Hourly:
                 return oldModel.HourlyInterval != newModel.HourlyInterval;
@@ -1118,14 +1118,14 @@ namespace CalteVan.ViewModel
                 return oldModel.ScheduleTime != newModel.ScheduleTime || oldModel.ScheduleDay != newModel.ScheduleDay;
             case SyncScheduleType.Monthly:
                 return oldModel.ScheduleTime != newModel.ScheduleTime || oldModel.ScheduleDate != newModel.ScheduleDate;
-            case SyncScheduleType.MonthlyRelative:
+            case SyncScheduleType.DayOfTheNthWeek:
                 return oldModel.ScheduleTime != newModel.ScheduleTime ||
                         oldModel.ScheduleDay != newModel.ScheduleDay ||
                         oldModel.ScheduleRank != newModel.ScheduleRank ||
                         oldModel.OffsetDay != newModel.OffsetDay;
-            case SyncScheduleType.Period:
+            case SyncScheduleType.LastWeekDayOfTheMonth:
                 return oldModel.ScheduleTime != newModel.ScheduleTime || oldModel.ScheduleDay != newModel.ScheduleDay;
-            case SyncScheduleType.OnOSStartup:
+            case SyncScheduleType.LastDayOfTheMonth:
                 return oldModel.ScheduleTime != newModel.ScheduleTime;
             default:
                 return true;
@@ -1178,7 +1178,7 @@ namespace CalteVan.ViewModel
             };
             SeverityPriorityOptions = new[]
             {
-                new SeverityPriorityItem { Value = WsusSecurityRating.Disabled, DisplayName = "Disabled" },
+                new SeverityPriorityItem { Value = WsusSecurityRating.None, DisplayName = "Disabled" },
                 new SeverityPriorityItem { Value = WsusSecurityRating.Critical, DisplayName = "Critical only" },
                 new SeverityPriorityItem { Value = WsusSecurityRating.Important, DisplayName = "Important and above" },
                 new SeverityPriorityItem { Value = WsusSecurityRating.Moderate, DisplayName = "Moderate and above" },
@@ -1195,7 +1195,7 @@ namespace CalteVan.ViewModel
             SyncReportModeOptions = new[]
             {
                 new SyncReportModeOption { Value = SyncReportMode.PerSync, DisplayName = "Per sync" },
-                new SyncReportModeOption { Value = SyncReportMode.DailyDigest, DisplayName = "Daily digest" }
+                new SyncReportModeOption { Value = SyncReportMode.Daily, DisplayName = "Daily digest" }
             };
         }
 
@@ -1209,7 +1209,7 @@ namespace CalteVan.ViewModel
             ExportSyncHistoryCommand = new DelegateCommand(async () => await ExportSyncHistoryAsync(), CanExportSyncHistory);
             LoadTimelineCommand = new DelegateCommand(async () => await LoadTimelineAsync());
             ViewTimelineCommand = new DelegateCommand(() => EventAggregator?.Publish(new AlroRex.Events.NavigateToSettingsTabEvent(
-                AlroRex.Events.NavigateToSettingsTabEvent.TargetTab.SyncSchedule)));
+                AlroRex.Events.NavigateToSettingsTabEvent.TargetTab.SyncTimeline)));
         }
 
         private void RaiseExportCanExecuteChanged()
@@ -1398,7 +1398,7 @@ namespace CalteVan.ViewModel
             {
                 // Blocks while the constructor runs. A missing service or a failed lookup means
                 // false.
-                return _featureManagerService?.GetFeatureEnablement(FeatureFlags.CanUseMspTenants).GetAwaiter().GetResult() == true;
+                return _featureManagerService?.GetFeatureEnablement(FeatureFlags.AllowIntuneMultitenancy).GetAwaiter().GetResult() == true;
             }
             catch (Exception ex)
             {
@@ -1499,7 +1499,7 @@ namespace CalteVan.ViewModel
             return new SyncScheduleEntry
             {
                 Name = "Default schedule",
-                Enabled = settings.ScheduleMethod != SyncScheduleType.Disabled,
+                Enabled = settings.ScheduleMethod != SyncScheduleType.Never,
                 Recurrence = CreateScheduleModelFromSettings(settings),
                 Scope = SyncScope.Full,
                 // Carry the missed-run recovery flag through the migration so an existing
@@ -1674,7 +1674,7 @@ namespace CalteVan.ViewModel
             // The timelines' labels follow the schedules' current names and targets so the key
             // lines up with the rendered events.
             var scheduleInfo = ScheduleEntries
-                .Where(entry => entry.Enabled && entry.Recurrence?.ScheduleType != SyncScheduleType.Disabled)
+                .Where(entry => entry.Enabled && entry.Recurrence?.ScheduleType != SyncScheduleType.Never)
                 .Select(entry => new SyncTimelineScheduleInfo
                 {
                     Id = entry.Id,
@@ -2085,7 +2085,7 @@ namespace CalteVan.ViewModel
                 // recurrence type.
                 settings.ScheduleMethod = first.Enabled
                     ? first.Recurrence.ScheduleType
-                    : SyncScheduleType.Disabled;
+                    : SyncScheduleType.Never;
                 settings.HourlyInterval = first.Recurrence.HourlyInterval;
                 settings.ScheduleTime = first.Recurrence.ScheduleTime;
                 settings.ScheduleDay = first.Recurrence.ScheduleDay;
@@ -2121,7 +2121,7 @@ namespace CalteVan.ViewModel
 
             switch (@event.Tab)
             {
-                case PelbeFen.Enums.MainFormTab.WSUS:
+                case PelbeFen.Enums.MainFormTab.WsusUpdates:
                     // If the state is unchanged, the method returns without touching the rows.
                     if (hidden == _wsusFeatureDisabled)
                     {
@@ -2130,7 +2130,7 @@ namespace CalteVan.ViewModel
                     _wsusFeatureDisabled = hidden;
                     break;
 
-                case PelbeFen.Enums.MainFormTab.SCCM:
+                case PelbeFen.Enums.MainFormTab.ConfigMgrApplications:
                     if (hidden == _sccmFeatureDisabled)
                     {
                         return;
@@ -2140,8 +2140,8 @@ namespace CalteVan.ViewModel
 
                 // Intune apps and updates share one flag, so hiding either tab hides the Intune
                 // target on every row.
-                case PelbeFen.Enums.MainFormTab.IntuneApplication:
-                case PelbeFen.Enums.MainFormTab.IntuneUpdate:
+                case PelbeFen.Enums.MainFormTab.IntuneApplications:
+                case PelbeFen.Enums.MainFormTab.IntuneUpdates:
                     if (hidden == _intuneFeatureDisabled)
                     {
                         return;
@@ -2376,7 +2376,7 @@ namespace CalteVan.ViewModel
             UpdateConfigMgrConnectionStatus();
             // A disabled schedule has no next sync; don't let this re-bind fall back to a stale
             // service value.
-            if (ScheduleSettings.ScheduleType == SyncScheduleType.Disabled)
+            if (ScheduleSettings.ScheduleType == SyncScheduleType.Never)
             {
                 // NextRun then shows "N/A" if multi-schedule rows are still configured, and "Not
                 // Configured" otherwise, until a service refresh replaces these values.

@@ -1,5 +1,6 @@
 using evlaDex.Shared.Enums;
 using CalteVan.Wrapper;
+using UserExperienceWrapper = VelbeMex.Wrapper.UserExperienceWrapper;
 using System.Reflection;
 using System.Windows.Input;
 using CalteVan.UIResources;
@@ -30,25 +31,25 @@ namespace CalteVan.ViewModel
             // as User.
             switch (supportedInstallationBehavior)
             {
-                case ScriptRunnerEnums.InstallationBehavior.InstallForSystemOnly:
+                case ScriptRunnerEnums.InstallationBehavior.System:
                     _enforceUserInstall = true;
                     _supportsUserInstallation = false;
 
                     break;
-                case ScriptRunnerEnums.InstallationBehavior.InstallForUser:
+                case ScriptRunnerEnums.InstallationBehavior.User:
                     _enforceUserInstall = false;
                     _supportsUserInstallation = false;
                     break;
-                case ScriptRunnerEnums.InstallationBehavior.InstallForBoth:
+                case ScriptRunnerEnums.InstallationBehavior.Any:
                     _enforceUserInstall = false;
                     _supportsUserInstallation = true;
                     break;
             }
             var configMgrUserExperience = new TordeNia.ConfigMgr.UserExperience
             {
-                InstallationBehavior = _enforceUserInstall ? ScriptRunnerEnums.InstallationBehavior.InstallForSystemOnly : installationBehavior,
+                InstallationBehavior = _enforceUserInstall ? ScriptRunnerEnums.InstallationBehavior.System : installationBehavior,
                 CanEditInstallationBehavior = _supportsUserInstallation && !_enforceUserInstall,
-                LogonRequirement = _enforceUserInstall ? Enums.LogonRequirement.OnlyWhenUserLoggedOn : logonRequirement,
+                LogonRequirement = _enforceUserInstall ? Enums.LogonRequirement.OnlyLoggedOn : logonRequirement,
                 ProgramVisibility = programVisibility,
                 RestartBehavior = restartBehavior,
                 AllowUserInteraction = _enforceUserInstall ? true : allowUserInteraction,
@@ -119,16 +120,16 @@ namespace CalteVan.ViewModel
         {
             if (_enforceUserInstall)
             {
-                UserExperience.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.InstallForSystemOnly;
+                UserExperience.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.System;
             }
             else
             {
-                UserExperience.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.InstallForUser;
-                UserExperience.LogonRequirement = Enums.LogonRequirement.WhetherOrControlledLoggedOnOrNot;
+                UserExperience.InstallationBehavior = ScriptRunnerEnums.InstallationBehavior.User;
+                UserExperience.LogonRequirement = Enums.LogonRequirement.LoggedOnOrOff;
                 UserExperience.AllowUserInteraction = false;
             }
-            UserExperience.ProgramVisibility = Enums.ProgramVisibility.StandardWindow;
-            UserExperience.RestartBehavior = Enums.RestartBehavior.WorkWithVendorsSettings;
+            UserExperience.ProgramVisibility = Enums.ProgramVisibility.Normal;
+            UserExperience.RestartBehavior = Enums.RestartBehavior.BasedOnExitCode;
             // Defaults of 120 for maximum and 5 for estimated runtime.
             UserExperience.MaxRuntime = 120;
             UserExperience.EstimatedRuntime = 5;

@@ -56,6 +56,9 @@ namespace CalteVan.ViewModel
         protected readonly VelverenLogger _uiLogger;
         /// <summary>The token of <see cref="CancellationTokenSource"/>, or one a subclass was given.</summary>
         protected CancellationToken _cancellationToken;
+
+        /// <summary>The application's UI dispatcher (null outside a WPF application); service events hop onto it.</summary>
+        protected System.Windows.Threading.Dispatcher _uiDispatcher => System.Windows.Application.Current?.Dispatcher;
         protected readonly ObservableCollection<ValidationError> _validationErrors = new ObservableCollection<ValidationError>();
 
         private readonly List<IDisposable> _subscriptions = new List<IDisposable>();
@@ -318,6 +321,17 @@ namespace CalteVan.ViewModel
             EventAggregator?.Publish(new SettingsChangedEvent(GetType().Name, hasChanges));
         }
 
+        /// <summary>
+        /// Asks the main window, through the event aggregator, to save the pending settings; true
+        /// when they were saved (also when no window listens).
+        /// </summary>
+        protected Task<bool> RequestSettingsSaveAsync()
+        {
+            var request = new RequestSettingsSaveEvent(GetType().Name);
+            EventAggregator?.Publish(request);
+            return request.SaveTask;
+        }
+
         /// <summary>Subscribes to an event of the aggregator; the subscription ends with Dispose.</summary>
         protected void SubscribeToEvent<TEvent>(Action<TEvent> handler)
         {
@@ -378,9 +392,9 @@ namespace CalteVan.ViewModel
 
         /// <summary>
         /// Runs a Config API call and returns its result; on a failure, logged and shown as an error
-        /// dialog, it returns the default value.
+        /// dialog, it returns <paramref name="fallback"/> (the default value unless given).
         /// </summary>
-        protected async Task<T> ExecuteConfigApiCallAsync<T>(Func<Task<T>> call, string operation, string errorTitle)
+        protected async Task<T> ExecuteConfigApiCallAsync<T>(Func<Task<T>> call, string operation, string errorTitle, T fallback = default)
         {
             try
             {
@@ -389,7 +403,7 @@ namespace CalteVan.ViewModel
             catch (Exception ex)
             {
                 ReportConfigApiFailure(ex, operation, errorTitle);
-                return default;
+                return fallback;
             }
         }
 
@@ -446,7 +460,7 @@ namespace CalteVan.ViewModel
         /// Adds, replaces or (with a null or empty message) removes the error of one field.
         /// </summary>
         protected void ValidateAndUpdateError(string category, string context, string propertyName, string fieldName,
-            string errorMessage, ValidationSeverity severity)
+            string errorMessage, ValidationSeverity severity = ValidationSeverity.Error)
         {
             string key = category + "|" + context + "|" + propertyName;
             if (string.IsNullOrEmpty(errorMessage))

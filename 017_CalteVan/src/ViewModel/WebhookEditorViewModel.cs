@@ -32,16 +32,16 @@ namespace CalteVan.ViewModel
 			ValidationService = validationService;
 			// Blocks the constructor until the feature flag resolves, because AllowWebhookScoping
 			// is get-only and must be set here.
-			AllowWebhookScoping = _featureManagerService.GetFeatureEnablement(FeatureFlags.WebhookScoping).GetAwaiter().GetResult();
+			AllowWebhookScoping = _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWebhookScoping).GetAwaiter().GetResult();
 			// Edits go to a copy, so Cancel leaves the caller's webhook untouched. Only
 			// OnOkExecute writes tenants and products back, and it writes them to this copy.
 			NotificationWebhook = new NotificationWebhookWrapper(notificationWebhook.Clone(), validationService);
 
-			// Warden is offered only when the webhook already uses it. This keeps an existing
-			// Warden setting selectable without offering it for new choices.
+			// The legacy MSTeams webhook is offered only when the webhook already uses it. This keeps an existing
+			// legacy setting selectable without offering it for new choices.
 			AvailableMessagingSystems = Enum.GetValues(typeof(MessagingSystem))
 				.Cast<MessagingSystem>()
-				.Where(ms => ms != MessagingSystem.Warden || NotificationWebhook.MessagingSystem == MessagingSystem.Warden)
+				.Where(ms => ms != MessagingSystem.MSTeams || NotificationWebhook.MessagingSystem == MessagingSystem.MSTeams)
 				.ToList();
 
 			AddTenant = new DelegateCommand(AddTenantExecute, () => AvailableTenantsSelectedItem != null);
@@ -149,14 +149,14 @@ namespace CalteVan.ViewModel
 				// The first enabled type wins, checked in this order: Update, ConfigMgr, Intune
 				// app, Intune update. With none enabled it falls back to Update.
 				if (NotificationWebhook.IncludeUpdateNotifications)
-					return ProductType.Update;
+					return ProductType.WsusUpdate;
 				if (NotificationWebhook.IncludeConfigMgrNotifications)
-					return ProductType.ConfigMgr;
+					return ProductType.ConfigMgrApp;
 				if (NotificationWebhook.IncludeIntuneAppNotifications)
 					return ProductType.IntuneApp;
 				if (NotificationWebhook.IncludeIntuneUpdateNotifications)
 					return ProductType.IntuneUpdate;
-				return ProductType.Update;
+				return ProductType.WsusUpdate;
 			}
 		}
 
@@ -225,8 +225,8 @@ namespace CalteVan.ViewModel
 
 			try
 			{
-				Task<ProductTreeviewControlViewModel> updateTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.Update, NotificationWebhook.WsusProducts, _cancellationToken);
-				Task<ProductTreeviewControlViewModel> configMgrTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.ConfigMgr, NotificationWebhook.ConfigMgrProducts, _cancellationToken);
+				Task<ProductTreeviewControlViewModel> updateTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.WsusUpdate, NotificationWebhook.WsusProducts, _cancellationToken);
+				Task<ProductTreeviewControlViewModel> configMgrTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.ConfigMgrApp, NotificationWebhook.ConfigMgrProducts, _cancellationToken);
 				Task<ProductTreeviewControlViewModel> intuneAppTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.IntuneApp, NotificationWebhook.IntuneAppProducts, _cancellationToken);
 				Task<ProductTreeviewControlViewModel> intuneUpdateTask = _subFormFactory.CreateProductTreeviewControlViewModel(ProductType.IntuneUpdate, NotificationWebhook.IntuneUpdateProducts, _cancellationToken);
 
@@ -417,7 +417,7 @@ namespace CalteVan.ViewModel
 			}
 
 			// Validate webhook URL format using ValidationService
-			string urlError = NotificationWebhook.IsWebHookMasked ? null : ValidationService?.ValidateUrl(NotificationWebhook.WebHook, required: false);
+			string urlError = NotificationWebhook.IsWebHookMasked ? null : ValidationService?.ValidateUrl(NotificationWebhook.WebHook, allowEmpty: true);
 			ValidateAndUpdateError("Webhook Settings", "Webhook URL", nameof(NotificationWebhook.WebHook), "URL", urlError);
 
 			// Validate at least one notification type is selected

@@ -403,6 +403,12 @@ namespace AlroRex.Settings
                         SetLogMaxCount(settingElement);
                     }
 
+                    if (SettingShouldProcess(ref settingElement, "MinimumSeverity", xmlDoc.Root))
+                    {
+                        // An unknown name keeps the previous value.
+                        if (Enum.TryParse(settingElement.Value, out VellaRix.Logger.Severity severity)) MinimumSeverity = severity;
+                    }
+
                     if (SettingShouldProcess(ref settingElement, "Proxy", xmlDoc.Root))
                     {
                         SetProxy(settingElement);

@@ -105,6 +105,7 @@ namespace AlroRex.Settings
                 writer.WriteEndElement();
                 writer.WriteElementString("LogMaxSize", LogMaxSize.ToString(CultureInfo.InvariantCulture));
                 writer.WriteElementString("LogMaxCount", LogMaxCount.ToString(CultureInfo.InvariantCulture));
+                writer.WriteElementString("MinimumSeverity", MinimumSeverity.ToString());
 
                 if (!string.IsNullOrWhiteSpace(EncryptionKey))
                 {

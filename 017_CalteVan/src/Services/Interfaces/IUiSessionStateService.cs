@@ -25,10 +25,12 @@ namespace CalteVan.Services.Interfaces
         void SetReadOnly(bool isReadOnly);
 
         /// <summary>
-        /// Sets IsWsusPrerequisiteMissing. This contract declares no change event for it, so bound
-        /// UI must re-read the property.
+        /// Sets IsWsusPrerequisiteMissing and raises <see cref="WsusPrerequisiteMissingChanged"/> on a change.
         /// </summary>
         void SetWsusPrerequisiteMissing(bool isMissing);
+
+        /// <summary>The bool argument carries the new IsWsusPrerequisiteMissing value.</summary>
+        event System.EventHandler<bool> WsusPrerequisiteMissingChanged;
 
         /// <summary>
         /// The bool argument carries the new read-only value, so handlers do not need to query

@@ -60,7 +60,7 @@ namespace CalteVan.View.ConflictingProcess
             if (e == null)
                 return;
 
-            DataGrid grid = e.Grid == ConflictingProcessLanguagesViewModel.LanguageListKind.Available
+            DataGrid grid = e.Grid == ConflictingProcessLanguagesViewModel.LanguageGrid.Available
                 ? AvailableLanguagesDataGrid
                 : SelectedLanguagesDataGrid;
 

@@ -592,7 +592,7 @@ namespace CalteVan.View.Controls
             // Clicking a config row opens the edit dialog, matching left-clicking the green
             // "Configs" button. The event is handled so the outer card's selection toggle
             // doesn't fire.
-            var pkgSource = IsCustomProducts ? PackageSource.Custom : PackageSource.AppCatalog;
+            var pkgSource = IsCustomProducts ? PackageSource.Customer : PackageSource.VELVEREN;
             // The result is ignored; the click counts as handled whether or not the action ran.
             ProductContextMenuInvoker.TryInvoke(
                 CalteVan.ViewModel.ProductTree.ProductTreeContextMenuAction.ManageConfigurations,
@@ -610,7 +610,7 @@ namespace CalteVan.View.Controls
 
             if (border.ContextMenu is not ContextMenu contextMenu) return;
 
-            var pkgSource = IsCustomProducts ? PackageSource.Custom : PackageSource.AppCatalog;
+            var pkgSource = IsCustomProducts ? PackageSource.Customer : PackageSource.VELVEREN;
             // Cleared before Items is used directly, as in ProductCard_ContextMenuOpening.
             contextMenu.ItemsSource = null;
             contextMenu.Items.Clear();

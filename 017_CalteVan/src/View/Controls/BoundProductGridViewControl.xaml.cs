@@ -112,11 +112,11 @@ namespace CalteVan.View.Controls
 
         /// <summary>
         /// WinGet wins when both flags are true, so IsWinGetProducts plus IsCustomProducts gives
-        /// RawOsCatalog.
+        /// WinGet.
         /// </summary>
         private PackageSource EffectivePackageSource =>
-            IsWinGetProducts ? PackageSource.RawOsCatalog :
-            IsCustomProducts ? PackageSource.Custom : PackageSource.AppCatalog;
+            IsWinGetProducts ? PackageSource.WinGet :
+            IsCustomProducts ? PackageSource.Customer : PackageSource.VELVEREN;
 
         /// <summary>
         /// Gets or sets the items to use as context menu items for the Vendor dropdown button.

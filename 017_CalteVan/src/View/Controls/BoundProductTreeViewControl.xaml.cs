@@ -68,11 +68,11 @@ namespace CalteVan.View.Controls
 
         /// <summary>
         /// WinGet takes precedence when both flags are set. With neither flag set the source is
-        /// Catalog.
+        /// VELVEREN.
         /// </summary>
         private PackageSource EffectivePackageSource => IsWinGetProducts
             ? PackageSource.WinGet
-            : IsCustomProducts ? PackageSource.Custom : PackageSource.Catalog;
+            : IsCustomProducts ? PackageSource.Customer : PackageSource.VELVEREN;
 
         public static readonly DependencyProperty AdvancedFilterPaneViewModelProperty =
             DependencyProperty.Register(

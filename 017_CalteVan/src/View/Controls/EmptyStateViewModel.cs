@@ -162,17 +162,17 @@ namespace CalteVan.View.Controls
             // Set title based on configuration status.
             switch (result.Status)
             {
-                case ConfigurationStatus.NotLicensed:
+                case ConfigurationStatus.LicenseRestricted:
                     Title = "License Upgrade Required";
                     break;
-                case ConfigurationStatus.ServiceOffline:
+                case ConfigurationStatus.ServiceNotConfigured:
                     Title = "Service Not Connected";
                     break;
-                case ConfigurationStatus.ConfigurationError:
+                case ConfigurationStatus.Error:
                     Title = "Configuration Error";
                     break;
                 // Any other status, including values added to the enum later, gets the same title
-                // as ServiceOffline.
+                // as ServiceNotConfigured.
                 default:
                     Title = "Service Not Connected";
                     break;

@@ -60,8 +60,8 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
         ILoggerFactory? loggerFactory = null) : base(eventAggregator, loggerFactory)
     {
         _target = target;
-        _logPrefix = target == ScanTabTarget.LegacyConfigMgr ? "ConfigMgrScanTab" : "WsusScanTab";
-        _csvPrefix = target == ScanTabTarget.LegacyConfigMgr ? "RallaTix-ConfigMgrScan" : "RallaTix-WsusScan";
+        _logPrefix = target == ScanTabTarget.ConfigMgr ? "ConfigMgrScanTab" : "WsusScanTab";
+        _csvPrefix = target == ScanTabTarget.ConfigMgr ? "RallaTix-ConfigMgrScan" : "RallaTix-WsusScan";
         _coreSettingsService = coreSettingsService ?? throw new ArgumentNullException(nameof(coreSettingsService));
         _configMgrService = configMgrService ?? throw new ArgumentNullException(nameof(configMgrService));
         _configMgrSqlDbRepository = configMgrSqlDbRepository ?? throw new ArgumentNullException(nameof(configMgrSqlDbRepository));
@@ -153,16 +153,16 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
 
     public bool UseWindowsServiceAccount
     {
-        get => Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.WindowsAccount;
+        get => Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.CurrentUser;
         // Setting false is ignored. The choice only changes when the other option is set to true,
         // as with a radio button pair.
-        set { if (value) SetConnectionMethod(ScanSccmAuthMethod.WindowsAccount); }
+        set { if (value) SetConnectionMethod(ScanSccmAuthMethod.CurrentUser); }
     }
 
     public bool UseSqlAuthentication
     {
-        get => Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlAccount;
-        set { if (value) SetConnectionMethod(ScanSccmAuthMethod.SqlAccount); }
+        get => Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser;
+        set { if (value) SetConnectionMethod(ScanSccmAuthMethod.SqlUser); }
     }
 
     public void SetSqlValidationActive(bool isActive)
@@ -263,7 +263,7 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
 
         switch (evt.Tab)
         {
-            case MainFormTab.Wsus:
+            case MainFormTab.WsusUpdates:
                 // If the state is the same as before, nothing happens. Only a real change re-runs
                 // validation and logs.
                 if (isDisabled == _wsusFeatureDisabled)
@@ -273,7 +273,7 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
 
                 _wsusFeatureDisabled = isDisabled;
                 break;
-            case MainFormTab.ConfigMgr:
+            case MainFormTab.ConfigMgrApplications:
                 if (isDisabled == _sccmFeatureDisabled)
                 {
                     return;
@@ -295,7 +295,7 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
         // SQL server and database names are required when either the WSUS or the ConfigMgr feature
         // is still enabled, or when SQL authentication is selected.
         var isFeatureEnabled = !_wsusFeatureDisabled || !_sccmFeatureDisabled;
-        var usesSqlAuthentication = Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlAccount;
+        var usesSqlAuthentication = Settings.ScanSccmConnectionMethod == ScanSccmAuthMethod.SqlUser;
 
         // Nothing is required until SetSqlValidationActive(true) has been called. Until then, the
         // else branch removes any errors that already exist.

@@ -636,9 +636,9 @@ namespace CalteVan.ViewModel.ConfigMgr
 
                 _uiLogger?.LogError(saveResult?.ToLogString() ?? "SMS Provider settings save failed and no result was returned by the settings service.");
 
-                // Only an SpnRequired failure blocks further saves. Other failures leave OK and
+                // Only a Conflict failure (settings changed elsewhere) blocks further saves. Other failures leave OK and
                 // Apply available for another attempt.
-                if (saveResult?.FailureKind == SettingsSaveFailureKind.SpnRequired)
+                if (saveResult?.FailureKind == SettingsSaveFailureKind.Conflict)
                 {
                     _saveBlockedUntilReload = true;
                     RaiseCommandsCanExecuteChanged();

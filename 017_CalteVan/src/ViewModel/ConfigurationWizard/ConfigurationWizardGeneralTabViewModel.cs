@@ -220,7 +220,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                     packageRepository,
                     product,
                     productType,
-                    useMasterCatalog: false,
+                    useProgramData: false,
                     validationService: null,
                     messageDialogService: messageDialogService,
                     progressService: progressService,
@@ -272,12 +272,12 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 _customizedSkipProcessList = sourceRco.CustomizedSkipProcessList;
 
                 // Seed the section's Max Runtime spinner with the runtime already in effect
-                // for this configuration: the per-configuration value for Detect, otherwise
+                // for this configuration: the per-configuration value for ConfigMgr, otherwise
                 // the PublishingOptions override, then the tenant's publishing settings, then 0.
                 _blockingProcessesPublishingOptionsOverride = sourceRco.PublishingOptionsOverride;
                 // Other product types keep a runtime of 0. Example for Intune: no override and a
                 // tenant MaxRunTime of 60 seeds 60.
-                if (productType == ProductType.Detect)
+                if (IsConfigMgrProductType(productType))
                 {
                     _blockingProcessesMaxRuntime = sourceRco.MaxRuntime;
                 }
@@ -296,7 +296,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                     // Automatic process handling is offered only when the product installs as
                     // SYSTEM.
                     bool automaticProcessHandlingEnabled =
-                        product!.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.SYSTEM;
+                        product!.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System;
 
                     ConflictingProcessOptionsView sectionView = _subFormFactory.CreateConflictingProcessOptionsView(
                         _blockingProcessManagementPolicy,
@@ -551,7 +551,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             // unchanged. ApplyBlockingProcessesRuntimeOverride then writes nothing.
             if (adjustedMaxRuntime > 0)
             {
-                if (_productType == ProductType.Detect)
+                if (IsConfigMgrProductType(_productType))
                 {
                     _blockingProcessesMaxRuntime = adjustedMaxRuntime;
                     _blockingProcessesMaxRuntimeTouched = true;
@@ -573,13 +573,21 @@ namespace CalteVan.ViewModel.ConfigurationWizard
         }
 
         /// <summary>
-        /// True for the four Intune product types.
+        /// True for the six Intune product types.
         /// </summary>
         private static bool IsIntuneProductType(ProductType productType) =>
-            productType == ProductType.WindowsAppIntune ||
-            productType == ProductType.WebAppIntune ||
-            productType == ProductType.WinGetIntune ||
-            productType == ProductType.WinGetCatalog;
+            productType == ProductType.IntuneApp ||
+            productType == ProductType.IntuneCustomApp ||
+            productType == ProductType.IntuneWinGetApp ||
+            productType == ProductType.IntuneUpdate ||
+            productType == ProductType.IntuneCustomUpdate ||
+            productType == ProductType.IntuneWinGetUpdate;
+
+        /// <summary>
+        /// True for the three ConfigMgr product types, whose configurations keep their own MaxRuntime.
+        /// </summary>
+        private static bool IsConfigMgrProductType(ProductType productType) =>
+            productType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp;
 
         /// <summary>
         /// Case 4 visibility gate. True when the product template carries a non-empty
@@ -967,7 +975,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
 
         /// <summary>
         /// Mirrors the working tab's max-runtime outputs onto <paramref name="target"/>.
-        /// Detect targets write <see cref="RightClickOptions.MaxRuntime"/>; Intune targets
+        /// ConfigMgr targets write <see cref="RightClickOptions.MaxRuntime"/>; Intune targets
         /// write the wizard's <see cref="PublishingOptions"/> onto
         /// <see cref="RightClickOptions.PublishingOptionsOverride"/>.
         /// No-op when the section doesn't apply or the runtime wasn't changed.
@@ -982,7 +990,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             if (!IsBlockingProcessesApplicable || !_blockingProcessesMaxRuntimeTouched)
                 return;
 
-            if (_productType == ProductType.Detect)
+            if (IsConfigMgrProductType(_productType))
             {
                 target.MaxRuntime = _blockingProcessesMaxRuntime;
                 return;

@@ -104,7 +104,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 AssignmentsViewModel = (ManageAssignmentsViewModel)subFormFactory
                     .CreateIntuneAssignmentManagerView(
                         tenant,
-                        mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.Unknown,
+                        mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.none,
                         (sourceRco.IntuneAssignments?.Clone() ?? new MobileAppAssignmentCollection()).Items,
                         targetDisplayName,
                         hideAssignmentsAvailableTab,

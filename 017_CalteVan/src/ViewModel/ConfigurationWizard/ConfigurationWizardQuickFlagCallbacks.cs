@@ -1,4 +1,5 @@
 using System;
+using System.Threading.Tasks;
 
 namespace CalteVan.ViewModel.ConfigurationWizard
 {
@@ -25,6 +26,12 @@ namespace CalteVan.ViewModel.ConfigurationWizard
         /// section of the General tab. Null when the caller has no pause view model to supply.
         /// </summary>
         public Func<ProductPauseViewModel> CreatePauseViewModel { get; set; }
+
+        /// <summary>
+        /// Saves the product or configuration first when the pause edit needs it; true when the
+        /// target is saved. Null commits the pause edit at once.
+        /// </summary>
+        public Func<Task<bool>> EnsurePauseTargetSavedAsync { get; set; }
 
         /// <summary>
         /// True when the pause setting only takes effect on Save; also makes the Pause

@@ -1111,7 +1111,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 AppExperienceTab = ShowAppExperienceTab
                     ? new UserExperienceViewModel(
                         rco.AppInstallBehavior,
-                        _product?.InstallationBehavior ?? _installationBehaviorOverride ?? InstallationBehavior.SystemPreferred,
+                        _product?.InstallationBehavior ?? _installationBehaviorOverride ?? InstallationBehavior.System,
                         rco.ConfigMgrAppLogonRequirement,
                         rco.ConfigMgrAppProgramVisibility,
                         rco.ConfigMgrAppRestartBehavior,

@@ -45,6 +45,8 @@ namespace CalteVan.ViewModel.ConflictingProcess
         // (Bug 46939).
         private bool _processListExplicitlyCleared = false;
         private ProductType _productType;
+        private bool IsIntuneProduct => _productType is ProductType.IntuneApp or ProductType.IntuneCustomApp or ProductType.IntuneWinGetApp
+            or ProductType.IntuneUpdate or ProductType.IntuneCustomUpdate or ProductType.IntuneWinGetUpdate;
         private bool _allowProcessBlock;
         private bool _isUserBasedApp;
         private readonly ISubFormFactory _subFormFactory;
@@ -302,7 +304,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
 
         /// <summary>
         /// Computes the minimum MaxRuntime required to accommodate a Notify policy's notification timeout.
-        /// Only applies for Notify (not Kill/Skip), ConfigMgr (ProductType.ConfigMgr) and Intune Win32 apps (ProductType.IntuneWin32App and ProductType.IntuneWin32AppPkg).
+        /// Only applies for Notify (not Kill/Skip), ConfigMgr and Intune product types.
         /// </summary>
         /// <returns>The adjusted MaxRuntime in minutes, or 0 if adjustment is not needed.</returns>
         public int AdjustedMaxRuntime
@@ -323,7 +325,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
                 // no adjustment is needed.
                 int requiredMinutes = notificationMinutes + 15; // 15-min buffer
 
-                if (_productType == ProductType.ConfigMgr)
+                if (_productType is ProductType.ConfigMgrApp or ProductType.ConfigMgrCustomApp or ProductType.ConfigMgrWinGetApp)
                 {
                     if (requiredMinutes > _currentMaxRuntime)
                     {
@@ -335,8 +337,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
                         return capped;
                     }
                 }
-                else if (_productType == ProductType.IntuneWin32App ||
-                         _productType == ProductType.IntuneWin32AppPkg)
+                else if (IsIntuneProduct)
                 {
                     // Intune: use publishingOptionsOverride if set (Deploy mode) or tenant default (Publish mode)
                     int currentIntuneMaxRuntime = _publishingOptionsOverride?.MaxRunTime ?? _tenant?.PublishingSettings?.MaxRunTime ?? 0;
@@ -362,7 +363,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
             {
                 // The getter has side effects: for Intune it may clone the tenant publishing
                 // settings and overwrite MaxRunTime each time it is read.
-                if (_productType == ProductType.IntuneWin32App || _productType == ProductType.IntuneWin32AppPkg)
+                if (IsIntuneProduct)
                 {
                     // AdjustedMaxRuntime is evaluated twice here; both reads see the same state,
                     // so the value written matches the value tested.
@@ -480,7 +481,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         private int? ResolveWsusMaxInstallTimeMinutes()
         {
             // Only WSUS needs this value. Other product types get null and ignore it.
-            if (_productType != ProductType.WSUS) return null;
+            if (_productType is not (ProductType.WsusUpdate or ProductType.WsusCustomUpdate)) return null;
 
             try
             {
@@ -506,8 +507,9 @@ namespace CalteVan.ViewModel.ConflictingProcess
             // These match the values from ScriptRunnerViewModelBase which is the UI source of truth
             switch (_productType)
             {
-                case ProductType.ConfigMgr:
-                case ProductType.ConfigMgrPkg:
+                case ProductType.ConfigMgrApp:
+                case ProductType.ConfigMgrCustomApp:
+                case ProductType.ConfigMgrWinGetApp:
                     // 705 = 720 (the ConfigMgr maximum) − 15, so the notification ends before the
                     // run time limit.
                     MaxTimeout = 705; // 12 hours (with 15 min buffer)
@@ -516,10 +518,12 @@ namespace CalteVan.ViewModel.ConflictingProcess
                     TimeoutInfoText = "A 15-minute buffer is reserved so the notification closes before the ConfigMgr application run time limit fires. " +
                                       $"The maximum configurable run time for ConfigMgr applications is {720} minutes.";
                     break;
-                case ProductType.IntuneWin32App:
-                case ProductType.IntuneWin32AppPkg:
-                case ProductType.IntuneDetectionAR:
-                case ProductType.IntuneDetectionCRAdmin:
+                case ProductType.IntuneApp:
+                case ProductType.IntuneCustomApp:
+                case ProductType.IntuneWinGetApp:
+                case ProductType.IntuneUpdate:
+                case ProductType.IntuneCustomUpdate:
+                case ProductType.IntuneWinGetUpdate:
                     // 1425 = 1440 (the fixed Intune run time) − 15.
                     MaxTimeout = 1425; // 23 hours, 45 min with 15 min buffer
                     MaxRuntimeText = $"Use RallaTix recommended max runtime of 105 minutes for Intune Apps and Updates.";
@@ -528,7 +532,8 @@ namespace CalteVan.ViewModel.ConflictingProcess
                                       $"Intune Win32 applications have a non-configurable run time of {1440} minutes. " +
                                       $"RallaTix recommends a timeout of 105 minutes (120 minutes minus a 15-minute buffer).";
                     break;
-                case ProductType.WSUS:
+                case ProductType.WsusUpdate:
+                case ProductType.WsusCustomUpdate:
                     // If ConfigMgr is connected, read the actual WSUS max install time from SUP settings
                     if (_wsusMaxInstallTimeMinutes.HasValue)
                     {
@@ -577,7 +582,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         {
             // Show when multitenant AND applyToAllTenants=false (and it's Intune product type)
             bool shouldShow = false;
-            if (_productType == ProductType.IntuneWin32App || _productType == ProductType.IntuneWin32AppPkg)
+            if (IsIntuneProduct)
             {
                 // The tenant-settings button shows only for a multitenant Intune app with a
                 // tenant, which is why ManageTenantSettings can use Tenant.Id directly.
@@ -687,7 +692,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         private void ManageDefaultSettings()
         {
             // Get current global defer settings from notification policy
-            DeferPolicy deferPolicy = Policy.NotificationPolicy.DeferPolicy.Policy;
+            evlaDex.Shared.Enums.ScriptRunnerEnums.DeferPolicy deferPolicy = Policy.NotificationPolicy.DeferPolicy.Policy;
             int deferCount = Policy.NotificationPolicy.DeferPolicy.DeferCount;
             int deadline = Policy.NotificationPolicy.DeferPolicy.Deadline;
             DeferPolicyDefaultAction defaultAction = Policy.NotificationPolicy.DeferPolicy.DefaultAction;
@@ -711,7 +716,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         private void ManageTenantSettings()
         {
             // Pass tenant-specific context so the dialog can only modify tenant settings
-            DeferPolicy deferPolicy = Policy.NotificationPolicy.DeferPolicy.Policy;
+            evlaDex.Shared.Enums.ScriptRunnerEnums.DeferPolicy deferPolicy = Policy.NotificationPolicy.DeferPolicy.Policy;
             int deferCount = Policy.NotificationPolicy.DeferPolicy.DeferCount;
             int deadline = Policy.NotificationPolicy.DeferPolicy.Deadline;
             DeferPolicyDefaultAction defaultAction = Policy.NotificationPolicy.DeferPolicy.DefaultAction;
@@ -842,7 +847,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
             if (_originalTenantReference != null && _tenant != null)
             {
                 // When Intune only: copy local tenant changes to original reference
-                if (_productType == ProductType.IntuneWin32App || _productType == ProductType.IntuneWin32AppPkg)
+                if (IsIntuneProduct)
                 {
                     _originalTenantReference.CompanyLogoPath = _tenant.CompanyLogoPath;
                     _originalTenantReference.OrganizationName = _tenant.OrganizationName;

@@ -2,6 +2,7 @@ using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.UI.Services;
 using static PelbeFen.Enums;
 using CalteVan.DI;
+using CalteVan.UIResources;
 using CalteVan.View.Certificates;
 using CalteVan.Wrapper.Intune;
 using System;
@@ -222,7 +223,7 @@ namespace CalteVan.ViewModel.Intune
             catch (Exception ex)
             {
                 IsLoading = false;
-                MessageDialogService.ShowError($"Failed to retrieve certificates from service: {ex.Message}", "Certificate Selection Error", MessageDialogButton.Ok);
+                MessageDialogService.ShowError($"Failed to retrieve certificates from service: {ex.Message}", "Certificate Selection Error", MessageDialogButton.OK);
             }
         }
 
@@ -264,14 +265,14 @@ namespace CalteVan.ViewModel.Intune
                     }
                     else
                     {
-                        MessageDialogService.ShowError($"The certificate with thumbprint '{Options.CodeSigningCertificateThumbprint}' was not found in the '{Options.CodeSigningCertificateStoreName}' store.", "Certificate Not Found", MessageDialogButton.Ok);
+                        MessageDialogService.ShowError($"The certificate with thumbprint '{Options.CodeSigningCertificateThumbprint}' was not found in the '{Options.CodeSigningCertificateStoreName}' store.", "Certificate Not Found", MessageDialogButton.OK);
                     }
                 }
             }
             catch (Exception ex)
             {
                 IsLoading = false;
-                MessageDialogService.ShowError($"An error occurred: {ex.Message}", "Error", MessageDialogButton.Ok);
+                MessageDialogService.ShowError($"An error occurred: {ex.Message}", "Error", MessageDialogButton.OK);
             }
         }
 

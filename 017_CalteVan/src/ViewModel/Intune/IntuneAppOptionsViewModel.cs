@@ -45,7 +45,7 @@ namespace CalteVan.ViewModel.Intune
             _datasourcePublishingSettings.ErrorsChanged += DatasourcePublishingSettingsOnErrorsChanged;
 
             _appOptionsControlViewModel = subFormFactory.CreateIntuneAppOptionsControlViewModel(_datasourcePublishingSettings, this,
-                false, _productType == SupportedProductTarget.Application, _productType == SupportedProductTarget.Update);
+                false, _productType == SupportedProductTarget.IntuneApps, _productType == SupportedProductTarget.IntuneUpdates);
 
             // Both flags depend only on the readonly product type, so raising them once here is
             // enough.
@@ -63,9 +63,9 @@ namespace CalteVan.ViewModel.Intune
 
         public IntuneAppOptionsControlViewModel AppOptionsControlViewModel => _appOptionsControlViewModel;
 
-        public bool IsIntuneAppsTarget => _productType == SupportedProductTarget.Application;
+        public bool IsIntuneAppsTarget => _productType == SupportedProductTarget.IntuneApps;
 
-        public bool IsIntuneUpdatesTarget => _productType == SupportedProductTarget.Update;
+        public bool IsIntuneUpdatesTarget => _productType == SupportedProductTarget.IntuneUpdates;
 
         /// <summary>
         /// Only the settings group that matches the product type is compared with the global
@@ -77,9 +77,9 @@ namespace CalteVan.ViewModel.Intune
             {
                 switch (_productType)
                 {
-                    case SupportedProductTarget.Application:
+                    case SupportedProductTarget.IntuneApps:
                         return !_globalOptions.AppSettingsEqual(_datasourcePublishingSettings.Model);
-                    case SupportedProductTarget.Update:
+                    case SupportedProductTarget.IntuneUpdates:
                         return !_globalOptions.UpdateSettingsEqual(_datasourcePublishingSettings.Model);
                     default:
                         return false;

@@ -205,22 +205,22 @@ public class IntuneManageDeliveryOptimizationPriorityViewModel : PickerDialogVie
 					{
 						// Exclusion targets carry no priority to set, and assignments without a
 						// target cannot be labelled, so neither gets a row.
-						if (assignment.target == null || assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignmentTarget)
+						if (assignment.target == null || assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup)
 						{
 							continue;
 						}
 						string groupName;
-						if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget)
+						if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllUsers)
 						{
 							groupName = "All Users";
 						}
-						else if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget)
+						else if (assignment.target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllDevices)
 						{
 							groupName = "All Devices";
 						}
 						else
 						{
-							groupName = await ExecuteConfigApiCallAsync(() => _intuneClient.GetGroupName(_tenantId, assignment.target.groupId), "loading group name for " + assignment.target.groupId, "Load Group Name Failed", assignment.target.groupId.ToString());
+							groupName = await ExecuteConfigApiCallAsync(() => _intuneClient.GetGroupName(_tenantId, assignment.target.groupId, assignment.target.odataType), "loading group name for " + assignment.target.groupId, "Load Group Name Failed", assignment.target.groupId.ToString());
 							// A lookup that echoes the target type name instead of a display name
 							// is treated as a group that no longer exists, and the row is labelled
 							// with its id instead.

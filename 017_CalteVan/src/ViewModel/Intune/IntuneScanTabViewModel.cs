@@ -755,14 +755,14 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
     /// <see cref="ProductType"/> value used by the Intune backend API.
     /// </summary>
     /// <returns>
-    /// <see cref="ProductType.IntuneUpdates"/> when the target is Intune Updates;
-    /// otherwise <see cref="ProductType.IntuneApplications"/>.
+    /// <see cref="ProductType.IntuneUpdate"/> when the target is Intune Updates;
+    /// otherwise <see cref="ProductType.IntuneApp"/>.
     /// </returns>
     private ProductType TargetToProductType()
     {
         return _target == ScanTabTarget.IntuneUpdates
-            ? ProductType.IntuneUpdates
-            : ProductType.IntuneApplications;
+            ? ProductType.IntuneUpdate
+            : ProductType.IntuneApp;
     }
 
     /// <summary>

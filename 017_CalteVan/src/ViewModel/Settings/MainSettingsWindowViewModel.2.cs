@@ -77,7 +77,7 @@ public partial class MainSettingsWindowViewModel : ViewModelBase
                 MachineName = Environment.MachineName
             };
 
-            var result = await _uiSessionClient.TakeoverAsync(sessionInfo, appName: null).ConfigureAwait(true);
+            var result = await _uiSessionClient.TakeoverAsync(sessionInfo, sessionIdToEvict: null).ConfigureAwait(true);
             // Only an explicit IsLockHolder of true counts as success; a null result takes the
             // failure path.
             if (result?.IsLockHolder == true)

@@ -541,17 +541,17 @@ namespace CalteVan.ViewModel.Settings
             // Tabs not listed here leave every visibility flag unchanged.
             switch (e.Tab)
             {
-                case MainFormTab.WSUS:
+                case MainFormTab.WsusUpdates:
                     WSUSTabVisible = e.IsVisible;
                     RaisePropertyChanged(nameof(WSUSTabVisible));
                     break;
-                case MainFormTab.ConfigMgr:
+                case MainFormTab.ConfigMgrApplications:
                     ConfigMgrTabVisible = e.IsVisible;
                     RaisePropertyChanged(nameof(ConfigMgrTabVisible));
                     break;
                 // Apps and Updates share one visibility flag, so the most recent event for either
                 // tab decides it. The tenants tab visibility is re-raised with it.
-                case MainFormTab.IntuneApps:
+                case MainFormTab.IntuneApplications:
                 case MainFormTab.IntuneUpdates:
                     IntuneTabVisible = e.IsVisible;
                     RaisePropertyChanged(nameof(IntuneTabVisible));

@@ -419,12 +419,12 @@ namespace CalteVan.ViewModel.Settings
             return option;
         }
 
-        // Enabled schedule that is not manual-only.
+        // Enabled schedule that is not manual-only (Never: runs only when started by hand).
         private static bool IsActive(SyncRunScheduleOptionDto dto) =>
-            dto.Enabled && dto.ScheduleType != SyncRunScheduleType.Manual;
+            dto.Enabled && dto.ScheduleType != PelbeFen.Enums.SyncScheduleType.Never;
 
         // Disabled schedule that is not manual-only.
         private static bool IsDisabledButScheduled(SyncRunScheduleOptionDto dto) =>
-            !dto.Enabled && dto.ScheduleType != SyncRunScheduleType.Manual;
+            !dto.Enabled && dto.ScheduleType != PelbeFen.Enums.SyncScheduleType.Never;
     }
 }

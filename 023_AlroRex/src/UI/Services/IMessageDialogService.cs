@@ -75,7 +75,7 @@ namespace AlroRex.UI.Services
         /// <summary>
         /// Information styling. A null moreInfoUrl shows no link.
         /// </summary>
-        MessageDialogResult ShowInformation(string messageText, string caption, MessageDialogButton button, string moreInfoUrl = null);
+        MessageDialogResult ShowInformation(string messageText, string caption, MessageDialogButton button = MessageDialogButton.OK, string moreInfoUrl = null);
         /// <summary>
         /// enableFormattedText has the same meaning as in the other overloads.
         /// </summary>

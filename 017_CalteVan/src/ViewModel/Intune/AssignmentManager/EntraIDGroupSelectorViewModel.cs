@@ -73,14 +73,14 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
             foreach (var assignment in alreadySelectedAssignments ?? new List<MobileAppAssignment>()) {
                 // Only these four target types are read; any other target type hides nothing.
                 switch (assignment.target.TargetType) {
-                    case deviceAndAppManagementAssignmentTarget.GroupType.GroupAssignmentTarget:
-                    case deviceAndAppManagementAssignmentTarget.GroupType.ExclusionGroupAssignmentTarget:
+                    case deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup:
+                    case deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup:
                         _alreadySelectedGroupIds.Add(assignment.target.groupId);
                         break;
-                    case deviceAndAppManagementAssignmentTarget.GroupType.AllLicensedUsersAssignmentTarget:
+                    case deviceAndAppManagementAssignmentTarget.GroupType.AllUsers:
                         _isAllUsersAlreadySelected = true;
                         break;
-                    case deviceAndAppManagementAssignmentTarget.GroupType.AllDevicesAssignmentTarget:
+                    case deviceAndAppManagementAssignmentTarget.GroupType.AllDevices:
                         _isAllDevicesAlreadySelected = true;
                         break;
                 }
@@ -582,8 +582,8 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                 return;
             }
 
-            var searchOperator = SearchOperatorIndex == 0                ? FilterDisplayName.Operator.SearchStartsWith 
-                : FilterDisplayName.Operator.SearchContains;
+            var searchOperator = SearchOperatorIndex == 0                ? FilterDisplayName.Operator.StartsWith 
+                : FilterDisplayName.Operator.Contains;
 
             var groupCollection = await ExecuteConfigApiCallAsync(
                 () => _intuneClient.SearchSecurityGroup(_tenantId, SearchText, searchOperator),
@@ -698,8 +698,8 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                 LoadingMessage = $"Reloading search results for '{SearchText}'...";
                 StatusMessage = "Reloading search...";
 
-                var searchOperator = SearchOperatorIndex == 0                    ? FilterDisplayName.Operator.SearchStartsWith 
-                    : FilterDisplayName.Operator.SearchContains;
+                var searchOperator = SearchOperatorIndex == 0                    ? FilterDisplayName.Operator.StartsWith 
+                    : FilterDisplayName.Operator.Contains;
 
                 var searchTerm = SearchText;
                 var groupCollection = await ExecuteConfigApiCallAsync(
@@ -822,7 +822,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
         
         private static string FormatGroupType(AzureGroup.AzureGroupType groupType) {
             return groupType switch {
-                AzureGroup.AzureGroupType.Group_MicrosoftTeams => "Microsoft 365",
+                AzureGroup.AzureGroupType.Microsoft365 => "Microsoft 365",
                 AzureGroup.AzureGroupType.Security => "Security",
                 AzureGroup.AzureGroupType.MailEnabledSecurity => "Mail-enabled security",
                 AzureGroup.AzureGroupType.Distribution => "Distribution",

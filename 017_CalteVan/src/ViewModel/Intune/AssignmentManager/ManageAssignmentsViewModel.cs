@@ -430,8 +430,8 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                 var assignments = new MobileAppAssignmentCollection();
 
                 // Clean receives this flag, so offsets are materialized only in the
-                // materializeEachAppsInstallTime install-time mode.
-                bool materializeOffsets = _installTimeManagementMethod == mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.materializeEachAppsInstallTime;
+                // offset install-time mode.
+                bool materializeOffsets = _installTimeManagementMethod == mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset;
                 _uiLogger?.LogDebug(
                     $"Building assignment collection (installTimeMethod={_installTimeManagementMethod}, materializeOffsets={materializeOffsets}).");
 
@@ -872,8 +872,8 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                      target.groupName == "#microsoft.graph.groupAssignmentTarget"))
                 {
                     // Skip special group types that don't have resolvable names via Graph API
-                    if (target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget ||
-                        target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget)
+                    if (target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllUsers ||
+                        target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllDevices)
                     {
                         // Skip - these are not real groups with resolvable names
                         continue;
@@ -971,7 +971,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         /// </summary>
         private void AddAvailableAssignment()
         {
-            ShowGroupSelector(IntuneAssignmentIntentType.Available);
+            ShowGroupSelector(IntuneAssignmentIntentType.AvailableAssignment);
         }
 
         /// <summary>
@@ -979,7 +979,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         /// </summary>
         private void AddRequiredAssignment()
         {
-            ShowGroupSelector(IntuneAssignmentIntentType.Required);
+            ShowGroupSelector(IntuneAssignmentIntentType.RequiredAssignment);
         }
 
         /// <summary>
@@ -987,7 +987,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         /// </summary>
         private void AddUninstallAssignment()
         {
-            ShowGroupSelector(IntuneAssignmentIntentType.Uninstall);
+            ShowGroupSelector(IntuneAssignmentIntentType.UninstallAssignment);
         }
 
         /// <summary>
@@ -1042,9 +1042,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
 
             var collection = intent switch
             {
-                IntuneAssignmentIntentType.Available => AvailableAssignments,
-                IntuneAssignmentIntentType.Required => RequiredAssignments,
-                IntuneAssignmentIntentType.Uninstall => UninstallAssignments,
+                IntuneAssignmentIntentType.AvailableAssignment => AvailableAssignments,
+                IntuneAssignmentIntentType.RequiredAssignment => RequiredAssignments,
+                IntuneAssignmentIntentType.UninstallAssignment => UninstallAssignments,
                 _ => new ObservableCollection<MobileAppAssignmentWrapper>()
             };
 
@@ -1061,9 +1061,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         {
             var targetCollection = intent switch
             {
-                IntuneAssignmentIntentType.Available => AvailableAssignments,
-                IntuneAssignmentIntentType.Required => RequiredAssignments,
-                IntuneAssignmentIntentType.Uninstall => UninstallAssignments,
+                IntuneAssignmentIntentType.AvailableAssignment => AvailableAssignments,
+                IntuneAssignmentIntentType.RequiredAssignment => RequiredAssignments,
+                IntuneAssignmentIntentType.UninstallAssignment => UninstallAssignments,
                 _ => null
             };
 
@@ -1073,7 +1073,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
             // another category, because the single-include rule covers only entries with a
             // groupId.
             var alreadyExists = targetCollection.Any(assignment =>
-                assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget);
+                assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllUsers);
 
             // Check if group already exists
             if (!alreadyExists)
@@ -1083,7 +1083,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                     intent = ResolveIntent(intent),
                     target = new deviceAndAppManagementAssignmentTarget
                     {
-                        TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget,
+                        TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllUsers,
                         groupName = "All Users"
                     },
                     settings = new mobileAppAssignmentSettings()
@@ -1104,9 +1104,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         {
             var targetCollection = intent switch
             {
-                IntuneAssignmentIntentType.Available => AvailableAssignments,
-                IntuneAssignmentIntentType.Required => RequiredAssignments,
-                IntuneAssignmentIntentType.Uninstall => UninstallAssignments,
+                IntuneAssignmentIntentType.AvailableAssignment => AvailableAssignments,
+                IntuneAssignmentIntentType.RequiredAssignment => RequiredAssignments,
+                IntuneAssignmentIntentType.UninstallAssignment => UninstallAssignments,
                 _ => null
             };
 
@@ -1115,7 +1115,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
             // Only one All Devices entry is kept per category. As with All Users, it is not
             // checked against the other categories.
             var alreadyExists = targetCollection.Any(assignment =>
-                assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget);
+                assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.AllDevices);
 
             // Check if group already exists
             if (!alreadyExists)
@@ -1125,7 +1125,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                     intent = ResolveIntent(intent),
                     target = new deviceAndAppManagementAssignmentTarget
                     {
-                        TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget,
+                        TargetType = deviceAndAppManagementAssignmentTarget.GroupType.AllDevices,
                         groupName = "All Devices"
                     },
                     settings = new mobileAppAssignmentSettings()
@@ -1378,11 +1378,11 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
         {
             switch (intent)
             {
-                case IntuneAssignmentIntentType.Available:
+                case IntuneAssignmentIntentType.AvailableAssignment:
                     return MobileAppAssignment.installIntent.available;
-                case IntuneAssignmentIntentType.Required:
+                case IntuneAssignmentIntentType.RequiredAssignment:
                     return MobileAppAssignment.installIntent.required;
-                case IntuneAssignmentIntentType.Uninstall:
+                case IntuneAssignmentIntentType.UninstallAssignment:
                     return MobileAppAssignment.installIntent.uninstall;
                 default:
                     // AddAllUserAssignments and AddAllDeviceAssignments return early on an
@@ -1493,9 +1493,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
             // Get the target collection
             var targetCollection = intent switch
             {
-                IntuneAssignmentIntentType.Available => AvailableAssignments,
-                IntuneAssignmentIntentType.Required => RequiredAssignments,
-                IntuneAssignmentIntentType.Uninstall => UninstallAssignments,
+                IntuneAssignmentIntentType.AvailableAssignment => AvailableAssignments,
+                IntuneAssignmentIntentType.RequiredAssignment => RequiredAssignments,
+                IntuneAssignmentIntentType.UninstallAssignment => UninstallAssignments,
                 _ => throw new ArgumentOutOfRangeException(nameof(intent))
             };
 
@@ -1505,24 +1505,24 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
             {
                 // Check if group already exists in any collection
                 var existsInAvailable = AvailableAssignments.Any(a =>
-                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget ||
-                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.exlusionGroupAssignmentTarget) &&
+                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup ||
+                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup) &&
                     string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
 
                 var existsInRequired = RequiredAssignments.Any(a =>
-                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget ||
-                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.exlusionGroupAssignmentTarget) &&
+                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup ||
+                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup) &&
                     string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
 
                 var existsInUninstall = UninstallAssignments.Any(a =>
-                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget ||
-                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.exlusionGroupAssignmentTarget) &&
+                    (a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup ||
+                     a.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup) &&
                     string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
 
                 // Check if it already exists in the target collection
                 var alreadyExists = targetCollection.Any(assignment =>
-                    (assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget ||
-                     assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.exlusionGroupAssignmentTarget) &&
+                    (assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup ||
+                     assignment.Target.TargetType == deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup) &&
                     string.Equals(assignment.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
 
                 // If the group is already in the target category, it is skipped silently, whatever
@@ -1533,7 +1533,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                     String otherCategory = null;
 
                     // If adding to Required or Uninstall and this group is already included in Available
-                    if (intent != IntuneAssignmentIntentType.Available && existsInAvailable)
+                    if (intent != IntuneAssignmentIntentType.AvailableAssignment && existsInAvailable)
                     {
                         var existing = AvailableAssignments.FirstOrDefault(a =>
                             string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
@@ -1545,7 +1545,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                     }
 
                     // If adding to Available or Uninstall and this group is already included in Required
-                    if (intent != IntuneAssignmentIntentType.Required && existsInRequired)
+                    if (intent != IntuneAssignmentIntentType.RequiredAssignment && existsInRequired)
                     {
                         var existing = RequiredAssignments.FirstOrDefault(a =>
                             string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
@@ -1557,7 +1557,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
                     }
 
                     // If adding to Available or Required and this group is already included in Uninstall
-                    if (intent != IntuneAssignmentIntentType.Uninstall && existsInUninstall)
+                    if (intent != IntuneAssignmentIntentType.UninstallAssignment && existsInUninstall)
                     {
                         var existing = UninstallAssignments.FirstOrDefault(a =>
                             string.Equals(a.Target.groupId, group.id, StringComparison.OrdinalIgnoreCase));
@@ -1570,8 +1570,8 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager
 
                     // Map AzureGroup to mobileAppAssignmentTarget, setting Exclude mode if group already included elsewhere
                     var targetType = includedInOtherCategory
-                        ? deviceAndAppManagementAssignmentTarget.GroupType.exlusionGroupAssignmentTarget
-                        : deviceAndAppManagementAssignmentTarget.GroupType.groupAssignmentTarget;
+                        ? deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup
+                        : deviceAndAppManagementAssignmentTarget.GroupType.IncludedGroup;
 
                     var newAssignment = new MobileAppAssignment
                     {

@@ -48,8 +48,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             // Only these two subscription levels count as managed-service licences and hide
             // Migration.
-            bool isMspLicense = e.License.SubscriptionLevel == FeatureLevel.LitemspUpdates
-                || e.License.SubscriptionLevel == FeatureLevel.ProMSP;
+            bool isMspLicense = e.License.SubscriptionLevel == FeatureLevel.MSP
+                || e.License.SubscriptionLevel == FeatureLevel.MSP_Plus;
 
             // Event handlers are not guaranteed to arrive on the UI thread.
             if (Application.Current?.Dispatcher.CheckAccess() == false)

@@ -164,7 +164,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
         protected override async Task<ConfigurationResult> CheckConfigurationAsync() {
             try {
                 // Check 1: License (feature-gated)
-                bool canUse = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.PublishToConfigMgr);
+                bool canUse = await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.AllowSccmPublishing);
                 if (!canUse) {
                     return ConfigurationResult.LicenseRestricted(
                         "Your current license does not include ConfigMgr publishing capabilities.",
@@ -229,7 +229,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
         protected override void OnNavigateToOptions() {
             try {
                 EventAggregator.Publish(new NavigateToSettingsTabEvent(
-                    NavigateToSettingsTabEvent.TargetTab.BaseInstallOptions,
+                    NavigateToSettingsTabEvent.TargetTab.ConfigMgrOptions,
                     "Configure ConfigMgr settings"));
             } catch (Exception ex) {
                 this._uiLogger?.LogException("navigating to ConfigMgr options", ex);
@@ -670,7 +670,7 @@ namespace CalteVan.ViewModel.Settings.Tabs {
                 // The detail text follows whichever target is chosen, not the raw configured or
                 // connected state.
                 NavigateToSettingsTabEvent.TargetTab target = GetNavigationTarget(configMgrConfigured && configMgrConnected);
-                string details = target == NavigateToSettingsTabEvent.TargetTab.BaseInstallOptions
+                string details = target == NavigateToSettingsTabEvent.TargetTab.ConfigMgrOptions
                     ? "Configure ConfigMgr connection in Base Install Options"
                     : "Configure Cloud connection for custom products";
 

@@ -193,7 +193,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// Target type for this ViewModel - Intune Apps use IntuneApp
         /// </summary>
         protected override SupportedProductTarget SupportedProductTarget =>
-            SupportedProductTarget.IntuneApp;
+            SupportedProductTarget.IntuneApps;
 
         /// <summary>
         /// Uses Program Data directory for trigger logging (shared across all users)
@@ -203,7 +203,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// <summary>
         /// Scan tab target for failed application scan progress tracking
         /// </summary>
-        protected override ScanTabTarget? ScanTabTarget => PelbeFen.Enums.ScanTabTarget.IntuneApp;
+        protected override ScanTabTarget? ScanTabTarget => PelbeFen.Enums.ScanTabTarget.IntuneApps;
 
         /// <summary>
         /// Navigates directly to Intune settings for options
@@ -213,7 +213,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             try
             {
                 this.EventAggregator.Publish(new NavigateToSettingsTabEvent(
-                    NavigateToSettingsTabEvent.TargetTab.IntuneOptions,
+                    NavigateToSettingsTabEvent.TargetTab.IntuneAppsOptions,
                     "Configure Intune application settings"));
             }
             catch (Exception ex)
@@ -234,7 +234,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                var isEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneFullSync);
+                var isEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing);
                 if (!isEnabled)
                 {
                     return ConfigurationResult.LicenseRestricted(
@@ -248,7 +248,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 {
                     return ConfigurationResult.ServiceNotConfigured(
                         "No Intune tenant is selected. Please select and configure an Intune tenant in the settings.",
-                        ConfigurationTarget.Intune);
+                        ConfigurationTarget.IntuneApps);
                 }
 
                 var isValidTenant = _selectedTenant.AuthenticationSettings.IsProperlyConfigured();
@@ -256,7 +256,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 {
                     return ConfigurationResult.ServiceNotConfigured(
                         "The selected Intune tenant is not properly configured. Please check your authentication settings.",
-                        ConfigurationTarget.Intune);
+                        ConfigurationTarget.IntuneApps);
                 }
 
                 return ConfigurationResult.Success();
@@ -734,7 +734,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             {
                 // The flag is read synchronously by blocking on the task, because the base
                 // override is synchronous. Any failure means single-tenant.
-                return _featureManagerService.GetFeatureEnablement(FeatureFlags.IntuneMultipleEnvironments).GetAwaiter().GetResult();
+                return _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneMultitenancy).GetAwaiter().GetResult();
             }
             catch (Exception ex)
             {
@@ -776,7 +776,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             {
                 var isConfigured = IsConfigured;
                 var navigationTarget = GetNavigationTarget(isConfigured);
-                var context = navigationTarget == NavigateToSettingsTabEvent.TargetTab.Intune
+                var context = navigationTarget == NavigateToSettingsTabEvent.TargetTab.IntuneApps
                     ? "Configure Intune tenant authentication"
                     : "Configure Cloud connection for custom products";
 
@@ -1099,7 +1099,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     await _productMatchingService.ApplySearchPatternsToProductsAsync(
                         this.Vendors,
                         searchPatterns,
-                        await _featureManagerService.GetFeatureEnablement(FeatureFlags.AutomatedLibraryEnrollment),
+                        await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport),
                         productSelections);
                     _uiLogger?.LogInformation($"[TenantOp:Apps] Applied {searchPatterns.Count} Intune Apps SearchPatterns during OnTenantSelectionChangedAsync");
                 }
@@ -1172,7 +1172,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private void OnScanProductSelectionChanged(ScanProductSelectionChangedEvent e)
         {
-            if (e.Target != PelbeFen.Enums.ScanTabTarget.IntuneApp)
+            if (e.Target != PelbeFen.Enums.ScanTabTarget.IntuneApps)
                 return;
 
             // The settings form is synced only when the selection really changed, so repeated scan

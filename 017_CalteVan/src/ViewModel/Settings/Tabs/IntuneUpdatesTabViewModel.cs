@@ -184,7 +184,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// <summary>
         /// Gets the supported product target.
         /// </summary>
-        protected override SupportedProductTarget SupportedProductTarget => SupportedProductTarget.Updates;
+        protected override SupportedProductTarget SupportedProductTarget => SupportedProductTarget.IntuneUpdates;
 
         /// <summary>
         /// Gets whether to use ProgramData for logging.
@@ -194,7 +194,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// <summary>
         /// Gets the scan tab target for integration.
         /// </summary>
-        protected override ScanTabTarget? ScanTabTarget => PelbeFen.Enums.ScanTabTarget.Updates;
+        protected override ScanTabTarget? ScanTabTarget => PelbeFen.Enums.ScanTabTarget.IntuneUpdates;
 
         /// <summary>
         /// Handles navigation to options.
@@ -220,7 +220,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                var intuneUpdatesEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.EnableIntuneUpdatesPublishing);
+                var intuneUpdatesEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing);
                 if (!intuneUpdatesEnabled)
                 {
                     return ConfigurationResult.LicenseRestricted("Your current license does not include Intune update publishing capabilities.", "https://softwarevendor.example/pricing");
@@ -228,12 +228,12 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
                 if (_selectedTenant?.AuthenticationSettings == null)
                 {
-                    return ConfigurationResult.ServiceNotConfigured("No Intune tenant is selected. Please select and configure an Intune tenant in the settings.", ConfigurationTarget.Intune);
+                    return ConfigurationResult.ServiceNotConfigured("No Intune tenant is selected. Please select and configure an Intune tenant in the settings.", ConfigurationTarget.IntuneUpdates);
                 }
 
                 if (!_selectedTenant.AuthenticationSettings.IsProperlyConfigured())
                 {
-                    return ConfigurationResult.ServiceNotConfigured("The selected Intune tenant is not properly configured. Please check your authentication settings.", ConfigurationTarget.Intune);
+                    return ConfigurationResult.ServiceNotConfigured("The selected Intune tenant is not properly configured. Please check your authentication settings.", ConfigurationTarget.IntuneUpdates);
                 }
 
                 return ConfigurationResult.Success();
@@ -343,7 +343,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 bool tenantConfigured = IsConfigured;
                 var targetTab = GetNavigationTarget(tenantConfigured);
 
-                string description = targetTab == NavigateToSettingsTabEvent.TargetTab.Intune
+                string description = targetTab == NavigateToSettingsTabEvent.TargetTab.IntuneUpdates
                     ? "Configure Intune tenant authentication"
                     : "Configure Cloud connection for custom products";
 
@@ -707,7 +707,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             {
                 // The async flag read is blocked on synchronously. If the read fails,
                 // single-tenant mode is assumed.
-                return _featureManagerService.GetFeatureEnablement(FeatureFlags.EnableMultitenantPatching).GetAwaiter().GetResult();
+                return _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneMultitenancy).GetAwaiter().GetResult();
             }
             catch (Exception ex)
             {
@@ -978,7 +978,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 if (searchPatterns.Any() || productSelections != null)
                 {
                     ct.ThrowIfCancellationRequested();
-                    await _productMatchingService.ApplySearchPatternsToProductsAsync(Vendors, searchPatterns, await _featureManagerService.GetFeatureEnablement(FeatureFlags.EnableMultiSelectUI), productSelections);
+                    await _productMatchingService.ApplySearchPatternsToProductsAsync(Vendors, searchPatterns, await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport), productSelections);
                     _uiLogger?.LogInformation($"[TenantOp:Updates] Applied {searchPatterns.Count} Intune Updates SearchPatterns during OnTenantSelectionChangedAsync");
                 }
             }
@@ -1023,7 +1023,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private void OnScanProductSelectionChanged(ScanProductSelectionChangedEvent e)
         {
-            if (e.Target != PelbeFen.Enums.ScanTabTarget.Updates)
+            if (e.Target != PelbeFen.Enums.ScanTabTarget.IntuneUpdates)
                 return;
 
             // Settings changes are published only when the selection count actually changed.

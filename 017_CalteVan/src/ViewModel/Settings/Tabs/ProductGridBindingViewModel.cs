@@ -77,7 +77,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             _useGrouping = _viewPreferenceService?.UseGrouping ?? true;
 
             // Stats panel initialization
-            InitializeStats(viewPreferenceService, advancedFilterViewModel?.ProductType ?? ProductType.DevelopmentPreview);
+            InitializeStats(viewPreferenceService, advancedFilterViewModel?.ProductType ?? ProductType.Unknown);
 
             // Wire up advanced filter pane sort controls when a pane view model is present.
             if (advancedFilterViewModel != null)

@@ -41,7 +41,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         /// <summary>
         /// Type of the product being configured; decides which groups of counts are visible. Starts
-        /// as CM_Generic, so before the first set only install-context stats are shown.
+        /// as Unknown, so before the first set only install-context stats are shown.
         /// </summary>
         public ProductType ProductType
         {
@@ -101,12 +101,12 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// ShowFeaturedStats depend on this list, so a new Intune type must be added here to show
         /// either group.
         /// </summary>
-        private bool IsIntuneTab => _productType == ProductType.IntuneWin
-            || _productType == ProductType.IntuneWinWithGUI
-            || _productType == ProductType.EXE_Intune
-            || _productType == ProductType.MSI_Intune
-            || _productType == ProductType.ICEXECategory
-            || _productType == ProductType.ICEXEUpdate;
+        private bool IsIntuneTab => _productType == ProductType.IntuneApp
+            || _productType == ProductType.IntuneUpdate
+            || _productType == ProductType.IntuneCustomApp
+            || _productType == ProductType.IntuneCustomUpdate
+            || _productType == ProductType.IntuneWinGetApp
+            || _productType == ProductType.IntuneWinGetUpdate;
 
         /// <summary>
         /// The UI Custom + Category panes render these stats on the configuration summary; the
@@ -114,29 +114,29 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// on IntuneApp, Featured alone on EXETab). Summary wrappers hide per product type so each
         /// wrapper only shows stats that are actually populated on its panes.
         /// </summary>
-        public bool ShowMspStats => _productType == ProductType.UI || _productType == ProductType.UI_Cloud || _productType == ProductType.IntuneWinWithGUI;
+        public bool ShowMspStats => _productType == ProductType.WsusUpdate || _productType == ProductType.WsusCustomUpdate || _productType == ProductType.IntuneUpdate;
         /// <summary>
-        /// Hidden only for UI and UI_Cloud, the two types that show metadata-only stats instead.
-        /// IntuneWinWithGUI is the one type that shows both MSP and install-context stats.
+        /// Hidden only for WsusUpdate and WsusCustomUpdate, the two types that show metadata-only stats instead.
+        /// IntuneUpdate is the one type that shows both MSP and install-context stats.
         /// </summary>
-        public bool ShowInstallContextStats => _productType != ProductType.UI && _productType != ProductType.UI_Cloud;
+        public bool ShowInstallContextStats => _productType != ProductType.WsusUpdate && _productType != ProductType.WsusCustomUpdate;
         /// <summary>
-        /// Visible for every type except UI, UI_Cloud and CM_Generic, so the default type shows no
+        /// Visible for every type except WsusUpdate, WsusCustomUpdate and Unknown, so the default type shows no
         /// category counts.
         /// </summary>
-        public bool ShowCategoriesStats => _productType != ProductType.UI && _productType != ProductType.UI_Cloud && _productType != ProductType.CM_Generic;
+        public bool ShowCategoriesStats => _productType != ProductType.WsusUpdate && _productType != ProductType.WsusCustomUpdate && _productType != ProductType.Unknown;
         public bool ShowAssignmentsStats => IsIntuneTab;
         public bool ShowFeaturedStats => IsIntuneTab;
         /// <summary>
         /// Exact complement of ShowInstallContextStats: for any product type exactly one of the two
         /// is visible.
         /// </summary>
-        public bool ShowMetadataOnlyStats => _productType == ProductType.UI || _productType == ProductType.UI_Cloud;
+        public bool ShowMetadataOnlyStats => _productType == ProductType.WsusUpdate || _productType == ProductType.WsusCustomUpdate;
         /// <summary>
         /// Declared after the Show* properties, but field initializers run before the constructor,
         /// so the getters never see an unset value.
         /// </summary>
-        private ProductType _productType = ProductType.CM_Generic;
+        private ProductType _productType = ProductType.Unknown;
 
         public ProductStatsViewModel()
         {

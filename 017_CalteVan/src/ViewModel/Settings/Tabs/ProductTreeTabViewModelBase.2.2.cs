@@ -1,3 +1,4 @@
+using velveren.Logger.Extensions;
 using AlroRex;
 using AlroRex.Cloud;
 using AlroRex.Crypto;
@@ -59,8 +60,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
             {
                 // Step 1: Check if user has the appropriate license feature
                 var feature = isWinGet
-                    ? Enums.FeatureFlags.Cloud_External_Apps
-                    : Enums.FeatureFlags.Cloud_Custom_Products;
+                    ? Enums.FeatureFlags.AllowWinGetCatalog
+                    : Enums.FeatureFlags.AllowCustomProducts;
 
                 var hasFeature = await _featureManagerService.GetFeatureEnablement(feature);
 
@@ -215,7 +216,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     return;
                 }
 
-                // The Entra case sends the same reason text as the Intune case.
+                // The Intune updates case sends the same reason text as the Intune apps case.
                 switch (result.Target)
                 {
                     case ConfigurationTarget.Cloud:
@@ -224,11 +225,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     case ConfigurationTarget.ConfigMgr:
                         EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.ConfigMgr, "ConfigMgr connection required"));
                         break;
-                    case ConfigurationTarget.Intune:
-                        EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.Intune, "Intune connection required"));
+                    case ConfigurationTarget.IntuneApps:
+                        EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.IntuneApps, "Intune connection required"));
                         break;
-                    case ConfigurationTarget.Entra:
-                        EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.Entra, "Intune connection required"));
+                    case ConfigurationTarget.IntuneUpdates:
+                        EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.IntuneUpdates, "Intune connection required"));
                         break;
                     case ConfigurationTarget.Wsus:
                         EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.Wsus, "WSUS connection required"));

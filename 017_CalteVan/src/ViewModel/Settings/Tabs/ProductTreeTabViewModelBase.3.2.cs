@@ -375,7 +375,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // Derive product type from the PackageSource of the ActionId that triggered this event
             var effectiveProductType = e.PackageSource == PackageSource.WinGet && WinGetTree != null
                 ? WinGetTree.ProductType
-                : e.PackageSource == PackageSource.VsaCustom && CustomTree != null
+                : e.PackageSource == PackageSource.Customer && CustomTree != null
                     ? CustomTree.ProductType
                     : PrimaryProductType;
 
@@ -395,7 +395,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 SupportedProductTarget = SupportedProductTarget,
                 Resolver = _rcoResolver,
                 Overlay = _rcoOverlay,
-                CancellationToken = _cancellationToken
+                CancellationToken = _cancellationToken,
+                RequestSettingsSaveAsync = RequestSettingsSaveAsync
             };
 
             var result = await _contextMenuService.HandleActionAsync(e.Action, context);
@@ -432,7 +433,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     SupportedProductTarget = SupportedProductTarget,
                     Resolver = _rcoResolver,
                     Overlay = _rcoOverlay,
-                    CancellationToken = _cancellationToken
+                    CancellationToken = _cancellationToken,
+                    RequestSettingsSaveAsync = RequestSettingsSaveAsync
                 };
                 result = await _contextMenuService.HandleActionAsync(e.Action, context);
             }
@@ -536,7 +538,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 var rebuildProductType = packageSource switch
                 {
                     PackageSource.WinGet => WinGetTree?.ProductType ?? PrimaryProductType,
-                    PackageSource.VsaCustom => CustomTree?.ProductType ?? PrimaryProductType,
+                    PackageSource.Customer => CustomTree?.ProductType ?? PrimaryProductType,
                     _ => PrimaryProductType
                 };
 

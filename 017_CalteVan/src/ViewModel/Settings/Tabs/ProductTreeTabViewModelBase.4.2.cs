@@ -46,11 +46,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
             foreach (var tree in _productTreeViewModels)
             {
                 // Only WinGetTree and CustomTree are identified by reference; every other tree
-                // counts as Intune. Trees whose source differs from the event's source keep their
+                // counts as the VELVEREN catalog. Trees whose source differs from the event's source keep their
                 // current flags.
                 var treeSource = ReferenceEquals(tree, WinGetTree) ? PelbeFen.Enums.PackageSource.WinGet
-                                : ReferenceEquals(tree, CustomTree) ? PelbeFen.Enums.PackageSource.Custom
-                                : PelbeFen.Enums.PackageSource.Intune;
+                                : ReferenceEquals(tree, CustomTree) ? PelbeFen.Enums.PackageSource.Customer
+                                : PelbeFen.Enums.PackageSource.VELVEREN;
                 if (treeSource != source) continue;
 
                 var bindingVm = tree.BindingViewModel;
@@ -226,10 +226,12 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private static bool IsIntuneProductType(ProductType productType)
         {
-            return productType == ProductType.IntuneAppSuite
-                || productType == ProductType.IntuneEnterpriseAppCatalog
+            return productType == ProductType.IntuneApp
+                || productType == ProductType.IntuneUpdate
                 || productType == ProductType.IntuneCustomApp
-                || productType == ProductType.IntuneProjectCatalog;
+                || productType == ProductType.IntuneCustomUpdate
+                || productType == ProductType.IntuneWinGetApp
+                || productType == ProductType.IntuneWinGetUpdate;
         }
 
         /// <summary>

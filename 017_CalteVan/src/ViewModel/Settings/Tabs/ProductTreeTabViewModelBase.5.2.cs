@@ -1,3 +1,4 @@
+using velveren.Logger.Extensions;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -47,7 +48,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // Products flagged IsArmOnly are stripped before any binding, and vendors left with no
             // products are then dropped too. The vendors list is mutated in place, so the caller's
             // list loses those entries as well.
-            var isArmEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.ARM);
+            var isArmEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport);
             if (!isArmEnabled)
             {
                 foreach (var vendor in vendors)
@@ -59,7 +60,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             //keep in sync with checkbox was checked or not
             //this only changeable for tenant manager (MSP tenant only)
-            var enableMultiple = await _featureManagerService.GetFeatureEnablement(FeatureFlags.ArcOptions);
+            var enableMultiple = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowMultipleConfigurations);
             // Cached so BuildContextMenu later offers the same multi-configuration mode that this
             // tree was bound with.
             _allowMultipleConfigurations = enableMultiple;
@@ -215,8 +216,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             // A source whose tree is absent falls back to the primary product type rather than
             // failing.
-            var productType = packageSource == PackageSource.Winget && WinGetTree != null ? WinGetTree.ProductType :
-                packageSource == PackageSource.Custom && CustomTree != null ? CustomTree.ProductType : PrimaryProductType;
+            var productType = packageSource == PackageSource.WinGet && WinGetTree != null ? WinGetTree.ProductType :
+                packageSource == PackageSource.Customer && CustomTree != null ? CustomTree.ProductType : PrimaryProductType;
 
             try
             {

@@ -621,21 +621,21 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private static bool IsCustomProductType(ProductType productType)
         {
-            // Custom product types: CustomApp, CustomInstallOnly, CustomUpdateOnly and Custom MSIX.
+            // Custom product types: the custom ConfigMgr, Intune app, Intune update and WSUS catalogs.
             return productType switch
             {
-                ProductType.CustomApp         => true,
-                ProductType.CustomInstallOnly => true,
-                ProductType.CustomUpdateOnly  => true,
-                ProductType.CustomMSIX        => true,
-                _                             => false
+                ProductType.ConfigMgrCustomApp => true,
+                ProductType.IntuneCustomApp    => true,
+                ProductType.IntuneCustomUpdate => true,
+                ProductType.WsusCustomUpdate   => true,
+                _                              => false
             };
         }
 
         private static bool IsWinGetProductType(ProductType productType)
         {
-            // WinGet product types: WinGetApp, WinGetInstallOnly and WinGetUpdateOnly.
-            return productType is ProductType.WinGetApp or ProductType.WinGetInstallOnly or ProductType.WinGetUpdateOnly;
+            // WinGet product types: ConfigMgrWinGetApp, IntuneWinGetApp and IntuneWinGetUpdate.
+            return productType is ProductType.ConfigMgrWinGetApp or ProductType.IntuneWinGetApp or ProductType.IntuneWinGetUpdate;
         }
         /// <summary>
         /// Visits every product even after a change is found, so the scan result is applied to all

@@ -230,10 +230,10 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 // Publish a copy event for each selected destination
                 // The listeners will filter events based on their own supported product types and tenant ID at the platform level
                 var packageSource = isWinGetSource
-                    ? PackageSource.External
+                    ? PackageSource.WinGet
                     : isCustomSource
-                        ? PackageSource.Custom
-                        : PackageSource.Catalog;
+                        ? PackageSource.Customer
+                        : PackageSource.VELVEREN;
 
                 // Read again rather than reusing sourceTenantIdForResolution because that one is
                 // only set when custom options are copied.
@@ -253,10 +253,10 @@ namespace CalteVan.ViewModel.Settings.Tabs
                         CopyCustomOptions = copyCustomOptions,
                         SourcePackageSource = packageSource,
                         TargetPackageSource = IsWinGetProductType(destination.ProductType)
-                            ? PackageSource.External
+                            ? PackageSource.WinGet
                             : IsCustomProductType(destination.ProductType)
-                                ? PackageSource.Custom
-                                : PackageSource.Catalog,
+                                ? PackageSource.Customer
+                                : PackageSource.VELVEREN,
                         SourceTenantId = sourceTenantId
                     };
 
@@ -305,13 +305,13 @@ namespace CalteVan.ViewModel.Settings.Tabs
             {
 
                 // Unconfigured platforms go straight to their own settings page;
-                // IntuneAndConfigMgr maps to Cloud, and unknown values fall back to ConfigMgr.
+                // unknown values fall back to ConfigMgr.
                 return SupportedProductTarget switch
                 {
-                    SupportedProductTarget.ConfigMgr => NavigateToSettingsTabEvent.TargetTab.ConfigMgr,
-                    SupportedProductTarget.Intune => NavigateToSettingsTabEvent.TargetTab.Intune,
-                    SupportedProductTarget.IntuneAndConfigMgr => NavigateToSettingsTabEvent.TargetTab.Cloud,
-                    SupportedProductTarget.Wsus => NavigateToSettingsTabEvent.TargetTab.Wsus,
+                    SupportedProductTarget.SCCM => NavigateToSettingsTabEvent.TargetTab.ConfigMgr,
+                    SupportedProductTarget.IntuneApps => NavigateToSettingsTabEvent.TargetTab.IntuneApps,
+                    SupportedProductTarget.IntuneUpdates => NavigateToSettingsTabEvent.TargetTab.IntuneUpdates,
+                    SupportedProductTarget.WSUS => NavigateToSettingsTabEvent.TargetTab.Wsus,
                     _ => NavigateToSettingsTabEvent.TargetTab.ConfigMgr
                 };
             }
@@ -319,21 +319,21 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // Check if cloud is configured
             var isCloudConfigured = _coreSettingsService?.IsCloudConfigured() ?? false;
 
-            // If platform is configured but cloud is not, navigate to Publishing
+            // If platform is configured but cloud is not, navigate to Cloud
             if (!isCloudConfigured)
             {
-                // Configured platform without cloud always lands on Publishing regardless of
+                // Configured platform without cloud always lands on Cloud regardless of
                 // SupportedProductTarget.
-                return NavigateToSettingsTabEvent.TargetTab.Publishing;
+                return NavigateToSettingsTabEvent.TargetTab.Cloud;
             }
 
             // Platform is configured, navigate to the platform's own tab
             return SupportedProductTarget switch
             {
-                SupportedProductTarget.ConfigMgr => NavigateToSettingsTabEvent.TargetTab.ConfigMgr,
-                SupportedProductTarget.Intune => NavigateToSettingsTabEvent.TargetTab.Intune,
-                SupportedProductTarget.IntuneAndConfigMgr => NavigateToSettingsTabEvent.TargetTab.Cloud,
-                SupportedProductTarget.Wsus => NavigateToSettingsTabEvent.TargetTab.Wsus,
+                SupportedProductTarget.SCCM => NavigateToSettingsTabEvent.TargetTab.ConfigMgr,
+                SupportedProductTarget.IntuneApps => NavigateToSettingsTabEvent.TargetTab.IntuneApps,
+                SupportedProductTarget.IntuneUpdates => NavigateToSettingsTabEvent.TargetTab.IntuneUpdates,
+                SupportedProductTarget.WSUS => NavigateToSettingsTabEvent.TargetTab.Wsus,
                 _ => NavigateToSettingsTabEvent.TargetTab.ConfigMgr
             };
         }
@@ -374,22 +374,22 @@ namespace CalteVan.ViewModel.Settings.Tabs
             if (isWinGetSource)
             {
                 // WinGet sources copy to external apps destinations per platform
-                if (!SupportedProductTypes.Contains(ProductType.ExternalConfigMgrApplications) && settings.EnableSccmApplications && !settings.DisableSccmFeature)
+                if (!SupportedProductTypes.Contains(ProductType.ConfigMgrWinGetApp) && settings.EnableSccmApplications && !settings.DisableSccmFeature)
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.ExternalConfigMgrApplications,
+                        ProductType = ProductType.ConfigMgrWinGetApp,
                         Name = "External ConfigMgr Apps",
                         Description = "Copy external apps to the External ConfigMgr Apps tab",
                         IsEnabled = true
                     });
                 }
 
-                if (!SupportedProductTypes.Contains(ProductType.ExternalIntuneApplications) && HasValidIntuneConfiguration())
+                if (!SupportedProductTypes.Contains(ProductType.IntuneWinGetApp) && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.ExternalIntuneApplications,
+                        ProductType = ProductType.IntuneWinGetApp,
                         Name = "External Intune Apps",
                         Description = "Copy external apps to the External Intune Apps tab",
                         IsEnabled = true
@@ -398,11 +398,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
                 // Intune app and update destinations share the same Intune configuration check, so
                 // both appear or both are hidden.
-                if (!SupportedProductTypes.Contains(ProductType.ExternalIntuneOsUpdates) && HasValidIntuneConfiguration())
+                if (!SupportedProductTypes.Contains(ProductType.IntuneWinGetUpdate) && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.ExternalIntuneOsUpdates,
+                        ProductType = ProductType.IntuneWinGetUpdate,
                         Name = "External Intune Updates",
                         Description = "Copy external apps to the External Intune Updates tab",
                         IsEnabled = true
@@ -412,36 +412,36 @@ namespace CalteVan.ViewModel.Settings.Tabs
             else if (isCustomSource)
             {
                 // Custom product sources only support custom destinations
-                if (!SupportedProductTypes.Contains(ProductType.CustomConfigMgrApplications)
+                if (!SupportedProductTypes.Contains(ProductType.ConfigMgrCustomApp)
                     && settings.EnableSccmApplications && !settings.DisableSccmFeature)
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.CustomConfigMgrApplications,
+                        ProductType = ProductType.ConfigMgrCustomApp,
                         Name = "Custom ConfigMgr Apps",
                         Description = "Copy custom products to the Custom ConfigMgr Apps tab",
                         IsEnabled = true
                     });
                 }
 
-                if (!SupportedProductTypes.Contains(ProductType.CustomIntuneApps)
+                if (!SupportedProductTypes.Contains(ProductType.IntuneCustomApp)
                     && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.CustomIntuneApps,
+                        ProductType = ProductType.IntuneCustomApp,
                         Name = "Custom Intune Apps",
                         Description = "Copy custom products to the Custom Intune Apps tab",
                         IsEnabled = true
                     });
                 }
 
-                if (!SupportedProductTypes.Contains(ProductType.CustomIntuneOsUpdates)
+                if (!SupportedProductTypes.Contains(ProductType.IntuneCustomUpdate)
                     && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.CustomIntuneOsUpdates,
+                        ProductType = ProductType.IntuneCustomUpdate,
                         Name = "Custom Intune Updates",
                         Description = "Copy custom products to the Intune custom updates tab",
                         IsEnabled = true
@@ -451,34 +451,34 @@ namespace CalteVan.ViewModel.Settings.Tabs
             else
             {
                 // Catalog sources (BaseApp, ConfigMgrApp, IntuneApp, IntuneUpdate, Wsus)
-                if (!SupportedProductTypes.Contains(ProductType.ConfigMgrApplications)
+                if (!SupportedProductTypes.Contains(ProductType.ConfigMgrApp)
                     && settings.EnableSccmApplications && !settings.DisableSccmFeature)
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.ConfigMgrApplications,
+                        ProductType = ProductType.ConfigMgrApp,
                         Name = "ConfigMgr Apps",
                         Description = "Copy products to the ConfigMgr Apps tab",
                         IsEnabled = true
                     });
                 }
 
-                if (!SupportedProductTypes.Contains(ProductType.IntuneApps) && HasValidIntuneConfiguration())
+                if (!SupportedProductTypes.Contains(ProductType.IntuneApp) && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.IntuneApps,
+                        ProductType = ProductType.IntuneApp,
                         Name = "Intune Apps",
                         Description = "Copy products to the Intune Apps tab",
                         IsEnabled = true
                     });
                 }
 
-                if (!SupportedProductTypes.Contains(ProductType.IntuneOsUpdates) && HasValidIntuneConfiguration())
+                if (!SupportedProductTypes.Contains(ProductType.IntuneUpdate) && HasValidIntuneConfiguration())
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.IntuneOsUpdates,
+                        ProductType = ProductType.IntuneUpdate,
                         Name = "Intune Updates",
                         Description = "Copy products to Intune Updates tab",
                         IsEnabled = true
@@ -487,11 +487,11 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
                 // WSUS is offered only to catalog sources; custom and WinGet sources never get a
                 // WSUS destination.
-                if (!SupportedProductTypes.Contains(ProductType.WsusOsUpdates) && settings.EnableWsusUpdates && !settings.DisableWsusFeature)
+                if (!SupportedProductTypes.Contains(ProductType.WsusUpdate) && settings.EnableWsusUpdates && !settings.DisableWsusFeature)
                 {
                     items.Add(new CopyProductsDestinationItem
                     {
-                        ProductType = ProductType.WsusOsUpdates,
+                        ProductType = ProductType.WsusUpdate,
                         Name = "WSUS Updates",
                         Description = "Copy products to WSUS Updates tab (metadata publishing only)",
                         IsEnabled = true

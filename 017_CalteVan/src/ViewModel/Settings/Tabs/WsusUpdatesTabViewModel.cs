@@ -278,7 +278,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             try
             {
                 // The license check comes first, so an unlicensed tab never contacts WSUS.
-                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.TabWsusUpdates))
+                if (!await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing))
                     return ConfigurationResult.LicenseRestricted("Your current license does not include WSUS publishing capabilities.", "https://vendor.example/pricing");
 
                 // This cannot be true here because the constructor throws on a null service. The
@@ -287,7 +287,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 {
                     return ConfigurationResult.ServiceNotConfigured(
                         "WSUS service is unavailable. Please restart the application.",
-                        ConfigurationTarget.Service);
+                        ConfigurationTarget.Wsus);
                 }
 
                 // This is awaited with the captured context, unlike the toggle probe, so the
@@ -314,7 +314,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.WSUS, "Configure WSUS settings"));
+                EventAggregator.Publish(new NavigateToSettingsTabEvent(NavigateToSettingsTabEvent.TargetTab.WsusOptions, "Configure WSUS settings"));
             }
             catch (Exception ex)
             {

@@ -8,6 +8,8 @@ namespace AlroRex.Cloud.Api.Geo
     {
         public Guid Id { get; set; }
 
+        public string Name { get; set; }
+
         public bool IsAvailable { get; set; }
 
         /// <summary>The region's service base URLs, keyed by <see cref="GeoApiClientExtension.GeoApiServiceUrl"/> name.</summary>

@@ -143,7 +143,7 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                     IDictionary<string, bool> productSelections = null;
                     // Only the custom Intune types use portal selections. Unlike the public
                     // loader, cloud setup and the connection were already confirmed above.
-                    if (_productType == ProductType.CustomIntuneWin32Apps || _productType == ProductType.CustomIntuneWinGetApps)
+                    if (_productType == ProductType.IntuneCustomApp || _productType == ProductType.IntuneWinGetApp)
                     {
                         if (tenantId.HasValue && tenantId.Value != Guid.Empty)
                         {
@@ -168,7 +168,7 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                         await _productMatchingService.ApplySearchPatternsToProductsAsync(
                             vendors,
                             customSearchPatterns ?? new List<SearchPattern>(),
-                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.ProductCloudAssignment),
+                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport),
                             productSelections);
 
                         _logger.LogInformation($"Applied {customSearchPatterns?.Count ?? 0} custom SearchPatterns to {_productType}");
@@ -255,18 +255,18 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
             // including the public Intune types.
             switch (productType)
             {
-                case ProductType.Chocolatey:
-                    return (Capabilities.Packages, false);
+                case ProductType.ConfigMgrCustomApp:
+                    return (Capabilities.Install, false);
 
-                case ProductType.CustomIntuneWin32Apps:
-                    return (Capabilities.Packages, false);
+                case ProductType.IntuneCustomApp:
+                    return (Capabilities.Install, false);
 
-                case ProductType.CustomIntuneWinGetApps:
+                case ProductType.IntuneWinGetApp:
                     // Only WinGet apps accept products that install through Intune alone.
-                    return (Capabilities.Packages, true);
+                    return (Capabilities.Install, true);
 
-                case ProductType.IntuneUpdates:
-                    return (Capabilities.Updates, false);
+                case ProductType.IntuneCustomUpdate:
+                    return (Capabilities.Update, false);
 
                 default:
                     throw new ArgumentException($"Unsupported custom product type: {productType}", nameof(productType));

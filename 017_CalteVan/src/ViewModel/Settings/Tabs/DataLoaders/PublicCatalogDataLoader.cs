@@ -87,7 +87,7 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
 
                     // For Intune products, load product selections from Cloud portal
                     IDictionary<string, bool> productSelections = null;
-                    if (_productType == ProductType.IntuneWin32Apps || _productType == ProductType.IntuneWinGetApps)
+                    if (_productType == ProductType.IntuneApp || _productType == ProductType.IntuneWinGetApp)
                     {
                         // Selections need a configured cloud and a non-empty tenant id; an empty
                         // Guid counts as no tenant.
@@ -137,7 +137,7 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                         await _productMatchingService.ApplySearchPatternsToProductsAsync(
                             vendors,
                             searchPatterns ?? new List<SearchPattern>(),
-                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.ProductCloudAssignment),
+                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport),
                             productSelections);
 
                         _logger.LogInformation($"Applied {searchPatterns?.Count ?? 0} SearchPatterns to {_productType}");

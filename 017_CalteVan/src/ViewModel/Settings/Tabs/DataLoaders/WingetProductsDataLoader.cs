@@ -132,8 +132,8 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
 
                 // Fetch WinGet vendors using the SupportedVendorsRepository.
                 var vendorCollection = await _winGetProductsRepository.GetSupportedVendors(
-                    requiredCapability: requiredCapability,
-                    acceptIntuneInstallOnly: acceptIntuneInstallOnly);
+                    capability: requiredCapability,
+                    acceptIntuneInstallonly: acceptIntuneInstallOnly);
 
                 // A null collection and an empty one both lead to the empty-list branch.
                 if (vendorCollection?.Count > 0)
@@ -152,10 +152,10 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
 
                     // Fetch per-tenant product selections from the API (if applicable).
                     IDictionary<string, bool> productSelections = null;
-                    // WingetWin32PackagingUpdates never uses per-tenant selections; only search
+                    // ConfigMgrWinGetApp never uses per-tenant selections; only search
                     // patterns can filter it.
-                    if (_productType == ProductType.WinGet ||
-                        _productType == ProductType.WinGetIntuneOnly)
+                    if (_productType == ProductType.IntuneWinGetApp ||
+                        _productType == ProductType.IntuneWinGetUpdate)
                     {
                         // Per-tenant selections are only relevant for the tenant-targeted types.
                         if (tenantId.HasValue && tenantId.Value != Guid.Empty)
@@ -193,7 +193,7 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                         await _productMatchingService.ApplySearchPatternsToProductsAsync(
                             vendors,
                             winGetSearchPatterns,
-                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.EnableCustomIntuneCategories),
+                            await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport),
                             productSelections);
 
                         // The logged count is the number of patterns, which may be 0 when only
@@ -233,18 +233,18 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
         /// </summary>
         private static (Capabilities requiredCapability, bool acceptIntuneInstallOnly) GetCapabilitySettings(ProductType productType)
         {
-            // WinGet and WingetWin32PackagingUpdates share the same settings; only
-            // WinGetIntuneOnly accepts Intune-only installs.
+            // IntuneWinGetApp and ConfigMgrWinGetApp share the same settings; only
+            // IntuneWinGetUpdate accepts Intune-only installs.
             switch (productType)
             {
-                case ProductType.WingetWin32PackagingUpdates:
-                    return (Capabilities.Win32Packaging, false);
+                case ProductType.ConfigMgrWinGetApp:
+                    return (Capabilities.Install, false);
 
-                case ProductType.WinGet:
-                    return (Capabilities.Win32Packaging, false);
+                case ProductType.IntuneWinGetApp:
+                    return (Capabilities.Install, false);
 
-                case ProductType.WinGetIntuneOnly:
-                    return (Capabilities.Win32Packaging, true);
+                case ProductType.IntuneWinGetUpdate:
+                    return (Capabilities.Install, true);
 
                 default:
                     // Thrown inside LoadVendorsAsync before any cloud call and caught there, so an

@@ -1,0 +1,41 @@
+using System;
+using System.Reflection;
+using AlroRex.Services.ProductTree;
+using CalteVan.Services;
+using TordeNia;
+using Xunit;
+using static PelbeFen.Enums;
+
+namespace CalteVan.Tests
+{
+    /// <summary>
+    /// The product tree's right-click actions keep their edits as the session's pending edits,
+    /// which the tab saves with Apply; an action whose dialog changed nothing reports no changes.
+    /// </summary>
+    public class ProductTreeContextMenuOverlayTests
+    {
+        private static bool WriteProductOverlayIfChanged(Product product, ContextMenuActionContext context, Action<RightClickOptions> edit)
+        {
+            var method = typeof(ProductTreeContextMenuService).GetMethod("WriteProductOverlayIfChanged", BindingFlags.NonPublic | BindingFlags.Static);
+            return (bool)method.Invoke(null, new object[] { product, context, edit });
+        }
+
+        [Fact]
+        public void A_menu_edit_becomes_a_pending_edit_only_when_it_changes_the_options_in_force()
+        {
+            var product = new Product { ProductId = Guid.NewGuid(), RightClickOptions = new RightClickOptions { CustomName = "Acme" } };
+            var overlay = new PendingRightClickOptionsOverlay();
+            var context = new ContextMenuActionContext { ProductType = ProductType.ConfigMgrApp, Overlay = overlay };
+
+            Assert.False(WriteProductOverlayIfChanged(product, context, rco => rco.CustomName = "Acme"));
+            Assert.False(overlay.HasPendingEdits);
+            Assert.False(context.HasChanges);
+
+            Assert.True(WriteProductOverlayIfChanged(product, context, rco => rco.CustomName = "Acme Pilot"));
+            Assert.True(overlay.TryGet(ProductType.ConfigMgrApp, null, product.ProductId.Value.ToString("D"), out var pending));
+            Assert.Equal("Acme Pilot", pending.CustomName);
+            Assert.Equal("Acme", product.RightClickOptions.CustomName);
+            Assert.True(context.HasChanges);
+        }
+    }
+}

@@ -1,0 +1,125 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+using AlroRex.ConfigApi.Client.Interfaces;
+using AlroRex.ConfigApi.DTOs;
+using AlroRex.Events;
+using AlroRex.Helpers;
+using AlroRex.Repositories;
+using AlroRex.Repositories.Interfaces;
+using AlroRex.Services;
+using AlroRex.Services.Interfaces;
+using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
+using TallaLin.Interfaces;
+using TordeNia;
+using TordeNia.Dtos;
+using TordeNia.Intune;
+using TordeNia.Licensing;
+using Xunit;
+using static PelbeFen.Enums;
+
+namespace CalteVan.Tests
+{
+    /// <summary>
+    /// A settings tab's catalog tree: the loader reads the catalog for the tree's product type and
+    /// restores the selection saved in that type's own settings list (per tenant for Intune).
+    /// </summary>
+    public class ProductTreeLoaderTests
+    {
+        private static readonly Guid VendorId = Guid.NewGuid(), ProductA = Guid.NewGuid(), ProductB = Guid.NewGuid();
+
+        /// <summary>The service's catalog: the same two products for every product type asked for.</summary>
+        private sealed class CatalogRepository : IPackageRepository
+        {
+            public List<ProductType> Asked { get; } = new List<ProductType>();
+
+            public Task<List<Vendor>> GetSupportedProducts(ProductType product)
+            {
+                Asked.Add(product);
+                var vendor = new Vendor(VendorId, "Acme");
+                vendor.Products.Add(new Product(ProductA, VendorId, "Acme Viewer", "Acme Viewer*", ""));
+                vendor.Products.Add(new Product(ProductB, VendorId, "Acme Editor", "Acme Editor*", ""));
+                return Task.FromResult(new List<Vendor> { vendor });
+            }
+
+            public Task WaitForSupportedProductsToBeReady(CancellationToken cancellationToken) => Task.CompletedTask;
+            public Task<List<Package>> GetPackages(ProductType productType, string environmentId = "") => throw new NotSupportedException();
+            public Task<List<SelectiveSyncDisplay>> GetSelectiveSyncProducts() => throw new NotSupportedException();
+            public Task<List<Package>> GetPackages(ProductType productType, List<ProductFlags> productFlags, string environmentId = "") => throw new NotSupportedException();
+            public Task<List<PackageDto>> GetPackageDtos(ProductType productType, string vendorId = null, string productId = null) => throw new NotSupportedException();
+            public Task<Dictionary<Guid, ConfigMgrDuplicateHelper.SupersedenceChainInfo>> GetSupersedenceChains() => throw new NotSupportedException();
+            public Task<List<PackageDto>> EvaluateAdr(EvaluateAdrDto evaluateAdr) => throw new NotSupportedException();
+            public Task WaitForPackagesToBeReady(CancellationToken cancellationToken) => throw new NotSupportedException();
+            public Task<string> GetCustomProductCommandLine(string productId) => throw new NotSupportedException();
+            public Task<string> GetWinGetProductCommandLine(string catalogProductId, string categoryId) => throw new NotSupportedException();
+            public Task<List<Guid>> GetProductIdsWithMissingCloudContent() => throw new NotSupportedException();
+        }
+
+        /// <summary>No cloud connection is configured in these settings, so the portal is never asked.</summary>
+        private sealed class NoCloud : ICloudConnectionApiClient, IProductSelectionsClient
+        {
+            public Task<CloudConnectionDto> CreatePublisherConnectionKeysAsync() => throw new NotSupportedException();
+            public Task<PublisherConnection> GetConnectionAsync() => throw new NotSupportedException();
+            public Task<PublisherConnection> TryGetConnectionAsync() => throw new NotSupportedException();
+            public Task<bool> TestConnectionAsync() => throw new NotSupportedException();
+            public Task<int?> GetMigrationDiscoveredCountAsync() => throw new NotSupportedException();
+            public Task<IDictionary<string, bool>> GetProductSelectionsAsync(Guid velverenTenantId) => throw new NotSupportedException();
+            public Task<IDictionary<string, bool>> TryGetProductSelectionsAsync(Guid velverenTenantId, CancellationToken cancellationToken = default) => throw new NotSupportedException();
+        }
+
+        private sealed class NoFeatures : IFeatureManagerService
+        {
+            public Task<IEnumerable<FeatureEnablementInfo>> GetFeatureEnablement() => Task.FromResult(Enumerable.Empty<FeatureEnablementInfo>());
+            public Task<bool> GetFeatureEnablement(FeatureFlags feature) => Task.FromResult(false);
+            public IEnumerable<FeatureEnablementInfo> GetCachedFeatureEnablement() => Enumerable.Empty<FeatureEnablementInfo>();
+            public Task PreviewFeatures(bool enablePreviewFeatures) => Task.CompletedTask;
+            public Task<bool> IsArmSupportLicenseEligible() => Task.FromResult(false);
+        }
+
+        private static IEnumerable<Guid?> EnabledIds(List<Vendor> vendors) =>
+            vendors.SelectMany(v => v.Products).Where(p => p.Enabled).Select(p => p.ProductId);
+
+        [Fact]
+        public void Each_catalog_tree_restores_the_selection_of_its_own_settings_list()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                IRegistry registry = new TallaLin.Implementations.Registry(@"SOFTWARE\CalteVan.Tests");
+                var repository = new XmlCoreSettingsRepository(Path.Combine(folder, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef");
+                var settingsService = new CoreSettingsService(repository, new EventAggregator(), SettingsJobTests.Loggers, registry);
+                var settings = settingsService.GetCoreSettings();
+                settings.InstallableApplications.Add(new SearchPattern(ProductA, VendorId));
+                settings.UpdatableApplications.Add(new SearchPattern(ProductB, VendorId));
+                var tenant = new Tenant { EnabledApplications = new List<SearchPattern> { new SearchPattern(ProductB, VendorId) } };
+                settings.IntuneTenants = new List<Tenant> { tenant };
+
+                var catalog = new CatalogRepository();
+                var cloud = new NoCloud();
+                PublicCatalogDataLoader Loader(ProductType type, Func<Guid?> tenantId = null) =>
+                    new PublicCatalogDataLoader(catalog, cloud, cloud, settingsService, new ProductMatchingService(SettingsJobTests.Loggers),
+                        new NoFeatures(), SettingsJobTests.Loggers, type, tenantId);
+
+                // The ConfigMgr Apps tab's catalog tree takes the installable list, the WSUS tab's
+                // the updatable list.
+                Assert.Equal(new Guid?[] { ProductA }, EnabledIds(Loader(ProductType.ConfigMgrApp).LoadVendorsAsync(ProductType.ConfigMgrApp, CancellationToken.None).GetAwaiter().GetResult()));
+                Assert.Equal(new Guid?[] { ProductB }, EnabledIds(Loader(ProductType.WsusUpdate).LoadVendorsAsync(ProductType.WsusUpdate, CancellationToken.None).GetAwaiter().GetResult()));
+
+                // The Intune Apps tab's tree takes the selected tenant's list; with no tenant it
+                // restores nothing.
+                Assert.Equal(new Guid?[] { ProductB }, EnabledIds(Loader(ProductType.IntuneApp, () => tenant.Id).LoadVendorsAsync(ProductType.IntuneApp, CancellationToken.None).GetAwaiter().GetResult()));
+                Assert.Empty(EnabledIds(Loader(ProductType.IntuneApp).LoadVendorsAsync(ProductType.IntuneApp, CancellationToken.None).GetAwaiter().GetResult()));
+
+                Assert.Equal("ConfigMgrApp,WsusUpdate,IntuneApp,IntuneApp", string.Join(",", catalog.Asked));
+            }
+            finally
+            {
+                try { Directory.Delete(folder, true); } catch (IOException) { }
+            }
+        }
+    }
+}
