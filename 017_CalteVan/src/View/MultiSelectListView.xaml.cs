@@ -1,11 +1,11 @@
-using System.Windows;
+using CalteVan.UIResources;
 
 namespace CalteVan.View
 {
     /// <summary>
     /// Interaction logic for MultiSelectListView.xaml
     /// </summary>
-    public partial class MultiSelectListView : Window
+    public partial class MultiSelectListView : BaseWindow
     {
         /// <summary>
         /// Generic list-selection dialog; callers assign a MultiSelectListViewModel subclass as

@@ -65,7 +65,7 @@ namespace CalteVan.ViewModel
             ColumnConfig.Columns.Add(new Column { Header = "Requirement", DataField = "RequirementDisplay", StartingWidth = 250 });
 
             // Configure responsive sizing
-            AutoSizeWidth(minWidth: 500, maxWidth: 800, extraPadding: 50);
+            AutoSizeWidth(minWidth: 500, maxWidth: 800, padding: 50);
 
             // Sort by Architecture column
             View.SortDescriptions.Add(new SortDescription("Architecture", ListSortDirection.Ascending));
@@ -328,7 +328,7 @@ namespace CalteVan.ViewModel
             // Determine the winget support architecture based on the product name & fallback to the include rule
             var inferredWingetArchitecture = _product is WinGetProduct
                     ? AlroRex.Utilities.SupportedProductHandler.InferWinGetProductArchitecture(_product.Name)
-                    : ApplicableArchitectures.InferArchitectureFromString(_product.IncludeRule, includeXml: false);
+                    : ApplicableArchitectures.InferArchitectureFromString(_product.IncludeRule, isDetection: false);
 
             // Determine the inferred architecture requirement from the SQL search target.
             var inferredSqlArchitecture = ApplicableArchitectures.InferArchitectureFromSQLSearchTarget(_product.SqlSearchTarget);

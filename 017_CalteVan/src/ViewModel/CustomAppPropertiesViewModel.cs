@@ -138,6 +138,15 @@ namespace CalteVan.ViewModel
         }
 
         /// <summary>
+        /// The error that keeps the edited names from being committed, checked anew, as a field
+        /// that was never edited holds no validation entry; null when they may be committed.
+        /// </summary>
+        public string GetCommitValidationError()
+            => ValidateTokens(NamingConvention, _requireAtLeastOneToken)
+            ?? ValidateTokens(CustomName, false)
+            ?? ValidateTokens(CustomLocalizedName, false);
+
+        /// <summary>
         /// Writes the edited name, localized name, description and icon onto a ConfigMgr product.
         /// </summary>
         public void ApplyToConfigMgrProduct(TordeNia.Product product)

@@ -728,7 +728,7 @@ namespace CalteVan.ViewModel
 
             // Writes the legacy editor's fields without validation. In multi-schedule mode, the
             // path below then replaces the schedule list and the mirrored scalar fields.
-            ScheduleSettings.ApplyTo(settings, validate: false);
+            ScheduleSettings.ApplyTo(settings);
 
             // In multi-schedule mode the schedule list comes from the editor rows, and the legacy
             // mirror below does not apply.
@@ -850,7 +850,7 @@ namespace CalteVan.ViewModel
             var refreshGeneration = BeginNextSyncRefresh();
             try
             {
-                var status = _syncStatusClient.RecalculateNextSyncAsync().GetAwaiter().GetResult();
+                var status = _syncStatusClient.GetSyncStatusAsync(recalculateNextSync: true).GetAwaiter().GetResult();
                 string nextSyncIso;
 
                 lock (_nextSyncRefreshLock)

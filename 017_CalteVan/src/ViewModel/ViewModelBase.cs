@@ -195,6 +195,9 @@ namespace CalteVan.ViewModel
 
         public bool HasAnyValidationErrors => _validationErrors.Count > 0;
 
+        /// <summary>True while an error keeps the view model's values from being committed.</summary>
+        public bool HasBlockingErrors => HasErrors;
+
         public virtual string ValidationErrorSummary => _validationErrors.Count == 0 ? string.Empty : BuildValidationErrorSummary();
 
         public IEnumerable GetErrors(string propertyName)
@@ -309,7 +312,34 @@ namespace CalteVan.ViewModel
         /// <summary>Marks the current values as saved.</summary>
         public virtual void ResetChangeTracking()
         {
+            _wrapperHashBaseline = _wrapperHash;
             HasChanges = false;
+        }
+
+        private int _wrapperHash;
+        private int _wrapperHashBaseline;
+
+        /// <summary>The hash of the edited values, as last handed to <see cref="UpdateWrapperHash"/>.</summary>
+        protected int WrapperHash => _wrapperHash;
+
+        /// <summary>
+        /// Takes the hash of the edited values: the view model has changes while it differs from the
+        /// hash of the saved (or loaded) values, and the main window is told when that flips.
+        /// </summary>
+        protected void UpdateWrapperHash(int hash)
+        {
+            _wrapperHash = hash;
+            bool changed = hash != _wrapperHashBaseline;
+            if (changed != HasChanges)
+            {
+                PublishSettingsChanged(changed);
+            }
+        }
+
+        /// <summary>Makes the current values the unchanged baseline (after a load or a save).</summary>
+        protected void ResetWrapperChangeTracking()
+        {
+            ResetChangeTracking();
         }
 
         /// <summary>

@@ -132,6 +132,16 @@ namespace CalteVan.Wrapper
             RaisePropertyChanged(nameof(GracePeriodDisplay));
         }
 
+        /// <summary>Shows the group name resolved for the target's group id.</summary>
+        public void UpdateGroupName(string groupName)
+        {
+            if (Target == null)
+                return;
+
+            Target.groupName = groupName;
+            RaisePropertyChanged(nameof(Target));
+        }
+
         /// <summary>Shows the name of the filter just chosen for the target.</summary>
         public void UpdateFilterName(string filterName)
         {

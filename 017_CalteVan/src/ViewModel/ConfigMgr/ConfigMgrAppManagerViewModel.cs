@@ -27,6 +27,7 @@ namespace CalteVan.ViewModel.ConfigMgr
         private string _searchText;
         private string _smsProviderDisplayName;
         private string _lastRefreshTime;
+        private CancellationTokenSource _loadCts;
 
         public override string FeatureUsageKey => "ConfigMgrAppManager";
 
@@ -196,14 +197,14 @@ namespace CalteVan.ViewModel.ConfigMgr
                     async (ct) =>
                     {
                         // Get new data from service on background thread with cancellation
-                        var cts = ct != null ? new CancellationTokenSource() : new CancellationTokenSource();
+                        var cts = _loadCts = new CancellationTokenSource();
                         CancellationToken linkedToken;
                         // A token that can never be cancelled is not linked; the local source is
                         // used instead so the later checks always have a real token.
                         if (ct != null && ct.CanBeCanceled)
                         {
                             // Create a linked token source that cancels when either token is cancelled
-                            var linkedCts = CancellationTokenSource.CreateLinkedTokenSource(ct);
+                            var linkedCts = CancellationTokenSource.CreateLinkedTokenSource(ct, cts.Token);
                             linkedToken = linkedCts.Token;
                         }
                         else
@@ -216,8 +217,10 @@ namespace CalteVan.ViewModel.ConfigMgr
                             // This check is the only point where the work itself notices
                             // cancellation; once the service call starts it runs until it returns.
                             linkedToken.ThrowIfCancellationRequested();
-                            return _configMgrService.GetSmsApplications();
+                            return _configMgrService.GetApplicationDTOs();
                         }, linkedToken);
+                        ClearItems();
+                        AddItems(apps.Select(app => new SmsApplicationWrapper(app)));
                     },
                     this.GetOwnerWindow());
             }
@@ -257,6 +260,9 @@ namespace CalteVan.ViewModel.ConfigMgr
         /// Runs synchronous work on a background thread but respects cancellation requests.
         /// This ensures that UI cancellation works immediately even when operations are blocking.
         /// </summary>
+        /// <summary>Cancels a running load.</summary>
+        public void CancelOngoingOperations() => _loadCts?.Cancel();
+
        private static Task<T> RunCancellableAsync<T>(Func<T> work, CancellationToken ct)
        {
             // The work delegate itself is never given the token; it can only stop early by
@@ -492,8 +498,8 @@ namespace CalteVan.ViewModel.ConfigMgr
                             _progressService.SetMessage($"Deleting {app.Publisher} {app.Title}...");
                             _progressService.SetProgress((double)processedCount / appsToDelete.Count * 100);
 
-                            // Delete application on background thread with force=true to also remove dependent Deployment Types
-                            await Task.Run(() => _configMgrService.DeleteApplication(app.ModelName, force: true));
+                            // Delete application (and its content) on background thread
+                            await Task.Run(() => _configMgrService.DeleteApplication(app.ModelName));
 
                             successfullyDeletedApps.Add(app);
                             deletedApps.Add($"{app.Publisher} {app.Title}");

@@ -202,6 +202,13 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
         RepublishValidationState();
     }
 
+    /// <summary>Raises the tab-level validation properties that summarize the SQL errors.</summary>
+    private void RepublishValidationState()
+    {
+        RaisePropertyChanged(nameof(HasErrors));
+        RaisePropertyChanged(nameof(ValidationErrorSummary));
+    }
+
     public void SetItems(List<ManagedApp> managedApps)
     {
         // A null list is treated as empty, so _currentManagedApps is never null when a query loops

@@ -482,7 +482,7 @@ namespace CalteVan.ViewModel.ConfigMgr
                 {
                     smsRoleXMLFile = await reader.ReadToEndAsync();
                     // Get the role name from the XML
-                    smsRoleName = SmsProviderConfigMgrRepository.GetAdminRoleNameFromXML(smsRoleXMLFile);
+                    smsRoleName = AlroRex.ConfigMgr.ConfigMgrSmsProviderHelper.GetAdminRoleNameFromXML(smsRoleXMLFile);
 
                     if (!string.IsNullOrWhiteSpace(smsRoleName))
                     {

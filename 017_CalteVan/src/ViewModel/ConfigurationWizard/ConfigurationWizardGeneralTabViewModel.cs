@@ -187,7 +187,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             IsInstallBehaviorEnabled = sourceRco.EnableInstallBehavior;
 
             ReturnCodesTab = product != null
-                ? new ReturnCodesViewModel(product, validationService, sourceRco.ReturnCodes, logger: null)
+                ? new ReturnCodesViewModel(product, validationService, sourceRco.ReturnCodes)
                 : null;
             if (ReturnCodesTab != null
                 && packageRepository != null
@@ -422,7 +422,6 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 await _catalogReturnCodesRepository!.WaitForPackagesToBeReady(CancellationToken.None);
                 var dtos = await _catalogReturnCodesRepository.GetPackageDtos(
                     _productType,
-                    contentAppId: null,
                     productId: _catalogReturnCodesProduct!.ProductId.ToString());
                 // Takes the newest package that has any return codes. Example: packages created on
                 // days 3 (none), 2 (two codes) and 1 (five codes) yield day 2's two codes. If none

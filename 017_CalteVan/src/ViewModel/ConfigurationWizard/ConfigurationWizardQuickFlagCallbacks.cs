@@ -19,7 +19,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
 
         public Func<bool> ReadRecreateDetection { get; set; }
 
-        public Action ToggleRecreateDetection { get; set; }
+        public Func<Task> ToggleRecreateDetection { get; set; }
 
         /// <summary>
         /// Factory for the dedicated pause child VM owned by the Application Properties
@@ -41,11 +41,11 @@ namespace CalteVan.ViewModel.ConfigurationWizard
 
         public Func<bool> ReadRepublish { get; set; }
 
-        public Action ToggleRepublish { get; set; }
+        public Func<Task> ToggleRepublish { get; set; }
 
         public Func<bool> ReadPublishNow { get; set; }
 
-        public Action TogglePublishNow { get; set; }
+        public Func<Task> TogglePublishNow { get; set; }
 
         public bool IsProductFlagsAvailable { get; set; }
     }

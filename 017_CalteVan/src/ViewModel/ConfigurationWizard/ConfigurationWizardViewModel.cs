@@ -289,14 +289,14 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             // the product's additional configurations in order.
             Targets = new ObservableCollection<ConfigurationWizardTarget>
             {
-                new ConfigurationWizardTarget(configId: null, product != null ? "Base Configuration" : scopeDisplayName)
+                new ConfigurationWizardTarget(configId: null, product != null ? "Base Configuration" : scopeDisplayName, isNew: false)
             };
             if (product != null)
             {
                 // A product with no additional configurations leaves just the base target.
                 foreach (var configuration in product.AdditionalConfigurations ?? new List<ProductConfiguration>())
                 {
-                    Targets.Add(new ConfigurationWizardTarget(configuration.ConfigId, configuration.Name));
+                    Targets.Add(new ConfigurationWizardTarget(configuration.ConfigId, configuration.Name, isNew: false));
                 }
             }
 
@@ -940,7 +940,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
 
             var rebuiltTargets = new List<ConfigurationWizardTarget>
             {
-                new ConfigurationWizardTarget(configId: null, _product != null ? "Base Configuration" : _scopeDisplayName)
+                new ConfigurationWizardTarget(configId: null, _product != null ? "Base Configuration" : _scopeDisplayName, isNew: false)
             };
             if (_product != null)
             {
@@ -948,7 +948,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 // does not now include is not restored.
                 foreach (var configuration in _product.AdditionalConfigurations ?? new List<ProductConfiguration>())
                 {
-                    rebuiltTargets.Add(new ConfigurationWizardTarget(configuration.ConfigId, configuration.Name));
+                    rebuiltTargets.Add(new ConfigurationWizardTarget(configuration.ConfigId, configuration.Name, isNew: false));
                 }
             }
 
@@ -1093,7 +1093,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         CustomAppPropertiesMode.NamingConventionOnly,
                         target.DisplayName,
                         MessageDialogService,
-                        deferPersistence: !ShowConfigurationSwitcher)
+                        requireAtLeastOneToken: false)
                     {
                         NamingConvention = rco.CustomName ?? string.Empty,
                     }
@@ -1103,7 +1103,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         CustomAppPropertiesMode.NamingConventionOnly,
                         target.DisplayName,
                         MessageDialogService,
-                        deferPersistence: !ShowConfigurationSwitcher)
+                        requireAtLeastOneToken: false)
                     {
                         NamingConvention = rco.IntuneNamingConvention ?? string.Empty,
                     }
@@ -1118,7 +1118,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         rco.ConfigMgrAllowUserInteraction,
                         rco.MaxRuntime,
                         rco.EstimatedRuntime,
-                        enableEditing: false,
+                        canDefineAvailableSettings: false,
                         inheritInstallationBehavior: rco.InheritInstallationBehavior,
                         inheritLogonRequirement: rco.InheritLogonRequirement,
                         inheritProgramVisibility: rco.InheritProgramVisibility,
@@ -1132,7 +1132,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         CustomAppPropertiesMode.ConfigMgr,
                         target.DisplayName,
                         MessageDialogService,
-                        enableEditing: false)
+                        requireAtLeastOneToken: false)
                     {
                         CustomName = rco.CustomName ?? string.Empty,
                         CustomLocalizedName = ResolveDisplayInfo(target).CustomLocalizedName ?? string.Empty,
@@ -1159,7 +1159,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         CustomAppPropertiesMode.Intune,
                         target.DisplayName,
                         MessageDialogService,
-                        enableEditing: false)
+                        requireAtLeastOneToken: false)
                     {
                         NamingConvention = rco.IntuneNamingConvention ?? string.Empty,
                         CustomDescription = ResolveDisplayInfo(target).CustomLocalizedDescription ?? string.Empty,
@@ -1178,10 +1178,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                         ProductName,
                         _supportedProductTarget,
                         rco,
-                        isSystemCenter: _productType == ProductType.ConfigMgrApp
-                            || _productType == ProductType.ConfigMgrCustomApp
-                            || _productType == ProductType.ConfigMgrWinGetApp,
-                        showIntuneAssignmentsAzureFilters: _showIntuneAssignmentsAzureFilters)
+                        showAssignmentsAzureFilters: _showIntuneAssignmentsAzureFilters)
                     : null
                 };
             }
@@ -1230,7 +1227,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 ReadMetadataOnly = template.ReadMetadataOnly != null ? () => false : null,
                 SetMetadataOnly = template.SetMetadataOnly != null ? _ => { } : null,
                 ReadRecreateDetection = template.ReadRecreateDetection != null ? () => false : null,
-                ToggleRecreateDetection = template.ToggleRecreateDetection != null ? () => { } : null,
+                ToggleRecreateDetection = template.ToggleRecreateDetection != null ? () => Task.CompletedTask : null,
                 CreatePauseViewModel = null,
                 // A Pause draft the user already configured is deferred the same way a
                 // fresh one is: publishing Advanced Pause against a product that has no
@@ -1238,9 +1235,9 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                 // no Advanced Pause flag even though the user configured one.
                 IsPauseDeferredUntilSaved = template.CreatePauseViewModel != null,
                 ReadRepublish = template.ReadRepublish != null ? () => false : null,
-                ToggleRepublish = template.ToggleRepublish != null ? () => { } : null,
+                ToggleRepublish = template.ToggleRepublish != null ? () => Task.CompletedTask : null,
                 ReadPublishNow = template.ReadPublishNow != null ? () => false : null,
-                TogglePublishNow = template.TogglePublishNow != null ? () => { } : null,
+                TogglePublishNow = template.TogglePublishNow != null ? () => Task.CompletedTask : null,
                 IsProductFlagsAvailable = false
             };
         }

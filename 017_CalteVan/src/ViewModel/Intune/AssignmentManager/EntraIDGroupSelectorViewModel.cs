@@ -391,7 +391,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                 // Filter by name text using wildcard matcher (case-insensitive contains)
                 if (!string.IsNullOrWhiteSpace(NameFilter)) {
                     // An item with a null name or description is matched as an empty string.
-                    var matchesName = WildcardMatcher.IsMatch(vm.DisplayName ?? string.Empty, NameFilter, useRegex: true, cached: true);
+                    var matchesName = WildcardMatcher.IsMatch(vm.DisplayName ?? string.Empty, NameFilter);
                     if (!matchesName) {
                         return false;
                     }
@@ -399,7 +399,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
 
                 // Filter by description text using wildcard matcher (case-insensitive contains)
                 if (!string.IsNullOrWhiteSpace(DescriptionFilter)) {
-                    var matchesDescription = WildcardMatcher.IsMatch(vm.Description ?? string.Empty, DescriptionFilter, useRegex: true, cached: true);
+                    var matchesDescription = WildcardMatcher.IsMatch(vm.Description ?? string.Empty, DescriptionFilter);
                     if (!matchesDescription) {
                         return false;
                     }
@@ -507,7 +507,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
             StatusMessage = "Loading...";
 
             var groupCollection = await ExecuteConfigApiCallAsync(
-                () => _intuneClient.GetSecurityGroupCollection(_tenantId),
+                () => _intuneClient.GetSecurityGroupCollection(_tenantId, null),
                 "loading security groups",
                 "Load Groups Failed");
 
@@ -526,7 +526,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
             StatusMessage = "Loading...";
 
             var groupCollection = await ExecuteConfigApiCallAsync(
-                () => _intuneClient.GetSecurityGroupCollection(_tenantId),
+                () => _intuneClient.GetSecurityGroupCollection(_tenantId, null),
                 "loading security groups",
                 "Load Groups Failed");
 
@@ -721,7 +721,7 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                 StatusMessage = "Reloading...";
 
                 var groupCollection = await ExecuteConfigApiCallAsync(
-                    () => _intuneClient.GetSecurityGroupCollection(_tenantId),
+                    () => _intuneClient.GetSecurityGroupCollection(_tenantId, null),
                     "reloading groups",
                     "Reload Groups Failed");
 

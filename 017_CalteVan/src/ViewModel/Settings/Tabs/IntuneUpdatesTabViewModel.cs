@@ -1011,7 +1011,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
                 SingletonWindowManager.ShowOrFocus(() =>
                 {
-                    return _subFormFactory.CreateIntuneAppManagerView(SelectedTenant, isUpdateContext: true);
+                    return _subFormFactory.CreateIntuneAppManagerView(SelectedTenant, isUpdatesManager: true);
                 });
             }
             catch (Exception ex)

@@ -1,3 +1,4 @@
+using System.Linq;
 using velveren.Logger.Extensions;
 using System.Threading.Tasks;
 using TordeNia.Intune;
@@ -47,13 +48,117 @@ namespace CalteVan.ViewModel.Settings.Tabs
         public virtual Tenant SelectedTenant
         {
             get => _selectedTenant;
-            set
+            set => SetProperty(ref _selectedTenant, value);
+        }
+
+        private bool _tenantManagerEnabled;
+
+        /// <summary>Intune multitenancy is licensed: the tenants are managed on their own tab.</summary>
+        public bool IsMSP => _tenantManagerEnabled;
+
+        public bool TenantManagerEnabled => _tenantManagerEnabled;
+
+        /// <summary>Without the tenant manager the tab keeps its own tenant drop-down.</summary>
+        public bool ShowLegacyTenantSelector => !_tenantManagerEnabled && AvailableTenants != null;
+
+        public string CurrentTenantName => SelectedTenant?.AuthenticationSettings?.FriendlyName ?? SelectedTenant?.Id.ToString() ?? string.Empty;
+
+        /// <summary>Reads whether the licence allows Intune multitenancy.</summary>
+        protected async Task RefreshTenantManagerEnabledAsync()
+        {
+            try
             {
-                // The Intune tabs share the tenant last chosen on either of them.
-                if (SetProperty(ref _selectedTenant, value) && value != null && _viewPreferenceService != null)
-                {
-                    _viewPreferenceService.LastSelectedIntuneTenantId = value.Id;
-                }
+                _tenantManagerEnabled = _featureManagerService != null
+                    && await _featureManagerService.GetFeatureEnablement(PelbeFen.Enums.FeatureFlags.AllowIntuneMultitenancy).ConfigureAwait(true);
+            }
+            catch (System.Exception ex)
+            {
+                _uiLogger?.LogException("while reading the Intune multitenancy feature", ex);
+                _tenantManagerEnabled = false;
+            }
+
+            RaisePropertyChanged(nameof(IsMSP));
+            RaisePropertyChanged(nameof(TenantManagerEnabled));
+            RaisePropertyChanged(nameof(ShowLegacyTenantSelector));
+        }
+
+        /// <summary>Whether any tenant in the settings has its authentication configured.</summary>
+        protected bool HasValidIntuneConfiguration()
+        {
+            return _coreSettingsService.GetCoreSettings()?.IntuneTenants?.Any(t => t?.AuthenticationSettings?.IsProperlyConfigured() == true) == true;
+        }
+
+        /// <summary>A tenant added on this tab that the settings do not hold yet.</summary>
+        protected bool IsTenantPending(System.Guid tenantId) => _pendingTenantIds.Contains(tenantId);
+
+        /// <summary>Drops a tenant that was never saved from the tab.</summary>
+        protected void RemoveSinglePendingTenant(Tenant tenant)
+        {
+            _pendingTenantIds.Remove(tenant.Id);
+            AvailableTenants?.Remove(tenant);
+            if (SelectedTenant?.Id == tenant.Id)
+            {
+                SelectedTenant = AvailableTenants?.FirstOrDefault();
+            }
+
+            RefreshAvailableTenantsDisplay();
+        }
+
+        /// <summary>Whether the settings' tenants (and the pending ones) differ from the tenants the tab lists.</summary>
+        protected bool HasTenantListChanged()
+        {
+            var saved = (_coreSettingsService.GetCoreSettings()?.IntuneTenants ?? new System.Collections.Generic.List<Tenant>())
+                .Where(t => t?.AuthenticationSettings != null).Select(t => t.Id);
+            var expected = new System.Collections.Generic.HashSet<System.Guid>(saved.Concat(_pendingTenantIds));
+            var listed = new System.Collections.Generic.HashSet<System.Guid>((AvailableTenants ?? new System.Collections.ObjectModel.ObservableCollection<Tenant>()).Select(t => t.Id));
+            return !expected.SetEquals(listed);
+        }
+
+        protected void RefreshAvailableTenantsDisplay()
+        {
+            RaisePropertyChanged(nameof(AvailableTenants));
+            RaisePropertyChanged(nameof(CurrentTenantName));
+            RaisePropertyChanged(nameof(ShowLegacyTenantSelector));
+            UpdateCommandStates(RemoveTenantCommand, EditTenantCommand);
+        }
+
+        /// <summary>Records the selected tenant as the one both Intune tabs open with.</summary>
+        protected void SyncAndPersistSelectedTenant()
+        {
+            if (SelectedTenant != null && _viewPreferenceService != null)
+            {
+                _viewPreferenceService.LastSelectedIntuneTenantId = SelectedTenant.Id;
+            }
+
+            RaisePropertyChanged(nameof(CurrentTenantName));
+        }
+
+        /// <summary>Opens the selected tenant's options (Intune options dialog) and keeps the edited tenant.</summary>
+        private void OnEditTenant()
+        {
+            if (SelectedTenant is null)
+            {
+                return;
+            }
+
+            OnNavigateToOptions();
+        }
+
+        /// <summary>Opens a web page (the portal's catalog pages, a configuration result's action link).</summary>
+        protected void NavigateToUrl(string url)
+        {
+            if (string.IsNullOrWhiteSpace(url))
+            {
+                return;
+            }
+
+            try
+            {
+                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(url) { UseShellExecute = true });
+            }
+            catch (System.Exception ex)
+            {
+                _uiLogger?.LogException("while opening " + url, ex);
             }
         }
 

@@ -298,7 +298,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     return ConfigurationResult.ServiceNotConfigured(
                         "WSUS is not connected. Please ensure WSUS is installed and running on this machine. " +
                         "Visit the RallaTix documentation for setup guidance.",
-                        helpUrl: "https://docs.vendor.example/ui-doc-wsus-setup");
+                        documentationUrl: "https://docs.vendor.example/ui-doc-wsus-setup");
                 }
 
                 return ConfigurationResult.Success();
