@@ -41,7 +41,7 @@ namespace CalteVan.DI
             // share view model state. Their constructor dependencies must also be registered in
             // this container. If one is missing, resolution fails when the view model is
             // requested, not here at registration.
-            services.AddTransient<CertificateManagementViewModel>();
+            services.AddTransient<ViewModel.Certificates.CertificateOptionsViewModel>();
             services.AddTransient<WsusOptionsViewModel>();
             services.AddTransient<BaseInstallOptionsViewModel>();
             services.AddTransient<SmsProviderConnectionViewModel>();

@@ -32,7 +32,9 @@ public enum AppTheme
     Homesick,
     Magic,
 
-    Windows31
+    Windows31,
+    LightHA,
+    DarkHA
 }
 
 public interface IThemeService

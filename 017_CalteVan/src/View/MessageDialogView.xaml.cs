@@ -1,5 +1,6 @@
 using CalteVan.UIResources;
 using CalteVan.ViewModel;
+using System.Windows;
 using System.Windows.Automation.Peers;
 using System.Windows.Controls;
 using System.Windows.Input;

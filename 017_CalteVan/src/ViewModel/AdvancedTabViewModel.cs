@@ -130,7 +130,7 @@ namespace CalteVan.ViewModel
 
             LocalContentListDialogViewModel viewModel = new LocalContentListDialogViewModel(this.LoggerFactory);
 
-            InformationDialogView dialog = new InformationDialogView(viewModel, LoggerFactory, IsDialogOpenEvent);
+            InformationDialogView dialog = new InformationDialogView();
             dialog.DataContext = viewModel;
             if (Owner != null)
                 dialog.Owner = Owner;
@@ -148,7 +148,9 @@ namespace CalteVan.ViewModel
 
             dialog.ContentRendered += OnContentRendered;
 
+            IsDialogOpenEvent(true);
             dialog.ShowDialog();
+            IsDialogOpenEvent(false);
         }
 
         private async Task LoadLocalContentAsync(InformationDialogView dialog, LocalContentListDialogViewModel viewModel)
@@ -180,7 +182,7 @@ namespace CalteVan.ViewModel
 
             CalteVan.ViewModel.Settings.Advanced.AdditionalContentInventoryViewModel viewModel = new CalteVan.ViewModel.Settings.Advanced.AdditionalContentInventoryViewModel(this.LoggerFactory, this._cancellationToken);
 
-            CalteVan.View.Settings.Advanced.AdditionalContentInventoryWindow dialog = new CalteVan.View.Settings.Advanced.AdditionalContentInventoryWindow(viewModel, LoggerFactory, IsDialogOpenEvent);
+            CalteVan.View.Settings.Advanced.AdditionalContentInventoryWindow dialog = new CalteVan.View.Settings.Advanced.AdditionalContentInventoryWindow();
             dialog.DataContext = viewModel;
             if (Owner != null)
                 dialog.Owner = Owner;
@@ -193,7 +195,9 @@ namespace CalteVan.ViewModel
 
             dialog.ContentRendered += OnContentRendered;
 
+            IsDialogOpenEvent(true);
             dialog.ShowDialog();
+            IsDialogOpenEvent(false);
         }
 
         private async Task LoadAdditionalContentInventoryAsync(CalteVan.View.Settings.Advanced.AdditionalContentInventoryWindow dialog, CalteVan.ViewModel.Settings.Advanced.AdditionalContentInventoryViewModel viewModel)

@@ -45,14 +45,14 @@ namespace CalteVan.ViewModel
             var rule = (IntuneADRFilterValue)obj;
             // A new exclusion list is built on every filter call, once per item each time the view
             // refreshes.
-            var excludeMe = new List<WsusPackageUpdateClassification>
+            var excludeMe = new List<string>
             {
-                WsusPackageUpdateClassification.All,
-                WsusPackageUpdateClassification.None,
-                WsusPackageUpdateClassification.ExcludeStandardProductUpdates
+                "All",
+                "None",
+                "ExcludeStandardProductUpdates"
             };
 
-            return !(rule.Value is WsusPackageUpdateClassification classification && excludeMe.Contains(classification));
+            return !(rule.Value is WsusPackageUpdateClassification classification && excludeMe.Contains(classification.ToString()));
         }
     }
 }

@@ -201,8 +201,7 @@ namespace CalteVan.ViewModel
 					ValidateButtonEnabled = !string.IsNullOrWhiteSpace(value);
 					// Update trial catalog availability
 					RaisePropertyChanged(nameof(IsTrialCatalogAvailable));
-					// Key edits are flagged as license-affecting; the trial toggle below is not.
-					PublishSettingsChanged(affectsLicense: true);
+					PublishSettingsChanged();
 				}
 			}
 		}
@@ -255,7 +254,7 @@ namespace CalteVan.ViewModel
 			{
 				if (SetProperty(ref _useTrialCatalog, value))
 				{
-					PublishSettingsChanged(affectsLicense: false);
+					PublishSettingsChanged();
 				}
 			}
 		}

@@ -284,7 +284,7 @@ namespace CalteVan.View.Controls
             // Get the current AllVendors value from the ViewModel and build menu items
             var viewModel = this.DataContext as ProductGridBindingViewModel;
             // Without a view model, the callback receives the literal "AllProducts".
-            var allVendorsCommand = viewModel?.AllVendors ?? "AllProducts";
+            object allVendorsCommand = (object)viewModel?.AllVendors ?? "AllProducts";
             this.BuildContextMenuCallback(allVendorsCommand, false, EffectivePackageSource);
 
             // Bind menu to current context menu items
@@ -433,7 +433,7 @@ namespace CalteVan.View.Controls
             }
             catch (Exception ex)
             {
-                Services.AccessibleMessageBoxService.ShowError(
+                CalteVan.Services.AccessibleMessageBoxService.ShowError(
                     $"Failed to open link: {ex.Message}",
                     "Error");
             }

@@ -337,7 +337,7 @@ namespace CalteVan.View.Controls
                 }
                 catch (Exception ex)
                 {
-                    AccessibleMessageBoxService.ShowError($"Failed to open link: {ex.Message}");
+                    AccessibleMessageBoxService.ShowError($"Failed to open link: {ex.Message}", "Error");
                 }
             }
         }

@@ -112,7 +112,7 @@ namespace CalteVan.View.Settings
             try
             {
                 // Verify service is running before allowing settings to open
-                if (!await _serviceAvailabilityChecker.IsServiceRunningAsync(showErrorMessage: true))
+                if (!await _serviceAvailabilityChecker.IsServiceRunningAsync(showMessageOnFailure: true))
                 {
                     // This close goes through OnClosing and OnClosed like any other, and
                     // navigation is never set up.
@@ -120,7 +120,7 @@ namespace CalteVan.View.Settings
                     return;
                 }
 
-                if (!await _serviceAvailabilityChecker.AreWsusAdministrationToolsInstalledAsync(showErrorMessage: true))
+                if (!await _serviceAvailabilityChecker.AreWsusAdministrationToolsInstalledAsync(showMessageOnFailure: true))
                 {
                     // A missing WSUS prerequisite only marks the view model; the window still
                     // opens.

@@ -692,8 +692,8 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
                 }
                 view = _subFormFactory.CreateIntuneManagedDeviceView(
                     _currentTenant.Id, managedApp.ApplicationName,
-                    managedApps: null, showAllAppVersions: false,
-                    deviceAppInstances: distinctInstances);
+                    managedApps: null,
+                    prepopulatedData: distinctInstances);
             }
             else if (managedApp.Model.DetectedApps is { Count: > 0 } detectedApps
                 && detectedApps.All(d => d is AppInventoryRowDataItem a && !string.IsNullOrEmpty(a.deviceName)))
@@ -719,15 +719,15 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
 
                 view = _subFormFactory.CreateIntuneManagedDeviceView(
                     _currentTenant.Id, managedApp.ApplicationName,
-                    managedApps: null, showAllAppVersions: false,
-                    deviceAppInstances: fromRows);
+                    managedApps: null,
+                    prepopulatedData: fromRows);
             }
             else
             {
                 // With no device-level data, the dialog shows the managed app itself with all
                 // versions.
                 view = _subFormFactory.CreateIntuneManagedDeviceView(
-                    _currentTenant.Id, managedApp.ApplicationName, [managedApp.Model], showAllAppVersions: true);
+                    _currentTenant.Id, managedApp.ApplicationName, [managedApp.Model]);
             }
         }
         catch (Exception ex)
@@ -737,7 +737,7 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
             // If loading fails, the same whole-app view is still opened instead of an error, so
             // the drill-down always shows a dialog.
             view = _subFormFactory.CreateIntuneManagedDeviceView(
-                _currentTenant.Id, managedApp.ApplicationName, [managedApp.Model], showAllAppVersions: true);
+                _currentTenant.Id, managedApp.ApplicationName, [managedApp.Model]);
         }
         finally
         {

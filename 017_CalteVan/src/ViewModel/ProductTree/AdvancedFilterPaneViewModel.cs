@@ -202,10 +202,19 @@ namespace CalteVan.ViewModel.ProductTree
             }
         }
 
-        /// <summary>Sets the tree's vendors and builds the index again.</summary>
-        public void SetVendors(IList<Vendor> vendors, bool emitRefresh)
+        /// <summary>
+        /// Sets the tree's vendors and builds the index again; resetState clears the filter
+        /// criteria and the chosen preset first.
+        /// </summary>
+        public void SetVendors(IList<Vendor> vendors, bool emitRefresh = false, bool resetState = false)
         {
             _vendors = vendors ?? new List<Vendor>();
+            if (resetState)
+            {
+                Criteria.Clear();
+                _selectedSavedFilter = NoPreset;
+                RaisePropertyChanged(nameof(SelectedSavedFilter));
+            }
             RebuildFilterIndexFromLiveState();
             if (emitRefresh)
             {

@@ -92,7 +92,7 @@ namespace CalteVan.ViewModel.Settings
                 {
                     // Another session replaced the settings since they were loaded:
                     // offer an in-place reload instead of a generic failure.
-                    if (result != null && result.FailureKind == SettingsSaveFailureKind.AnotherUserChangedSettings)
+                    if (result != null && result.FailureKind == SettingsSaveFailureKind.Conflict)
                     {
                         _uiLogger?.LogWarning(result.ToLogString());
 

@@ -258,7 +258,7 @@ public partial class MainSettingsWindowViewModel : ViewModelBase
             {
                 // Another session saved first. The in-memory VMs hold stale values,
                 // so offer a reload of the latest settings instead of a retry.
-                if (saveResult?.FailureKind == SettingsSaveFailureKind.ConflictAfterRetries)
+                if (saveResult?.FailureKind == SettingsSaveFailureKind.Conflict)
                 {
                     _uiLogger?.LogWarning(saveResult.ToLogString());
 

@@ -1179,7 +1179,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // events with the same state do not mark the settings as dirty.
             bool changed = ApplySingleProductSelectionInternal(e.ProductId, e.IsSelected);
             if (changed)
-                PublishSettingsChangedInternal(syncForm: true);
+                PublishSettingsChangedInternal(true);
         }
 
         /// <summary>

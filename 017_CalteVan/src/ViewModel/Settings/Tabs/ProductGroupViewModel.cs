@@ -40,7 +40,20 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         public bool HasMultipleVariants => Variants.Count > 1;
 
-        public bool IsAnySelected => Variants.Any(v => v.Selected != false);
+        /// <summary>True while a variant is (partly) selected; setting it selects or clears every variant.</summary>
+        public bool? IsAnySelected
+        {
+            get => Variants.Any(v => v.Selected != false);
+            set
+            {
+                foreach (ProductWrapper variant in Variants)
+                {
+                    variant.Selected = value;
+                }
+
+                RaisePropertyChanged();
+            }
+        }
 
         public bool IsExpired => Variants.Any(v => v.IsExpired);
 

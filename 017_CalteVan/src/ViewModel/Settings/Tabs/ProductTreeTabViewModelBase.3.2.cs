@@ -26,7 +26,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         /// </summary>
         public async Task RefreshDataAsync()
         {
-            using (ProgressService.Show())
+            using (ProgressService.Show(new ProgressOptions()))
             {
             try
             {
@@ -519,9 +519,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private static bool IsFlagBasedAction(ProductTreeContextMenuAction action)
         {
-            return action == ProductTreeContextMenuAction.ExcludeFromAutoEnroll
-                || action == ProductTreeContextMenuAction.IgnoreProduct
-                || action == ProductTreeContextMenuAction.RunBeforeInstall;
+            return action == ProductTreeContextMenuAction.ExcludeFromAutoEnroll;
         }
 
         private void RefreshContextMenuForFlagUpdate(object selectedItem, PackageSource packageSource)
@@ -658,7 +656,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                             product.NotifyExcludedFromAutoEnrollChanged();
                             // Selection is re-applied from Model.Enabled, because the exclusion
                             // change may have altered the enabled flag.
-                            product.SetIsSelected(product.Model.Enabled);
+                            product.SetIsSelected(product.Model.Enabled, updateParent: false);
                         }
                         vendor.VerifyCheckState();
                         // Notify the vendor wrapper as well.
@@ -676,7 +674,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                                 // A single product toggle is marked manual, unlike the vendor
                                 // cascade above. The parent vendor is notified so its aggregate
                                 // display updates.
-                                product.SetIsSelected(product.Model.Enabled, isManualSelection: true);
+                                product.SetIsSelected(product.Model.Enabled, updateParent: true);
                                 // Also bubble up to the parent vendor wrapper.
                                 vendor.NotifyExcludedFromAutoEnrollChanged();
                                 // This break only exits the product loop, so later vendors in the

@@ -247,19 +247,26 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 return;
             }
 
-            // The live enabled set counts ALL descendants (no scope flag) so a product wins if
-            // any configuration is checked.
-            filterViewModel.LiveEnabledProductIdsProvider = () =>
-                CollectSelectedProductIds(tree.UIComponents.GetRawProductsTree(includeConfigurations: true));
+            // The product wrappers of the tree as it is loaded now, read on each call.
+            IEnumerable<ProductWrapper> TreeProducts() =>
+                tree?.BindingViewModel?.AllVendors?.Vendors?.SelectMany(vendor => vendor.Products) ?? Enumerable.Empty<ProductWrapper>();
 
-            // The product type is captured at configuration time; the overlay and resolver are
-            // read on demand so a committed change is seen by the next RefreshFilter.
+            // The live enabled set counts ALL descendants (no scope flag) so a product wins if
+            // any configuration is checked (a partly checked product reads null, not false).
+            filterViewModel.LiveEnabledProductIdsProvider = () =>
+                new HashSet<Guid>(TreeProducts()
+                    .Where(product => product.Selected != false && product.Model.ProductId.HasValue)
+                    .Select(product => product.Model.ProductId.Value));
+
+            // The product type is captured at configuration time; the resolver is read on demand
+            // so a committed change is seen by the next RefreshFilter.
             var productType = tree?.ProductType ?? PrimaryProductType;
-            // Resolves per product id on each call: a pending overlay entry wins, otherwise the
-            // resolver runs. The tenant id is read per call too.
+            // Resolves per product id on each call: the resolver takes a pending overlay entry
+            // first (keyed by product type, tenant and the product id in "D" format, the same key
+            // SyncPendingAutoEnrollExclusion writes through). The tenant id is read per call too.
             filterViewModel.LiveRightClickOptionsProvider = productId =>
             {
-                Product rcoProduct = FindProductByIdInTree(tree?.TreeAccessor.ProductsTree, productId);
+                ProductWrapper rcoProduct = TreeProducts().FirstOrDefault(product => product.Model.ProductId == productId);
 
                 // No loaded Product -> an empty RightClickOptions.
                 if (rcoProduct == null)
@@ -267,22 +274,15 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     return new RightClickOptions();
                 }
 
-                // The overlay is keyed by product type and the product id in "D" format, the same
-                // key SyncPendingAutoEnrollExclusion writes through.
-                var perCallRcoOverlay = _rcoOverlay?.GetResolutionView(productType, productId.ToString("D"));
-                // Both sources are null-conditional, so the result is null when neither an overlay
-                // entry nor a resolver is available.
-                return perCallRcoOverlay ??
-                       _rcoResolver?.Resolve(
-                           productType,
-                           ResolutionContext.From(rcoProduct, tenantId: GetTenantId()));
+                return _rcoResolver?.ResolveForProduct(productType, GetTenantId(), productId,
+                    rcoProduct.Vendor?.Model?.Name, rcoProduct.Model.McpDefaultEnabled, rcoProduct.Vendor?.Model?.VendorId);
             };
 
             // One child (Group/Configuration) Product's RightClickOptions by id, looked up on the
             // loaded group product.
             filterViewModel.LiveConfigurationRightClickOptionsProvider = (groupProductId, configurationProductId) =>
-                FindProductByIdInTree(tree?.TreeAccessor.ProductsTree, groupProductId)?
-                    .RightClickOptions?.Configurations?.FirstOrDefault(configuration => configuration.ProductId == configurationProductId);
+                TreeProducts().FirstOrDefault(product => product.Model.ProductId == groupProductId)?.Model
+                    .AdditionalConfigurations?.FirstOrDefault(configuration => configuration.ConfigId == configurationProductId)?.RightClickOptions;
         }
 
         #endregion
@@ -466,7 +466,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             if (_productIdToVendorInfo != null &&
                 _productIdToVendorInfo.TryGetValue(productId, out var info))
             {
-                return info.vendorName;
+                return info.VendorName;
             }
 
             return null;
@@ -482,7 +482,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             if (_productIdToVendorInfo != null &&
                 _productIdToVendorInfo.TryGetValue(productId, out var info))
             {
-                return info.vendorId;
+                return info.VendorId;
             }
 
             return null;
@@ -496,7 +496,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // A null table or an unknown product counts as not enabled by default.
             return _productIdToVendorInfo != null &&
                    _productIdToVendorInfo.TryGetValue(productId, out var info) &&
-                   info.mcpDefaultEnabled;
+                   info.HasMcpDefault;
         }
 
         /// <summary>

@@ -526,7 +526,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     continue;
 
                 var product = FindProductForConfigurationFlush(pair.Key.ProductType, productId);
-                var configuration = product?.AdditionalConfigurations?.FirstOrDefault(config => config.ConfigurationId == configId);
+                var configuration = product?.AdditionalConfigurations?.FirstOrDefault(config => config.ConfigId == configId);
                 if (configuration != null)
                 {
                     // The overlay value is cloned so the configuration does not share an instance

@@ -98,7 +98,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 // WinGet or custom keep their catalog on the tree alone.
                 if (tree.ProductType == PrimaryProductType)
                 {
-                    SetVendorsInternal(vendorsWithValues);
+                    SetVendorsInternal(vendorsWithValues, skipFilterRebuild: true);
                 }
 
                 tree.BindingViewModel.RefreshAfterRebind();

@@ -116,11 +116,9 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                 // Create repository once
                 if (_customProductsRepository == null || _customProductsRepository is EmptySupportedVendorsRepository)
                 {
-                    _customProductsRepository = new SupportedVendorsRepository(
+                    _customProductsRepository = new MelviLio.SupportedVendorsRepository(
                         _customSupportedProductsClient,
-                        new CustomVendorFactory(),
-                        null,
-                        false);
+                        new CustomVendorFactory());
                 }
 
                 cancellationToken.ThrowIfCancellationRequested();

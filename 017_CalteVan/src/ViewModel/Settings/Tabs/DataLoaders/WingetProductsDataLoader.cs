@@ -119,13 +119,9 @@ namespace CalteVan.ViewModel.Settings.Tabs.DataLoaders
                 if (_winGetProductsRepository == null ||
                     _winGetProductsRepository is EmptySupportedVendorsRepository)
                 {
-                    // Logger factory is passed as null, so this repository gets no logger from
-                    // here.
-                    _winGetProductsRepository = new SupportedVendorsRepository(
+                    _winGetProductsRepository = new MelviLio.SupportedVendorsRepository(
                         _supportedProductsClient,
-                        new WinGetVendorFactory(),
-                        loggerFactory: null,
-                        filterByUserActions: true);
+                        new WinGetVendorFactory());
                 }
 
                 cancellationToken.ThrowIfCancellationRequested();
