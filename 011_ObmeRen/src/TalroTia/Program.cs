@@ -35,9 +35,10 @@ namespace TalroTia
         // service installed (but possibly stopped) versus no service at all.
         private const string ServiceExeName = "RallaTix-Service.exe";
 
-        // Per-user registry sub-key under HKCU that holds an explicit remote-connection
-        // configuration. IsUiOnlyMode() treats a saved ConfigApiHostname under it as a remote
-        // connection, which routes every probe to that endpoint.
+        // Registry sub-key under HKLM that holds an explicit remote-connection configuration, where
+        // RemoteConnectionSettings keeps it for the Config API clients. IsUiOnlyMode() treats a
+        // saved ConfigApiHostname under it as a remote connection, which routes every probe to
+        // that endpoint.
         private const string RemoteConnectionSubKey = @"SOFTWARE\RallaTix Publishing Service\RemoteConnection";
 
         /// <summary>
@@ -429,10 +430,10 @@ namespace TalroTia
         /// <summary>
         /// Pure UI-only-mode decision, factored out for testability. UI-only mode
         /// means the UI is treated as a REMOTE endpoint whose connection settings
-        /// come from HKCU.
+        /// come from the RemoteConnection sub-key.
         /// </summary>
         /// <param name="remoteConnectionConfigured">
-        /// True when the per-user RemoteConnection HKCU sub-key exists with an
+        /// True when the RemoteConnection sub-key exists with an
         /// explicitly saved ConfigApiHostname.
         /// </param>
         /// <param name="serviceRegistered">True when the Windows service is registered.</param>
@@ -451,7 +452,7 @@ namespace TalroTia
         }
 
         /// <summary>
-        /// HKCU-only detection of whether the user has explicitly configured a
+        /// Detection of whether the user has explicitly configured a
         /// remote Publishing Service connection (a non-empty ConfigApiHostname
         /// under the RemoteConnection sub-key). Any registry failure is treated
         /// as "not configured".
@@ -460,7 +461,7 @@ namespace TalroTia
         {
             try
             {
-                using (RegistryKey key = Registry.CurrentUser.OpenSubKey(RemoteConnectionSubKey))
+                using (RegistryKey key = Registry.LocalMachine.OpenSubKey(RemoteConnectionSubKey))
                 {
                     // A missing sub-key gives a null key, and a missing or blank value counts as
                     // not configured.
@@ -533,10 +534,10 @@ namespace TalroTia
                 int hklmPort;
                 string hklmCertThumbprint;
 
-                // UI-only mode: the per-user remote connection supplies the endpoint.
+                // UI-only mode: the saved remote connection supplies the endpoint.
                 if (IsUiOnlyMode())
                 {
-                    using (RegistryKey remoteConnectionKey = Registry.CurrentUser.OpenSubKey(RemoteConnectionSubKey))
+                    using (RegistryKey remoteConnectionKey = Registry.LocalMachine.OpenSubKey(RemoteConnectionSubKey))
                     {
                         configApiHostName = remoteConnectionKey?.GetValue("ConfigApiHostname")?.ToString();
                         configApiPort = ParsePort(remoteConnectionKey?.GetValue("ConfigApiPort"));
@@ -545,7 +546,7 @@ namespace TalroTia
                 }
 
                 // Read the machine-wide Client key in an independent try/catch so an
-                // access failure falls back to the per-user connection config.
+                // access failure falls back to the remote connection config.
                 hklmHostName = null;
                 hklmPort = 0;
                 hklmCertThumbprint = null;
@@ -566,16 +567,17 @@ namespace TalroTia
                 {
                     logger?.LogDebug("ConfigApi probe: HKLM base key not readable ("
                         + regEx.GetType().Name
-                        + "); using per-user connection config only");
+                        + "); using the remote connection config only");
                 }
 
-                // Endpoint resolution: HKCU wins, then HKLM, then the local defaults.
+                // Endpoint resolution: the remote connection wins, then the Client (or base) key, then
+                // the local defaults.
                 string hostName = !string.IsNullOrEmpty(configApiHostName)
                     ? configApiHostName
                     : (!string.IsNullOrEmpty(hklmHostName) ? hklmHostName : "localhost");
                 // A port of 0 or below, including an unparsable value, falls through to the next
-                // source. For example, no HKCU port and an HKLM port of 9443 give 9443; with
-                // neither set the port is 9001.
+                // source. For example, no remote-connection port and a Client-key port of 9443 give
+                // 9443; with neither set the port is 9001.
                 int port = configApiPort > 0 ? configApiPort
                     : (hklmPort > 0 ? hklmPort : 9001);
                 string configApiCertThumbprintValue = !string.IsNullOrEmpty(configApiCertThumbprint)
