@@ -45,7 +45,7 @@ namespace CalteVan.Tests
         internal static readonly ILoggerFactory Loggers = new TestLoggerFactory();
 
         /// <summary>The service side: its settings (in a temporary folder) behind its Config API.</summary>
-        private sealed class InProcessService : IDisposable
+        internal sealed class InProcessService : IDisposable
         {
             private readonly string _folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));
             private readonly object _previousPort;

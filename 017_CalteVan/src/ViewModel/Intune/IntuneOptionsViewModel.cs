@@ -36,6 +36,7 @@ namespace CalteVan.ViewModel.Intune
         private readonly ISubFormFactory _subFormFactory;
         private readonly ITenantIconClient _tenantIconClient;
         private readonly Guid _tenantId;
+        private readonly Tenant _tenant;
         private IntuneOptionsWrapper _options;
         private string _companyLogoPath;
         private string _connectionStatus;
@@ -61,6 +62,7 @@ namespace CalteVan.ViewModel.Intune
             }
 
             _tenantId = tenant.Id;
+            _tenant = tenant;
             _licenseService = licenseService;
             _intuneClient = intuneClient ?? throw new ArgumentNullException(nameof(intuneClient));
             _certificateClient = certificateClient;
@@ -117,7 +119,9 @@ namespace CalteVan.ViewModel.Intune
             Tenant target = settings.IntuneTenants.FirstOrDefault(t => t.Id == _tenantId);
             if (target == null)
             {
-                return;
+                // A tenant added in the tab stays only in its list until Apply saves it here.
+                target = _tenant;
+                settings.IntuneTenants.Add(target);
             }
 
             if (TenantAuth != null)
