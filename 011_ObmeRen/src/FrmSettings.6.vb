@@ -71,13 +71,13 @@ Partial Public Class FrmSettings
             ' The all-vendors defaults are written first, then each vendor. A vendor's products
             ' are resolved only after that vendor is updated, so they never resolve against its
             ' old values.
-            AlignAppExperience(allVendors.DefaultRightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
+            AlignAppExperience(allVendors.DefaultRightClickOptions, viewModel.UserExperience.Model)
             For Each vendor In allVendors.Vendors
-                AlignAppExperience(vendor.DefaultRightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
+                AlignAppExperience(vendor.DefaultRightClickOptions, viewModel.UserExperience.Model)
                 ' AlignAppExperience on the line above has already written these seven values, so
                 ' here SetAppExperience only hands back the vendor's options for its products to
                 ' resolve against.
-                Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(vendor.DefaultRightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
+                Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(vendor.DefaultRightClickOptions, viewModel.UserExperience.Model)
                 For Each product As TordeNia.Product In vendor.Products
                     product.ResolveUserExperience(resetRightClickOptions)
                 Next
@@ -117,8 +117,8 @@ Partial Public Class FrmSettings
 
             Dim viewModel = DirectCast(view.DataContext, UserExperienceViewModel)
 
-            AlignAppExperience(selectedVendor.DefaultRightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
-            Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(selectedVendor.DefaultRightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
+            AlignAppExperience(selectedVendor.DefaultRightClickOptions, viewModel.UserExperience.Model)
+            Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(selectedVendor.DefaultRightClickOptions, viewModel.UserExperience.Model)
             For Each product As TordeNia.Product In selectedVendor.Products
                 product.ResolveUserExperience(resetRightClickOptions)
             Next
@@ -159,7 +159,7 @@ Partial Public Class FrmSettings
 
             ' For a single product only the values are taken from the dialog, and the product's
             ' Inherit flags stay as they were.
-            Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(selectedProduct.RightClickOptions, DirectCast(viewModel.UserExperience, CalteVan.Wrapper.ModelWrapper(Of TordeNia.ConfigMgr.UserExperience)).Model)
+            Dim resetRightClickOptions As TordeNia.RightClickOptions = SetAppExperience(selectedProduct.RightClickOptions, viewModel.UserExperience.Model)
             selectedProduct.ResolveUserExperience(resetRightClickOptions)
 
             HasChanged = True

@@ -8,6 +8,7 @@ using CalteVan.Wrapper;
 using System;
 using System.ComponentModel;
 using System.IO;
+using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
@@ -95,6 +96,29 @@ namespace CalteVan.ViewModel
         /// false stops the save.
         /// </summary>
         public Task<bool> TryMigrateAdditionalContentAsync(CoreSettings settings) => ConfirmAdditionalContentFolderChangeAsync(settings);
+
+        /// <summary>
+        /// The tab's entries in the settings form's misconfiguration warning: one per error its fields
+        /// hold, none while setting validation is disabled.
+        /// </summary>
+        public System.Collections.Generic.List<TordeNia.MisconfiguredItem> GetMisconfiguredItemsAdvanced(bool settingValidationDisabled)
+        {
+            var items = new System.Collections.Generic.List<TordeNia.MisconfiguredItem>();
+            if (settingValidationDisabled)
+            {
+                return items;
+            }
+
+            foreach (string error in AdvancedOptions.ErrorsCollection.Concat(ValidationErrors.Where(e => e.Severity == ValidationSeverity.Error).Select(e => e.ErrorMessage)))
+            {
+                if (!string.IsNullOrEmpty(error))
+                {
+                    items.Add(new TordeNia.MisconfiguredItem(error, TordeNia.SettingTab.Advanced));
+                }
+            }
+
+            return items;
+        }
 
         public void NormalizeAdditionalContentRepositoryPath()
         {
