@@ -23,7 +23,9 @@ Partial Public Class FrmAppManager
     Private ReadOnly encryptionInfoRepo As TenantEncryptionInfoCollectionRepository = TenantEncryptionInfoCollectionRepositoryFactory.GetInstance(True)
     Private _tenantEncryptionInfoCollection As TenantEncryptionInfoCollection
     Private encryptionInfos As PackageEncryptionInfoCollection
-    Public Sub New(tenant As Tenant, graphItemsPerPage As Integer, webProxy As IWebProxy, Optional showAzureFilters As Boolean = False)
+    Private ReadOnly _subFormFactory As CalteVan.DI.ISubFormFactory
+
+    Public Sub New(tenant As Tenant, graphItemsPerPage As Integer, webProxy As IWebProxy, subFormFactory As CalteVan.DI.ISubFormFactory, Optional showAzureFilters As Boolean = False)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -51,6 +53,8 @@ Partial Public Class FrmAppManager
         _DisplayedTenant = tenant
 
         Me.WebProxy = webProxy
+
+        _subFormFactory = subFormFactory
 
         IntuneSrv = IntuneServerBuilder.Create(DisplayedTenant.AuthenticationSettings) _
             .WithInternetProxy(Me.WebProxy) _
@@ -279,16 +283,13 @@ Partial Public Class FrmAppManager
 
         Next
 
-        Dim multiSelectAppsDoPriority As New IntuneManageDeliveryOptimizationPriorityViewModel(
-            IntuneSrv,
+        Dim multiSelectAssignmentListView = _subFormFactory.CreateIntuneManageDeliveryOptimizationPriorityView(
+            DisplayedTenant.Id,
             $"{selectedAppIds.Count} Win32 apps",
             selectedAppIds,
             mobileAppAssignmentSettings.win32LobAppDeliveryOptimizationPriority.foreground
             )
-
-        Dim multiSelectAssignmentListView = New MultiSelectListView With {
-            .DataContext = multiSelectAppsDoPriority
-        }
+        Dim multiSelectAppsDoPriority = CType(multiSelectAssignmentListView.DataContext, IntuneManageDeliveryOptimizationPriorityViewModel)
 
         ' WPF ShowDialog returns Boolean?; a Nothing result counts as not confirmed.
         If multiSelectAssignmentListView.ShowDialog Then
@@ -318,16 +319,13 @@ Partial Public Class FrmAppManager
 
         Next
 
-        Dim multiSelectAppsDoPriority As New IntuneManageDeliveryOptimizationPriorityViewModel(
-            IntuneSrv,
+        Dim multiSelectAssignmentListView = _subFormFactory.CreateIntuneManageDeliveryOptimizationPriorityView(
+            DisplayedTenant.Id,
             $"{selectedAppIds.Count} Win32 apps",
             selectedAppIds,
             mobileAppAssignmentSettings.win32LobAppDeliveryOptimizationPriority.notConfigured
             )
-
-        Dim multiSelectAssignmentListView = New MultiSelectListView With {
-            .DataContext = multiSelectAppsDoPriority
-        }
+        Dim multiSelectAppsDoPriority = CType(multiSelectAssignmentListView.DataContext, IntuneManageDeliveryOptimizationPriorityViewModel)
 
         If multiSelectAssignmentListView.ShowDialog Then
             Dim selectedApps = multiSelectAppsDoPriority.Items.Where(Function(doPriority As ISelectable) doPriority.IsSelected)
@@ -727,24 +725,20 @@ Partial Public Class FrmAppManager
 
     Private Sub UpdateSelectedAppEspAssociations()
 
-        Dim multiSelectEspsList As New MultiSelectListView With {
-            .DataContext = New DeviceEnrollmentConfigurationViewModel(DisplayedTenant, WebProxy, $"{DgvApplications.SelectedRows.Count} Win32 apps", New List(Of String), True)
-        }
+        Dim multiSelectEspsList = _subFormFactory.CreateDeviceEnrollmentConfigurationView(DisplayedTenant, $"{DgvApplications.SelectedRows.Count} Win32 apps", New List(Of String), True)
 
         If multiSelectEspsList.ShowDialog Then
-            Dim selectedEspsIds = CType(multiSelectEspsList.DataContext, DeviceEnrollmentConfigurationViewModel).SelectedItems
+            Dim selectedEspsIds = CType(multiSelectEspsList.DataContext, CalteVan.ViewModel.DeviceEnrollmentConfigurationViewModel).Items.Where(Function(esp) esp.IsSelected).Select(Function(esp) esp.Id).ToList()
             Dim selectedApps As New List(Of String)
 
             For Each row As DataGridViewRow In DgvApplications.SelectedRows
                 selectedApps.Add(CType(row.DataBoundItem, DataRowView).Row.Item("AppId").ToString())
             Next
 
-            Dim multiSelectAppsEspVM As New IntuneManageEspBulkViewModel(IntuneSrv,
-                                                                         $"{DgvApplications.SelectedRows.Count} Win32 apps",
-                                                                         selectedApps,
-                                                                         selectedEspsIds)
-
-            Dim multiSelectAssignmentListView As New MultiSelectListView With {.DataContext = multiSelectAppsEspVM}
+            Dim multiSelectAssignmentListView = _subFormFactory.CreateIntuneManageEspBulkViewModel(DisplayedTenant.Id,
+                                                                                        $"{DgvApplications.SelectedRows.Count} Win32 apps",
+                                                                                        selectedApps,
+                                                                                        selectedEspsIds)
 
             If multiSelectAssignmentListView.ShowDialog Then
                 MessageBox.Show("ESP associations successfully updated.", "ESP Bulk Edit", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1165,17 +1159,16 @@ Partial Public Class FrmAppManager
             ' Get ESP assigned (ESP.selectedMobileAppIds)
             Dim currentApp = IntuneSrv.GetCurrentAppEsp(espAppId)
 
-            Dim assignmentDialog As New MultiSelectListView With {
-                .DataContext = New DeviceEnrollmentConfigurationViewModel(DisplayedTenant, WebProxy, selectedItem("AppName").ToString, currentApp, False)
-            }
+            Dim assignmentDialog = _subFormFactory.CreateDeviceEnrollmentConfigurationView(DisplayedTenant, selectedItem("AppName").ToString, currentApp, False)
 
             DisplayWaitingMessage()
 
             If assignmentDialog.ShowDialog Then
 
-                Dim espVM = CType(assignmentDialog.DataContext, DeviceEnrollmentConfigurationViewModel)
+                Dim espVM = CType(assignmentDialog.DataContext, CalteVan.ViewModel.DeviceEnrollmentConfigurationViewModel)
+                Dim selectedEspIds = espVM.Items.Where(Function(esp) esp.IsSelected).Select(Function(esp) esp.Id).ToList()
                 appIds.Add(espAppId)
-                For Each SelectedEsp In espVM.SelectedItems
+                For Each SelectedEsp In selectedEspIds
 
                     Dim Esp = ESPs.Where(Function(x) x.id = SelectedEsp).FirstOrDefault
                     If Esp.selectedMobileAppIds.Contains(espAppId) Then Continue For
@@ -1186,7 +1179,7 @@ Partial Public Class FrmAppManager
 
                 ' The deselected ESPs are those that held the app when the dialog opened but are
                 ' not chosen now.
-                Dim ESPstoRemove = currentApp.Except(espVM.SelectedItems).ToList
+                Dim ESPstoRemove = currentApp.Except(selectedEspIds).ToList
                 If ESPstoRemove.Count > 0 Then
                     For Each SelectedEsp In ESPstoRemove
                         Dim Esp = ESPs.Where(Function(x) x.id = SelectedEsp).FirstOrDefault

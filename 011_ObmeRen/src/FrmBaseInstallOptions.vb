@@ -430,7 +430,7 @@ Public Class FrmBaseInstallOptions
             If CanConnect() Then
 
                 ' The Ids already in the grid are passed so those groups start out selected.
-                Dim distributionPointGroupViewModel = _subWPFFormFactory.CreateSmsDistributionPointGroupViewModel("Content Distribution", currentDps)
+                Dim distributionPointGroupViewModel = _subWPFFormFactory.CreateSmsDistributionPointGroupView("Content Distribution", currentDps).DataContext
 
                 listView.DataContext = distributionPointGroupViewModel
 

@@ -1228,7 +1228,7 @@ Partial Public Class FrmSettings
     Private Async Sub OpenIntuneManager(showUpdates As Boolean)
         Try
             Dim showFilters = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntuneFilters)
-            Using frm As New FrmAppManager(tenantMgr.SelectedTenant, Settings.GraphItemsPerPage, _proxyFactory.CreateInstance(), showFilters)
+            Using frm As New FrmAppManager(tenantMgr.SelectedTenant, Settings.GraphItemsPerPage, _proxyFactory.CreateInstance(), _subFormFactory, showFilters)
                 If showUpdates Then frm.Text = "Intune Update Manager"
                 frm.ShowDialog(Me)
             End Using

@@ -5,9 +5,12 @@ using Microsoft.Extensions.Hosting;
 using System;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Net.Http;
+using System.Net.Sockets;
 using System.Reflection;
 using System.Threading.Tasks;
+using TallaLin.Implementations;
 using TallaLin.Interfaces;
 using velveren.Logger;
 using Xunit;
@@ -44,6 +47,13 @@ namespace EvtaLor.Tests
         [Fact]
         public async Task TheStartersHostServesTheConfigApiRefusesAnUnlicensedRunAndStops()
         {
+            // A port left in the machine-wide value by an earlier test run may still be held: this run takes a free one.
+            var serviceRegistry = new VelverenServiceRegistry();
+            string previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            var freePort = new TcpListener(IPAddress.Loopback, 0);
+            freePort.Start();
+            serviceRegistry.SetRegistryValue("ConfigApiPort", ((IPEndPoint)freePort.LocalEndpoint).Port.ToString());
+            freePort.Stop();
             var starter = new EvtaLorStarter();
             var host = (IHost)typeof(EvtaLorStarter).GetField("_host", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(starter);
             var service = new EvtaLor(host);
@@ -79,6 +89,14 @@ namespace EvtaLor.Tests
             finally
             {
                 Call(service, "OnStop");
+                if (string.IsNullOrEmpty(previousPort))
+                {
+                    serviceRegistry.DeleteRegistryValue("ConfigApiPort");
+                }
+                else
+                {
+                    serviceRegistry.SetRegistryValue("ConfigApiPort", previousPort);
+                }
             }
             Assert.Null(configApi.Url);
         }

@@ -363,6 +363,7 @@ public interface ISubFormFactory
         bool showAppSpecificOptions = true,
         bool showUpdateSpecificOptions = true);
     CalteVan.ViewModel.Intune.IntuneOptionsViewModel CreateIntuneOptionsViewModel(AlroRex.Settings.CoreSettings settings, TordeNia.Intune.Tenant tenant);
+    CalteVan.UIResources.BaseWindow CreateIntuneOptionsView(AlroRex.Settings.CoreSettings settings, Tenant tenant, FeatureLevel subscriptionLevel);
     UpdatesModificationWizardView CreateUpdatesModificationWizardView(
         List<SearchPattern> enabledProducts,
         bool enableResign);

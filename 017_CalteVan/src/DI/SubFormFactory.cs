@@ -1491,6 +1491,35 @@ namespace CalteVan.DI
             return viewModel;
         }
 
+        /// <summary>
+        /// Creates the window that shows one tenant's Intune options (the IntuneOptionsTab with its view model).
+        /// OK writes them into the given settings (a new tenant is added to them) and closes it with DialogResult true.
+        /// </summary>
+        public CalteVan.UIResources.BaseWindow CreateIntuneOptionsView(CoreSettings settings, Tenant tenant, PelbeFen.Enums.FeatureLevel subscriptionLevel)
+        {
+            var viewModel = CreateIntuneOptionsViewModel(settings, tenant);
+            var ok = new System.Windows.Controls.Button { Content = "OK", IsDefault = true, MinWidth = 80, Margin = new Thickness(4) };
+            var cancel = new System.Windows.Controls.Button { Content = "Cancel", IsCancel = true, MinWidth = 80, Margin = new Thickness(4) };
+            var buttons = new System.Windows.Controls.StackPanel { Orientation = System.Windows.Controls.Orientation.Horizontal, HorizontalAlignment = HorizontalAlignment.Right };
+            buttons.Children.Add(ok);
+            buttons.Children.Add(cancel);
+            System.Windows.Controls.DockPanel.SetDock(buttons, System.Windows.Controls.Dock.Bottom);
+            var panel = new System.Windows.Controls.DockPanel();
+            panel.Children.Add(buttons);
+            panel.Children.Add(new CalteVan.View.Settings.Tabs.Intune.IntuneOptionsTab());
+            var view = new CalteVan.UIResources.BaseWindow { Title = tenant.OrganizationName, Content = panel, Width = 640, Height = 560, ShowInTaskbar = false };
+            ok.Click += (s, e) =>
+            {
+                viewModel.SetSettings(settings);
+                viewModel.DialogResult = true;
+            };
+
+            SetupWindowOwnership(view, viewModel);
+
+            view.DataContext = viewModel;
+            return view;
+        }
+
         #endregion RegionIntune
 
 
