@@ -984,81 +984,74 @@ Partial Public Class FrmSettings
         target.AddRange(ids)
     End Sub
 
-    Private Sub ManageIntuneAppEsp(selectedProduct As Product)
-        Dim ids = PickIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneAppEspIDs))
+    ''' <summary>The vendor's defaults, then each of its products' options.</summary>
+    Private Shared Iterator Function OptionsUnder(vendor As Vendor) As IEnumerable(Of RightClickOptions)
+        Yield vendor.DefaultRightClickOptions
+        For Each product In vendor.Products
+            Yield product.RightClickOptions
+        Next
+    End Function
+
+    ''' <summary>The defaults for all vendors, then each vendor's options as OptionsUnder(Vendor) gives them.</summary>
+    Private Shared Iterator Function OptionsUnder(allVendors As AllVendors) As IEnumerable(Of RightClickOptions)
+        Yield allVendors.DefaultRightClickOptions
+        For Each vendor In allVendors.Vendors
+            For Each options In OptionsUnder(vendor)
+                Yield options
+            Next
+        Next
+    End Function
+
+    ''' <summary>
+    ''' Shows the picker; on OK the ids it returns replace, in each of the options, the list that list selects.
+    ''' </summary>
+    Private Sub ApplyPickedIds(view As PickerDialogView, options As IEnumerable(Of RightClickOptions), list As Func(Of RightClickOptions, List(Of String)))
+        Dim ids = PickIds(view)
         If ids Is Nothing Then Return
-        ReplaceIds(selectedProduct.RightClickOptions.IntuneAppEspIDs, ids)
+        For Each rco In options
+            ReplaceIds(list(rco), ids)
+        Next
         HasChanged = True
+    End Sub
+
+    Private Sub ManageIntuneAppEsp(selectedProduct As Product)
+        ApplyPickedIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneAppEspIDs),
+                       {selectedProduct.RightClickOptions}, Function(rco) rco.IntuneAppEspIDs)
     End Sub
 
     Private Sub ManageIntuneAppEsp(selectedVendor As Vendor)
-        Dim ids = PickIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneAppEspIDs))
-        If ids Is Nothing Then Return
-        ReplaceIds(selectedVendor.DefaultRightClickOptions.IntuneAppEspIDs, ids)
-        For Each product In selectedVendor.Products
-            ReplaceIds(product.RightClickOptions.IntuneAppEspIDs, ids)
-        Next
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneAppEspIDs),
+                       OptionsUnder(selectedVendor), Function(rco) rco.IntuneAppEspIDs)
     End Sub
 
     Private Sub ManageIntuneAppEsp(allVendors As AllVendors)
-        Dim ids = PickIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, "All Vendors", allVendors.DefaultRightClickOptions.IntuneAppEspIDs))
-        If ids Is Nothing Then Return
-        ReplaceIds(allVendors.DefaultRightClickOptions.IntuneAppEspIDs, ids)
-        For Each vendor In allVendors.Vendors
-            ReplaceIds(vendor.DefaultRightClickOptions.IntuneAppEspIDs, ids)
-            For Each product In vendor.Products
-                ReplaceIds(product.RightClickOptions.IntuneAppEspIDs, ids)
-            Next
-        Next
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateDeviceEnrollmentConfigurationView(tenantMgr.SelectedTenant, "All Vendors", allVendors.DefaultRightClickOptions.IntuneAppEspIDs),
+                       OptionsUnder(allVendors), Function(rco) rco.IntuneAppEspIDs)
     End Sub
 
     Private Sub ManageIntuneAppRoleScopeTag(selectedProduct As Product)
-        Dim ids = PickIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneAppRoleScopeTagIds))
-        If ids Is Nothing Then Return
-        ReplaceIds(selectedProduct.RightClickOptions.IntuneAppRoleScopeTagIds, ids)
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneAppRoleScopeTagIds),
+                       {selectedProduct.RightClickOptions}, Function(rco) rco.IntuneAppRoleScopeTagIds)
     End Sub
 
     Private Sub ManageIntuneAppRoleScopeTag(selectedVendor As Vendor)
-        Dim ids = PickIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneAppRoleScopeTagIds))
-        If ids Is Nothing Then Return
-        ReplaceIds(selectedVendor.DefaultRightClickOptions.IntuneAppRoleScopeTagIds, ids)
-        For Each product In selectedVendor.Products
-            ReplaceIds(product.RightClickOptions.IntuneAppRoleScopeTagIds, ids)
-        Next
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneAppRoleScopeTagIds),
+                       OptionsUnder(selectedVendor), Function(rco) rco.IntuneAppRoleScopeTagIds)
     End Sub
 
     Private Sub ManageIntuneAppRoleScopeTag(allVendors As AllVendors)
-        Dim ids = PickIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, "All Vendors", allVendors.DefaultRightClickOptions.IntuneAppRoleScopeTagIds))
-        If ids Is Nothing Then Return
-        ReplaceIds(allVendors.DefaultRightClickOptions.IntuneAppRoleScopeTagIds, ids)
-        For Each vendor In allVendors.Vendors
-            ReplaceIds(vendor.DefaultRightClickOptions.IntuneAppRoleScopeTagIds, ids)
-            For Each product In vendor.Products
-                ReplaceIds(product.RightClickOptions.IntuneAppRoleScopeTagIds, ids)
-            Next
-        Next
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateIntuneScopeView(tenantMgr.SelectedTenant, "All Vendors", allVendors.DefaultRightClickOptions.IntuneAppRoleScopeTagIds),
+                       OptionsUnder(allVendors), Function(rco) rco.IntuneAppRoleScopeTagIds)
     End Sub
 
     Private Sub ManageIntuneCategories(selectedProduct As Product)
-        Dim ids = PickIds(_subFormFactory.CreateIntuneAppCategoryView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneCategoryIDs))
-        If ids Is Nothing Then Return
-        ReplaceIds(selectedProduct.RightClickOptions.IntuneCategoryIDs, ids)
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateIntuneAppCategoryView(tenantMgr.SelectedTenant, selectedProduct.Name, selectedProduct.RightClickOptions.IntuneCategoryIDs),
+                       {selectedProduct.RightClickOptions}, Function(rco) rco.IntuneCategoryIDs)
     End Sub
 
     Private Sub ManageIntuneCategories(selectedVendor As Vendor)
-        Dim ids = PickIds(_subFormFactory.CreateIntuneAppCategoryView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneCategoryIDs))
-        If ids Is Nothing Then Return
-        ReplaceIds(selectedVendor.DefaultRightClickOptions.IntuneCategoryIDs, ids)
-        For Each product In selectedVendor.Products
-            ReplaceIds(product.RightClickOptions.IntuneCategoryIDs, ids)
-        Next
-        HasChanged = True
+        ApplyPickedIds(_subFormFactory.CreateIntuneAppCategoryView(tenantMgr.SelectedTenant, selectedVendor.Name, selectedVendor.DefaultRightClickOptions.IntuneCategoryIDs),
+                       OptionsUnder(selectedVendor), Function(rco) rco.IntuneCategoryIDs)
     End Sub
 
     ''' <summary>
