@@ -11,14 +11,23 @@ using Microsoft.Win32;
 using Prism.Commands;
 using CyteTo.DataAccess;
 using CyteTo.Model;
-using CyteTo.View.Services;
+using VelbeMex.Model;
+using VelbeMex.View.Services;
+using VelbeMex.ViewModel;
+using VelbeMex.Wrapper;
 using CyteTo.Wrapper;
-using CyraTia;
-using LanviNor;
+using AlroRex.Intune;
+using AlroRex.Settings;
+using TordeNia.Intune;
+using evlaDex.Shared.Enums;
 using static PelbeFen.Enums;
 using VellaRix;
 using RallaTix_CsvFactory;
 using CyteTo.Properties;
+using IntuneManagedApp = TordeNia.ManagedApp;
+using IntuneManagedAppFilter = TordeNia.ManagedAppFilter;
+using IntuneManagedAppFilterWrapper = VelbeMex.Wrapper.ConfigMgrManagedAppFilterWrapper;
+using IntuneManagedAppWrapper = VelbeMex.Wrapper.ConfigMgrManagedAppWrapper;
 
 namespace CyteTo.ViewModel
 {
@@ -437,7 +446,7 @@ namespace CyteTo.ViewModel
 
             try
             {
-                var intuneProxy = new IntuneProxy(Settings.IntuneAuthority, Settings.IntuneAuthenticationUrl);
+                var intuneProxy = new IntuneProxy(new TenantAuth { Authority = Settings.IntuneAuthority, AuthenticationUrl = Settings.IntuneAuthenticationUrl }, null);
                 // A new proxy and helper replace the previous ones on every Connect. Query then
                 // scans with whichever helper was built last.
                 _intuneScanHelper = new IntuneScanHelper(Settings, intuneProxy);
@@ -500,7 +509,7 @@ namespace CyteTo.ViewModel
         {
             var includeZeroCountOptions =
                 MessageDialogService.ShowQuestion("Include supported products with count of zero in export?",
-                    "Product Inclusion");
+                    "Product Inclusion", MessageDialogButton.YesNo);
             bool includeZeroCount;
 
             // Any answer other than Yes excludes zero-count products.
@@ -592,7 +601,7 @@ namespace CyteTo.ViewModel
                 {
                     Enabled = (bool)Settings.GetType().GetProperty(option.ToString()).GetValue(Settings, null),
                     Option = option.ToString(),
-                    OptionDescription = option.GetEnumDescription()
+                    OptionDescription = option.GetDescription()
                 }));
             }
 
@@ -610,7 +619,7 @@ namespace CyteTo.ViewModel
                 {
                     Enabled = (bool)Settings.GetType().GetProperty(option.ToString()).GetValue(Settings, null),
                     Option = option.ToString(),
-                    OptionDescription = option.GetEnumDescription()
+                    OptionDescription = option.GetDescription()
                 }));
             }
 

@@ -473,6 +473,30 @@ public partial class CoreSettings : evlaDex.Shared.Models.Model<CoreSettings>
     public bool AutoEnrollSkipInstallForApplications { get; set; }
 
     /// <summary>
+    /// The single-tenant Intune scan dialog's options (004): the app registration it signs in with, whether and
+    /// from how many devices it enrols what Intune detects, and the Win32 options given to what it enrols.
+    /// </summary>
+    public string IntuneApplicationId { get; set; } = string.Empty;
+    public string IntuneApplicationSecret { get; set; } = string.Empty;
+    public string IntuneAuthenticationUrl { get; set; } = TenantAuth.DEFAULT_AUTH_URL;
+    public string IntuneAuthority { get; set; } = TenantAuth.DEFAULT_AUTHORITY;
+    public string IntuneBaseUrl { get; set; } = TenantAuth.DEFAULT_GRAPH_BASE_URL;
+    public bool AutoEnrollApplicationsBasedOnIntune { get; set; }
+    public bool AutoEnrollUpdatesBasedOnIntune { get; set; }
+    public int AutoEnrollWin32Threshold { get; set; } = 1;
+    public int AutoEnrollUpdatesWin32Threshold { get; set; } = 1;
+    public bool AutoEnrollCreateLogWin32ForApplications { get; set; }
+    public bool AutoEnrollDeleteShortcutsWin32ForApplications { get; set; }
+    public bool AutoEnrollDisableUpdaterWin32ForApplications { get; set; }
+    public bool AutoEnrollKillProcessWin32ForApplications { get; set; }
+    public bool AutoEnrollSkipInstallWin32ForApplications { get; set; }
+    public bool AutoEnrollCreateLogWin32ForUpdates { get; set; }
+    public bool AutoEnrollDeleteShortcutsWin32ForUpdates { get; set; }
+    public bool AutoEnrollDisableUpdaterWin32ForUpdates { get; set; }
+    public bool AutoEnrollKillProcessWin32ForUpdates { get; set; }
+    public bool AutoEnrollSkipInstallWin32ForUpdates { get; set; }
+
+    /// <summary>
     /// Gets or Sets a delay for application upgrades.
     /// </summary>
     public int DelayAppUpgrade { get; set; }

@@ -46,7 +46,7 @@ namespace VelbeMex.Wrapper
         /// assignment goes through SetValue, so every field raises a change notice and is
         /// revalidated. Empty strings are used rather than null.
         /// </summary>
-        internal void Reset()
+        public void Reset()
         {
             AppCountFilter = 1;
             AppEnabledFilter = true;
