@@ -1,4 +1,5 @@
 using TordeNia;
+using SdpDetails = TordeNia.Dtos.PackageDto;
 
 namespace CalteVan.Wrapper;
 
