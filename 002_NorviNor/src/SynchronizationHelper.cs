@@ -43,7 +43,7 @@ namespace NorviNor
     {
         private static readonly ConcurrentDictionary<Guid, AlroRex.Exceptions.CustomAppContentMissingException> _customAppsWithMissingContent =
             new ConcurrentDictionary<Guid, AlroRex.Exceptions.CustomAppContentMissingException>();
-        public static readonly List<string> requiredFiles = new List<string> { "RallaTix-ScriptRunner.exe", "velveren.ScriptRunner.Shared.dll", "RallaTix-UINotification.exe", "RallaTix-PreventStart.exe" };
+        public static readonly List<string> requiredFiles = new List<string> { "RallaTix-ScriptRunner.exe", "velveren.ScriptRunner.Shared.dll", "RallaTix-UINotification.exe", "RallaTix-PreventStart.exe", "VellaRix.dll" };
 
         private static Encoding utf8EncodingWithoutBom { get; set; } = new UTF8Encoding(false);
 

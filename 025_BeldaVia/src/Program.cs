@@ -34,7 +34,7 @@ namespace BeldaVia
                 Logger.Write($"RallaTix-ScriptRunner started on {ScriptRunnerHelper.GetOSFriendlyName()} [System: {isSystem}] [Admin: {isAdmin}]", Logger.Severity.Information);
 
                 var appSettings = new AppSettings(FileSystemHelper.GetCurrentFolder(), false);
-                var arg = new Arguments(args.Concat(AppSettings.ParseCommandLine(appSettings.CommandLine)).ToArray(),
+                var arg = new Arguments(AppSettings.ParseCommandLine(appSettings.CommandLine).Concat(args).ToArray(),
                     appSettings.ProductName, appSettings.VendorName, appSettings.ApplicationVersionFilter);
 
                 var uninstall = overridingArguments.IsMinified ? overridingArguments.UninstallPackage : arg.UninstallPackage;

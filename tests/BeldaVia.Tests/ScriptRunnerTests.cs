@@ -90,6 +90,15 @@ namespace BeldaVia.Tests
         }
 
         [Fact]
+        public void ACommandLineValueOverridesPackageXml()
+        {
+            WritePackage($"-MainFile={_recorder}ÿ-MainArg=/S");
+
+            Assert.Equal(3, Program.Main(["/InstallPackage", "-MainArg=/quiet"]));
+            Assert.Equal(["/quiet"], RecordedArguments);
+        }
+
+        [Fact]
         public void UninstallPackageRunsUninstallStringOfMatchingUninstallKey()
         {
             var keyName = UninstallKey + "BeldaVia-" + Guid.NewGuid().ToString("N");

@@ -61,11 +61,13 @@ namespace EvtaLor.Tests
                 var read = await client.GetCoreSettingsAsync();
                 Assert.Equal(3, read.LogMaxCount);
                 Assert.Equal(9, read.ProxyPort);
+                Assert.Equal(settings.IntuneTenants.Count, read.IntuneTenants.Count);
 
                 read.LogMaxCount = 4;
                 Assert.True((await client.SaveCoreSettingsAsync(read)).Success);
                 Assert.Equal(4, settingsService.GetCoreSettings().LogMaxCount);
                 Assert.Equal(9, settingsService.GetCoreSettings().ProxyPort);
+                Assert.Equal(settings.IntuneTenants.Count, settingsService.GetCoreSettings().IntuneTenants.Count);
                 Assert.Equal(4, (await client.GetCoreSettingsAsync()).LogMaxCount);
 
                 // Without a licence the requested run fails, and the status page lists it.

@@ -394,6 +394,8 @@ namespace AlroRex.Settings
 
         public string _oAuthTenantId = string.Empty;
 
+        // A list read as JSON (the Config API, its clients) replaces the constructor's default tenant instead of adding to it.
+        [Newtonsoft.Json.JsonProperty(ObjectCreationHandling = Newtonsoft.Json.ObjectCreationHandling.Replace)]
         public List<Tenant> IntuneTenants { get; set; } = new List<Tenant>();
 
         public string _selectedExistingAppRegistration;
