@@ -98,13 +98,46 @@ namespace TalroTia.Tests
 
         /// <summary>
         /// The program's host (CreateHostBuilder). Mono can't compile 017's RegisterWpfViews, which names the WPF views:
-        /// under Mono the host holds what the program registers without it, the UI services and the view models.
+        /// under Mono its registrations are made from its IL (its calls of AddSingleton and AddTransient), and a type whose
+        /// constructors Mono can't load (it names a WPF type) is registered as a factory, so that its dependents are checked.
         /// </summary>
         private static IHostBuilder CreateHostBuilder() => UnderMono
             ? Host.CreateDefaultBuilder().ConfigureServices((context, services) =>
             {
                 SelviNo.DependencyInjectionConfig.ConfigureUiServices(services);
+                MethodInfo views = typeof(CalteVan.DI.WpfViewRegistration).GetMethod("RegisterWpfViews");
+                byte[] il = views.GetMethodBody().GetILAsByteArray();
+                for (int i = 0; i + 4 < il.Length; i++)
+                {
+                    MethodBase called = null;
+                    try
+                    {
+                        called = il[i] == 0x28 ? views.Module.ResolveMethod(BitConverter.ToInt32(il, i + 1)) : null;
+                    }
+                    catch (Exception ex) when (ex is ArgumentException || ex.Message.Contains("PresentationFramework"))
+                    {
+                    }
+
+                    if (called?.DeclaringType == typeof(ServiceCollectionServiceExtensions) && called.GetParameters().Length == 1)
+                    {
+                        called.Invoke(null, new object[] { services });
+                        i += 4;
+                    }
+                }
+
                 CalteVan.DI.WpfViewModelRegistration.RegisterWpfViewModels(services);
+                foreach (ServiceDescriptor descriptor in services.Where(d => d.ImplementationType != null).ToList())
+                {
+                    try
+                    {
+                        descriptor.ImplementationType.GetConstructors();
+                        descriptor.ServiceType.IsAssignableFrom(descriptor.ImplementationType);
+                    }
+                    catch (Exception ex) when (ex.Message.Contains("PresentationFramework"))
+                    {
+                        services[services.IndexOf(descriptor)] = new ServiceDescriptor(descriptor.ServiceType, sp => null, descriptor.Lifetime);
+                    }
+                }
             })
             : (IHostBuilder)Call("CreateHostBuilder");
 
@@ -251,11 +284,11 @@ namespace TalroTia.Tests
                 .Build()
                 .Dispose());
 
-            // Under Mono the view models lack the services RegisterWpfViews adds, and a type that holds a WPF type can't
-            // load: there the UI services' constructors are checked; on Windows every registration's.
+            // Under Mono the constructors of the types that name WPF types are not checked, but every registration they
+            // stand for is, as is each constructor that asks for them.
             IEnumerable<Exception> failures = (IEnumerable<Exception>)(failure as AggregateException)?.InnerExceptions
                 ?? (failure == null ? new Exception[0] : new[] { failure });
-            Assert.Empty(failures.Where(e => !(UnderMono && e.Message.Contains("ImplementationType: CalteVan."))).Select(e => e.Message));
+            Assert.Empty(failures.Select(e => e.Message));
 
             // Main's services, the main window's view model and the view models (and views) of its navigation entries.
             // By name: Mono fails a method that names a WPF type.

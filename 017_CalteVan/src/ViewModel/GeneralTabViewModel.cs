@@ -126,7 +126,7 @@ namespace CalteVan.ViewModel
         /// <summary>
         /// Save General Tab settings by delegating to child ViewModels
         /// </summary>
-        public void SetSettings(CoreSettings settings)
+        public override void SetSettings(CoreSettings settings)
         {
             if (settings == null)
                 throw new ArgumentNullException(nameof(settings));

@@ -719,7 +719,7 @@ namespace CalteVan.ViewModel
 
         protected int WrapperHashProperty => WrapperHash;
 
-        public void SetSettings(CoreSettings settings)
+        public override void SetSettings(CoreSettings settings)
         {
             if (settings == null)
             {

@@ -236,7 +236,7 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
     /// Values are copied into the caller's object and nothing is saved here. A null argument is
     /// ignored.
     /// </summary>
-    public void SetSettings(AlroRex.Settings.CoreSettings settings)
+    public override void SetSettings(AlroRex.Settings.CoreSettings settings)
     {
         if (settings == null) return;
         // Copy all settings including username and password into the given settings

@@ -408,7 +408,7 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
     /// Copies the selected tenant's query settings into <paramref name="settings"/>.
     /// </summary>
     /// <param name="settings">The settings to update.</param>
-    public void SetSettings(CoreSettings settings)
+    public override void SetSettings(CoreSettings settings)
     {
         if (settings == null || IntuneTenant == null || _currentTenant == null)
             return;

@@ -207,7 +207,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         protected abstract List<SearchPattern> GetSearchPatterns();
 
-        public abstract void SetSettings(CoreSettings settings);
+        public abstract override void SetSettings(CoreSettings settings);
 
         /// <summary>
         /// Without a tenant change in progress this is CancellationToken.None, which is never
