@@ -29,7 +29,7 @@ namespace CalteVan.Tests
     public class AlertsAndTenantJobTests
     {
         /// <summary>Answers the calls a test names; any other call fails the test.</summary>
-        private sealed class Answering<T> : RealProxy
+        internal sealed class Answering<T> : RealProxy
         {
             private readonly Func<string, object[], object> _answer;
 
@@ -44,7 +44,7 @@ namespace CalteVan.Tests
             }
         }
 
-        private static ISubFormFactory NoDialogs() =>
+        internal static ISubFormFactory NoDialogs() =>
             Answering<ISubFormFactory>.Create((name, args) => throw new InvalidOperationException("No dialog expected: " + name));
 
         private static IMessageDialogService Answer(MessageDialogResult result) =>

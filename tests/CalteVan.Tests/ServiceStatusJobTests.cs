@@ -68,7 +68,7 @@ namespace CalteVan.Tests
         }
 
         /// <summary>No license: the page shows zero counts.</summary>
-        private sealed class NoLicenseService : ILicenseService
+        internal sealed class NoLicenseService : ILicenseService
         {
             public Task<License> GetLicense() => Task.FromResult<License>(null);
             public Task<License> ForceRefreshLicense() => Task.FromResult<License>(null);

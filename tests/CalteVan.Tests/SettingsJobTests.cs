@@ -14,7 +14,11 @@ using AlroRex.Repositories;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
+using AlroRex.UI.Services;
+using CalteVan.Services;
+using CalteVan.ViewModel.ServiceStatus;
 using CalteVan.ViewModel;
+using static PelbeFen.Enums;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using Microsoft.Win32;
@@ -120,32 +124,55 @@ namespace CalteVan.Tests
                 CoreSettings initial = service.Settings.GetCoreSettings();
                 initial.LogMaxCount = 3;
                 initial.AllowPreviewBuilds = false;
+                initial.LicenseKey = "KEY-BEFORE";
                 service.Settings.SaveCoreSettings(initial);
 
-                var uiSettings = service.Ui.Services.GetRequiredService<ICoreSettingsService>();
-                var actions = service.Ui.Services.GetRequiredService<IServiceActionClient>();
+                // The main window's children, built from the settings program's own services.
+                IServiceProvider ui = service.Ui.Services;
+                var uiSettings = ui.GetRequiredService<ICoreSettingsService>();
+                var actions = ui.GetRequiredService<IServiceActionClient>();
+                var registry = ui.GetRequiredService<IRegistry>();
+                var events = new EventAggregator();
+                var license = new ServiceStatusJobTests.NoLicenseService();
                 var logging = new LoggingViewModel(uiSettings, actions, Loggers);
-                var about = new AboutTabViewModel(uiSettings, service.Ui.Services.GetRequiredService<ISelfUpdateClient>(), actions, null, new EventAggregator(), Loggers);
+                var licence = new LicenseInformationViewModel(license, uiSettings, registry,
+                    AlertsAndTenantJobTests.Answering<IMessageDialogService>.Create((name, args) => MessageDialogResult.OK), events, loggerFactory: Loggers);
+                var general = new GeneralTabViewModel(license, uiSettings, AlertsAndTenantJobTests.Answering<IThemeService>.Create((name, args) => null),
+                    licence, logging, new LatestInformationViewModel(Loggers), new ServiceStatusViewModel(events, uiSettings, license, registry, loggerFactory: Loggers), events, Loggers);
+                var about = new AboutTabViewModel(uiSettings, ui.GetRequiredService<ISelfUpdateClient>(), actions, null, new EventAggregator(), Loggers);
                 Assert.Equal(3, logging.LogMaxCount);
                 Assert.False(about.AllowPreviewBuilds);
 
-                // The pages' edits mark them changed; Apply writes every page into the settings and saves them.
+                // The pages' edits mark them changed; Apply hands each child, as a ViewModelBase, the settings it saves.
                 logging.LogMaxCount = 4;
+                licence.LicenseKey = "KEY-AFTER";
                 about.AllowPreviewBuilds = true;
                 Assert.True(about.HasChanges);
                 CoreSettings toSave = uiSettings.GetCoreSettings();
-                logging.SetSettings(toSave);
-                about.SetSettings(toSave);
+                var children = new ViewModelBase[] { general, about };
+                foreach (ViewModelBase child in children)
+                {
+                    child.SetSettings(toSave);
+                }
+
                 Assert.True((await uiSettings.SaveCoreSettingsAsync(toSave)).Success);
 
                 CoreSettings saved = service.Settings.GetCoreSettings();
                 Assert.Equal(4, saved.LogMaxCount);
+                Assert.Equal("KEY-AFTER", saved.LicenseKey);
                 Assert.True(saved.AllowPreviewBuilds);
 
-                // A page opened afterwards shows what the service holds.
+                // A page opened afterwards shows what the service holds; after the save the pages' edits count from the saved values.
                 Assert.Equal(4, new LoggingViewModel(uiSettings, actions, Loggers).LogMaxCount);
-                about.ResetChangeTracking();
+                foreach (ViewModelBase child in children)
+                {
+                    child.ResetChangeTracking();
+                }
+
                 Assert.False(about.HasChanges);
+                licence.LicenseKey = "KEY-BEFORE";
+                logging.LogMaxCount = 3;
+                Assert.True(general.HasChanges);
             }
         }
     }

@@ -148,7 +148,7 @@ namespace CalteVan.ViewModel
         /// <summary>
         /// Reset change tracking after successful save
         /// </summary>
-        public void ResetChangeTracking()
+        public override void ResetChangeTracking()
         {
             // The saved state becomes the new baseline, and later edits are measured against it.
             _originalWrapperHash = _wrapperHash;

@@ -325,13 +325,30 @@ namespace CalteVan.ViewModel.Settings
                 : null;
         }
 
-        private void RefreshConfigMgrScanTab() => _ = _configMgrScanTabViewModel?.RefreshAsync();
+        /// <summary>A selected scan tab lists the products of its product tab (for Intune, of its selected tenant).</summary>
+        private void RefreshConfigMgrScanTab()
+        {
+            _configMgrScanTabViewModel?.SetItems(ConfigMgrAppsTabViewModel?.BuildManagedAppsForScanning());
+            _ = _configMgrScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshWsusScanTab() => _ = _wsusScanTabViewModel?.RefreshAsync();
+        private void RefreshWsusScanTab()
+        {
+            _wsusScanTabViewModel?.SetItems(WsusUpdatesTabViewModel?.BuildManagedAppsForScanning());
+            _ = _wsusScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshIntuneAppsScanTab() => _ = _intuneAppsScanTabViewModel?.RefreshAsync();
+        private void RefreshIntuneAppsScanTab()
+        {
+            _intuneAppsScanTabViewModel?.SetTenant(IntuneAppsTabViewModel?.SelectedTenant, IntuneAppsTabViewModel == null ? null : IntuneAppsTabViewModel.GetManagedAppsForScan);
+            _ = _intuneAppsScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshIntuneUpdatesScanTab() => _ = _intuneUpdatesScanTabViewModel?.RefreshAsync();
+        private void RefreshIntuneUpdatesScanTab()
+        {
+            _intuneUpdatesScanTabViewModel?.SetTenant(IntuneUpdatesTabViewModel?.SelectedTenant, IntuneUpdatesTabViewModel == null ? null : IntuneUpdatesTabViewModel.BuildManagedAppsForScanning);
+            _ = _intuneUpdatesScanTabViewModel?.RefreshAsync();
+        }
 
         private void RefreshCloudViewModel()
         {

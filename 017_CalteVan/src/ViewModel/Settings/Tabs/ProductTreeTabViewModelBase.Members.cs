@@ -41,6 +41,13 @@ namespace CalteVan.ViewModel.Settings.Tabs
             }
         }
 
+        /// <summary>The window's load (and a tenant's): the trees, then whether the tab is configured to show them.</summary>
+        public override async Task LoadAsync()
+        {
+            await LoadDataAsync().ConfigureAwait(true);
+            await RefreshConfigurationStateAsync().ConfigureAwait(true);
+        }
+
         /// <summary>Opens the options page of the tab's target (NavigateToOptionsCommand).</summary>
         protected abstract void OnNavigateToOptions();
 
