@@ -340,15 +340,23 @@ namespace CalteVan.ViewModel.Settings
 
         private void RefreshIntuneAppsScanTab()
         {
-            _intuneAppsScanTabViewModel?.SetTenant(IntuneAppsTabViewModel?.SelectedTenant, IntuneAppsTabViewModel == null ? null : IntuneAppsTabViewModel.GetManagedAppsForScan);
+            TordeNia.Intune.Tenant tenant = IntuneAppsTabViewModel?.SelectedTenant;
+            _intuneAppsScanTabViewModel?.SetTenant(tenant, IntuneAppsTabViewModel == null ? null : IntuneAppsTabViewModel.GetManagedAppsForScan,
+                SameTenantScanSettings(_intuneUpdatesScanTabViewModel, tenant));
             _ = _intuneAppsScanTabViewModel?.RefreshAsync();
         }
 
         private void RefreshIntuneUpdatesScanTab()
         {
-            _intuneUpdatesScanTabViewModel?.SetTenant(IntuneUpdatesTabViewModel?.SelectedTenant, IntuneUpdatesTabViewModel == null ? null : IntuneUpdatesTabViewModel.BuildManagedAppsForScanning);
+            TordeNia.Intune.Tenant tenant = IntuneUpdatesTabViewModel?.SelectedTenant;
+            _intuneUpdatesScanTabViewModel?.SetTenant(tenant, IntuneUpdatesTabViewModel == null ? null : IntuneUpdatesTabViewModel.BuildManagedAppsForScanning,
+                SameTenantScanSettings(_intuneAppsScanTabViewModel, tenant));
             _ = _intuneUpdatesScanTabViewModel?.RefreshAsync();
         }
+
+        /// <summary>The other Intune scan tab's settings when it shows the same tenant: both tabs then edit one copy, which Apply writes.</summary>
+        private static Wrapper.IntuneScanSettingWrapper SameTenantScanSettings(Intune.IntuneScanTabViewModel other, TordeNia.Intune.Tenant tenant) =>
+            tenant != null && other?.IntuneTenant?.Model.Id == tenant.Id ? other.IntuneTenant : null;
 
         private void RefreshCloudViewModel()
         {
