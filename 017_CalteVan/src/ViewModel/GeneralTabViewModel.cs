@@ -126,7 +126,7 @@ namespace CalteVan.ViewModel
         /// <summary>
         /// Save General Tab settings by delegating to child ViewModels
         /// </summary>
-        public void SetSettings(CoreSettings settings)
+        public override void SetSettings(CoreSettings settings)
         {
             if (settings == null)
                 throw new ArgumentNullException(nameof(settings));
@@ -148,7 +148,7 @@ namespace CalteVan.ViewModel
         /// <summary>
         /// Reset change tracking after successful save
         /// </summary>
-        public void ResetChangeTracking()
+        public override void ResetChangeTracking()
         {
             // The saved state becomes the new baseline, and later edits are measured against it.
             _originalWrapperHash = _wrapperHash;

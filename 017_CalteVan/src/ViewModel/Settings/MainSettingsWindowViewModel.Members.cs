@@ -325,13 +325,38 @@ namespace CalteVan.ViewModel.Settings
                 : null;
         }
 
-        private void RefreshConfigMgrScanTab() => _ = _configMgrScanTabViewModel?.RefreshAsync();
+        /// <summary>A selected scan tab lists the products of its product tab (for Intune, of its selected tenant).</summary>
+        private void RefreshConfigMgrScanTab()
+        {
+            _configMgrScanTabViewModel?.SetItems(ConfigMgrAppsTabViewModel?.BuildManagedAppsForScanning());
+            _ = _configMgrScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshWsusScanTab() => _ = _wsusScanTabViewModel?.RefreshAsync();
+        private void RefreshWsusScanTab()
+        {
+            _wsusScanTabViewModel?.SetItems(WsusUpdatesTabViewModel?.BuildManagedAppsForScanning());
+            _ = _wsusScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshIntuneAppsScanTab() => _ = _intuneAppsScanTabViewModel?.RefreshAsync();
+        private void RefreshIntuneAppsScanTab()
+        {
+            TordeNia.Intune.Tenant tenant = IntuneAppsTabViewModel?.SelectedTenant;
+            _intuneAppsScanTabViewModel?.SetTenant(tenant, IntuneAppsTabViewModel == null ? null : IntuneAppsTabViewModel.GetManagedAppsForScan,
+                SameTenantScanSettings(_intuneUpdatesScanTabViewModel, tenant));
+            _ = _intuneAppsScanTabViewModel?.RefreshAsync();
+        }
 
-        private void RefreshIntuneUpdatesScanTab() => _ = _intuneUpdatesScanTabViewModel?.RefreshAsync();
+        private void RefreshIntuneUpdatesScanTab()
+        {
+            TordeNia.Intune.Tenant tenant = IntuneUpdatesTabViewModel?.SelectedTenant;
+            _intuneUpdatesScanTabViewModel?.SetTenant(tenant, IntuneUpdatesTabViewModel == null ? null : IntuneUpdatesTabViewModel.BuildManagedAppsForScanning,
+                SameTenantScanSettings(_intuneAppsScanTabViewModel, tenant));
+            _ = _intuneUpdatesScanTabViewModel?.RefreshAsync();
+        }
+
+        /// <summary>The other Intune scan tab's settings when it shows the same tenant: both tabs then edit one copy, which Apply writes.</summary>
+        private static Wrapper.IntuneScanSettingWrapper SameTenantScanSettings(Intune.IntuneScanTabViewModel other, TordeNia.Intune.Tenant tenant) =>
+            tenant != null && other?.IntuneTenant?.Model.Id == tenant.Id ? other.IntuneTenant : null;
 
         private void RefreshCloudViewModel()
         {
