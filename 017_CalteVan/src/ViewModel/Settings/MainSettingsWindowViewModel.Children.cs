@@ -52,6 +52,36 @@ namespace CalteVan.ViewModel.Settings
 
         public CloudViewModel CloudViewModel => GetViewModel<CloudViewModel>();
 
+        private IntuneOptionsViewModel _intuneOptionsViewModel;
+
+        /// <summary>The options of the tenant that the Intune options pages show; null while there is none.</summary>
+        public IntuneOptionsViewModel IntuneOptionsViewModel
+        {
+            get => _intuneOptionsViewModel;
+            private set => SetProperty(ref _intuneOptionsViewModel, value);
+        }
+
+        /// <summary>
+        /// Shows the tenant's options on the Intune options pages. Each tenant's options are created
+        /// once and stay registered, so that Apply saves the edits of every tenant shown.
+        /// </summary>
+        private void ShowIntuneOptionsOf(TordeNia.Intune.Tenant tenant)
+        {
+            if (tenant is null)
+            {
+                return;
+            }
+
+            IntuneOptionsViewModel options = _viewModels.Values.OfType<IntuneOptionsViewModel>().FirstOrDefault(v => v.TenantId == tenant.Id);
+            if (options is null)
+            {
+                options = _subFormFactory.CreateIntuneOptionsViewModel(_coreSettingsService.GetCoreSettings(), tenant);
+                RegisterChild(options);
+            }
+
+            IntuneOptionsViewModel = options;
+        }
+
         /// <summary>
         /// Creates the tabs that the window owns and registers them, so that Apply saves what each
         /// changed and reloads them after a save. The tabs that have a view of their own are handed

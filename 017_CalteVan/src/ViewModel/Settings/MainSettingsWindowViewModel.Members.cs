@@ -320,6 +320,7 @@ namespace CalteVan.ViewModel.Settings
         private void RefreshIntuneOptionsBanner()
         {
             var tenant = ResolveIntuneOptionsTenant(_coreSettingsService.GetCoreSettings());
+            ShowIntuneOptionsOf(tenant);
             IntuneOptionsBanner = tenant != null && tenant.AuthenticationSettings?.IsProperlyConfigured() != true
                 ? "The authentication of this tenant is not configured; publishing to it fails until it is."
                 : null;
