@@ -957,7 +957,7 @@ Partial Public Class FrmAppManager
             DisplayWaitingMessage("Connecting to the server…")
 
             ' Check that the user can get apps
-            If IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False).Any() Then
+            If IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings).Select(Function(role) role.Value), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False).Any() Then
                 MessageBox.Show(My.Resources.Err_GetIntuneAppsPermissions, "Error while querying for Apps", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://rallatix.com/ui-doc-intune-authentication")
                 Me.Close()
                 Exit Try

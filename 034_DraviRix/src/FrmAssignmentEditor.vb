@@ -26,9 +26,9 @@ Public Class FrmAssignmentEditor
 
         ' Setup some fields
         _InstallTimeMethod = installTimeManagementMethod
-        ' Only these two methods are handled. Any other leaves InstallTimeSettings as Nothing.
+        ' Fixed dates for fixe and for none (an assignment as it stands in Intune), offsets for offset.
         Select Case installTimeManagementMethod
-            Case mobileAppAssignmentSettingsInstallTime.fixe
+            Case mobileAppAssignmentSettingsInstallTime.fixe, mobileAppAssignmentSettingsInstallTime.none
                 _InstallTimeSettings = New InstallTimeFixe(assignment.installTimeSettings, isAvailableIntent)
             Case mobileAppAssignmentSettingsInstallTime.offset
                 _InstallTimeSettings = New InstallTimeOffset(assignment.installTimeSettings, isAvailableIntent)

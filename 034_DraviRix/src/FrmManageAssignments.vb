@@ -533,9 +533,9 @@ Public Class FrmManageAssignments
 
             ' Without GroupMember.Read.All the dialog closes at once. Closing from Shown is used
             ' because the form is already visible by then.
-            If Not IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"GroupMember.Read.All"}), False).Any() Then
+            If Not IntuneRoleValidator.Validate(_apiRoles.Select(Function(role) role.Value), New List(Of String)({"GroupMember.Read.All"}), False).Any() Then
 
-                _filterApiState = Not IntuneRoleValidator.Validate(_apiRoles, New List(Of String)({"DeviceManagementConfiguration.Read.All"}), False).Any()
+                _filterApiState = Not IntuneRoleValidator.Validate(_apiRoles.Select(Function(role) role.Value), New List(Of String)({"DeviceManagementConfiguration.Read.All"}), False).Any()
                 ' Column visibility depends only on the license flag passed to the constructor,
                 ' not on the API permission checked above.
                 DgvAvailable.Columns("AvailableFilterMode").Visible = _filterVisibleLicenseState
@@ -650,9 +650,9 @@ Public Class FrmManageAssignments
             End If
 
             Dim isAvailableSet = False
-            ' In fixe mode availability comes from startDateTime, otherwise from the day and
-            ' time offsets.
-            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
+            ' Availability comes from startDateTime (fixe, or none: the dates an assignment holds
+            ' in Intune), in offset mode from the day and time offsets.
+            If InstallTimeManagementMethod <> mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset Then
                 If assignment.settings IsNot Nothing AndAlso assignment.settings.installTimeSettings IsNot Nothing Then
                     If assignment.settings.installTimeSettings.startDateTime.HasValue Then
                         isAvailableSet = True
@@ -667,7 +667,7 @@ Public Class FrmManageAssignments
             End If
 
             If isAvailableSet Then
-                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
+                If InstallTimeManagementMethod <> mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset Then
                     row.Cells(6).Value = assignment.settings.installTimeSettings.startDateTime.Value
                 Else
                     ' Example: a start offset of 2 days at 14:30 is shown as "+2 Days at
@@ -683,7 +683,7 @@ Public Class FrmManageAssignments
             End If
 
             Dim isDeadlineSet = False
-            If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
+            If InstallTimeManagementMethod <> mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset Then
                 If assignment.settings IsNot Nothing AndAlso assignment.settings.installTimeSettings IsNot Nothing Then
                     If assignment.settings.installTimeSettings.deadlineDateTime.HasValue Then
                         isDeadlineSet = True
@@ -704,7 +704,7 @@ Public Class FrmManageAssignments
             ElseIf assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
                 row.Cells(7).Value = "n/a"
             ElseIf isDeadlineSet Then
-                If InstallTimeManagementMethod = mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe Then
+                If InstallTimeManagementMethod <> mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset Then
                     row.Cells(7).Value = assignment.settings.installTimeSettings.deadlineDateTime.Value
                 Else
                     row.Cells(7).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.Value} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.Value.TimeOfDay}"

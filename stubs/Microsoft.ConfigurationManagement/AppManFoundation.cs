@@ -1,6 +1,7 @@
 // Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation):
 // the wrapper that joins an application object to its provider instance. PrepareResultObject writes the
-// application, its title and model name, its category ids and Featured onto the instance; Put() stores it
+// application, its title, publisher, version and model name, its category ids and Featured onto the instance, with
+// the values the site records for a stored revision (IsLatest, IsExpired, DateCreated); Put() stores it
 // through the connection, and WrapExisting reads the application back from a stored instance. Not the vendor's code.
 using System;
 using System.Collections;
@@ -26,6 +27,19 @@ namespace Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation
             instance["Application"].ObjectArrayValue = new object[] { wrapper.InnerAppManObject };
             instance["ModelName"].StringValue = wrapper.InnerAppManObject == null ? null : wrapper.InnerAppManObject.Scope + "/" + wrapper.InnerAppManObject.Name;
             instance["LocalizedDisplayName"].StringValue = application?.Title;
+            instance["Manufacturer"].StringValue = application?.Publisher;
+            instance["SoftwareVersion"].StringValue = application?.SoftwareVersion;
+            // What the site records for each revision it stores: the latest one, not expired, and when it was first stored.
+            instance["IsLatest"].BooleanValue = true;
+            if (instance.PropertyList["IsExpired"] == null)
+            {
+                instance["IsExpired"].BooleanValue = false;
+            }
+
+            if (instance.PropertyList["DateCreated"] == null)
+            {
+                instance["DateCreated"].DateTimeValue = DateTime.Now;
+            }
             instance["CategoryIds"].ObjectArrayValue = wrapper.CategoryIds;
             instance["Featured"].IntegerValue = wrapper.Featured;
         }

@@ -277,19 +277,30 @@ namespace Microsoft.ConfigurationManagement.ApplicationManagement
         PowerShell
     }
 
-    /// <summary>Only cast from numbers by the callers.</summary>
+    /// <summary>The callers parse these by the names of their own installation behaviors.</summary>
     public enum ExecutionContext
     {
+        User,
+        System,
+        Any
     }
 
-    /// <summary>Only cast from numbers by the callers.</summary>
+    /// <summary>The callers parse these by the names of their own program visibilities.</summary>
     public enum UserInteractionMode
     {
+        Maximized,
+        Normal,
+        Minimized,
+        Hidden
     }
 
-    /// <summary>Only cast from numbers by the callers.</summary>
+    /// <summary>The callers parse these by the names of their own restart behaviors.</summary>
     public enum PostExecutionBehavior
     {
+        BasedOnExitCode,
+        NoAction,
+        ProgramReboot,
+        ForceReboot
     }
 
     public class Content

@@ -2,8 +2,9 @@
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
 // queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
 // The connected site's code, version and support ID are read from the SMS_ProviderLocation and SMS_Site instances
-// stored for the server. Server methods are not run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only
-// the two methods that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
+// stored for the server; a server with none gets a site of its own on its first connection. Server methods are not
+// run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only the two methods
+// that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
 // Not the vendor's code.
 using System;
 using System.Collections;
@@ -40,19 +41,40 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
             NamedValueDictionary["ProviderMachineName"] = server;
 
             // The connected site's values come from the SMS_ProviderLocation instance stored for this machine and the
-            // SMS_Site instance of its site code; without them they stay missing.
+            // SMS_Site instance of its site code. A server the stand-in holds no site for answers as a site of its own:
+            // both are recorded for it first (see StandInSite).
             InstanceStore.Record provider = _store.All("SMS_ProviderLocation")
-                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("Machine"), CultureInfo.InvariantCulture), server, StringComparison.OrdinalIgnoreCase));
-            if (provider != null)
-            {
-                SetFound("ConnectedSiteCode", provider.Get("SiteCode"));
-                SetFound("SupportID", provider.Get("SupportID"));
-                InstanceStore.Record site = _store.All("SMS_Site")
-                    .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("SiteCode"), CultureInfo.InvariantCulture), Convert.ToString(provider.Get("SiteCode"), CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase));
-                SetFound("ConnectedSiteVersion", site?.Get("Version"));
-            }
+                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("Machine"), CultureInfo.InvariantCulture), server, StringComparison.OrdinalIgnoreCase))
+                ?? StandInSite(server);
+            SetFound("ConnectedSiteCode", provider.Get("SiteCode"));
+            SetFound("SupportID", provider.Get("SupportID"));
+            InstanceStore.Record site = _store.All("SMS_Site")
+                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("SiteCode"), CultureInfo.InvariantCulture), Convert.ToString(provider.Get("SiteCode"), CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase));
+            SetFound("ConnectedSiteVersion", site?.Get("Version"));
 
             return true;
+        }
+
+        /// <summary>
+        /// Records the provider location and the site that the stand-in answers for a server: the site code is the first
+        /// three letters or digits of the server's name, the support ID a new GUID, the version the stand-in's own.
+        /// </summary>
+        private InstanceStore.Record StandInSite(string server)
+        {
+            string siteCode = new string((server ?? string.Empty).Where(char.IsLetterOrDigit).Take(3).ToArray()).ToUpperInvariant();
+            _store.Put("SMS_Site", null, new Dictionary<string, object>
+            {
+                ["SiteCode"] = siteCode,
+                ["ServerName"] = server,
+                ["Version"] = typeof(WqlConnectionManager).Assembly.GetName().Version.ToString()
+            }, new Dictionary<string, IResultObject>());
+            return _store.Put("SMS_ProviderLocation", null, new Dictionary<string, object>
+            {
+                ["Machine"] = server,
+                ["SiteCode"] = siteCode,
+                ["SupportID"] = Guid.NewGuid().ToString("B").ToUpperInvariant(),
+                ["ProviderForLocalSite"] = true
+            }, new Dictionary<string, IResultObject>());
         }
 
         private void SetFound(string name, object value)
@@ -338,8 +360,14 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
             }
         }
 
+        /// <summary>The instances of a class; SMS_ApplicationLatest is the view of the latest stored SMS_Application revisions.</summary>
         public List<Record> All(string className)
         {
+            if (string.Equals(className, "SMS_ApplicationLatest", StringComparison.OrdinalIgnoreCase))
+            {
+                return All("SMS_Application").Where(r => Wql.Compare(r.Get("IsLatest"), true) == 0).ToList();
+            }
+
             lock (this)
             {
                 return _records.Where(r => string.Equals(r.ClassName, className, StringComparison.OrdinalIgnoreCase)).ToList();

@@ -41,16 +41,12 @@ Public Class ConfigMgrAppManagerTests
     Private Function Seed(contentFolder As String) As WqlConnectionManager
         Dim site As New WqlConnectionManager()
         site.Connect(_server)
-        Store(site, "SMS_ProviderLocation", New Dictionary(Of String, Object) From {{"Machine", _server}, {"SiteCode", "ABC"}, {"SupportID", "5F0A"}, {"ProviderForLocalSite", True}})
-        Store(site, "SMS_Site", New Dictionary(Of String, Object) From {{"SiteCode", "ABC"}, {"Version", "5.00.9128.1000"}})
         For Each app In {("ScopeId_1/Application_A", "Foo Reader", "Foo Inc", 1), ("ScopeId_1/Application_B", "Bar Tool", "Bar Ltd", 0)}
-            Store(site, "SMS_ApplicationLatest", New Dictionary(Of String, Object) From {
+            Store(site, "SMS_Application", New Dictionary(Of String, Object) From {
                 {"CI_ID", If(app.Item4 = 1, 16777001, 16777002)}, {"CI_UniqueID", app.Item1 & "/1"}, {"ModelName", app.Item1},
+                {"CIVersion", 1}, {"IsLatest", "True"}, {"IsExpired", "False"},
                 {"LocalizedDisplayName", app.Item2}, {"Manufacturer", app.Item3}, {"SoftwareVersion", "1.0"},
                 {"NumberOfDeployments", app.Item4}, {"NumberOfDependentTS", 0}, {"NumberOfDependentDTs", 0}, {"DateCreated", "2024-01-02"}})
-            Store(site, "SMS_Application", New Dictionary(Of String, Object) From {
-                {"CI_UniqueID", app.Item1 & "/1"}, {"ModelName", app.Item1}, {"CIVersion", 1}, {"IsLatest", "True"}, {"IsExpired", "False"},
-                {"LocalizedDisplayName", app.Item2}})
         Next
         Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", "ScopeId_1/Application_A/1"}})
         Store(site, "SMS_CIContentPackage", New Dictionary(Of String, Object) From {{"PackageID", "ABC00001"}, {"ModelName", "ScopeId_1/Application_A"}})
@@ -130,6 +126,27 @@ Public Class ConfigMgrAppManagerTests
             Find(Of Button)(manager, "BtnDeleteApplications").PerformClick()
             Assert.Equal({"Foo Reader"}, Titles(grid))
             Assert.Equal(0, CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application WHERE ModelName = 'ScopeId_1/Application_B'"), WqlQueryResultsObject).Count)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An application published through the program's own call is stored on the site the SMS Provider setting names (the
+    ''' stand-in answers for a server it holds nothing for) and the Application Manager lists it.
+    ''' </summary>
+    <Fact>
+    Public Sub PublishedApplicationIsListedByTheAppManager()
+        Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
+        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
+        Dim service = OpenService()
+        Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc"}
+
+        service.PublishSMSApplication(app)
+
+        Using manager As New FrmSccmAppManager(service)
+            manager.Show()
+            Dim grid = Find(Of DataGridView)(manager, "DgvApplications")
+            Assert.True(WaitFor(Function() grid.Rows.Count = 1))
+            Assert.Equal({"Foo Editor 7.1"}, Titles(grid))
         End Using
     End Sub
 
