@@ -94,7 +94,7 @@ Partial Public Class FrmAppManager
             ' resets _forceReload, so once a deletion sets it, every later load in this form
             ' bypasses the cache. This only affects the installation status report, because the
             ' app list is fetched on every load.
-            Return Not _forceReload AndAlso Not System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.LeftAlt) AndAlso Not System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.RightAlt)
+            Return Not _forceReload AndAlso (Control.ModifierKeys And Keys.Alt) <> Keys.Alt
         End Get
     End Property
 
