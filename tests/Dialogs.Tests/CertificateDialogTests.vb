@@ -1,19 +1,15 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 Imports AlroRex.ConfigApi.Client.Interfaces
 Imports AlroRex.ConfigApi.Controllers
-Imports AlroRex.ConfigApi.Server
 Imports AlroRex.Events
 Imports AlroRex.Factories
 Imports Microsoft.Extensions.DependencyInjection
 Imports Microsoft.Extensions.Hosting
 Imports ObmeRen
 Imports SelviNo
-Imports velveren.Logger
 
 ''' <summary>
 ''' 011's certificate options, as the settings' "Create self-signed certificate" opens them: the values picked in the
@@ -22,16 +18,6 @@ Imports velveren.Logger
 ''' machine-wide Config API port while it runs; the certificate it trusts is removed from Mono's stores again.
 ''' </summary>
 Public Class CertificateDialogTests
-
-    Private Const ServiceKey As String = "SOFTWARE\RallaTix Publishing Service"
-
-    Private NotInheritable Class TestLoggerFactory
-        Implements ILoggerFactory
-
-        Public Function CreateInstance(param As String) As VelverenLogger Implements ILoggerFactory.CreateInstance
-            Return New VelverenLogger(param, Function() New VelverenLoggerConfiguration())
-        End Function
-    End Class
 
     <Fact>
     Public Sub CertificateOptionsBuildASelfSignedCertificateThatTheServiceHolds()
@@ -48,17 +34,7 @@ Public Class CertificateDialogTests
 
         Dim wsusFolder = Path.Combine(Path.GetTempPath(), "Dialogs.Tests." & Guid.NewGuid().ToString("N"))
         Environment.SetEnvironmentVariable("WsusStandInFolder", wsusFolder)
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Dim previousPort As Object
-        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ServiceKey)
-            previousPort = key.GetValue("ConfigApiPort")
-            key.SetValue("ConfigApiPort", port.ToString())
-        End Using
-        Dim server As New ConfigApiBackgroundService(services, loggers)
-        server.StartAsync(CancellationToken.None).GetAwaiter().GetResult()
+        Dim server As New InProcessConfigApi(services)
         Dim thumbprint As String = Nothing
         Try
             ' Not disposed: as in the program, the host outlives the dialog, and its logger factory hooks the libraries'
@@ -96,14 +72,7 @@ Public Class CertificateDialogTests
             Assert.InRange((held.NotAfter - held.NotBefore).TotalDays, 3 * 365 - 2, 3 * 366 + 2)
             Assert.True(held.IsInTrustedPublisher)
         Finally
-            server.StopAsync(CancellationToken.None).GetAwaiter().GetResult()
-            Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ServiceKey)
-                If previousPort Is Nothing Then
-                    key.DeleteValue("ConfigApiPort", False)
-                Else
-                    key.SetValue("ConfigApiPort", previousPort)
-                End If
-            End Using
+            server.Dispose()
             Environment.SetEnvironmentVariable("WsusStandInFolder", Nothing)
             If Directory.Exists(wsusFolder) Then Directory.Delete(wsusFolder, True)
             For Each name In {StoreName.Root, StoreName.TrustedPublisher}

@@ -51,4 +51,22 @@ Public Class OptionDialogTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The additional-argument prompt opens with the current argument and its example; OK returns what was typed.
+    ''' </summary>
+    <Fact>
+    Public Sub AdditionalArgumentDialogReturnsTheTypedArgument()
+        Using dialog As New FrmAdditionalArg("/quiet")
+            dialog.Show()
+            Assert.Equal("/quiet", Find(Of TextBox)(dialog, "txtBxInput").Text)
+            Assert.NotEmpty(Find(Of Label)(dialog, "lblExample").Text)
+
+            Find(Of TextBox)(dialog, "txtBxInput").Text = "/norestart"
+            Find(Of Button)(dialog, "btnOk").PerformClick()
+
+            Assert.Equal(DialogResult.OK, dialog.DialogResult)
+            Assert.Equal("/norestart", dialog.InputText)
+        End Using
+    End Sub
+
 End Class

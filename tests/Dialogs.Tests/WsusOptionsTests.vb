@@ -1,0 +1,99 @@
+Imports System.IO
+Imports System.Threading
+Imports AlroRex.ConfigApi.Controllers
+Imports AlroRex.Events
+Imports AlroRex.Factories
+Imports AlroRex.Repositories
+Imports AlroRex.Services
+Imports AlroRex.Services.Interfaces
+Imports Microsoft.Extensions.DependencyInjection
+Imports Microsoft.Extensions.Hosting
+Imports Microsoft.UpdateServices.Administration
+Imports ObmeRen
+Imports SelviNo
+Imports TordeNia
+
+''' <summary>
+''' 011's WSUS options, created as the settings' "WSUS Options" button creates them (the program's dialog factory over
+''' its own Config API clients, ConfigureUiServices), against the service's Config API served in-process over the WSUS
+''' stand-in of stubs/ in a folder of its own; from them the published-updates wizard and Unreferenced Folders open.
+''' Sets the service's machine-wide Config API port while it runs.
+''' </summary>
+Public Class WsusOptionsTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "WsusOptions_" & Guid.NewGuid().ToString("N"))).FullName
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, Nothing)
+        Directory.Delete(_dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub WsusOptionsOpenThePublishedUpdatesWizardAndTheUnreferencedFolders()
+        Dim wsus = Directory.CreateDirectory(Path.Combine(_dir, "Wsus")).FullName
+        Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, wsus)
+        Dim published = Guid.NewGuid()
+        Dim sdp As New SoftwareDistributionPackage With {.PackageId = published, .Title = "Foo 1.0", .VendorName = "RallaTix"}
+        sdp.ProductNames.Add("Foo")
+        sdp.Save(Path.Combine(Directory.CreateDirectory(Path.Combine(wsus, "Updates")).FullName, published.ToString("D") & ".xml"))
+        Dim orphan = Directory.CreateDirectory(Path.Combine(wsus, "WsusContent", "UpdateServicesPackages", Guid.NewGuid().ToString("D"), "0")).FullName
+        File.WriteAllBytes(Path.Combine(orphan, "setup.msi"), New Byte(1023) {})
+
+        Dim loggers As ILoggerFactory = New TestLoggerFactory()
+        Dim events As New EventAggregator()
+        Dim cancellation As New CancellationTokenSource()
+        Dim settings As New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, loggers, Nothing)
+        Dim services As IServiceProvider = New ServiceCollection() _
+            .AddSingleton(loggers) _
+            .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
+            .AddSingleton(Of IEventAggregator)(events) _
+            .AddSingleton(cancellation) _
+            .AddSingleton(Of IWsusService)(New WsusService(New SdkWsusRepository(Nothing, events, Nothing), events)) _
+            .AddSingleton(Of IConfigMgrService)(Function(sp) New ConfigMgrService(New SmsProviderConfigMgrRepository(settings, events, loggers), New WmiConfigMgrComponentManager(settings, events, loggers), sp.GetRequiredService(Of IServiceScopeFactory)())) _
+            .AddTransient(Of HeartbeatController)() _
+            .AddTransient(Function(sp) New CoreSettingsController(settings, Nothing, Nothing, events, loggers, cancellation)) _
+            .AddTransient(Of WsusController)() _
+            .AddTransient(Function(sp) New ConfigMgrController(sp.GetRequiredService(Of IConfigMgrService)(), settings, events, loggers, cancellation, Nothing)) _
+            .BuildServiceProvider()
+
+        Dim opened As New List(Of String)
+        Using New InProcessConfigApi(services)
+            ' Not disposed: as in the program, the host outlives the dialogs. The dialog factory is registered as
+            ' RegisterFormServices registers it; that also registers 017's WPF views, which Mono can't load.
+            Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
+                Sub(context, s)
+                    DependencyInjectionConfig.ConfigureUiServices(s)
+                    s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
+                End Sub).Build()
+            Dim factory = ui.Services.GetRequiredService(Of ISubWinFormFactory)()
+            Using options = factory.CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
+                options.Show()
+                Assert.NotEmpty(Find(Of Label)(options, "Label20").Text)
+                Using driver As New System.Windows.Forms.Timer With {.Interval = 100}
+                    Dim giveUp = Date.UtcNow.AddMinutes(1)
+                    AddHandler driver.Tick,
+                        Sub()
+                            For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot options AndAlso f.Visible).ToList()
+                                If Date.UtcNow > giveUp Then dialog.Close()
+                                Dim grid = dialog.Controls.Find(If(TypeOf dialog Is FrmUnreferencedFolders, "DgvFolders", "DgvUpdates"), True).OfType(Of DataGridView)().FirstOrDefault()
+                                If grid IsNot Nothing AndAlso grid.Rows.Count > 0 Then
+                                    opened.Add($"{dialog.GetType().Name}: {grid.Rows(0).Cells(If(TypeOf dialog Is FrmUnreferencedFolders, "Path", "Title")).Value}")
+                                    dialog.Close()
+                                End If
+                            Next
+                        End Sub
+                    driver.Start()
+                    Assert.Empty(AnswerMessageBoxes(
+                        Sub()
+                            Find(Of Button)(options, "btnRunWsusModificationWizard").PerformClick()
+                            Find(Of Button)(options, "BtnShowUnreferencedFolders").PerformClick()
+                        End Sub, DialogResult.OK))
+                End Using
+            End Using
+        End Using
+
+        Assert.Equal({"FrmUpdatesModificationWizard: Foo 1.0", $"FrmUnreferencedFolders: {Path.GetDirectoryName(orphan)}"}, opened)
+    End Sub
+
+End Class
