@@ -2,7 +2,7 @@
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
 // queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
 // The connected site's code, version and support ID are read from the SMS_ProviderLocation and SMS_Site instances
-// stored for the server; a server with none gets a site of its own on its first connection. Server methods are not
+// stored for the server; what the server lacks of them is recorded when it is connected to. Server methods are not
 // run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only the two methods
 // that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
 // Not the vendor's code.
@@ -41,40 +41,37 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
             NamedValueDictionary["ProviderMachineName"] = server;
 
             // The connected site's values come from the SMS_ProviderLocation instance stored for this machine and the
-            // SMS_Site instance of its site code. A server the stand-in holds no site for answers as a site of its own:
-            // both are recorded for it first (see StandInSite).
+            // SMS_Site instance of its site code. What the server doesn't hold of them is recorded first, so that it
+            // answers as a site does: a provider location named after it (the site code is the first three letters or
+            // digits of its name, the support ID a new GUID) and that site (the version is the stand-in's own).
             InstanceStore.Record provider = _store.All("SMS_ProviderLocation")
                 .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("Machine"), CultureInfo.InvariantCulture), server, StringComparison.OrdinalIgnoreCase))
-                ?? StandInSite(server);
-            SetFound("ConnectedSiteCode", provider.Get("SiteCode"));
-            SetFound("SupportID", provider.Get("SupportID"));
+                ?? Record("SMS_ProviderLocation", new Dictionary<string, object>
+                {
+                    ["Machine"] = server,
+                    ["SiteCode"] = new string((server ?? string.Empty).Where(char.IsLetterOrDigit).Take(3).ToArray()).ToUpperInvariant(),
+                    ["SupportID"] = Guid.NewGuid().ToString("B").ToUpperInvariant(),
+                    ["ProviderForLocalSite"] = true
+                });
+            string siteCode = Convert.ToString(provider.Get("SiteCode"), CultureInfo.InvariantCulture);
             InstanceStore.Record site = _store.All("SMS_Site")
-                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("SiteCode"), CultureInfo.InvariantCulture), Convert.ToString(provider.Get("SiteCode"), CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase));
-            SetFound("ConnectedSiteVersion", site?.Get("Version"));
+                .FirstOrDefault(r => string.Equals(Convert.ToString(r.Get("SiteCode"), CultureInfo.InvariantCulture), siteCode, StringComparison.OrdinalIgnoreCase))
+                ?? Record("SMS_Site", new Dictionary<string, object>
+                {
+                    ["SiteCode"] = siteCode,
+                    ["ServerName"] = server,
+                    ["Version"] = typeof(WqlConnectionManager).Assembly.GetName().Version.ToString()
+                });
+            SetFound("ConnectedSiteCode", siteCode);
+            SetFound("SupportID", provider.Get("SupportID"));
+            SetFound("ConnectedSiteVersion", site.Get("Version"));
 
             return true;
         }
 
-        /// <summary>
-        /// Records the provider location and the site that the stand-in answers for a server: the site code is the first
-        /// three letters or digits of the server's name, the support ID a new GUID, the version the stand-in's own.
-        /// </summary>
-        private InstanceStore.Record StandInSite(string server)
+        private InstanceStore.Record Record(string className, Dictionary<string, object> values)
         {
-            string siteCode = new string((server ?? string.Empty).Where(char.IsLetterOrDigit).Take(3).ToArray()).ToUpperInvariant();
-            _store.Put("SMS_Site", null, new Dictionary<string, object>
-            {
-                ["SiteCode"] = siteCode,
-                ["ServerName"] = server,
-                ["Version"] = typeof(WqlConnectionManager).Assembly.GetName().Version.ToString()
-            }, new Dictionary<string, IResultObject>());
-            return _store.Put("SMS_ProviderLocation", null, new Dictionary<string, object>
-            {
-                ["Machine"] = server,
-                ["SiteCode"] = siteCode,
-                ["SupportID"] = Guid.NewGuid().ToString("B").ToUpperInvariant(),
-                ["ProviderForLocalSite"] = true
-            }, new Dictionary<string, IResultObject>());
+            return _store.Put(className, null, values, new Dictionary<string, IResultObject>());
         }
 
         private void SetFound(string name, object value)
