@@ -94,7 +94,7 @@ Partial Public Class FrmAppManager
             ' resets _forceReload, so once a deletion sets it, every later load in this form
             ' bypasses the cache. This only affects the installation status report, because the
             ' app list is fetched on every load.
-            Return Not _forceReload AndAlso Not System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.LeftAlt) AndAlso Not System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.RightAlt)
+            Return Not _forceReload AndAlso (Control.ModifierKeys And Keys.Alt) <> Keys.Alt
         End Get
     End Property
 
@@ -957,7 +957,7 @@ Partial Public Class FrmAppManager
             DisplayWaitingMessage("Connecting to the server…")
 
             ' Check that the user can get apps
-            If IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False).Any() Then
+            If IntuneRoleValidator.Validate(IntuneSrv.ConnectAndGetRoles(DisplayedTenant.AuthenticationSettings).Select(Function(role) role.Value), New List(Of String)({"DeviceManagementApps.ReadWrite.All"}), False).Any() Then
                 MessageBox.Show(My.Resources.Err_GetIntuneAppsPermissions, "Error while querying for Apps", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0, "https://rallatix.com/ui-doc-intune-authentication")
                 Me.Close()
                 Exit Try
