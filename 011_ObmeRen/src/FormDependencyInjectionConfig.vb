@@ -7,8 +7,8 @@ Namespace ObmeRen
 ''' </summary>
 Public Module FormDependencyInjectionConfig
     ''' <summary>
-    ''' Registers the settings form, the WinForms dialog factory and the dialogs it is asked for, and the WPF views in
-    ''' the dependency injection container.
+    ''' Registers the settings form, the WinForms dialog factory and the dialogs it is asked for, and the WPF view models
+    ''' and views in the dependency injection container.
     ''' </summary>
     Public Sub RegisterFormServices(services As IServiceCollection)
         ' Transient, so every resolve builds a new form and a form closed earlier is never reused.
@@ -17,6 +17,7 @@ Public Module FormDependencyInjectionConfig
         services.AddTransient(Of FrmSccmAppManager)()
         services.AddTransient(Of FrmConsoleFolderBrowser)()
         services.AddTransient(Of FrmSccmConnectionOptions)()
+        services.RegisterWpfViewModels()
         services.RegisterWpfViews()
     End Sub
 End Module

@@ -26,11 +26,7 @@ Partial Public Class FrmSettings
     ''' </summary>
     Private Async Function SetSettingsFromUI() As Task
 
-        'Prevent setting "old" style activation url for the subscribers' catalog.
-        If txtBxLicenseKey.Text.ToLower.Contains("catalog-provider.example/scupcatalog/subscribers") Then
-            _messageDialogService.ShowError(Resources.Info_CatalogNotEnableForPublishingService, "Save Not Successful", MessageDialogButton.OK)
-            Return
-        End If
+        If RefusesSubscriberCatalogUrl() Then Return
 
         ' With the trial catalog selected, the stored licence key is left unchanged instead of
         ' being overwritten by the textbox.
@@ -381,6 +377,15 @@ Partial Public Class FrmSettings
 
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' Prevent setting "old" style activation url for the subscribers' catalog: the user is told, and True is returned.
+    ''' </summary>
+    Private Function RefusesSubscriberCatalogUrl() As Boolean
+        If Not txtBxLicenseKey.Text.ToLower.Contains("catalog-provider.example/scupcatalog/subscribers") Then Return False
+        _messageDialogService.ShowError(Resources.Info_CatalogNotEnableForPublishingService, "Save Not Successful", MessageDialogButton.OK)
+        Return True
     End Function
 
     ''' <summary>

@@ -201,13 +201,14 @@ Partial Public Class FrmSettings
                 chkBxCreateSccmApps.Checked = False
             End If
             trvBaseInstall.Enabled = enableSccm AndAlso chkBxCreateSccmApps.Checked AndAlso _configMgrService.IsConnected()
+            btnShowBaseInstallOptions.Enabled = enableSccm AndAlso chkBxCreateSccmApps.Checked
             'Cloud apps
             Dim enableCloudApps = Await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing)
             If Not enableCloudApps Then ChkBxCreateIntuneApps.Checked = False
-            TrvIntuneApps.Enabled = enableCloudApps AndAlso ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneApps.Enabled = enableCloudApps AndAlso ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
             ' Cloud updates
             If Not enableCloudApps Then ChkBxCreateIntuneUpdates.Checked = False
-            TrvIntuneUpdates.Enabled = enableCloudApps AndAlso ChkBxCreateIntuneUpdates.Checked AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneUpdates.Enabled = enableCloudApps AndAlso ChkBxCreateIntuneUpdates.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
             tenantMgr.Enabled = enableCloudApps
 
             Dim tenantManager As TenantManager = tenantMgr

@@ -110,14 +110,14 @@ Partial Public Class FrmSettings
     End Sub
 
     ''' <summary>
-    ''' The license is refreshed first because the setup steps below use it. Products are set up
-    ''' only after packages are ready.
+    ''' The license is refreshed first because the setup steps below use it; the cloud view is built before the
+    ''' licence gates, which act on it. Products are set up only after packages are ready.
     ''' </summary>
     Private Async Function RefreshLicenseAndCatalogAsync() As Task
         CustomerLicense = Await _licenseService.ForceRefreshLicense()
-        Await SetupLicense()
         SetupAlertsTab()
         SetupCloudTab()
+        Await SetupLicense()
         Await WaitForPackagesReadyAsync()
         Await SetupSupportedProducts()
     End Function

@@ -395,11 +395,12 @@ Partial Public Class FrmSettings
     End Function
 
     ''' <summary>
-    ''' Only warns; the caller carries on whatever TestCertManagement returns.
+    ''' Only warns; the caller carries on whatever TestCertManagement returns. Without a ConfigMgr
+    ''' connection (WSUS alone) there is nothing to ask.
     ''' </summary>
     Private Sub ConfigMgrManagesCertificate()
 
-        If _configMgrService.TestCertManagement Then
+        If _configMgrService.IsConnected() AndAlso _configMgrService.TestCertManagement Then
 
             _messageDialogService.ShowWarning(My.Resources.Info_ConfigMgrManagesCertificate, "ConfigMgr Certificate Management", PelbeFen.Enums.MessageDialogButton.OK)
 

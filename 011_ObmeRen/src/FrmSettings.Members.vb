@@ -173,14 +173,16 @@ Partial Public Class FrmSettings
             CreateContextMenu()
             Await SetUIFromSettings()
 
-            CustomerLicense = Await _licenseService.GetLicense()
-            Await SetupLicense()
             SetupAlertsTab()
             SetupCloudTab()
+            CustomerLicense = Await _licenseService.GetLicense()
+            Await SetupLicense()
             Await SetupSupportedProducts()
             Await DisplayCertificateStatus()
             CheckIfOptionsButtonsNeedHighlight()
             PrepareDownloadManager()
+            btnOpenWsyncmgrLog.Visible = Not String.IsNullOrEmpty(GetSyncMgrLogPath())
+            btnUpgradeNow.Enabled = (Await _selfUpdateClient.GetStatusAsync()).IsServiceUpdateAvailable
         Catch ex As Exception
             ShowConnectivityError("while loading the settings", ex)
         Finally
@@ -209,7 +211,7 @@ Partial Public Class FrmSettings
     End Property
 
     ''' <summary>
-    ''' Set by every edit that Apply has not saved yet.
+    ''' Set by every edit that Apply has not saved yet; Apply is offered while it is set.
     ''' </summary>
     Private Property HasChanged As Boolean
         Get
@@ -217,6 +219,7 @@ Partial Public Class FrmSettings
         End Get
         Set(value As Boolean)
             _hasChanged = value
+            btnApply.Enabled = value
         End Set
     End Property
 
@@ -451,7 +454,8 @@ Partial Public Class FrmSettings
 
     ''' <summary>
     ''' After the trees are refilled no filter is in force: the four hide-unselected boxes are
-    ''' cleared without refilling the trees from the old copies.
+    ''' cleared without refilling the trees from the old copies, and the copy and search buttons
+    ''' are offered.
     ''' </summary>
     Private Sub ResetShowHideCheckBoxes()
         RemoveHandler Updates_HideUnSelected.CheckedChanged, AddressOf Updates_HideUnSelected_CheckedChanged
@@ -467,6 +471,9 @@ Partial Public Class FrmSettings
             btnCopyUpdatableProductsToSccm.Enabled = True
             BtnCopyUpdatableProductsToIntuneApps.Enabled = True
             BtnCopyIntuneAppProductsToIntuneUpdates.Enabled = True
+            For Each btn In {btnSearchProducts, btnSearchInstallableApps, BtnSearchIntuneApps, BtnSearchIntuneUpdates}
+                btn.Enabled = True
+            Next
             UnfilteredTreeviewNodes.Clear()
         Finally
             AddHandler Updates_HideUnSelected.CheckedChanged, AddressOf Updates_HideUnSelected_CheckedChanged
@@ -1222,7 +1229,11 @@ Partial Public Class FrmSettings
         Try
             Dim showFilters = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntuneFilters)
             Using frm As New FrmAppManager(tenantMgr.SelectedTenant, Settings.GraphItemsPerPage, _proxyFactory.CreateInstance(), _subFormFactory, showFilters)
-                If showUpdates Then frm.Text = "Intune Update Manager"
+                If showUpdates Then
+                    frm.Text = "Intune Update Manager"
+                    ' "Show All Updates"
+                    frm.CmbBxSelectObjectType.SelectedIndex = 4
+                End If
                 frm.ShowDialog(Me)
             End Using
         Catch ex As Exception
@@ -1335,27 +1346,27 @@ Partial Public Class FrmSettings
         End Try
     End Sub
 
-    Private Sub ChkBxCreateIntuneApps_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneApps.CheckedChanged
+    Private Async Sub ChkBxCreateIntuneApps_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneApps.CheckedChanged
         If _Loading OrElse AutoSelectingTenant Then Return
         Using New CheckboxCooldownScope(ChkBxCreateIntuneApps, _checkboxCooldownSeconds, Me)
-            TrvIntuneApps.Enabled = ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneApps.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
             HasChanged = True
         End Using
     End Sub
 
-    Private Sub ChkBxCreateIntuneUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneUpdates.CheckedChanged
+    Private Async Sub ChkBxCreateIntuneUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneUpdates.CheckedChanged
         If _Loading OrElse AutoSelectingTenant Then Return
         Using New CheckboxCooldownScope(ChkBxCreateIntuneUpdates, _checkboxCooldownSeconds, Me)
-            TrvIntuneUpdates.Enabled = ChkBxCreateIntuneUpdates.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneUpdates.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso ChkBxCreateIntuneUpdates.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
             HasChanged = True
         End Using
     End Sub
 
-    Private Sub ChkBxEnableWsusUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxEnableWsusUpdates.CheckedChanged
+    Private Async Sub ChkBxEnableWsusUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxEnableWsusUpdates.CheckedChanged
         If _Loading Then Return
         Using New CheckboxCooldownScope(ChkBxEnableWsusUpdates, _checkboxCooldownSeconds, Me)
-            trvVendors.Enabled = ChkBxEnableWsusUpdates.Checked
-            BtnShowWsusOptions.Enabled = ChkBxEnableWsusUpdates.Checked
+            trvVendors.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowWsusPublishing) AndAlso ChkBxEnableWsusUpdates.Checked
+            BtnShowWsusOptions.Enabled = trvVendors.Enabled
             HasChanged = True
         End Using
     End Sub
@@ -1440,7 +1451,7 @@ Partial Public Class FrmSettings
             End If
             Using dlg As New SaveFileDialog With {.Filter = "Certificate (*.cer)|*.cer", .FileName = "WSUS Code Signing.cer"}
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-                Dim result = Await _certificateClient.ExportCertificateAsync(New CertificateExportRequestDto With {.Thumbprint = certificate.Thumbprint})
+                Dim result = Await _certificateClient.ExportCertificateAsync(New CertificateExportRequestDto With {.Thumbprint = certificate.Thumbprint, .StoreName = "WSUS"})
                 If result.Success Then File.WriteAllBytes(dlg.FileName, Convert.FromBase64String(result.CertificateData))
                 ShowCertificateResult(result.Success, If(result.Success, $"The certificate was saved to {dlg.FileName}.", result.ErrorMessage))
             End Using
@@ -1455,12 +1466,8 @@ Partial Public Class FrmSettings
             If Not WantToOverwriteCertificate() Then Return
             Using dlg As New OpenFileDialog With {.Filter = "Personal Information Exchange (*.pfx)|*.pfx", .CheckFileExists = True}
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-                Dim passwordView = _subFormFactory.CreateCertificatePasswordView(dlg.FileName).OwnedBy(Me)
-                If passwordView.ShowDialog() <> True Then Return
-                Dim password As String = passwordView.DataContext.Password
-                Dim content = Convert.ToBase64String(File.ReadAllBytes(dlg.FileName))
-                Dim result = Await _certificateClient.ImportCertificateIntoWsusAsync(content, password, Path.GetFileName(dlg.FileName))
-                ShowCertificateResult(result.Success, result.Message)
+                ' The password view's OK imports the file and shows the result.
+                If _subFormFactory.CreateCertificatePasswordView(dlg.FileName).OwnedBy(Me).ShowDialog() <> True Then Return
             End Using
             Await DisplayCertificateStatus()
         Catch ex As Exception
@@ -1505,18 +1512,41 @@ Partial Public Class FrmSettings
     End Sub
 
     ''' <summary>
-    ''' Scans the ConfigMgr database for the products of a tree; the scan's choices are kept in
-    ''' the settings.
+    ''' Scans the ConfigMgr database for the products of a tree; the dialog starts from the saved
+    ''' auto-enrolment choices, and on OK its choices and connection are kept in the settings and
+    ''' the products it selected are checked in the tree.
     ''' </summary>
     Private Async Sub ScanConfigMgr(productType As Enums.ProductType, treeView As TristateTreeview)
         Try
             Dim filters = Await GetApplicationFiltersForSCCM(productType, treeView)
-            Using frm As New ObnoVio.FrmSccmManagedAppDisplayer(filters, Settings)
+            Using frm As New ObnoVio.FrmSccmManagedAppDisplayer(filters, Settings) With {
+                .AutoEnrollUpdates = Settings.AutoEnrollUpdatesBasedOnSCCM,
+                .AutoEnrollUpdatesThreshold = Settings.AutoEnrollUpdatesThreshold,
+                .AutoEnrollApplications = Settings.AutoEnrollApplicationsBasedOnSCCM,
+                .AutoEnrollApplicationsThreshold = Settings.AutoEnrollApplicationsThreshold}
                 If frm.ShowDialog(Me) <> DialogResult.OK Then Return
+                frm.SaveConnectionInfo()
                 Settings.AutoEnrollUpdatesBasedOnSCCM = frm.AutoEnrollUpdates
                 Settings.AutoEnrollUpdatesThreshold = frm.AutoEnrollUpdatesThreshold
                 Settings.AutoEnrollApplicationsBasedOnSCCM = frm.AutoEnrollApplications
                 Settings.AutoEnrollApplicationsThreshold = frm.AutoEnrollApplicationsThreshold
+                Settings.AutoEnrollUnderThresholdAsMetadataOnly = frm.AutoEnrollAsMetadataWhenUnderThreshold
+                Settings.AutoEnrollDeleteShortcutsForUpdates = frm.DeleteShortcutForUpdates
+                Settings.AutoEnrollDisableUpdaterForUpdates = frm.DisableUpdaterForUpdates
+                Settings.AutoEnrollCreateLogForUpdates = frm.CreateLogForUpdates
+                Settings.AutoEnrollKillProcessForUpdates = frm.KillForUpdates
+                Settings.AutoEnrollSkipInstallForUpdates = frm.SkipForUpdates
+                Settings.AutoEnrollDeleteShortcutsForApplications = frm.DeleteShortcutForApplications
+                Settings.AutoEnrollDisableUpdaterForApplications = frm.DisableUpdaterForApplications
+                Settings.AutoEnrollCreateLogForApplications = frm.CreateLogForApplications
+                Settings.AutoEnrollAddProcessForApplications = frm.AddProcessForApplications
+                Settings.AutoEnrollKillProcessForApplications = frm.KillForApplications
+                Settings.AutoEnrollSkipInstallForApplications = frm.SkipForApplications
+                Dim rootNode = TreeviewHelper.GetRallaTixProductsNode(treeView)
+                If rootNode IsNot Nothing Then
+                    Dim products = rootNode.Nodes.Cast(Of TreeNode)().SelectMany(Function(v) v.Nodes.Cast(Of TreeNode)()).Select(Function(n) TryCast(n.Tag, Product))
+                    EnableProducts(products.Where(Function(p) p IsNot Nothing AndAlso frm.SelectedApplications.Contains(p.Name)).ToList(), rootNode, productType, False)
+                End If
                 HasChanged = True
             End Using
         Catch ex As Exception
@@ -1578,6 +1608,7 @@ Partial Public Class FrmSettings
     ''' again with it.
     ''' </summary>
     Private Async Sub btnTestCatalogUrl_Click(sender As Object, e As EventArgs) Handles btnTestCatalogUrl.Click
+        If RefusesSubscriberCatalogUrl() Then Return
         Cursor = Cursors.WaitCursor
         Try
             If Not chkBxUseTrialCatalog.Checked Then Settings.LicenseKey = txtBxLicenseKey.Text.Trim()
@@ -1620,10 +1651,11 @@ Partial Public Class FrmSettings
         End Try
     End Sub
 
-    Private Sub chkBxCreateSccmApps_CheckedChanged(sender As Object, e As EventArgs) Handles chkBxCreateSccmApps.CheckedChanged
+    Private Async Sub chkBxCreateSccmApps_CheckedChanged(sender As Object, e As EventArgs) Handles chkBxCreateSccmApps.CheckedChanged
         If _Loading Then Return
         Using New CheckboxCooldownScope(chkBxCreateSccmApps, _checkboxCooldownSeconds, Me)
-            trvBaseInstall.Enabled = chkBxCreateSccmApps.Checked AndAlso _configMgrService.IsConnected()
+            btnShowBaseInstallOptions.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowSccmPublishing) AndAlso chkBxCreateSccmApps.Checked
+            trvBaseInstall.Enabled = btnShowBaseInstallOptions.Enabled AndAlso _configMgrService.IsConnected()
             CheckIfOptionsButtonsNeedHighlight()
             HasChanged = True
         End Using
@@ -1641,6 +1673,80 @@ Partial Public Class FrmSettings
         txtBxLicenseKey.Enabled = Not chkBxUseTrialCatalog.Checked
         txtBxLicenseKey.Text = If(chkBxUseTrialCatalog.Checked, _trialLicenseText, If(String.Equals(Settings?.LicenseKey, _trialLicenseText, StringComparison.OrdinalIgnoreCase), String.Empty, Settings?.LicenseKey))
         If Not _Loading Then HasChanged = True
+    End Sub
+
+    Private Sub txtBxLicenseKey_TextChanged(sender As Object, e As EventArgs) Handles txtBxLicenseKey.TextChanged
+        If _Loading Then Return
+        HasChanged = True
+        btnTestCatalogUrl.Enabled = True
+    End Sub
+
+    Private Sub LogOptions_Changed(sender As Object, e As EventArgs) Handles cmbBxLogLevel.SelectedIndexChanged, NupLogMaxSize.ValueChanged, NupLogMaxCount.ValueChanged
+        If Not _Loading Then HasChanged = True
+    End Sub
+
+    ''' <summary>
+    ''' A check made by the user, in the tree that has the focus, is an edit; the trees' own fills
+    ''' and cascades are not.
+    ''' </summary>
+    Private Sub ProductTrees_AfterCheck(sender As Object, e As TreeViewEventArgs) Handles trvVendors.AfterCheck, trvBaseInstall.AfterCheck, TrvIntuneApps.AfterCheck, TrvIntuneUpdates.AfterCheck
+        If Not _Loading AndAlso CType(sender, Control).Focused Then HasChanged = True
+    End Sub
+
+    ''' <summary>
+    ''' A right-click selects the node under the mouse and opens the rules menu, which acts on the
+    ''' selected node of the tab's tree.
+    ''' </summary>
+    Private Sub ProductTrees_NodeMouseClick(sender As Object, e As TreeNodeMouseClickEventArgs) Handles trvVendors.NodeMouseClick, trvBaseInstall.NodeMouseClick, TrvIntuneApps.NodeMouseClick, TrvIntuneUpdates.NodeMouseClick
+        If e.Button <> MouseButtons.Right OrElse e.Node.Tag Is Nothing Then Return
+        Dim trv = CType(sender, TreeView)
+        trv.SelectedNode = e.Node
+        ctxMnuRules.Show(trv, e.Location)
+    End Sub
+
+    ''' <summary>
+    ''' The trees draw their labels: in gray while the tree is disabled or the product is excluded
+    ''' from auto-enrolment, highlighted when selected, in the node's font (struck out when excluded).
+    ''' </summary>
+    Private Sub ProductTrees_DrawNode(sender As Object, e As DrawTreeNodeEventArgs) Handles trvVendors.DrawNode, trvBaseInstall.DrawNode, TrvIntuneApps.DrawNode, TrvIntuneUpdates.DrawNode
+        If e.Bounds.IsEmpty Then Return
+        Dim trv = CType(sender, TreeView)
+        Dim selected = (e.State And TreeNodeStates.Selected) <> 0
+        Dim excluded = TypeOf e.Node.Tag Is Product AndAlso CType(e.Node.Tag, Product).RightClickOptions.ExcludedFromAutoEnroll
+        If selected Then e.Graphics.FillRectangle(SystemBrushes.Highlight, e.Bounds)
+        Dim brush = If(Not trv.Enabled OrElse excluded, GrayTextBrush, If(selected, SystemBrushes.HighlightText, SystemBrushes.WindowText))
+        e.Graphics.DrawString(e.Node.Text, If(e.Node.NodeFont, trv.Font), brush, e.Bounds.Location)
+    End Sub
+
+    Private Sub lnkLblReleaseNote_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLblReleaseNote.LinkClicked
+        StartNewProcess(_releaseNotesUrl)
+    End Sub
+
+    Private Sub lnkLblContactUs_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLblContactUs.LinkClicked
+        StartNewProcess(_contactUsUrl)
+    End Sub
+
+    Private Sub lnkLblTechnicalSupport_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLblTechnicalSupport.LinkClicked
+        StartNewProcess(_technicalSupportUrl)
+    End Sub
+
+    Private Sub lnkLblSupportForum_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLblSupportForum.LinkClicked
+        StartNewProcess(_supportForumUrl)
+    End Sub
+
+    Private Sub lnkLblRequestNewSoft_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkLblRequestNewSoft.LinkClicked
+        StartNewProcess(_requestNewSoftUrl)
+    End Sub
+
+    ''' <summary>
+    ''' The trial and suspension notices lead to the vendor's contact page.
+    ''' </summary>
+    Private Sub LicenseNotices_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LnkLblLimitedTrialMode.LinkClicked, LnkLblSuspended.LinkClicked
+        StartNewProcess(_contactUsUrl)
+    End Sub
+
+    Private Sub link_WSUSCertificateMoreInfo_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles link_WSUSCertificateMoreInfo.LinkClicked
+        StartNewProcess(_technicalSupportUrl)
     End Sub
 
 #End Region

@@ -89,16 +89,29 @@ namespace CalteVan.ViewModel
 
         public override async Task LoadAsync()
         {
-            // Only prepopulated data is shown; without it the dialog tells the user and closes
-            // itself.
-            if (_prepopulatedData == null)
+            // Without prepopulated data, the devices of the tenant's detected apps that the filters
+            // match are shown; with neither, the dialog tells the user and closes itself.
+            var data = _prepopulatedData;
+            if (data == null && _managedApps != null)
+            {
+                data = new List<DeviceAppInstance>();
+                foreach (var detected in await _intuneClient.GetDetectedApps(_tenantId, !_reload))
+                {
+                    if (ManagedApp.TestIsManagedApp(_managedApps, detected.ApplicationName, null).Any())
+                    {
+                        data.AddRange(await _intuneClient.GetCachedDeviceInstancesAsync(_tenantId, detected.ApplicationName));
+                    }
+                }
+            }
+
+            if (data == null)
             {
                 MessageDialogService.Show("No data available to display.", "No device data found.", MessageDialogButton.OK);
                 this.DialogResult = false;
                 return;
             }
 
-            LoadPrepopulatedData(_prepopulatedData);
+            LoadPrepopulatedData(data);
         }
 
         private void LoadPrepopulatedData(List<DeviceAppInstance> data)
