@@ -1425,7 +1425,10 @@ Partial Public Class FrmSettings
             If Not WantToOverwriteCertificate() Then Return
             Using frm As New FrmCertOptions()
                 If frm.ShowDialog(Me) <> DialogResult.OK Then Return
-                Dim result = Await _certificateClient.CreateSelfSignedCertificateAsync(frm.Subject, frm.Subject, frm.Years, frm.KeyLength)
+                ' Without key export the service creates its default, non-exportable WSUS certificate.
+                Dim result = If(frm.AllowKeyExport,
+                                Await _certificateClient.CreateSelfSignedCertificateAsync(frm.Subject, frm.Subject, frm.Years, frm.KeyLength),
+                                Await _certificateClient.CreateDefaultWsusCertificateAsync())
                 ShowCertificateResult(result.Success, result.Message)
             End Using
             Await DisplayCertificateStatus()
