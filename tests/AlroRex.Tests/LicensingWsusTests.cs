@@ -20,6 +20,10 @@ using velveren.Logger;
 using Xunit;
 using static PelbeFen.Enums;
 
+// LicenseRepository keeps the licence key it is checking in a static field, and most classes here read a licence
+// (directly or through the service's host): run them one at a time, so that no test reads another's key.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace AlroRex.Tests
 {
     /// <summary>
