@@ -11,12 +11,17 @@ namespace EvtaLor.Tests
     public class PackageFolderTests
     {
         [Fact]
-        public void APackageFolderThatTheServiceFillsRunsTheInstall()
+        public void APackageFolderThatTheServiceFillsRunsTheNotificationAndTheInstall()
         {
             // The test's folder holds the service's build output.
             string serviceFolder = AppDomain.CurrentDomain.BaseDirectory;
             string package = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "evtalor-package-" + Guid.NewGuid().ToString("N"))).FullName;
             string previousFolder = Environment.CurrentDirectory;
+            // A native program (a copy of sleep) stands for a conflicting application, named by its file.
+            string conflictingName = "cfl" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".exe";
+            File.Copy("/bin/sleep", Path.Combine(package, conflictingName));
+            Process.Start("chmod", "+x " + Path.Combine(package, conflictingName)).WaitForExit();
+            var conflicting = Process.Start(new ProcessStartInfo(Path.Combine(package, conflictingName), "120") { UseShellExecute = false });
             try
             {
                 // The service runs in its own folder (mono-service -d), from which it copies the script runner.
@@ -35,15 +40,20 @@ namespace EvtaLor.Tests
                 Assert.Empty(compiled.Errors);
                 File.WriteAllText(Path.Combine(package, "Package.xml"),
                     "<?xml version=\"1.0\" encoding=\"utf-8\"?><Package><VendorName>Acme</VendorName><ProductName>Widget</ProductName>" +
-                    "<CommandLine>-MainFile=" + installer + "ÿ-MainArg=/S</CommandLine><InstallationBehavior>System</InstallationBehavior></Package>");
+                    "<CommandLine>-MainFile=" + installer + "ÿ-MainArg=/Sÿ-KillProcessList=" + conflictingName +
+                    "ÿ-BlockingProcessPolicy=Notifyÿ-NotificationPolicy=AutoCloseÿ-UserNotificationTimeOut=2ÿ-ApplicationName=Widget</CommandLine><InstallationBehavior>System</InstallationBehavior></Package>");
 
                 var runner = Process.Start(new ProcessStartInfo("mono", "RallaTix-ScriptRunner.exe /InstallPackage") { WorkingDirectory = package, UseShellExecute = false });
                 Assert.True(runner.WaitForExit(60000));
+                // The notification closes at its time-out with "Close and Update", so the runner ends the conflicting
+                // process before it installs.
                 Assert.Equal(3, runner.ExitCode);
+                Assert.True(conflicting.HasExited);
                 Assert.Equal(new[] { "/S" }, File.ReadAllLines(installer + ".args"));
             }
             finally
             {
+                if (!conflicting.HasExited) conflicting.Kill();
                 Environment.CurrentDirectory = previousFolder;
                 Directory.Delete(package, true);
             }

@@ -18,14 +18,19 @@ namespace ObdaDor.Properties
             set => resourceCulture = value;
         }
 
-        internal static System.Drawing.Bitmap UI_Notification_Banner => (System.Drawing.Bitmap)ResourceManager.GetObject("UI_Notification_Banner", resourceCulture);
+        // The pictures are stored as their PNG bytes, which the framework's own resource reader reads, so that the
+        // notification needs no other library beside it in a package folder.
+        private static System.Drawing.Bitmap GetBitmap(string name) =>
+            new System.Drawing.Bitmap(new System.IO.MemoryStream((byte[])ResourceManager.GetObject(name, resourceCulture)));
 
-        internal static System.Drawing.Bitmap snooze_black => (System.Drawing.Bitmap)ResourceManager.GetObject("snooze_black", resourceCulture);
+        internal static System.Drawing.Bitmap UI_Notification_Banner => GetBitmap("UI_Notification_Banner");
 
-        internal static System.Drawing.Bitmap snooze_white => (System.Drawing.Bitmap)ResourceManager.GetObject("snooze_white", resourceCulture);
+        internal static System.Drawing.Bitmap snooze_black => GetBitmap("snooze_black");
 
-        internal static System.Drawing.Bitmap update_black => (System.Drawing.Bitmap)ResourceManager.GetObject("update_black", resourceCulture);
+        internal static System.Drawing.Bitmap snooze_white => GetBitmap("snooze_white");
 
-        internal static System.Drawing.Bitmap update_white => (System.Drawing.Bitmap)ResourceManager.GetObject("update_white", resourceCulture);
+        internal static System.Drawing.Bitmap update_black => GetBitmap("update_black");
+
+        internal static System.Drawing.Bitmap update_white => GetBitmap("update_white");
     }
 }
