@@ -20,7 +20,7 @@ Public Class SettingsApplyTests
     <Fact>
     Public Async Function ApplySavesTheFormsSettingsThroughTheProgramsClientsAndTheServiceReloadsThem() As Task
         Dim reloads As Integer = 0
-        Using api = Await ServedConfigApi.StartAsync()
+        Using api = New ServedConfigApi()
             Dim events = api.Events
             Dim settingsFile = api.SettingsFile
             Using events.Subscribe(Of ReloadSettingsCommand)(Sub(c) Interlocked.Increment(reloads))

@@ -33,7 +33,7 @@ Public Class SettingsFormHostTests
     Public Async Function TheProgramsHostResolvesTheViewModelsTheFormAsksFor() As Task
         Dim registered As IServiceCollection = Nothing
         ' The view models read the settings through the Config API as they are built.
-        Using api = Await ServedConfigApi.StartAsync(), host = CreateHostBuilder().ConfigureServices(Sub(context, services) registered = services).Build()
+        Using api = New ServedConfigApi(), host = CreateHostBuilder().ConfigureServices(Sub(context, services) registered = services).Build()
             ' Main resolves the form; its constructor and SetupAlertsTab/SetupCloudTab ask the factory for these.
             Dim asked As New List(Of String) From {
                 "ObmeRen.FrmSettings", "AlroRex.ICertificateValidationManager",
