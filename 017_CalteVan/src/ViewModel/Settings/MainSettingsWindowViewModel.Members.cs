@@ -254,6 +254,15 @@ namespace CalteVan.ViewModel.Settings
                 TenantManagerEnabled = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntuneMultitenancy).ConfigureAwait(true);
                 CloudTabVisible = await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowCloudConnection).ConfigureAwait(true);
                 RaisePropertyChanged(nameof(CloudTabVisible));
+
+                // The publishing tabs follow their licensed features through the tab visibility
+                // event, which this window and the tabs that offer these targets subscribe to.
+                EventAggregator?.Publish(new UpdateTabVisibilityEvent(MainFormTab.WsusUpdates,
+                    await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowWsusPublishing).ConfigureAwait(true)));
+                EventAggregator?.Publish(new UpdateTabVisibilityEvent(MainFormTab.ConfigMgrApplications,
+                    await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowSccmPublishing).ConfigureAwait(true)));
+                EventAggregator?.Publish(new UpdateTabVisibilityEvent(MainFormTab.IntuneApplications,
+                    await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowIntunePublishing).ConfigureAwait(true)));
             }
             catch (Exception ex)
             {
