@@ -545,10 +545,14 @@ namespace CalteVan.ViewModel.Settings
             }
         }
 
-        /// <summary>Each child writes its values into the settings that are saved.</summary>
+        /// <summary>
+        /// Each child writes its values into the settings that are saved. The tenants' options go
+        /// first: they put a tenant added in the window into the settings, where the Intune tabs
+        /// look for it to store its ticked products.
+        /// </summary>
         private void ApplyViewModelsToSettings(CoreSettings settings)
         {
-            foreach (ViewModelBase viewModel in _viewModels.Values)
+            foreach (ViewModelBase viewModel in _viewModels.Values.OrderBy(v => v is Intune.IntuneOptionsViewModel ? 0 : 1))
             {
                 viewModel.SetSettings(settings);
             }
