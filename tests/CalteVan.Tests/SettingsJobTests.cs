@@ -175,5 +175,31 @@ namespace CalteVan.Tests
                 Assert.True(general.HasChanges);
             }
         }
+
+        [Fact]
+        public async Task The_trial_catalog_checkbox_is_withheld_under_a_licence_key_and_offered_again_when_the_key_is_cleared()
+        {
+            using (var service = new InProcessService())
+            {
+                CoreSettings initial = service.Settings.GetCoreSettings();
+                initial.LicenseKey = "KEY-1";
+                service.Settings.SaveCoreSettings(initial);
+
+                // GeneralTab.xaml enables the checkbox from IsTrialCatalogAvailable.
+                IServiceProvider ui = service.Ui.Services;
+                var licence = new LicenseInformationViewModel(new ServiceStatusJobTests.NoLicenseService(), ui.GetRequiredService<ICoreSettingsService>(),
+                    ui.GetRequiredService<IRegistry>(), AlertsAndTenantJobTests.Answering<IMessageDialogService>.Create((name, args) => MessageDialogResult.OK),
+                    new EventAggregator(), loggerFactory: Loggers);
+                await licence.LoadLicenseInformationAsync();
+                Assert.Equal("KEY-1", licence.LicenseKey);
+                Assert.False(licence.IsTrialCatalogAvailable);
+
+                var raised = new List<string>();
+                licence.PropertyChanged += (sender, e) => raised.Add(e.PropertyName);
+                licence.LicenseKey = string.Empty;
+                Assert.True(licence.IsTrialCatalogAvailable);
+                Assert.Contains(nameof(LicenseInformationViewModel.IsTrialCatalogAvailable), raised);
+            }
+        }
     }
 }
