@@ -1,7 +1,7 @@
 // Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation):
 // the wrapper that joins an application object to its provider instance. PrepareResultObject writes the
 // application, its title, publisher, version and model name, its category ids and Featured onto the instance, with
-// the values the site records for a stored revision (IsLatest, IsExpired, DateCreated); Put() stores it
+// the values the site records for a stored revision (CIVersion, CI_UniqueID, IsLatest, IsExpired, DateCreated); Put() stores it
 // through the connection, and WrapExisting reads the application back from a stored instance. Not the vendor's code.
 using System;
 using System.Collections;
@@ -29,7 +29,10 @@ namespace Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation
             instance["LocalizedDisplayName"].StringValue = application?.Title;
             instance["Manufacturer"].StringValue = application?.Publisher;
             instance["SoftwareVersion"].StringValue = application?.SoftwareVersion;
-            // What the site records for each revision it stores: the latest one, not expired, and when it was first stored.
+            // What the site records for each revision it stores: its version (1, then one more at each new revision) and
+            // its unique id "<ModelName>/<CIVersion>", the latest one, not expired, and when it was first stored.
+            instance["CIVersion"].IntegerValue = instance["CIVersion"].IntegerValue + 1;
+            instance["CI_UniqueID"].StringValue = instance["ModelName"].StringValue + "/" + instance["CIVersion"].IntegerValue;
             instance["IsLatest"].BooleanValue = true;
             if (instance.PropertyList["IsExpired"] == null)
             {

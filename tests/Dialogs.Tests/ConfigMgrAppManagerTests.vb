@@ -6,6 +6,7 @@ Imports AlroRex.Factories
 Imports AlroRex.Repositories
 Imports AlroRex.Services
 Imports AlroRex.Settings
+Imports Microsoft.ConfigurationManagement.ManagementProvider
 Imports Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
 Imports Microsoft.Extensions.DependencyInjection
 Imports ObmeRen
@@ -131,22 +132,43 @@ Public Class ConfigMgrAppManagerTests
 
     ''' <summary>
     ''' An application published through the program's own call is stored on the site the SMS Provider setting names (the
-    ''' stand-in answers for a server it holds nothing for) and the Application Manager lists it.
+    ''' stand-in answers for a server it holds nothing for) and the Application Manager lists it; its deployment (made on
+    ''' the site, as the console does, for the stored revision) and then the application itself are deleted from the
+    ''' Application Manager, and a reload does not bring it back.
     ''' </summary>
     <Fact>
-    Public Sub PublishedApplicationIsListedByTheAppManager()
+    Public Sub PublishedApplicationIsListedAndDeletedByTheAppManager()
         Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
         File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
         Dim service = OpenService()
         Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc"}
 
         service.PublishSMSApplication(app)
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Dim revision = site.QueryProcessor.ExecuteQuery("SELECT CI_UniqueID FROM SMS_ApplicationLatest").Cast(Of IResultObject)().Single()
+        Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", revision("CI_UniqueID").StringValue}})
 
         Using manager As New FrmSccmAppManager(service)
             manager.Show()
             Dim grid = Find(Of DataGridView)(manager, "DgvApplications")
             Assert.True(WaitFor(Function() grid.Rows.Count = 1))
             Assert.Equal({"Foo Editor 7.1"}, Titles(grid))
+
+            grid.ClearSelection()
+            grid.Rows(0).Selected = True
+            Dim messages = AnswerMessageBoxes(
+                Sub()
+                    Find(Of Button)(manager, "BtnDeleteDeployments").PerformClick()
+                    Find(Of Button)(manager, "BtnDeleteApplications").PerformClick()
+                End Sub, DialogResult.Yes)
+            Assert.Equal({"Are you sure you want to delete all deployments for the selected applications?", "Are you sure you want to delete all the selected applications?"}, messages)
+            Assert.Equal(0, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_ApplicationAssignment").Count)
+
+            Find(Of Button)(manager, "BtnReloadApplications").PerformClick()
+            Assert.Empty(Titles(grid))
+            Assert.Equal(0, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Count)
+            Assert.False(Directory.Exists(content))
         End Using
     End Sub
 
