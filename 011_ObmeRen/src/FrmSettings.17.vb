@@ -37,6 +37,7 @@ Partial Public Class FrmSettings
             Dim oProxyPassword As String = Settings.ProxyPassword
             _advancedOptionsVM.SetSettings(Settings)
             _smtpViewModel.SetSettings(Settings)
+            _syncScheduleViewModel.SetSettings(Settings)
             Await SetSettingsFromUI()
             If HasChanged Then
                 Try

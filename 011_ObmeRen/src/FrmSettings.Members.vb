@@ -149,6 +149,15 @@ Partial Public Class FrmSettings
         _advancedOptions = AdvancedOptions
         _advancedOptionsVM = _subFormFactory.CreateAdvancedOptionsViewModel(AdvancedOptions)
         _syncScheduleViewModel = _subFormFactory.CreateSyncScheduleViewModel(SyncSchedule)
+        _disposables.Add(_eventAggregator.Subscribe(Of SettingsChangedEvent)(AddressOf HostedTabs_SettingsChanged))
+    End Sub
+
+    ''' <summary>
+    ''' The hosted WPF tabs' view models announce their edits on the shared event aggregator; such an
+    ''' edit is an edit of the form, the form's own loading is not.
+    ''' </summary>
+    Private Sub HostedTabs_SettingsChanged(e As SettingsChangedEvent)
+        If Not _Loading AndAlso e.HasChanges Then HasChanged = True
     End Sub
 
     Private Async Sub FrmSettings_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -1349,7 +1358,7 @@ Partial Public Class FrmSettings
     Private Async Sub ChkBxCreateIntuneApps_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneApps.CheckedChanged
         If _Loading OrElse AutoSelectingTenant Then Return
         Using New CheckboxCooldownScope(ChkBxCreateIntuneApps, _checkboxCooldownSeconds, Me)
-            TrvIntuneApps.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso ChkBxCreateIntuneApps.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
             HasChanged = True
         End Using
     End Sub
@@ -1357,10 +1366,18 @@ Partial Public Class FrmSettings
     Private Async Sub ChkBxCreateIntuneUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxCreateIntuneUpdates.CheckedChanged
         If _Loading OrElse AutoSelectingTenant Then Return
         Using New CheckboxCooldownScope(ChkBxCreateIntuneUpdates, _checkboxCooldownSeconds, Me)
-            TrvIntuneUpdates.Enabled = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso ChkBxCreateIntuneUpdates.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+            TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
             HasChanged = True
         End Using
     End Sub
+
+    ''' <summary>
+    ''' An Intune tree is enabled while Intune publishing is licensed, its box is checked and the
+    ''' selected tenant's sign-in is configured.
+    ''' </summary>
+    Private Async Function IsIntuneTreeEnabled(chkBx As CheckBox) As Task(Of Boolean)
+        Return Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso chkBx.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
+    End Function
 
     Private Async Sub ChkBxEnableWsusUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxEnableWsusUpdates.CheckedChanged
         If _Loading Then Return
@@ -1814,6 +1831,8 @@ Partial Public Class FrmSettings
             AutoSelectingTenant = True
             ChkBxCreateIntuneApps.Checked = newTenant.EnableApplicationsPublishing
             ChkBxCreateIntuneUpdates.Checked = newTenant.EnableUpdatesPublishing
+            TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
+            TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
             Await RefreshTreeViewsAsync()
         Catch ex As Exception
             ExceptionDisplayHelper.DisplayExceptionMessage(ex)

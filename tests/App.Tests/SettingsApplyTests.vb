@@ -67,4 +67,29 @@ Public Class SettingsApplyTests
             End Using
         End Using
     End Function
+
+    ''' <summary>
+    ''' The Alerts tab's SMTP page, as SetupAlertsTab gets it from the host, tells FrmSettings of an edit on the host's
+    ''' event aggregator (not of its loading), and Apply's SetSettings and save bring the edit to the service.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEditMadeOnlyInAHostedTabIsAnnouncedToTheFormAndApplySavesIt()
+        Using api = New ServedConfigApi(),
+              ui = Host.CreateDefaultBuilder().ConfigureServices(Sub(context, s) DependencyInjectionConfig.ConfigureUiServices(s)).Build()
+            Dim coreSettingsService = ui.Services.GetRequiredService(Of ICoreSettingsService)()
+            Dim announced As New List(Of Boolean)
+            Using ui.Services.GetRequiredService(Of IEventAggregator)().Subscribe(Of SettingsChangedEvent)(Sub(e) announced.Add(e.HasChanges))
+                Dim smtp = New CalteVan.ViewModel.SmtpSettingsViewModel(coreSettingsService, ui.Services.GetRequiredService(Of ISettingsConfigApiClient)(), ui.Services.GetRequiredService(Of IEventAggregator)(), Nothing)
+                Dim settings = coreSettingsService.GetCoreSettings()
+                Assert.Empty(announced)
+
+                smtp.Settings.SmtpServerName = "mail.test"
+                Assert.Equal({True}, announced)
+
+                smtp.SetSettings(settings)
+                coreSettingsService.SaveCoreSettings(settings)
+                Assert.Equal("mail.test", New XmlCoreSettingsRepository(api.SettingsFile, "test-private-key", "test-salt-value", "0123456789abcdef").GetCoreSettings().SmtpServer)
+            End Using
+        End Using
+    End Sub
 End Class
