@@ -1,6 +1,7 @@
 // Stand-in written for this project for the WSUS administration API (Microsoft.UpdateServices.Administration):
 // the update server keeps its configuration and signing certificate in a folder named by the environment
-// variable or app setting "WsusStandInFolder" (default: <local application data>/WsusStandIn). Not the vendor's code.
+// variable or app setting "WsusStandInFolder" (default: <local application data>/WsusStandIn), and the signing
+// certificate also in the local machine's "WSUS" certificate store. Not the vendor's code.
 using System;
 using System.Configuration;
 using System.IO;
@@ -76,11 +77,13 @@ namespace Microsoft.UpdateServices.Administration
     }
 
     /// <summary>
-    /// Keeps the signing certificate (public part, DER) as SigningCertificate.cer in the server folder.
+    /// Keeps the signing certificate (public part, DER) as SigningCertificate.cer in the server folder and, as a WSUS
+    /// server does, in the local machine's "WSUS" certificate store, where it replaces the one set before.
     /// A new certificate only takes effect on Save().
     /// </summary>
     internal partial class FolderUpdateServerConfiguration : IUpdateServerConfiguration
     {
+        private const string StoreName = "WSUS";
         private readonly string _certificateFile;
         private byte[] _pendingCertificate;
 
@@ -130,6 +133,21 @@ namespace Microsoft.UpdateServices.Administration
         {
             if (_pendingCertificate != null)
             {
+                using (var store = new X509Store(StoreName, StoreLocation.LocalMachine))
+                using (var certificate = new X509Certificate2(_pendingCertificate))
+                {
+                    store.Open(OpenFlags.ReadWrite);
+                    if (File.Exists(_certificateFile))
+                    {
+                        using (var previous = new X509Certificate2(_certificateFile))
+                        {
+                            store.Remove(previous);
+                        }
+                    }
+
+                    store.Add(certificate);
+                }
+
                 File.WriteAllBytes(_certificateFile, _pendingCertificate);
                 _pendingCertificate = null;
             }

@@ -3,6 +3,7 @@ Imports System.Reflection
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 Imports AlroRex.ConfigApi.Client.Interfaces
+Imports AlroRex.ConfigApi.DTOs
 Imports AlroRex.ConfigApi.Controllers
 Imports AlroRex.Events
 Imports AlroRex.Factories
@@ -15,32 +16,52 @@ Imports SelviNo
 ''' 011's certificate options, as the settings' "Create self-signed certificate" opens them: the values picked in the
 ''' dialog go through the program's own certificate client (ConfigureUiServices) to the service's Config API served
 ''' in-process, which creates the certificate and makes it the WSUS (stand-in) signing certificate. Sets the service's
-''' machine-wide Config API port while it runs; the certificate it trusts is removed from Mono's stores again.
+''' machine-wide Config API port while it runs; the certificates it trusts and holds are removed from Mono's stores again.
 ''' </summary>
 Public Class CertificateDialogTests
 
-    <Fact>
-    Public Sub CertificateOptionsBuildASelfSignedCertificateThatTheServiceHolds()
+    Private Shared Function ServeCertificates() As InProcessConfigApi
         Dim loggers As ILoggerFactory = New TestLoggerFactory()
-        Dim events As New EventAggregator()
-        Dim services As IServiceProvider = New ServiceCollection() _
+        Return New InProcessConfigApi(New ServiceCollection() _
             .AddSingleton(loggers) _
             .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
-            .AddSingleton(Of IEventAggregator)(events) _
+            .AddSingleton(Of IEventAggregator)(New EventAggregator()) _
             .AddSingleton(New CancellationTokenSource()) _
             .AddTransient(Of HeartbeatController)() _
             .AddTransient(Of CertificateController)() _
-            .BuildServiceProvider()
+            .BuildServiceProvider())
+    End Function
 
+    ''' <summary>The program's own certificate client, as its settings program registers it.</summary>
+    Private Shared Function NewCertificateClient() As ICertificateClient
+        ' Not disposed: as in the program, the host outlives the dialog, and its logger factory hooks the libraries'
+        ' shared logs to it for the tests that follow.
+        Dim ui = Host.CreateDefaultBuilder().ConfigureServices(Sub(context, s) DependencyInjectionConfig.ConfigureUiServices(s)).Build()
+        Return ui.Services.GetRequiredService(Of ICertificateClient)()
+    End Function
+
+    ''' <summary>Removes the WSUS stand-in's folder and the given certificates from the machine stores that creating, trusting and holding them fill.</summary>
+    Private Shared Sub CleanUp(wsusFolder As String, thumbprints As IEnumerable(Of String))
+        Environment.SetEnvironmentVariable("WsusStandInFolder", Nothing)
+        If Directory.Exists(wsusFolder) Then Directory.Delete(wsusFolder, True)
+        For Each name In {"My", "Root", "TrustedPublisher", "WSUS"}
+            Using store As New X509Store(name, StoreLocation.LocalMachine)
+                store.Open(OpenFlags.ReadWrite)
+                For Each cert In store.Certificates.Cast(Of X509Certificate2).ToList()
+                    If thumbprints.Contains(cert.Thumbprint) Then store.Remove(cert)
+                Next
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CertificateOptionsBuildASelfSignedCertificateThatTheServiceHolds()
         Dim wsusFolder = Path.Combine(Path.GetTempPath(), "Dialogs.Tests." & Guid.NewGuid().ToString("N"))
         Environment.SetEnvironmentVariable("WsusStandInFolder", wsusFolder)
-        Dim server As New InProcessConfigApi(services)
+        Dim server = ServeCertificates()
         Dim thumbprint As String = Nothing
         Try
-            ' Not disposed: as in the program, the host outlives the dialog, and its logger factory hooks the libraries'
-            ' shared logs to it for the tests that follow.
-            Dim ui = Host.CreateDefaultBuilder().ConfigureServices(Sub(context, s) DependencyInjectionConfig.ConfigureUiServices(s)).Build()
-            Dim certificateClient = ui.Services.GetRequiredService(Of ICertificateClient)()
+            Dim certificateClient = NewCertificateClient()
             Assert.Null(certificateClient.GetWsusCodeSigningCertificateAsync().GetAwaiter().GetResult())
 
             ' The dialog is Friend to the program: it is made and read through its own type.
@@ -73,16 +94,48 @@ Public Class CertificateDialogTests
             Assert.True(held.IsInTrustedPublisher)
         Finally
             server.Dispose()
-            Environment.SetEnvironmentVariable("WsusStandInFolder", Nothing)
-            If Directory.Exists(wsusFolder) Then Directory.Delete(wsusFolder, True)
-            For Each name In {StoreName.Root, StoreName.TrustedPublisher}
-                Using store As New X509Store(name, StoreLocation.LocalMachine)
-                    store.Open(OpenFlags.ReadWrite)
-                    For Each cert In store.Certificates.Cast(Of X509Certificate2).ToList()
-                        If cert.Thumbprint = thumbprint Then store.Remove(cert)
-                    Next
-                End Using
+            CleanUp(wsusFolder, {thumbprint})
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The settings' export of the WSUS signing certificate, after the service has created it (self-signed, then the
+    ''' default one): the certificate the service holds is found in the machine's WSUS store and saved as a .cer with
+    ''' its thumbprint, and the default one has replaced the self-signed one there.
+    ''' </summary>
+    <Fact>
+    Public Sub CertificateTheServiceCreatesIsExportedFromTheWsusStore()
+        Const SetupKey = "SOFTWARE\Microsoft\Update Services\Server\Setup"
+        Dim previousSetting = Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\" & SetupKey, "EnableSelfSignedCertificates", Nothing)
+        Dim wsusFolder = Path.Combine(Path.GetTempPath(), "Dialogs.Tests." & Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("WsusStandInFolder", wsusFolder)
+        Dim server = ServeCertificates()
+        Dim thumbprints As New List(Of String)
+        Try
+            Dim certificateClient = NewCertificateClient()
+            Dim export = Function(thumbprint As String) certificateClient.ExportCertificateAsync(
+                New CertificateExportRequestDto With {.Thumbprint = thumbprint, .StoreName = "WSUS"}).GetAwaiter().GetResult()
+            For Each create In {Function() certificateClient.CreateSelfSignedCertificateAsync("Dialogs Export Test", "Dialogs Export Test", 1, 2048),
+                                Function() certificateClient.CreateDefaultWsusCertificateAsync()}
+                Dim created = create().GetAwaiter().GetResult()
+                Assert.True(created.Success, created.ErrorDetails)
+                Dim held = certificateClient.GetWsusCodeSigningCertificateAsync().GetAwaiter().GetResult()
+                thumbprints.Add(held.Thumbprint)
+
+                Dim result = export(held.Thumbprint)
+                Assert.True(result.Success, result.ErrorMessage)
+                Dim cer = Path.Combine(wsusFolder, result.FileName)
+                File.WriteAllBytes(cer, Convert.FromBase64String(result.CertificateData))
+                Assert.Equal(held.Thumbprint, New X509Certificate2(cer).Thumbprint)
             Next
+            Assert.NotEqual(thumbprints(0), thumbprints(1))
+            Assert.False(export(thumbprints(0)).Success)
+        Finally
+            server.Dispose()
+            CleanUp(wsusFolder, thumbprints)
+            Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(SetupKey)
+                If previousSetting Is Nothing Then key.DeleteValue("EnableSelfSignedCertificates", False) Else key.SetValue("EnableSelfSignedCertificates", previousSetting)
+            End Using
         End Try
     End Sub
 

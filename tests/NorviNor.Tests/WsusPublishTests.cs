@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 using System.Threading.Tasks;
 using AlroRex;
@@ -40,6 +41,17 @@ namespace NorviNor.Tests
         public void Dispose()
         {
             Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, null);
+            string signing = Path.Combine(_root, "wsus", "SigningCertificate.cer");
+            if (File.Exists(signing))
+            {
+                // The update server's signing certificate also stands in the machine's WSUS store.
+                using (var store = new X509Store("WSUS", StoreLocation.LocalMachine))
+                {
+                    store.Open(OpenFlags.ReadWrite);
+                    store.Remove(new X509Certificate2(signing));
+                }
+            }
+
             Directory.Delete(_root, true);
         }
 

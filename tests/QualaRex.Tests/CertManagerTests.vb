@@ -11,7 +11,7 @@ Public Class CertManagerTests
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each name In {StoreName.My, StoreName.Root, StoreName.TrustedPublisher}
+        For Each name In {"My", "Root", "TrustedPublisher", "WSUS"}
             Using store As New X509Store(name, StoreLocation.LocalMachine)
                 store.Open(OpenFlags.ReadWrite)
                 For Each cert In store.Certificates.Cast(Of X509Certificate2).ToList()
