@@ -184,7 +184,7 @@ namespace velveren.Logger
         /// <summary>
         /// Full path of log file
         /// </summary>
-        private string FullPath
+        public string FullPath
         {
             get
             {

@@ -70,7 +70,7 @@ namespace CalteVan.Tests
                     .AddSingleton<ICoreSettingsService>(Settings)
                     .AddTransient<HeartbeatController>()
                     .AddTransient(sp => new CoreSettingsController(Settings, null, null, Events, Loggers, new CancellationTokenSource()))
-                    .AddTransient(sp => new ServiceActionController(registry, null, null, null, Events, Loggers, new CancellationTokenSource(), null))
+                    .AddTransient(sp => new ServiceActionController(registry, null, new DiagnosticsService(Loggers), null, Events, Loggers, new CancellationTokenSource(), null))
                     .BuildServiceProvider();
 
                 var listener = new TcpListener(IPAddress.Loopback, 0);
@@ -113,6 +113,26 @@ namespace CalteVan.Tests
                 }
 
                 Directory.Delete(_folder, true);
+            }
+        }
+
+        [Fact]
+        public async Task The_Logs_menus_sync_log_opens_the_sync_log_in_the_folder_the_service_names()
+        {
+            using (var service = new InProcessService())
+            {
+                IServiceProvider ui = service.Ui.Services;
+                var shown = new TaskCompletionSource<string>();
+                var logging = new LoggingViewModel(ui.GetRequiredService<ICoreSettingsService>(), ui.GetRequiredService<IServiceActionClient>(), Loggers)
+                {
+                    // Nothing here opens a log file, so the attempt ends in the error that names it.
+                    MessageDialogService = AlertsAndTenantJobTests.Answering<IMessageDialogService>.Create((name, args) => shown.TrySetResult((string)args[0])),
+                };
+
+                logging.OpenSyncLogCommand.Execute(null);
+
+                Assert.Same(shown.Task, await Task.WhenAny(shown.Task, Task.Delay(30000)));
+                Assert.StartsWith(Path.Combine(VellaRix.Logger.GetLogPath(), "RallaTix-Sync.log") + " could not be opened", shown.Task.Result);
             }
         }
 

@@ -7,6 +7,7 @@ using velveren.Logger.Extensions;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
@@ -16,7 +17,7 @@ namespace CalteVan.ViewModel
 {
     /// <summary>
     /// General › Logging: the service log's level, size and count (written into the settings by
-    /// <see cref="SetSettings"/>), and a button that opens the service log.
+    /// <see cref="SetSettings"/>), and the buttons that open the service's logs and this program's own.
     /// </summary>
     public class LoggingViewModel : ViewModelBase
     {
@@ -31,7 +32,10 @@ namespace CalteVan.ViewModel
         {
             _coreSettingsService = coreSettingsService ?? throw new ArgumentNullException(nameof(coreSettingsService));
             _serviceActionClient = serviceActionClient;
-            OpenServiceLogCommand = new DelegateCommand(async () => await OpenServiceLogAsync(), () => _serviceActionClient != null);
+            OpenServiceLogCommand = new DelegateCommand(async () => await OpenServiceLogAsync(null), () => _serviceActionClient != null);
+            // The service splits its log by category: the sync engine writes RallaTix-Sync.log beside the others.
+            OpenSyncLogCommand = new DelegateCommand(async () => await OpenServiceLogAsync("RallaTix-" + LogCategory.Sync.ToLogName() + ".log"), () => _serviceActionClient != null);
+            OpenConsoleLogCommand = new DelegateCommand(() => OpenLog(_uiLogger.FullPath, "Console Log"), () => _uiLogger != null);
             LoadFrom(_coreSettingsService.GetCoreSettings());
         }
 
@@ -50,6 +54,11 @@ namespace CalteVan.ViewModel
         public int LogMaxCountLimit { get; private set; }
 
         public ICommand OpenServiceLogCommand { get; }
+
+        public ICommand OpenSyncLogCommand { get; }
+
+        /// <summary>Opens this settings program's own log.</summary>
+        public ICommand OpenConsoleLogCommand { get; }
 
         public override void SetSettings(CoreSettings settings)
         {
@@ -85,7 +94,8 @@ namespace CalteVan.ViewModel
             RaisePropertyChanged(nameof(LogMaxCountLimit));
         }
 
-        private async Task OpenServiceLogAsync()
+        /// <summary>Opens the service's log folder, or the named log in it.</summary>
+        private async Task OpenServiceLogAsync(string fileName)
         {
             string path = await ExecuteConfigApiCallAsync(() => _serviceActionClient.GetServiceLogPathAsync(),
                 "reading the service log's path", "Service Log").ConfigureAwait(true);
@@ -94,6 +104,11 @@ namespace CalteVan.ViewModel
                 return;
             }
 
+            OpenLog(fileName == null ? path : Path.Combine(path, fileName), "Service Log");
+        }
+
+        private void OpenLog(string path, string title)
+        {
             try
             {
                 Process.Start(new ProcessStartInfo(path) { UseShellExecute = true });
@@ -101,7 +116,7 @@ namespace CalteVan.ViewModel
             catch (Exception ex)
             {
                 _uiLogger?.LogWarning("Could not open " + path + ": " + ex.Message);
-                MessageDialogService?.ShowError("The service log could not be opened: " + ex.Message, "Service Log");
+                MessageDialogService?.ShowError(path + " could not be opened: " + ex.Message, title);
             }
         }
     }

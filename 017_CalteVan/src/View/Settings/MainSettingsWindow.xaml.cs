@@ -1218,6 +1218,12 @@ namespace CalteVan.View.Settings
                 // popup.
                 LogsMenuButton.IsChecked = false;
             }
+
+            // An item without a command names the tab it opens, e.g. Sync history.
+            if ((sender as FrameworkElement)?.Tag is string tabKey)
+            {
+                _navigationService?.NavigateToTab(tabKey);
+            }
         }
 
         /// <summary>
