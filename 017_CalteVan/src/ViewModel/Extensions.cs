@@ -441,9 +441,7 @@ namespace CalteVan.ViewModel
         private static void OnBoundPasswordChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             var box = d as PasswordBox;
-            // A non-PasswordBox target that has BindPassword set passes this check, and box is
-            // then null at the next line.
-            if (d == null || !GetBindPassword(d))
+            if (box == null || !GetBindPassword(d))
             {
                 return;
             }
