@@ -124,8 +124,7 @@ Partial Public Class FrmSettings
                 ReleaseSlim(Enums.ProductType.IntuneUpdate)
                 ChkBxCreateIntuneApps.Checked = tenant.EnableApplicationsPublishing
                 ChkBxCreateIntuneUpdates.Checked = tenant.EnableUpdatesPublishing
-                TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
-                TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
+                Await EnableIntuneTreesAsync()
                 HasChanged = True
             End If
         Catch ex As Exception

@@ -53,8 +53,7 @@ Partial Public Class FrmSettings
 
             ChkBxCreateIntuneApps.Checked = tenantMgr.SelectedTenant.EnableApplicationsPublishing
             ChkBxCreateIntuneUpdates.Checked = tenantMgr.SelectedTenant.EnableUpdatesPublishing
-            TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
-            TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
+            Await EnableIntuneTreesAsync()
             HasChanged = True
         Catch ex As Exception
             DisplayExceptionMessage(ex)

@@ -1379,6 +1379,15 @@ Partial Public Class FrmSettings
         Return Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowIntunePublishing) AndAlso chkBx.Checked AndAlso tenantMgr.SelectedTenant IsNot Nothing AndAlso tenantMgr.SelectedTenant.AuthenticationSettings.IsProperlyConfigured
     End Function
 
+    ''' <summary>
+    ''' Enables both Intune trees as their checkbox handlers would for the tenant now selected. Adding, removing and
+    ''' switching tenants set the boxes, and the handlers don't run when a box keeps its value or while a switch selects.
+    ''' </summary>
+    Private Async Function EnableIntuneTreesAsync() As Task
+        TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
+        TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
+    End Function
+
     Private Async Sub ChkBxEnableWsusUpdates_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxEnableWsusUpdates.CheckedChanged
         If _Loading Then Return
         Using New CheckboxCooldownScope(ChkBxEnableWsusUpdates, _checkboxCooldownSeconds, Me)
@@ -1831,8 +1840,7 @@ Partial Public Class FrmSettings
             AutoSelectingTenant = True
             ChkBxCreateIntuneApps.Checked = newTenant.EnableApplicationsPublishing
             ChkBxCreateIntuneUpdates.Checked = newTenant.EnableUpdatesPublishing
-            TrvIntuneApps.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneApps)
-            TrvIntuneUpdates.Enabled = Await IsIntuneTreeEnabled(ChkBxCreateIntuneUpdates)
+            Await EnableIntuneTreesAsync()
             Await RefreshTreeViewsAsync()
         Catch ex As Exception
             ExceptionDisplayHelper.DisplayExceptionMessage(ex)
