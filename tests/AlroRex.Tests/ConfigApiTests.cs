@@ -8,6 +8,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http;
 using System.Web.Http.Controllers;
+using AlroRex.ConfigApi;
 using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.Controllers;
 using AlroRex.ConfigApi.DTOs;
@@ -15,6 +16,8 @@ using AlroRex.ConfigApi.Server;
 using AlroRex.Events;
 using AlroRex.Exceptions;
 using AlroRex.Factories;
+using AlroRex.Services;
+using AlroRex.Services.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
@@ -100,6 +103,66 @@ namespace AlroRex.Tests
                 await server.StopAsync(CancellationToken.None);
                 ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
             }
+        }
+
+        [Fact]
+        public async Task UiSession_TheProgramsWritesNameItsSession_OnlyTheHoldersGoThrough()
+        {
+            var events = new EventAggregator();
+            // No licence repository: the lookup fails and one window edits at a time.
+            var sessions = new UiSessionService(Loggers, new UiSessionHubClient(Loggers), new FeatureManagerService(null), TestRegistry);
+            var services = new ServiceCollection()
+                .AddSingleton(Loggers)
+                .AddSingleton(TestRegistry)
+                .AddSingleton<IEventAggregator>(events)
+                .AddSingleton(new CancellationTokenSource())
+                .AddSingleton<IUiSessionService>(sessions)
+                .AddTransient<UiSessionController>()
+                .AddTransient(sp => NewServiceActionController(events))
+                .BuildServiceProvider();
+
+            var serviceRegistry = new VelverenServiceRegistry();
+            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            serviceRegistry.SetRegistryValue("ConfigApiPort", FreePort().ToString());
+            var server = new ConfigApiBackgroundService(services, Loggers);
+            try
+            {
+                await server.StartAsync(CancellationToken.None);
+                using var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler() }) { BaseAddress = new Uri(server.Url + "/") };
+                var window = new UiSessionClient(http, TestRegistry, Loggers);
+                var actions = new ServiceActionClient(http, TestRegistry, Loggers);
+                var runs = 0;
+                using var subscription = events.Subscribe<RunNowCommand>(_ => runs++);
+
+                // Another user's window holds the edit session: this window stays read-only and its write is refused.
+                sessions.TryAcquire(new UiSessionInfo { SessionId = "holder", UserName = "other", MachineName = "elsewhere" });
+                Assert.False((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
+                Assert.Equal(403, (await Assert.ThrowsAsync<ConfigApiException>(() => actions.RunAsync(false))).StatusCode);
+                Assert.Equal(0, runs);
+
+                // Once the holder leaves, this window holds the session and its write goes through.
+                sessions.Release("holder");
+                Assert.True((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
+                await actions.RunAsync(false);
+                Assert.Equal(1, runs);
+            }
+            finally
+            {
+                UiSessionContext.CurrentSessionId = null;
+                await server.StopAsync(CancellationToken.None);
+                sessions.Dispose();
+                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
+            }
+        }
+
+        [Fact]
+        public void SettingsApplied_IsActedOnOnlyByAnotherSession()
+        {
+            var info = new SettingsAppliedInfo { OriginSessionId = "Saver" };
+            Assert.False(SettingsAppliedNotificationPolicy.ShouldNotify(info, "saver"));
+            Assert.True(SettingsAppliedNotificationPolicy.ShouldNotify(info, "other"));
+            Assert.False(SettingsAppliedNotificationPolicy.ShouldNotify(new SettingsAppliedInfo(), "other"));
+            Assert.False(SettingsAppliedNotificationPolicy.ShouldNotify((SettingsAppliedInfo)null, "other"));
         }
 
         [Fact]

@@ -481,6 +481,11 @@ namespace CalteVan.ViewModel.Settings
 
         private void OnSettingsAppliedByOtherSession(UiSettingsAppliedEvent e)
         {
+            if (!SettingsAppliedNotificationPolicy.ShouldNotify(e?.Settings, _sessionId))
+            {
+                return;
+            }
+
             if (HasChanges)
             {
                 _reloadRequiredBeforeSave = true;

@@ -36,6 +36,8 @@ namespace AlroRex.ConfigApi.Client
         /// <inheritdoc/>
         public async Task<UiSessionLockResponse> AcquireAsync(UiSessionInfo session)
         {
+            // The session this program asks for is the one its later requests name (UiSessionHeaderHandler).
+            UiSessionContext.CurrentSessionId = session?.SessionId;
             var content = new StringContent(JsonConvert.SerializeObject(session), Encoding.UTF8, "application/json");
 
             // The lock state returned may be null if the request fails; callers must treat null as
