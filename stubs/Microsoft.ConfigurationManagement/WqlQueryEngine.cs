@@ -357,12 +357,28 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
             }
         }
 
-        /// <summary>The instances of a class; SMS_ApplicationLatest is the view of the latest stored SMS_Application revisions.</summary>
+        /// <summary>
+        /// The instances of a class; SMS_ApplicationLatest is the view of the latest stored SMS_Application revisions, each
+        /// with its NumberOfDeployments as a site counts it: the stored SMS_ApplicationAssignment instances whose
+        /// AssignedCI_UniqueID is one of that application's revisions.
+        /// </summary>
         public List<Record> All(string className)
         {
             if (string.Equals(className, "SMS_ApplicationLatest", StringComparison.OrdinalIgnoreCase))
             {
-                return All("SMS_Application").Where(r => Wql.Compare(r.Get("IsLatest"), true) == 0).ToList();
+                lock (this)
+                {
+                    List<Record> revisions = All("SMS_Application");
+                    List<object> assigned = All("SMS_ApplicationAssignment").Select(a => a.Get("AssignedCI_UniqueID")).ToList();
+                    List<Record> latest = revisions.Where(r => Wql.Compare(r.Get("IsLatest"), true) == 0).ToList();
+                    foreach (Record application in latest)
+                    {
+                        List<object> ids = revisions.Where(r => Wql.Compare(r.Get("ModelName"), application.Get("ModelName")) == 0).Select(r => r.Get("CI_UniqueID")).ToList();
+                        application.Values["NumberOfDeployments"] = assigned.Count(a => ids.Any(id => Wql.Compare(a, id) == 0));
+                    }
+
+                    return latest;
+                }
             }
 
             lock (this)

@@ -131,10 +131,11 @@ Public Class ConfigMgrAppManagerTests
     End Sub
 
     ''' <summary>
-    ''' An application published through the program's own call is stored on the site the SMS Provider setting names (the
-    ''' stand-in answers for a server it holds nothing for) and the Application Manager lists it; its deployment (made on
-    ''' the site, as the console does, for the stored revision) and then the application itself are deleted from the
-    ''' Application Manager, and a reload does not bring it back.
+    ''' Applications published through the program's own call are stored on the site the SMS Provider setting names (the
+    ''' stand-in answers for a server it holds nothing for) and the Application Manager lists them with their deployment
+    ''' counts (one made on the site, as the console does, for the stored revision of the first, none for the second);
+    ''' the deployments are deleted from the Application Manager and a reload counts none, then the applications are
+    ''' deleted and a reload does not bring them back.
     ''' </summary>
     <Fact>
     Public Sub PublishedApplicationIsListedAndDeletedByTheAppManager()
@@ -148,18 +149,23 @@ Public Class ConfigMgrAppManagerTests
         site.Connect(_server)
         Dim revision = site.QueryProcessor.ExecuteQuery("SELECT CI_UniqueID FROM SMS_ApplicationLatest").Cast(Of IResultObject)().Single()
         Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", revision("CI_UniqueID").StringValue}})
+        service.PublishSMSApplication(New TordeNia.ConfigMgr.SmsApplication("Bar Tool 2.0", "Bar Tool%", Directory.CreateDirectory(Path.Combine(_dir, "Bar")).FullName) With {.Manufacturer = "Bar Ltd"})
 
         Using manager As New FrmSccmAppManager(service)
             manager.Show()
             Dim grid = Find(Of DataGridView)(manager, "DgvApplications")
-            Assert.True(WaitFor(Function() grid.Rows.Count = 1))
-            Assert.Equal({"Foo Editor 7.1"}, Titles(grid))
+            Dim deployments = Function() grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CInt(r.Cells("Deployments").Value)).ToArray()
+            Assert.True(WaitFor(Function() grid.Rows.Count = 2))
+            Assert.Equal({"Bar Tool 2.0", "Foo Editor 7.1"}, Titles(grid))
+            Assert.Equal({0, 1}, deployments())
 
-            grid.ClearSelection()
-            grid.Rows(0).Selected = True
+            grid.SelectAll()
             Dim messages = AnswerMessageBoxes(
                 Sub()
                     Find(Of Button)(manager, "BtnDeleteDeployments").PerformClick()
+                    Find(Of Button)(manager, "BtnReloadApplications").PerformClick()
+                    Assert.Equal({0, 0}, deployments())
+                    grid.SelectAll()
                     Find(Of Button)(manager, "BtnDeleteApplications").PerformClick()
                 End Sub, DialogResult.Yes)
             Assert.Equal({"Are you sure you want to delete all deployments for the selected applications?", "Are you sure you want to delete all the selected applications?"}, messages)
