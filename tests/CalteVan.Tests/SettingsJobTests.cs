@@ -197,6 +197,60 @@ namespace CalteVan.Tests
         }
 
         [Fact]
+        public async Task A_licence_fetched_again_after_a_key_save_or_Validate_reaches_the_window_and_tabs_on_the_programs_aggregator()
+        {
+            using (var service = new InProcessService())
+            {
+                // The window and the tree tabs subscribe FeaturesRefreshedEvent on this one aggregator.
+                IServiceProvider ui = service.Ui.Services;
+                var uiSettings = ui.GetRequiredService<ICoreSettingsService>();
+                var events = ui.GetRequiredService<IEventAggregator>();
+                var licence = new LicenseInformationViewModel(new ServiceStatusJobTests.NoLicenseService(), uiSettings, ui.GetRequiredService<IRegistry>(),
+                    AlertsAndTenantJobTests.Answering<IMessageDialogService>.Create((name, args) => MessageDialogResult.OK), events, loggerFactory: Loggers);
+                await licence.LoadLicenseInformationAsync();
+                var refreshed = new List<bool>();
+                events.Subscribe<FeaturesRefreshedEvent>(e => refreshed.Add(e.LicenseRefreshed));
+
+                // A save that leaves the licence alone fetches nothing again; one that changes the key does.
+                CoreSettings settings = uiSettings.GetCoreSettings();
+                settings.LogMaxCount = 5;
+                Assert.True((await uiSettings.SaveCoreSettingsAsync(settings)).Success);
+                Assert.Empty(refreshed);
+                settings.LicenseKey = "KEY-NEW";
+                Assert.True((await uiSettings.SaveCoreSettingsAsync(settings)).Success);
+                Assert.Equal(new[] { true }, refreshed);
+
+                // General > Validate fetches it again as well.
+                licence.ValidateLicenseCommand.Execute(null);
+                Assert.Equal(new[] { true, true }, refreshed);
+
+                // So does switching to the trial catalog, which saves at once.
+                licence.LicenseKey = string.Empty;
+                licence.UseTrialCatalog = true;
+                licence.UseTrialCatalogChangedCommand.Execute(null);
+                Assert.Equal(new[] { true, true, true }, refreshed);
+            }
+        }
+
+        [Fact]
+        public void A_changed_Allow_preview_builds_choice_reaches_the_window_with_its_new_value()
+        {
+            using (var service = new InProcessService())
+            {
+                IServiceProvider ui = service.Ui.Services;
+                var events = ui.GetRequiredService<IEventAggregator>();
+                var about = new AboutTabViewModel(ui.GetRequiredService<ICoreSettingsService>(), ui.GetRequiredService<ISelfUpdateClient>(),
+                    ui.GetRequiredService<IServiceActionClient>(), null, events, Loggers);
+                var choices = new List<bool>();
+                events.Subscribe<PreviewBuildPreferenceChangedEvent>(e => choices.Add(e.AllowPreviewBuilds));
+
+                about.AllowPreviewBuilds = true;
+                about.AllowPreviewBuilds = false;
+                Assert.Equal(new[] { true, false }, choices);
+            }
+        }
+
+        [Fact]
         public async Task The_trial_catalog_checkbox_is_withheld_under_a_licence_key_and_offered_again_when_the_key_is_cleared()
         {
             using (var service = new InProcessService())

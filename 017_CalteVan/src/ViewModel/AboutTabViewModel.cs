@@ -96,6 +96,7 @@ namespace CalteVan.ViewModel
             {
                 if (SetProperty(ref _allowPreviewBuilds, value))
                 {
+                    EventAggregator?.Publish(new PreviewBuildPreferenceChangedEvent { AllowPreviewBuilds = value });
                     OnSettingEdited();
                 }
             }

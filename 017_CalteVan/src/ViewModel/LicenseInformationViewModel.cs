@@ -331,6 +331,7 @@ namespace CalteVan.ViewModel
 				try
 				{
 					await _licenseService.ForceRefreshLicense();
+					EventAggregator.Publish(new FeaturesRefreshedEvent(true));
 				}
 				catch (Exception ex)
 				{
@@ -1082,6 +1083,7 @@ namespace CalteVan.ViewModel
 						try
 						{
 							await _licenseService.ForceRefreshLicense();
+							EventAggregator.Publish(new FeaturesRefreshedEvent(true));
 						}
 						catch (Exception refreshException)
 						{
@@ -1118,6 +1120,7 @@ namespace CalteVan.ViewModel
 				if (await RequestSettingsSaveAsync().ConfigureAwait(true))
 				{
 					var license = await _licenseService.ForceRefreshLicense();
+					EventAggregator.Publish(new FeaturesRefreshedEvent(true));
 
 					// The trial outcome is checked first, so a limited-trial license reports trial
 					// success even if it is otherwise active.
