@@ -1,3 +1,5 @@
+using AlroRex.Audit;
+using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Exceptions;
@@ -37,13 +39,17 @@ namespace AlroRex.ConfigApi.Controllers
         private readonly ICoreSettingsService _coreSettingsService;
         private readonly INotificationMailService _notificationMailService;
         private readonly GraphMailTokenProvider _graphMailTokenProvider;
+        private readonly UiSessionHubClient _uiSessionHubClient;
+        private readonly IUiSessionService _uiSessionService;
 
-        public CoreSettingsController(ICoreSettingsService coreSettingsService, INotificationMailService notificationMailService, GraphMailTokenProvider graphMailTokenProvider, IEventAggregator eventAggregator, ILoggerFactory loggerFactory, CancellationTokenSource cancellationTokenSource)
+        public CoreSettingsController(ICoreSettingsService coreSettingsService, INotificationMailService notificationMailService, GraphMailTokenProvider graphMailTokenProvider, IEventAggregator eventAggregator, ILoggerFactory loggerFactory, CancellationTokenSource cancellationTokenSource, UiSessionHubClient uiSessionHubClient = null, IUiSessionService uiSessionService = null)
             : base(eventAggregator, cancellationTokenSource.Token, loggerFactory.CreateInstance(nameof(CoreSettingsController)))
         {
             _coreSettingsService = coreSettingsService;
             _notificationMailService = notificationMailService;
             _graphMailTokenProvider = graphMailTokenProvider;
+            _uiSessionHubClient = uiSessionHubClient;
+            _uiSessionService = uiSessionService;
         }
 
         [HttpGet]
@@ -55,7 +61,10 @@ namespace AlroRex.ConfigApi.Controllers
             return Run(() => Ok(_coreSettingsService.GetCoreSettings()), "while reading the settings");
         }
 
-        /// <summary>Saves the settings; success answers with the save's warnings.</summary>
+        /// <summary>
+        /// Saves the settings; success answers with the save's warnings and is broadcast to the
+        /// settings windows as SettingsApplied.
+        /// </summary>
         [HttpPost]
         [Authorize]
         [AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.CoreSettingsWrite)]
@@ -65,11 +74,38 @@ namespace AlroRex.ConfigApi.Controllers
             return ExecuteServiceMethodAsync(async () =>
             {
                 ApiInputValidation.RequireBody(coreSettings, "settings");
+                var changes = CoreSettingsDiff.Compare(_coreSettingsService.GetCoreSettings(), coreSettings);
                 var result = await _coreSettingsService.SaveCoreSettingsAsync(coreSettings).ConfigureAwait(false);
+                if (result.Success)
+                {
+                    NotifySettingsApplied(changes);
+                }
                 return result.Success
                     ? Ok(result.Warnings)
                     : Refused(result.StatusCode, result.ServerMessage ?? result.UserMessage);
             }, "while saving the settings");
+        }
+
+        /// <summary>
+        /// Names the session the save came from (its X-VELVEREN-UI-Session-Id header), that
+        /// session's user and machine, and the revision the save advanced to.
+        /// </summary>
+        private void NotifySettingsApplied(IReadOnlyList<AuditChange> changes)
+        {
+            string originSessionId = Request?.Headers.TryGetValues(UiSessionHeaders.SessionId, out IEnumerable<string> values) == true ? values.FirstOrDefault() : null;
+            UiSessionInfo session = _uiSessionService?.GetStatus().ActiveSessions.FirstOrDefault(s => s.SessionId == originSessionId);
+            _uiSessionHubClient?.NotifySettingsApplied(new UiSettingsAppliedEvent
+            {
+                Settings = new SettingsAppliedInfo
+                {
+                    OriginSessionId = originSessionId,
+                    UserName = session?.UserName ?? User?.Identity?.Name,
+                    MachineName = session?.MachineName,
+                    AppliedUtc = DateTime.UtcNow,
+                    Revision = _coreSettingsService.SettingsRevision,
+                    Changes = changes.Select(c => new SettingsFieldChange { Name = c.Name, OldValue = c.OldValue, NewValue = c.NewValue, IsSecret = c.IsSecret }).ToList()
+                }
+            });
         }
 
         /// <summary>Imports settings; the answer tells whether the import first needs the operator's consent to drop secrets.</summary>
