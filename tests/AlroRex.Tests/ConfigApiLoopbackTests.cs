@@ -51,6 +51,19 @@ namespace AlroRex.Tests
             }
         }
 
+        /// <summary>Sets the machine-wide Config API port to a free one; answers it, and the value it replaced.</summary>
+        private static int UseFreeConfigApiPort(out string previousPort)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            var serviceRegistry = new VelverenServiceRegistry();
+            previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            serviceRegistry.SetRegistryValue("ConfigApiPort", port.ToString());
+            return port;
+        }
+
         private static ServiceProvider NewServices(ILoggerFactory loggers) => new ServiceCollection()
             .AddSingleton(loggers)
             .AddSingleton<IRegistry>(new Registry(@"SOFTWARE\AlroRex.Tests"))
@@ -65,13 +78,7 @@ namespace AlroRex.Tests
             ILoggerFactory loggers = new TestLoggerFactory();
             var services = NewServices(loggers);
 
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var serviceRegistry = new VelverenServiceRegistry();
-            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
-            serviceRegistry.SetRegistryValue("ConfigApiPort", port.ToString());
+            var port = UseFreeConfigApiPort(out var previousPort);
             var server = new ConfigApiBackgroundService(services, loggers);
             try
             {
@@ -154,13 +161,7 @@ namespace AlroRex.Tests
             services.AddControllersAsServices();
             using var provider = services.BuildServiceProvider();
 
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var serviceRegistry = new VelverenServiceRegistry();
-            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
-            serviceRegistry.SetRegistryValue("ConfigApiPort", port.ToString());
+            var port = UseFreeConfigApiPort(out var previousPort);
             var server = new ConfigApiBackgroundService(provider, loggers);
             // Another window of the settings program: it hears the hub as the window does.
             var windowEvents = new EventAggregator();
