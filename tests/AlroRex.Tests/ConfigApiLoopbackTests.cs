@@ -173,7 +173,6 @@ namespace AlroRex.Tests
                 var sessionId = Guid.NewGuid().ToString();
                 var acquired = await new UiSessionClient(http, registry, loggers).AcquireAsync(new UiSessionInfo { SessionId = sessionId, UserName = "someone", MachineName = "WINDOW-PC" });
                 Assert.True(acquired.IsActiveSession);
-                http.DefaultRequestHeaders.Add(UiSessionHeaders.SessionId, sessionId);
                 var client = new SettingsConfigApiClient(http, registry, loggers);
 
                 var heard = new TaskCompletionSource<UiSettingsAppliedEvent>();
@@ -198,6 +197,7 @@ namespace AlroRex.Tests
             }
             finally
             {
+                UiSessionContext.CurrentSessionId = null;
                 await window.StopAsync(CancellationToken.None);
                 await server.StopAsync(CancellationToken.None);
                 RestoreServiceValue("ConfigApiPort", previousPort);
