@@ -26,6 +26,8 @@ using Xunit;
 
 namespace AlroRex.Tests
 {
+    // Its services take the machine-wide Config API port and the program's UI session id, as the loopback tests do.
+    [Collection(nameof(ConfigApiLoopbackTests))]
     public class ConfigApiTests
     {
         private sealed class TestLoggerFactory : ILoggerFactory
