@@ -1,7 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports System.Threading.Tasks
 Imports AlroRex.Intune
 Imports DraviRix
 Imports TordeNia.Intune
@@ -59,37 +55,16 @@ Public Class AssignmentDialogTests
     ''' </summary>
     <Fact>
     Public Sub GroupSelectorReturnsThePickedGroupAndAllDevices()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim graph = $"http://127.0.0.1:{port}/beta"
         Dim requested As New List(Of String)
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-        listener.Start()
-        Dim serving = Task.Run(
-            Async Function()
-                While listener.IsListening
-                    Dim context As HttpListenerContext
-                    Try
-                        context = Await listener.GetContextAsync()
-                    Catch
-                        Return
-                    End Try
-                    requested.Add(Uri.UnescapeDataString(context.Request.Url.PathAndQuery))
-                    Dim json = "{""value"":[" &
-                        "{""id"":""g-fin"",""displayName"":""Finance"",""description"":""Finance team"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
-                        "{""id"":""g-hr"",""displayName"":""HR"",""description"":""People"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
-                        "{""id"":""au-1"",""@odata.type"":""#microsoft.graph.administrativeUnit"",""displayName"":""Unit""}]}"
-                    Dim bytes = Encoding.UTF8.GetBytes(json)
-                    context.Response.ContentType = "application/json"
-                    context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                    context.Response.Close()
-                End While
+        Using graph As New LoopbackGraph(
+            Function(context)
+                requested.Add(Uri.UnescapeDataString(context.Request.Url.PathAndQuery))
+                Return "{""value"":[" &
+                    "{""id"":""g-fin"",""displayName"":""Finance"",""description"":""Finance team"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
+                    "{""id"":""g-hr"",""displayName"":""HR"",""description"":""People"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
+                    "{""id"":""au-1"",""@odata.type"":""#microsoft.graph.administrativeUnit"",""displayName"":""Unit""}]}"
             End Function)
-        Try
-            Dim server = IntuneServerBuilder.Create(New TenantAuth With {.GraphBaseUrl = graph}).BuildWithoutContentUploadCapability(False)
+            Dim server = IntuneServerBuilder.Create(New TenantAuth With {.GraphBaseUrl = graph.Url & "/beta"}).BuildWithoutContentUploadCapability(False)
             server.IntuneProxy.AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1)
             Dim alreadyAssigned As New List(Of MobileAppAssignment) From {
                 New MobileAppAssignment With {.target = New deviceAndAppManagementAssignmentTarget With {.groupId = "g-hr"}}}
@@ -111,10 +86,7 @@ Public Class AssignmentDialogTests
                 Assert.False(selector.IsAllUserSelected)
             End Using
             Assert.StartsWith("/beta/groups", requested.First())
-        Finally
-            listener.Stop()
-            serving.Wait()
-        End Try
+        End Using
     End Sub
 
 End Class

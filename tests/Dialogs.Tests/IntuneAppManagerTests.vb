@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
-Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 Imports System.Threading.Tasks
@@ -34,54 +33,34 @@ Public Class IntuneAppManagerTests
                 {"@odata.type", "#microsoft.graph.win32LobAppAssignmentSettings"}, {"notifications", "showAll"},
                 {"installTimeSettings", New With {.useLocalTime = False, .startDateTime = start, .deadlineDateTime = deadline}}}})
         Dim posted As New List(Of String)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim graph = $"http://127.0.0.1:{port}"
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add(graph & "/")
-        listener.Start()
-        Dim serving = Task.Run(
-            Async Function()
-                While listener.IsListening
-                    Dim context As HttpListenerContext
-                    Try
-                        context = Await listener.GetContextAsync()
-                    Catch
-                        Return
-                    End Try
-                    Dim request = context.Request
-                    Dim path = request.Url.AbsolutePath
-                    Dim json = "{""value"":[]}"
-                    If request.HttpMethod = "POST" AndAlso path.EndsWith("/assignments") Then
-                        Using reader As New StreamReader(request.InputStream)
-                            json = reader.ReadToEnd()
-                        End Using
-                        SyncLock posted
-                            posted.Add(json)
-                        End SyncLock
-                    ElseIf request.HttpMethod = "DELETE" Then
-                        json = String.Empty
-                    ElseIf path.EndsWith("/app-1/assignments") Then
-                        json = New JObject(New JProperty("value", New JArray(assignment))).ToString()
-                    ElseIf path.Contains("/reports/") Then
-                        ' No installation status reports: the app manager shows its counters as n/a.
-                        context.Response.StatusCode = 400
-                        json = "{""error"":{""message"":""No reports here.""}}"
-                    ElseIf path.TrimEnd("/"c).EndsWith("/mobileApps") Then
-                        json = "{""value"":[{""@odata.type"":""#microsoft.graph.win32LobApp"",""id"":""app-1"",""displayName"":""Foo Editor"",""publisher"":""Foo Inc"",""notes"":""PmpAppId:0a1b"",""isAssigned"":true,""createdDateTime"":""2024-01-02T00:00:00Z"",""lastModifiedDateTime"":""2024-01-02T00:00:00Z""}]}"
-                    End If
-                    Dim bytes = Encoding.UTF8.GetBytes(json)
-                    context.Response.ContentType = "application/json"
-                    context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                    context.Response.Close()
-                End While
+        Using graph As New LoopbackGraph(
+            Function(context)
+                Dim request = context.Request
+                Dim path = request.Url.AbsolutePath
+                Dim json = "{""value"":[]}"
+                If request.HttpMethod = "POST" AndAlso path.EndsWith("/assignments") Then
+                    Using reader As New StreamReader(request.InputStream)
+                        json = reader.ReadToEnd()
+                    End Using
+                    SyncLock posted
+                        posted.Add(json)
+                    End SyncLock
+                ElseIf request.HttpMethod = "DELETE" Then
+                    json = String.Empty
+                ElseIf path.EndsWith("/app-1/assignments") Then
+                    json = New JObject(New JProperty("value", New JArray(assignment))).ToString()
+                ElseIf path.Contains("/reports/") Then
+                    ' No installation status reports: the app manager shows its counters as n/a.
+                    context.Response.StatusCode = 400
+                    json = "{""error"":{""message"":""No reports here.""}}"
+                ElseIf path.TrimEnd("/"c).EndsWith("/mobileApps") Then
+                    json = "{""value"":[{""@odata.type"":""#microsoft.graph.win32LobApp"",""id"":""app-1"",""displayName"":""Foo Editor"",""publisher"":""Foo Inc"",""notes"":""PmpAppId:0a1b"",""isAssigned"":true,""createdDateTime"":""2024-01-02T00:00:00Z"",""lastModifiedDateTime"":""2024-01-02T00:00:00Z""}]}"
+                End If
+                Return json
             End Function)
-        Try
             Dim tenant As New Tenant With {.AuthenticationSettings = New TenantAuth With {
                 .ApplicationId = "app-manager-" & Guid.NewGuid().ToString("N"), .ApplicationSecret = "secret", .FriendlyName = "Contoso",
-                .Authority = "https://127.0.0.1:1/contoso.test", .AuthenticationUrl = graph, .GraphBaseUrl = graph & "/beta"}}
+                .Authority = "https://127.0.0.1:1/contoso.test", .AuthenticationUrl = graph.Url, .GraphBaseUrl = graph.Url & "/beta"}}
             SignIn(tenant.AuthenticationSettings, "DeviceManagementApps.ReadWrite.All", "GroupMember.Read.All")
 
             Dim shown As New List(Of String)
@@ -93,10 +72,7 @@ Public Class IntuneAppManagerTests
             Assert.Equal("g-fin", CStr(sent("target")("groupId")))
             Assert.Equal(start, CDate(sent("settings")("installTimeSettings")("startDateTime")).ToUniversalTime())
             Assert.Equal(deadline.AddDays(2), CDate(sent("settings")("installTimeSettings")("deadlineDateTime")).ToUniversalTime())
-        Finally
-            listener.Stop()
-            serving.Wait()
-        End Try
+        End Using
     End Sub
 
     ''' <summary>
