@@ -236,6 +236,9 @@ Partial Public Class FrmAppManager
             CtxMnuApps.Items.Add(ctxMnuSetDoPriority)
 
             CtxMnuApps.Items.Add(
+                New ToolStripMenuItem With {.Text = "Manage assignments", .Tag = "ManAssignBulk"}
+            )
+            CtxMnuApps.Items.Add(
                 New ToolStripMenuItem With {.Text = "Manage ESP associations", .Tag = "ManESPAssignBulk"}
             )
             CtxMnuApps.Items.Add(
@@ -408,14 +411,14 @@ Partial Public Class FrmAppManager
     End Sub
 
     ''' <summary>
-    ''' Assumes Responses is in the same order as appIds, so response i belongs to appIds(i). Only
-    ''' status 200 removes the stored key. Any other status keeps it, and a removal failure for one
+    ''' Assumes Responses is in the same order as appIds, so response i belongs to appIds(i). A 2xx
+    ''' status removes the stored key. Any other status keeps it, and a removal failure for one
     ''' app is logged without stopping the rest.
     ''' </summary>
     Private Sub CleanIntuneAppEncryptionInfoDB(appIds As List(Of String), deletionResult As BatchResultCollection)
         Try
             For appIdIndex = 0 To deletionResult.Responses.Count - 1
-                If deletionResult.Responses(appIdIndex).status = 200 Then
+                If deletionResult.Responses(appIdIndex).status >= 200 AndAlso deletionResult.Responses(appIdIndex).status < 300 Then
                     Try
                         encryptionInfos.RemoveItem(Guid.Parse(appIds(appIdIndex)))
                     Catch ex As Exception

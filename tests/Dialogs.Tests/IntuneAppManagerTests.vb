@@ -58,11 +58,7 @@ Public Class IntuneAppManagerTests
                 End If
                 Return json
             End Function)
-            Dim tenant As New Tenant With {.AuthenticationSettings = New TenantAuth With {
-                .ApplicationId = "app-manager-" & Guid.NewGuid().ToString("N"), .ApplicationSecret = "secret", .FriendlyName = "Contoso",
-                .Authority = "https://127.0.0.1:1/contoso.test", .AuthenticationUrl = graph.Url, .GraphBaseUrl = graph.Url & "/beta"}}
-            SignIn(tenant.AuthenticationSettings, "DeviceManagementApps.ReadWrite.All", "GroupMember.Read.All")
-
+            Dim tenant = SignedInTenant(graph)
             Dim shown As New List(Of String)
             Dim messages = AnswerMessageBoxes(Sub() EditFirstAssignment(tenant, deadline.AddDays(2), shown), DialogResult.OK)
 
@@ -74,6 +70,87 @@ Public Class IntuneAppManagerTests
             Assert.Equal(deadline.AddDays(2), CDate(sent("settings")("installTimeSettings")("deadlineDateTime")).ToUniversalTime())
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Two of three apps whose keys are stored are selected and deleted with the button, answered Yes: Graph answers each
+    ''' DELETE of the batch with 204, so no failure is reported, the reload lists the third app alone and the key file
+    ''' keeps only its key.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletedApplicationsAreCountedAsDeletedAndLoseTheirKeys()
+        Dim names As New Dictionary(Of String, String) From {{Guid.NewGuid().ToString(), "Foo Editor"}, {Guid.NewGuid().ToString(), "Bar Viewer"}, {Guid.NewGuid().ToString(), "Baz Player"}}
+        Dim kept = names.Keys.Last()
+        Dim deleted As New List(Of String)
+        Using graph As New LoopbackGraph(
+            Function(context)
+                Dim path = context.Request.Url.AbsolutePath
+                If path.EndsWith("/$batch") Then
+                    Dim requests As JArray
+                    Using reader As New StreamReader(context.Request.InputStream)
+                        requests = CType(JObject.Parse(reader.ReadToEnd())("requests"), JArray)
+                    End Using
+                    If requests.Any(Function(r) CStr(r("method")) <> "DELETE") Then Return "{""responses"":[]}"
+                    SyncLock names
+                        deleted.AddRange(requests.Select(Function(r) CStr(r("url")).Split("/"c).Last()))
+                        deleted.ForEach(Sub(id) names.Remove(id))
+                    End SyncLock
+                    Return New JObject(New JProperty("responses", New JArray(requests.Select(Function(r) New JObject(New JProperty("id", CStr(r("id"))), New JProperty("status", 204)))))).ToString()
+                ElseIf path.Contains("/reports/") Then
+                    context.Response.StatusCode = 400
+                    Return "{""error"":{""message"":""No reports here.""}}"
+                ElseIf path.TrimEnd("/"c).EndsWith("/mobileApps") Then
+                    SyncLock names
+                        Return New JObject(New JProperty("value", New JArray(names.Select(Function(app) JObject.FromObject(New Dictionary(Of String, Object) From {
+                            {"@odata.type", "#microsoft.graph.win32LobApp"}, {"id", app.Key}, {"displayName", app.Value}, {"publisher", "Foo Inc"}, {"notes", "PmpAppId:0a1b"},
+                            {"isAssigned", False}, {"createdDateTime", "2024-01-02T00:00:00Z"}, {"lastModifiedDateTime", "2024-01-02T00:00:00Z"}}))))).ToString()
+                    End SyncLock
+                End If
+                Return "{""value"":[]}"
+            End Function)
+            Dim tenant = SignedInTenant(graph)
+            Dim repository = AlroRex.Intune.TenantEncryptionInfoCollectionRepositoryFactory.GetInstance(True)
+            Dim keyFile = IO.Path.Combine(CylaTra.FileSystem.GetInstallDirectory(), AlroRex.Intune.TenantEncryptionInfoCollectionRepositoryBase.DEFAULT_FILENAME)
+            Dim previous = If(File.Exists(keyFile), File.ReadAllBytes(keyFile), Nothing)
+            Try
+                Dim keys = repository.Load()
+                For Each appId In names.Keys
+                    keys.GetItemOrCreateNew(tenant.Id).PackageEncryptionInfos.AddItem(New PackageEncryptionInfo(New Guid(appId), "key-" & appId, "iv-" & appId))
+                Next
+                repository.Save(keys)
+
+                Dim messages As List(Of String)
+                Using manager As New FrmAppManager(tenant, 20, Nothing, Nothing, False)
+                    manager.Show()
+                    Dim apps = Find(Of DataGridView)(manager, "DgvApplications")
+                    Assert.True(WaitFor(Function() apps.Rows.Count = 3 AndAlso apps.Enabled))
+                    For Each row As DataGridViewRow In apps.Rows
+                        row.Selected = CStr(row.Cells("AppId").Value) <> kept
+                    Next
+                    messages = AnswerMessageBoxes(
+                        Sub()
+                            Find(Of Button)(manager, "BtnDeleteApps").PerformClick()
+                            Assert.True(WaitFor(Function() apps.Rows.Count = 1 AndAlso apps.Enabled))
+                        End Sub, DialogResult.Yes)
+                    Assert.Equal(kept, CStr(apps.Rows(0).Cells("AppId").Value))
+                End Using
+
+                Assert.Equal({"Are you sure you want to delete 2 applications?"}, messages)
+                Assert.Equal(2, deleted.Count)
+                Assert.Equal({kept}, repository.Load().GetItemOrCreateNew(tenant.Id).PackageEncryptionInfos.Select(Function(info) info.AppId.ToString()))
+            Finally
+                If previous Is Nothing Then File.Delete(keyFile) Else File.WriteAllBytes(keyFile, previous)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>A tenant whose Graph is the loopback listener, its application signed in with the app manager's roles.</summary>
+    Private Shared Function SignedInTenant(graph As LoopbackGraph) As Tenant
+        Dim tenant As New Tenant With {.AuthenticationSettings = New TenantAuth With {
+            .ApplicationId = "app-manager-" & Guid.NewGuid().ToString("N"), .ApplicationSecret = "secret", .FriendlyName = "Contoso",
+            .Authority = "https://127.0.0.1:1/contoso.test", .AuthenticationUrl = graph.Url, .GraphBaseUrl = graph.Url & "/beta"}}
+        SignIn(tenant.AuthenticationSettings, "DeviceManagementApps.ReadWrite.All", "GroupMember.Read.All")
+        Return tenant
+    End Function
 
     ''' <summary>
     ''' Opens the app manager and double-clicks its app; in the assignments that opens, the required assignment's

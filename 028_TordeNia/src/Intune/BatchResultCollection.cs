@@ -34,11 +34,11 @@ namespace TordeNia.Intune
 		public List<BatchResult> Responses { get; }
 
 		/// <summary>
-		/// Only status 200 counts as success, so 201 and 204 count as failed.
+		/// Every 2xx status counts as success, such as the 204 of a deletion.
 		/// </summary>
-		public int SuccessCount => Responses.Count(r => r.status == 200);
+		public int SuccessCount => Responses.Count(r => r.status >= 200 && r.status < 300);
 
-		public int FailedCount => Responses.Count(r => r.status != 200);
+		public int FailedCount => TotalBatch - SuccessCount;
 
 		public int TotalBatch => Responses.Count;
 
