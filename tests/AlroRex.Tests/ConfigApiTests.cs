@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
@@ -16,9 +17,11 @@ using AlroRex.ConfigApi.Server;
 using AlroRex.Events;
 using AlroRex.Exceptions;
 using AlroRex.Factories;
+using AlroRex.Repositories;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
+using Microsoft.UpdateServices.Administration;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
 using velveren.Logger;
@@ -154,6 +157,65 @@ namespace AlroRex.Tests
                 await server.StopAsync(CancellationToken.None);
                 sessions.Dispose();
                 ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
+            }
+        }
+
+        [Fact]
+        public async Task WsusMetadataUpdate_ThroughTheClient_KeepsTheInstallableItems_EmptyBodyRefused()
+        {
+            string previousFolder = Environment.GetEnvironmentVariable(AdminProxy.FolderSetting);
+            string folder = Path.Combine(Path.GetTempPath(), "AlroRexWsus_" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, folder);
+            var events = new EventAggregator();
+            var wsus = new SdkWsusRepository(null, events, null);
+            var services = new ServiceCollection()
+                .AddSingleton(Loggers)
+                .AddSingleton<IEventAggregator>(events)
+                .AddSingleton(new CancellationTokenSource())
+                .AddSingleton(TestRegistry)
+                .AddSingleton<IWsusService>(new WsusService(wsus, events))
+                .AddTransient<WsusController>()
+                .BuildServiceProvider();
+            var serviceRegistry = new VelverenServiceRegistry();
+            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            serviceRegistry.SetRegistryValue("ConfigApiPort", FreePort().ToString());
+            var server = new ConfigApiBackgroundService(services, Loggers);
+            try
+            {
+                var published = new SoftwareDistributionPackage { PackageId = Guid.NewGuid(), Title = "Tool 1.0", Description = "old", VendorName = "RallaTix" };
+                var item = new CommandLineItem { Id = Guid.NewGuid(), CommandLineExecutableName = "setup.exe", Arguments = "/S", IsInstalledApplicabilityRule = "<bar:FileExists Path=\"tool.exe\" />" };
+                item.ReturnCodes.Add(new ReturnCode { ReturnCodeValue = 3010, InstallationResult = InstallationResult.Succeeded, IsRebootRequired = true });
+                published.InstallableItems.Add(item);
+                Directory.CreateDirectory(Path.Combine(folder, "Updates"));
+                published.Save(Path.Combine(folder, "Updates", published.PackageId.ToString("D") + ".xml"));
+
+                await server.StartAsync(CancellationToken.None);
+                using var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler() }) { BaseAddress = new Uri(server.Url + "/") };
+                var source = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                var target = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                target.Description = "new";
+
+                var answer = await new WsusClient(http, TestRegistry, Loggers).UpdateMetaData(source, target);
+
+                var revision = await wsus.GetSdpFromUpdate(published.PackageId, 2);
+                foreach (var sdp in new[] { answer, revision })
+                {
+                    Assert.Equal("new", sdp.Description);
+                    var kept = Assert.IsType<CommandLineItem>(Assert.Single(sdp.InstallableItems));
+                    Assert.Equal(("setup.exe", "/S", item.Id, item.IsInstalledApplicabilityRule), (kept.CommandLineExecutableName, kept.Arguments, kept.Id, kept.IsInstalledApplicabilityRule));
+                    var code = Assert.Single(kept.ReturnCodes);
+                    Assert.Equal((3010, true), (code.ReturnCodeValue, code.IsRebootRequired));
+                }
+
+                using var empty = await http.PostAsync("api/wsus/updates/metadata", new StringContent(string.Empty, Encoding.UTF8, "application/json"));
+                Assert.Equal(HttpStatusCode.BadRequest, empty.StatusCode);
+            }
+            finally
+            {
+                await server.StopAsync(CancellationToken.None);
+                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
+                Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, previousFolder);
+                Directory.Delete(folder, true);
             }
         }
 

@@ -3,6 +3,7 @@ using AlroRex.ConfigApi.DTOs;
 using AlroRex.Factories;
 using Microsoft.UpdateServices.Administration;
 using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using PelbeFen;
 using System;
 using System.Collections.Generic;
@@ -82,14 +83,15 @@ namespace AlroRex.ConfigApi.Client
 
         public Task UndeclineUpdates(WsusUpdateDto wsusUpdateDto) => Post<object>("updates/undecline", wsusUpdateDto);
 
-        public Task<SoftwareDistributionPackage> UpdateMetaData(SoftwareDistributionPackage sourceSdp, SoftwareDistributionPackage targetSdp) =>
-            Post<SoftwareDistributionPackage>("updates/metadata", new WsusMetaDataUpdateRequest { SourceSdp = sourceSdp, TargetSdp = targetSdp });
+        public async Task<SoftwareDistributionPackage> UpdateMetaData(SoftwareDistributionPackage sourceSdp, SoftwareDistributionPackage targetSdp) =>
+            (await Post<JObject>("updates/metadata", new WsusMetaDataUpdateRequest { SourceSdp = sourceSdp, TargetSdp = targetSdp }, WsusMetaDataUpdateRequest.JsonSettings).ConfigureAwait(false))
+                ?.ToObject<SoftwareDistributionPackage>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
 
         private Task<T> Get<T>(string route) => ExecuteRequest<T>(_httpClient.GetAsync, $"{_baseRoute}/{route}");
 
-        private Task<T> Post<T>(string route, object body) =>
+        private Task<T> Post<T>(string route, object body, JsonSerializerSettings settings = null) =>
             ExecuteRequest<T>(
-                (uri, ct) => _httpClient.PostAsync(uri, new StringContent(JsonConvert.SerializeObject(body), System.Text.Encoding.UTF8, "application/json"), ct),
+                (uri, ct) => _httpClient.PostAsync(uri, new StringContent(JsonConvert.SerializeObject(body, settings), System.Text.Encoding.UTF8, "application/json"), ct),
                 $"{_baseRoute}/{route}");
     }
 }

@@ -2,6 +2,8 @@ using AlroRex.ConfigApi.DTOs;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Services.Interfaces;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using System;
 using System.Threading;
 using System.Threading.Tasks;
@@ -96,8 +98,12 @@ namespace AlroRex.ConfigApi.Controllers
         public Task<IHttpActionResult> DeleteUnneededUpdateFilesAsync() => Act(() => _wsusService.DeleteUnneededUpdateFiles(), "while deleting unneeded update files");
 
         [HttpPost, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusWrite), Route("updates/metadata")]
-        public Task<IHttpActionResult> UpdateMetaDataAsync([FromBody] WsusMetaDataUpdateRequest request) =>
-            Answer(() => { ApiInputValidation.RequireBody(request, "metadata update"); return _wsusService.UpdateMetaData(request.SourceSdp, request.TargetSdp); }, "while updating an update's metadata");
+        public Task<IHttpActionResult> UpdateMetaDataAsync([FromBody] JObject body) => ExecuteServiceMethodAsync(async () =>
+        {
+            var request = body?.ToObject<WsusMetaDataUpdateRequest>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
+            ApiInputValidation.RequireBody(request, "metadata update");
+            return (IHttpActionResult)Json(await _wsusService.UpdateMetaData(request.SourceSdp, request.TargetSdp).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings);
+        }, "while updating an update's metadata");
 
         [HttpPost, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusWrite), Route("categories/{categoryId:guid}/enable")]
         public Task<IHttpActionResult> EnableCategoryAsync(Guid categoryId) => Act(() => _wsusService.EnableCategory(categoryId), "while enabling a category");
