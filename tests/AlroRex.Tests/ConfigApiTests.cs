@@ -110,6 +110,26 @@ namespace AlroRex.Tests
             }
         }
 
+        /// <summary>Runs <paramref name="test"/> with the settings program's HttpClient on a Config API serving these services on a free port.</summary>
+        private static async Task WithConfigApi(IServiceProvider services, Func<HttpClient, Task> test)
+        {
+            var serviceRegistry = new VelverenServiceRegistry();
+            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
+            serviceRegistry.SetRegistryValue("ConfigApiPort", FreePort().ToString());
+            var server = new ConfigApiBackgroundService(services, Loggers);
+            try
+            {
+                await server.StartAsync(CancellationToken.None);
+                using var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler() }) { BaseAddress = new Uri(server.Url + "/") };
+                await test(http);
+            }
+            finally
+            {
+                await server.StopAsync(CancellationToken.None);
+                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
+            }
+        }
+
         [Fact]
         public async Task UiSession_TheProgramsWritesNameItsSession_OnlyTheHoldersGoThrough()
         {
@@ -126,37 +146,32 @@ namespace AlroRex.Tests
                 .AddTransient(sp => NewServiceActionController(events))
                 .BuildServiceProvider();
 
-            var serviceRegistry = new VelverenServiceRegistry();
-            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
-            serviceRegistry.SetRegistryValue("ConfigApiPort", FreePort().ToString());
-            var server = new ConfigApiBackgroundService(services, Loggers);
             try
             {
-                await server.StartAsync(CancellationToken.None);
-                using var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler() }) { BaseAddress = new Uri(server.Url + "/") };
-                var window = new UiSessionClient(http, TestRegistry, Loggers);
-                var actions = new ServiceActionClient(http, TestRegistry, Loggers);
-                var runs = 0;
-                using var subscription = events.Subscribe<RunNowCommand>(_ => runs++);
+                await WithConfigApi(services, async http =>
+                {
+                    var window = new UiSessionClient(http, TestRegistry, Loggers);
+                    var actions = new ServiceActionClient(http, TestRegistry, Loggers);
+                    var runs = 0;
+                    using var subscription = events.Subscribe<RunNowCommand>(_ => runs++);
 
-                // Another user's window holds the edit session: this window stays read-only and its write is refused.
-                sessions.TryAcquire(new UiSessionInfo { SessionId = "holder", UserName = "other", MachineName = "elsewhere" });
-                Assert.False((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
-                Assert.Equal(403, (await Assert.ThrowsAsync<ConfigApiException>(() => actions.RunAsync(false))).StatusCode);
-                Assert.Equal(0, runs);
+                    // Another user's window holds the edit session: this window stays read-only and its write is refused.
+                    sessions.TryAcquire(new UiSessionInfo { SessionId = "holder", UserName = "other", MachineName = "elsewhere" });
+                    Assert.False((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
+                    Assert.Equal(403, (await Assert.ThrowsAsync<ConfigApiException>(() => actions.RunAsync(false))).StatusCode);
+                    Assert.Equal(0, runs);
 
-                // Once the holder leaves, this window holds the session and its write goes through.
-                sessions.Release("holder");
-                Assert.True((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
-                await actions.RunAsync(false);
-                Assert.Equal(1, runs);
+                    // Once the holder leaves, this window holds the session and its write goes through.
+                    sessions.Release("holder");
+                    Assert.True((await window.AcquireAsync(new UiSessionInfo { SessionId = "window", MachineName = Environment.MachineName })).IsLockHolder);
+                    await actions.RunAsync(false);
+                    Assert.Equal(1, runs);
+                });
             }
             finally
             {
                 UiSessionContext.CurrentSessionId = null;
-                await server.StopAsync(CancellationToken.None);
                 sessions.Dispose();
-                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
             }
         }
 
@@ -170,16 +185,12 @@ namespace AlroRex.Tests
             var wsus = new SdkWsusRepository(null, events, null);
             var services = new ServiceCollection()
                 .AddSingleton(Loggers)
+                .AddSingleton(TestRegistry)
                 .AddSingleton<IEventAggregator>(events)
                 .AddSingleton(new CancellationTokenSource())
-                .AddSingleton(TestRegistry)
                 .AddSingleton<IWsusService>(new WsusService(wsus, events))
                 .AddTransient<WsusController>()
                 .BuildServiceProvider();
-            var serviceRegistry = new VelverenServiceRegistry();
-            var previousPort = serviceRegistry.GetRegistryValue("ConfigApiPort");
-            serviceRegistry.SetRegistryValue("ConfigApiPort", FreePort().ToString());
-            var server = new ConfigApiBackgroundService(services, Loggers);
             try
             {
                 var published = new SoftwareDistributionPackage { PackageId = Guid.NewGuid(), Title = "Tool 1.0", Description = "old", VendorName = "RallaTix" };
@@ -189,31 +200,30 @@ namespace AlroRex.Tests
                 Directory.CreateDirectory(Path.Combine(folder, "Updates"));
                 published.Save(Path.Combine(folder, "Updates", published.PackageId.ToString("D") + ".xml"));
 
-                await server.StartAsync(CancellationToken.None);
-                using var http = new HttpClient(new UiSessionHeaderHandler { InnerHandler = new HttpClientHandler() }) { BaseAddress = new Uri(server.Url + "/") };
-                var source = await wsus.GetSdpFromUpdate(published.PackageId, 1);
-                var target = await wsus.GetSdpFromUpdate(published.PackageId, 1);
-                target.Description = "new";
-
-                var answer = await new WsusClient(http, TestRegistry, Loggers).UpdateMetaData(source, target);
-
-                var revision = await wsus.GetSdpFromUpdate(published.PackageId, 2);
-                foreach (var sdp in new[] { answer, revision })
+                await WithConfigApi(services, async http =>
                 {
-                    Assert.Equal("new", sdp.Description);
-                    var kept = Assert.IsType<CommandLineItem>(Assert.Single(sdp.InstallableItems));
-                    Assert.Equal(("setup.exe", "/S", item.Id, item.IsInstalledApplicabilityRule), (kept.CommandLineExecutableName, kept.Arguments, kept.Id, kept.IsInstalledApplicabilityRule));
-                    var code = Assert.Single(kept.ReturnCodes);
-                    Assert.Equal((3010, true), (code.ReturnCodeValue, code.IsRebootRequired));
-                }
+                    var source = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                    var target = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                    target.Description = "new";
 
-                using var empty = await http.PostAsync("api/wsus/updates/metadata", new StringContent(string.Empty, Encoding.UTF8, "application/json"));
-                Assert.Equal(HttpStatusCode.BadRequest, empty.StatusCode);
+                    var answer = await new WsusClient(http, TestRegistry, Loggers).UpdateMetaData(source, target);
+
+                    // The answer and the published revision 2 keep the command-line item, its values and rules.
+                    foreach (var sdp in new[] { answer, await wsus.GetSdpFromUpdate(published.PackageId, 2) })
+                    {
+                        Assert.Equal("new", sdp.Description);
+                        var kept = Assert.IsType<CommandLineItem>(Assert.Single(sdp.InstallableItems));
+                        Assert.Equal(("setup.exe", "/S", item.Id, item.IsInstalledApplicabilityRule), (kept.CommandLineExecutableName, kept.Arguments, kept.Id, kept.IsInstalledApplicabilityRule));
+                        var code = Assert.Single(kept.ReturnCodes);
+                        Assert.Equal((3010, true), (code.ReturnCodeValue, code.IsRebootRequired));
+                    }
+
+                    using var empty = await http.PostAsync("api/wsus/updates/metadata", new StringContent(string.Empty, Encoding.UTF8, "application/json"));
+                    Assert.Equal(HttpStatusCode.BadRequest, empty.StatusCode);
+                });
             }
             finally
             {
-                await server.StopAsync(CancellationToken.None);
-                ConfigApiLoopbackTests.RestoreServiceValue("ConfigApiPort", previousPort);
                 Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, previousFolder);
                 Directory.Delete(folder, true);
             }
