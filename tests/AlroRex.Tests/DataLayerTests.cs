@@ -1,9 +1,12 @@
 using System;
 using System.Collections.Generic;
+using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using System.Threading.Tasks;
+using AlroRex.ConfigMgr;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
@@ -122,6 +125,36 @@ namespace AlroRex.Tests
             Assert.False(trial.IsActive);
             Assert.Equal(FeatureLevel.Trial, trial.SubscriptionLevel);
             Assert.Empty(await licences.GetFeatureFlags());
+        }
+
+        [Fact]
+        public async Task ConfigMgr_database_scan_connects_to_the_database_saved_since_its_last_query()
+        {
+            string path = PathOf("Settings.xml");
+            var settingsRepository = new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv);
+            Assert.True(settingsRepository.SaveCoreSettings(new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv)) { ScanSccmServerName = "localhost;Connect Timeout=1", ScanSccmDatabaseName = "CM_ONE" }).Success);
+            var coreSettings = new CoreSettingsService(settingsRepository, new EventAggregator(), _loggers, null);
+            using var repository = new ConfigMgrSqlDbRepository(coreSettings, null);
+            // No SQL Server here: the helper's connection fails within the second that the server name allows and is
+            // only logged, keeping the connection string that the helper built.
+            async Task<(object Helper, string Connection)> Query()
+            {
+                await repository.GetDeviceCollections();
+                object helper = typeof(ConfigMgrSqlDbRepository).GetField("_dbHelper", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(repository);
+                var connection = (SqlConnection)typeof(ConfigMgrDbHelper).GetField("_sqlConnection", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(helper);
+                return (helper, connection.ConnectionString);
+            }
+
+            var first = await Query();
+            Assert.Contains("Database=CM_ONE;", first.Connection);
+            // The scan window saves a changed database on the settings it reads (ConfigMgrManagedAppViewModel.UserSavedIfNeeded).
+            var settings = coreSettings.GetCoreSettings();
+            settings.ScanSccmDatabaseName = "CM_TWO";
+            coreSettings.SaveCoreSettings(settings);
+            var second = await Query();
+            Assert.Contains("Database=CM_TWO;", second.Connection);
+            // An unchanged one keeps its helper and connection.
+            Assert.Same(second.Helper, (await Query()).Helper);
         }
 
         [Fact]

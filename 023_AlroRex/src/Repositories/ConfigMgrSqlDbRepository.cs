@@ -14,7 +14,8 @@ namespace AlroRex.Repositories
 {
     /// <summary>
     /// Reads the ConfigMgr site database directly over SQL through <see cref="ConfigMgrDbHelper"/>,
-    /// which connects with the current core settings when first used. The helper reads its SQL
+    /// which connects with the current core settings when first used and is built again when they
+    /// differ from the ones it was built from. The helper reads its SQL
     /// timeout and view choice from the service's registry key itself, so the registry provider
     /// the factory hands in is not needed here.
     /// </summary>
@@ -22,6 +23,7 @@ namespace AlroRex.Repositories
     {
         private readonly ICoreSettingsService _coreSettingsService;
         private ConfigMgrDbHelper _dbHelper;
+        private object _dbHelperBuiltFrom;
         private bool _disposed;
 
         public ConfigMgrSqlDbRepository(ICoreSettingsService coreSettingsService, IRegistry registry)
@@ -35,7 +37,13 @@ namespace AlroRex.Repositories
             {
                 if (_disposed)
                     throw new ObjectDisposedException(nameof(ConfigMgrSqlDbRepository));
-                return _dbHelper ??= new ConfigMgrDbHelper(_coreSettingsService.GetCoreSettings());
+                var settings = _coreSettingsService.GetCoreSettings();
+                var builtFrom = (settings.ScanSccmServerName, settings.ScanSccmDatabaseName, settings.ScanSccmConnectionMethod, settings.ScanSccmUsername, settings.ScanSccmPassword, settings.DeviceCollection);
+                if (builtFrom.Equals(_dbHelperBuiltFrom))
+                    return _dbHelper;
+                _dbHelper?.Dispose();
+                _dbHelperBuiltFrom = builtFrom;
+                return _dbHelper = new ConfigMgrDbHelper(settings);
             }
         }
 
