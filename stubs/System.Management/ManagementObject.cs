@@ -1,6 +1,6 @@
 // Stand-in written for this project for WMI (System.Management), which Mono does not implement; not the
-// vendor's code. Searches run "SELECT <properties> FROM <class>" against the classes that LocalMachine.cs
-// reads from this machine; the classes served here have no methods.
+// vendor's code. Searches run "SELECT <properties> FROM <class>" against the classes of the scope's namespace:
+// those that LocalMachine.cs reads from this machine, which have no methods, or the site server's of SiteServer.cs.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -49,12 +49,14 @@ namespace System.Management
 
         public ManagementBaseObject GetMethodParameters(string methodName)
         {
-            throw NoMethod(methodName);
+            CheckMethod(methodName);
+            return new ManagementBaseObject(ClassName, Scope, new Dictionary<string, object>());
         }
 
         public ManagementBaseObject InvokeMethod(string methodName, ManagementBaseObject inParameters, InvokeMethodOptions options)
         {
-            throw NoMethod(methodName);
+            CheckMethod(methodName);
+            return new ManagementBaseObject(ClassName, Scope, Scope.Invoke(methodName, inParameters));
         }
 
         public object InvokeMethod(string methodName, object[] args)
@@ -62,10 +64,17 @@ namespace System.Management
             throw NoMethod(methodName);
         }
 
+        private void CheckMethod(string methodName)
+        {
+            Scope.EnsureConnected();
+            if (!Scope.IsSiteServer || !SiteServer.HasMethod(ClassName, methodName))
+                throw NoMethod(methodName);
+        }
+
         private ManagementException NoMethod(string methodName)
         {
             Scope.EnsureConnected();
-            if (!LocalMachine.Serves(ClassName))
+            if (!Scope.Serves(ClassName))
                 return new ManagementException("Invalid class: " + ClassName);
             return new ManagementException("Invalid method: " + ClassName + "." + methodName);
         }
@@ -104,14 +113,14 @@ namespace System.Management
             if (!match.Success)
                 throw new ManagementException("Invalid query: " + _query);
             string className = match.Groups["class"].Value;
-            if (!LocalMachine.Serves(className))
+            if (!_scope.Serves(className))
                 throw new ManagementException("Invalid class: " + className);
             if (match.Groups["rest"].Value.Length > 0)
                 throw new ManagementException("Not supported: " + _query);
 
             string[] selected = match.Groups["props"].Value.Split(',').Select(p => p.Trim()).ToArray();
             var objects = new List<ManagementBaseObject>();
-            foreach (Dictionary<string, object> instance in LocalMachine.Instances(className))
+            foreach (Dictionary<string, object> instance in _scope.Instances(className))
             {
                 if (selected.Length == 1 && selected[0] == "*")
                 {

@@ -1,8 +1,10 @@
 // Stand-in written for this project for WMI (System.Management), which Mono does not implement; not the
-// vendor's code. A scope is a WMI namespace on a machine. Only the local machine's root\cimv2 can be reached
-// (see LocalMachine.cs); a remote machine (such as a ConfigMgr SMS Provider) or another namespace fails on
-// Connect with a ManagementException, as an unreachable WMI server would.
+// vendor's code. A scope is a WMI namespace on a machine. Only the local machine can be reached: its root\cimv2
+// (see LocalMachine.cs) and, as the ConfigMgr site server that the SMS Provider setting names by this machine's
+// name, its root\DEFAULT (see SiteServer.cs). A remote machine or another namespace fails on Connect with a
+// ManagementException, as an unreachable WMI server would.
 using System;
+using System.Collections.Generic;
 
 namespace System.Management
 {
@@ -33,11 +35,21 @@ namespace System.Management
 
         public bool IsConnected { get; private set; }
 
+        internal bool IsSiteServer => string.Equals(_namespace, SiteServer.Namespace, StringComparison.OrdinalIgnoreCase);
+
+        internal bool Serves(string className) => IsSiteServer ? SiteServer.Serves(className) : LocalMachine.Serves(className);
+
+        internal IEnumerable<Dictionary<string, object>> Instances(string className) =>
+            IsSiteServer ? SiteServer.Instances(className, _server) : LocalMachine.Instances(className);
+
+        internal Dictionary<string, object> Invoke(string methodName, ManagementBaseObject inParameters) =>
+            SiteServer.Invoke(methodName, inParameters, _server);
+
         public void Connect()
         {
             if (!IsLocal(_server))
                 throw new ManagementException("The RPC server is unavailable: no WMI service answers at \\\\" + _server + ".");
-            if (!string.Equals(_namespace, @"root\cimv2", StringComparison.OrdinalIgnoreCase))
+            if (!string.Equals(_namespace, @"root\cimv2", StringComparison.OrdinalIgnoreCase) && !IsSiteServer)
                 throw new ManagementException("Invalid namespace: " + _namespace);
             IsConnected = true;
         }

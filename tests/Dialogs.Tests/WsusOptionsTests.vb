@@ -16,7 +16,9 @@ Imports TordeNia
 ''' <summary>
 ''' 011's WSUS options, created as the settings' "WSUS Options" button creates them (the program's dialog factory over
 ''' its own Config API clients, ConfigureUiServices), against the service's Config API served in-process over the WSUS
-''' stand-in of stubs/ in a folder of its own; from them the published-updates wizard and Unreferenced Folders open.
+''' stand-in of stubs/ in a folder of its own; from them the published-updates wizard and Unreferenced Folders open, and
+''' the site server's WSUS configuration manager component restarts (the SMS Provider setting names this machine, which
+''' the WMI stand-in of stubs/ serves as the site server).
 ''' Sets the service's machine-wide Config API port while it runs.
 ''' </summary>
 Public Class WsusOptionsTests
@@ -30,7 +32,7 @@ Public Class WsusOptionsTests
     End Sub
 
     <Fact>
-    Public Sub WsusOptionsOpenThePublishedUpdatesWizardAndTheUnreferencedFolders()
+    Public Sub WsusOptionsOpenThePublishedUpdatesWizardAndTheUnreferencedFoldersAndRestartTheWcmComponent()
         Dim wsus = Directory.CreateDirectory(Path.Combine(_dir, "Wsus")).FullName
         Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, wsus)
         Dim published = Guid.NewGuid()
@@ -44,6 +46,9 @@ Public Class WsusOptionsTests
         Dim events As New EventAggregator()
         Dim cancellation As New CancellationTokenSource()
         Dim settings As New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, loggers, Nothing)
+        Dim site = settings.GetCoreSettings()
+        site.SmsProviderName = Environment.MachineName
+        settings.SaveCoreSettings(site)
         Dim services As IServiceProvider = New ServiceCollection() _
             .AddSingleton(loggers) _
             .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
@@ -88,8 +93,10 @@ Public Class WsusOptionsTests
                         Sub()
                             Find(Of Button)(options, "btnRunWsusModificationWizard").PerformClick()
                             Find(Of Button)(options, "BtnShowUnreferencedFolders").PerformClick()
+                            Find(Of Button)(options, "btnRestartWCM").PerformClick()
                         End Sub, DialogResult.OK))
                 End Using
+                Assert.Equal("Running", Find(Of Label)(options, "lblWCMComponentStatus").Text)
             End Using
         End Using
 

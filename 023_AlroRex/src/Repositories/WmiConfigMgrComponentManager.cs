@@ -163,7 +163,7 @@ namespace AlroRex.Repositories
                     WaitForComponentStateChange();
                 }
                 //Now start the service.
-                if (!isStopped)
+                if (isStopped)
                 {
                     var resultCodeStored = StartComponent(wmiScope, smsComponent);
 
@@ -174,6 +174,7 @@ namespace AlroRex.Repositories
                         // The start wait gets its own budget of at most 120 polls.
                         timeOutCounter = 0;
                         isRunning = true;
+                        isStopped = false;
                         while (!isStopped && isRunning && timeOutCounter < 120)
                         {
                             var statePerformed = QueryComponent(wmiScope, smsComponent);
