@@ -2,15 +2,17 @@
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
 // queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
 // The connected site's code, version and support ID are read from the SMS_ProviderLocation and SMS_Site instances
-// stored for the server; what the server lacks of them is recorded when it is connected to. Server methods are not
-// run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only the two methods
-// that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
+// stored for the server; what the server lacks of them is recorded when it is connected to, and so is the site's
+// software update point component. Server methods are not run (the stand-in commands no site): ExecuteMethod answers
+// ReturnValue 0 and applies only the methods that change nothing but stored data (SetIsExpired,
+// SMS_ObjectContainerItem.MoveMembers, SMS_Role.ImportRole).
 // Not the vendor's code.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Xml.Linq;
 
 namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
 {
@@ -62,6 +64,7 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
                     ["ServerName"] = server,
                     ["Version"] = typeof(WqlConnectionManager).Assembly.GetName().Version.ToString()
                 });
+            RecordUpdatePoint(siteCode);
             SetFound("ConnectedSiteCode", siteCode);
             SetFound("SupportID", provider.Get("SupportID"));
             SetFound("ConnectedSiteVersion", site.Get("Version"));
@@ -72,6 +75,31 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
         private InstanceStore.Record Record(string className, Dictionary<string, object> values)
         {
             return _store.Put(className, null, values, new Dictionary<string, IResultObject>());
+        }
+
+        /// <summary>
+        /// Records, when the site lacks it, the site control entry of its software update point's WSUS synchronization
+        /// manager: third-party updates enabled with their signing certificate managed by hand (EnableThirdPartyUpdates
+        /// 1; a site that manages the certificate holds 3).
+        /// </summary>
+        private void RecordUpdatePoint(string siteCode)
+        {
+            const string itemName = "SMS_WSUS_SYNC_MANAGER|SMS Site Server";
+            if (_store.All("SMS_SCI_Component").Any(r => Wql.Compare(r.Get("ItemName"), itemName) == 0 && Wql.Compare(r.Get("SiteCode"), siteCode) == 0))
+            {
+                return;
+            }
+
+            var thirdPartyUpdates = new WqlResultObject(this, "SMS_EmbeddedProperty", null, _store);
+            thirdPartyUpdates.Values["Value"] = 1;
+            _store.Put("SMS_SCI_Component", null, new Dictionary<string, object>
+            {
+                ["SiteCode"] = siteCode,
+                ["ItemName"] = itemName,
+                ["ComponentName"] = "SMS_WSUS_SYNC_MANAGER",
+                ["ItemType"] = "Component",
+                ["FileType"] = 2
+            }, new Dictionary<string, IResultObject> { ["EnableThirdPartyUpdates"] = thirdPartyUpdates });
         }
 
         private void SetFound(string name, object value)
@@ -465,9 +493,43 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
                     }
                 }
             }
+            else if (className == "SMS_Role" && methodName == "ImportRole")
+            {
+                return ImportRoles(connection, Convert.ToString(parameters["RolesXml"], CultureInfo.InvariantCulture),
+                    !parameters.TryGetValue("OverwrittenExisted", out object overwrite) || Convert.ToBoolean(overwrite, CultureInfo.InvariantCulture));
+            }
 
             var result = new WqlArrayItems(connection);
             result.Values["ReturnValue"] = 0;
+            return result;
+        }
+
+        /// <summary>
+        /// Stores each SMS_Role of the roles XML that the site doesn't hold by name, with the RoleID the site gives it
+        /// (its site code and a five-digit number). When one is held already and OverwrittenExisted is false, nothing is
+        /// stored and the answer is ReturnValue 1; an overwritten role keeps its RoleID.
+        /// </summary>
+        private static IResultObject ImportRoles(WqlConnectionManager connection, string rolesXml, bool overwrite)
+        {
+            List<string> names = XDocument.Parse(rolesXml).Root.Elements("SMS_Role").Select(r => (string)r.Attribute("RoleName")).ToList();
+            List<InstanceStore.Record> roles = connection.Store.All("SMS_Role");
+            bool Held(string name) => roles.Any(r => Wql.Compare(r.Get("RoleName"), name) == 0);
+            var result = new WqlArrayItems(connection);
+            result.Values["ReturnValue"] = 1;
+            if (overwrite || !names.Any(Held))
+            {
+                foreach (string name in names.Where(n => !Held(n)))
+                {
+                    roles.Add(connection.Store.Put("SMS_Role", null, new Dictionary<string, object>
+                    {
+                        ["RoleName"] = name,
+                        ["RoleID"] = connection.NamedValueDictionary["ConnectedSiteCode"] + (roles.Count + 1).ToString("D5", CultureInfo.InvariantCulture)
+                    }, new Dictionary<string, IResultObject>()));
+                }
+
+                result.Values["ReturnValue"] = 0;
+            }
+
             return result;
         }
     }

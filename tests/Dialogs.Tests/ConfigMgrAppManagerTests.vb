@@ -14,8 +14,8 @@ Imports velveren.Logger
 
 ''' <summary>
 ''' The ConfigMgr Application Manager (011 FrmSccmAppManager) over the program's ConfigMgrService and SMS Provider
-''' repository, and the category selector that the factories create, against the ConfigMgr stand-in of stubs/ (the SMS
-''' Provider setting names its server).
+''' repository, the category selector that the factories create and the SMS Provider connection's role import, against
+''' the ConfigMgr stand-in of stubs/ (the SMS Provider setting names its server).
 ''' </summary>
 Public Class ConfigMgrAppManagerTests
     Implements IDisposable
@@ -206,6 +206,27 @@ Public Class ConfigMgrAppManagerTests
         End Using
         Assert.Equal({"AppCategory_1"}, adminIds)
         Assert.Equal({"UserCategory_3"}, userIds)
+    End Sub
+
+    ''' <summary>
+    ''' The SMS Provider connection imports the role embedded in the settings program; the site then holds it, and a
+    ''' second import asks before overwriting it and, declined, imports nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectionOptionsImportTheEmbeddedRoleOnce()
+        Dim settings = OpenSettings()
+        Dim events As New EventAggregator()
+        Dim repository As New SmsProviderConfigMgrRepository(settings, events, _loggers)
+        Using options As New FrmSccmConnectionOptions(events, settings, Nothing, repository)
+            options.Show()
+            Dim import = Find(Of Button)(options, "BtnImportRole")
+            Assert.Equal({"Security Role 'RallaTix Administrator' has been imported."}, AnswerMessageBoxes(Sub() import.PerformClick(), DialogResult.OK))
+            Assert.True(repository.TestAdminRoleExists("RallaTix Administrator"))
+            Assert.Equal({"Security Role 'RallaTix Administrator' already exists. Do you want to overwrite it?"}, AnswerMessageBoxes(Sub() import.PerformClick(), DialogResult.No))
+        End Using
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Assert.Equal(1, site.QueryProcessor.ExecuteQuery("SELECT RoleID FROM SMS_Role").Count)
     End Sub
 
     ''' <summary>
