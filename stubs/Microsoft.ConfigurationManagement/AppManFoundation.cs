@@ -14,10 +14,10 @@ namespace Microsoft.ConfigurationManagement.AdminConsole.AppManFoundation
 {
     public class ApplicationFactory
     {
-        /// <summary>The scope of the objects authored through the connection: one per connected provider.</summary>
+        /// <summary>The scope of the objects authored through the connection: the connected site's id, without braces.</summary>
         public static string GetAuthoringScope(WqlConnectionManager connection)
         {
-            return "ScopeId_" + connection.NamedValueDictionary["ProviderMachineName"];
+            return "ScopeId_" + ((string)connection.NamedValueDictionary["SupportID"]).Trim('{', '}');
         }
 
         public void PrepareResultObject(AppManWrapper wrapper)

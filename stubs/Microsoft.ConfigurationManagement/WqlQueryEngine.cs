@@ -1,7 +1,10 @@
 // Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine):
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
-// queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances.
-// The connected site's code, version and support ID are read from the SMS_ProviderLocation and SMS_Site instances
+// queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances. A new
+// instance gets the key a site assigns (CategoryInstanceID, ContainerNodeID, CI_ID: the next number of the store) and a
+// category its LocalizedCategoryInstanceName.
+// The connected site's code, version and support ID (the site id that SMS_Identification.GetSiteId answers) are read
+// from the SMS_ProviderLocation and SMS_Site instances
 // stored for the server; what the server lacks of them is recorded when it is connected to. Server methods are not
 // run (the stand-in commands no site): ExecuteMethod answers ReturnValue 0 and applies only the two methods
 // that change nothing but stored data (SetIsExpired, SMS_ObjectContainerItem.MoveMembers).
@@ -341,7 +344,15 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
     internal sealed class InstanceStore
     {
         private static readonly Dictionary<string, InstanceStore> Stores = new Dictionary<string, InstanceStore>(StringComparer.OrdinalIgnoreCase);
+        private static readonly Dictionary<string, string> AssignedKeys = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+        {
+            ["SMS_CategoryInstance"] = "CategoryInstanceID",
+            ["SMS_ObjectContainerNode"] = "ContainerNodeID",
+            ["SMS_Application"] = "CI_ID"
+        };
+
         private readonly List<Record> _records = new List<Record>();
+        private int _lastKey;
 
         public static InstanceStore For(string server)
         {
@@ -407,6 +418,20 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
                     record.Embedded[pair.Key] = pair.Value;
                 }
 
+                // What the site sets itself: the key of a new instance that doesn't carry one (above every key given
+                // before in this store), and a category's name, from its first localized properties.
+                if (AssignedKeys.TryGetValue(className, out string key) && record.Get(key) == null)
+                {
+                    _lastKey = Math.Max(_lastKey, All(className).Max(r => Convert.ToInt32(r.Get(key) ?? 0, CultureInfo.InvariantCulture))) + 1;
+                    record.Values[key] = _lastKey;
+                }
+
+                if (string.Equals(className, "SMS_CategoryInstance", StringComparison.OrdinalIgnoreCase)
+                    && record.Get("LocalizedInformation") is object[] localized && localized.FirstOrDefault() is IResultObject names)
+                {
+                    record.Values["LocalizedCategoryInstanceName"] = names["CategoryInstanceName"].StringValue;
+                }
+
                 return record;
             }
         }
@@ -468,6 +493,11 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
 
             var result = new WqlArrayItems(connection);
             result.Values["ReturnValue"] = 0;
+            if (className == "SMS_Identification" && methodName == "GetSiteId")
+            {
+                result.Values["SiteID"] = connection.NamedValueDictionary["SupportID"];
+            }
+
             return result;
         }
     }

@@ -150,6 +150,12 @@ Public Class ConfigMgrAppManagerTests
         Dim revision = site.QueryProcessor.ExecuteQuery("SELECT CI_UniqueID FROM SMS_ApplicationLatest").Cast(Of IResultObject)().Single()
         Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", revision("CI_UniqueID").StringValue}})
         service.PublishSMSApplication(New TordeNia.ConfigMgr.SmsApplication("Bar Tool 2.0", "Bar Tool%", Directory.CreateDirectory(Path.Combine(_dir, "Bar")).FullName) With {.Manufacturer = "Bar Ltd"})
+        ' The site's id names the scope, and each application gets its own CI_ID from the site.
+        Dim siteId = CStr(site.NamedValueDictionary("SupportID")).Trim("{"c, "}"c)
+        Assert.Equal("ScopeID_" & siteId, service.GetSiteScopeId())
+        Dim published = service.GetApplicationDTOs()
+        Assert.All(published, Sub(a) Assert.StartsWith("ScopeId_" & siteId & "/", a.ModelName))
+        Assert.Equal(2, published.Select(Function(a) a.CI_ID).Where(Function(id) id <> 0).Distinct().Count())
 
         Using manager As New FrmSccmAppManager(service)
             manager.Show()
@@ -178,16 +184,14 @@ Public Class ConfigMgrAppManagerTests
         End Using
     End Sub
 
+    ''' <summary>Categories created through the program's own call are listed by name in the category selector.</summary>
     <Fact>
     Public Sub CategorySelectorFromTheFactoryKeepsTheCheckedCategories()
-        Dim site = Seed(_dir)
-        For Each category In {("AppCategories", "Browsers", 1, "AppCategory_1"), ("AppCategories", "Tools", 2, "AppCategory_2"), ("CatalogCategories", "Office", 3, "UserCategory_3")}
-            Store(site, "SMS_CategoryInstance", New Dictionary(Of String, Object) From {
-                {"CategoryTypeName", category.Item1}, {"LocalizedCategoryInstanceName", category.Item2}, {"CategoryInstanceID", category.Item3}, {"CategoryInstance_UniqueID", category.Item4}})
-        Next
-        Dim coreSettings = OpenSettings()
-        Dim factory As New SubFormFactory(New ServiceCollection().AddSingleton(New ConfigMgrSmsProviderHelper(coreSettings)).BuildServiceProvider())
-        Dim adminIds As New List(Of String) From {"AppCategory_2"}
+        Dim service = OpenService()
+        Dim created = {service.CreateAdminCategory("Browsers"), service.CreateAdminCategory("Tools"), service.CreateUserCategory("Office")}
+        Assert.Equal(3, created.Select(Function(c) c.InstanceID).Where(Function(id) id <> 0).Distinct().Count())
+        Dim factory As New SubFormFactory(New ServiceCollection().AddSingleton(New ConfigMgrSmsProviderHelper(OpenSettings())).BuildServiceProvider())
+        Dim adminIds As New List(Of String) From {created(1).UniqueID}
         Dim userIds As New List(Of String)
 
         Using selector = factory.CreateSccmAppCategorySelector("Foo Reader", adminIds, userIds)
@@ -204,8 +208,23 @@ Public Class ConfigMgrAppManagerTests
 
             Assert.Equal(DialogResult.OK, selector.DialogResult)
         End Using
-        Assert.Equal({"AppCategory_1"}, adminIds)
-        Assert.Equal({"UserCategory_3"}, userIds)
+        Assert.Equal({created(0).UniqueID}, adminIds)
+        Assert.Equal({created(2).UniqueID}, userIds)
+    End Sub
+
+    ''' <summary>A folder and its sub-folder created through the program's own call are shown nested in the console folder picker.</summary>
+    <Fact>
+    Public Sub ConsoleFolderPickerShowsTheCreatedFolders()
+        Dim service = OpenService()
+        Assert.NotEqual(service.CreateNewFolder("Applications\Vendor").Result, service.CreateNewFolder("Applications\Vendor\Tools").Result)
+
+        Using picker As New FrmConsoleFolderBrowser(service)
+            picker.Show()
+            Dim tree = Find(Of TreeView)(picker, "TrvFolders")
+            Assert.True(WaitFor(Function() tree.Nodes(0).Nodes.Count = 1 AndAlso tree.Nodes(0).Nodes(0).Nodes.Count = 1))
+            tree.SelectedNode = tree.Nodes(0).Nodes(0).Nodes(0)
+            Assert.Equal("Applications\Vendor\Tools", picker.ConsoleFolderPath)
+        End Using
     End Sub
 
     ''' <summary>
