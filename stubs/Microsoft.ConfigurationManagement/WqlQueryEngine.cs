@@ -245,6 +245,10 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
         public override void Put()
         {
             _record = _store.Put(ClassName, _record, Values, EmbeddedProperties);
+            if (string.Equals(ClassName, "SMS_Application", StringComparison.OrdinalIgnoreCase))
+            {
+                ApplicationContent.Record(_connection, _store, _record);
+            }
         }
 
         public override void Delete()
@@ -252,6 +256,11 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
             if (_record == null || !_store.Remove(_record))
             {
                 throw new WqlQueryException("Delete failed.", "The instance of " + ClassName + " is not stored on the provider.");
+            }
+
+            if (string.Equals(ClassName, "SMS_Application", StringComparison.OrdinalIgnoreCase))
+            {
+                ApplicationContent.Remove(_store, _record);
             }
 
             _record = null;

@@ -38,8 +38,8 @@ Public Class ConfigMgrAppManagerTests
         instance.Put()
     End Sub
 
-    ''' <summary>Two published applications: one with a deployment and content, one without.</summary>
-    Private Function Seed(contentFolder As String) As WqlConnectionManager
+    ''' <summary>Two published applications: one with a deployment, one without.</summary>
+    Private Function Seed() As WqlConnectionManager
         Dim site As New WqlConnectionManager()
         site.Connect(_server)
         For Each app In {("ScopeId_1/Application_A", "Foo Reader", "Foo Inc", 1), ("ScopeId_1/Application_B", "Bar Tool", "Bar Ltd", 0)}
@@ -50,8 +50,6 @@ Public Class ConfigMgrAppManagerTests
                 {"NumberOfDeployments", app.Item4}, {"NumberOfDependentTS", 0}, {"NumberOfDependentDTs", 0}, {"DateCreated", "2024-01-02"}})
         Next
         Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", "ScopeId_1/Application_A/1"}})
-        Store(site, "SMS_CIContentPackage", New Dictionary(Of String, Object) From {{"PackageID", "ABC00001"}, {"ModelName", "ScopeId_1/Application_A"}})
-        Store(site, "SMS_Content", New Dictionary(Of String, Object) From {{"PackageID", "ABC00001"}, {"ContentID", 16777300}, {"ContentSource", contentFolder}, {"ContentUniqueID", "Content_1"}, {"ContentVersion", 1}, {"ContentType", 1}})
         Return site
     End Function
 
@@ -82,38 +80,19 @@ Public Class ConfigMgrAppManagerTests
     End Function
 
     <Fact>
-    Public Sub AppManagerListsDeletesAndExtractsPublishedApplications()
-        Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
-        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
-        Dim site = Seed(content)
+    Public Sub AppManagerListsAndDeletesStoredApplications()
+        Dim site = Seed()
 
-        Dim messages = AnswerMessageBoxes(Sub() DriveAppManager(site, content), DialogResult.Yes)
+        Dim messages = AnswerMessageBoxes(Sub() DriveAppManager(site), DialogResult.Yes)
         Assert.Equal({"Are you sure you want to delete all deployments for the selected applications?", "Are you sure you want to delete all the selected applications?"}, messages)
     End Sub
 
-    Private Sub DriveAppManager(site As WqlConnectionManager, content As String)
+    Private Sub DriveAppManager(site As WqlConnectionManager)
         Using manager As New FrmSccmAppManager(OpenService())
             manager.Show()
             Dim grid = Find(Of DataGridView)(manager, "DgvApplications")
             Assert.True(WaitFor(Function() grid.Rows.Count = 2))
             Assert.Equal({"Bar Tool", "Foo Reader"}, Titles(grid))
-
-            ' Extract: the content of the selected application is copied into the chosen folder, under its content ID.
-            Dim target = Directory.CreateDirectory(Path.Combine(_dir, "Extracted")).FullName
-            grid.ClearSelection()
-            grid.Rows(1).Selected = True
-            Dim extract = Find(Of Button)(manager, "BtnExtractContent")
-            Using browser As New Timer With {.Interval = 50}
-                AddHandler browser.Tick,
-                    Sub()
-                        For Each dialog In Application.OpenForms.Cast(Of Form)().ToList()
-                            SelectFolder(dialog, target)
-                        Next
-                    End Sub
-                browser.Start()
-                extract.PerformClick()
-                Assert.True(WaitFor(Function() File.Exists(Path.Combine(target, "16777300", "setup.msi"))))
-            End Using
 
             ' Delete deployments, then the application without deployments: each is asked for and reaches the site.
             grid.ClearSelection()
@@ -135,12 +114,17 @@ Public Class ConfigMgrAppManagerTests
     ''' stand-in answers for a server it holds nothing for) and the Application Manager lists them with their deployment
     ''' counts (one made on the site, as the console does, for the stored revision of the first, none for the second);
     ''' the deployments are deleted from the Application Manager and a reload counts none, then the applications are
-    ''' deleted and a reload does not bring them back.
+    ''' deleted and a reload does not bring them back. Extract Content copies the content the site recorded for the selected
+    ''' application into the chosen folder under its content ID, and warns of a content folder that is gone.
     ''' </summary>
     <Fact>
     Public Sub PublishedApplicationIsListedAndDeletedByTheAppManager()
         Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
-        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
+        Dim bar = Directory.CreateDirectory(Path.Combine(_dir, "Bar")).FullName
+        For Each folder In {content, bar}
+            File.WriteAllText(Path.Combine(folder, "setup.msi"), "msi of " & folder)
+            File.WriteAllText(Path.Combine(folder, "readme.txt"), "readme of " & folder)
+        Next
         Dim service = OpenService()
         Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc"}
 
@@ -149,7 +133,7 @@ Public Class ConfigMgrAppManagerTests
         site.Connect(_server)
         Dim revision = site.QueryProcessor.ExecuteQuery("SELECT CI_UniqueID FROM SMS_ApplicationLatest").Cast(Of IResultObject)().Single()
         Store(site, "SMS_ApplicationAssignment", New Dictionary(Of String, Object) From {{"AssignmentID", 1}, {"AssignedCI_UniqueID", revision("CI_UniqueID").StringValue}})
-        service.PublishSMSApplication(New TordeNia.ConfigMgr.SmsApplication("Bar Tool 2.0", "Bar Tool%", Directory.CreateDirectory(Path.Combine(_dir, "Bar")).FullName) With {.Manufacturer = "Bar Ltd"})
+        service.PublishSMSApplication(New TordeNia.ConfigMgr.SmsApplication("Bar Tool 2.0", "Bar Tool%", bar) With {.Manufacturer = "Bar Ltd"})
 
         Using manager As New FrmSccmAppManager(service)
             manager.Show()
@@ -158,6 +142,21 @@ Public Class ConfigMgrAppManagerTests
             Assert.True(WaitFor(Function() grid.Rows.Count = 2))
             Assert.Equal({"Bar Tool 2.0", "Foo Editor 7.1"}, Titles(grid))
             Assert.Equal({0, 1}, deployments())
+
+            Dim target = Directory.CreateDirectory(Path.Combine(_dir, "Extracted")).FullName
+            Dim contentId = site.QueryProcessor.ExecuteQuery("SELECT ContentID, ContentSource FROM SMS_Content").Cast(Of IResultObject)().
+                Single(Function(c) c("ContentSource").StringValue = content)("ContentID").StringValue
+            Directory.Delete(bar, True)
+            Dim warnings = AnswerMessageBoxes(
+                Sub()
+                    ExtractContent(manager, grid, 1, target)
+                    ExtractContent(manager, grid, 0, target)
+                End Sub, DialogResult.OK)
+            Assert.Equal({bar & " does not exist."}, warnings)
+            Assert.Equal({Path.Combine(target, contentId)}, Directory.GetDirectories(target))
+            For Each name In {"setup.msi", "readme.txt"}
+                Assert.Equal(File.ReadAllText(Path.Combine(content, name)), File.ReadAllText(Path.Combine(target, contentId, name)))
+            Next
 
             grid.SelectAll()
             Dim messages = AnswerMessageBoxes(
@@ -174,13 +173,14 @@ Public Class ConfigMgrAppManagerTests
             Find(Of Button)(manager, "BtnReloadApplications").PerformClick()
             Assert.Empty(Titles(grid))
             Assert.Equal(0, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Count)
+            Assert.Equal(0, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_CIContentPackage").Count + site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Content").Count)
             Assert.False(Directory.Exists(content))
         End Using
     End Sub
 
     <Fact>
     Public Sub CategorySelectorFromTheFactoryKeepsTheCheckedCategories()
-        Dim site = Seed(_dir)
+        Dim site = Seed()
         For Each category In {("AppCategories", "Browsers", 1, "AppCategory_1"), ("AppCategories", "Tools", 2, "AppCategory_2"), ("CatalogCategories", "Office", 3, "UserCategory_3")}
             Store(site, "SMS_CategoryInstance", New Dictionary(Of String, Object) From {
                 {"CategoryTypeName", category.Item1}, {"LocalizedCategoryInstanceName", category.Item2}, {"CategoryInstanceID", category.Item3}, {"CategoryInstance_UniqueID", category.Item4}})
@@ -206,6 +206,23 @@ Public Class ConfigMgrAppManagerTests
         End Using
         Assert.Equal({"AppCategory_1"}, adminIds)
         Assert.Equal({"UserCategory_3"}, userIds)
+    End Sub
+
+    ''' <summary>Extract Content of the application in the given row, with the folder browser answered with the target.</summary>
+    Private Shared Sub ExtractContent(manager As Form, grid As DataGridView, row As Integer, target As String)
+        grid.ClearSelection()
+        grid.Rows(row).Selected = True
+        Using browser As New Timer With {.Interval = 50}
+            AddHandler browser.Tick,
+                Sub()
+                    For Each dialog In Application.OpenForms.Cast(Of Form)().ToList()
+                        SelectFolder(dialog, target)
+                    Next
+                End Sub
+            browser.Start()
+            Find(Of Button)(manager, "BtnExtractContent").PerformClick()
+            Assert.True(WaitFor(Function() grid.Enabled))
+        End Using
     End Sub
 
     ''' <summary>
