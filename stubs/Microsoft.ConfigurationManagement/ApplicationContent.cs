@@ -1,8 +1,8 @@
 // Stand-in written for this project for the ConfigMgr SDK: what a site records of a stored application's content.
 // When an SMS_Application revision is stored, the application gets its content package (SMS_CIContentPackage with its
 // PackageID, the site code and five hex digits, and ModelName; the application's PackageID names it), and each content
-// of its deployment types that the package doesn't hold yet gets an SMS_Content (ContentID, one more than the highest
-// stored; ContentSource, the content's location; ContentUniqueID, its id; ContentVersion; PackageID) and an
+// of its deployment types that the package doesn't hold yet gets an SMS_Content (ContentID, the store's next key, see
+// InstanceStore; ContentSource, the content's location; ContentUniqueID, its id; ContentVersion; PackageID) and an
 // SMS_PackageToContent (PackageID, ContentID). Deleting the application's last stored revision removes them.
 // Not the vendor's code.
 using System;
@@ -40,8 +40,7 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
                     List<InstanceStore.Record> stored = store.All("SMS_Content");
                     if (!stored.Any(c => Wql.Compare(c.Get("PackageID"), packageId) == 0 && Wql.Compare(c.Get("ContentUniqueID"), content.Id) == 0))
                     {
-                        int contentId = stored.Select(c => Convert.ToInt32(c.Get("ContentID"), CultureInfo.InvariantCulture)).DefaultIfEmpty().Max() + 1;
-                        Put(store, "SMS_Content", ("ContentID", contentId), ("ContentSource", content.Location), ("ContentUniqueID", content.Id), ("ContentVersion", 1), ("PackageID", packageId));
+                        object contentId = Put(store, "SMS_Content", ("ContentSource", content.Location), ("ContentUniqueID", content.Id), ("ContentVersion", 1), ("PackageID", packageId)).Get("ContentID");
                         Put(store, "SMS_PackageToContent", ("PackageID", packageId), ("ContentID", contentId));
                     }
                 }

@@ -1,8 +1,8 @@
 // Stand-in written for this project for the ConfigMgr SDK (Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine):
 // a connection that records its target and keeps, in memory and per server name, the instances Put() through it;
 // queries (SELECT ... FROM ... [WHERE ...] [ORDER BY ...]) and object paths are answered from those instances. A new
-// instance gets the key a site assigns (CategoryInstanceID, ContainerNodeID, CI_ID: the next number of the store) and a
-// category its LocalizedCategoryInstanceName.
+// instance gets the key a site assigns (CategoryInstanceID, ContainerNodeID, CI_ID, ContentID: the next number of the
+// store) and a category its LocalizedCategoryInstanceName.
 // The connected site's code, version and support ID (the site id that SMS_Identification.GetSiteId answers) are read
 // from the SMS_ProviderLocation and SMS_Site instances stored for the server; what the server lacks of them is recorded
 // when it is connected to, and so is the site's software update point component. Server methods are not run (the
@@ -384,7 +384,8 @@ namespace Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
         {
             ["SMS_CategoryInstance"] = "CategoryInstanceID",
             ["SMS_ObjectContainerNode"] = "ContainerNodeID",
-            ["SMS_Application"] = "CI_ID"
+            ["SMS_Application"] = "CI_ID",
+            ["SMS_Content"] = "ContentID"
         };
 
         private readonly List<Record> _records = new List<Record>();
