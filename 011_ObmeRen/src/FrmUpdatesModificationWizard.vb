@@ -13,15 +13,15 @@ Namespace ObmeRen
 ''' </summary>
 Public Class FrmUpdatesModificationWizard
 
-    Private ReadOnly _enabledProductIds As HashSet(Of Guid)
+    Private ReadOnly _enabledProductNames As HashSet(Of String)
     Private ReadOnly _wsusService As IWsusService
     Private _updates As New List(Of WsusUpdateDto)
 
     Public Sub New(sqlLogin As String, sqlPassword As String, enabledProducts As List(Of Product), enableResign As Boolean, timestampUrl As String, eventAggregator As IEventAggregator, wsusService As IWsusService)
         InitializeComponent()
         _wsusService = wsusService
-        _enabledProductIds = New HashSet(Of Guid)((If(enabledProducts, New List(Of Product))).Where(Function(p) p.ProductId.HasValue).Select(Function(p) p.ProductId.Value))
-        ChkBxEnabledProductsOnly.Checked = _enabledProductIds.Count > 0
+        _enabledProductNames = New HashSet(Of String)((If(enabledProducts, New List(Of Product))).Select(Function(p) p.Name), StringComparer.OrdinalIgnoreCase)
+        ChkBxEnabledProductsOnly.Checked = _enabledProductNames.Count > 0
         CmbBxModification.Items.AddRange({"Decline", "Undecline", "Hide", "Show"})
         If enableResign Then CmbBxModification.Items.Add("Resign")
         CmbBxModification.Items.Add("Delete")
@@ -30,7 +30,7 @@ Public Class FrmUpdatesModificationWizard
 
     Private Sub DisplayUpdates()
         DgvUpdates.Rows.Clear()
-        For Each wsusUpdate In _updates.Where(Function(u) Not ChkBxEnabledProductsOnly.Checked OrElse (u.ProductId.HasValue AndAlso _enabledProductIds.Contains(u.ProductId.Value)))
+        For Each wsusUpdate In _updates.Where(Function(u) Not ChkBxEnabledProductsOnly.Checked OrElse _enabledProductNames.Contains(u.Product))
             Dim row = DgvUpdates.Rows.Add(False, wsusUpdate.Title, wsusUpdate.Vendor, wsusUpdate.Product, If(wsusUpdate.IsDeclined, "Declined", If(wsusUpdate.IsApproved, "Approved", wsusUpdate.State.ToString())))
             DgvUpdates.Rows(row).Tag = wsusUpdate
         Next

@@ -35,10 +35,11 @@ Public Class WsusOptionsTests
     Public Sub WsusOptionsOpenThePublishedUpdatesWizardAndTheUnreferencedFoldersAndRestartTheWcmComponent()
         Dim wsus = Directory.CreateDirectory(Path.Combine(_dir, "Wsus")).FullName
         Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, wsus)
-        Dim published = Guid.NewGuid()
-        Dim sdp As New SoftwareDistributionPackage With {.PackageId = published, .Title = "Foo 1.0", .VendorName = "RallaTix"}
-        sdp.ProductNames.Add("Foo")
-        sdp.Save(Path.Combine(Directory.CreateDirectory(Path.Combine(wsus, "Updates")).FullName, published.ToString("D") & ".xml"))
+        For Each title In {"Foo 1.0", "Bar 2.0"}
+            Dim sdp As New SoftwareDistributionPackage With {.PackageId = Guid.NewGuid(), .Title = title, .VendorName = "RallaTix"}
+            sdp.ProductNames.Add(title.Split(" "c)(0))
+            sdp.Save(Path.Combine(Directory.CreateDirectory(Path.Combine(wsus, "Updates")).FullName, sdp.PackageId.ToString("D") & ".xml"))
+        Next
         Dim orphan = Directory.CreateDirectory(Path.Combine(wsus, "WsusContent", "UpdateServicesPackages", Guid.NewGuid().ToString("D"), "0")).FullName
         File.WriteAllBytes(Path.Combine(orphan, "setup.msi"), New Byte(1023) {})
 
@@ -72,7 +73,8 @@ Public Class WsusOptionsTests
                     s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
                 End Sub).Build()
             Dim factory = ui.Services.GetRequiredService(Of ISubWinFormFactory)()
-            Using options = factory.CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
+            ' Foo is enabled, as a catalog product with its ids; the published updates name their product only.
+            Using options = factory.CreateWsusOptionsForm(New List(Of Product) From {New Product(Guid.NewGuid(), Guid.NewGuid(), "foo", "", "")}, False, String.Empty)
                 options.Show()
                 Assert.NotEmpty(Find(Of Label)(options, "Label20").Text)
                 Using driver As New System.Windows.Forms.Timer With {.Interval = 100}
@@ -83,7 +85,13 @@ Public Class WsusOptionsTests
                                 If Date.UtcNow > giveUp Then dialog.Close()
                                 Dim grid = dialog.Controls.Find(If(TypeOf dialog Is FrmUnreferencedFolders, "DgvFolders", "DgvUpdates"), True).OfType(Of DataGridView)().FirstOrDefault()
                                 If grid IsNot Nothing AndAlso grid.Rows.Count > 0 Then
-                                    opened.Add($"{dialog.GetType().Name}: {grid.Rows(0).Cells(If(TypeOf dialog Is FrmUnreferencedFolders, "Path", "Title")).Value}")
+                                    Dim rows = Function() String.Join(",", grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(If(TypeOf dialog Is FrmUnreferencedFolders, "Path", "Title")).Value)).OrderBy(Function(t) t))
+                                    opened.Add($"{dialog.GetType().Name}: {rows()}")
+                                    Dim onlyEnabled = dialog.Controls.Find("ChkBxEnabledProductsOnly", True).OfType(Of CheckBox)().FirstOrDefault()
+                                    If onlyEnabled?.Checked Then
+                                        onlyEnabled.Checked = False
+                                        opened.Add($"cleared: {rows()}")
+                                    End If
                                     dialog.Close()
                                 End If
                             Next
@@ -100,7 +108,7 @@ Public Class WsusOptionsTests
             End Using
         End Using
 
-        Assert.Equal({"FrmUpdatesModificationWizard: Foo 1.0", $"FrmUnreferencedFolders: {Path.GetDirectoryName(orphan)}"}, opened)
+        Assert.Equal({"FrmUpdatesModificationWizard: Foo 1.0", "cleared: Bar 2.0,Foo 1.0", $"FrmUnreferencedFolders: {Path.GetDirectoryName(orphan)}"}, opened)
     End Sub
 
 End Class

@@ -45,7 +45,7 @@ namespace CalteVan.ViewModel.Wsus
         public const int ChooseModificationStep = 2;
         public const int SummaryStep = 3;
 
-        private readonly HashSet<Guid> _enabledProductIds;
+        private readonly HashSet<string> _enabledProductNames;
         private readonly IWsusService _wsusService;
         private readonly ISubFormFactory _subFormFactory;
         private readonly IRegistry _registry;
@@ -74,9 +74,9 @@ namespace CalteVan.ViewModel.Wsus
             ProgressService = progressService;
             EventAggregator = eventAggregator;
             EnableResign = enableResign;
-            _enabledProductIds = new HashSet<Guid>((enabledProducts ?? new List<SearchPattern>())
-                .Where(p => p.ProductId.HasValue).Select(p => p.ProductId.Value));
-            _showOnlyEnabledProducts = _enabledProductIds.Count > 0;
+            _enabledProductNames = new HashSet<string>((enabledProducts ?? new List<SearchPattern>())
+                .Select(p => p.Product), StringComparer.OrdinalIgnoreCase);
+            _showOnlyEnabledProducts = _enabledProductNames.Count > 0;
             Title = "Update Manager";
             WizardTitle = "WSUS Update Manager";
 
@@ -223,7 +223,7 @@ namespace CalteVan.ViewModel.Wsus
         /// <summary>Whether an update passes the wizard's filters.</summary>
         public bool Matches(UpdateItemWrapper update)
         {
-            if (ShowOnlyEnabledProducts && !(update.Update.ProductId.HasValue && _enabledProductIds.Contains(update.Update.ProductId.Value)))
+            if (ShowOnlyEnabledProducts && !_enabledProductNames.Contains(update.Product))
             {
                 return false;
             }
