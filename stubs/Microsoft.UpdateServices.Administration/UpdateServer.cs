@@ -327,7 +327,20 @@ namespace Microsoft.UpdateServices.Administration
 
         public MsrcSeverity MsrcSeverity => Enum.TryParse(_package.SecurityRating.ToString(), out MsrcSeverity severity) ? severity : MsrcSeverity.Unspecified;
 
-        public string UpdateClassificationTitle => _package.PackageUpdateClassification.ToString();
+        /// <summary>The classification's title as WSUS names it ("Security Updates"); any other value has none.</summary>
+        public string UpdateClassificationTitle => _package.PackageUpdateClassification switch
+        {
+            PackageUpdateClassification.Update => "Updates",
+            PackageUpdateClassification.Critical => "Critical Updates",
+            PackageUpdateClassification.Security => "Security Updates",
+            PackageUpdateClassification.UpdateRollup => "Update Rollups",
+            PackageUpdateClassification.FeaturePack => "Feature Packs",
+            PackageUpdateClassification.ServicePack => "Service Packs",
+            PackageUpdateClassification.Driver => "Drivers",
+            PackageUpdateClassification.Tool => "Tools",
+            PackageUpdateClassification.Definition => "Definition Updates",
+            _ => string.Empty,
+        };
 
         public void ExportPackageMetadata(string path) => File.Copy(_file, path, true);
 

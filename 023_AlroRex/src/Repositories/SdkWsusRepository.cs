@@ -5,6 +5,7 @@ using Microsoft.UpdateServices.Administration;
 using static PelbeFen.Enums;
 using TordeNia.Dtos;
 using TordeNia.Wsus;
+using TorriLor;
 using TorvaDex;
 using System;
 using System.Collections.Generic;
@@ -106,6 +107,9 @@ public class SdkWsusRepository : IWsusRepository, IWsusCabPublisher
             IsSuperseded = update.IsSuperseded,
             SupersededPackageIds = sdp.SupersededPackages.ToList(),
             ContentPaths = ContentPaths(update.Id.UpdateId),
+            CveIds = sdp.CommonVulnerabilitiesIds.ToList(),
+            State = update.GetState(),
+            Classification = update.GetClassification(),
         };
     }
 

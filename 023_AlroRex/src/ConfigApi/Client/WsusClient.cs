@@ -54,8 +54,9 @@ namespace AlroRex.ConfigApi.Client
 
         public Task<Dictionary<Guid, bool>> GetVELVERENCategorySelectionState() => Get<Dictionary<Guid, bool>>("categories/selection");
 
-        public Task<SoftwareDistributionPackage> GetSdpFromUpdate(Guid updateId, int revisionNumber) =>
-            Get<SoftwareDistributionPackage>($"updates/sdp?updateId={updateId:D}&revisionNumber={revisionNumber}");
+        public async Task<SoftwareDistributionPackage> GetSdpFromUpdate(Guid updateId, int revisionNumber) =>
+            (await Get<JObject>($"updates/sdp?updateId={updateId:D}&revisionNumber={revisionNumber}").ConfigureAwait(false))
+                ?.ToObject<SoftwareDistributionPackage>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
 
         public Task<WsusUpdateSdpData> GetUpdateSdpData(Guid updateId, int revisionNumber) =>
             Get<WsusUpdateSdpData>($"updates/sdpdata?updateId={updateId:D}&revisionNumber={revisionNumber}");

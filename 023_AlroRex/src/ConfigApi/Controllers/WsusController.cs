@@ -66,7 +66,8 @@ namespace AlroRex.ConfigApi.Controllers
         public Task<IHttpActionResult> GetUnreferencedPackageFoldersAsync() => Answer(() => _wsusService.GetUnreferencedPackageFolders(), "while listing the unreferenced package folders");
 
         [HttpGet, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusRead), Route("updates/sdp")]
-        public Task<IHttpActionResult> GetSdpFromUpdateAsync(Guid updateId, int revisionNumber) => Answer(() => _wsusService.GetSdpFromUpdate(updateId, revisionNumber), "while reading an update's package");
+        public Task<IHttpActionResult> GetSdpFromUpdateAsync(Guid updateId, int revisionNumber) => ExecuteServiceMethodAsync(async () =>
+            (IHttpActionResult)Json(await _wsusService.GetSdpFromUpdate(updateId, revisionNumber).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings), "while reading an update's package");
 
         [HttpGet, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusRead), Route("updates/sdpdata")]
         public Task<IHttpActionResult> GetUpdateSdpDataAsync(Guid updateId, int revisionNumber) => Answer(() => _wsusService.GetUpdateSdpData(updateId, revisionNumber), "while reading an update's package data");
