@@ -1,5 +1,8 @@
 using System;
+using System.Collections.Generic;
+using System.Collections.Immutable;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
@@ -24,8 +27,11 @@ using Microsoft.Extensions.DependencyInjection;
 using Microsoft.UpdateServices.Administration;
 using TallaLin.Implementations;
 using TallaLin.Interfaces;
+using TordeNia;
+using TordeNia.Dtos;
 using velveren.Logger;
 using Xunit;
+using Enums = PelbeFen.Enums;
 
 namespace AlroRex.Tests
 {
@@ -175,8 +181,26 @@ namespace AlroRex.Tests
             }
         }
 
-        [Fact]
-        public async Task WsusMetadataUpdate_ThroughTheClient_KeepsTheInstallableItems_EmptyBodyRefused()
+        /// <summary>A published package with one command-line item (arguments, a return code, an IsInstalled rule).</summary>
+        private static SoftwareDistributionPackage ToolPackage()
+        {
+            var published = new SoftwareDistributionPackage { PackageId = Guid.NewGuid(), Title = "Tool 1.0", Description = "old", VendorName = "RallaTix" };
+            var item = new CommandLineItem { Id = Guid.NewGuid(), CommandLineExecutableName = "setup.exe", Arguments = "/S", IsInstalledApplicabilityRule = "<bar:FileExists Path=\"tool.exe\" />" };
+            item.ReturnCodes.Add(new ReturnCode { ReturnCodeValue = 3010, InstallationResult = InstallationResult.Succeeded, IsRebootRequired = true });
+            published.InstallableItems.Add(item);
+            return published;
+        }
+
+        private static void AssertKeepsTheItem(CommandLineItem item, SoftwareDistributionPackage sdp)
+        {
+            var kept = Assert.IsType<CommandLineItem>(Assert.Single(sdp.InstallableItems));
+            Assert.Equal(("setup.exe", "/S", item.Id, item.IsInstalledApplicabilityRule), (kept.CommandLineExecutableName, kept.Arguments, kept.Id, kept.IsInstalledApplicabilityRule));
+            var code = Assert.Single(kept.ReturnCodes);
+            Assert.Equal((3010, true), (code.ReturnCodeValue, code.IsRebootRequired));
+        }
+
+        /// <summary>Publishes the package on a WSUS stand-in of its own and runs the test against a Config API over it.</summary>
+        private static async Task WithWsusStandIn(SoftwareDistributionPackage published, Func<SdkWsusRepository, HttpClient, Task> test)
         {
             string previousFolder = Environment.GetEnvironmentVariable(AdminProxy.FolderSetting);
             string folder = Path.Combine(Path.GetTempPath(), "AlroRexWsus_" + Guid.NewGuid().ToString("N"));
@@ -193,39 +217,71 @@ namespace AlroRex.Tests
                 .BuildServiceProvider();
             try
             {
-                var published = new SoftwareDistributionPackage { PackageId = Guid.NewGuid(), Title = "Tool 1.0", Description = "old", VendorName = "RallaTix" };
-                var item = new CommandLineItem { Id = Guid.NewGuid(), CommandLineExecutableName = "setup.exe", Arguments = "/S", IsInstalledApplicabilityRule = "<bar:FileExists Path=\"tool.exe\" />" };
-                item.ReturnCodes.Add(new ReturnCode { ReturnCodeValue = 3010, InstallationResult = InstallationResult.Succeeded, IsRebootRequired = true });
-                published.InstallableItems.Add(item);
                 Directory.CreateDirectory(Path.Combine(folder, "Updates"));
                 published.Save(Path.Combine(folder, "Updates", published.PackageId.ToString("D") + ".xml"));
-
-                await WithConfigApi(services, async http =>
-                {
-                    var source = await wsus.GetSdpFromUpdate(published.PackageId, 1);
-                    var target = await wsus.GetSdpFromUpdate(published.PackageId, 1);
-                    target.Description = "new";
-
-                    var answer = await new WsusClient(http, TestRegistry, Loggers).UpdateMetaData(source, target);
-
-                    // The answer and the published revision 2 keep the command-line item, its values and rules.
-                    foreach (var sdp in new[] { answer, await wsus.GetSdpFromUpdate(published.PackageId, 2) })
-                    {
-                        Assert.Equal("new", sdp.Description);
-                        var kept = Assert.IsType<CommandLineItem>(Assert.Single(sdp.InstallableItems));
-                        Assert.Equal(("setup.exe", "/S", item.Id, item.IsInstalledApplicabilityRule), (kept.CommandLineExecutableName, kept.Arguments, kept.Id, kept.IsInstalledApplicabilityRule));
-                        var code = Assert.Single(kept.ReturnCodes);
-                        Assert.Equal((3010, true), (code.ReturnCodeValue, code.IsRebootRequired));
-                    }
-
-                    using var empty = await http.PostAsync("api/wsus/updates/metadata", new StringContent(string.Empty, Encoding.UTF8, "application/json"));
-                    Assert.Equal(HttpStatusCode.BadRequest, empty.StatusCode);
-                });
+                await WithConfigApi(services, http => test(wsus, http));
             }
             finally
             {
                 Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, previousFolder);
                 Directory.Delete(folder, true);
+            }
+        }
+
+        [Fact]
+        public async Task WsusMetadataUpdate_ThroughTheClient_KeepsTheInstallableItems_EmptyBodyRefused()
+        {
+            var published = ToolPackage();
+            await WithWsusStandIn(published, async (wsus, http) =>
+            {
+                var source = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                var target = await wsus.GetSdpFromUpdate(published.PackageId, 1);
+                target.Description = "new";
+
+                var answer = await new WsusClient(http, TestRegistry, Loggers).UpdateMetaData(source, target);
+
+                // The answer and the published revision 2 keep the command-line item, its values and rules.
+                foreach (var sdp in new[] { answer, await wsus.GetSdpFromUpdate(published.PackageId, 2) })
+                {
+                    Assert.Equal("new", sdp.Description);
+                    AssertKeepsTheItem((CommandLineItem)published.InstallableItems[0], sdp);
+                }
+
+                using var empty = await http.PostAsync("api/wsus/updates/metadata", new StringContent(string.Empty, Encoding.UTF8, "application/json"));
+                Assert.Equal(HttpStatusCode.BadRequest, empty.StatusCode);
+            });
+        }
+
+        [Fact]
+        public async Task CveImport_ThroughTheSettingsProgramsWsusService_FindsThePublishedFix_PackageKeepsItsItem()
+        {
+            var published = ToolPackage();
+            published.CommonVulnerabilitiesIds.Add("CVE-2024-1111");
+            published.PackageUpdateClassification = PackageUpdateClassification.Security;
+            string csv = Path.GetTempFileName();
+            File.WriteAllText(csv, "id,score\ncve-2024-1111,9.8\nCVE-2024-2222,5.0\n");
+            try
+            {
+                await WithWsusStandIn(published, async (_, http) =>
+                {
+                    // The settings programs reach WSUS through the Config API, as 010 registers them.
+                    var client = new WsusClient(http, TestRegistry, Loggers);
+                    var wsus = new WsusService(new ApiWsusRepository(client), new EventAggregator());
+
+                    var update = Assert.Single(await wsus.GetAllLocallyPublishedUpdates("RallaTix"));
+                    Assert.Equal((Enums.WsusUpdateState.Ready, Enums.WsusPackageUpdateClassification.SecurityUpdates), (update.State, update.Classification));
+                    var patches = await new CvePatchService(wsus, Loggers).GetPatches(csv, ImmutableList<PackageDto>.Empty, new List<Vendor>());
+                    Assert.Equal(new[] { ("CVE-2024-1111", Enums.CvePatchStatus.Published, published.PackageId), ("CVE-2024-2222", Enums.CvePatchStatus.Unavailable, Guid.Empty) },
+                        patches.Select(p => (p.CveID, p.Status, p.PackageId)));
+                    AssertKeepsTheItem((CommandLineItem)published.InstallableItems[0], await client.GetSdpFromUpdate(published.PackageId, 1));
+
+                    await wsus.DeclineUpdates(update);
+                    Assert.Equal(Enums.WsusUpdateState.NotNeeded, Assert.Single(await wsus.GetAllLocallyPublishedUpdates("RallaTix")).State);
+                });
+            }
+            finally
+            {
+                File.Delete(csv);
             }
         }
 
