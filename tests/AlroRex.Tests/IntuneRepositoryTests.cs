@@ -14,6 +14,7 @@ using AlroRex.Repositories;
 using AlroRex.Services;
 using AlroRex.Settings;
 using Microsoft.Extensions.DependencyInjection;
+using Newtonsoft.Json.Linq;
 using TallaLin.Implementations;
 using TordeNia.Intune;
 using velveren.Logger;
@@ -49,8 +50,11 @@ namespace AlroRex.Tests
             public IDownloader CreateInstance() => null;
         }
 
-        [Fact]
-        public async Task Repository_follows_next_links_for_the_app_list_and_keeps_only_answered_apps_of_a_batch()
+        /// <summary>
+        /// A listener on a free port that answers as Graph does, with the JSON the function gives for each request
+        /// (its method, path and query, body); then an Intune repository on the tenant whose Graph it is.
+        /// </summary>
+        private async Task<(IntuneRepository Repository, string Graph, HttpListener Listener, Task Serving)> ServeGraphAsync(Func<string, string, string, string> respond)
         {
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
@@ -60,54 +64,98 @@ namespace AlroRex.Tests
             var listener = new HttpListener();
             listener.Prefixes.Add($"http://127.0.0.1:{port}/");
             listener.Start();
-            var requested = new List<string>();
             var serving = Task.Run(async () =>
             {
                 while (listener.IsListening)
                 {
                     HttpListenerContext context;
                     try { context = await listener.GetContextAsync(); } catch (Exception) { return; }
-                    string url = context.Request.Url.PathAndQuery;
-                    requested.Add(Uri.UnescapeDataString(url));
-                    string json = url.EndsWith("/$batch")
-                        ? "{\"responses\":[{\"id\":\"1\",\"status\":200,\"body\":{\"id\":\"a1\",\"displayName\":\"Tool\"}},{\"id\":\"2\",\"status\":404,\"body\":{\"error\":{\"code\":\"ResourceNotFound\"}}}]}"
-                        : url.Contains("page=2")
-                            ? "{\"value\":[{\"id\":\"a3\",\"displayName\":\"Three\"}]}"
-                            : "{\"value\":[{\"id\":\"a1\",\"displayName\":\"One\"},{\"id\":\"a2\",\"displayName\":\"Two\"}],\"@odata.nextLink\":\"" + graph + "/deviceAppManagement/mobileApps?page=2\"}";
-                    byte[] bytes = Encoding.UTF8.GetBytes(json);
+                    using var reader = new StreamReader(context.Request.InputStream);
+                    byte[] bytes = Encoding.UTF8.GetBytes(respond(context.Request.HttpMethod, context.Request.Url.PathAndQuery, reader.ReadToEnd()));
                     context.Response.ContentType = "application/json";
                     context.Response.OutputStream.Write(bytes, 0, bytes.Length);
                     context.Response.Close();
                 }
             });
 
+            var logConfig = new VelverenLoggerConfiguration { LogPath = _dir, MinimumSeverity = Microsoft.Extensions.Logging.LogLevel.Warning };
+            var services = new ServiceCollection()
+                .AddSingleton<Func<string, VelverenLogger>>(_ => name => new VelverenLogger(name, () => logConfig))
+                .BuildServiceProvider();
+            var loggers = new LoggerFactory(services);
+            string path = Path.Combine(_dir, "Settings.xml");
+            var settingsRepository = new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv);
+            var tenant = new Tenant { AuthenticationSettings = new TenantAuth { GraphBaseUrl = graph } };
+            var settings = new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv)) { GraphItemsPerPage = 50 };
+            settings.IntuneTenants.Add(tenant);
+            Assert.True(settingsRepository.SaveCoreSettings(settings).Success);
+            var coreSettings = new CoreSettingsService(settingsRepository, new EventAggregator(), loggers, null);
+            var licences = new LicenseService(new LicenseRepository(new NoDownloads(), coreSettings, loggers), new EventAggregator());
+            var repository = new IntuneRepository(coreSettings, new ProxyFactory(services, coreSettings, loggers), loggers, licences);
+
+            // No sign-in service here: the token request fails, and the repository stays on the tenant.
+            await Assert.ThrowsAnyAsync<Exception>(() => repository.Connect(tenant.Id));
+            (await repository.GetIntuneProxyAsync()).AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1);
+            return (repository, graph, listener, serving);
+        }
+
+        [Fact]
+        public async Task Repository_follows_next_links_for_the_app_list_and_keeps_only_answered_apps_of_a_batch()
+        {
+            var requested = new List<string>();
+            string graph = null;
+            var (repository, url, listener, serving) = await ServeGraphAsync((method, query, body) =>
+            {
+                requested.Add(Uri.UnescapeDataString(query));
+                return query.EndsWith("/$batch")
+                    ? "{\"responses\":[{\"id\":\"1\",\"status\":200,\"body\":{\"id\":\"a1\",\"displayName\":\"Tool\"}},{\"id\":\"2\",\"status\":404,\"body\":{\"error\":{\"code\":\"ResourceNotFound\"}}}]}"
+                    : query.Contains("page=2")
+                        ? "{\"value\":[{\"id\":\"a3\",\"displayName\":\"Three\"}]}"
+                        : "{\"value\":[{\"id\":\"a1\",\"displayName\":\"One\"},{\"id\":\"a2\",\"displayName\":\"Two\"}],\"@odata.nextLink\":\"" + graph + "/deviceAppManagement/mobileApps?page=2\"}";
+            });
+            graph = url;
             try
             {
-                var logConfig = new VelverenLoggerConfiguration { LogPath = _dir, MinimumSeverity = Microsoft.Extensions.Logging.LogLevel.Warning };
-                var services = new ServiceCollection()
-                    .AddSingleton<Func<string, VelverenLogger>>(_ => name => new VelverenLogger(name, () => logConfig))
-                    .BuildServiceProvider();
-                var loggers = new LoggerFactory(services);
-                string path = Path.Combine(_dir, "Settings.xml");
-                var settingsRepository = new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv);
-                var tenant = new Tenant { AuthenticationSettings = new TenantAuth { GraphBaseUrl = graph } };
-                var settings = new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv)) { GraphItemsPerPage = 50 };
-                settings.IntuneTenants.Add(tenant);
-                Assert.True(settingsRepository.SaveCoreSettings(settings).Success);
-                var coreSettings = new CoreSettingsService(settingsRepository, new EventAggregator(), loggers, null);
-                var licences = new LicenseService(new LicenseRepository(new NoDownloads(), coreSettings, loggers), new EventAggregator());
-                var repository = new IntuneRepository(coreSettings, new ProxyFactory(services, coreSettings, loggers), loggers, licences);
-
-                // No sign-in service here: the token request fails, and the repository stays on the tenant.
-                await Assert.ThrowsAnyAsync<Exception>(() => repository.Connect(tenant.Id));
-                (await repository.GetIntuneProxyAsync()).AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1);
-
                 var apps = await repository.GetApplicationListAsync("$filter=isOf('microsoft.graph.win32LobApp')");
                 Assert.Equal(new[] { "a1", "a2", "a3" }, apps.Select(a => a.id));
                 Assert.Equal("/beta/deviceAppManagement/mobileApps/?$top=50&$filter=isOf('microsoft.graph.win32LobApp')", requested[0]);
 
                 var found = await repository.GetApplicationsByIdsAsBatchAsync(new List<string> { "a1", "gone" });
                 Assert.Equal("Tool", found.Single().displayName);
+            }
+            finally
+            {
+                listener.Stop();
+                await serving;
+            }
+        }
+
+        /// <summary>
+        /// Removing apps from an enrollment status page (the route DELETE applications/{appId}/esp/{espId}) patches the
+        /// page with the apps left: one of two leaves the other, the last leaves an empty list, and the page lists none.
+        /// </summary>
+        [Fact]
+        public async Task Removing_an_esps_apps_patches_the_ids_left_and_the_last_one_leaves_none()
+        {
+            var selected = new JArray("a1", "a2");
+            var patched = new List<JToken>();
+            var (repository, _, listener, serving) = await ServeGraphAsync((method, query, body) =>
+            {
+                if (method == "PATCH")
+                {
+                    patched.Add(selected = (JArray)JObject.Parse(body)["selectedMobileAppIds"]);
+                    return "{}";
+                }
+                return new JObject(new JProperty("value", new JArray(new JObject(new JProperty("@odata.type", "#microsoft.graph.windows10EnrollmentCompletionPageConfiguration"),
+                    new JProperty("id", "esp1"), new JProperty("showInstallationProgress", true), new JProperty("selectedMobileAppIds", selected))))).ToString();
+            });
+            try
+            {
+                await repository.RemoveAppFromEsp("a2", "esp1");
+                await repository.RemoveAppFromEsp("a1", "esp1");
+
+                Assert.Equal(new[] { "[\"a1\"]", "[]" }, patched.Select(ids => ids.ToString(Newtonsoft.Json.Formatting.None)));
+                Assert.Empty((await repository.GetEspProfiles(true)).Single().selectedMobileAppIds);
             }
             finally
             {

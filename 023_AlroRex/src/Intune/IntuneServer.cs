@@ -887,7 +887,7 @@ namespace AlroRex.Intune
             string requestBody = "{\r\n" +
                      " \"@odata.type\": \"#microsoft.graph.windows10EnrollmentCompletionPageConfiguration\"\r\n,";
 
-            var selectedMobileAppIdsQuery = $"\"selectedMobileAppIds\": [\r\n\"{string.Join("\",\r\n\"", selectedMobileAppIds)}\"\r\n]";
+            var selectedMobileAppIdsQuery = $"\"selectedMobileAppIds\": [\r\n{string.Join(",\r\n", selectedMobileAppIds.Select(id => $"\"{id}\""))}\r\n]";
 
             requestBody += selectedMobileAppIdsQuery;
             requestBody += "\r\n}";
@@ -2404,7 +2404,7 @@ namespace AlroRex.Intune
             string requestBody = "{\r\n" +
                      " \"@odata.type\": \"#microsoft.graph.windows10EnrollmentCompletionPageConfiguration\"\r\n,";
 
-            var selectedMobileAppIdsQuery = $"\"selectedMobileAppIds\": [\r\n\"{string.Join("\",\r\n\"", selectedMobileAppIds)}\"\r\n]";
+            var selectedMobileAppIdsQuery = $"\"selectedMobileAppIds\": [\r\n{string.Join(",\r\n", selectedMobileAppIds.Select(id => $"\"{id}\""))}\r\n]";
 
             requestBody += selectedMobileAppIdsQuery;
             requestBody += "\r\n}";
