@@ -1265,7 +1265,16 @@ Partial Public Class FrmSettings
     Private Async Sub ScanIntune(treeView As TristateTreeview)
         Try
             Dim filters = Await GetApplicationFiltersForIntune(treeView)
-            Dim view = _subFormFactory.CreateIntuneManagedDeviceView(tenantMgr.SelectedTenant.Id, String.Empty, filters).OwnedBy(Me)
+            Dim tenantId = tenantMgr.SelectedTenant.Id
+            ' The view reads the apps' inventory; the updates tree hands it the update products' devices, as the C# scan tab does.
+            Dim devices As List(Of ApplicationDiscovery.DeviceAppInstance) = Nothing
+            If treeView Is TrvIntuneUpdates Then
+                devices = New List(Of ApplicationDiscovery.DeviceAppInstance)
+                For Each detected In Await _intuneClient.GetDetectedApps(tenantId, True, Enums.ProductType.IntuneUpdate)
+                    If ManagedApp.TestIsManagedApp(filters, detected.ApplicationName, Nothing).Any() Then devices.AddRange(Await _intuneClient.GetCachedDeviceInstancesAsync(tenantId, detected.ApplicationName, Enums.ProductType.IntuneUpdate))
+                Next
+            End If
+            Dim view = _subFormFactory.CreateIntuneManagedDeviceView(tenantId, String.Empty, filters, prepopulatedData:=devices).OwnedBy(Me)
             If view.ShowDialog() = True Then
                 Await RefreshTreeViewsAsync()
                 HasChanged = True

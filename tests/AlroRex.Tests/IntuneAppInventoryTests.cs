@@ -129,6 +129,8 @@ namespace AlroRex.Tests
                     new { ApplicationKey = "k2", ApplicationName = "Foo Reader 2.0", ApplicationVersion = "2.0", DeviceName = "DEV2", OSVersion = "10.0", Platform = "Windows", EmailAddress = "b@contoso.test" },
                     new { ApplicationKey = "k3", ApplicationName = "Baz Viewer", ApplicationVersion = "5", DeviceName = "DEV2", OSVersion = "10.0", Platform = "Windows", EmailAddress = "b@contoso.test" },
                     new { ApplicationKey = "k4", ApplicationName = "Unlisted Tool", ApplicationVersion = "1", DeviceName = "DEV1", OSVersion = "10.0", Platform = "Windows", EmailAddress = "a@contoso.test" },
+                    new { ApplicationKey = "k5", ApplicationName = "Bar Tool", ApplicationVersion = "3.1", DeviceName = "DEV1", OSVersion = "10.0", Platform = "Windows", EmailAddress = "a@contoso.test" },
+                    new { ApplicationKey = "k6", ApplicationName = "Bar Tool", ApplicationVersion = "3.2", DeviceName = "DEV3", OSVersion = "10.0", Platform = "Windows", EmailAddress = "c@contoso.test" },
                 }
             };
             var listener = new HttpListener();
@@ -139,7 +141,8 @@ namespace AlroRex.Tests
             string supported = Path.Combine(_dir, "supported.xml"), path = Path.Combine(_dir, "Settings.xml");
             File.WriteAllText(supported, $"<SupportedProducts><Vendor name=\"Contoso\" id=\"{Guid.NewGuid()}\">" +
                 $"<Product name=\"Foo Reader\" id=\"{Guid.NewGuid()}\"><SQLSearchInclude>Foo Reader%</SQLSearchInclude><Capability>Install</Capability></Product>" +
-                $"<Product name=\"Baz Viewer\" id=\"{Guid.NewGuid()}\"><SQLSearchInclude>Baz Viewer%</SQLSearchInclude><Capability>Install</Capability></Product></Vendor></SupportedProducts>");
+                $"<Product name=\"Baz Viewer\" id=\"{Guid.NewGuid()}\"><SQLSearchInclude>Baz Viewer%</SQLSearchInclude><Capability>Install</Capability></Product>" +
+                $"<Product name=\"Bar Tool\" id=\"{Guid.NewGuid()}\"><SQLSearchInclude>Bar Tool%</SQLSearchInclude><Capability>Update</Capability></Product></Vendor></SupportedProducts>");
             // The tenant's Graph is the listener; its sign-in authority is never reached, since the
             // test has signed the application in already (MSAL's shared token cache).
             var tenant = new Tenant { AuthenticationSettings = new TenantAuth { ApplicationId = "inventory-app", ApplicationSecret = "secret", FriendlyName = "Contoso", Authority = "https://127.0.0.1:1/contoso.test", AuthenticationUrl = graph, GraphBaseUrl = graph + "/beta" } };
@@ -194,6 +197,15 @@ namespace AlroRex.Tests
                     apps.Select(a => (a.ApplicationName, a.VendorName, a.Count)).OrderBy(a => a.ApplicationName));
                 var devices = await client.GetCachedDeviceInstancesAsync(tenant.Id, "Foo Reader", ProductType.IntuneApp);
                 Assert.Equal(new[] { "DEV1 Foo Reader 1.0", "DEV2 Foo Reader 2.0" }, devices.Select(d => $"{d.DeviceName} {d.ApplicationName}").OrderBy(d => d));
+
+                // Scan Intune updates (the VB settings' FrmSettings.ScanIntune on the updates tree) reads the update
+                // products' devices with their product type and hands them to the view; the view's own read, with none,
+                // looks in the apps' inventory and finds none.
+                var updates = await client.GetDetectedApps(tenant.Id, true, ProductType.IntuneUpdate);
+                Assert.Equal(new[] { ("Bar Tool", 2) }, updates.Select(a => (a.ApplicationName, a.Count)));
+                var updateDevices = await client.GetCachedDeviceInstancesAsync(tenant.Id, "Bar Tool", ProductType.IntuneUpdate);
+                Assert.Equal(new[] { "DEV1 3.1", "DEV3 3.2" }, updateDevices.Select(d => $"{d.DeviceName} {d.ApplicationVersion}").OrderBy(d => d));
+                Assert.Empty(await client.GetCachedDeviceInstancesAsync(tenant.Id, "Bar Tool"));
             }
             finally
             {
