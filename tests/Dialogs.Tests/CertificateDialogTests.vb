@@ -99,6 +99,41 @@ Public Class CertificateDialogTests
     End Sub
 
     ''' <summary>
+    ''' The settings' import of a signing certificate: a PFX and its password go through the program's own certificate
+    ''' client to the service, which makes it the WSUS (stand-in) signing certificate and trusts it; with a wrong
+    ''' password the validity check refuses it. Data/Import.pfx was made here with openssl (RSA 2048, code signing,
+    ''' self-signed, 100 years, password "import-pw", -legacy: Mono reads no AES-encrypted PFX).
+    ''' </summary>
+    <Fact>
+    Public Sub ImportedPfxBecomesTheWsusSigningCertificate()
+        Dim wsusFolder = Path.Combine(Path.GetTempPath(), "Dialogs.Tests." & Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("WsusStandInFolder", wsusFolder)
+        Dim server = ServeCertificates()
+        Dim pfx = File.ReadAllBytes(Path.Combine(Path.GetDirectoryName(SourceFile()), "Data", "Import.pfx"))
+        Dim thumbprint = New X509Certificate2(pfx, "import-pw").Thumbprint
+        Try
+            Dim certificateClient = NewCertificateClient()
+            Dim import = Function(password As String) certificateClient.ImportCertificateIntoWsusAsync(Convert.ToBase64String(pfx), password, "Import.pfx").GetAwaiter().GetResult()
+            Dim refused = import("wrong")
+            Assert.Equal({"Certificate validation failed", "Unknown"}, {refused.Message, refused.ValidationMessage})
+            Assert.Null(certificateClient.GetWsusCodeSigningCertificateAsync().GetAwaiter().GetResult())
+
+            Dim result = import("import-pw")
+            Assert.True(result.Success, result.ErrorDetails)
+            Dim held = certificateClient.GetWsusCodeSigningCertificateAsync().GetAwaiter().GetResult()
+            Assert.Equal(thumbprint, held.Thumbprint)
+            Assert.True(held.IsInTrustedPublisher)
+        Finally
+            server.Dispose()
+            CleanUp(wsusFolder, {thumbprint})
+        End Try
+    End Sub
+
+    Private Shared Function SourceFile(<Runtime.CompilerServices.CallerFilePath> Optional path As String = Nothing) As String
+        Return path
+    End Function
+
+    ''' <summary>
     ''' The settings' export of the WSUS signing certificate, after the service has created it (self-signed, then the
     ''' default one): the certificate the service holds is found in the machine's WSUS store and saved as a .cer with
     ''' its thumbprint, and the default one has replaced the self-signed one there.
