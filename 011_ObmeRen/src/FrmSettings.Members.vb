@@ -191,7 +191,7 @@ Partial Public Class FrmSettings
             CheckIfOptionsButtonsNeedHighlight()
             PrepareDownloadManager()
             btnOpenWsyncmgrLog.Visible = Not String.IsNullOrEmpty(GetSyncMgrLogPath())
-            btnUpgradeNow.Enabled = (Await _selfUpdateClient.GetStatusAsync()).IsServiceUpdateAvailable
+            btnUpgradeNow.Enabled = If((Await _selfUpdateClient.GetStatusAsync())?.IsServiceUpdateAvailable, False)
         Catch ex As Exception
             ShowConnectivityError("while loading the settings", ex)
         Finally
