@@ -752,7 +752,7 @@ namespace CalteVan.ViewModel.Settings
                 EndpointReachabilityReport report = runNow
                     ? await client.RunAsync().ConfigureAwait(false)
                     : await client.GetLastReportAsync().ConfigureAwait(false);
-                string tooltip = report is null ? "Check network endpoint reachability" : "Network endpoints: " + report;
+                string tooltip = report is null ? "Check network endpoint reachability" : "Network endpoints: " + report.Summary;
                 if (_uiDispatcher != null)
                 {
                     _uiDispatcher.Invoke(() => NetworkStatusTooltip = tooltip);
