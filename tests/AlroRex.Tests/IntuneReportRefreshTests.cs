@@ -33,21 +33,22 @@ namespace AlroRex.Tests
             public VelverenLogger CreateInstance(string param) => new VelverenLogger(param, () => new VelverenLoggerConfiguration());
         }
 
-        /// <summary>Records the tenants it is connected to and answers with a one-app install status report and the inventory rows that a test sets.</summary>
+        /// <summary>Records the tenants it is connected to and answers with a one-app install status report and the inventory rows and app list that a test sets.</summary>
         private sealed class ReportRepository : IIntuneReportRepository
         {
             public readonly List<Guid> Connected = new List<Guid>();
             public readonly List<DetectedApp> Inventory = new List<DetectedApp>();
+            public readonly List<Win32LoBApp> Apps = new List<Win32LoBApp>();
             public Task<IEnumerable<string>> Connect(Guid tenantId) { Connected.Add(tenantId); return Task.FromResult<IEnumerable<string>>(new string[0]); }
             public Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(bool useCache, Guid tenantId) => Task.FromResult(new List<AppInstallationStatusItem>());
             public Task<List<Win32LoBApp>> GetCachedApplicationListAsync(bool useCache, Guid tenantId) => Task.FromResult(new List<Win32LoBApp>());
             public void ClearCache() => throw new NotSupportedException();
-            public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => Task.FromResult<IEnumerable<AppInstallationStatusItem>>(new[] { new AppInstallationStatusItem { DisplayName = "Foo Reader" } });
+            public Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(bool useCache, string tenantName = "") => Task.FromResult<IEnumerable<AppInstallationStatusItem>>(new[] { new AppInstallationStatusItem { ApplicationId = "a1", DisplayName = "Foo Reader" } });
             public Task<List<DetectedApp>> GetAppInventoryRawData(bool useCache, string tenantName = "") => Task.FromResult(Inventory);
             public Task<List<ManagedApp>> GetDetectedApps(bool useCache, Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<ManagedApp>> GetAllSupportedAppsWithDetectionStatus(Guid tenantId, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
             public Task<List<DeviceAppInstance>> GetDeviceInstancesAsync(Guid tenantId, string applicationName, ProductType productType = ProductType.Unknown) => throw new NotSupportedException();
-            public Task<List<Win32LoBApp>> GetApplicationListAsync(string requestFilter) => throw new NotSupportedException();
+            public Task<List<Win32LoBApp>> GetApplicationListAsync(string requestFilter) => Task.FromResult(Apps);
         }
 
         [Fact]
@@ -119,6 +120,25 @@ namespace AlroRex.Tests
             var database = databases.GetOrCreate(tenantId);
             Assert.Equal(new[] { 0, 0, 0, 0 }, new[] { "AppInventoryApps", "AppInventoryAppsDevices", "AppInventoryUpdates", "AppInventoryUpdatesDevices" }.Select(name => database.GetCollection(name).Count()));
             Assert.Empty(await reader.GetDeviceInstancesAsync(tenantId, "Foo Reader", ProductType.IntuneApp));
+        }
+
+        [Fact]
+        public async Task Cached_application_list_carries_the_notes_assignment_description_and_dates_of_the_tenants_app()
+        {
+            var loggers = new Loggers();
+            var events = new EventAggregator();
+            var databases = new IntuneReportDatabaseFactory(loggers);
+            var tenantId = Guid.NewGuid();
+            var graph = new ReportRepository();
+            var created = new DateTime(2024, 1, 2, 3, 4, 5);
+            graph.Apps.Add(new Win32LoBApp { id = "a0", notes = "PmpAppId:other" });
+            graph.Apps.Add(new Win32LoBApp { id = "a1", notes = "PmpAppId:1234", isAssigned = true, description = "Reads foo", createdDateTime = created, lastModifiedDateTime = created.AddDays(1) });
+            await new IntuneReportBackgroundService(graph, new Registry(@"SOFTWARE\AlroRexTests"), events, null, loggers, databases).GenerateReportForTenantAsync(tenantId, false, CancellationToken.None);
+
+            var reader = new IntuneReportRepository(null, null, null, new Registry(@"SOFTWARE\AlroRexTests"), loggers, events, databases);
+            var app = Assert.Single(await reader.GetCachedApplicationListAsync(true, tenantId));
+            Assert.Equal(("a1", "Foo Reader", "PmpAppId:1234", true, "Reads foo", created, created.AddDays(1)),
+                (app.id, app.displayName, app.notes, app.isAssigned, app.description, app.createdDateTime, app.lastModifiedDateTime));
         }
 
         [Fact]

@@ -109,6 +109,20 @@ namespace AlroRex.Services
                 // service again for the report.
                 var installStatus = await _reportRepository.GetAppInstallStatus(useCache).ConfigureAwait(false);
                 var inventory = await _reportRepository.GetAppInventoryRawData(useCache).ConfigureAwait(false);
+                // The report holds no notes, assignment, description or dates: each row takes them
+                // from its app in the tenant's app list, which the cached application list reads.
+                if (installStatus?.Any() == true)
+                {
+                    var applications = (await _reportRepository.GetApplicationListAsync("$filter=isOf('microsoft.graph.win32LobApp')").ConfigureAwait(false)).ToLookup(app => app.id, StringComparer.OrdinalIgnoreCase);
+                    foreach (var item in installStatus)
+                    {
+                        var app = applications[item.ApplicationId].FirstOrDefault();
+                        if (app != null)
+                        {
+                            (item.Notes, item.IsAssigned, item.Description, item.CreatedDateTime, item.LastModifiedDateTime) = (app.notes, app.isAssigned, app.description, app.createdDateTime, app.lastModifiedDateTime);
+                        }
+                    }
+                }
                 // The install status is what the repository's cached reads take from the tenant's database.
                 var database = _databaseFactory.GetOrCreate(tenantId);
                 var installStatusCollection = database.GetCollection<AppInstallationStatusItem>(IntuneReportDatabaseHelper.AppInstallStatusCollection);
