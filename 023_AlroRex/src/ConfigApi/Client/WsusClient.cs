@@ -55,8 +55,7 @@ namespace AlroRex.ConfigApi.Client
         public Task<Dictionary<Guid, bool>> GetVELVERENCategorySelectionState() => Get<Dictionary<Guid, bool>>("categories/selection");
 
         public async Task<SoftwareDistributionPackage> GetSdpFromUpdate(Guid updateId, int revisionNumber) =>
-            (await Get<JObject>($"updates/sdp?updateId={updateId:D}&revisionNumber={revisionNumber}").ConfigureAwait(false))
-                ?.ToObject<SoftwareDistributionPackage>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
+            ToPackage(await Get<JObject>($"updates/sdp?updateId={updateId:D}&revisionNumber={revisionNumber}").ConfigureAwait(false));
 
         public Task<WsusUpdateSdpData> GetUpdateSdpData(Guid updateId, int revisionNumber) =>
             Get<WsusUpdateSdpData>($"updates/sdpdata?updateId={updateId:D}&revisionNumber={revisionNumber}");
@@ -85,8 +84,11 @@ namespace AlroRex.ConfigApi.Client
         public Task UndeclineUpdates(WsusUpdateDto wsusUpdateDto) => Post<object>("updates/undecline", wsusUpdateDto);
 
         public async Task<SoftwareDistributionPackage> UpdateMetaData(SoftwareDistributionPackage sourceSdp, SoftwareDistributionPackage targetSdp) =>
-            (await Post<JObject>("updates/metadata", new WsusMetaDataUpdateRequest { SourceSdp = sourceSdp, TargetSdp = targetSdp }, WsusMetaDataUpdateRequest.JsonSettings).ConfigureAwait(false))
-                ?.ToObject<SoftwareDistributionPackage>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
+            ToPackage(await Post<JObject>("updates/metadata", new WsusMetaDataUpdateRequest { SourceSdp = sourceSdp, TargetSdp = targetSdp }, WsusMetaDataUpdateRequest.JsonSettings).ConfigureAwait(false));
+
+        /// <summary>Reads a package answered with its installable items' types named (<see cref="WsusMetaDataUpdateRequest.JsonSettings"/>).</summary>
+        private static SoftwareDistributionPackage ToPackage(JObject answer) =>
+            answer?.ToObject<SoftwareDistributionPackage>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
 
         private Task<T> Get<T>(string route) => ExecuteRequest<T>(_httpClient.GetAsync, $"{_baseRoute}/{route}");
 
