@@ -224,8 +224,9 @@ namespace NorviNor
                     detectionType = Enums.Win32LobAppPowerShellScriptDetectionType.@string,
                     detectionValue = "Applicable",
                     enforceSignatureCheck =
-                        _tenant.PublishingSettings
-                            .SignDetectionScripts, // Signature check can only be true if the script is actually signed
+                        _tenant.PublishingSettings.SignDetectionScripts &&
+                        !string.IsNullOrEmpty(_tenant.PublishingSettings
+                            .CodeSigningCertificateThumbprint), // Signature check can only be true if the script is actually signed
                     displayName = detectName,
                     @operator = Enums.Win32LobAppDetectionOperator.equal,
                     runAs32Bit = false,
@@ -268,8 +269,9 @@ namespace NorviNor
                 new PowerShellScriptDetectionRule(detectionScriptFile.FullName)
                 {
                     enforceSignatureCheck =
-                        _tenant.PublishingSettings
-                            .SignDetectionScripts, // Signature check can only be true if the script is actually signed
+                        _tenant.PublishingSettings.SignDetectionScripts &&
+                        !string.IsNullOrEmpty(_tenant.PublishingSettings
+                            .CodeSigningCertificateThumbprint), // Signature check can only be true if the script is actually signed
                     runAs32Bit = false
                 }
             };
