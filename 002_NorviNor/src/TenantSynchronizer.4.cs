@@ -270,7 +270,7 @@ namespace NorviNor
                                                         // Flags are re-read after the reset, so the
                                                         // republish checks further down see the stored state
                                                         // rather than the flag just cleared.
-                                                        currentFlags = _coreSettingsService.GetProductFlags(Enum.ProductType.Applications, sourceType, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
+                                                        currentFlags = _coreSettingsService.GetProductFlags(productType, sourceType, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
                                                     }
                                                 }
                                                 //Build Notes Var
@@ -886,10 +886,10 @@ namespace NorviNor
                                                                 // the fixed identifier below is never carried over.
                                                                 var filteredAssignments = new MobileAppAssignmentCollection(assignmentCollection.Items
                                                             .Where(assignment =>
-                                                                existingAssignmentsWinningApp.Items.Any(existing =>
-                                                                    existing.target.TargetType != assignment.target.TargetType ||
-                                                                    existing.target.groupId != assignment.target.groupId)
-                                                                && !assignment.target.groupId.Equals("NEW7912c-2d34-42a1-9151-92abf2627NEW", StringComparison.OrdinalIgnoreCase))
+                                                                !existingAssignmentsWinningApp.Items.Any(existing =>
+                                                                    existing.target.TargetType == assignment.target.TargetType &&
+                                                                    existing.target.groupId == assignment.target.groupId)
+                                                                && !string.Equals(assignment.target.groupId, "NEW7912c-2d34-42a1-9151-92abf2627NEW", StringComparison.OrdinalIgnoreCase))
                                                             .ToList());
 
                                                                 var respons = await _intuneService.AddAssignment(publishedObj.id, filteredAssignments).ConfigureAwait(false);
