@@ -267,7 +267,7 @@ namespace NorviNor
                             if (isAlreadyPublished && currentFlags?.RecreateDetection == true)
                             {
                                 _logger?.LogInformation($"{NorviNor.My.Resources.Resources.Info_RecreatingDetectionScriptRequested} [{intuneUpdate.Sdp.Title}]");
-                                var detectionRules = GetIntuneDetectionRules(intuneUpdate, Enums.IntuneObjectType.Update);
+                                var detectionRules = GetIntuneDetectionRules(intuneUpdate, intuneObjType);
                                 var requirement = GetIntuneRequirementRules(intuneUpdate);
                                 await _intuneService.UpdateDetectionAsync(alreadyPublishedUpdate, detectionRules).ConfigureAwait(false);
                                 await _intuneService.UpdateRequirementsAsync(alreadyPublishedUpdate, requirement).ConfigureAwait(false);
