@@ -28,8 +28,8 @@ namespace NorviNor
         private async Task SendTelemetry()
         {
             // The payload object is reused across runs. Its typed fields are overwritten below,
-            // but AdditionalProperties uses Add, so it must be emptied first or a second run would
-            // hit keys that already exist.
+            // but AdditionalProperties and ProductSelections use Add, so they must be emptied first
+            // or a second run would hit keys that already exist or resend old selections.
             if (_publisherTelemToPost == null)
             {
                 _publisherTelemToPost = new PublisherUsage(CustomerLicense.ID);
@@ -38,6 +38,7 @@ namespace NorviNor
             {
                 _publisherTelemToPost.AdditionalProperties.Clear();
             }
+            _publisherTelemToPost.ProductSelections.Clear();
 
             // This stays null when the connection lookup fails, and every later use treats null as
             // not attached and not configured.
