@@ -35,9 +35,10 @@ namespace NorviNor
         {
             // Prepare the telemetry messages for the publisher
             _publisherTelemToPost ??= new PublisherUsage(CustomerLicense.ID);
-            // The payload object is reused across runs. Clearing the extra properties keeps keys
-            // from an earlier run from being sent again when their condition no longer holds.
+            // The payload object is reused across runs. Clearing the extra properties and product
+            // selections keeps entries from an earlier run from being sent again.
             if (_publisherTelemToPost.AdditionalProperties.Any()) _publisherTelemToPost.AdditionalProperties.Clear();
+            if (_publisherTelemToPost.ProductSelections.Any()) _publisherTelemToPost.ProductSelections.Clear();
 
             // Cloud-attach connection stats
             TordeNia.PublisherConnection publisherConnection = null;
