@@ -49,7 +49,7 @@ namespace TelleNo.Helpers
 
                 // Convert wildcard pattern to regex pattern and do matching
                 string regexPattern = ConvertWildcardToRegex(pattern);
-                var options = ignoreCase ? RegexOptions.IgnoreCase : RegexOptions.None;
+                var options = (ignoreCase ? RegexOptions.IgnoreCase : RegexOptions.None) | RegexOptions.Singleline;
                 // The regex is built from escaped characters plus ".*" and ".", so it always
                 // parses.
                 return Regex.IsMatch(text, regexPattern, options);
