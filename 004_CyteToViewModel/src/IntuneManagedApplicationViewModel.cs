@@ -561,9 +561,25 @@ namespace CyteTo.ViewModel
 
             // Query is only enabled once connected and authorized, which happens only after
             // _intuneScanHelper has been assigned.
-            foreach (var ma in (await _intuneScanHelper.ScanIntune(_currentManagedApps.ToList())).Select(a => new IntuneManagedAppWrapper(a)).ToList())
+            try
             {
-                ManagedApps.Add(ma);
+                foreach (var ma in (await _intuneScanHelper.ScanIntune(_currentManagedApps.ToList())).Select(a => new IntuneManagedAppWrapper(a)).ToList())
+                {
+                    ManagedApps.Add(ma);
+                }
+            }
+            catch (Exception exc)
+            {
+                Mouse.OverrideCursor = null;
+                MessageDialogService.ShowError(
+                    "An error occurred while scanning Intune for managed applications.",
+                    "Intune Scan");
+
+                Logger.WriteException(
+                    "while scanning Intune for managed applications.",
+                    exc,
+                    Logger.Severity.Errors,
+                    Resources.Err_KB_AppRegistration);
             }
 
             SetSelectAllCheckbox();
