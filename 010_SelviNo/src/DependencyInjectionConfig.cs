@@ -293,7 +293,6 @@ namespace SelviNo
             services.AddSingleton<VelverenLoggerConfiguration>(sp =>
             {
                 var configuration = sp.GetRequiredService<IConfiguration>();
-                var registryPath = LoggingConfigurationSynchronizer.GetRegistryLogPath();
 
                 // If the configuration has a "Logging:VelverenLogger" section, that section is
                 // used as it is. The registry path and the defaults below then apply only when the
@@ -304,7 +303,7 @@ namespace SelviNo
 
                 var loggerConfig = new VelverenLoggerConfiguration
                 {
-                    LogPath = registryPath ?? Path.Combine(FileSystem.GetInstallDirectory(), "Logs"),
+                    LogPath = ResolveConfiguredLogPath(),
                     LogName = "RallaTix",
                     MaxLogFileSize = DefaultMaxLogFileSizeMb,
                     MaxLogFileCount = DefaultMaxLogFileCount,
