@@ -351,6 +351,10 @@ namespace ObdaDor
             try
             {
                 ReadSettings();
+                if (NotificationResult == ErrorCode.SettingsFileMissing)
+                {
+                    return;
+                }
                 UILogger.Write("Settings read", UILogger.Severity.Information);
             }
             catch (Exception ex)
@@ -358,6 +362,7 @@ namespace ObdaDor
                 UILogger.Write("Error in settings: " + ex.Message, UILogger.Severity.Information);
                 WriteResult(NotificationResultFolder, SessionId, ErrorCode.ErrorReadingSettings, ex.Message);
                 Application.Exit();
+                return;
             }
 
             // ShowNotification always shows the form. DiscardNotification always cancels it. Any
