@@ -308,7 +308,7 @@ namespace SoltaTo.CheckComboBox
                     new Point(leftMargin + triangleSize / 2, topMargin)
                 };
 
-                pe.Graphics.FillPolygon(SystemBrushes.FromSystemColor(ForeColor), p);
+                using (Brush b = new SolidBrush(ForeColor)) pe.Graphics.FillPolygon(b, p);
             }
             else
             {
@@ -320,7 +320,7 @@ namespace SoltaTo.CheckComboBox
                     new Point(leftMargin + triangleSize / 2, topMargin + triangleSize)
                 };
 
-                pe.Graphics.FillPolygon(SystemBrushes.FromSystemColor(ForeColor), p);
+                using (Brush b = new SolidBrush(ForeColor)) pe.Graphics.FillPolygon(b, p);
             }
         }
 
@@ -380,12 +380,13 @@ namespace SoltaTo.CheckComboBox
             }
             this.Refresh();
 
-            // _preSelect is only taken when the menu opens, so this reports a change against the
-            // selection at the last opening, or against the initial empty list if the menu was
-            // never opened.
+            // _preSelect is taken when the menu opens and after each reported change, so this
+            // reports a change against the last known selection, or against the initial empty
+            // list if nothing was recorded yet.
             _postSelect = dropdownmenu.SelectedIndex;
             if (!this.SameSelection(_preSelect, _postSelect))
             {
+                _preSelect = _postSelect;
                 if (SelectionChanged != null)
                 {
                     SelectionChanged();
