@@ -275,8 +275,8 @@ namespace SoltaTo.CheckComboBox
                     if (_items[i].Obj == itemToRemove)
                     {
                         _items[i].ChkBox.CheckedChanged -= ItemSelectionChange;
-                        // Must run before ReIndexItems: shortcuts hold copies with the old Index,
-                        // so Contains would no longer match afterwards.
+                        // Shortcuts hold copies with an older Index, so RemoveShortcut matches
+                        // members by their tick box.
                         RemoveShortcut(_items[i]);
                         _items.Remove(_items[i]);
                         ReIndexItems();
@@ -485,7 +485,7 @@ namespace SoltaTo.CheckComboBox
                 itemChkBox.TabIndex = tabIndex;
                 _innerControl.Controls.Add(itemChkBox);
                 itemChkBox.AutoSize = true;
-                itemChkBox.Text = item.Obj.ToString();
+                itemChkBox.Text = item.Obj == null ? string.Empty : item.Obj.ToString();
                 lineHeight = itemChkBox.Size.Height;
                 itemChkBox.Location = new Point(leftMargin, topMargin + separatorMargin + lineIndex * (lineHeight + interLine));
                 lineWidth = itemChkBox.Size.Width;
@@ -587,7 +587,7 @@ namespace SoltaTo.CheckComboBox
             {
                 // Every shortcut that contains the item is removed whole, not only the item. The
                 // handler on its tick box stays attached.
-                if (shortcut.Items.Contains(itemIncludeToShortcut))
+                if (shortcut.Items.Exists(d => d.ChkBox == itemIncludeToShortcut.ChkBox))
                 {
                     shortcutToRemove.Add(shortcut);
                 }
