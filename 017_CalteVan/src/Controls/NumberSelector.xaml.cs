@@ -1,5 +1,6 @@
 using CalteVan.UIResources;
 using System;
+using System.Globalization;
 using System.Windows;
 using System.Windows.Automation;
 using System.Windows.Automation.Peers;
@@ -151,7 +152,7 @@ public partial class NumberSelector : UserControl
             {
                 double newValue = (double)e.NewValue;
                 selector.TextValue = selector.AllowDecimals
-                    ? newValue.ToString()
+                    ? newValue.ToString(CultureInfo.InvariantCulture)
                     : ((int)newValue).ToString();
             }
             finally
@@ -215,12 +216,12 @@ public partial class NumberSelector : UserControl
     }
 
     /// <summary>
-    /// Parses with the current culture, truncates and clamps. Text that does not parse is replaced
+    /// Parses with the invariant culture, truncates and clamps. Text that does not parse is replaced
     /// by the current value.
     /// </summary>
     private void CommitTextValue()
     {
-        if (double.TryParse(TextValue, out double number))
+        if (double.TryParse(TextValue, NumberStyles.Float, CultureInfo.InvariantCulture, out double number))
         {
             if (!AllowDecimals)
                 number = Math.Truncate(number);
@@ -243,11 +244,11 @@ public partial class NumberSelector : UserControl
 
             // Rewritten explicitly because an equal value raises no change callback; "007" still
             // becomes "7".
-            TextValue = AllowDecimals ? Value.ToString() : ((int)Value).ToString();
+            TextValue = AllowDecimals ? Value.ToString(CultureInfo.InvariantCulture) : ((int)Value).ToString();
         }
         else
         {
-            TextValue = AllowDecimals ? Value.ToString() : ((int)Value).ToString();
+            TextValue = AllowDecimals ? Value.ToString(CultureInfo.InvariantCulture) : ((int)Value).ToString();
         }
     }
 
