@@ -286,6 +286,12 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
         var t = text.Trim();
         if (DateTime.TryParse(t, culture, styles, out var dt))
         {
+            bool marked = IndexOfToken(t, AM) >= 0 || IndexOfToken(t, PM) >= 0;
+            if (!marked && dt.Hour <= 12 && current is not null)
+            {
+                int halfHour = (dt.Hour % 12) + (current.Value.Hours >= 12 ? 12 : 0);
+                return new TimeSpan(halfHour, dt.Minute, dt.Second);
+            }
             return dt.TimeOfDay;
         }
 
