@@ -605,7 +605,7 @@ namespace CalteVan.DI
             ManageConnectionViewModel manageConnectionViewModel;
             using (AlroRex.Diagnostics.StartupTimer.Measure(startupLogger, "UI.VM ManageConnectionViewModel"))
             {
-                manageConnectionViewModel = WireViewModel<ManageConnectionViewModel, ManageConnectionView>();
+                manageConnectionViewModel = (ManageConnectionViewModel)CreateManageConnectionView().DataContext;
             }
 
             CloudViewModel cloudViewModel;
