@@ -228,7 +228,15 @@ namespace CalteVan.Services
 
                 // Selection happens while _isNavigating is true, so HandleSelectionChanged skips
                 // this change and TabNavigated does not fire for programmatic navigation.
-                _tabControl.SelectedItem = targetTab;
+                if (parentTab != null && !_tabControl.Items.Contains(targetTab))
+                {
+                    _tabControl.SelectedItem = parentTab;
+                    targetTab.IsSelected = true;
+                }
+                else
+                {
+                    _tabControl.SelectedItem = targetTab;
+                }
 
                 // Track the last main tab (not a sub-item)
                 if (!_subItemToParent.ContainsKey(targetTab))
