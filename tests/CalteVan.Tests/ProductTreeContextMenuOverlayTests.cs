@@ -1,9 +1,14 @@
 using System;
+using System.IO;
 using System.Reflection;
+using AlroRex.Events;
+using AlroRex.Repositories;
+using AlroRex.Services;
 using AlroRex.Services.ProductTree;
 using CalteVan.Services;
 using TordeNia;
 using Xunit;
+using static evlaDex.Shared.Enums.ScriptRunnerEnums;
 using static PelbeFen.Enums;
 
 namespace CalteVan.Tests
@@ -36,6 +41,32 @@ namespace CalteVan.Tests
             Assert.Equal("Acme Pilot", pending.CustomName);
             Assert.Equal("Acme", product.RightClickOptions.CustomName);
             Assert.True(context.HasChanges);
+        }
+
+        [Fact]
+        public void Showing_a_products_menu_applies_the_mcp_default_without_changing_the_stored_vendor_options()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                var repository = new XmlCoreSettingsRepository(Path.Combine(folder, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef");
+                var settingsService = new CoreSettingsService(repository, new EventAggregator(), SettingsJobTests.Loggers, new TallaLin.Implementations.Registry(@"SOFTWARE\CalteVan.Tests"));
+                var vendorOptions = new RightClickOptions();
+                settingsService.GetCoreSettings().DefaultRightClickOptionsForSccm["Acme"] = vendorOptions;
+                var factory = new ProductTreeContextMenuFactory(settingsService);
+                typeof(ProductTreeContextMenuFactory).GetField("_currentProductType", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(factory, ProductType.ConfigMgrApp);
+
+                var shown = (RightClickOptions)typeof(ProductTreeContextMenuFactory).GetMethod("ResolveProductOptionsForDisplay", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .Invoke(factory, new object[] { new Product { VendorName = "Acme", McpDefaultEnabled = true } });
+
+                Assert.Equal(BlockingProcessMgmtPolicy.Skip, shown.BlockingProcessManagementPolicy.Policy);
+                Assert.Equal(BlockingProcessMgmtPolicy.None, vendorOptions.BlockingProcessManagementPolicy.Policy);
+            }
+            finally
+            {
+                try { Directory.Delete(folder, true); } catch (IOException) { }
+            }
         }
     }
 }

@@ -1533,16 +1533,15 @@ namespace CalteVan.Services
             }
             else
             {
-                uiOptions = ResolveForDisplay(product.VendorName ?? string.Empty);
+                uiOptions = ResolveForDisplay(product.VendorName ?? string.Empty).Clone();
             }
 
             // Apply MCP default only when the product has no explicit selection at either level.
             if (product.McpDefaultEnabled && !isResolvedSnapshot &&
                 uiOptions.BlockingProcessManagementPolicy.Policy == ScriptRunnerEnums.BlockingProcessMgmtPolicy.None)
             {
-                // This mutates uiOptions in place. On the path through the vendor options (line
-                // 1437) without a resolver, that object is the one stored in the core settings
-                // dictionary, not a clone.
+                // This mutates uiOptions in place. On every path here that object is a clone, so
+                // the options stored in the core settings dictionary are not changed.
                 uiOptions.BlockingProcessManagementPolicy.Policy = ScriptRunnerEnums.BlockingProcessMgmtPolicy.Skip;
             }
 
