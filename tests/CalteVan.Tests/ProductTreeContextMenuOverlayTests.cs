@@ -44,6 +44,22 @@ namespace CalteVan.Tests
         }
 
         [Fact]
+        public void A_vendor_wide_blocking_process_policy_reaches_a_product_that_lists_only_processes_to_kill()
+        {
+            var context = new ContextMenuActionContext { ProductType = ProductType.ConfigMgrApp, Overlay = new PendingRightClickOptionsOverlay() };
+            var policy = new BlockingProcessManagementPolicy { Policy = BlockingProcessMgmtPolicy.Kill };
+            var dialog = new CalteVan.ViewModel.ConflictingProcess.ConflictingProcessOptionsViewModel(policy, null, null, null, false, ProductType.ConfigMgrApp, true, false, null);
+            var product = new Product { ProductId = Guid.NewGuid(), KillProcessList = "setup.exe" };
+            var service = System.Runtime.Serialization.FormatterServices.GetUninitializedObject(typeof(ProductTreeContextMenuService));
+
+            typeof(ProductTreeContextMenuService).GetMethod("ApplyBlockingProcessPolicyToProduct", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(service, new object[] { product, dialog, context });
+
+            Assert.True(context.Overlay.TryGet(ProductType.ConfigMgrApp, null, product.ProductId.Value.ToString("D"), out var pending));
+            Assert.Equal(BlockingProcessMgmtPolicy.Kill, pending.BlockingProcessManagementPolicy.Policy);
+        }
+
+        [Fact]
         public void Showing_a_products_menu_applies_the_mcp_default_without_changing_the_stored_vendor_options()
         {
             string folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));

@@ -82,10 +82,10 @@ namespace CalteVan.Services
                     return;
                 }
             }
-            // Products without both a kill list and a skip list are left untouched: they get
+            // Products with neither a kill list nor a skip list are left untouched: they get
             // neither the policy nor the runtime change. A product with only one of the two lists
-            // is skipped as well.
-            if (!string.IsNullOrEmpty(product.KillProcessList) && !string.IsNullOrEmpty(product.SkipProcessList))
+            // is still updated.
+            if (!string.IsNullOrEmpty(product.KillProcessList) || !string.IsNullOrEmpty(product.SkipProcessList))
             {
                 // Each product gets its own clone so later edits to one product's policy cannot
                 // leak into another product or into the dialog's model.
