@@ -556,7 +556,7 @@ namespace CalteVan.Services
                             configSelection.Configuration,
                             CalteVan.ViewModel.ConfigurationWizard.ConfigurationWizardTab.ConfigMgrRetention,
                             context,
-                            isConfigurationSelection: false);
+                            isConfigurationSelection: true);
                     }
 
                     // Resolve the selected configuration's RCO and route through the shared legacy dialog.
