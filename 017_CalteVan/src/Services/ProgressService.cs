@@ -82,9 +82,10 @@ namespace CalteVan.Services;
         {
             var controller = CreateController(options, wpfOwner, winFormsOwner);
             var state = _ambient.Value ?? (_ambient.Value = new AmbientState());
+            var previous = state.Controller;
             state.Controller = controller;
             state.Ownership.Push(true);
-            return new ProgressScope(this);
+            return new ProgressScope(this) { Previous = previous };
         }
 
         /// <inheritdoc />
@@ -203,6 +204,7 @@ namespace CalteVan.Services;
         {
             private readonly ProgressService _owner;
             private bool _disposed;
+            public IProgressController Previous;
             public ProgressScope(ProgressService owner) => _owner = owner;
             public void Dispose()
             {
@@ -221,7 +223,7 @@ namespace CalteVan.Services;
                 if (owned)
                 {
                     try { state.Controller?.Close(); } catch {}
-                    state.Controller = null;
+                    state.Controller = Previous;
                 }
             }
         }
@@ -599,7 +601,7 @@ namespace CalteVan.Services;
                 if (wpfOwner is null) return this;
 
                 _wpfOwner = wpfOwner;
-                _wpfOwnerWasEnabled = wpfOwner.IsEnabled;
+                _wpfOwnerWasEnabled = wpfOwner.Dispatcher.Invoke(() => wpfOwner.IsEnabled);
                 // The flag is ORed, so an earlier request to restore is never cleared.
                 _shouldRestoreOwner = disableOwner || _shouldRestoreOwner;
 
