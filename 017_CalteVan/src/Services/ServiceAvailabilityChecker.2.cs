@@ -164,10 +164,10 @@ namespace CalteVan.Services
                     return true;
                 }
 
-                // A raw WebException counts only 401; a 403 arriving this way is treated as an
-                // ordinary failure.
+                // A raw WebException likewise counts both 401 and 403 as unauthorized.
                 if (current is WebException webEx
-                    && (webEx.Response as HttpWebResponse)?.StatusCode == HttpStatusCode.Unauthorized)
+                    && webEx.Response is HttpWebResponse webResponse
+                    && (webResponse.StatusCode == HttpStatusCode.Unauthorized || webResponse.StatusCode == HttpStatusCode.Forbidden))
                 {
                     return true;
                 }
