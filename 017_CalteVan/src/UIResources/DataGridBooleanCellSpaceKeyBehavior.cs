@@ -68,7 +68,7 @@ public class DataGridBooleanCellSpaceKeyBehavior : Behavior<DataGrid>
         }
 
         DataGridCell? cell = FindAncestorOrSelf<DataGridCell>(focused);
-        if(cell?.Column is null)
+        if(cell?.Column is null || cell.IsReadOnly)
         {
             return false;
         }
