@@ -32,6 +32,11 @@ namespace CalteVan.UIResources
         // otherwise trigger another redistribution pass.
         private static readonly HashSet<DataGrid> AdjustingGrids = new();
 
+        // Handlers attached per grid and column, kept so the same instances can be detached.
+        private static readonly Dictionary<(DataGrid, DataGridColumn), EventHandler> VisibilityHandlers = new();
+        private static readonly Dictionary<(DataGrid, DataGridColumn), EventHandler> WidthHandlers = new();
+        private static readonly Dictionary<DataGrid, NotifyCollectionChangedEventHandler> ColumnsHandlers = new();
+
         /// <summary>
         /// Dependency property to enable smart column width adjustment.
         /// </summary>
@@ -118,8 +123,10 @@ namespace CalteVan.UIResources
                 {
                     // The lambda captures dataGrid so OnColumnsChanged knows which grid the
                     // columns belong to.
-                    collection.CollectionChanged += (s, args) => 
+                    NotifyCollectionChangedEventHandler columnsHandler = (s, args) =>
                         OnColumnsChanged(dataGrid, args);
+                    ColumnsHandlers[dataGrid] = columnsHandler;
+                    collection.CollectionChanged += columnsHandler;
                 }
 
                 // Subscribe to column visibility and width changes
@@ -137,6 +144,9 @@ namespace CalteVan.UIResources
                 dataGrid.Loaded -= DataGrid_Loaded;
                 dataGrid.SizeChanged -= DataGrid_SizeChanged;
                 dataGrid.RemoveHandler(ScrollViewer.ScrollChangedEvent, new ScrollChangedEventHandler(DataGrid_ScrollChanged));
+                if (dataGrid.Columns is INotifyCollectionChanged collection &&
+                    ColumnsHandlers.TryGetValue(dataGrid, out var columnsHandler) && ColumnsHandlers.Remove(dataGrid))
+                    collection.CollectionChanged -= columnsHandler;
 
                 // Unsubscribe from column visibility and width changes
                 foreach (var column in dataGrid.Columns)
@@ -167,8 +177,9 @@ namespace CalteVan.UIResources
 
             // The handler closes over both the grid and the column, so one column gets one handler
             // per subscribe call.
-            dpd?.AddValueChanged(column, (s, e) =>
-                OnColumnVisibilityChanged(dataGrid, column));
+            EventHandler handler = (s, e) => OnColumnVisibilityChanged(dataGrid, column);
+            VisibilityHandlers[(dataGrid, column)] = handler;
+            dpd?.AddValueChanged(column, handler);
         }
 
         /// <summary>
@@ -180,8 +191,8 @@ namespace CalteVan.UIResources
                 DataGridColumn.VisibilityProperty,
                 typeof(DataGridColumn));
 
-            dpd?.RemoveValueChanged(column, (s, e) =>
-                OnColumnVisibilityChanged(dataGrid, column));
+            if (VisibilityHandlers.TryGetValue((dataGrid, column), out var handler) && VisibilityHandlers.Remove((dataGrid, column)))
+                dpd?.RemoveValueChanged(column, handler);
         }
 
         /// <summary>
@@ -194,8 +205,9 @@ namespace CalteVan.UIResources
                 DataGridColumn.WidthProperty,
                 typeof(DataGridColumn));
 
-            dpd?.AddValueChanged(column, (s, e) =>
-                OnColumnWidthChanged(dataGrid, column));
+            EventHandler handler = (s, e) => OnColumnWidthChanged(dataGrid, column);
+            WidthHandlers[(dataGrid, column)] = handler;
+            dpd?.AddValueChanged(column, handler);
         }
 
         /// <summary>
@@ -207,8 +219,8 @@ namespace CalteVan.UIResources
                 DataGridColumn.WidthProperty,
                 typeof(DataGridColumn));
 
-            dpd?.RemoveValueChanged(column, (s, e) =>
-                OnColumnWidthChanged(dataGrid, column));
+            if (WidthHandlers.TryGetValue((dataGrid, column), out var handler) && WidthHandlers.Remove((dataGrid, column)))
+                dpd?.RemoveValueChanged(column, handler);
         }
 
         /// <summary>
@@ -326,7 +338,7 @@ namespace CalteVan.UIResources
                     if (!column.Width.IsStar)
                     {
                         // Get the current width value
-                        double currentWidth = column.Width.Value;
+                        double currentWidth = column.Width.IsAbsolute ? column.Width.Value : AssumedAutoColumnWidth;
                         // A zero width falls back to MinWidth, or to 150 when there is no
                         // MinWidth.
                         if (currentWidth <= 0)
@@ -444,7 +456,7 @@ namespace CalteVan.UIResources
                 // when they become visible.
                 if (column.Width.IsStar || column.Visibility == Visibility.Collapsed) continue;
 
-                double width = column.Width.Value;
+                double width = column.Width.IsAbsolute ? column.Width.Value : AssumedAutoColumnWidth;
                 // Non-positive widths are not stored; AssumedWidthOf supplies a fallback for those
                 // columns later.
                 if (width > 0)
