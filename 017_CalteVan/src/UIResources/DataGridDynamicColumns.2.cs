@@ -69,6 +69,27 @@ public static class DataGridDynamicColumns
             typeof(DataGridDynamicColumns),
             new PropertyMetadata(false));
 
+    /// <summary>
+    /// The CollectionChanged handler attached to the grid's current config, kept so it can be
+    /// detached when the config is replaced.
+    /// </summary>
+    private static readonly DependencyProperty CollectionHandlerProperty =
+        DependencyProperty.RegisterAttached(
+            "CollectionHandler",
+            typeof(NotifyCollectionChangedEventHandler),
+            typeof(DataGridDynamicColumns),
+            new PropertyMetadata(null));
+
+    /// <summary>
+    /// The visibility handler attached to a column, kept so it can be detached later.
+    /// </summary>
+    private static readonly DependencyProperty VisibilityHandlerProperty =
+        DependencyProperty.RegisterAttached(
+            "VisibilityHandler",
+            typeof(EventHandler),
+            typeof(DataGridDynamicColumns),
+            new PropertyMetadata(null));
+
     public static ColumnConfig GetColumnConfig(DependencyObject obj) =>
         (ColumnConfig)obj.GetValue(ColumnConfigProperty);
 
@@ -84,6 +105,13 @@ public static class DataGridDynamicColumns
             return;
         }
 
+        if(e.OldValue is ColumnConfig oldConfig &&
+            dataGrid.GetValue(CollectionHandlerProperty) is NotifyCollectionChangedEventHandler oldHandler)
+        {
+            oldConfig.Columns.CollectionChanged -= oldHandler;
+            dataGrid.ClearValue(CollectionHandlerProperty);
+        }
+
         // Clearing the config to null leaves the current columns in place.
         if(e.NewValue is not ColumnConfig config)
         {
@@ -95,6 +123,11 @@ public static class DataGridDynamicColumns
         List<DataGridColumn> existingColumns = dataGrid.Columns
             .Where(column => column.GetValue(SourceDefinitionProperty) is null)
             .ToList();
+
+        foreach(DataGridColumn column in dataGrid.Columns)
+        {
+            UnhookVisibility(column);
+        }
 
         dataGrid.Columns.Clear();
 
@@ -131,16 +164,17 @@ public static class DataGridDynamicColumns
             // change which one is last.
             foreach(DataGridColumn column in dataGrid.Columns)
             {
-                visibilityDescriptor.AddValueChanged(column, (object? s, EventArgs _) =>
+                EventHandler visibilityHandler = (object? s, EventArgs _) =>
                 {
                     UpdateStarColumnWidth(dataGrid);
-                });
+                };
+                visibilityDescriptor.AddValueChanged(column, visibilityHandler);
+                column.SetValue(VisibilityHandlerProperty, visibilityHandler);
             }
         }
 
-        // The handler captures this grid; replacing the config does not remove it, so the old
-        // collection keeps driving this grid.
-        config.Columns.CollectionChanged += (_, ce) =>
+        // The handler captures this grid; it is stored so replacing the config can detach it.
+        NotifyCollectionChangedEventHandler collectionHandler = (_, ce) =>
         {
             // Only Add and Remove are mirrored; Replace, Move and Reset change nothing but the
             // fill width.
@@ -161,10 +195,12 @@ public static class DataGridDynamicColumns
                         {
                             DependencyPropertyDescriptor visDescriptor = DependencyPropertyDescriptor.FromProperty(
                                 DataGridColumn.VisibilityProperty, typeof(DataGridColumn));
-                            visDescriptor.AddValueChanged(newColumn, (object? s, EventArgs _) =>
+                            EventHandler visHandler = (object? s, EventArgs _) =>
                             {
                                 UpdateStarColumnWidth(dataGrid);
-                            });
+                            };
+                            visDescriptor.AddValueChanged(newColumn, visHandler);
+                            newColumn.SetValue(VisibilityHandlerProperty, visHandler);
                         }
                     }
                 }
@@ -173,14 +209,14 @@ public static class DataGridDynamicColumns
             {
                 foreach(Column colDef in ce.OldItems!)
                 {
-                    // Removal matches on binding path, so only bound (text) columns can be removed
-                    // this way; template columns built from a definition stay.
-                    DataGridBoundColumn? colToRemove = dataGrid.Columns
-                        .OfType<DataGridBoundColumn>()
-                        .FirstOrDefault(c => c.Binding is Binding b && b.Path.Path == colDef.DataField);
+                    // Removal matches on the source definition, so only the column generated from
+                    // this definition is removed.
+                    DataGridColumn? colToRemove = dataGrid.Columns
+                        .FirstOrDefault(c => ReferenceEquals(c.GetValue(SourceDefinitionProperty), colDef));
 
                     if(colToRemove is not null)
                     {
+                        UnhookVisibility(colToRemove);
                         dataGrid.Columns.Remove(colToRemove);
                     }
                 }
@@ -193,6 +229,18 @@ public static class DataGridDynamicColumns
                 UpdateStarColumnWidth(dataGrid);
             }
         };
+        config.Columns.CollectionChanged += collectionHandler;
+        dataGrid.SetValue(CollectionHandlerProperty, collectionHandler);
+    }
+
+    private static void UnhookVisibility(DataGridColumn column)
+    {
+        if(column.GetValue(VisibilityHandlerProperty) is EventHandler handler)
+        {
+            DependencyPropertyDescriptor.FromProperty(DataGridColumn.VisibilityProperty, typeof(DataGridColumn))
+                .RemoveValueChanged(column, handler);
+            column.ClearValue(VisibilityHandlerProperty);
+        }
     }
 
     private static DataGridColumn? BuildDataGridColumn(Column columnDef)
