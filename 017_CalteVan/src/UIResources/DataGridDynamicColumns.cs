@@ -81,6 +81,30 @@ namespace CalteVan.UIResources
             DependencyProperty.RegisterAttached("FillUpdatePending", typeof(bool), typeof(DataGridDynamicColumns),
                 new PropertyMetadata(false));
 
+        private static readonly DependencyProperty VisibilityHandlerProperty =
+            DependencyProperty.RegisterAttached("VisibilityHandler", typeof(EventHandler), typeof(DataGridDynamicColumns));
+
+        private static readonly DependencyProperty ConfigDetachProperty =
+            DependencyProperty.RegisterAttached("ConfigDetach", typeof(Action), typeof(DataGridDynamicColumns));
+
+        private static void AttachVisibilityHandler(DataGrid dataGrid, DataGridColumn column)
+        {
+            EventHandler handler = (s, _) => UpdateStarColumnWidth(dataGrid);
+            column.SetValue(VisibilityHandlerProperty, handler);
+            DependencyPropertyDescriptor.FromProperty(DataGridColumn.VisibilityProperty, typeof(DataGridColumn))
+                .AddValueChanged(column, handler);
+        }
+
+        private static void DetachVisibilityHandler(DataGridColumn column)
+        {
+            if (!(column.GetValue(VisibilityHandlerProperty) is EventHandler handler))
+                return;
+
+            DependencyPropertyDescriptor.FromProperty(DataGridColumn.VisibilityProperty, typeof(DataGridColumn))
+                .RemoveValueChanged(column, handler);
+            column.ClearValue(VisibilityHandlerProperty);
+        }
+
         private static void OnColumnConfigChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             if (!(d is DataGrid dataGrid)) return;
@@ -88,9 +112,14 @@ namespace CalteVan.UIResources
             // A null config leaves the current columns and fill state untouched.
             if (!(e.NewValue is ColumnConfig config)) return;
 
+            (dataGrid.GetValue(ConfigDetachProperty) as Action)?.Invoke();
+            dataGrid.ClearValue(ConfigDetachProperty);
+
             // This must run before the columns are cleared, because it walks dataGrid.Columns to
             // detach the width hooks; after Clear those columns would no longer be reached.
             DisableFillHook(dataGrid);
+            foreach (DataGridColumn column in dataGrid.Columns)
+                DetachVisibilityHandler(column);
 
             // Columns not built by this class (no SourceDefinition) are kept and placed ahead of
             // the generated ones.
@@ -118,18 +147,15 @@ namespace CalteVan.UIResources
                 // one.
                 UpdateStarColumnWidth(dataGrid);
 
-                var visibilityProp = DependencyPropertyDescriptor.FromProperty(
-                    DataGridColumn.VisibilityProperty, typeof(DataGridColumn));
-
                 // A visibility change can change which column is last visible, so the fill is
                 // recomputed.
                 foreach (DataGridColumn column in dataGrid.Columns)
-                    visibilityProp.AddValueChanged(column, (s, _) => UpdateStarColumnWidth(dataGrid));
+                    AttachVisibilityHandler(dataGrid, column);
             }
 
-            // Add appends new columns at the end, and Remove matches by binding path. Other
+            // Add appends new columns at the end, and Remove matches by source definition. Other
             // actions such as Reset, Replace and Move only refresh the fill.
-            config.Columns.CollectionChanged += (sender, ce) =>
+            System.Collections.Specialized.NotifyCollectionChangedEventHandler handler = (sender, ce) =>
             {
                 if (ce.Action == System.Collections.Specialized.NotifyCollectionChangedAction.Add)
                 {
@@ -144,11 +170,7 @@ namespace CalteVan.UIResources
 
                             if (config.LastColumnFillsSpace)
                             {
-                                var visibilityProp = DependencyPropertyDescriptor.FromProperty(
-                                    DataGridColumn.VisibilityProperty, typeof(DataGridColumn));
-
-                                visibilityProp.AddValueChanged(newDataGridColumn, 
-                                    (s, _) => UpdateStarColumnWidth(dataGrid));
+                                AttachVisibilityHandler(dataGrid, newDataGridColumn);
                             }
                         }
                     }
@@ -157,20 +179,22 @@ namespace CalteVan.UIResources
                 {
                     foreach (Column oldColDef in ce.OldItems)
                     {
-                        // When several columns bind the same field, the first one is removed.
                         var columnToRemove = dataGrid.Columns
-                            .OfType<DataGridBoundColumn>()
-                            .FirstOrDefault(c =>
-                                c.Binding is Binding b && b.Path.Path == oldColDef.DataField);
+                            .FirstOrDefault(c => ReferenceEquals(c.GetValue(SourceDefinitionProperty), oldColDef));
 
                         if (columnToRemove != null)
+                        {
+                            DetachVisibilityHandler(columnToRemove);
                             dataGrid.Columns.Remove(columnToRemove);
+                        }
                     }
                 }
 
                 if (config.LastColumnFillsSpace)
                     UpdateStarColumnWidth(dataGrid);
             };
+            config.Columns.CollectionChanged += handler;
+            dataGrid.SetValue(ConfigDetachProperty, new Action(() => config.Columns.CollectionChanged -= handler));
         }
 
         private static DataGridColumn BuildDataGridColumn(Column columnDef)
