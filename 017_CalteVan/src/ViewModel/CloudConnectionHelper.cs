@@ -41,10 +41,10 @@ namespace CalteVan.ViewModel
             {
                 Logger.Write(@"Creating a Publisher connection to the RallaTix Cloud");
 
-                var allAvailableRegions = await velverenGeoService.GetAvailableRegionsAsync(cancellationTokenSource.Token).ConfigureAwait(false);
+                var allAvailableRegions = await velverenGeoService.GetAvailableRegionsAsync(cancellationTokenSource.Token).ConfigureAwait(true);
                 if (allAvailableRegions.Any())
                 {
-                    var customersPerRegions = await velverenGeoService.CheckUserWithAccessPerRegionAsync(cancellationTokenSource.Token).ConfigureAwait(false);
+                    var customersPerRegions = await velverenGeoService.CheckUserWithAccessPerRegionAsync(cancellationTokenSource.Token).ConfigureAwait(true);
                     // Customers in regions that are not in the available list are dropped, so an
                     // available region is guaranteed to match below.
                     var availableCustomers = customersPerRegions
@@ -132,6 +132,10 @@ namespace CalteVan.ViewModel
                         {
                             var publisherConnection = await cloudConnectionApiClient.GetConnectionAsync().ConfigureAwait(false);
                             PublisherCloudConfig.UpdateConnection(publisherConnection);
+                        }
+                        else
+                        {
+                            throw new InvalidOperationException("The cloud connection settings could not be saved");
                         }
 
                         Logger.Write(@"Publisher connection to the RallaTix Cloud has been created");
