@@ -584,7 +584,7 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
             return true;
         }
 
-        var dialogResult = MessageDialogService.ShowQuestion("The SQL configuration has unsaved changes. Do you want to save them before querying?\n\nChoosing 'No' will cancel the operation.", "Unsaved Changes", MessageDialogButton.YesNo);
+        var dialogResult = MessageDialogService?.ShowQuestion("The SQL configuration has unsaved changes. Do you want to save them before querying?\n\nChoosing 'No' will cancel the operation.", "Unsaved Changes", MessageDialogButton.YesNo);
 
         if (dialogResult != MessageDialogResult.Yes)
         {
