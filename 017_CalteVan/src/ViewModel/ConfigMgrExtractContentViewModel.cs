@@ -240,6 +240,8 @@ public class ConfigMgrExtractContentViewModel :
 
                             foreach (var content in contents)
                             {
+                                if (string.IsNullOrEmpty(content.ContentSource))
+                                    continue;
                                 var dirInfo = new DirectoryInfo(content.ContentSource);
                                 if (dirInfo.Exists)
                                 {
