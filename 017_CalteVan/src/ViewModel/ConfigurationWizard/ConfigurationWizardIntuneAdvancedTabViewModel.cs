@@ -19,6 +19,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
     public class ConfigurationWizardIntuneAdvancedTabViewModel : ViewModelBase
     {
         private readonly PublishingOptions _win32PublishingOptions;
+        private readonly PublishingOptions _sourcePublishingOptionsOverride;
         private readonly List<string> _intuneCategoryIds;
         private readonly List<string> _intuneAppEspIds;
         private readonly List<string> _intuneAppRoleScopeTagIds;
@@ -49,6 +50,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             // fallback.
             _intuneAssignments = sourceRco.IntuneAssignments?.Clone() ?? new MobileAppAssignmentCollection();
             _enforceIntuneAssignments = sourceRco.EnforceIntuneAssignments;
+            _sourcePublishingOptionsOverride = sourceRco.PublishingOptionsOverride;
 
             if (tenant != null)
             {
@@ -167,12 +169,13 @@ namespace CalteVan.ViewModel.ConfigurationWizard
 
             Win32OverridesSection.ApplyIfNeeded();
             // The override is saved only when the picker reports customisation; otherwise null is
-            // saved, so the tenant defaults apply. HasLoaded is not checked here.
+            // saved, so the tenant defaults apply. Without a loaded picker the source override is
+            // written back as it was.
             target.PublishingOptionsOverride =
-                Win32OverridesSection.Picker is IntuneAppOptionsViewModel overridesPicker &&
-                overridesPicker.IsCustomized
-                    ? _win32PublishingOptions
-                    : null;
+                Win32OverridesSection.HasLoaded &&
+                Win32OverridesSection.Picker is IntuneAppOptionsViewModel overridesPicker
+                    ? (overridesPicker.IsCustomized ? _win32PublishingOptions : null)
+                    : _sourcePublishingOptionsOverride;
 
             // Without a tenant or before loading, the original assignments and enforce flag are
             // written back as they were.
