@@ -131,11 +131,12 @@ namespace CalteVan.ViewModel.ConfigurationWizard
         public bool ApplicationRequirementsChanged { get; set; }
 
         /// <summary>
-        /// Renames are not checked here, so a plan holding only renames still counts as empty.
+        /// Renames are checked here, so a plan holding only renames does not count as empty.
         /// </summary>
         public bool IsEmpty =>
             BaseRco == null &&
             ExistingConfigurationRcos.Count == 0 &&
+            Renames.Count == 0 &&
             NewConfigurations.Count == 0 &&
             ConfigMgrDisplayInfoEdit == null &&
             ExistingConfigurationConfigMgrDisplayInfoEdits.Count == 0 &&
