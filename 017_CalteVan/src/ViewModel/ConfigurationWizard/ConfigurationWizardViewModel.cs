@@ -155,6 +155,10 @@ namespace CalteVan.ViewModel.ConfigurationWizard
         private readonly Action<ConfigurationWizardCommitPlan> _commitPlan;
         private readonly Dictionary<ConfigurationWizardTarget, RightClickOptions> _draftSeedRco =
             new Dictionary<ConfigurationWizardTarget, RightClickOptions>();
+        // The name each target was last renamed to, so identities that followed an
+        // earlier rename keep following the next one.
+        private readonly Dictionary<ConfigurationWizardTarget, string> _lastRenamedNames =
+            new Dictionary<ConfigurationWizardTarget, string>();
         /// <summary>
         /// Holds every object given a change handler, so repeats are skipped and
         /// StopWatchingForChanges can detach them all.
@@ -1397,7 +1401,7 @@ namespace CalteVan.ViewModel.ConfigurationWizard
         }
 
         // A configuration's publishing identity that is empty, or still matches the
-        // configuration's own current or original name or its draft seed, merely
+        // configuration's own current, original or last renamed name or its draft seed, merely
         // follows that name rather than being an independent choice. It is treated as
         // the configuration's own name for collision checking and follows renames.
         // Never true for the Base Configuration.
@@ -1422,6 +1426,12 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             }
 
             if (string.Equals(trimmed, target.OriginalDisplayName?.Trim(), StringComparison.OrdinalIgnoreCase))
+            {
+                return true;
+            }
+
+            if (_lastRenamedNames.TryGetValue(target, out var lastCustomRenamed) &&
+                string.Equals(trimmed, lastCustomRenamed?.Trim(), StringComparison.OrdinalIgnoreCase))
             {
                 return true;
             }
@@ -1468,6 +1478,12 @@ namespace CalteVan.ViewModel.ConfigurationWizard
             }
 
             if (string.Equals(trimmed, "%OriginalName% - " + target.OriginalDisplayName?.Trim(), StringComparison.OrdinalIgnoreCase))
+            {
+                return true;
+            }
+
+            if (_lastRenamedNames.TryGetValue(target, out var lastIntuneRenamed) &&
+                string.Equals(trimmed, lastIntuneRenamed?.Trim(), StringComparison.OrdinalIgnoreCase))
             {
                 return true;
             }
@@ -2111,6 +2127,8 @@ namespace CalteVan.ViewModel.ConfigurationWizard
                     draftSeedRco.InheritIntuneNamingConvention = false;
                 }
             }
+
+            _lastRenamedNames[target] = newName;
         }
 
         private void OnWatchedCollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
