@@ -45,10 +45,10 @@ namespace CalteVan.ViewModel
                     // Find a Window that has the same native handle. Dispatcher access ok because we're on UI thread.
                     Window parentWpfWindow = null;
                     // Application.Current.Windows may only be read on the UI thread.
-                    // Application.Current is not null-checked here, so this throws when there is
-                    // no WPF Application, for example in a WinForms-hosted process. Windows that
+                    // When there is no WPF Application, for example in a WinForms-hosted process,
+                    // no window is searched and Owner stays unset. Windows that
                     // have no handle yet report IntPtr.Zero, so they never match.
-                    foreach (Window w in Application.Current.Windows)
+                    foreach (Window w in Application.Current?.Windows.OfType<Window>() ?? Enumerable.Empty<Window>())
                     {
                         var h = new WindowInteropHelper(w);
                         if (h.Handle == parentHwnd)
