@@ -288,5 +288,16 @@ namespace CalteVan.Tests
             Assert.False(fixedDates.HasSnooze);
             Assert.Null(fixedDates.AssignmentSettings.restartSettings);
         }
+
+        [Fact]
+        public void Checking_All_Users_in_the_group_picker_counts_it_once_and_hands_on_no_group()
+        {
+            var picker = new EntraIDGroupSelectorViewModel(Guid.NewGuid(), null, null, null);
+            picker.AllGroups.Single(g => g.Id == "AllUsers").IsSelected = true;
+
+            Assert.True(picker.IsAllUserSelected);
+            Assert.Equal(1, picker.SelectedCount);
+            Assert.Empty(picker.SelectedGroupsList);
+        }
     }
 }

@@ -866,24 +866,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                     }
                 }
                 
-                // Also handle special groups (All Users, All Devices)
-                var allUserItem = Items.FirstOrDefault(g => string.Equals(g.Id, "AllUsers", StringComparison.OrdinalIgnoreCase));
-                if (allUserItem != null && allUserItem.IsSelected && !_selectedGroupsCache.ContainsKey("AllUsers")) {
-                    _selectedGroupsCache["AllUsers"] = new AzureGroup { id = "AllUsers", displayName = "All Users" };
-                } else if (allUserItem == null || !allUserItem.IsSelected) {
-                    if (_selectedGroupsCache.ContainsKey("AllUsers")) {
-                        _selectedGroupsCache.Remove("AllUsers");
-                    }
-                }
-                
-                var allDevicesItem = Items.FirstOrDefault(g => string.Equals(g.Id, "AllDevices", StringComparison.OrdinalIgnoreCase));
-                if (allDevicesItem != null && allDevicesItem.IsSelected && !_selectedGroupsCache.ContainsKey("AllDevices")) {
-                    _selectedGroupsCache["AllDevices"] = new AzureGroup { id = "AllDevices", displayName = "All Devices" };
-                } else if (allDevicesItem == null || !allDevicesItem.IsSelected) {
-                    if (_selectedGroupsCache.ContainsKey("AllDevices")) {
-                        _selectedGroupsCache.Remove("AllDevices");
-                    }
-                }
+                // Special groups (All Users, All Devices) are tracked by their flags, never in the cache
+                _selectedGroupsCache.Remove("AllUsers");
+                _selectedGroupsCache.Remove("AllDevices");
                 
                 _uiLogger?.LogDebug($"Full details cache updated. Total cached: {_selectedGroupsCache.Count} groups");
             }
@@ -901,8 +886,9 @@ namespace CalteVan.ViewModel.Intune.AssignmentManager {
                     _uiLogger?.LogDebug($"OnItemPropertyChanged fired for: {item.DisplayName} ({item.Id}), IsSelected={item.IsSelected}");
                     
                     // Checking a row stores its details so the selection still exists after the
-                    // row has left the page.
-                    if (item.IsSelected) {
+                    // row has left the page. The special entries are tracked by their flags only.
+                    bool isSpecialEntry = string.Equals(item.Id, "AllUsers", StringComparison.OrdinalIgnoreCase) || string.Equals(item.Id, "AllDevices", StringComparison.OrdinalIgnoreCase);
+                    if (item.IsSelected && !isSpecialEntry) {
                         // Cache the selected group
                         if (!_selectedGroupsCache.ContainsKey(item.Id)) {
                             _selectedGroupsCache[item.Id] = new AzureGroup {
