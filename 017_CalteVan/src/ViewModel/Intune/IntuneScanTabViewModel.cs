@@ -576,6 +576,11 @@ public class IntuneScanTabViewModel : ScanTabViewModelBase
             return;
         }
 
+        if (!SaveIfNeeded())
+        {
+            return;
+        }
+
         // IsLoading is set before the try block, so the finally block always clears it and
         // re-enables the commands.
         IsLoading = true;
