@@ -315,7 +315,13 @@ namespace CalteVan.ViewModel.Intune
         public TimeSpan DeadlineTime
         {
             get => _deadlineTime;
-            set => SetProperty(ref _deadlineTime, value);
+            set
+            {
+                if (SetProperty(ref _deadlineTime, value))
+                {
+                    UpdateNavigationState();
+                }
+            }
         }
 
         public bool UseRelativeDeadline
