@@ -299,5 +299,13 @@ namespace CalteVan.Tests
             Assert.Equal(1, picker.SelectedCount);
             Assert.Empty(picker.SelectedGroupsList);
         }
+
+        [Fact]
+        public void The_return_codes_of_a_product_without_its_own_list_open_with_the_standard_codes()
+        {
+            var codes = new ReturnCodesViewModel(new Product { Name = "Reader", ReturnCodes = null });
+
+            Assert.Contains(codes.ReturnCodes, c => c.Code == 3010 && c.Type == ReturnCodeType.SoftReboot);
+        }
     }
 }

@@ -61,7 +61,7 @@ namespace CalteVan.ViewModel
             // which reads them through GetBaselineReturnCodes and UpdateManagedReturnCodes.
             SetCatalogReturnCodes(catalogReturnCodes);
             _standardReturnCodesSet = new HashSet<(int?, ReturnCodeType)>(_standardReturnCodes.Select(x => (x.Code, x.Type)));
-            _velverenDefinedReturnCodesSet = new HashSet<(int?, ReturnCodeType)>(_velverenDefinedReturnCodes.Select(x => (x.Code, x.Type)));
+            _velverenDefinedReturnCodesSet = new HashSet<(int?, ReturnCodeType)>((_velverenDefinedReturnCodes ?? Enumerable.Empty<ReturnCodeEntry>()).Select(x => (x.Code, x.Type)));
             ValidationService = validationService;
             ReturnCodes = new ObservableCollection<ReturnCodeWrapper>();
             // Subscribed before the first rows are added, so those rows also get their change
