@@ -702,10 +702,15 @@ namespace CalteVan.ViewModel.Settings.Tabs
                 if (_groupsDirty)
                 {
                     // In ungrouped mode every product becomes a one-variant group, so paging and
-                    // letter logic handle a single item type. _cachedGroups is left untouched
-                    // here, so the Notify* methods reach only groups from the last grouped build.
-                    _cachedUngroupedItems = filtered.Select(p =>
-                        (object)new ProductGroupViewModel(p.Name, new List<ProductWrapper> { p })).ToList();
+                    // letter logic handle a single item type. These groups are kept in
+                    // _cachedGroups, so the Notify* methods and variant cascades reach them too.
+                    UnsubscribeGroupHandlers();
+                    _cachedGroups = filtered.Select(p =>
+                        new ProductGroupViewModel(p.Name, new List<ProductWrapper> { p })).ToList();
+                    foreach (var group in _cachedGroups)
+                        foreach (var variant in group.Variants)
+                            variant.PropertyChanged += group.OnVariantPropertyChanged;
+                    _cachedUngroupedItems = _cachedGroups.Cast<object>().ToList();
                     // Both fields alias the same list, and callers must not mutate it.
                     _cachedGroupedItems = _cachedUngroupedItems;
                     _groupsDirty = false;
