@@ -149,6 +149,10 @@ namespace CalteVan.ViewModel.Settings.Tabs
                         CustomTree.IsVisible = false;
                         CustomTree.EmptyState.ApplyConfiguration(customResult, ConfigureConnectionCommand);
                     }
+                    else
+                    {
+                        CustomTree.IsVisible = CustomTree.IsInitialized;
+                    }
                 }
             }
 
@@ -170,6 +174,10 @@ namespace CalteVan.ViewModel.Settings.Tabs
                     {
                         WinGetTree.IsVisible = false;
                         WinGetTree.EmptyState.ApplyConfiguration(winGetResult, ConfigureConnectionCommand);
+                    }
+                    else
+                    {
+                        WinGetTree.IsVisible = WinGetTree.IsInitialized;
                     }
                 }
             }
