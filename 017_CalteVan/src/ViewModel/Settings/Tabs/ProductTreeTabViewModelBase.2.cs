@@ -156,7 +156,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             }
 
             var hideArmInX86 = await _featureManagerService.GetFeatureEnablement(FeatureFlags.HideArmInX86);
-            if (!hideArmInX86)
+            if (hideArmInX86)
             {
                 foreach (var vendor in vendors)
                 {
