@@ -73,6 +73,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // New items mean earlier match results no longer apply, so the queried state is reset
             // before reloading.
             _hasQueried = false;
+            RaisePropertyChanged(nameof(HasQueried));
             ReloadItems(managedApps ?? new List<ManagedApp>());
         }
 
@@ -86,7 +87,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
             // Build a lookup of selected ProductIds from ManagedApps
             var selectedIds = managedApps
                 .Where(a => a.ProductId.HasValue)
-                .ToDictionary(a => a.ProductId!.Value, a => a.IsSelected);
+                .GroupBy(a => a.ProductId!.Value)
+                .ToDictionary(g => g.Key, g => g.First().IsSelected);
 
             // Suppression stops each wrapper change below from publishing a
             // ScanProductSelectionChangedEvent back to the tree it came from. The finally block
@@ -156,6 +158,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         protected void MarkQueryComplete()
         {
             _hasQueried = true;
+            RaisePropertyChanged(nameof(HasQueried));
             RefreshView();
         }
 
@@ -173,6 +176,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             }
 
             _hasQueried = false;
+            RaisePropertyChanged(nameof(HasQueried));
             foreach (var wrapper in Items)
             {
                 wrapper.Count = 0;
