@@ -225,9 +225,8 @@ namespace CalteVan.ViewModel
                 // Conflicts are stored as unordered A/B pairs, so the side matching this Id picks
                 // out the other schedule.
                 var otherId = conflict.ScheduleIdA == Id ? conflict.ScheduleIdB : conflict.ScheduleIdA;
-                // This is the duration on this schedule's side of the pair, not the other's, even
-                // though it is passed as otherDuration.
-                var otherDuration = conflict.ScheduleIdA == Id ? conflict.ExpectedDurationMinutesA : conflict.ExpectedDurationMinutesB;
+                // This is the duration on the other schedule's side of the pair.
+                var otherDuration = conflict.ScheduleIdA == Id ? conflict.ExpectedDurationMinutesB : conflict.ExpectedDurationMinutesA;
                 var other = lookup == null ? null : lookup(otherId);
                 ConflictRows.Add(new ScheduleConflictRowViewModel(
                     otherId,
