@@ -442,8 +442,8 @@ namespace CalteVan.ViewModel
                 var otherId = conflict.ScheduleIdA == Id ? conflict.ScheduleIdB : conflict.ScheduleIdA;
                 var other = lookup?.Invoke(otherId);
                 var otherDuration = conflict.ScheduleIdA == Id
-                    ? conflict.ExpectedDurationMinutesA
-                    : conflict.ExpectedDurationMinutesB;
+                    ? conflict.ExpectedDurationMinutesB
+                    : conflict.ExpectedDurationMinutesA;
 
                 ConflictRows.Add(new ScheduleConflictRowViewModel(
                     otherId,
@@ -505,7 +505,7 @@ namespace CalteVan.ViewModel
             if (end <= start)
                 return day + " " + time;
 
-            var endPart = end.Date == start.Date ? end.ToString("t", culture) : end.ToString("ddd t", culture);
+            var endPart = end.Date == start.Date ? end.ToString("t", culture) : end.ToString("ddd", culture) + " " + end.ToString("t", culture);
             return day + " " + time + " - " + endPart;
         }
 
