@@ -866,6 +866,8 @@ namespace CalteVan.ViewModel
                 // Legacy single-schedule mode: keep the first SyncSchedules entry in line with
                 // the top-level fields written by ApplyTo above.
                 ApplyLegacyScheduleToFirstEntry(settings);
+                settings.SyncReportMode = SelectedSyncReportMode;
+                settings.SyncReportDailyTime = SyncReportDailyTime.TimeOfDay;
             }
         }
 
