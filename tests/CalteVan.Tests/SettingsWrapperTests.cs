@@ -131,6 +131,21 @@ namespace CalteVan.Tests
         }
 
         [Fact]
+        public void The_oauth_fields_are_required_again_when_the_existing_app_registration_is_turned_off()
+        {
+            var smtp = new SmtpSettingsModelWrapper(new SmtpSettingsModel(), new ValidationService());
+            smtp.LoadFrom(new SmtpSettingsModel { SendEmailReport = true, SmtpAuthMethod = SmtpAuthenticationMethod.OAuth2 });
+            Assert.NotEmpty(Errors(smtp, nameof(smtp.OAuthClientId)));
+
+            smtp.UseExistingAppRegistration = true;
+            Assert.Empty(Errors(smtp, nameof(smtp.OAuthClientId)));
+
+            smtp.UseExistingAppRegistration = false;
+            Assert.NotEmpty(Errors(smtp, nameof(smtp.OAuthClientId)));
+            Assert.NotEmpty(Errors(smtp, nameof(smtp.OAuthTenantId)));
+        }
+
+        [Fact]
         public void A_tenant_sign_in_edit_reaches_the_settings_only_when_assigned_back()
         {
             var tenant = new Tenant { OrganizationName = "Contoso" };

@@ -391,6 +391,15 @@ namespace CalteVan.Wrapper
                     ClearErrors(nameof(OAuthClientSecret));
                     ClearErrors(nameof(OAuthTenantId));
                     ClearErrors(nameof(OAuthCertificateThumbprint));
+                    ClearErrors(nameof(OAuthCertificateStoreName));
+                }
+                else
+                {
+                    RevalidateProperty(nameof(OAuthClientId));
+                    RevalidateProperty(nameof(OAuthClientSecret));
+                    RevalidateProperty(nameof(OAuthTenantId));
+                    RevalidateProperty(nameof(OAuthCertificateThumbprint));
+                    RevalidateProperty(nameof(OAuthCertificateStoreName));
                 }
 
                 // Notify all OAuth field enablement properties
@@ -473,7 +482,7 @@ namespace CalteVan.Wrapper
             SmtpSender = sourceModel.SmtpSender;
             SmtpServerName = sourceModel.SmtpServerName;
             SmtpUseTLS = sourceModel.SmtpUseTLS;
-            // Setting this to true clears client ID, secret, tenant and thumbprint errors. Those
+            // Setting this to true clears client ID, secret, tenant, thumbprint and store name errors. Those
             // are not rebuilt until SmtpAuthMethod and SendEmailReport revalidate below.
             UseExistingAppRegistration = sourceModel.UseExistingAppRegistration;
             UseOAuthCertificateAuth = sourceModel.UseOAuthCertificateAuth;
