@@ -50,10 +50,12 @@ namespace CalteVan.Wrapper
                 // does not refresh the view.
                 if (!ReferenceEquals(_advancedFilterViewModel, value))
                 {
+                    var hadActiveFilters = _advancedFilterViewModel?.HasActiveFilters == true;
                     _advancedFilterViewModel = value;
-                    // Refreshes only when the text or the new pane can hide rows; in every case
-                    // visibility is recomputed and bindings re-read ProductsView.
-                    if ((_advancedFilterViewModel?.HasActiveFilters == true)
+                    // Refreshes only when the text, the old pane or the new pane can hide rows; in
+                    // every case visibility is recomputed and bindings re-read ProductsView.
+                    if (hadActiveFilters
+                        || (_advancedFilterViewModel?.HasActiveFilters == true)
                         || !string.IsNullOrWhiteSpace(_filterText))
                     {
                         TryGetProductView()?.Refresh();
