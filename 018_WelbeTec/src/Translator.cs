@@ -350,7 +350,7 @@ namespace WelbeTec
                         {LocalizableString.UpdateDefaultDefer, "Aktualizaci můžete odložit až  %DeferralCount% krát."},
                         {LocalizableString.UpdateDefaultDeferByDate, "Aktualizaci můžete odložit do %DeferralDate%."},
                         {LocalizableString.UpdateDefaultAction, "Pokud před vypršením časovače neprovedete žádnou akci, aktualizace pro %ProductName% bude odložena."},
-                        {LocalizableString.UpdateDefaultClose, "Pokud před vypršením časovače neprovedete žádnou akci, aktualizace %ProductName% bude odložena."},
+                        {LocalizableString.UpdateDefaultClose, "%ProductName% se po vypršení časovače automaticky zavře, aby se mohla dokončit aktualizace."},
                         {LocalizableString.ConflictingAppsHeader, "Zasažené aplikace"},
                         {LocalizableString.CloseAllAndInstallButton, "Zavřít vše a nainstalovat"},
                         {LocalizableString.CloseAllAndUninstallButton, "Zavřít vše a odinstalovat"},
