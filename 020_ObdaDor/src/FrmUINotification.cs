@@ -49,6 +49,7 @@ namespace ObdaDor
         private string OrganizationName { get; set; } = "Your organization";
         private Process[] AllProcesses { get; set; }
         private bool exceptionLogged = false;
+        private bool settingsFileMissing = false;
         private readonly Color DARK_MODE_BACKGROUND_COLOR = Color.FromArgb(42, 40, 39);
         private readonly Color DARK_MODE_FOREGROUND_COLOR = Color.Silver;
         /// <summary>
@@ -441,6 +442,7 @@ namespace ObdaDor
             else
             {
                 UILogger.Write("Unable to find the Settings file.", UILogger.Severity.Errors);
+                settingsFileMissing = true;
                 WriteResult(NotificationResultFolder, SessionId, ErrorCode.SettingsFileMissing, "");
                 Close();
             }
@@ -984,6 +986,10 @@ namespace ObdaDor
             try
             {
                 ReadSettings(); ;
+                if (settingsFileMissing)
+                {
+                    return;
+                }
                 UILogger.Write("Settings read", UILogger.Severity.Information);
             }
             catch (Exception ex)
