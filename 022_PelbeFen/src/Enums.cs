@@ -1035,16 +1035,16 @@ namespace PelbeFen
         public enum ReturnCodeType
         {
             [Description("Success")]
-            Success = ReturnCode.Success,
+            Success = (int)ReturnCode.Success,
 
             [Description("Retry")]
-            Retry = ReturnCode.AbortOnRunningProcess,
+            Retry = (int)ReturnCode.AbortOnRunningProcess,
 
             [Description("Hard Reboot")]
             HardReboot = 1641,
 
             [Description("Soft Reboot")]
-            SoftReboot = ReturnCode.SuccessWithRebootNeeded,
+            SoftReboot = (int)ReturnCode.SuccessWithRebootNeeded,
 
             [Description("Failed")]
             Failed = 3011
