@@ -98,7 +98,7 @@ namespace AlroRex.Api.Controllers
                     ServiceLocator.Settings.PublicKey2 = HttpUtility.UrlDecode(publicKey2).Replace("%2B", "+");
                     // Base URLs are set before Save, so a failure here throws and none of the
                     // edits above are saved.
-                    await ServiceLocator.CloudProxy.SetBaseUrls(region);
+                    Task.Run(() => ServiceLocator.CloudProxy.SetBaseUrls(region)).GetAwaiter().GetResult();
                     ServiceLocator.Settings.Save();
                 }
 
@@ -154,7 +154,7 @@ namespace AlroRex.Api.Controllers
                     ServiceLocator.Settings.Reload();
                     // Disconnect runs before the fields are blanked; if it throws, the stored
                     // settings stay as they were.
-                    await _cloudProxy.Disconnect();
+                    Task.Run(() => _cloudProxy.Disconnect()).GetAwaiter().GetResult();
 
                     ServiceLocator.Settings.ConnectionName = string.Empty;
                     ServiceLocator.Settings.CustomerId = string.Empty;
