@@ -69,17 +69,19 @@ namespace AlroRex.Api.Server
 
             var config = new HttpConfiguration();
             config.MapHttpAttributeRoutes();
-            // The three {controller}/{id} templates have the same shape, so the first one matches
-            // any such URL. The id then binds under the name customerId, and actions taking
-            // another parameter name get nothing from the path.
+            // The three {controller}/{id} templates have the same shape, so controller constraints
+            // keep the product selections and supported products URLs on their own routes, where
+            // the id binds under the parameter name those actions take.
             config.Routes.MapHttpRoute(
                 name: "CloudConnection",
                 routeTemplate: "api/{controller}/{customerId}",
-                defaults: new { controller = "CloudConnection", customerId = RouteParameter.Optional });
+                defaults: new { controller = "CloudConnection", customerId = RouteParameter.Optional },
+                constraints: new { controller = "(?!ProductSelections$|SupportedProducts$).*" });
             config.Routes.MapHttpRoute(
                 name: "ProductSelections",
                 routeTemplate: "api/{controller}/{velverenTenantId}",
-                defaults: new { controller = "ProductSelections", velverenTenantId = RouteParameter.Optional });
+                defaults: new { controller = "ProductSelections", velverenTenantId = RouteParameter.Optional },
+                constraints: new { controller = "ProductSelections" });
             config.Routes.MapHttpRoute(
                 name: "SupportedProducts",
                 routeTemplate: "api/{controller}/{productId}",
