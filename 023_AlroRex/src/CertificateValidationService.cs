@@ -91,7 +91,7 @@ namespace AlroRex
                     return false;
                 }
 
-                if (cacheKey != null)
+                if (cacheKey != null && !hasValidCachedChain)
                 {
                     _validChainExpiryByThumbprint[cacheKey] = DateTime.UtcNow.Add(_chainValidationCacheTtl);
                 }
