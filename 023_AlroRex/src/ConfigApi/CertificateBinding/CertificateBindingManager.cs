@@ -147,7 +147,8 @@ public class CertificateBindingManager
                 // Matches the exact padded label netsh prints, so a change in netsh spacing or a
                 // localized label makes this return false. Only the exact ip:port pair matches, so
                 // a binding on a specific address is not found when asking about 0.0.0.0.
-                return output.Contains(portLine);
+                return output.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries)
+                    .Any(l => l.Trim() == portLine);
             }
         }
         catch (Exception ex)
@@ -216,7 +217,7 @@ public class CertificateBindingManager
                 {
                     // Sets a flag and takes the first Certificate Hash line after it, which relies
                     // on netsh printing the hash after the IP:port line within the same block.
-                    if (line.Contains(portLine))
+                    if (line.Trim() == portLine)
                     {
                         foundBinding = true;
                     }
@@ -265,14 +266,6 @@ public class CertificateBindingManager
                 {
                     // Different certificate is bound - unbind first
                     this._logger?.LogDebug($"Different certificate is bound to {ipAddress}:{port}. Unbinding first.");
-                    // http.sys refuses to add a second binding on the same ip:port, so the old one
-                    // is removed first. It stays removed if any later check or the add itself
-                    // fails.
-                    var unbindResult = UnbindCertificate(port, ipAddress);
-                    if (!unbindResult.Success)
-                    {
-                        return unbindResult;
-                    }
                 }
             }
 
@@ -302,6 +295,17 @@ public class CertificateBindingManager
                 return CertificateBindingOperationResult.FailureResult(
                     CertificateBindingResult.BindingFailed,
                     "Invalid IP address for certificate binding");
+            }
+
+            if (exists)
+            {
+                // http.sys refuses to add a second binding on the same ip:port, so the old one
+                // is removed first. It stays removed if the add itself fails.
+                var unbindResult = UnbindCertificate(port, ipAddress);
+                if (!unbindResult.Success)
+                {
+                    return unbindResult;
+                }
             }
 
             // Bind using netsh
