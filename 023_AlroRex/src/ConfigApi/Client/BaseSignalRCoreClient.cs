@@ -65,6 +65,7 @@ namespace AlroRex.ConfigApi.Client
         private CancellationTokenSource _periodicCheckCts;
         private CancellationTokenSource _negotiateCts;
         private NegotiateResponse _currentNegotiateResponse;
+        private CancellationToken _stoppingToken;
 
         // SignalR connection management
         private readonly object _connectionLock = new object();
@@ -148,6 +149,7 @@ namespace AlroRex.ConfigApi.Client
 
             // Linked CTS allows a full reconnect to stop and replace the
             // current negotiation without tearing down the whole background service
+            _stoppingToken = stoppingToken;
             _negotiateCts = CancellationTokenSource.CreateLinkedTokenSource(stoppingToken);
             // Awaited, so the wait loop below starts only once the first connection succeeds or
             // shutdown cancels negotiation.
@@ -682,12 +684,14 @@ namespace AlroRex.ConfigApi.Client
 
             // Cancel current negotiate and periodic check
             _negotiateCts?.Cancel();
-            // The fields are not nulled, so StopAsync may cancel and dispose these same sources
-            // again later.
+            // The negotiation source is replaced below and the periodic check field is cleared,
+            // so StopAsync never cancels a disposed source.
             _negotiateCts?.Dispose();
 
             _periodicCheckCts?.Cancel();
             _periodicCheckCts?.Dispose();
+            _periodicCheckCts = null;
+            _periodicConnectionCheckTask = null;
 
             // Dispose old connection
             HubConnection oldConnection;
@@ -713,7 +717,7 @@ namespace AlroRex.ConfigApi.Client
             }
 
             // Start new negotiation with fresh URL and token
-            _negotiateCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken);
+            _negotiateCts = CancellationTokenSource.CreateLinkedTokenSource(_stoppingToken);
             await RunNegotiationAsync(_negotiateCts.Token).ConfigureAwait(false);
         }
 
