@@ -1,6 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using System.Threading;
 using System.Threading.Tasks;
 using AlroRex.ConfigApi.Client;
 using AlroRex.ConfigApi.DTOs;
@@ -44,6 +48,22 @@ namespace AlroRex.Tests
             Enabled = enabled,
             Recurrence = new SyncScheduleModel { ScheduleType = SyncScheduleType.Hourly, HourlyInterval = hours }
         };
+
+        /// <summary>Answers every request with the plain error page that a server in trouble sends.</summary>
+        private sealed class ErrorPage : HttpMessageHandler
+        {
+            protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken) =>
+                Task.FromResult(new HttpResponseMessage(HttpStatusCode.ServiceUnavailable) { Content = new StringContent("<html><body>Service Unavailable</body></html>", Encoding.UTF8, "text/html") });
+        }
+
+        [Fact]
+        public async Task A_certificate_export_answered_with_an_error_page_fails_with_its_status_code()
+        {
+            var client = new CertificateClient(new HttpClient(new ErrorPage()) { BaseAddress = new Uri("http://127.0.0.1:1/") }, null, new TestLoggerFactory());
+            var result = await client.ExportCertificateAsync(new CertificateExportRequestDto { Thumbprint = "AB" });
+
+            Assert.Equal((false, "Export failed with status code: ServiceUnavailable"), (result.Success, result.ErrorMessage));
+        }
 
         [Fact]
         public void Schedule_occurrences_follow_the_interval_and_skip_inactive_entries()

@@ -156,13 +156,21 @@ namespace AlroRex.ConfigApi.Client
                     var responseString = await response.Content.ReadAsStringAsync().ConfigureAwait(false);
                     // The body is parsed before the status check so error responses that carry a
                     // CertificateExportResultDto keep their own message.
-                    var result = Newtonsoft.Json.JsonConvert.DeserializeObject<CertificateExportResultDto>(responseString);
+                    CertificateExportResultDto result;
+                    try
+                    {
+                        result = Newtonsoft.Json.JsonConvert.DeserializeObject<CertificateExportResultDto>(responseString);
+                    }
+                    catch (Newtonsoft.Json.JsonException) when (!response.IsSuccessStatusCode)
+                    {
+                        result = null;
+                    }
                     if (response.IsSuccessStatusCode)
                     {
                         return result;
                     }
                     // A failed export still deserializes the body first, so a server-sent error
-                    // DTO is returned as is; only an empty or null body falls back to a generic
+                    // DTO is returned as is; only an empty, null or unparseable body falls back to a generic
                     // failure carrying the status code.
                     return result ?? new CertificateExportResultDto { Success = false, ErrorMessage = $"Export failed with status code: {response.StatusCode}"};
                 },
