@@ -125,9 +125,11 @@ namespace AlroRex.ConfigApi.Client
             {
                 if (current is WebException webException)
                 {
+                    if (webException.Status == WebExceptionStatus.TrustFailure)
+                        return false;
+
                     if (webException.Status == WebExceptionStatus.SendFailure ||
-                        webException.Status == WebExceptionStatus.SecureChannelFailure ||
-                        webException.Status == WebExceptionStatus.TrustFailure)
+                        webException.Status == WebExceptionStatus.SecureChannelFailure)
                         return true;
 
                     if (webException.Message.IndexOf("unexpected error occurred on a send", StringComparison.OrdinalIgnoreCase) >= 0)
@@ -135,7 +137,7 @@ namespace AlroRex.ConfigApi.Client
                 }
 
                 if (current is AuthenticationException)
-                    return true;
+                    return current.Message.IndexOf("certificate", StringComparison.OrdinalIgnoreCase) < 0;
 
                 if (current is IOException && current.Message.IndexOf("handshake", StringComparison.OrdinalIgnoreCase) >= 0)
                     return true;
