@@ -206,6 +206,8 @@ namespace AlroRex.Tests
                 var updateDevices = await client.GetCachedDeviceInstancesAsync(tenant.Id, "Bar Tool", ProductType.IntuneUpdate);
                 Assert.Equal(new[] { "DEV1 3.1", "DEV3 3.2" }, updateDevices.Select(d => $"{d.DeviceName} {d.ApplicationVersion}").OrderBy(d => d));
                 Assert.Empty(await client.GetCachedDeviceInstancesAsync(tenant.Id, "Bar Tool"));
+                // A tenant id that the settings don't hold can't be connected, so its scan fails instead of answering.
+                await Assert.ThrowsAsync<InvalidOperationException>(() => client.GetDetectedApps(Guid.NewGuid(), false, ProductType.IntuneApp));
             }
             finally
             {

@@ -274,8 +274,16 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 // Runs the report wrapper only to connect the report repository to the tenant
                 // before the query. The returned result value is not used.
+                var connected = false;
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                    Ok(), "while getting all supported apps with detection status.").ConfigureAwait(false);
+                {
+                    connected = true;
+                    return Ok();
+                }, "while getting all supported apps with detection status.").ConfigureAwait(false);
+                if (!connected)
+                {
+                    throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting all supported apps with detection status.");
+                }
                 // tenantId and productType are captured by the closure and read when the job runs,
                 // not when the request arrives.
                 var apps = await _intuneReportRepository.GetAllSupportedAppsWithDetectionStatus(tenantId, productType).ConfigureAwait(false);
@@ -537,8 +545,16 @@ namespace AlroRex.ConfigApi.Controllers
             // repository has been connected.
             var jobId = _jobManager.Enqueue(async (ct) =>
             {
+                var connected = false;
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                    Ok(), "while getting app install status.").ConfigureAwait(false);
+                {
+                    connected = true;
+                    return Ok();
+                }, "while getting app install status.").ConfigureAwait(false);
+                if (!connected)
+                {
+                    throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting app install status.");
+                }
                 // tenantName and useCache are passed through unchanged. An empty tenantName is the
                 // default when the query string omits it.
                 var statusItems = await _intuneReportRepository.GetAppInstallStatus(useCache, tenantName).ConfigureAwait(false);
@@ -708,8 +724,16 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 // Connects the report repository first. The query itself uses useCache, tenantId
                 // and productType, and nothing else from the request.
+                var connected = false;
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                    Ok(), "while getting detected apps.").ConfigureAwait(false);
+                {
+                    connected = true;
+                    return Ok();
+                }, "while getting detected apps.").ConfigureAwait(false);
+                if (!connected)
+                {
+                    throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting detected apps.");
+                }
                 var detectedApps = await _intuneReportRepository.GetDetectedApps(useCache, tenantId, productType).ConfigureAwait(false);
                 return detectedApps;
             });
