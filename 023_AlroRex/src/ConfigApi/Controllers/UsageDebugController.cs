@@ -52,7 +52,7 @@ namespace AlroRex.ConfigApi.Controllers
         /// dates and the obfuscated caller and machine names.
         /// </summary>
         [HttpPost]
-        [AllowAnonymous]
+        [Authorize]
         [Route("api/usagedebug/usage-data")]
         public async Task<IHttpActionResult> SendUsageDataAsync()
         {
@@ -82,7 +82,7 @@ namespace AlroRex.ConfigApi.Controllers
         /// Sends the post-sync configuration telemetry built from the current settings.
         /// </summary>
         [HttpPost]
-        [AllowAnonymous]
+        [Authorize]
         [Route("api/usagedebug/post-sync")]
         public async Task<IHttpActionResult> SendPostSyncTelemetryAsync()
         {
@@ -103,7 +103,7 @@ namespace AlroRex.ConfigApi.Controllers
         /// counts are fixed sample values.
         /// </summary>
         [HttpPost]
-        [AllowAnonymous]
+        [Authorize]
         [Route("api/usagedebug/environment")]
         public async Task<IHttpActionResult> SendEnvironmentTelemetryAsync()
         {
@@ -172,7 +172,7 @@ namespace AlroRex.ConfigApi.Controllers
         /// Sends a remote UI opened event for the current caller and this machine.
         /// </summary>
         [HttpPost]
-        [AllowAnonymous]
+        [Authorize]
         [Route("api/usagedebug/remote-ui")]
         public async Task<IHttpActionResult> SendRemoteUiTelemetryAsync()
         {
@@ -197,7 +197,7 @@ namespace AlroRex.ConfigApi.Controllers
         /// Sends the heartbeat: just the publisher uuid and the time of sending.
         /// </summary>
         [HttpPost]
-        [AllowAnonymous]
+        [Authorize]
         [Route("api/usagedebug/heartbeat")]
         public async Task<IHttpActionResult> SendHeartbeatAsync()
         {
