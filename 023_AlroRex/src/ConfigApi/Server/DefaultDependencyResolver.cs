@@ -12,16 +12,23 @@ namespace AlroRex.ConfigApi.Server
     public class DefaultDependencyResolver : IDependencyResolver
     {
         private readonly IServiceProvider _serviceProvider;
+        private readonly IServiceScope _scope;
 
         public DefaultDependencyResolver(IServiceProvider serviceProvider)
         {
             _serviceProvider = serviceProvider;
         }
 
+        private DefaultDependencyResolver(IServiceScope scope)
+            : this(scope.ServiceProvider)
+        {
+            _scope = scope;
+        }
+
         public IDependencyScope BeginScope()
         {
             // Create a new scope for each Web API request
-            return new DefaultDependencyResolver(_serviceProvider.CreateScope().ServiceProvider);
+            return new DefaultDependencyResolver(_serviceProvider.CreateScope());
         }
 
         public object GetService(Type serviceType)
@@ -38,6 +45,10 @@ namespace AlroRex.ConfigApi.Server
 
         public void Dispose()
         {
+            if (_scope != null)
+            {
+                _scope.Dispose();
+            }
         }
     }
 }
