@@ -40,6 +40,17 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public async Task Updating_an_application_leaves_a_stored_one_whose_model_name_only_begins_with_its_own()
+        {
+            var db = new AppMigrationDbHelper(new TestLoggerFactory());
+            string ten = "ScopeId_" + Guid.NewGuid().ToString("N") + "/Application_10", one = ten.Substring(0, ten.Length - 1);
+            await db.AddApplicationAsync(new CMApplication { ModelName = ten, Id = new CMAppObjectId(ten + "/1"), Manufacturer = "Contoso" });
+            await db.UpdateApplicationAsync(new CMApplication { ModelName = one, Id = new CMAppObjectId(one + "/1"), Manufacturer = "Fabrikam" });
+
+            Assert.Equal("Contoso", (await db.GetApplicationAsync(ten)).Manufacturer);
+        }
+
+        [Fact]
         public async Task TheStoredContentOfTheDeploymentTypeIsUploadedAndFailuresAreRetriedUntilTheFinalAttempt()
         {
             var loggers = new TestLoggerFactory();

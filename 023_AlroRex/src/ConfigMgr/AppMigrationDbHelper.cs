@@ -550,10 +550,9 @@ namespace AlroRex.ConfigMgr
                     {
                         var collection = db.GetCollection<CMApplication>("CMApplications");
                         var modelName = application.ModelName;
-                        // This is a prefix match, so the first document whose ModelName starts
-                        // with this value is the one replaced. The replacement is stored under the
-                        // found document's ModelName.
-                        var existingApp = collection.FindOne(x => x.ModelName.StartsWith(modelName));
+                        // The document whose ModelName equals this value is the one replaced.
+                        // The replacement is stored under the found document's ModelName.
+                        var existingApp = collection.FindOne(x => x.ModelName == modelName);
 
                         // If nothing matches, the update does nothing and nothing is inserted.
                         if (existingApp != null)
