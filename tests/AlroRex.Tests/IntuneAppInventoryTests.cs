@@ -60,7 +60,7 @@ namespace AlroRex.Tests
             public IDownloader CreateInstance() => null;
         }
 
-        private static int FreePort()
+        internal static int FreePort()
         {
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();

@@ -8,6 +8,9 @@ using AlroRex.Services.Interfaces;
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Net;
+using System.Net.Http;
+using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using TordeNia.ConfigMgr;
@@ -37,6 +40,48 @@ namespace AlroRex.Tests
             public void ClearToken() { }
             public void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto) { }
             public void SetBaseUri(string baseUrl) { }
+        }
+
+        [Fact]
+        public async Task Package_content_sync_follows_only_the_links_below_the_content_folder()
+        {
+            int port = IntuneAppInventoryTests.FreePort();
+            var listener = new HttpListener();
+            listener.Prefixes.Add($"http://127.0.0.1:{port}/");
+            listener.Start();
+            // Answers as a distribution point's listing does: the content folder links up to its parent, whose listing links back down.
+            _ = Task.Run(async () =>
+            {
+                while (listener.IsListening)
+                {
+                    var context = await listener.GetContextAsync();
+                    string path = Uri.UnescapeDataString(context.Request.Url.AbsolutePath);
+                    string body = path.EndsWith(".INI") ? "[Packages]\r\nABC00001=\r\n" : path.EndsWith(".msi") ? "msi"
+                        : path == "/SMS_DP_SMSPKG$/" ? "<a href=\"/SMS_DP_SMSPKG$/ABC00001/\">ABC00001</a>"
+                        : "<a href=\"/SMS_DP_SMSPKG$/\">[To Parent Directory]</a><a href=\"/SMS_DP_SMSPKG$/ABC00001/setup.msi\">setup.msi</a>";
+                    byte[] bytes = Encoding.UTF8.GetBytes(body);
+                    context.Response.ContentType = path.EndsWith(".msi") ? "application/octet-stream" : "text/html";
+                    context.Response.ContentLength64 = bytes.Length;
+                    if (context.Request.HttpMethod != "HEAD")
+                        await context.Response.OutputStream.WriteAsync(bytes, 0, bytes.Length);
+                    context.Response.Close();
+                }
+            });
+            string destination = Path.Combine(Path.GetTempPath(), "dp-" + Guid.NewGuid().ToString("N"));
+            try
+            {
+                var downloader = new ConfigMgrContentDownloader(new HttpClient(), new TestLoggerFactory());
+                downloader.Configure(new DistributionPointSettings("127.0.0.1") { Port = port });
+                var sync = downloader.SyncPackageAsync("ABC00001", destination);
+                Assert.Same(sync, await Task.WhenAny(sync, Task.Delay(TimeSpan.FromSeconds(30))));
+                await sync;
+                Assert.Equal("msi", File.ReadAllText(Path.Combine(destination, "ABC00001", "setup.msi")));
+            }
+            finally
+            {
+                listener.Stop();
+                if (Directory.Exists(destination)) Directory.Delete(destination, true);
+            }
         }
 
         [Fact]

@@ -271,8 +271,8 @@ namespace AlroRex.ConfigMgr
         }
 
         /// <summary>
-        /// Visits the tree depth first with no record of pages already seen, so a listing that
-        /// links back up past "." or ".." would recurse without end.
+        /// Visits the tree depth first and follows only links below the current folder, so a
+        /// listing that links back up is not revisited.
         /// </summary>
         private async Task TraverseAsync(Uri current, IDictionary<Uri, long> manifest, CancellationToken token)
         {
@@ -307,8 +307,8 @@ namespace AlroRex.ConfigMgr
                     foreach (Match match in LinkRegex.Matches(content))
                     {
                         var href = match.Groups["href"].Value;
-                        // Only the literal "." and ".." are skipped; other parent links such as
-                        // "../" are followed.
+                        // Only the literal "." and ".." are skipped here; other parent links such as
+                        // "../" are dropped by the check below.
                         if (href == "." || href == "..")
                         {
                             continue;
@@ -333,6 +333,13 @@ namespace AlroRex.ConfigMgr
                             }
                             next = builder.Uri;
                             _logger.LogDebug($"[ConfigMgrContentDownloader] Normalized scheme for '{href}' to match parent: '{next}'");
+                        }
+
+                        // Only links strictly below the current folder are followed.
+                        var currentPrefix = EnsureDirectoryUri(current).AbsoluteUri;
+                        if (next.AbsoluteUri.Length <= currentPrefix.Length || !next.AbsoluteUri.StartsWith(currentPrefix, StringComparison.OrdinalIgnoreCase))
+                        {
+                            continue;
                         }
 
                         await TraverseAsync(next, manifest, token).ConfigureAwait(false);
