@@ -239,8 +239,10 @@ namespace AlroRex.ConfigMgr
                     }
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                Logger.WriteException("while getting Windows supported platforms", ex, Logger.Severity.Errors);
+                throw;
             }
 
             return supportedPlatforms;
@@ -349,8 +351,10 @@ namespace AlroRex.ConfigMgr
                     }
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                Logger.WriteException("while getting Windows 10 supported platforms", ex, Logger.Severity.Errors);
+                throw;
             }
 
             return supportedPlatforms;
