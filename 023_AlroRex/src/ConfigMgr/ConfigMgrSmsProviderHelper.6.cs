@@ -423,7 +423,7 @@ public partial class ConfigMgrSmsProviderHelper
             catch (Exception ex)
             {
                 Logger.WriteException(
-                    $@"while distributing package to {server["Name"].StringValue}", ex);
+                    $@"while distributing package to {server["ServerName"].StringValue}", ex);
             }
         }
 
