@@ -23,8 +23,11 @@ namespace AlroRex.Events
         public IDisposable Subscribe<TEvent>(Action<TEvent> eventHandler)
         {
             // The bag is made on first subscribe and never removed, even when it later empties.
-            var eventHandlerBag = _eventHandlers.GetOrAdd(typeof(TEvent), type => new ConcurrentBag<Delegate>());
-            eventHandlerBag.Add(eventHandler);
+            lock (_eventHandlers)
+            {
+                var eventHandlerBag = _eventHandlers.GetOrAdd(typeof(TEvent), type => new ConcurrentBag<Delegate>());
+                eventHandlerBag.Add(eventHandler);
+            }
             _logger?.LogDebug($"Subscribed to event of type {typeof(TEvent).Name}");
 
             // Disposing the returned object removes this one handler registration.
@@ -83,6 +86,7 @@ namespace AlroRex.Events
             public void Dispose()
             {
                 // The bag cannot remove a single item, so a copy without this handler replaces it.
+                lock (_eventHandlers)
                 if (_eventHandlers.TryGetValue(typeof(TEvent), out var eventHandlerBag))
                 {
                     // remove the event handler by creating a new collection
@@ -102,7 +106,7 @@ namespace AlroRex.Events
                         newEventHandlerBag.Add(argument);
                     }
 
-                    // Copy and replace is not atomic, so a Subscribe racing with this can be lost.
+                    // Copy and replace run under the same lock as Subscribe, so no change is lost.
                     _eventHandlers[typeof(TEvent)] = newEventHandlerBag;
 
                     _logger?.LogDebug($"Unsubscribed from event of type {typeof(TEvent).Name}");
