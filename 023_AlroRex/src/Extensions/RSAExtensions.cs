@@ -33,7 +33,7 @@ namespace AlroRex.Extensions
                 case RSACng cngKey:
                     var cng = CngKey.Import(
                         cspBlob,
-                        CngKeyBlobFormat.GenericPublicBlob);
+                        new CngKeyBlobFormat("CAPIPUBLICBLOB"));
                     // The caller's RSACng keeps its own key handle, so the blob is loaded into a
                     // separate key and only its public parameters are copied across.
                     var parameters = new RSACng(cng).ExportParameters(
