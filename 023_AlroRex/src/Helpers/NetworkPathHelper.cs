@@ -250,9 +250,9 @@ public static class NetworkPathHelper
 
     /// <summary>
     /// Queries every successively shorter prefix of the UNC path against
-    /// NetDfsGetClientInfo (the first hit wins). The queried entry's storage
-    /// targets are rebuilt from the queried suffix, so the path's subfolder
-    /// is preserved.
+    /// NetDfsGetClientInfo (the first hit wins). The returned entry's storage
+    /// targets are rebuilt from the suffix past that entry, so the path's
+    /// subfolder is preserved.
     /// </summary>
     private static IEnumerable<string> GetDfsStorageTargets(string path, VelverenLogger? logger)
     {
@@ -274,7 +274,7 @@ public static class NetworkPathHelper
 
             foreach (var storage in storages)
             {
-                var storagePath = BuildStorageTargetPath(path, candidateEntry, storage.ServerName, storage.ShareName);
+                var storagePath = BuildStorageTargetPath(path, dfsEntryPath, storage.ServerName, storage.ShareName);
                 logger?.LogDebug($"[{nameof(NetworkPathHelper)}] DFS entry [{dfsEntryPath}] for [{path}] has storage target [{storagePath}].");
                 yield return storagePath;
             }
