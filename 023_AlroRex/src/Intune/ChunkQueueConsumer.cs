@@ -112,16 +112,24 @@ namespace AlroRex.Intune
             using var byteArrayContent = new ByteArrayContent(bytes, 0, fileChunk.Length);
             using var timeoutCts = new CancellationTokenSource(TimeSpan.FromMilliseconds(NetUtil.GetUploadTimeoutValue()));
             // Cancels on either the caller's token or the per-attempt timeout. Only the caller's
-            // token counts as requested cancellation in the retry filter. The filter inspects the
-            // exception's token, not the caller's token directly, so a timeout is treated as
-            // retryable.
+            // token counts as requested cancellation in the retry filter: a timeout is rethrown
+            // below without a token, so the filter retries it.
             using var linkedCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutCts.Token);
 
             // The block id is Base64, so it is decoded here only for a readable log line. An id
             // that is not valid Base64 throws before the PUT and is not retried.
             _intuneRepositoryLogger.LogDebug($"Uploading file chunk {System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(fileChunk.Id))}");
             // Upload the chunk with timeout handling
-            var response = await _anonymousHttpClient.PutAsync(_azureStorageFile.AzureStorageUrl + "&comp=block&blockid=" + fileChunk.Id, byteArrayContent, linkedCts.Token).ConfigureAwait(false);
+            HttpResponseMessage response;
+            try
+            {
+                response = await _anonymousHttpClient.PutAsync(_azureStorageFile.AzureStorageUrl + "&comp=block&blockid=" + fileChunk.Id, byteArrayContent, linkedCts.Token).ConfigureAwait(false);
+            }
+            catch (OperationCanceledException ex) when (timeoutCts.IsCancellationRequested && !cancellationToken.IsCancellationRequested)
+            {
+                // Surfaced without a cancelled token so that the retry filter treats it as a timeout.
+                throw new TaskCanceledException("Chunk upload timed out.", ex);
+            }
             // A non-success status becomes HttpRequestException, which the policy retries.
             response.EnsureSuccessStatusCode();
         }
