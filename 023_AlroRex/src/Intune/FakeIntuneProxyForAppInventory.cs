@@ -92,7 +92,7 @@ namespace AlroRex.Intune
             if (url.StartsWith("https://graph.microsoft.com/beta/deviceManagement/detectedApps"))
             {
                 var responseBody = $"{{\"@odata.context\": \"https://graph.microsoft.com/beta/$metadata#deviceManagement/detectedApps\",\"@odata.count\": {Devices.Sum(da => da.DetectedApp.Count)},\"value\": [";
-                if (Devices.Any())
+                if (Devices.Any(dev => dev.DetectedApp.Count > 0))
                 {
                     foreach (var d in Devices)
                     {
@@ -102,8 +102,8 @@ namespace AlroRex.Intune
                         }
                     }
 
-                    // If devices exist but none has apps, no entry was written, and this strips
-                    // the "[" instead of a comma.
+                    // Only runs when at least one app entry was written, so this always strips
+                    // a comma.
                     responseBody = responseBody.Substring(0, responseBody.Length - 1); // remove last comma
                 }
 
