@@ -211,23 +211,17 @@ namespace AlroRex.Intune
             var profile = lightweightRetry ? GraphRetryPolicy.RetryProfile.Lightweight : GraphRetryPolicy.RetryProfile.Standard;
             var response = await SendWithRetryAsync(async token =>
             {
-                // ConsistencyLevel lives in the shared default headers, so each GET sets or clears
-                // it to match its own level; concurrent GETs with different levels share this one
-                // header collection.
+                // ConsistencyLevel is set on each request message, so concurrent GETs with
+                // different levels do not share one header collection. A new message is built per
+                // attempt since an HttpRequestMessage can be sent only once.
+                var request = new HttpRequestMessage(HttpMethod.Get, url);
                 if (level == ConsistencyLevel.Eventual)
                 {
-                    if (!_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                    {
-                        _httpClient.DefaultRequestHeaders.Add("ConsistencyLevel", "eventual");
-                    }
-                }
-                else if (_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                {
-                    _httpClient.DefaultRequestHeaders.Remove("ConsistencyLevel");
+                    request.Headers.Add("ConsistencyLevel", "eventual");
                 }
 
                 await RenewAuthorizationHeaderAsync().ConfigureAwait(false);
-                return await _httpClient.GetAsync(url, token).ConfigureAwait(false);
+                return await _httpClient.SendAsync(request, token).ConfigureAwait(false);
             }, DownloadTimeout, "Get", profile).ConfigureAwait(false);
 
             // Non-success responses here have either failed all retries or are not retryable, and
