@@ -32,16 +32,19 @@ namespace AlroRex.Intune
 
         public IntuneReportProvider GetProvider(TenantAuth tenantAuth, IIntuneProxy intuneProxy)
         {
-            // The pool itself is not locked, so concurrent calls for a new tenant can race on Add.
-            if (!_providerPool.ContainsKey(tenantAuth.Authority))
+            // The pool is locked, so concurrent calls for a new tenant share one provider.
+            lock (_lock)
             {
-                Logger.Write("Creating a new IntuneReportProvider for Tenant: " + tenantAuth.Authority);
-                // The proxy and base url from the first call for an authority are kept. Later
-                // calls with different values still get the existing provider.
-                _providerPool.Add(tenantAuth.Authority, new IntuneReportProvider(intuneProxy, tenantAuth.GraphBaseUrl));
+                if (!_providerPool.ContainsKey(tenantAuth.Authority))
+                {
+                    Logger.Write("Creating a new IntuneReportProvider for Tenant: " + tenantAuth.Authority);
+                    // The proxy and base url from the first call for an authority are kept. Later
+                    // calls with different values still get the existing provider.
+                    _providerPool.Add(tenantAuth.Authority, new IntuneReportProvider(intuneProxy, tenantAuth.GraphBaseUrl));
+                }
+
+                return _providerPool[tenantAuth.Authority];
             }
-            
-            return _providerPool[tenantAuth.Authority];
         }
     }
 }
