@@ -38,7 +38,7 @@ namespace AlroRex.Intune
                 var sha256 = Convert.ToBase64String(await ComputeSHA256(zipFile.FullName).ConfigureAwait(false));
                 var setupFileInfo = new FileInfo(setupFile);
                 // Use the same name as the original source file
-                var fileName = setupFileInfo.Name.Replace(setupFileInfo.Extension, string.Empty);
+                var fileName = Path.GetFileNameWithoutExtension(setupFileInfo.Name);
 
                 var intuneWinFilePath = Path.Combine(outputFolder, fileName + ".intunewin");
                 using (var intuneWinFileStream = new FileStream(intuneWinFilePath, FileMode.Create, FileAccess.ReadWrite))
