@@ -269,7 +269,7 @@ namespace AlroRex.Intune
                 get => string.IsNullOrEmpty(Value);
             }
 
-            public FilterType Type { get => FilterType.Filter; }
+            public FilterType Type { get => StringOperator is Operator.StartsWith or Operator.Equals ? FilterType.Filter : FilterType.Search; }
 
             public string Value { get; set; } = value;
 
