@@ -66,6 +66,18 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void A_cancelled_job_stays_cancelled_when_its_work_reports_a_late_result()
+        {
+            using var jobs = new AlroRex.Jobs.JobManager();
+            Guid id = jobs.Enqueue(ct => Task.FromResult<object>("done"));
+            Assert.True(jobs.TryCancel(id));
+            jobs.SetResult(id, "done");
+
+            Assert.True(jobs.TryGetJob(id, out var job));
+            Assert.Equal((AlroRex.Jobs.JobStatus.Cancelled, (object)null), (job.Status, job.Result));
+        }
+
+        [Fact]
         public void Schedule_occurrences_follow_the_interval_and_skip_inactive_entries()
         {
             var service = new SyncScheduleService(new TestLoggerFactory(), null, null, null);

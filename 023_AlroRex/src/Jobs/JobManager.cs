@@ -86,12 +86,12 @@ namespace AlroRex.Jobs
         }
 
         /// <summary>
-        /// This sets the job to Completed without checking its current status, so it can replace
-        /// Cancelled if the work finishes late.
+        /// This sets the job to Completed unless it has already been cancelled, so a late finish
+        /// does not replace Cancelled; SetError does the same for a late failure.
         /// </summary>
         public void SetResult(Guid id, object result)
         {
-            if (_jobs.TryGetValue(id, out var job))
+            if (_jobs.TryGetValue(id, out var job) && job.Status != JobStatus.Cancelled)
             {
                 job.Result = result;
                 job.Status = JobStatus.Completed;
@@ -102,7 +102,7 @@ namespace AlroRex.Jobs
 
         public void SetError(Guid id, string error)
         {
-            if (_jobs.TryGetValue(id, out var job))
+            if (_jobs.TryGetValue(id, out var job) && job.Status != JobStatus.Cancelled)
             {
                 job.Error = error;
                 job.Status = JobStatus.Failed;
