@@ -703,6 +703,8 @@ namespace AlroRex.Net
                         }
                         else if (isDeflate)
                         {
+                            // DeflateStream reads raw deflate data, so the two-byte zlib header is skipped first.
+                            compressedStream.Seek(2, SeekOrigin.Begin);
                             using (System.IO.Compression.DeflateStream decompressionStream = new System.IO.Compression.DeflateStream(compressedStream, System.IO.Compression.CompressionMode.Decompress))
                             {
                                 decompressionStream.CopyTo(decompressedStream);
