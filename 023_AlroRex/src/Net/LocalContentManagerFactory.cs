@@ -36,7 +36,8 @@ namespace AlroRex.Net
       {
         // Constructing DirectoryInfo throws on malformed paths, which sends an invalid setting to
         // the null manager instead of failing here.
-        dirInfo = new DirectoryInfo(folder);
+        if (folder != null)
+          dirInfo = new DirectoryInfo(folder);
         var ret = new LocalContentManager(_coreSettingsService, _loggerFactory); 
         ret.ConfigureLocalContentManager();
         return ret; 
