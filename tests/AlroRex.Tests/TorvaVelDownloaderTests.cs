@@ -109,6 +109,18 @@ namespace AlroRex.Tests
             }
         }
 
+        // 023's download queue: a job it can no longer queue is released as failed, not left waiting.
+        [Fact]
+        public void AJobAskedOfAStoppedDownloadManager_EndsFailed()
+        {
+            var manager = new DownloadManager(null, null, (IWebProxy)null, "agent", 1000);
+            manager.Dispose();
+
+            var job = manager.RetrieveFile(Payload(new Uri("http://localhost/setup.msi"), "stopped"));
+            job.WaitForCompletion(TimeSpan.FromSeconds(5));
+            Assert.False(job.Result.IsSuccessful);
+        }
+
         [Fact]
         public void Proxy_FollowsTheProxyMethod()
         {

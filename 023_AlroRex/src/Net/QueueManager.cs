@@ -77,6 +77,11 @@ namespace AlroRex.Net
         catch (System.Exception ex)
         {
           _logger?.LogException("while assigning a downloadJob to a FileRetriever", ex);
+          downloadJob.Result.IsSuccessful = false;
+          downloadJob.Result.Cause = DownloadResult.Causes.Other;
+          downloadJob.Result.ErrorMessage = $"The download job could not be queued: {ex.Message}";
+          _processingJobs.TryRemove(downloadJob.Id, out DownloadJob removedJob);
+          downloadJob.Signal();
           
         }
       }
