@@ -14,5 +14,17 @@ namespace AlroRex.Tests
             Assert.Equal("Release notes", new MarkdownLink("Release notes", " ", slack).ToString());
             Assert.Equal("• ~_line one\\nline two_~", new MarkdownString("line one\r\nline two", slack, isItalic: true, isStrikeThrough: true, isBulletedList: true).ToString());
         }
+
+        [Fact]
+        public void TeamsRateLimit_DelaysOnceAWindowHoldsItsMaximum()
+        {
+            var teams = new AlroRex.Notifications.Helpers.RateLimitEnforcerFactory(PelbeFen.Enums.MessagingSystem.MSTeams).GetInstance();
+            var t0 = new System.DateTime(2026, 1, 1, 10, 0, 0);
+            for (int i = 0; i < 3; i++)
+                teams.MessageSent(t0);
+            Assert.Equal(System.TimeSpan.Zero, teams.GetDelay(t0.AddMilliseconds(700)));
+            teams.MessageSent(t0);
+            Assert.Equal(System.TimeSpan.FromMilliseconds(300), teams.GetDelay(t0.AddMilliseconds(700)));
+        }
     }
 }

@@ -34,7 +34,7 @@ namespace AlroRex.Notifications.Helpers
 
         public TimeSpan GetDelay(DateTime time)
         {
-            // No delay unless some window's count already exceeds its limit.
+            // No delay unless some window's count already reaches its limit.
             var reachedThreshold = GetReachedThreshold(time);
             if (reachedThreshold == null)
                 return TimeSpan.Zero;
@@ -124,9 +124,9 @@ namespace AlroRex.Notifications.Helpers
                     }
                 }
 
-                // Strictly greater, so exactly the maximum count in the window does not trigger a
+                // Greater or equal, so exactly the maximum count in the window already triggers a
                 // delay.
-                if (reachedCount > threshold.MaxAllowedRequests)
+                if (reachedCount >= threshold.MaxAllowedRequests)
                 {
                     _logger?.LogWarning($"Threshold {threshold.Period} has been hit.");
                     return threshold;
