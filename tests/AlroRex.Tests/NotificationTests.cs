@@ -26,5 +26,15 @@ namespace AlroRex.Tests
             teams.MessageSent(t0);
             Assert.Equal(System.TimeSpan.FromMilliseconds(300), teams.GetDelay(t0.AddMilliseconds(700)));
         }
+
+        [Fact]
+        public void IntuneAssignments_ListAllUsersTargetsThatHaveNoGroupName()
+        {
+            var notification = new Notification(PelbeFen.Enums.TaskKind.IntuneAppCreationWithOnlineContent);
+            notification.IntuneAssignments.Add(new Notification.IntuneAssignment(null, "required", default, TordeNia.Intune.deviceAndAppManagementAssignmentTarget.GroupType.AllUsers));
+            notification.IntuneAssignments.Add(new Notification.IntuneAssignment("Pilot", "required"));
+
+            Assert.Equal("Required: All Users, Pilot", notification.GetTextFormatedIntuneAssignments(PelbeFen.Enums.MessagingSystem.MSTeams));
+        }
     }
 }

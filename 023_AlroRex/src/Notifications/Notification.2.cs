@@ -332,11 +332,13 @@ public class Notification : Model<Notification>, IComparable
 
         var sections = new List<string>();
 
-        // Assignments with a blank GroupName are dropped before labeling, including All Users or
-        // All Devices targets that have no group name. A null intent is grouped with the empty
+        // Assignments with a blank GroupName are dropped before labeling, except All Users or
+        // All Devices targets, which need no group name. A null intent is grouped with the empty
         // intent, and groups are ordered by intent ignoring case.
         foreach (var intentGroup in IntuneAssignments
-            .Where(a => !string.IsNullOrWhiteSpace(a.GroupName))
+            .Where(a => !string.IsNullOrWhiteSpace(a.GroupName)
+                || a.Mode == deviceAndAppManagementAssignmentTarget.GroupType.AllUsers
+                || a.Mode == deviceAndAppManagementAssignmentTarget.GroupType.AllDevices)
             .GroupBy(a => a.Intent ?? string.Empty)
             .OrderBy(g => g.Key, StringComparer.OrdinalIgnoreCase))
         {
