@@ -56,11 +56,29 @@ namespace AlroRex.Notifications
                     continue;
                 }
             }
+
+            try
+            {
+                Task.WaitAll(_senderTasks.ToArray());
+            }
+            catch (AggregateException ex)
+            {
+                _logger?.LogException("waiting for NotificationSender tasks", ex);
+            }
+
+            _senderTasks.Clear();
+
+            foreach (var sender in _senders.Values)
+            {
+                sender?.Dispose();
+            }
+
+            _senders.Clear();
         }
 
         /// <summary>
         /// Completes every queue before disposing the senders so their Take loops leave through the
-        /// CompleteAdding path; the tasks in _senderTasks are not awaited.
+        /// CompleteAdding path; CancelAll waits for the tasks in _senderTasks before disposing.
         /// </summary>
         public void Dispose()
         {
@@ -72,13 +90,6 @@ namespace AlroRex.Notifications
             {
                 // ignored
             }
-
-            foreach (var sender in _senders.Values)
-            {
-                sender?.Dispose();
-            }
-
-            _senders.Clear();
         }
 
         /// <summary>
