@@ -49,11 +49,15 @@ namespace AlroRex.Notifications
 
                 if (section.Text != null && !string.IsNullOrEmpty(section.Text.Text))
                 {
-                    // The comma between the title and text objects is written only when a title
-                    // object was written before it.
+                    // When a title object was written before it, the text is joined onto that
+                    // object's string, since "text" holds a single object.
                     if (section.Title != null && !string.IsNullOrEmpty(section.Title.Text))
-                        sb.Append(",");
-                    sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": \"{0}\"}}", section.Text));
+                    {
+                        sb.Length -= 2;
+                        sb.Append(string.Format("\\n{0}\"}}", section.Text));
+                    }
+                    else
+                        sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": \"{0}\"}}", section.Text));
                 }
                     
             }
