@@ -38,7 +38,7 @@ namespace AlroRex.Notifications
                 textPart = string.Format("\"text\": {0}", JsonConvert.ToString(Convert.ToString(Text)));
             }
 
-            var message = "{" + contextPart + "," + typePart + "," + titlePart + "," + textPart;
+            var message = "{" + contextPart + "," + typePart + "," + titlePart + (string.IsNullOrEmpty(textPart) ? string.Empty : ("," + textPart));
 
             // Add Sections
             var sectionsPart = string.Empty;
