@@ -1,4 +1,5 @@
 using AlroRex.Notifications;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace AlroRex.Tests
@@ -35,6 +36,20 @@ namespace AlroRex.Tests
             notification.IntuneAssignments.Add(new Notification.IntuneAssignment("Pilot", "required"));
 
             Assert.Equal("Required: All Users, Pilot", notification.GetTextFormatedIntuneAssignments(PelbeFen.Enums.MessagingSystem.MSTeams));
+        }
+
+        [Fact]
+        public void TeamsCard_WithoutTextAndWithAFactsOnlySection_IsValidJson()
+        {
+            var message = new TeamsMessage { Title = "Sync done" };
+            var section = new Section(null, null, new TeamsSectionConverterStrategy());
+            section.Facts.Add(new Fact("Version:", new MarkdownString("1.2", new TeamsMrkdwnConverterStrategy()), new TeamsFactConverterStrategy()));
+            message.Sections.Add(section);
+
+            var json = JObject.Parse(message.ToString());
+
+            Assert.Null(json["text"]);
+            Assert.Equal("1.2", (string)json["sections"][0]["facts"][0]["value"]);
         }
     }
 }

@@ -38,7 +38,7 @@ namespace AlroRex.Notifications
                 messageBody += "]";
             }
 
-            var section_text = "{" + start + "," + title + "," + text + messageBody + "}";
+            var section_text = "{" + start + (title.Length > 0 ? "," + title : string.Empty) + (text.Length > 0 ? "," + text : string.Empty) + messageBody + "}";
 
             return section_text;
         }
