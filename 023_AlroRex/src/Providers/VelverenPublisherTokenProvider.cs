@@ -63,9 +63,9 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
         _usersService = velverenUsersService;
         _logger = loggerFactory(GetType().Name);
 
-        // Retries any exception up to MAX_TRANSIENT_RETRIES times, for four attempts in all. Each
-        // "connection not found" 404 seen on a retry also bumps the consecutive counter, so one
-        // burst can push the count above one.
+        // Retries any exception up to MAX_TRANSIENT_RETRIES times, for four attempts in all. A
+        // "connection not found" 404 seen on a retry is only logged here; the consecutive counter
+        // is bumped once per burst, after the last attempt.
         _tokenAcquisitionRetryPolicy = Policy.Handle<Exception>().RetryAsync(
             MAX_TRANSIENT_RETRIES,
             (exception, retryCount) =>
@@ -75,8 +75,7 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
                 if (exception is ApiException { StatusCode: 404 } apiException
                         && apiException.Response.Trim('"').Equals(CONNECTION_NOT_FOUND, StringComparison.InvariantCultureIgnoreCase))
                 {
-                    _consecutive404s++;
-                    _logger.LogWarning($"404 CONNECTION_NOT_FOUND on retry {retryCount} — consecutive count now {_consecutive404s}/{MAX_CONSECUTIVE_404s}.");
+                    _logger.LogWarning($"404 CONNECTION_NOT_FOUND on retry {retryCount} — consecutive count is {_consecutive404s}/{MAX_CONSECUTIVE_404s}.");
                     return;
                 }
 
@@ -189,8 +188,8 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
             }
             catch (ApiException apiException) when (apiException.StatusCode == 404 && apiException.Response.Trim('"').Equals(CONNECTION_NOT_FOUND, StringComparison.InvariantCultureIgnoreCase))
             {
-                // This is reached only when the last retry also got the 404, so one call can add
-                // several counts between the retry hook and this catch.
+                // This is reached only when the last retry also got the 404, so one call adds
+                // exactly one count here.
                 _consecutive404s++;
                 if (_consecutive404s >= MAX_CONSECUTIVE_404s)
                 {
