@@ -194,6 +194,21 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void Inbox_ignores_a_late_failure_from_a_recovered_processor_once_the_record_has_completed()
+        {
+            var repository = new InboxRepository(_loggers, PathOf("Inbox.db"));
+            var topics = new HashSet<string> { "migration" };
+            repository.Accept(new InboxRecord { Topic = "migration", EventType = "Upload", BusinessKey = "app-1", PayloadJson = "{}" });
+            string id = Assert.Single(repository.ClaimDueRecords(topics, "first", 1)).RecordId;
+            Assert.Equal(1, repository.RecoverAbandonedRecords(DateTime.UtcNow.AddMinutes(1)));
+            Assert.Single(repository.ClaimDueRecords(topics, "second", 1));
+            Assert.True(repository.MarkCompleted(id));
+
+            Assert.False(repository.MarkFailed(id, "late", DateTime.UtcNow));
+            Assert.Equal(InboxRecordStatus.Completed, repository.GetById(id).Status);
+        }
+
+        [Fact]
         public async Task Inbox_processor_completes_good_records_and_dead_letters_permanent_failures()
         {
             var repository = new InboxRepository(_loggers, PathOf("Inbox.db"));

@@ -220,8 +220,8 @@ namespace AlroRex.Repositories
 
         public bool MarkCompleted(string recordId)
         {
-            // The update is not checked against the current processor or status. A late outcome
-            // from a processor whose lease was recovered still overwrites the record.
+            // The update is checked against the status but not the current processor. A late outcome
+            // from a processor whose lease was recovered is ignored once the record has completed.
             return UpdateStatus(recordId, record =>
             {
                 record.Status         = InboxRecordStatus.Completed;
@@ -362,7 +362,7 @@ namespace AlroRex.Repositories
 
         /// <summary>
         /// This is shared by all outcome updates. It returns false and never throws for a blank id,
-        /// a missing record or a storage error.
+        /// a missing or already completed record, or a storage error.
         /// </summary>
         private bool UpdateStatus(string recordId, Action<InboxRecord> mutate)
         {
@@ -383,6 +383,12 @@ namespace AlroRex.Repositories
                     if (record == null)
                     {
                         _logger?.LogWarning($"Cannot update inbox record '{recordId}' because it no longer exists.");
+                        return false;
+                    }
+
+                    if (record.Status == InboxRecordStatus.Completed)
+                    {
+                        _logger?.LogWarning($"Ignoring outcome for inbox record '{recordId}' because it has already completed.");
                         return false;
                     }
 
