@@ -500,10 +500,9 @@ namespace AlroRex.Repositories
         {
             AppManWrapper app = GetApplicationFromPackageId(packageId);
             Application sccmApp = app.InnerAppManObject as Application;
-            // The first deployment type is cast to ScriptInstaller before the prefix check. An
-            // application without one, or with a different installer, throws even when there is no
-            // prefix.
-            ScriptInstaller sccmScript = (ScriptInstaller)sccmApp.DeploymentTypes.First().Installer;
+            // The first deployment type's installer is read as a ScriptInstaller before the prefix
+            // check. An application without one, or with a different installer, gives null.
+            ScriptInstaller sccmScript = sccmApp.DeploymentTypes.FirstOrDefault()?.Installer as ScriptInstaller;
 
             // The prefix check ignores case and the strip uses only the prefix length, so a title
             // in any case loses exactly that many characters.
