@@ -136,6 +136,12 @@ namespace AlroRex.Resiliency
 		private bool _startupRecoveryDone;
 
 		/// <summary>
+		/// True when the last pass claimed and finished records, so the loop polls again at once
+		/// instead of sleeping. Only an idle or failed pass waits out the poll interval.
+		/// </summary>
+		private bool _lastPassFoundWork;
+
+		/// <summary>
 		/// Next time the periodic per-topic health line is due. Starts due so the first log
 		/// after startup shows whether anything is already outstanding.
 		/// </summary>
@@ -221,6 +227,11 @@ namespace AlroRex.Resiliency
 					);
 				}
 
+				if (_lastPassFoundWork)
+				{
+					continue;
+				}
+
 				try
 				{
 					// The token makes shutdown interrupt the sleep instead of waiting out the full
@@ -242,6 +253,8 @@ namespace AlroRex.Resiliency
 		/// </summary>
 		internal async Task RunOnceAsync(CancellationToken cancellationToken)
 		{
+			_lastPassFoundWork = false;
+
 			// Recovery runs before claiming, so records released here can be claimed in the same
 			// pass.
 			RecoverAbandoned();
@@ -273,6 +286,8 @@ namespace AlroRex.Resiliency
 					// RecoverAbandoned() on the next start.
 					return;
 				}
+
+				_lastPassFoundWork = true;
 			}
 
 			PurgeIfDue();
