@@ -177,8 +177,8 @@ namespace AlroRex.SelfUpdater
         public static DateTime GetTimestamp(string value)
         {
             // Parsing uses the invariant culture so the result does not depend on the machine
-            // locale; the Kind is then forced to Utc without shifting the clock value.
-            var localTime = DateTime.Parse(value, CultureInfo.InvariantCulture);
+            // locale; the value is kept in UTC, or converted to UTC when it carries a zone.
+            var localTime = DateTime.Parse(value, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
             return DateTime.SpecifyKind(localTime, DateTimeKind.Utc);
         }
 
