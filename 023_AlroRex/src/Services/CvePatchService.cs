@@ -125,7 +125,7 @@ namespace AlroRex.Services
                                 sdpPatch.VendorName = sdp.Vendor;
                                 // Catalog lookup later fills only what is still empty, so values
                                 // set here from the package are kept.
-                                sdpPatch.VendorId = Guid.Parse(sdp.VendorId.ToString() ?? Guid.Empty.ToString());
+                                sdpPatch.VendorId = Guid.Parse(sdp.VendorId?.ToString() ?? Guid.Empty.ToString());
                                 sdpPatch.ProductName = sdp.Product;
                                 patches.Add(sdpPatch);
                                 sdpFound = true;
