@@ -21,11 +21,10 @@ namespace AlroRex.Services
         /// </summary>
         private bool ListNeedsRefresh(string context, IEnumerable<SearchPattern> lastProcessedPatterns, IEnumerable<SearchPattern> currentPatterns)
         {
-            // Last-processed patterns flagged ExcludedFromAutoEnroll are left out, but current
-            // ones are kept regardless of the flag. Null entries and null ProductIds are dropped
-            // on both sides.
+            // Patterns flagged ExcludedFromAutoEnroll are left out on both sides. Null entries
+            // and null ProductIds are dropped on both sides.
             var lastList = lastProcessedPatterns.Where(sp => !(sp?.ExcludedFromAutoEnroll ?? false) && sp?.ProductId != null).ToList();
-            var currentList = currentPatterns.Where(sp => sp?.ProductId != null).ToList();
+            var currentList = currentPatterns.Where(sp => !(sp?.ExcludedFromAutoEnroll ?? false) && sp?.ProductId != null).ToList();
 
             // Any count difference forces a refresh before the IDs are compared at all.
             if (lastList.Count != currentList.Count)
