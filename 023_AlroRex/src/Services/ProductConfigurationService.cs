@@ -60,11 +60,11 @@ namespace AlroRex.Services
             if (source == null)
                 throw new ArgumentNullException(nameof(source));
 
-            // The source's options, display information, name and id are passed on, so the source's own values
-            // are not treated as collisions with itself.
+            // The source's options, display information and name are passed on. The source stays in the
+            // collision check, so the duplicate does not keep the source's own values.
             return DuplicateConfiguration(product, source.RightClickOptions, name,
                 source.DisplayInfoCollection?.Count > 0 ? source.DisplayInfoCollection : null,
-                source.Name, source.ConfigId);
+                source.Name, null);
         }
 
         public ProductConfiguration DuplicateConfiguration(Product product, RightClickOptions source, string name)
@@ -81,8 +81,8 @@ namespace AlroRex.Services
         /// The copied Custom Name is replaced by the target name when it is empty, equals
         /// <paramref name="sourceConfigurationName"/>, or collides with the product's own options or another
         /// configuration. The copied Intune Naming Convention is replaced when it is inherited or collides.
-        /// <paramref name="excludeConfigId"/> is the source configuration's own <see cref="ProductConfiguration.ConfigId"/>,
-        /// so the source is never treated as a collision with itself.
+        /// <paramref name="excludeConfigId"/>, when supplied, names a <see cref="ProductConfiguration.ConfigId"/>
+        /// that is left out of the collision check.
         /// </summary>
         private ProductConfiguration DuplicateConfiguration(
             Product product,
@@ -130,7 +130,10 @@ namespace AlroRex.Services
             bool inheritsConvention = duplicate.RightClickOptions.InheritIntuneNamingConvention;
             bool conventionCollides = !inheritsConvention && CollidesWithExistingSibling(product, duplicate.RightClickOptions.IntuneNamingConvention, rco => rco.IntuneNamingConvention, excludeConfigId);
             if (inheritsConvention || conventionCollides)
+            {
                 duplicate.RightClickOptions.IntuneNamingConvention = name;
+                duplicate.RightClickOptions.InheritIntuneNamingConvention = false;
+            }
 
             product.AdditionalConfigurations ??= new List<ProductConfiguration>();
             product.AdditionalConfigurations.Add(duplicate);
