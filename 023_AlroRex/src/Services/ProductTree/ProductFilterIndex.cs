@@ -707,6 +707,9 @@ namespace AlroRex.Services.ProductTree
             _hasTransformFile.Clear();
             _hasAdditionalArgs.Clear();
             _hasCategories.Clear();
+            _hasConfigMgrSecurityScopes.Clear();
+            _hasIntuneRoleScopeTags.Clear();
+            _hasIntuneEsp.Clear();
             _hasAssignments.Clear();
             _isPersonalized.Clear();
             _isFeatured.Clear();
@@ -717,6 +720,7 @@ namespace AlroRex.Services.ProductTree
             _disablesSelfUpdater.Clear();
             _hasReturnCodes.Clear();
             _isMetadataOnly.Clear();
+            _hasPredefinedScripts.Clear();
             // Scheduled operations
             _republishProducts.Clear();
             _publishNowProducts.Clear();
