@@ -24,7 +24,7 @@ namespace AlroRex.Services.ProductTree
         /// <summary>
         /// Builds a unified index from multiple vendor lists representing all product types.
         /// IMPORTANT: Pass vendors WITH what-if overlays already applied.
-        /// Uses HashSet overlays to determine search-time state (enabled, disabled).
+        /// Uses HashSet overlays to determine search-time state (enabled, disabled, paused).
         /// </summary>
         public ProductFilterIndex BuildUnified(
             IList<Vendor> wsusVendors,
@@ -109,6 +109,9 @@ namespace AlroRex.Services.ProductTree
                     if (!enabledProductIds.Contains(productId)
                         || (product.AdditionalConfigurations?.Any(c => c?.Enabled == false) ?? false))
                         index.AddDisabled(productId);
+
+                    if (pausedProductIds?.Contains(productId) == true)
+                        index.AddPaused(productId);
 
                     // No allowMultipleConfigurations is passed, so the unified index never fills
                     // HasConfigurations.
