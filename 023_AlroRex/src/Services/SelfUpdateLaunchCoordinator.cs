@@ -194,7 +194,9 @@ namespace AlroRex.Services
                 }
                 catch (AbandonedMutexException)
                 {
-                    // An installer owner that abandoned the mutex no longer holds it.
+                    // An installer owner that abandoned the mutex no longer holds it; ownership
+                    // has passed to us, so the finally block hands it back.
+                    acquired = true;
                     return false;
                 }
                 finally
