@@ -83,7 +83,8 @@ public class SyncReportDigestBackgroundService : BaseBackgroundService
     protected override async Task DelayAsync(TimeSpan delay, CancellationToken cancellationToken)
     {
         var delayTask = base.DelayAsync(delay, cancellationToken);
-        var wakeTask = _settingsChangedSignal.WaitAsync(cancellationToken);
+        using var waitCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken);
+        var wakeTask = _settingsChangedSignal.WaitAsync(waitCts.Token);
         var completed = await Task.WhenAny(delayTask, wakeTask).ConfigureAwait(false);
 
         if (completed == wakeTask)
@@ -94,6 +95,12 @@ public class SyncReportDigestBackgroundService : BaseBackgroundService
             _ = delayTask.ContinueWith(
                 t => t.Exception,
                 TaskContinuationOptions.OnlyOnFaulted | TaskContinuationOptions.ExecuteSynchronously);
+        }
+        else
+        {
+            // The sleep ended first. Cancelling the wait removes this waiter so it cannot take a
+            // later signal meant for the next sleep.
+            waitCts.Cancel();
         }
     }
 
