@@ -107,6 +107,25 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public async Task A_refused_icon_upload_keeps_the_stored_icon_of_the_same_name()
+        {
+            var icons = new TenantIconService();
+            var png = new byte[] { 0x89, 0x50, 0x4E, 0x47, 0x0D, 0x0A, 0x1A, 0x0A, 1, 2, 3 };
+            string tenant = Guid.NewGuid().ToString("N");
+            var stored = await icons.UploadIconAsync(tenant, "logo.png", new System.IO.MemoryStream(png));
+            try
+            {
+                Assert.True(stored.Success);
+                Assert.False((await icons.UploadIconAsync(tenant, "logo.png", new System.IO.MemoryStream(new byte[] { 1, 2, 3 }))).Success);
+                Assert.Equal(png, System.IO.File.ReadAllBytes(stored.FullPath));
+            }
+            finally
+            {
+                System.IO.Directory.Delete(System.IO.Path.GetDirectoryName(stored.FullPath), true);
+            }
+        }
+
+        [Fact]
         public async Task Usage_telemetry_needs_the_licence_feature_and_yields_to_the_kill_flag()
         {
             var on = new FeatureEnablementInfo(UsageTelemetryRegistration.EnableUsageFeatureName, true);

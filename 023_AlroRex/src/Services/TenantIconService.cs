@@ -145,9 +145,13 @@ namespace AlroRex.Services
             long totalWritten = 0;
             bool signatureChecked = false;
 
-            // FileMode.Create overwrites an existing icon of the same name in that tenant folder.
+            // The upload is written under a temporary name and only replaces an existing icon of the
+            // same name in that tenant folder once it is complete.
+            string tempPath = Path.Combine(tenantDir, Path.GetRandomFileName());
+            try
+            {
             using (FileStream fileStream = new FileStream(
-                fullDestPath, FileMode.Create, FileAccess.Write, FileShare.None))
+                tempPath, FileMode.Create, FileAccess.Write, FileShare.None))
             {
                 int read;
                 while ((read = await content.ReadAsync(buffer, 0, buffer.Length, cancellationToken).ConfigureAwait(false)) > 0)
@@ -171,7 +175,7 @@ namespace AlroRex.Services
                             // The stream must be closed before the file can be deleted; disposing
                             // again at the end of the using block does nothing.
                             fileStream.Dispose();
-                            TryDeletePartialUpload(fullDestPath);
+                            TryDeletePartialUpload(tempPath);
                             return new TenantIconUploadResponse
                             {
                                 Success = false,
@@ -190,7 +194,7 @@ namespace AlroRex.Services
                     if (totalWritten > _maxImageBytes)
                     {
                         fileStream.Dispose();
-                        TryDeletePartialUpload(fullDestPath);
+                        TryDeletePartialUpload(tempPath);
                         return new TenantIconUploadResponse
                         {
                             Success = false,
@@ -202,6 +206,21 @@ namespace AlroRex.Services
 
                     await fileStream.WriteAsync(buffer, 0, read, cancellationToken).ConfigureAwait(false);
                 }
+            }
+
+                if (File.Exists(fullDestPath))
+                {
+                    File.Replace(tempPath, fullDestPath, null);
+                }
+                else
+                {
+                    File.Move(tempPath, fullDestPath);
+                }
+            }
+            catch
+            {
+                TryDeletePartialUpload(tempPath);
+                throw;
             }
 
             // An empty stream never enters the loop, so a zero-byte file is stored without a
