@@ -409,6 +409,7 @@ namespace AlroRex.Services
 
                 newSession.SessionStartedUtc = DateTime.UtcNow;
                 newSession.LastHeartbeatUtc = DateTime.UtcNow;
+                _activeSessions.RemoveAll(s => s.SessionId == newSession.SessionId);
                 _activeSessions.Add(newSession);
                 _logger.LogInformation($"UI session acquired via takeover by {newSession.UserName} on {newSession.MachineName} ({_activeSessions.Count}/{MaxSessions})");
 
