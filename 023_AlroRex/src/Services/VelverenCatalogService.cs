@@ -172,12 +172,13 @@ public class VelverenCatalogService : IVelverenCatalogService
         DownloadDate = DateTime.Now;
         try
         {
-            // A failure leaves SigningTime unchanged, and SignTimeIsValid then rejects the catalog
+            // A failure sets SigningTime to null, and SignTimeIsValid then rejects the catalog
             // if it is null.
             SigningTime = CertManager.GetSigningTime(CatalogFile.FullName);
         }
         catch (Exception ex)
         {
+            SigningTime = null;
             _logger.LogException("while getting the signing time of the catalog.", ex);
         }
     }
