@@ -67,12 +67,11 @@ namespace AlroRex.Services
                     // The icon is copied to memory and rewound to position 0 so Bitmap reads from
                     // the start, whatever the network stream supports. Data that is not a valid
                     // image makes the Bitmap constructor throw.
-                    using (var memoryStream = new MemoryStream())
-                    {
-                        await iconFileResponse.Stream.CopyToAsync(memoryStream);
-                        memoryStream.Position = 0;
-                        return new Bitmap(memoryStream);
-                    }
+                    // The memory stream stays open for the Bitmap's lifetime, as GDI+ requires.
+                    var memoryStream = new MemoryStream();
+                    await iconFileResponse.Stream.CopyToAsync(memoryStream);
+                    memoryStream.Position = 0;
+                    return new Bitmap(memoryStream);
                 }
             }
             return null;
