@@ -48,12 +48,14 @@ namespace AlroRex.Settings
             if (_restoringIntuneAdr)
                 return;
 
+            var publishingEnabled = false;
             try
             {
                 _restoringIntuneAdr = true;
                 // No registry flag is written on this path, so the restore is tried again once a
                 // tenant enables publishing.
-                if (!IntuneTenants.Any(t => t.EnableUpdatesPublishing))
+                publishingEnabled = IntuneTenants.Any(t => t.EnableUpdatesPublishing);
+                if (!publishingEnabled)
                     return; // Intune isn't on — don't burn the one-shot restore chance on it.
 
                 // Both flags must exist to skip. If only one was written, for example because the
@@ -281,11 +283,11 @@ namespace AlroRex.Settings
                 try
                 {
                     // A flag is written only when it is absent, so counts written on success are
-                    // kept. Every other exit, including exceptions, still leaves both flags set,
-                    // which blocks any later run.
-                    if (!_velverenRegistryProvider.IsValueExist(INTUNE_ADR_RESTORE_REGISTRY_KEY))
+                    // kept. Every other exit after publishing was found enabled, including
+                    // exceptions, still leaves both flags set, which blocks any later run.
+                    if (publishingEnabled && !_velverenRegistryProvider.IsValueExist(INTUNE_ADR_RESTORE_REGISTRY_KEY))
                         _velverenRegistryProvider.SetRegistryValue(INTUNE_ADR_RESTORE_REGISTRY_KEY, "0");
-                    if (!_velverenRegistryProvider.IsValueExist(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY))
+                    if (publishingEnabled && !_velverenRegistryProvider.IsValueExist(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY))
                         _velverenRegistryProvider.SetRegistryValue(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY, "0");
                 }
                 catch (Exception regEx)
