@@ -179,7 +179,7 @@ namespace AlroRex.Settings
                     continue;
 
                 // Uses the position, not the object, so stored duplicates stay distinct.
-                var idMatches = current.NotificationWebhooks
+                var idMatches = (current.NotificationWebhooks ?? Enumerable.Empty<NotificationWebhook>())
                     .Select((webhook, index) => new { webhook, index })
                     .Where(match => match.webhook.ID == incomingWebhook.ID)
                     .ToList();
