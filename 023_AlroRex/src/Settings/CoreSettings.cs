@@ -284,6 +284,7 @@ namespace AlroRex.Settings
         public bool IsSelectiveSync =>
             UpdatableApplications.Any(u => u.PublishNow) ||
             InstallableApplications.Any(a => a.PublishNow) ||
+            CustomUpdatableApplications.Any(cu => cu.PublishNow) ||
             CustomInstallableApplications.Any(ca => ca.PublishNow) ||
             WinGetInstallableApplications.Any(wa => wa.PublishNow) ||
             IntuneTenants.Any(t =>
