@@ -118,9 +118,10 @@ namespace AlroRex.Settings
             }
             catch (Exception ex)
             {
-                // Save failures are logged and swallowed, so a caller cannot tell that nothing was
-                // written.
+                // Save failures are logged and rethrown, so a caller can tell that the values were
+                // not written.
                 _logger?.LogException("while saving the Remote UI proxy configuration", ex);
+                throw;
             }
         }
 
