@@ -372,6 +372,7 @@ namespace AlroRex.Telemetry
         {
             // Limited mode sends only mandatory names that were also marked for this payload;
             // otherwise every marked name is sent.
+            _telemetryContractResolver = new IgnorePropertiesResolver();
             if (LimitTelemetry)
             {
                 _telemetryContractResolver.UpdateIncludeProperties(_mandatoryTelemetry.Intersect(propToSend,
