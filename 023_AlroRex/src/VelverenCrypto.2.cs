@@ -106,9 +106,14 @@ public class VelverenCrypto : ISettingsCryptoProvider
                         // Ciphertext length bounds the plaintext length, since no padding is
                         // removed.
                         byte[] fromEncryptedBytes = new byte[toEncryptedArray.Length];
-                        // A single Read is relied on to return all decrypted bytes; numBytes
-                        // limits the decode to what was actually produced.
-                        int numBytes = csDecrypt.Read(fromEncryptedBytes, 0, fromEncryptedBytes.Length);
+                        // Reads until the stream is exhausted, since a single Read may return
+                        // fewer bytes; numBytes limits the decode to what was actually produced.
+                        int numBytes = 0;
+                        int read;
+                        while ((read = csDecrypt.Read(fromEncryptedBytes, numBytes, fromEncryptedBytes.Length - numBytes)) > 0)
+                        {
+                            numBytes += read;
+                        }
                         msDecrypt.Close();  //Implicit with the "using" keyword.
                         csDecrypt.Close();  //Implicit with the "using" keyword.
 
