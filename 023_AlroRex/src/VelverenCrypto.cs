@@ -91,7 +91,12 @@ public class VelverenCrypto : AlroRex.Crypto.ISettingsCryptoProvider
                     // Without padding removal, plaintext is never longer than the ciphertext, so
                     // the blob length is enough.
                     var plainText = new byte[encryptedBlob.Length];
-                    var decryptedByteCount = cryptoStream.Read(plainText, 0, plainText.Length);
+                    var decryptedByteCount = 0;
+                    int bytesRead;
+                    while ((bytesRead = cryptoStream.Read(plainText, decryptedByteCount, plainText.Length - decryptedByteCount)) > 0)
+                    {
+                        decryptedByteCount += bytesRead;
+                    }
 
                     memoryStream.Close();
                     cryptoStream.Close();
