@@ -140,6 +140,37 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void MutexProvider_HoldsTheNamedMutexUntilDisposed()
+        {
+            var name = "MutexProviderTest-" + Guid.NewGuid();
+            Mutex other;
+            // A thread of its own: a pool task waited on at once may run inline on the owning thread.
+            bool FreeForAnotherThread()
+            {
+                bool got = false;
+                var thread = new Thread(() => { got = other.WaitOne(0); if (got) other.ReleaseMutex(); });
+                thread.Start();
+                thread.Join();
+                return got;
+            }
+
+            using (new MutexProvider(name, 1000))
+            {
+                other = Mutex.OpenExisting(name);
+                Assert.False(FreeForAnotherThread());
+            }
+            Assert.True(FreeForAnotherThread());
+
+            // Now the mutex already exists when the provider opens it.
+            using (new MutexProvider(name, 1000))
+            {
+                Assert.False(FreeForAnotherThread());
+            }
+            Assert.True(FreeForAnotherThread());
+            other.Dispose();
+        }
+
+        [Fact]
         public void ExtractReleaseNumber_TakesTheLongestVersionAndRejectsNoise()
         {
             Assert.Equal("10.2.3.4", "App 1.2 (10.2.3.4) x64".ExtractReleaseNumber());

@@ -46,10 +46,10 @@ namespace TallaLin.Implementations
             if (!_disposed)
                 if (disposing && _mutex != null)
                 {
-                    // Waits up to _timeout before releasing, so Dispose can block for that long
-                    // (30000 ms, i.e. 30 s, by default). On a timeout, or when the mutex is
-                    // ignored, WaitOne returns false and the release is skipped.
-                    if (!_released && WaitOne()) Release();
+                    // The mutex was waited on in PrepareMutex, so it is only released here. When the
+                    // mutex is ignored or the wait timed out, _released is already true and the
+                    // release is skipped.
+                    if (!_released) Release();
                     _mutex.Dispose();
                 }
             // Set after Release has run, because Release throws once _disposed is true. Later
@@ -68,18 +68,17 @@ namespace TallaLin.Implementations
             {
                 _mutex = Mutex.OpenExisting(_mutexName);
                 _ignoreMutex = false;
-                _released = false;
+                // A timed-out wait leaves the mutex unowned, so there is nothing to release.
+                _released = !WaitOne();
             }
             catch
             {
                 try
                 {
                     // Not owned at creation, so ownership comes only from the WaitOne call below.
-                    // Its result is ignored, so a timeout still leaves _released false.
                     _mutex = new Mutex(false, _mutexName);
-                    WaitOne();
                     _ignoreMutex = false;
-                    _released = false;
+                    _released = !WaitOne();
                 }
                 catch (Exception e)
                 {
