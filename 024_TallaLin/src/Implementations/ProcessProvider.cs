@@ -19,7 +19,7 @@ namespace TallaLin.Implementations
             // Processes sometimes spawn multiple instances; only the first one is used.
             var processId = processes[0].Id;
             var ownerName = GetProcessOwnerName(processId);
-            return Environment.UserDomainName + "\\" + ownerName;
+            return ownerName;
         }
 
         private static string GetProcessOwnerName(int processId)
@@ -40,7 +40,7 @@ namespace TallaLin.Implementations
                 // A return value of 0 means success; other codes move on to the next object.
                 if (obj.InvokeMethod("GetOwner", ownerInfo).ToString() == "0")
                 {
-                    return ownerInfo[0];
+                    return ownerInfo[1] + "\\" + ownerInfo[0];
                 }
             }
 
