@@ -96,8 +96,10 @@ namespace BeldaVia
             int position = uninstallString.IndexOf(".exe", StringComparison.InvariantCultureIgnoreCase);
             if (position != -1 && position + 4 < uninstallString.Length)
             {
-                silentUninstallArg += (!string.IsNullOrEmpty(silentUninstallArg) ? " " : "") + uninstallString.Substring(position + 5);
-                uninstallString = uninstallString.Substring(0, position + 4);
+                int end = position + 4;
+                if (uninstallString[end] == '"') end++;
+                silentUninstallArg += (!string.IsNullOrEmpty(silentUninstallArg) ? " " : "") + uninstallString.Substring(Math.Min(end + 1, uninstallString.Length));
+                uninstallString = uninstallString.Substring(0, position + 4).TrimStart('"');
             }
         }
 

@@ -29,6 +29,21 @@ namespace BeldaVia.Tests
             Assert.False(UninstallKeyHelper.IsMatch("Widget%", string.Empty, string.Empty, "2.%", key));
         }
 
+        [Fact]
+        public void QuotedUninstallPathIsSplitFromItsArguments()
+        {
+            string path = "\"C:\\Program Files\\Widget\\uninst.exe\" /S", args = "/q";
+            AppModifierBase.ParseUninstallString(ref path, ref args);
+            Assert.Equal("C:\\Program Files\\Widget\\uninst.exe", path);
+            Assert.Equal("/q /S", args);
+
+            path = "\"C:\\Widget\\uninst.exe\"";
+            args = string.Empty;
+            AppModifierBase.ParseUninstallString(ref path, ref args);
+            Assert.Equal("C:\\Widget\\uninst.exe", path);
+            Assert.Equal(string.Empty, args);
+        }
+
         // Bits in the order the expander reads them, each byte least significant bit first.
         private static string Minify(params object[] fields)
         {
