@@ -142,11 +142,12 @@ namespace BeldaVia
 
             var proc = Process.Start(new ProcessStartInfo(uninstallString, silentUninstallArg));
 
-            // After a timeout, ExitCode is still read below. On a process that is still running,
-            // this throws InvalidOperationException.
+            // After a timeout, the process is stopped, so ExitCode below can be read.
             if (!proc.WaitForExit(MAX_PROCESS_TIME))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                proc.Kill();
+                proc.WaitForExit();
             }
 
             Logger.Write($"Uninstallation finished. Exit code: {proc.ExitCode}", Logger.Severity.Information);
@@ -209,6 +210,8 @@ namespace BeldaVia
                 if (!proc.WaitForExit(MAX_PROCESS_TIME))
                 {
                     Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                    proc.Kill();
+                    proc.WaitForExit();
                 }
 
                 Logger.Write($"Uninstallation finished. Exit code: {proc.ExitCode}", Logger.Severity.Information);
