@@ -140,6 +140,14 @@ namespace BeldaVia
             if (!priProcess.WaitForExit(MAX_PROCESS_TIME))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                try
+                {
+                    priProcess.Kill();
+                }
+                catch (InvalidOperationException)
+                {
+                }
+                priProcess.WaitForExit();
             }
 
             Logger.Write($"Uninstallation finished. Exit code: {priProcess.ExitCode}", Logger.Severity.Information);
@@ -212,6 +220,14 @@ namespace BeldaVia
                 if (!process.WaitForExit(MAX_PROCESS_TIME))
                 {
                     Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                    try
+                    {
+                        process.Kill();
+                    }
+                    catch (InvalidOperationException)
+                    {
+                    }
+                    process.WaitForExit();
                 }
 
                 Logger.Write($"Uninstallation finished. Exit code: {process.ExitCode}", Logger.Severity.Information);
