@@ -111,7 +111,10 @@ namespace BeldaVia
                     {
                         Logger.Write("Cannot create a user process for CloseMainWindow.", Logger.Severity.Errors);
                     }
-                    processesList.Add(uiProcesses);
+                    else
+                    {
+                        processesList.Add(uiProcesses);
+                    }
                 }
                 catch (Exception e)
                 {
