@@ -60,7 +60,7 @@ namespace BeldaVia
                 // Evaluated before any branch. When no history exists for the target, it also
                 // writes an initial defer history entry, which the count decrease below then works
                 // on.
-                var isLastChance = IsLastChance(arg, isSystem);
+                var isLastChance = IsLastChance(arg, isSystem || isUserAdmin);
                 // Always show the prompt when:
                 // - Focus Assist is NOT enabled, or
                 // - Focus Assist IS enabled AND policy is ShowEvenInFocusAssist AND it's the last chance to defer, or
@@ -87,7 +87,7 @@ namespace BeldaVia
                     try
                     {
                         Logger.Write($"Notification deferred on behalf of the user. Decreasing remaining deferral count.", Logger.Severity.Information);
-                        PsadtDeferHistory.DecreaseDeferCount(arg, this.DeferHistoryRegistryValueName, isSystem ? DeferHistoryTarget.Machine : DeferHistoryTarget.User);
+                        PsadtDeferHistory.DecreaseDeferCount(arg, this.DeferHistoryRegistryValueName, (isSystem || isUserAdmin) ? DeferHistoryTarget.Machine : DeferHistoryTarget.User);
                         // 1602 is the Windows Installer code for an installation cancelled by the
                         // user.
                         _psScriptRunner.RunCommand("$adtSession.SetExitCode(1602)"); //Overriding adtSession.SetExitCode() for the current session as it will be reset to 0 in any subsequent PSADT session.
