@@ -348,6 +348,7 @@ namespace BeldaVia
             // AddScript appends to the reused instance. Without clearing, earlier commands would
             // run again with each call.
             _psEngine.Commands.Clear();
+            _psEngine.Streams.Error.Clear();
 
             System.Collections.ObjectModel.Collection<PSObject> result;
             try
