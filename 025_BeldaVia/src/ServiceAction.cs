@@ -120,9 +120,9 @@ namespace BeldaVia
                 // only logged and the start mode is still changed.
                 StopService();
 
-                // Backslashes and quotes are escaped for the WQL string literal; LIKE still treats
-                // '%' and '_' in the name as wildcards, so several services may be changed.
-                ManagementObjectSearcher serviceCollection = new ManagementObjectSearcher(String.Format("SELECT * FROM Win32_Service WHERE Name LIKE '{0}'", (ServiceName ?? string.Empty).Replace("\\", "\\\\").Replace("'", "\\'")));
+                // Backslashes and quotes are escaped for the WQL string literal; the name is matched
+                // exactly, so '%' and '_' in it are not treated as wildcards.
+                ManagementObjectSearcher serviceCollection = new ManagementObjectSearcher(String.Format("SELECT * FROM Win32_Service WHERE Name = '{0}'", (ServiceName ?? string.Empty).Replace("\\", "\\\\").Replace("'", "\\'")));
                 foreach (ManagementObject service in serviceCollection.Get())
                 {
                     var disableServiceParameters = service.GetMethodParameters("ChangeStartMode");
