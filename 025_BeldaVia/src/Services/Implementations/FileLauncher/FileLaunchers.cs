@@ -54,6 +54,8 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!process.WaitForExit(GetProcessTimeout(MsiInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                process.Kill();
+                process.WaitForExit();
             }
 
             Logger.Write($"Exiting with code: {process.ExitCode}", Logger.Severity.Information);
@@ -107,6 +109,8 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!process.WaitForExit(GetProcessTimeout(MspInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
+                process.Kill();
+                process.WaitForExit();
             }
 
             Logger.Write($"Exiting with code: {process.ExitCode}", Logger.Severity.Information);
