@@ -24,7 +24,7 @@ namespace TordeNia.ConfigMgr {
 
                     // Guid.Empty when the folder name is not a GUID.
                     UpdateId = Guid.TryParse(Path.GetFileName(folder), out Guid updateIdGuid) ? updateIdGuid : Guid.Empty;
-                    MainFileExists = File.Exists(Path.Combine(folder, AppSettings.GetMainFile(AppSettingsinstance.CommandLine)));
+                    MainFileExists = AppSettingsinstance != null && File.Exists(Path.Combine(folder, AppSettings.GetMainFile(AppSettingsinstance.CommandLine)));
                     RetainedApp = DirInfo.Exists && DirInfo.Parent.Name.Equals("Retained Apps", StringComparison.OrdinalIgnoreCase);
 
                     // The grandparent is null at a drive root, so it is checked before its name is
