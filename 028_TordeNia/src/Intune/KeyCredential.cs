@@ -27,6 +27,7 @@ namespace TordeNia.Intune
     /// Wraps a list so that it serializes as an object with a keyCredentials array rather than as a
     /// bare array.
     /// </summary>
+    [JsonObject(MemberSerialization.OptIn)]
     public class KeyCredentialCollection : ICollection<KeyCredential>
     {
         public KeyCredentialCollection()
