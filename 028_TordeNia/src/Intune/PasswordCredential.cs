@@ -26,6 +26,7 @@ namespace TordeNia.Intune
     /// <summary>
     /// Wraps a list so that it serializes as an object with a passwordCredentials array.
     /// </summary>
+    [JsonObject(MemberSerialization.OptIn)]
     public class PasswordCredentialCollection : ICollection<PasswordCredential>
     {
         public PasswordCredentialCollection()
