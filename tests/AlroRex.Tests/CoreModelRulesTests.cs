@@ -116,6 +116,20 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void TenantClone_EditsToTheClonesSelectionsLeaveTheOriginal()
+        {
+            var tenant = new Tenant();
+            tenant.EnabledWinGetApplications.Add(new SearchPattern { Product = "Product 1" });
+
+            var clone = tenant.Clone();
+            clone.EnabledWinGetApplications.Clear();
+            clone.EnabledCustomUpdates.Add(new SearchPattern { Product = "Product 2" });
+
+            Assert.Single(tenant.EnabledWinGetApplications);
+            Assert.Empty(tenant.EnabledCustomUpdates);
+        }
+
+        [Fact]
         public void LockProvider_TimesOutWhileAnotherThreadHoldsTheWriteLock()
         {
             using var provider = new ReaderWriterLockSlimProvider<CoreModelRulesTests>(timeout: 50);

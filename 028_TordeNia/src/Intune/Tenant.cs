@@ -147,6 +147,11 @@ namespace TordeNia.Intune
             {
                 clone.EnabledUpdates.Add(submodel.Clone());
             }
+
+            clone.EnabledCustomApplications = EnabledCustomApplications.Select(submodel => submodel.Clone()).ToList();
+            clone.EnabledCustomUpdates = EnabledCustomUpdates.Select(submodel => submodel.Clone()).ToList();
+            clone.EnabledWinGetApplications = EnabledWinGetApplications.Select(submodel => submodel.Clone()).ToList();
+            clone.EnabledWinGetUpdates = EnabledWinGetUpdates.Select(submodel => submodel.Clone()).ToList();
             clone.PublishingSettings = PublishingSettings.Clone();
 
             return clone;
