@@ -16,6 +16,7 @@ namespace TordeNia.Intune
         public string productVersion { get; set; }
         public string publisher { get; set; }
         public bool requiresReboot { get; set; }
+        [JsonProperty("upgradeCode")]
         public string UupgradeCode { get; set; }
 
         /// <summary>
