@@ -345,6 +345,9 @@ namespace TordeNia.Localization {
                     // Writes Culture.Name, which the loader reads back as both the culture and the
                     // default key, so a saved file round-trips.
                     xmlWriter.WriteAttributeString("default", defaultLanguage.Culture.Name);
+                    if (OrganizationName != null) {
+                        xmlWriter.WriteAttributeString("OrganizationName", OrganizationName);
+                    }
                     // The element layout here must match the names InitializeFromFile and
                     // ReadStrings accept, or reloading drops the language.
                     foreach (LocalizedNotificationSettings item in _settingsCollection) {
