@@ -157,13 +157,25 @@ namespace TordeNia
 
         public bool ExcludeIntuneUpdates { get; set; }
 
-        public string? ExcludeRule { get; set; }
+        private string? _ExcludeRule;
+
+        public string? ExcludeRule
+        {
+            get { return _ExcludeRule; }
+            set { _ExcludeRule = value; IncludeRegex = null; ExcludeRegex = null; }
+        }
 
         public Guid? ProductId { get; set; }
 
         public Guid? CatalogProductId { get; set; }
 
-        public string? IncludeRule { get; set; }
+        private string? _IncludeRule;
+
+        public string? IncludeRule
+        {
+            get { return _IncludeRule; }
+            set { _IncludeRule = value; IncludeRegex = null; ExcludeRegex = null; }
+        }
 
         public bool IncludeIntuneUpdates { get; set; }
 
@@ -337,6 +349,9 @@ namespace TordeNia
             // Only the dictionary is copied. Its strings are immutable, so a shallow copy is
             // enough.
             clone.AdditionalDownloadHeaders = new Dictionary<string, string>(AdditionalDownloadHeaders);
+            clone.ReturnCodes = ReturnCodes?.Select(rc => rc.Clone()).ToList();
+            clone.DependencyIds = DependencyIds == null ? null : new List<Guid>(DependencyIds);
+            clone.PreviousNames = PreviousNames == null ? null : new List<string>(PreviousNames);
 
             return clone;
         }

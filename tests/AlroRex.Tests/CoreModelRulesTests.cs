@@ -52,6 +52,21 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void Product_CloneOwnsItsListsAndMatchesAChangedRule()
+        {
+            var product = new TordeNia.Product("Widget", "Widget%", string.Empty);
+            Assert.True(product.Matches("Widget 2"));
+
+            var clone = product.Clone();
+            clone.IncludeRule = "Gadget%";
+            clone.DependencyIds.Add(Guid.NewGuid());
+
+            Assert.False(clone.Matches("Widget 2"));
+            Assert.True(product.Matches("Widget 2"));
+            Assert.Empty(product.DependencyIds);
+        }
+
+        [Fact]
         public void Releases_HighestAllowedChannelWinsAndRingsChainTheirDelays()
         {
             var releases = new AvailableReleases
