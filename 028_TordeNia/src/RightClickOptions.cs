@@ -149,7 +149,7 @@ namespace TordeNia
             {
                 return true;
             }
-            return DistributionOverride != null;
+            return DistributionOverride != null || PublishingOptionsOverride != null;
         }
 
         /// <summary>
