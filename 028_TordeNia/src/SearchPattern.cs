@@ -3552,6 +3552,7 @@ namespace TordeNia
             finalPattern.AdditionalFiles.AddRange(options.AdditionalFiles);
             finalPattern.AdditionalFolders.AddRange(options.AdditionalFolders);
             finalPattern.SkipRegistryKeyValidation = currentProduct.SkipRegistryKeyValidation;
+            finalPattern.SkipMsiCodeValidation = currentProduct.SkipMsiCodeValidation;
             // For Intune, the product's installation behavior is used directly without clamping.
             finalPattern.AppInstallBehavior = currentProduct.InstallationBehavior;
             finalPattern.EnforceIntuneAssignments = options.EnforceIntuneAssignments;
