@@ -73,8 +73,8 @@ namespace TordeNia
         public override string GetCommandLineFormattedAction()
         {
             // A name containing a space quotes the whole switch: Shutdown with "My Svc" gives
-            // "/service=Shutdown|My Svc" inside quotes.
-            return $"{(ServiceName.Contains(" ") ? "\"" : string.Empty)}/service={Operation}|{ServiceName}{(ServiceName.Contains(" ") ? "\"" : string.Empty)}";
+            // "/service=Stop|My Svc" inside quotes.
+            return $"{(ServiceName.Contains(" ") ? "\"" : string.Empty)}/service={(Operation == ServiceOperation.Shutdown ? "Stop" : "Disable")}|{ServiceName}{(ServiceName.Contains(" ") ? "\"" : string.Empty)}";
         }
 
         public override SelfUpdaterAction Clone()

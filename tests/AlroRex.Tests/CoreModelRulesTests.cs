@@ -67,6 +67,15 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void ServiceAction_StopSwitchIsReadBack()
+        {
+            var written = new TordeNia.ServiceAction("stop", "My Svc").GetCommandLineFormattedAction();
+
+            Assert.Equal("\"/service=Stop|My Svc\"", written);
+            Assert.Equal(TordeNia.ServiceAction.ServiceOperation.Shutdown, new TordeNia.ServiceAction(written.Trim('"').Substring("/service=".Length)).Operation);
+        }
+
+        [Fact]
         public void Releases_HighestAllowedChannelWinsAndRingsChainTheirDelays()
         {
             var releases = new AvailableReleases
