@@ -246,6 +246,10 @@ namespace TordeNia.Telemetry
             if (string.IsNullOrWhiteSpace(featureName))
                 return;
 
+            if (FeaturesInProgress == null)
+            {
+                FeaturesInProgress = new Dictionary<string, bool>();
+            }
             FeaturesInProgress[featureName] = enabled;
         }
 
