@@ -36,6 +36,20 @@ namespace VelbeMex.Tests
         }
 
         [Fact]
+        public void InheritingTheInstallUnderAPerUserInstallInheritsLogonAndInteractionToo()
+        {
+            var ux = new UserExperienceWrapper(new UserExperience { InstallationBehavior = InstallationBehavior.System });
+            ux.InstallationBehavior = InstallationBehavior.User;
+
+            ux.InheritInstallationBehavior = false;
+            ux.InheritInstallationBehavior = true;
+
+            Assert.True(ux.InheritLogonRequirement);
+            Assert.True(ux.InheritAllowUserInteraction);
+            Assert.False(ux.HasErrors);
+        }
+
+        [Fact]
         public void NoUserLoggedOnIsRefusedForSystemOrUserInstallAndSwitchedWhenTheInstallChanges()
         {
             var ux = new UserExperienceWrapper(new UserExperience { InstallationBehavior = InstallationBehavior.Any });

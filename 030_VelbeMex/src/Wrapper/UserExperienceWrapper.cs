@@ -321,13 +321,13 @@ namespace VelbeMex.Wrapper
             yield return "Estimated Runtime must be between 0 and 720 minutes";
           break;
 
-        // Under a per-user install, changing the inherited install setting clears the two
-        // dependent inherit flags. Other install contexts leave them untouched.
+        // Under a per-user install, changing the inherited install setting makes the two
+        // dependent inherit flags follow it. Other install contexts leave them untouched.
         case nameof( InheritInstallationBehavior ):
           if( InstallationBehavior != InstallationBehavior.User )
             break;
-          InheritLogonRequirement = false;
-          InheritAllowUserInteraction = false;
+          InheritLogonRequirement = InheritInstallationBehavior;
+          InheritAllowUserInteraction = InheritInstallationBehavior;
           break;
 
         case nameof( InheritAllowUserInteraction ):
