@@ -106,7 +106,7 @@ namespace CyraTia.Fakes
                 output = string.Format("{{\"@odata.context\": \"https://graph.microsoft.com/beta/$metadata#deviceManagement/detectedApps\",\"@odata.count\": {0},\"value\": [",
                 Devices.Sum(da => da.DetectedApp.Count));
 
-                if (Devices.Any())
+                if (Devices.Any(d => d.DetectedApp.Count > 0))
                 {
                     foreach (var device in Devices)
                     {
