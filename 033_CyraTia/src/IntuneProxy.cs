@@ -54,7 +54,7 @@ namespace CyraTia
         /// Starts at construction time, so the first call to RenewAuthorizationHeader always
         /// fetches a token.
         /// </summary>
-        public DateTime AuthHeaderExpirationDate { get; set; } = DateTime.Now;
+        public DateTime AuthHeaderExpirationDate { get; set; } = DateTime.UtcNow;
         public string Authority { get; } = string.Empty;
         public string BaseUrl { get; } = string.Empty;
 
