@@ -38,13 +38,16 @@ namespace CyraTia
         /// </summary>
         public IntuneReportProvider GetProvider(TenantAuth tenantAuth, IIntuneProxy intuneProxy)
         {
-            if (!_providerPool.ContainsKey(tenantAuth.Authority))
+            lock (_lock)
             {
-                Logger.Write("Creating a new IntuneReportProvider for Tenant: " + tenantAuth.Authority);
+                if (!_providerPool.ContainsKey(tenantAuth.Authority))
+                {
+                    Logger.Write("Creating a new IntuneReportProvider for Tenant: " + tenantAuth.Authority);
 
-                _providerPool.Add(tenantAuth.Authority,new IntuneReportProvider(intuneProxy,tenantAuth.GraphBaseUrl));
+                    _providerPool.Add(tenantAuth.Authority,new IntuneReportProvider(intuneProxy,tenantAuth.GraphBaseUrl));
+                }
+                return _providerPool[tenantAuth.Authority];
             }
-            return _providerPool[tenantAuth.Authority];
         }
     }
 }
