@@ -17,8 +17,9 @@ namespace CyraTia
     public class RequestFilter
     {
         /// <summary>
-        /// Combines several filters into one query string: every Filter-typed part is merged under
-        /// a single "$filter=" with " and ", and all other parts follow, joined by "&amp;".
+        /// Combines several filters into one query string: every Filter-typed part that begins
+        /// with "$filter=" is merged under a single "$filter=" with " and ", and all other parts
+        /// follow, joined by "&amp;".
         /// </summary>
         public class Multicriteria : IRequestFilter
         {
@@ -41,7 +42,7 @@ namespace CyraTia
                 var output = string.Empty;
                 // The lazy query is enumerated more than once below, so ToString is called on each
                 // filter again on every pass.
-                var filters = _requestFilters.Where(f => f.Type == FilterType.Filter);
+                var filters = _requestFilters.Where(f => f.Type == FilterType.Filter && f.ToString().StartsWith(filterStartString, StringComparison.Ordinal));
 
                 if (filters.Any())
                 {
@@ -51,7 +52,7 @@ namespace CyraTia
                     foreach (var filter in filters)
                     {
                         // Strips the leading "$filter=" from each part so only one prefix appears;
-                        // every Filter-typed part must therefore begin with exactly that prefix.
+                        // only parts that begin with exactly that prefix are merged here.
                         // For example "$filter=(deviceType eq 'desktop')" becomes "(deviceType eq
                         // 'desktop')".
                         filterParts.Add(filter.ToString().Substring(filterStartString.Length, filter.ToString().Length - filterStartString.Length));
@@ -60,7 +61,7 @@ namespace CyraTia
                     output += string.Join(" and ", filterParts);
                 }
 
-                var miscParameters = _requestFilters.Where(f => f.Type != FilterType.Filter);
+                var miscParameters = _requestFilters.Where(f => !(f.Type == FilterType.Filter && f.ToString().StartsWith(filterStartString, StringComparison.Ordinal)));
                 
                 if(miscParameters.Any())
                 {
@@ -219,8 +220,8 @@ namespace CyraTia
             public bool IsEmpty => string.IsNullOrEmpty(Value);
 
             /// <summary>
-            /// Reports itself as Filter, so Multicriteria puts it through the "$filter=" prefix
-            /// stripping even though its text begins with "$orderby=".
+            /// Reports itself as Filter, but its text begins with "$orderby=", so Multicriteria
+            /// keeps it as a separate parameter.
             /// </summary>
             public FilterType Type => FilterType.Filter;
 
