@@ -7,8 +7,9 @@ namespace CyraTia
         public string productCode { get; set; }
         public string productVersion { get; set; }
         /// <summary>
-        /// The property name is the JSON key as written, so renaming it changes the payload.
+        /// The JSON key is set by the attribute below rather than taken from the property name.
         /// </summary>
+        [JsonProperty("upgradeCode")]
         public string UupgradeCode  { get; set; }
         public bool requiresReboot  { get; set; }
 
