@@ -1,4 +1,5 @@
 using Newtonsoft.Json;
+using System.Runtime.Serialization;
 
 namespace CyraTia
 {
@@ -11,9 +12,10 @@ namespace CyraTia
             notEqual,
             greaterThan,
             /// <summary>
-            /// Member names become the JSON strings, so the spelling must match what the service
-            /// accepts.
+            /// Member names become the JSON strings unless an EnumMember value is given, so the
+            /// spelling must match what the service accepts.
             /// </summary>
+            [EnumMember(Value = "greaterThanOrEqual")]
             greaterOrEqual,
             lessThan,
             lessThanOrEqual
