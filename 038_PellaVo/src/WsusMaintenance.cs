@@ -48,10 +48,11 @@ namespace PellaVo
 
                 // ex.:
                 // G:\WSUSContent\8a8fe3ec-484c-4284-9246-3f6a843e8c59-Upgrade-012.00.007.00.054
-                var pattern = Regex.Escape(unreferencedPackagesFolderPath) + "\\\\[a-f0-9]{8}-[a-f0-9]{4}-[a-f0-9]{4}-[a-f0-9]{4}-[a-f0-9]{12}";
-                // IgnoreCase lets the hex GUID part match either letter case. Only the GUID prefix
-                // of each folder name is captured; any suffix after the last 12 hex digits is left
-                // out of the returned path.
+                var pattern = Regex.Escape(unreferencedPackagesFolderPath) + "\\\\[a-f0-9]{8}-[a-f0-9]{4}-[a-f0-9]{4}-[a-f0-9]{4}-[a-f0-9]{12}"
+                    + "(?:-[^\\s\\\\]*?(?=" + Regex.Escape(unreferencedPackagesFolderPath) + "\\\\|\\s|$))?";
+                // IgnoreCase lets the hex GUID part match either letter case. A suffix after the
+                // last 12 hex digits is kept when it runs up to the next folder path, whitespace or
+                // the end.
                 var paths = Regex.Matches(result, pattern, RegexOptions.IgnoreCase);
                 Logger.Write(string.Format("{0} unreferenced package folder(s) found.", paths.Count));
                 foreach (var path in paths)
