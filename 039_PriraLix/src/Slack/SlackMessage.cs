@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Text;
+using Newtonsoft.Json;
 using PriraLix.Markdown;
 
 namespace PriraLix.Slack;
@@ -44,8 +45,8 @@ public class SlackMessage : IMessage
         msg.Append(@"""type"": ""header"",");
         msg.Append(@"""text"": {");
         msg.Append(@"""type"": ""plain_text"",");
-        // Title goes in unescaped, so quotes or backslashes in it produce invalid JSON.
-        msg.Append(@"""text"": """ + Title + @""",");
+        // Title is JSON-escaped, so quotes or backslashes in it keep the payload valid.
+        msg.Append(@"""text"": " + JsonConvert.ToString(Title ?? string.Empty) + ",");
         msg.Append(@"""emoji"": true");
         msg.Append("}");
         msg.Append(@"},");
