@@ -56,6 +56,19 @@ namespace PriraLix.Tests
         }
 
         [Fact]
+        public void SlackMessageWithAQuotedTitleAndATitledSectionIsValidJson()
+        {
+            var md = new SlackMrkdwnConverterStrategy();
+            var message = new SlackMessage("Sync \"done\" \\ ok", new MarkdownString("body", md));
+            message.Sections.Add(new Section(new MarkdownString("Vendor", md), new MarkdownString("Updated", md), new SlackSectionConverterStrategy()));
+
+            var blocks = (JArray)JObject.Parse(message.ToString())["blocks"];
+
+            Assert.Equal("Sync \"done\" \\ ok", (string)blocks[0]["text"]["text"]);
+            Assert.Equal(new[] { "Vendor", "Updated" }, blocks[2]["fields"].Select(f => (string)f["text"]));
+        }
+
+        [Fact]
         public void EachFlavourNestsItsMarksAndLinks()
         {
             var slack = new SlackMrkdwnConverterStrategy();

@@ -33,7 +33,10 @@ public class SlackSectionConverterStrategy : ISectionConverter
         }
         else
         {
-            sectionString.Append(@"""text"": ");
+            var both = section.Title != null && !string.IsNullOrEmpty(section.Title.Text)
+                       && section.Text != null && !string.IsNullOrEmpty(section.Text.Text);
+            // Two text objects only fit in a fields array; a single one goes under text.
+            sectionString.Append(both ? @"""fields"": [" : @"""text"": ");
             if (section.Title != null && !string.IsNullOrEmpty(section.Title.Text))
                 sectionString.Append($"{{\"type\": \"mrkdwn\",\n\"text\": \"{section.Title}\"}}");
             if (section.Text != null && !string.IsNullOrEmpty(section.Text.Text))
@@ -43,6 +46,8 @@ public class SlackSectionConverterStrategy : ISectionConverter
                     sectionString.Append(",");
                 sectionString.Append($"{{\"type\": \"mrkdwn\",\n\"text\": \"{section.Text}\"}}");
             }
+            if (both)
+                sectionString.Append("]");
         }
         sectionString.Append("}");
         return sectionString.ToString();
