@@ -294,6 +294,7 @@ namespace PrivoLia
         /// </summary>
         private void PruneTelemetry(List<string> propToSend)
         {
+            _telemetryContractResolver = new IgnorePropertiesResolver();
             if (LimitTelemetry)
             {
                 _telemetryContractResolver.UpdateIncludeProperties(_mandatoryTelemetry.Intersect(propToSend,
