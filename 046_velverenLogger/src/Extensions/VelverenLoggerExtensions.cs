@@ -91,9 +91,10 @@ namespace velveren.Logger.Extensions
         public static void LogEvent<TState>(this VelverenLogger logger, TState state, EventLogEntryType level,
             EventId eventId, Exception exception = null)
         {
-            // The gate is Information whatever the entry type, so an Error entry is skipped when
-            // Information is disabled.
-            if (logger.IsEnabled(LogLevel.Information))
+            // The gate follows the entry type: Error and Warning map to their levels, and any other
+            // type is gated at Information.
+            if (logger.IsEnabled(level == EventLogEntryType.Error ? LogLevel.Error
+                    : level == EventLogEntryType.Warning ? LogLevel.Warning : LogLevel.Information))
             {
                 logger.Log(level, eventId, state, exception);
             }
