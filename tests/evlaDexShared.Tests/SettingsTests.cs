@@ -75,6 +75,14 @@ namespace evlaDexShared.Tests
         }
 
         [Fact]
+        public void UpdateMainFileAddsTheArgumentWhenTheCommandLineHasNone()
+        {
+            var settings = new AppSettings { CommandLine = "/S" };
+            settings.UpdateMainFile("b.exe");
+            Assert.Equal("/Sÿ/MainFile=b.exe", settings.CommandLine);
+        }
+
+        [Fact]
         public void LocalizationCollectionRoundTripsAndFallsBackToDefault()
         {
             var file = Path.Combine(_folder, "sub", LOCALIZATION_FILENAME);

@@ -155,6 +155,15 @@ namespace evlaDex.Shared.Models
             var newMainFileArgument = _mainFileArg + newMainFile;
             var index = CommandLine.ToLower().IndexOf(currentMainFile.ToLower());
 
+            if (index < 0)
+            {
+                // No /MainFile= argument is present yet, so it is added as a new segment.
+                CommandLine = string.IsNullOrEmpty(CommandLine)
+                    ? newMainFileArgument
+                    : CommandLine + 'ÿ' + newMainFileArgument;
+                return;
+            }
+
             if (index == 0)
             {
                 // When the argument opens the command line, the new argument is simply prefixed to
