@@ -249,7 +249,7 @@ namespace NorviNor
                     // "Applicable".
                     detectionType = Enums.Win32LobAppPowerShellScriptDetectionType.String,
                     detectionValue = "Applicable",
-                    enforceSignatureCheck = _tenant.PublishingSettings.SignDetectionScripts,
+                    enforceSignatureCheck = _tenant.PublishingSettings.SignDetectionScripts && !string.IsNullOrEmpty(_tenant.PublishingSettings.CodeSigningCertificateThumbprint),
                     displayName = temp,
                     @operator = Enums.Win32LobAppDetectionOperator.Equal,
                     runAs32Bit = false,
@@ -291,7 +291,7 @@ namespace NorviNor
             {
                 new PowerShellScriptDetectionRule(scriptFile.FullName)
                 {
-                    enforceSignatureCheck = _tenant.PublishingSettings.SignDetectionScripts,
+                    enforceSignatureCheck = _tenant.PublishingSettings.SignDetectionScripts && !string.IsNullOrEmpty(_tenant.PublishingSettings.CodeSigningCertificateThumbprint),
                     runAs32Bit = false
                 }
             };
