@@ -232,7 +232,7 @@ namespace NorviNor
                                             {
                                                 _logger?.LogWarning($"{newIntuneObj.MatchingSearchPattern.Product} is marked for republish, but a newer version is in the catalog. The latest version will be published - {newIntuneObj.Sdp.Title}");
                                                 SynchronizationHelper.ResetIntuneRepublishProductFlag(_coreSettingsService, newIntuneObj, intuneObjType, _tenant.Id);
-                                                currentFlags = _coreSettingsService.GetProductFlags(PelbeFen.Enums.ProductType.IntuneApp, source, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
+                                                currentFlags = _coreSettingsService.GetProductFlags(productType, source, newIntuneObj.MatchingSearchPattern.ProductId.Value, _tenant.Id, newIntuneObj.MatchingSearchPattern.ConfigId);
                                             }
                                         }
 
