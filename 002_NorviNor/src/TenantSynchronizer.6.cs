@@ -268,10 +268,9 @@ namespace NorviNor
                                     // Create new detection
                                     _logger?.LogInformation(My.Resources.Resources.Info_RecreatingDetectionScriptRequested + " [" + intuneUpdate.Sdp.Title + "]");
 
-                                    // Detection rules are always built for Win32App, even when the
-                                    // source is custom. Requirements are replaced right after
-                                    // detection on the same published app.
-                                    var detection = GetIntuneDetectionRules(intuneUpdate, Enums.IntuneObjectType.Win32App);
+                                    // Requirements are replaced right after detection on the same
+                                    // published app.
+                                    var detection = GetIntuneDetectionRules(intuneUpdate, publishedIntuneObjectType);
                                     var requirement = GetIntuneRequirementRules(intuneUpdate);
 
                                     await _intuneService.UpdateDetectionAsync(alreadyPublishedUpdate, detection).ConfigureAwait(false);
