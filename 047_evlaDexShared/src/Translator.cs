@@ -580,7 +580,7 @@ namespace evlaDex.Shared
                     { LocalizableString.defaultactiondefer_update,
                         @"Pokud před vypršením časovače neprovedete žádnou akci, aktualizace pro %ProductName% bude odložena."},
                     { LocalizableString.defaultactionproceed_update,
-                        @"Pokud před vypršením časovače neprovedete žádnou akci, aktualizace %ProductName% bude odložena."},
+                        @"%ProductName% se po vypršení časovače automaticky zavře, aby se mohla dokončit aktualizace."},
                     { LocalizableString.allconflictingapps , "Zasažené aplikace" },
                     { LocalizableString.closeandinstall , "Zavřít vše a nainstalovat" },
                     { LocalizableString.closeanduninstall , "Zavřít vše a odinstalovat" },
