@@ -223,21 +223,14 @@ namespace AlroRex.Intune
             var response = await this.SendWithRetryAsync(
                     async token =>
                     {
-                        // The header lives on the shared default headers, so it is added or
-                        // removed on every attempt. This keeps an earlier Eventual call from
-                        // leaking into a Default one. Graph requires it for advanced queries such
-                        // as $count and $search.
+                        // The header is set on this attempt's own request, since concurrent GETs
+                        // share the client's default headers. Graph requires it for advanced
+                        // queries such as $count and $search.
+                        var request = new HttpRequestMessage(HttpMethod.Get, url);
                         if (level == ConsistencyLevel.Eventual)
-                        {
-                            if (!_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                                _httpClient.DefaultRequestHeaders.Add("ConsistencyLevel", "eventual");
-                        }
-                        else if (_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                        {
-                            _httpClient.DefaultRequestHeaders.Remove("ConsistencyLevel");
-                        }
+                            request.Headers.Add("ConsistencyLevel", "eventual");
                         await this.RenewAuthorizationHeaderAsync().ConfigureAwait(false);
-                        return await _httpClient.GetAsync(url, token).ConfigureAwait(false);
+                        return await _httpClient.SendAsync(request, token).ConfigureAwait(false);
                     }, DownloadTimeout, "Get", profile)
                 .ConfigureAwait(false);
 
