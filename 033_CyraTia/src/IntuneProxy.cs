@@ -202,25 +202,18 @@ namespace CyraTia
 
         public string GetFromIntune(string url, ConsistencyLevel level)
         {
-            // The header is set on the shared client, so it stays in place for every later request
-            // until a Default call removes it. GetFromIntuneAsync does not change it and sends
-            // whatever the last call left behind.
+            // The header is set on this request only, since concurrent GETs share the client's
+            // default headers.
+            var request = new HttpRequestMessage(HttpMethod.Get, url);
             if (level == ConsistencyLevel.Eventual)
-            {
-                if (!_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                    _httpClient.DefaultRequestHeaders.Add("ConsistencyLevel", "eventual");
-            }
-            else
-            {
-                if (_httpClient.DefaultRequestHeaders.Contains("ConsistencyLevel"))
-                    _httpClient.DefaultRequestHeaders.Remove("ConsistencyLevel");
-            }
+                request.Headers.Add("ConsistencyLevel", "eventual");
 
-            // GetStringAsync throws on a non-success status without logging the response body.
-            var response = _httpClient.GetStringAsync(url)
+            // A non-success status throws without logging the response body.
+            var response = _httpClient.SendAsync(request)
                 .GetAwaiter().GetResult();
+            response.EnsureSuccessStatusCode();
 
-            return response;
+            return response.Content.ReadAsStringAsync().GetAwaiter().GetResult();
         }
 
         public async Task<string> GetFromIntuneAsync(string url)
