@@ -35,9 +35,7 @@ namespace CyraTia
                 // file.
                 string sha256 = Convert.ToBase64String(await ComputeSHA256(zipFile.FullName).ConfigureAwait(false));
                 var fileInfo = new FileInfo(setupFile);
-                // Replace removes every occurrence of the extension text, not just the trailing
-                // one; for example "setup.exe.exe" would become "setup".
-                string fileName = fileInfo.Name.Replace(fileInfo.Extension, string.Empty);
+                string fileName = Path.GetFileNameWithoutExtension(fileInfo.Name);
                 string intuneWinFilePath = Path.Combine(outputFolder, fileName + ".intunewin");
                 using (var intuneWinFileStream = new FileStream(intuneWinFilePath, FileMode.Create, FileAccess.ReadWrite))
                 {
