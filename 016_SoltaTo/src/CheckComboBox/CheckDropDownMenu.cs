@@ -306,8 +306,7 @@ namespace SoltaTo.CheckComboBox
         {
             foreach (InternalData item in _items)
             {
-                // Throws if an item's object is null, which AddItems allows.
-                if (item.Obj.Equals(itemToFind))
+                if (Equals(item.Obj, itemToFind))
                 {
                     return item.ChkBox.Checked;
                 }
@@ -341,7 +340,7 @@ namespace SoltaTo.CheckComboBox
         {
             foreach (InternalData item in _items)
             {
-                if (item.Obj.Equals(objectToSelect))
+                if (Equals(item.Obj, objectToSelect))
                 {
                     item.ChkBox.Checked = selectedState;
                     break;
