@@ -457,9 +457,9 @@ namespace SoltaTo.CheckComboBox
                             desc += shortcut.Name + sep;
                             foreach (CheckDropDownMenu.InternalData internalData in shortcut.Items)
                             {
-                                if (!shortcutsItems.Contains(internalData))
+                                if (!shortcutsItems.Contains(internalData.ChkBox))
                                 {
-                                    shortcutsItems.Add(internalData);
+                                    shortcutsItems.Add(internalData.ChkBox);
                                 }
                             }
                         }
