@@ -143,7 +143,7 @@ namespace CalteVan.Services
         internal static bool IsUnauthorizedFailure(Exception ex)
         {
             // Walks the whole InnerException chain, so a status wrapped in other exceptions is
-            // still found. ConfigApiException matches 401 and 403; WebException matches only 401.
+            // still found. ConfigApiException and WebException both match 401 and 403.
             for (var current = ex; current != null; current = current.InnerException)
             {
                 if (current is AlroRex.Exceptions.ConfigApiException apiException &&
@@ -154,7 +154,8 @@ namespace CalteVan.Services
 
                 if (current is System.Net.WebException webException &&
                     webException.Response is System.Net.HttpWebResponse webResponse &&
-                    webResponse.StatusCode == System.Net.HttpStatusCode.Unauthorized)
+                    (webResponse.StatusCode == System.Net.HttpStatusCode.Unauthorized ||
+                     webResponse.StatusCode == System.Net.HttpStatusCode.Forbidden))
                 {
                     return true;
                 }
