@@ -106,7 +106,7 @@ namespace CalteVan.ViewModel
                 if (targetHwnd != IntPtr.Zero)
                 {
                     Window targetWpfWindow = null;
-                    foreach (Window w in Application.Current.Windows)
+                    foreach (Window w in Application.Current?.Windows.OfType<Window>() ?? Enumerable.Empty<Window>())
                     {
                         var h = new WindowInteropHelper(w);
                         if (h.Handle == targetHwnd)
