@@ -741,6 +741,8 @@ namespace CalteVan.ViewModel
             // The legacy editor mirrors into entry[0]. Keep it enabled and keep its missed-run flag as
             // entry-owned state; do not copy the legacy ScheduleMethod sentinel back into the entry.
             ApplyLegacyScheduleToFirstEntry(settings);
+            settings.SyncReportMode = SelectedSyncReportMode;
+            settings.SyncReportDailyTime = SyncReportDailyTime.TimeOfDay;
             // The legacy editor's priority filters and only-priority flag are also stored on
             // entry[0].
             var firstEntry = settings.SyncSchedules?.FirstOrDefault();
