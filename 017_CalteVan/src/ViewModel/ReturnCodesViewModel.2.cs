@@ -58,7 +58,7 @@ namespace CalteVan.ViewModel
             // An explicitly resolved list takes precedence over the product's right-click options,
             // even when it is empty.
             _customerDefinedReturnCodes = resolvedReturnCodes ?? product.RightClickOptions.ReturnCodes;
-            _velverenDefinedReturnCodes = product.ReturnCodes;
+            _velverenDefinedReturnCodes = product.ReturnCodes ?? new List<ReturnCodeEntry>();
 
             _standardReturnCodesSet = new HashSet<(int?, ReturnCodeType)>(
                 _standardReturnCodes.Select(x => (x.Code, x.Type)));
