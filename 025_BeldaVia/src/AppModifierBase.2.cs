@@ -36,12 +36,13 @@ namespace BeldaVia
         {
             int exeIndex = uninstallString.IndexOf(".exe", StringComparison.InvariantCultureIgnoreCase);
 
-            // The + 5 skips ".exe" plus one separator character; a path ending exactly in ".exe"
-            // is left unchanged.
+            // The + 5 skips ".exe" plus one separator character, and one more after a closing quote,
+            // which is taken off with the opening one; a path ending exactly in ".exe" is left unchanged.
             if (exeIndex != -1 && exeIndex + 4 < uninstallString.Length)
             {
-                silentUninstallArg = silentUninstallArg + (string.IsNullOrEmpty(silentUninstallArg) ? "" : " ") + uninstallString.Substring(exeIndex + 5);
-                uninstallString = uninstallString.Substring(0, exeIndex + 4);
+                int argIndex = uninstallString[exeIndex + 4] == '"' ? exeIndex + 6 : exeIndex + 5;
+                silentUninstallArg = silentUninstallArg + (string.IsNullOrEmpty(silentUninstallArg) ? "" : " ") + uninstallString.Substring(Math.Min(argIndex, uninstallString.Length));
+                uninstallString = uninstallString.Substring(0, exeIndex + 4).TrimStart('"');
             }
         }
 
