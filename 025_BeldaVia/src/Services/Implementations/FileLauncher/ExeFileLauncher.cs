@@ -25,10 +25,12 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             _p.Start();
 
             var haveExited = _p.WaitForExit(_maxProcessTime);
-            // A timeout only logs a warning. The process is not stopped here.
+            // A timeout logs a warning and stops the process.
             if (!haveExited)
             {
                 Logger.Write("Aborted due to timeout.",Logger.Severity.Warning);
+                _p.Kill();
+                _p.WaitForExit();
             } 
             Logger.Write($"Exiting With code: {_p.ExitCode}", Logger.Severity.Information);
             return _p.ExitCode;
