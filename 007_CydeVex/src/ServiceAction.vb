@@ -61,7 +61,7 @@ Public Class ServiceAction
         ' Quotes are added only when the name has a space. For example, Disable with "My Svc"
         ' gives "/service=Disable|My Svc" wrapped in quotes, and without a space there are no
         ' quotes.
-        Return String.Format("{0}/service={1}|{2}{3}", {If(Me.ServiceName.Contains(" "), """", String.Empty), Me.Operation.ToString, Me.ServiceName, If(Me.ServiceName.Contains(" "), """", String.Empty)})
+        Return String.Format("{0}/service={1}|{2}{3}", {If(Me.ServiceName.Contains(" "), """", String.Empty), If(Me.Operation = ServiceOperation.Shutdown, "Stop", "Disable"), Me.ServiceName, If(Me.ServiceName.Contains(" "), """", String.Empty)})
     End Function
 
     ''' <summary>
