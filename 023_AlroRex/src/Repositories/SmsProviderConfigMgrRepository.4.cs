@@ -348,7 +348,7 @@ namespace AlroRex.Repositories
                     {
                         // Rows without a unique ID are skipped with a warning; a failure while
                         // reading a row drops only that row, while a failure of the query itself
-                        // yields an empty list.
+                        // is logged and thrown.
                         string ciUniqueId = result["CI_UniqueID"]?.StringValue;
                         if (string.IsNullOrEmpty(ciUniqueId))
                         {
@@ -375,7 +375,11 @@ namespace AlroRex.Repositories
                     catch { }
                 }
             }
-            catch { }
+            catch (Exception ex)
+            {
+                _logger.LogException("while getting Windows supported platforms", ex);
+                throw;
+            }
 
             return supportedOS;
         }
@@ -401,7 +405,7 @@ namespace AlroRex.Repositories
 
         /// <summary>
         /// Unlike GetWindowsSupportedPlatforms, this query has no architecture or server filter, so
-        /// the list spans all architectures; any failure yields an empty or partial list.
+        /// the list spans all architectures; a row that fails is dropped and a failed query throws.
         /// </summary>
         public List<OSDetails> GetWindows10Platforms()
         {
@@ -432,7 +436,11 @@ namespace AlroRex.Repositories
                     catch { }
                 }
             }
-            catch { }
+            catch (Exception ex)
+            {
+                _logger.LogException("while getting Windows supported platforms", ex);
+                throw;
+            }
 
             return supportedOS;
         }
