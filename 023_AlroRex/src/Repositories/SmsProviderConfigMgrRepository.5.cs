@@ -517,7 +517,7 @@ namespace AlroRex.Repositories
 
             var applicationMan = GetApplicationFromPackageId(packageId);
             Application application = (Application)applicationMan.InnerAppManObject;
-            ScriptInstaller scriptInstaller = (ScriptInstaller)application.DeploymentTypes.First().Installer;
+            ScriptInstaller scriptInstaller = application.DeploymentTypes.FirstOrDefault()?.Installer as ScriptInstaller;
             
             // The prefix match ignores case and removes the prefix once. Example:
             // "BaseInstallOnlyNotForUpdating_Tool" becomes "Tool". Titles without the prefix cause
