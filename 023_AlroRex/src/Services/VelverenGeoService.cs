@@ -76,7 +76,7 @@ namespace AlroRex.Services
         /// </summary>
         public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)
         {
-            if(cloudConfigDto.IsConfigured == false)
+            if(cloudConfigDto?.IsConfigured != true)
             {
                 ClearToken();
             }
