@@ -55,7 +55,7 @@ namespace AlroRex.Services
         {
             // A missing regional users URL keeps the current base URL.
             SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiServiceUrl.usersBaseUrl));
-            if (cloudConfigDto.IsConfigured == false)
+            if (cloudConfigDto?.IsConfigured != true)
             {
                 ClearToken();
             }
