@@ -34,6 +34,7 @@ namespace AlroRex.Settings
             if (_restoringIntuneAdr)
                 return;
 
+            var publishingEnabled = false;
             try
             {
                 // Set inside the try so the outer finally always clears it, even when an early
@@ -41,7 +42,8 @@ namespace AlroRex.Settings
                 _restoringIntuneAdr = true;
 
                 // Only relevant if updates publishing is enabled for at least one tenant
-                if (!IntuneTenants.Any(t => t.EnableUpdatesPublishing))
+                publishingEnabled = IntuneTenants.Any(t => t.EnableUpdatesPublishing);
+                if (!publishingEnabled)
                     return;
 
                 // Check if restore was already performed
@@ -267,15 +269,16 @@ namespace AlroRex.Settings
             }
             finally
             {
-                // Write flags on every exit path so the restore runs only once.
+                // Write flags on every exit path once publishing was found enabled, so the restore
+                // runs only once and is not used up while Intune publishing is off.
                 // Wrapped in its own try so a registry access failure cannot mask the outcome.
                 try
                 {
                     // Writes "0" only when a flag is absent, so restored counts written earlier
                     // are kept.
-                    if (!_velverenRegistryProvider.IsValueExist(INTUNE_ADR_RESTORE_REGISTRY_KEY))
+                    if (publishingEnabled && !_velverenRegistryProvider.IsValueExist(INTUNE_ADR_RESTORE_REGISTRY_KEY))
                         _velverenRegistryProvider.SetRegistryValue(INTUNE_ADR_RESTORE_REGISTRY_KEY, "0");
-                    if (!_velverenRegistryProvider.IsValueExist(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY))
+                    if (publishingEnabled && !_velverenRegistryProvider.IsValueExist(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY))
                         _velverenRegistryProvider.SetRegistryValue(INTUNE_ADR_CLASSIFICATION_RESTORE_REGISTRY_KEY, "0");
                 }
                 catch (Exception regEx)
