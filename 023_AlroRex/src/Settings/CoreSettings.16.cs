@@ -574,6 +574,7 @@ namespace AlroRex.Settings
         /// </summary>
         public bool IsSelectiveSync => UpdatableApplications.Any(u => u.PublishNow) ||
                    InstallableApplications.Any(a => a.PublishNow) ||
+                   CustomUpdatableApplications.Any(cu => cu.PublishNow) ||
                    CustomInstallableApplications.Any(ca => ca.PublishNow) ||
                    WinGetInstallableApplications.Any(wa => wa.PublishNow) ||
                    IntuneTenants.Any(t => t.EnabledApplications.Any(a => a.PublishNow) ||
