@@ -64,7 +64,12 @@ namespace AlroRex.Crypto
                             using (CryptoStream cryptoStream = new(memoryStream, decryptTransform, CryptoStreamMode.Read))
                             {
                                 byte[] plainBytes = new byte[cipherBytes.Length];
-                                int decryptLength = cryptoStream.Read(plainBytes, 0, plainBytes.Length);
+                                int decryptLength = 0;
+                                int read;
+                                while ((read = cryptoStream.Read(plainBytes, decryptLength, plainBytes.Length - decryptLength)) > 0)
+                                {
+                                    decryptLength += read;
+                                }
                                 memoryStream.Close();
                                 cryptoStream.Close();
 
