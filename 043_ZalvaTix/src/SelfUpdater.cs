@@ -150,8 +150,9 @@ namespace ZalvaTix
 
         public static DateTime GetTimestamp(string value)
         {
-            // Parsed with the invariant culture. The result is marked UTC without any conversion.
-            return DateTime.SpecifyKind(DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture), DateTimeKind.Utc);
+            // Parsed with the invariant culture. The result is kept in UTC, or converted to UTC
+            // when the value carries a zone.
+            return DateTime.SpecifyKind(DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal | System.Globalization.DateTimeStyles.AssumeUniversal), DateTimeKind.Utc);
         }
 
         public enum InteractionLevel
