@@ -1,10 +1,11 @@
 using System.Collections.Generic;
+using Newtonsoft.Json;
 using PriraLix.Markdown;
 
 namespace PriraLix.MSTeams;
 
 /// <summary>
-/// Legacy MessageCard JSON built by string concatenation; values are not escaped.
+/// Legacy MessageCard JSON built by string concatenation; only the title is escaped here.
 /// </summary>
 public class TeamsMessage : IMessage
 {
@@ -38,7 +39,7 @@ public class TeamsMessage : IMessage
     {
         var context = @"""@context"": ""https://schema.org/extensions""";
         var type    = @"""@type"": ""MessageCard""";
-        var title   = @"""title"": """ + Title + @"""";
+        var title   = @"""title"": " + JsonConvert.ToString(Title ?? string.Empty);
 
         var text = string.Empty;
         // A null Text leaves the key out entirely.
