@@ -22,7 +22,7 @@ Public Class MSTeamsRateLimitEnforcer
 
     Public Function GetDelay(time As Date) As TimeSpan Implements IRateLimitEnforcer.GetDelay
 
-        ' Zero means no threshold is exceeded and the send can go ahead now.
+        ' Zero means no threshold is reached and the send can go ahead now.
         Dim threshold = GetReachedThreshold(time)
         If threshold Is Nothing Then
 
@@ -90,11 +90,11 @@ Public Class MSTeamsRateLimitEnforcer
                     count += 1
                 End If
             Next
-            ' Check if the count exceeds the specific threshold
-            If count > threshold.MaxAllowedRequests Then
+            ' Check if the count reaches the specific threshold
+            If count >= threshold.MaxAllowedRequests Then
 
-                ' A threshold is hit only when the count is strictly greater than
-                ' MaxAllowedRequests.
+                ' A threshold is hit once the count reaches MaxAllowedRequests, so the next
+                ' message cannot exceed it.
                 Logger.Write($"Threshold {threshold.Period} has been hit.", Logger.Severity.Warning)
                 Return threshold
             End If

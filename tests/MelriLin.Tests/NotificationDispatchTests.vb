@@ -67,11 +67,11 @@ Public Class NotificationDispatchTests
     Public Sub RateLimitersDelayOnlyPastTheirThreshold()
         Dim t0 As New Date(2026, 1, 1, 10, 0, 0)
         Dim teams = New RateLimitEnforcerFactory(MessagingSystem.MSTeams).GetInstance()
-        For i = 1 To 4
+        For i = 1 To 3
             teams.MessageSent(t0.AddMilliseconds(200))
         Next
         Assert.Equal(TimeSpan.Zero, teams.GetDelay(t0.AddMilliseconds(900)))
-        ' A fifth message within one second waits until the oldest one is a second old.
+        ' After a fourth message within one second, the next waits until the oldest one is a second old.
         teams.MessageSent(t0.AddMilliseconds(900))
         Assert.Equal(TimeSpan.FromMilliseconds(300), teams.GetDelay(t0.AddMilliseconds(900)))
 
