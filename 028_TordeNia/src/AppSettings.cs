@@ -221,14 +221,20 @@ namespace TordeNia
         /// <param name="newMainFile"></param>
         public void UpdateMainFile(string newMainFile)
         {
-            // Precondition: CommandLine must contain a MainFile argument. Otherwise
-            // positionOfMainFile is -1 and the Substring calls below throw
-            // ArgumentOutOfRangeException.
             var currentMainFile = _mainFileArg + GetMainFile(CommandLine);
             var replacementMainFile = _mainFileArg + newMainFile;
             // Found case-insensitively. The index is then applied to the original string, which
             // assumes lowering does not change its length.
             var positionOfMainFile = CommandLine.ToLower().IndexOf(currentMainFile.ToLower());
+
+            if (positionOfMainFile < 0)
+            {
+                // No MainFile argument is present yet, so it is added as a new segment.
+                CommandLine = string.IsNullOrEmpty(CommandLine)
+                    ? replacementMainFile
+                    : CommandLine + 'ÿ' + replacementMainFile;
+                return;
+            }
 
             // At the start of the line the old argument is cut off and the replacement is
             // prepended.
