@@ -776,9 +776,9 @@ namespace TalroTia
                     return true;
                 }
 
-                // For a WebException only a 401 response status matches.
+                // For a WebException a 401 or 403 response status matches.
                 if (current is WebException webException
-                    && (webException.Response as HttpWebResponse)?.StatusCode == HttpStatusCode.Unauthorized)
+                    && (webException.Response as HttpWebResponse)?.StatusCode is HttpStatusCode.Unauthorized or HttpStatusCode.Forbidden)
                 {
                     return true;
                 }
