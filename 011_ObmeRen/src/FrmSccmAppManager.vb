@@ -304,6 +304,7 @@ Public Class FrmSccmAppManager
                     Dim contents = Await _configMgrService.GetApplicationContentsFromModelNameAsync(CType(row.Cells("ModelName").Value, String))
 
                     For Each content In contents
+                        If String.IsNullOrEmpty(content.ContentSource) Then Continue For
                         Dim dir = New IO.DirectoryInfo(content.ContentSource)
                         If dir.Exists Then
 
