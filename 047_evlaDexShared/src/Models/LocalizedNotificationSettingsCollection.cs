@@ -202,6 +202,10 @@ namespace evlaDex.Shared.Models
                     // The full culture name is stored. On load, the default is matched against
                     // each Language name attribute by exact string comparison.
                     writer.WriteAttributeString("default", defaultSettings.Culture.Name);
+                    if (OrganizationName != null)
+                    {
+                        writer.WriteAttributeString("OrganizationName", OrganizationName);
+                    }
 
                     foreach (var settings in _settingsCollection)
                     {
