@@ -327,8 +327,9 @@ Partial Public Class SccmHelper
                     'do nothing
                 End Try
             Next
-        Catch
-            'do nothing
+        Catch ex As Exception
+            Logger.WriteException("while getting Windows supported platforms", ex)
+            Throw
         End Try
 
         Return supportedPlatforms
