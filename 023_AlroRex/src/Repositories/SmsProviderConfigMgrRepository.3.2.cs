@@ -359,9 +359,10 @@ namespace AlroRex.Repositories
                     catch { }                    
                 }
             }
-            catch
+            catch (Exception ex)
             {
-
+                _logger.LogException("while getting Windows supported platforms", ex);
+                throw;
             }
             return osDetails;
         }
@@ -418,9 +419,10 @@ namespace AlroRex.Repositories
                     catch { }
                 }
             }
-            catch
+            catch (Exception ex)
             {
-
+                _logger.LogException("while getting Windows supported platforms", ex);
+                throw;
             }
             return osDetails;
         }
