@@ -32,11 +32,6 @@ namespace CalteVan.UIResources
         // otherwise trigger another redistribution pass.
         private static readonly HashSet<DataGrid> AdjustingGrids = new();
 
-        // Handlers attached per grid and column, kept so the same instances can be detached.
-        private static readonly Dictionary<(DataGrid, DataGridColumn), EventHandler> VisibilityHandlers = new();
-        private static readonly Dictionary<(DataGrid, DataGridColumn), EventHandler> WidthHandlers = new();
-        private static readonly Dictionary<DataGrid, NotifyCollectionChangedEventHandler> ColumnsHandlers = new();
-
         /// <summary>
         /// Dependency property to enable smart column width adjustment.
         /// </summary>
@@ -66,6 +61,19 @@ namespace CalteVan.UIResources
                 typeof(ScrollViewer),
                 typeof(DataGridColumnWidthBehavior),
                 new PropertyMetadata(null));
+
+        /// <summary>
+        /// The handlers attached to a column and to the grid's Columns, kept so the same
+        /// instances can be detached.
+        /// </summary>
+        private static readonly DependencyProperty VisibilityHandlerProperty =
+            DependencyProperty.RegisterAttached("VisibilityHandler", typeof(EventHandler), typeof(DataGridColumnWidthBehavior));
+
+        private static readonly DependencyProperty WidthHandlerProperty =
+            DependencyProperty.RegisterAttached("WidthHandler", typeof(EventHandler), typeof(DataGridColumnWidthBehavior));
+
+        private static readonly DependencyProperty ColumnsHandlerProperty =
+            DependencyProperty.RegisterAttached("ColumnsHandler", typeof(NotifyCollectionChangedEventHandler), typeof(DataGridColumnWidthBehavior));
 
         /// <summary>
         /// Gets the EnableSmartResizing value.
@@ -125,7 +133,7 @@ namespace CalteVan.UIResources
                     // columns belong to.
                     NotifyCollectionChangedEventHandler columnsHandler = (s, args) =>
                         OnColumnsChanged(dataGrid, args);
-                    ColumnsHandlers[dataGrid] = columnsHandler;
+                    dataGrid.SetValue(ColumnsHandlerProperty, columnsHandler);
                     collection.CollectionChanged += columnsHandler;
                 }
 
@@ -145,8 +153,11 @@ namespace CalteVan.UIResources
                 dataGrid.SizeChanged -= DataGrid_SizeChanged;
                 dataGrid.RemoveHandler(ScrollViewer.ScrollChangedEvent, new ScrollChangedEventHandler(DataGrid_ScrollChanged));
                 if (dataGrid.Columns is INotifyCollectionChanged collection &&
-                    ColumnsHandlers.TryGetValue(dataGrid, out var columnsHandler) && ColumnsHandlers.Remove(dataGrid))
+                    dataGrid.GetValue(ColumnsHandlerProperty) is NotifyCollectionChangedEventHandler columnsHandler)
+                {
                     collection.CollectionChanged -= columnsHandler;
+                    dataGrid.ClearValue(ColumnsHandlerProperty);
+                }
 
                 // Unsubscribe from column visibility and width changes
                 foreach (var column in dataGrid.Columns)
@@ -178,7 +189,7 @@ namespace CalteVan.UIResources
             // The handler closes over both the grid and the column, so one column gets one handler
             // per subscribe call.
             EventHandler handler = (s, e) => OnColumnVisibilityChanged(dataGrid, column);
-            VisibilityHandlers[(dataGrid, column)] = handler;
+            column.SetValue(VisibilityHandlerProperty, handler);
             dpd?.AddValueChanged(column, handler);
         }
 
@@ -191,8 +202,11 @@ namespace CalteVan.UIResources
                 DataGridColumn.VisibilityProperty,
                 typeof(DataGridColumn));
 
-            if (VisibilityHandlers.TryGetValue((dataGrid, column), out var handler) && VisibilityHandlers.Remove((dataGrid, column)))
+            if (column.GetValue(VisibilityHandlerProperty) is EventHandler handler)
+            {
                 dpd?.RemoveValueChanged(column, handler);
+                column.ClearValue(VisibilityHandlerProperty);
+            }
         }
 
         /// <summary>
@@ -206,7 +220,7 @@ namespace CalteVan.UIResources
                 typeof(DataGridColumn));
 
             EventHandler handler = (s, e) => OnColumnWidthChanged(dataGrid, column);
-            WidthHandlers[(dataGrid, column)] = handler;
+            column.SetValue(WidthHandlerProperty, handler);
             dpd?.AddValueChanged(column, handler);
         }
 
@@ -219,8 +233,11 @@ namespace CalteVan.UIResources
                 DataGridColumn.WidthProperty,
                 typeof(DataGridColumn));
 
-            if (WidthHandlers.TryGetValue((dataGrid, column), out var handler) && WidthHandlers.Remove((dataGrid, column)))
+            if (column.GetValue(WidthHandlerProperty) is EventHandler handler)
+            {
                 dpd?.RemoveValueChanged(column, handler);
+                column.ClearValue(WidthHandlerProperty);
+            }
         }
 
         /// <summary>
