@@ -273,14 +273,10 @@ namespace AlroRex.ConfigApi.Controllers
             var jobId = _jobManager.Enqueue(async (ct) =>
             {
                 // Runs the report wrapper only to connect the report repository to the tenant
-                // before the query. The returned result value is not used.
-                var connected = false;
+                // before the query. Any result other than Ok means the connection failed.
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                {
-                    connected = true;
-                    return Ok();
-                }, "while getting all supported apps with detection status.").ConfigureAwait(false);
-                if (!connected)
+                    Ok(), "while getting all supported apps with detection status.").ConfigureAwait(false);
+                if (!(result is System.Web.Http.Results.OkResult))
                 {
                     throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting all supported apps with detection status.");
                 }
@@ -545,13 +541,9 @@ namespace AlroRex.ConfigApi.Controllers
             // repository has been connected.
             var jobId = _jobManager.Enqueue(async (ct) =>
             {
-                var connected = false;
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                {
-                    connected = true;
-                    return Ok();
-                }, "while getting app install status.").ConfigureAwait(false);
-                if (!connected)
+                    Ok(), "while getting app install status.").ConfigureAwait(false);
+                if (!(result is System.Web.Http.Results.OkResult))
                 {
                     throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting app install status.");
                 }
@@ -724,13 +716,9 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 // Connects the report repository first. The query itself uses useCache, tenantId
                 // and productType, and nothing else from the request.
-                var connected = false;
                 var result = await ExecuteIntuneReportServiceMethodAsync(async () =>
-                {
-                    connected = true;
-                    return Ok();
-                }, "while getting detected apps.").ConfigureAwait(false);
-                if (!connected)
+                    Ok(), "while getting detected apps.").ConfigureAwait(false);
+                if (!(result is System.Web.Http.Results.OkResult))
                 {
                     throw new InvalidOperationException($"Unable to connect to tenant {tenantId} while getting detected apps.");
                 }
