@@ -303,6 +303,8 @@ namespace AlroRex.ConfigMgr
                     response.EnsureSuccessStatusCode();
 
                     var content = await response.Content.ReadAsStringAsync().ConfigureAwait(false);
+                    // Only links strictly below the current folder are followed.
+                    var currentPrefix = EnsureDirectoryUri(current).AbsoluteUri;
 
                     foreach (Match match in LinkRegex.Matches(content))
                     {
@@ -335,8 +337,6 @@ namespace AlroRex.ConfigMgr
                             _logger.LogDebug($"[ConfigMgrContentDownloader] Normalized scheme for '{href}' to match parent: '{next}'");
                         }
 
-                        // Only links strictly below the current folder are followed.
-                        var currentPrefix = EnsureDirectoryUri(current).AbsoluteUri;
                         if (next.AbsoluteUri.Length <= currentPrefix.Length || !next.AbsoluteUri.StartsWith(currentPrefix, StringComparison.OrdinalIgnoreCase))
                         {
                             continue;
