@@ -12,11 +12,12 @@ namespace AlroRex.Events
             CloudConfig = new CloudConfigDto();
         }
         /// <summary>
-        /// Takes the given DTO as is; null is not replaced here.
+        /// A null DTO is replaced by an empty one, which reads as not configured, so
+        /// CloudConfig stays non-null for subscribers here too.
         /// </summary>
         public CloudConfigUpdatedEvent(CloudConfigDto cloudConfigDto)
         {
-            CloudConfig = cloudConfigDto;
+            CloudConfig = cloudConfigDto ?? new CloudConfigDto();
         }
 
         public CloudConfigDto CloudConfig { get; }

@@ -101,7 +101,7 @@ public class VelverenPublisherTokenProvider : VelverenTokenProvider
         {
             // Only a configured connection lifts the suppression; an unconfigured update leaves
             // the provider stopped.
-            if (e.CloudConfig?.IsConfigured == true)
+            if (e.CloudConfig.IsConfigured)
             {
                 _logger.LogInformation("New configured cloud connection detected — resetting consecutive 404 counter and cached token.");
                 _consecutive404s = 0;

@@ -55,7 +55,7 @@ public class VelverenAadAuthUsersService
     public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)
     {
         SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiClientExtension.GeoApiServiceUrl.usersBaseUrl));
-        if (cloudConfigDto?.IsConfigured != true)
+        if (!cloudConfigDto.IsConfigured)
             ClearToken();
     }
 }

@@ -41,7 +41,7 @@ namespace AlroRex.Services
             SetBaseUri(regionResolvedUrl);
 
             // The token is cleared only for an unconfigured cloud, so it survives a region change.
-            if (cloudConfigDto?.IsConfigured != true)
+            if (!cloudConfigDto.IsConfigured)
             {
                 ClearToken();
             }

@@ -41,7 +41,7 @@ namespace AlroRex.Services
             SetBaseUri(regionResolvedUrl);
 
             // The token is cleared only when the cloud config reports it is not configured.
-            if (cloudConfigDto?.IsConfigured != true)
+            if (!cloudConfigDto.IsConfigured)
             {
                 ClearToken();
             }

@@ -141,7 +141,7 @@ public class VelverenCloudCatalogService
     public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)
     {
         SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiClientExtension.GeoApiServiceUrl.applicationsBaseUrl));
-        if (cloudConfigDto?.IsConfigured != true)
+        if (!cloudConfigDto.IsConfigured)
             ClearToken();
     }
 }

@@ -76,7 +76,7 @@ namespace AlroRex.Services
         /// </summary>
         public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)
         {
-            if(cloudConfigDto?.IsConfigured != true)
+            if(cloudConfigDto.IsConfigured == false)
             {
                 ClearToken();
             }

@@ -120,7 +120,7 @@ namespace AlroRex.Services
         {
             SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiServiceUrl.migrationBaseUrl)!);
             // An unconfigured cloud drops the cached token so later calls fetch a new one.
-            if(cloudConfigDto?.IsConfigured != true)
+            if(cloudConfigDto.IsConfigured == false)
             {
                 ClearToken();
             }

@@ -66,7 +66,7 @@ namespace AlroRex.Services
         {
             // A missing regional settings URL keeps the current base URL.
             SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiServiceUrl.settingsBaseUrl));
-            if (cloudConfigDto?.IsConfigured != true)
+            if (cloudConfigDto.IsConfigured == false)
             {
                 ClearToken();
             }

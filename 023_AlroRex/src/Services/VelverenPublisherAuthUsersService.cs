@@ -55,7 +55,7 @@ namespace AlroRex.Services
         {
             // A missing regional users URL keeps the current base URL.
             SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiServiceUrl.usersBaseUrl));
-            if (cloudConfigDto?.IsConfigured != true)
+            if (cloudConfigDto.IsConfigured == false)
             {
                 ClearToken();
             }

@@ -81,7 +81,7 @@ namespace AlroRex.Services
         {
             // A missing regional storage URL keeps the current base URL.
             SetBaseUri(ResolveRegionUrl(cloudConfigDto, GeoApiServiceUrl.storageStoreBaseUrl));
-            if (cloudConfigDto?.IsConfigured != true)
+            if (cloudConfigDto.IsConfigured == false)
             {
                 ClearToken();
             }

@@ -101,6 +101,6 @@ public class VelverenUserAuthSettingsService
 		SetBaseUri(ResolveRegionUrl(cloudConfigDto, Cloud.Api.Geo.GeoApiClientExtension.GeoApiServiceUrl.settingsBaseUrl));
 
 		// If the cloud config is no longer configured then remove the access token.
-		if (cloudConfigDto?.IsConfigured != true) ClearToken();
+		if (!cloudConfigDto.IsConfigured) ClearToken();
 	}
 }

@@ -76,6 +76,6 @@ public class VelverenUserAuthUsersService
 		SetBaseUri(ResolveRegionUrl(cloudConfigDto, Cloud.Api.Geo.GeoApiClientExtension.GeoApiServiceUrl.usersBaseUrl));
 
 		// If the cloud config is no longer configured then remove the access token.
-		if (cloudConfigDto?.IsConfigured != true) ClearToken();
+		if (!cloudConfigDto.IsConfigured) ClearToken();
 	}
 }

@@ -136,7 +136,7 @@ namespace AlroRex.ConfigApi.Client
         private async Task HandleConnectionChange(CloudConfigUpdatedEvent cloudConfigUpdatedEvent, CancellationToken cancellationToken)
         {
             // An unconfigured cloud config changes neither the hub URL nor the connection.
-            if (cloudConfigUpdatedEvent.CloudConfig?.IsConfigured == true)
+            if (cloudConfigUpdatedEvent.CloudConfig.IsConfigured)
             {
                 // Update hub URL based on region and then reconnect with fixed back-offs
                 var migrationRegionUrl = ResolveRegionUrl(cloudConfigUpdatedEvent.CloudConfig, GeoApiClientExtension.GeoApiServiceUrl.migrationBaseUrl);
