@@ -146,8 +146,7 @@ namespace BeldaVia
             if (!proc.WaitForExit(MAX_PROCESS_TIME))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                proc.Kill();
-                proc.WaitForExit();
+                ProcessHelper.StopAfterTimeout(proc);
             }
 
             Logger.Write($"Uninstallation finished. Exit code: {proc.ExitCode}", Logger.Severity.Information);
@@ -210,8 +209,7 @@ namespace BeldaVia
                 if (!proc.WaitForExit(MAX_PROCESS_TIME))
                 {
                     Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                    proc.Kill();
-                    proc.WaitForExit();
+                    ProcessHelper.StopAfterTimeout(proc);
                 }
 
                 Logger.Write($"Uninstallation finished. Exit code: {proc.ExitCode}", Logger.Severity.Information);

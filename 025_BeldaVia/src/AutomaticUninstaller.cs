@@ -140,14 +140,7 @@ namespace BeldaVia
             if (!priProcess.WaitForExit(MAX_PROCESS_TIME))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                try
-                {
-                    priProcess.Kill();
-                }
-                catch (InvalidOperationException)
-                {
-                }
-                priProcess.WaitForExit();
+                ProcessHelper.StopAfterTimeout(priProcess);
             }
 
             Logger.Write($"Uninstallation finished. Exit code: {priProcess.ExitCode}", Logger.Severity.Information);
@@ -220,14 +213,7 @@ namespace BeldaVia
                 if (!process.WaitForExit(MAX_PROCESS_TIME))
                 {
                     Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                    try
-                    {
-                        process.Kill();
-                    }
-                    catch (InvalidOperationException)
-                    {
-                    }
-                    process.WaitForExit();
+                    ProcessHelper.StopAfterTimeout(process);
                 }
 
                 Logger.Write($"Uninstallation finished. Exit code: {process.ExitCode}", Logger.Severity.Information);

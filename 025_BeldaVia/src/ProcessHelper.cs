@@ -246,6 +246,22 @@ namespace BeldaVia
             return false;
         }
 
+        /// <summary>
+        /// Stops a process that outlived its time-out and waits for it to end, so its ExitCode
+        /// can be read. A process that ended on its own just before Kill is left as it is.
+        /// </summary>
+        internal static void StopAfterTimeout(Process process)
+        {
+            try
+            {
+                process.Kill();
+            }
+            catch (InvalidOperationException)
+            {
+            }
+            process.WaitForExit();
+        }
+
         internal static string ResolveProcessName(Process process)
         {
             string moduleName;

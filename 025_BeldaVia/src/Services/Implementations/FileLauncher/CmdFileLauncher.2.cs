@@ -24,8 +24,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!powershellExecutable.WaitForExit(_maxProcessTime))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                powershellExecutable.Kill();
-                powershellExecutable.WaitForExit();
+                ProcessHelper.StopAfterTimeout(powershellExecutable);
             }
             
             Logger.Write(string.Format("Exiting With code: {0}", powershellExecutable.ExitCode), Logger.Severity.Information);

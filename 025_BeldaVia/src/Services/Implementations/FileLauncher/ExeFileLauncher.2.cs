@@ -25,8 +25,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!installerProcess.WaitForExit(_maxProcessTime))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                installerProcess.Kill();
-                installerProcess.WaitForExit();
+                ProcessHelper.StopAfterTimeout(installerProcess);
             }
 
             Logger.Write(string.Format("Exiting With code: {0}", installerProcess.ExitCode), Logger.Severity.Information);

@@ -29,8 +29,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!haveExited)
             {
                 Logger.Write("Aborted due to timeout.",Logger.Severity.Warning);
-                _p.Kill();
-                _p.WaitForExit();
+                ProcessHelper.StopAfterTimeout(_p);
             } 
             Logger.Write($"Exiting With code: {_p.ExitCode}", Logger.Severity.Information);
             return _p.ExitCode;

@@ -54,8 +54,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!process.WaitForExit(GetProcessTimeout(MsiInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                process.Kill();
-                process.WaitForExit();
+                ProcessHelper.StopAfterTimeout(process);
             }
 
             Logger.Write($"Exiting with code: {process.ExitCode}", Logger.Severity.Information);
@@ -109,8 +108,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!process.WaitForExit(GetProcessTimeout(MspInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                process.Kill();
-                process.WaitForExit();
+                ProcessHelper.StopAfterTimeout(process);
             }
 
             Logger.Write($"Exiting with code: {process.ExitCode}", Logger.Severity.Information);

@@ -42,8 +42,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!msiExecutable.WaitForExit(GetProcessTimeout(MsiInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                msiExecutable.Kill();
-                msiExecutable.WaitForExit();
+                ProcessHelper.StopAfterTimeout(msiExecutable);
             }
 
             Logger.Write(string.Format("Exiting with code: {0}", msiExecutable.ExitCode), Logger.Severity.Information);

@@ -42,14 +42,7 @@ namespace BeldaVia.Services.Implementations.FileLauncher
             if (!mspExecutable.WaitForExit(GetProcessTimeout(MspInstallationTimeout)))
             {
                 Logger.Write("Aborted due to timeout.", Logger.Severity.Warning);
-                try
-                {
-                    mspExecutable.Kill();
-                }
-                catch (InvalidOperationException)
-                {
-                }
-                mspExecutable.WaitForExit();
+                ProcessHelper.StopAfterTimeout(mspExecutable);
             }
 
             Logger.Write(string.Format("Exiting with code: {0}", mspExecutable.ExitCode), Logger.Severity.Information);
