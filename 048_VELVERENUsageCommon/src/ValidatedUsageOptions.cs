@@ -340,7 +340,7 @@ namespace velveren.usage.common
             return endpoint.IsLoopback ||
                    endpoint.Host.EndsWith( ".svc.cluster.local", StringComparison.OrdinalIgnoreCase ) ||
                    endpoint.Host.EndsWith( ".svc", StringComparison.OrdinalIgnoreCase ) ||
-                   endpoint.Host.IndexOf( '.' ) < 0;
+                   ( endpoint.HostNameType == UriHostNameType.Dns && endpoint.Host.IndexOf( '.' ) < 0 );
         }
 
         private static IReadOnlyList<KeyValuePair<string, string>> ValidateHeaders( IDictionary<string, string>? headers )

@@ -144,6 +144,7 @@ public class UsageTests
             o => o.CallerId = "has space",
             o => o.Version = "1.2",
             o => o.Endpoint = new Uri("http://telemetry.example.com/api/usage"),
+            o => o.Endpoint = new Uri("http://[2001:db8::1]/api/usage"),
             o => o.Endpoint = new Uri("https://user:pw@telemetry.example.com/api/usage"),
             o => o.Timeout = TimeSpan.FromMinutes(2),
             o => o.DefaultHeaders["pid"] = "8",
