@@ -41,8 +41,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         private string _customizedSkipProcessList;
         private string _defaultSkipProcessList;
         // True when the admin explicitly cleared the process list via Manage Process List, so the
-        // effective list must stay empty instead of being re-seeded from the Skip/Kill default
-        // (Bug 46939).
+        // effective list must stay empty instead of being re-seeded from the Skip/Kill default.
         private bool _processListExplicitlyCleared = false;
         private ProductType _productType;
         private bool IsIntuneProduct => _productType is ProductType.IntuneApp or ProductType.IntuneCustomApp or ProductType.IntuneWinGetApp
@@ -276,7 +275,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
                 if (Policy.Policy == BlockingProcessMgmtPolicy.Skip)
                 {
                     // An explicitly cleared list stays invalid even when a default value
-                    // (Bug 46267) exists (Bug 46939).
+                    // exists.
                     return !_processListExplicitlyCleared &&
                            (!string.IsNullOrWhiteSpace(_defaultSkipProcessList) || !string.IsNullOrWhiteSpace(CustomizedSkipProcessList));
                 }
@@ -286,7 +285,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
                     Policy.Policy == BlockingProcessMgmtPolicy.Notify)
                 {
                     // An explicitly cleared list stays invalid even when a default value
-                    // (Bug 46267) exists (Bug 46939).
+                    // exists.
                     return !_processListExplicitlyCleared &&
                            (!string.IsNullOrWhiteSpace(_defaultKillProcessList) || !string.IsNullOrWhiteSpace(CustomizedKillProcessList));
                 }
@@ -594,7 +593,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
             ManageTenantSettingsVisible = shouldShow;
         }
 
-        // Vendor-neutral unified process-list handler (Bug 46687/46689 product direction).
+        // Vendor-neutral unified process-list handler.
         // Opens the single ManageProcessListView for both the Skip and Kill/Notify contexts;
         // the view picks the title and list-level option set based on the effective policy.
         private void ManageProcessList()
@@ -629,7 +628,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
         }
 
         // Pure application logic only — the dialog open lives in ManageProcessList()
-        // (PRINCIPLES: ViewModel only handles application logic) (Bug 46939).
+        // (PRINCIPLES: ViewModel only handles application logic).
         internal void ApplyEditedProcessList(string editedProcessList, bool listIsEmpty)
         {
             // An admin clear is an explicit decision: remember it (and later possibly
@@ -649,14 +648,14 @@ namespace CalteVan.ViewModel.ConflictingProcess
         // view is that it manages one process list: an edit applies to both, and any inherited (default)
         // list seeds both. This makes any policy switch consistent — including switching from a policy
         // that stores its list in the other column, and a policy that deliberately has no list (None,
-        // Proceed) — so the user never sees an empty/None/Proceed hint after managing the list (Bug 46939).
+        // Proceed) — so the user never sees an empty/None/Proceed hint after managing the list.
         private void UnifyCustomizedProcessLists()
         {
             if (!EnableProcessListCustomization)
                 return;
 
             // An explicit Manage Process List clear is respected: the unified list stays empty
-            // (Bug 46939) — only a fresh, non-empty inherited/edited list may re-seed the other column.
+            // — only a fresh, non-empty inherited/edited list may re-seed the other column.
             if (_processListExplicitlyCleared)
                 return;
 
@@ -744,7 +743,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
             {
                 // Cancel or close without OK: the dialog edits its own clone of the tenant
                 // (_context), so the parent aggregate stays untouched — log only, no commit
-                // (Bug 47022 invariant: on cancel originalTenant.CompanyLogoPath == original).
+                // (invariant: on cancel originalTenant.CompanyLogoPath == original).
                 _uiLogger?.LogDebug(
                     $"[TenantBranding] ManageTenantSettings cancelled: tenantId={Tenant?.Id}; tenant branding unchanged.");
             }
@@ -760,7 +759,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
 
             // Persist the tenant branding / notification-localization / intent-memory changes the
             // dialog made to this dialog's working Tenant clone, so TenantManagementVM and the
-            // enduser notification resolver read the saved values (Bug 47022 / 47023).
+            // enduser notification resolver read the saved values.
             Tenant.OverrideCompanyLogoPath = updatedTenant.OverrideCompanyLogoPath;
             Tenant.CompanyLogoPath = updatedTenant.CompanyLogoPath;
             Tenant.OrganizationName = updatedTenant.OrganizationName;
@@ -843,7 +842,7 @@ namespace CalteVan.ViewModel.ConflictingProcess
             _originalPolicyReference.NotificationPolicy.DeferPolicy.Deadline = Policy.NotificationPolicy.DeferPolicy.Deadline;
 
             // Tenant changes were already applied to the working tenant clone on a successful
-            // Manage Tenant Settings dialog OK (ApplyTenantSettingsResult, Bug 47022).
+            // Manage Tenant Settings dialog OK (ApplyTenantSettingsResult).
             if (_originalTenantReference != null && _tenant != null)
             {
                 // When Intune only: copy local tenant changes to original reference

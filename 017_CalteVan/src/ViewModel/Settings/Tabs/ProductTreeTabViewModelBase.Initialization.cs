@@ -346,7 +346,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         }
 
         /// <summary>
-        /// Tree-health guard for AB#53102. A tree reload (the periodic product-tree reconciliation
+        /// Tree-health guard. A tree reload (the periodic product-tree reconciliation
         /// in <see cref="BaseTabsViewModel"/>, or a re-InitializeTree) must never turn a persisted
         /// catalog ON into OFF, because it replays persisted selection unconditionally. When a
         /// reload produces a selection that is missing persisted items (for example after an RDP
@@ -610,7 +610,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
         private async void OnCloudConfigUpdated(CloudConfigUpdatedEvent e)
         {
-            // AB#53102: these endpoints refresh through their own Feeds CDN cadence. When a
+            // These endpoints refresh through their own Feeds CDN cadence. When a
             // CDN-backed product catalog becomes configured/available, reload through the same
             // cloud-backed path the tree uses on its first load.
             if (CustomTree == null && WinGetTree == null)
@@ -680,7 +680,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
             if (await tree.LoadVendorsAsync() && tree.Vendors != null)
             {
                 // WinGet surfaces its specific causes (no sources / every source blocked); leaving
-                // only the startup text on that tree is the regression AB#53102 set out to remove.
+                // only the startup text on that tree is the regression this avoids.
                 if (tree == WinGetTree && tree.Vendors.Count == 0)
                 {
                     ConfigureWinGetEmptyState(tree);

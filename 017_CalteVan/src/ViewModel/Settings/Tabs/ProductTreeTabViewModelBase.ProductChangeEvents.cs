@@ -752,7 +752,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         }
 
         /// <summary>
-        /// AB#50015: acknowledge the external-app risk disclaimer once per tab entry. A confirmed
+        /// Acknowledges the external-app risk disclaimer once per tab entry. A confirmed
         /// acknowledgement lets the selection proceed; a declined one reverts the selection change
         /// and returns false so the caller skips the rest of its selection refresh. Only selections
         /// becoming checked in the WinGet tree prompt.
@@ -824,7 +824,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
         }
 
         /// <summary>
-        /// AB#50120: true when the product wrapper's selection change is flagged as programmatic
+        /// True when the product wrapper's selection change is flagged as programmatic
         /// (<see cref="ProductWrapper.SuppressSelectionChanging"/>) and must not trigger the
         /// external-app risk disclaimer. Only product wrappers carry the flag.
         /// </summary>
