@@ -105,16 +105,16 @@ namespace CalteVan.ViewModel
                 _uiLogger?.LogInformation($"Migrated {migrate.FileCount} additional content file(s) to '{migrate.NewRoot}'.");
                 return true;
             }
-            catch (ConfigApiException exception2) when (exception2.StatusCode == 400)
+            catch (ConfigApiException exception) when (exception.StatusCode == 400)
             {
-                _uiLogger?.LogException("while validating the new Additional Content folder", exception2);
-                MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception2.Message + "\n\n" + "Choose a different empty local folder and try again.", "Additional Content", MessageDialogButton.OK);
+                _uiLogger?.LogException("while validating the new Additional Content folder", exception);
+                MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception.Message + "\n\n" + "Choose a different empty local folder and try again.", "Additional Content", MessageDialogButton.OK);
                 return false;
             }
-            catch (Exception exception3)
+            catch (Exception exception)
             {
-                _uiLogger?.LogException("while migrating additional content to the new folder", exception3);
-                MessageDialogResult saveWithoutMigration = MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception3.Message + "\n\n" + "Save the new folder anyway without updating references?", "Additional Content", MessageDialogButton.YesNo);
+                _uiLogger?.LogException("while migrating additional content to the new folder", exception);
+                MessageDialogResult saveWithoutMigration = MessageDialogService.ShowError("The existing Additional Content could not be copied to the new folder.\n\n" + exception.Message + "\n\n" + "Save the new folder anyway without updating references?", "Additional Content", MessageDialogButton.YesNo);
                 return saveWithoutMigration == MessageDialogResult.Yes;
             }
             finally

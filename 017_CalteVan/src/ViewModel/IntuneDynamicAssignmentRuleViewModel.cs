@@ -116,8 +116,8 @@ namespace CalteVan.ViewModel
 
         private bool IsEnabled(object obj)
         {
-            var v = obj as IntuneDynamicAssignmentFilter;
-            return v.Enabled;
+            var filter = obj as IntuneDynamicAssignmentFilter;
+            return filter.Enabled;
         }
 
         private async Task ManageAssignmentsExecute()

@@ -169,16 +169,16 @@ public class IntuneManageEspBulkViewModel : PickerDialogViewModelBase<EspBulkEdi
 				}
 			}
 		}
-		foreach (EspBulkEditSetupWrapper selectedItem2 in selectedItems)
+		foreach (EspBulkEditSetupWrapper selectedItem in selectedItems)
 		{
-			KeyValuePair<Win32LoBApp, List<string>> appToAdd = _toAdd.FirstOrDefault((KeyValuePair<Win32LoBApp, List<string>> kvp) => kvp.Key.id == selectedItem2.AppId);
+			KeyValuePair<Win32LoBApp, List<string>> appToAdd = _toAdd.FirstOrDefault((KeyValuePair<Win32LoBApp, List<string>> kvp) => kvp.Key.id == selectedItem.AppId);
 			if (appToAdd.Key == null)
 			{
 				continue;
 			}
-			foreach (string espId2 in appToAdd.Value)
+			foreach (string espId in appToAdd.Value)
 			{
-				await ExecuteConfigApiCallAsync(() => _intuneClient.AddAppToEsp(_tenantId, appToAdd.Key.id, espId2), "adding app " + appToAdd.Key.displayName + " to ESP " + espId2, "Add App to ESP Failed");
+				await ExecuteConfigApiCallAsync(() => _intuneClient.AddAppToEsp(_tenantId, appToAdd.Key.id, espId), "adding app " + appToAdd.Key.displayName + " to ESP " + espId, "Add App to ESP Failed");
 			}
 		}
 		// Set after all calls, whether or not individual calls failed.
