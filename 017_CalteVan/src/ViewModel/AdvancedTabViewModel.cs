@@ -65,7 +65,7 @@ namespace CalteVan.ViewModel
 
             // Counts files across all product groups, treating a null group list or file list as
             // zero. For example, groups holding 3 files, null and 2 files give 5.
-            int sum = inventory?.Products?.Sum((Func<AdditionalContentProductGroup, int>)((AdditionalContentProductGroup p) => p.Files?.Count ?? 0)) ?? 0;
+            int sum = inventory?.Products?.Sum((AdditionalContentProductGroup p) => p.Files?.Count ?? 0) ?? 0;
 
             // With no existing files there is nothing to move, so the new folder is saved without
             // asking.

@@ -200,8 +200,7 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
             // Load enabled product IDs
             var searchPatterns = ProductSettingsHelper.GetSearchPatternsForProductType(coreSettings, tree.ProductType, GetTenantId());
-            var enabledProductIds = ProductSettingsHelper.GetEnabledProductIds(searchPatterns);
-            return enabledProductIds;
+            return ProductSettingsHelper.GetEnabledProductIds(searchPatterns);
         }
 
         #endregion
