@@ -65,11 +65,11 @@ namespace CalteVan.ViewModel
 
             // Counts files across all product groups, treating a null group list or file list as
             // zero. For example, groups holding 3 files, null and 2 files give 5.
-            int sum = inventory?.Products?.Sum((AdditionalContentProductGroup p) => p.Files?.Count ?? 0) ?? 0;
+            int existingFileCount = inventory?.Products?.Sum((AdditionalContentProductGroup p) => p.Files?.Count ?? 0) ?? 0;
 
             // With no existing files there is nothing to move, so the new folder is saved without
             // asking.
-            if (sum == 0)
+            if (existingFileCount == 0)
                 return true;
 
             string path;
@@ -77,7 +77,7 @@ namespace CalteVan.ViewModel
             // can be blank when the default is in use.
             path = (string.IsNullOrWhiteSpace(inventory?.RepositoryPath) ? currentFolder : inventory.RepositoryPath);
 
-            MessageDialogResult answer = MessageDialogService.ShowQuestion("You changed the Additional Content folder.\n\n" + $"There are {sum} existing file(s) in:\n{path}\n\n" + "Yes - copy them to the new folder and update all product references\n" + "No - leave the existing content where it is (only new content uses the new folder)\n" + "Cancel - do not save", "Additional Content", MessageDialogButton.YesNoCancel);
+            MessageDialogResult answer = MessageDialogService.ShowQuestion("You changed the Additional Content folder.\n\n" + $"There are {existingFileCount} existing file(s) in:\n{path}\n\n" + "Yes - copy them to the new folder and update all product references\n" + "No - leave the existing content where it is (only new content uses the new folder)\n" + "Cancel - do not save", "Additional Content", MessageDialogButton.YesNoCancel);
 
             // Closing the dialog without choosing (None) is treated the same as Cancel, so the
             // save does not go ahead.
