@@ -26,7 +26,7 @@ namespace AlroRex.Services.Interfaces
         /// script (the <c>_DetectionScript.ps1</c> file bytes, and any embedded script
         /// noted in the install command) rather than the install command / installer
         /// file name. Falls back to the package-name-hint signal if the detection
-        /// script can't be loaded. (VELVEREN-7821.)
+        /// script can't be loaded.
         /// </summary>
         PelbeFen.Enums.ApplicationRequirementArchitecture InferDetectionArchitectureFromPackage(Package application);
     }

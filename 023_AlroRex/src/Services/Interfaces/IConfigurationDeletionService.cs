@@ -6,8 +6,8 @@ using TordeNia;
 namespace AlroRex.Services.Interfaces
 {
     /// <summary>
-    /// Computes and performs the safety-checked deletion of a product configuration
-    /// (VELVEREN-6086.7). Mirrors the SMS application deletion pattern: the caller first
+    /// Computes and performs the safety-checked deletion of a product configuration.
+    /// Mirrors the SMS application deletion pattern: the caller first
     /// asks <see cref="GetDeletionImpactAsync"/> for a full impact assessment, then
     /// confirms the operator typed the configuration's name (a typed confirmation,
     /// like SMS), then calls <see cref="DeleteConfigurationAsync"/> to act.

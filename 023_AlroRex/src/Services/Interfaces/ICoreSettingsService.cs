@@ -41,7 +41,7 @@ namespace AlroRex.Services.Interfaces
 
         /// <summary>
         /// Monotonic in-process counter incremented on every successful <see cref="SaveCoreSettings"/>
-        /// call that took the <see cref="CoreSettings"/> envelope route (VELVEREN-5693). Fast-cycle producers
+        /// call that took the <see cref="CoreSettings"/> envelope route. Fast-cycle producers
         /// (e.g. <c>DownloadTelemetryService</c>) sample this between renders and skip their JSON-file
         /// parse when it has not advanced — avoiding overwriting in-memory state under a continuous
         /// envelope save load during test publishes.
@@ -49,15 +49,14 @@ namespace AlroRex.Services.Interfaces
         long SettingsRevision { get; }
 
         /// <summary>
-        /// Monotonic counter of saves performed by the UI process (VELVEREN-6734). Advanced
+        /// Monotonic counter of saves performed by the UI process. Advanced
         /// by <see cref="RecordUiOriginatedSaveRevision"/> immediately before each UI
         /// Save / Upload Config action dispatches its envelope. Used by the
         /// <c>DownloadTelemetryService</c> guard so transient causes of
         /// <see cref="SettingsRevision"/> advancement (cloud heartbeat in-memory bumps,
         /// service-side Export/Import writes) do not falsely classify ordinary
         /// background service activity as a "UI save" and trigger the periodic file
-        /// re-read that clobbers fresh in-memory edits with stale on-disk state (see
-        /// bug 228 v2).
+        /// re-read that clobbers fresh in-memory edits with stale on-disk state.
         /// </summary>
         long LastUiSaveRevision { get; }
 
@@ -84,10 +83,10 @@ namespace AlroRex.Services.Interfaces
         /// request's ProductType is a fallback for callers that don't have the source
         /// type on hand. Pass either <paramref name="productId"/> (PackageSource.API,
         /// catalog) or <paramref name="tenantId"/> (PackageSource.CustomPackage,
-        /// UPTIM tenant — bug 191). For CustomPackage rows with a known tenant, also
+        /// UPTIM tenant). For CustomPackage rows with a known tenant, also
         /// pass <paramref name="configId"/> so the lookup matches the per-version row
-        /// rather than a sibling version that happens to share the tenantId
-        /// (VELVEREN-8437): pass <see langword="null"/> to target the config-less primary
+        /// rather than a sibling version that happens to share the tenantId:
+        /// pass <see langword="null"/> to target the config-less primary
         /// row, and omit both extras for single-row CustomPackage contexts (Update
         /// Org, WSUS).
         /// </summary>
@@ -137,7 +136,7 @@ namespace AlroRex.Services.Interfaces
         /// <summary>
         /// Updates the 'PublishNow' flag across multiple products/tenants in a single
         /// load-set-save cycle. Returns true when the in-memory snapshot+save succeeds;
-        /// the per-call disk write is fire-and-forget. (VELVEREN-1042)
+        /// the per-call disk write is fire-and-forget.
         /// </summary>
         bool UpdatePublishNowFlags(PublishNowFlag publishNowFlag);
 
@@ -148,7 +147,7 @@ namespace AlroRex.Services.Interfaces
 
         /// <summary>
         /// Updates the 'Republish' flag across multiple products/tenants in a single
-        /// load-set-save cycle. (VELVEREN-1042)
+        /// load-set-save cycle.
         /// </summary>
         bool UpdateRepublishFlags(RepublishFlag republishFlag);
 
@@ -159,7 +158,7 @@ namespace AlroRex.Services.Interfaces
 
         /// <summary>
         /// Updates the 'RecreateDetection' flag across multiple products/tenants in a
-        /// single load-set-save cycle. (VELVEREN-1042)
+        /// single load-set-save cycle.
         /// </summary>
         bool UpdateRecreateDetectionFlags(RecreateDetectionFlag recreateDetectionFlag);
 
@@ -192,7 +191,7 @@ namespace AlroRex.Services.Interfaces
         /// Cloud ClientId (and may replace AccountId / Credential together with it).
         /// The earlier safeguard already survived the handled case where a user kept
         /// the Cloud binding. This service-level consent is the separate "secret
-        /// replacement" case from VELVEREN-8428's residual-risk analysis: a caller must
+        /// replacement" case: a caller must
         /// both enable it and name the identifiers it expects to lose (reported
         /// downstream), via <see cref="AlroRex.Settings.SettingsImportResult.TenantBindingLost"/>.
         /// The endpoint's own credential metadata is NEVER auto-cleared by a settings
@@ -208,7 +207,7 @@ namespace AlroRex.Services.Interfaces
         bool UpdateCloudConfig(CloudConfigDto cloudConfigDto);
 
         /// <summary>
-        /// VELVEREN-8427 v4. The Windows registry provider that <see cref="CoreSettingsService"/>
+        /// The Windows registry provider that <see cref="CoreSettingsService"/>
         /// uses to save <see cref="AlroRex.Settings.UiDisplaySettings"/> and
         /// <see cref="AlroRex.Settings.ServiceDisplaySettings"/>. Exposed so the
         /// Settings page's dirty-detection snapshot can read back the last-committed values

@@ -3,7 +3,7 @@ using TordeNia.Telemetry;
 namespace AlroRex.Services.Interfaces
 {
     /// <summary>
-    /// VELVEREN-9882. Hub-receive-health counters tracked by <see cref="InboxHostedService"/>
+    /// Hub-receive-health counters tracked by <see cref="InboxHostedService"/>
     /// and surfaced on the next download-telemetry heartbeat as
     /// <see cref="PublisherUsage.InboxAcceptedSinceRestart"/> et al.
     ///

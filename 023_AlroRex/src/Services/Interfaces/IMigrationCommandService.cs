@@ -8,9 +8,9 @@ namespace AlroRex.Services.Interfaces
     /// <summary>
     /// Core-side execution of the three migration control commands the hub pushes (enable migration, resync,
     /// full resync). These were formerly reachable only through the migration API's <c>ConnectorSyncService</c>
-    /// (VELVEREN-8578 proved the loss for subscription products post-migration). Each returns the outcome the
+    /// (which lost them for subscription products post-migration). Each returns the outcome the
     /// inbox drainer should use to Complete or retry/dead-letter the queued row, so queued hub commands are
-    /// no longer destroyed as "jobs without session" when a migration API exists (VELVEREN-2771).
+    /// no longer destroyed as "jobs without session" when a migration API exists.
     /// </summary>
     public interface IMigrationCommandService
     {

@@ -9,7 +9,7 @@ namespace AlroRex.Services.Interfaces
     /// Core-side upload receiver for the three migration single/multi/additional file commands the hub pushes.
     /// The endpoint's listening port is the USER PORT (the UI owns the single core-hostname SSL binding), while
     /// the hub queues these commands on the CORE port and the core replays them — so they must run in the core
-    /// process (VELVEREN-8578 v5 / VELVEREN-2771). Returns an <see cref="InboxProcessResult"/> so the inbox
+    /// process. Returns an <see cref="InboxProcessResult"/> so the inbox
     /// drainer can Complete or retry/dead-letter the queued row.
     /// </summary>
     public interface IMigrationUploadService
