@@ -130,8 +130,8 @@ namespace AlroRex.ConfigMgr
       inputParam["ComponentType"] = smsComponent.ComponentType;
       try
       {
-        var o = new ManagementClass(Scope, new ManagementPath("SMSComponentManager"), null);
-        var outParams = o.InvokeMethod(methodName, inputParam, null);
+        var componentManager = new ManagementClass(Scope, new ManagementPath("SMSComponentManager"), null);
+        var outParams = componentManager.InvokeMethod(methodName, inputParam, null);
         try
         {
           state = (SmsComponentState)Enum.Parse(typeof(SmsComponentState), outParams["Result"].ToString());
@@ -240,8 +240,8 @@ namespace AlroRex.ConfigMgr
       inputParam["ServerName"] = smsComponent.ServerName;
       inputParam["ComponentType"] = (int)smsComponent.ComponentType;
 
-      var o = new ManagementClass(Scope, new ManagementPath("SMSComponentManager"), null);
-      var outParams = o.InvokeMethod(methodName, inputParam, null);
+      var componentManager = new ManagementClass(Scope, new ManagementPath("SMSComponentManager"), null);
+      var outParams = componentManager.InvokeMethod(methodName, inputParam, null);
       try
       {
         // Result holds the provider's return code; callers treat 0 as success.

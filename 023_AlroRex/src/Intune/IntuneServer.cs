@@ -691,9 +691,9 @@ namespace AlroRex.Intune
                         Logger.Write($"An error occurred while trying to create {win32LoBApp.displayName}. {ex.Message}. A staged application may have been created, but Intune didn't send the app id so we were unable to delete this staged app.", Logger.Severity.Warning);
                     }
                 }
-                catch (Exception ex2)
+                catch (Exception deleteException)
                 {
-                    throw new DeleteApplicationFailedException(win32app.id, ex2);
+                    throw new DeleteApplicationFailedException(win32app.id, deleteException);
                 }
 
                 throw new ApplicationCreationFailedException(win32app?.id, ex);
@@ -1333,8 +1333,8 @@ namespace AlroRex.Intune
             assignment.Clean();
 
             string json = JsonConvert.SerializeObject(assignment, _jsonSettings);
-            string s = this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments");
-            return JsonConvert.DeserializeObject<MobileAppAssignment>(IntuneProxy.PostToIntune(s, json), _jsonSettings);
+            string url = this.UrlFact.GetUrl(UrlFactory.Perimeter.AppManagement, appId + "/assignments");
+            return JsonConvert.DeserializeObject<MobileAppAssignment>(IntuneProxy.PostToIntune(url, json), _jsonSettings);
         }
 
         /// <summary>

@@ -38,9 +38,9 @@ namespace AlroRex.Net
         // the null manager instead of failing here.
         if (folder != null)
           dirInfo = new DirectoryInfo(folder);
-        var ret = new LocalContentManager(_coreSettingsService, _loggerFactory); 
-        ret.ConfigureLocalContentManager();
-        return ret; 
+        var localContentManager = new LocalContentManager(_coreSettingsService, _loggerFactory); 
+        localContentManager.ConfigureLocalContentManager();
+        return localContentManager; 
       }
       catch (System.Exception ex)
       {

@@ -187,11 +187,11 @@ namespace AlroRex.Notifications
         /// </summary>
         public void Sort()
         {
-            var tmp = _notifList.ToList();
-            tmp.Sort();
+            var sortedNotifications = _notifList.ToList();
+            sortedNotifications.Sort();
             // The sorted list is reversed before going into the bag; the order the new bag
             // enumerates in is set by ConcurrentBag, not by this list.
-            _notifList = new ConcurrentBag<Notification>(tmp.AsEnumerable().Reverse());
+            _notifList = new ConcurrentBag<Notification>(sortedNotifications.AsEnumerable().Reverse());
         }
 
         private IEnumerable<Notification> GetItems(IEnumerable<TaskKind> kinds, PublishingResult result, KeyValuePair<Guid, string> tenant)

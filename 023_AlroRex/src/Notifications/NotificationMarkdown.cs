@@ -131,13 +131,11 @@ namespace AlroRex.Notifications
             }
 
             // The formatting markers wrap the whole link, e.g. bold renders "*<url|text>*".
-            var str = string.Format("{0}<{1}|{2}>{3}",
+            return string.Format("{0}<{1}|{2}>{3}",
                 this.GetHeader(markdownLink),
                 markdownLink.Url,
                 markdownLink.Text,
                 this.GetFooter(markdownLink));
-
-            return str;
         }
 
         /// <summary>
@@ -150,12 +148,10 @@ namespace AlroRex.Notifications
                                              .Replace("\r", @"\n")
                                              .Replace("\n", @"\n");
 
-            var str = string.Format("{0}{1}{2}",
+            return string.Format("{0}{1}{2}",
                 this.GetHeader(markdownString),
                 message,
                 this.GetFooter(markdownString));
-
-            return str;
         }
 
         /// <summary>
@@ -204,13 +200,11 @@ namespace AlroRex.Notifications
                 return this.GetHeader(markdownLink) + markdownLink.Text + this.GetFooter(markdownLink);
             }
 
-            var str = string.Format("{0}[{1}]({2}){3}",
+            return string.Format("{0}[{1}]({2}){3}",
                 this.GetHeader(markdownLink),
                 markdownLink.Text,
                 markdownLink.Url,
                 this.GetFooter(markdownLink));
-
-            return str;
         }
 
         /// <summary>
@@ -219,12 +213,10 @@ namespace AlroRex.Notifications
         public string ConvertMarkdownToString(MarkdownString markdownString)
         {
             // We do not remove any newlines, Teams supports Markdown in the text body
-            var str = string.Format("{0}{1}{2}",
+            return string.Format("{0}{1}{2}",
                 this.GetHeader(markdownString),
                 markdownString.Text,
                 this.GetFooter(markdownString));
-
-            return str;
         }
 
         /// <summary>

@@ -30,11 +30,11 @@ namespace AlroRex.Notifications
                     sbFacts.Append(string.Format("{0},", fact));
                 }
 
-                string res = sbFacts.ToString();
+                string facts = sbFacts.ToString();
                 // Every fact is followed by a comma, so the last character is cut to leave a
                 // comma-separated list; this runs only when at least one fact exists, so the
                 // string is never empty here.
-                sb.Append(res.Substring(0, res.Length - 1));
+                sb.Append(facts.Substring(0, facts.Length - 1));
                 sb.Append("]");
             }
             else

@@ -64,7 +64,7 @@ namespace AlroRex.Repositories
         /// </summary>
         private List<ExitCode> GetVelverenDefinedExitCodes(SmsApplication smsApp)
         {
-            var ret = new List<ExitCode>();
+            var exitCodes = new List<ExitCode>();
 
             var mfr = smsApp.Manufacturer;
             var appTitle = smsApp.Title;
@@ -76,7 +76,7 @@ namespace AlroRex.Repositories
                 // Adobe Digital Editions
                 if (mfr.ToLower().StartsWith("adobe systems") && appTitle.ToLower().StartsWith("adobe digital editions"))
                 {
-                    ret.Add(new ExitCode()
+                    exitCodes.Add(new ExitCode()
                     {
                         Class = ExitCodeClass.SoftReboot,
                         Code = 1223,
@@ -87,7 +87,7 @@ namespace AlroRex.Repositories
                 // Evernote
                 else if (mfr.ToLower().StartsWith("evernote") && appTitle.ToLower().StartsWith("evernote"))
                 {
-                    ret.Add(new ExitCode()
+                    exitCodes.Add(new ExitCode()
                     {
                         Class = ExitCodeClass.SoftReboot,
                         Code = -1073741819,
@@ -97,12 +97,12 @@ namespace AlroRex.Repositories
             }
             catch { }
 
-            return ret;
+            return exitCodes;
         }
 
         private List<ExitCode> GetCustomerDefinedExitCodes(SmsApplication smsApp)
         {
-            var ret = new List<ExitCode>();
+            var exitCodes = new List<ExitCode>();
 
             // Get global custom return codes
             if (smsApp.ReturnCodes != null && smsApp.ReturnCodes.Any())
@@ -111,9 +111,9 @@ namespace AlroRex.Repositories
                 {
                     // The first entry for a code wins; for example [5 Failed, 5 Success] yields a
                     // single exit code 5 with class Failure.
-                    if (!ret.Any(ec => ec.Code == customerReturnCode.Code))
+                    if (!exitCodes.Any(ec => ec.Code == customerReturnCode.Code))
                     {
-                        ret.Add(new ExitCode()
+                        exitCodes.Add(new ExitCode()
                         {
                             Class = ResolveExitCodeClass(customerReturnCode.Type),
                             Code = customerReturnCode.Code.Value,
@@ -123,7 +123,7 @@ namespace AlroRex.Repositories
                 }
             }
 
-            return ret;
+            return exitCodes;
         }
 
         /// <summary>
