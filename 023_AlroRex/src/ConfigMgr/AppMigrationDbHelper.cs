@@ -461,8 +461,7 @@ namespace AlroRex.ConfigMgr
                     using (var db = CreateDatabaseConnection())
                     {
                         var collection = db.GetCollection<CMApplication>("CMApplications");
-                        var app = collection.FindOne(x => x.ModelName == modelName);
-                        return app;
+                        return collection.FindOne(x => x.ModelName == modelName);
                     }
                 }
                 catch (LiteException lex)

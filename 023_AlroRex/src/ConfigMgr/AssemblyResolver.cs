@@ -55,8 +55,7 @@ namespace AlroRex.ConfigMgr
                 // Check to make sure the file exists
                 if (File.Exists(path))
                 {
-                    var assembly = Assembly.LoadFrom(path);
-                    return assembly;
+                    return Assembly.LoadFrom(path);
                 }
 
                 // Throw a custom exception if we cannot find the assembly.

@@ -262,8 +262,7 @@ namespace AlroRex.ConfigMgr
             try
             {
                 // The CI_ID is placed into the path without quote escaping.
-                WqlResultObject objectResult = GetInstanceByIdentifier("SMS_ApplicationLatest.CI_ID='" + appCIID + "'");
-                return objectResult;
+                return GetInstanceByIdentifier("SMS_ApplicationLatest.CI_ID='" + appCIID + "'");
             }
             catch (Exception pullTheTriggerYaDamnFool)
             {

@@ -183,8 +183,7 @@ namespace AlroRex.ConfigMgr
         public string GetAppDeploymentTypeID(AppSettings packageFile)
         {
             var appModelName = GetApplicationModelNameFromPackageId(packageFile.PackageID);
-            var deploymentTypeModelName = GetAppDeploymentTypeModelNameFromAppModelName(appModelName);
-            return deploymentTypeModelName;
+            return GetAppDeploymentTypeModelNameFromAppModelName(appModelName);
         }
         public string GetAppDeploymentTypeModelNameFromAppModelName(string appModelName)
         {

@@ -242,8 +242,7 @@ namespace AlroRex.Intune
                 throw new HttpResponseException(response);
             }
 
-            var result = await response.Content.ReadAsStringAsync().ConfigureAwait(false);
-            return result;
+            return await response.Content.ReadAsStringAsync().ConfigureAwait(false);
         }
 
         public string PostBatchToAzure(string batch)

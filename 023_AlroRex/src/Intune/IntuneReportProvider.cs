@@ -165,8 +165,7 @@ namespace AlroRex.Intune
             // cached for the next attempt.
             _cachedReports.Add(reportResponse.reportName, cachedReport);
             
-            IEnumerable<T> reportContent = await GetReportFromAzure<T>(reportResponse.url, reportResponse.id);
-            return reportContent;
+            return await GetReportFromAzure<T>(reportResponse.url, reportResponse.id);
         }
 
         /// <summary>

@@ -114,8 +114,7 @@ namespace AlroRex.Intune
             {
                 using (var file = File.Open(filePath, FileMode.Open, FileAccess.Read))
                 {
-                    var result = await Task.Run(() => hasher.ComputeHash(file));
-                    return result;
+                    return await Task.Run(() => hasher.ComputeHash(file));
                 }
             }
         }

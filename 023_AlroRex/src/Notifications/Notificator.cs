@@ -843,8 +843,7 @@ namespace AlroRex.Notifications
         public MarkdownLink GetMarkdownLink(string displayText, string url, MessagingSystem msgSystem)
         {
             var converter = GetMarkdownConverter(msgSystem);
-            var markdownLink = new MarkdownLink(displayText, url, converter);
-            return markdownLink;
+            return new MarkdownLink(displayText, url, converter);
         }
 
         /// <summary>

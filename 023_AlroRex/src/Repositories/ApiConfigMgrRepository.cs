@@ -61,24 +61,21 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsDistributionPointGroup>> GetSmsDistributionPointGroupsAsync()
         {
-            var result = await _apiClient.GetDistributionPointGroupsAsync().ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetDistributionPointGroupsAsync().ConfigureAwait(false);
         }
 
         // ---- Security scopes ----
 
         public async Task<List<SmsSecuredCategory>> GetSecurityScopesAsync()
         {
-            var result = await _apiClient.GetSecurityScopesAsync().ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetSecurityScopesAsync().ConfigureAwait(false);
         }
 
         // ---- Categories ----
 
         public async Task<List<SmsCategory>> GetAdminCategoriesAsync()
         {
-            var result = await _apiClient.GetAdminCategoriesAsync().ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetAdminCategoriesAsync().ConfigureAwait(false);
         }
 
         public SmsCategory CreateAdminCategory(string categoryName)
@@ -88,8 +85,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsCategory>> GetUserCategoriesAsync()
         {
-            var result = await _apiClient.GetUserCategoriesAsync().ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetUserCategoriesAsync().ConfigureAwait(false);
         }
 
         public SmsCategory CreateUserCategory(string categoryName)
@@ -101,8 +97,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<ConfigMgrCollection>> GetConfigMgrCollectionsAsync()
         {
-            var result = await _apiClient.GetDeviceCollectionsAsync("").ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetDeviceCollectionsAsync("").ConfigureAwait(false);
         }
 
         // ---- Applications ----
@@ -123,8 +118,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsContent>> GetApplicationContentsFromModelNameAsync(string modelName)
         {
-            var result = await _apiClient.GetApplicationContentAsync(modelName).ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetApplicationContentAsync(modelName).ConfigureAwait(false);
         }
 
         /// <summary>
@@ -148,8 +142,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsConsoleFolder>> GetConsoleFolderStructureAsync(int rootFolderId = 0)
         {
-            var result = await _apiClient.GetApplicationFoldersAsync().ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetApplicationFoldersAsync().ConfigureAwait(false);
         }
 
         /// <summary>
@@ -158,16 +151,14 @@ namespace AlroRex.Repositories
         /// </summary>
         public async Task<int> CreateNewFolder(string folderPath)
         {
-            var result = await _apiClient.CreateApplicationFolderAsync(folderPath).ConfigureAwait(false);
-            return result;
+            return await _apiClient.CreateApplicationFolderAsync(folderPath).ConfigureAwait(false);
         }
 
         // ---- Software update categories ----
 
         public async Task<List<SmsUpdateCategoryInstance>> GetUpdateCategoriesAsync(string productName)
         {
-            var result = await _apiClient.GetUpdateCategoriesAsync(productName).ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetUpdateCategoriesAsync(productName).ConfigureAwait(false);
         }
 
         /// <summary>
@@ -181,8 +172,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsSoftwareUpdatesPackage>> GetConflictingDeploymentPackagesAsync(string sourcePath)
         {
-            var result = await _apiClient.GetConflictingDeploymentPackagesAsync(sourcePath).ConfigureAwait(false);
-            return result;
+            return await _apiClient.GetConflictingDeploymentPackagesAsync(sourcePath).ConfigureAwait(false);
         }
 
         /// <summary>Deletes an application by scope/name ID.</summary>

@@ -283,8 +283,7 @@ namespace AlroRex.Repositories
         private async Task<IEnumerable<string>> ConnectAndGetRoles(string appId, string appSecret)
         {
             Configure(appId, appSecret);
-            var result = await _intuneProxy.GetGrantedPermissionsAsync().ConfigureAwait(false);
-            return result;
+            return await _intuneProxy.GetGrantedPermissionsAsync().ConfigureAwait(false);
         }
 
         private async Task<IEnumerable<string>> ConnectAndGetRolesAsync(string appId, string appCertificateThumbprint, string appCertificateStoreName)
@@ -293,8 +292,7 @@ namespace AlroRex.Repositories
             // configured, so a lookup failure leaves the proxy without credentials.
             var appCertificate = CertManager.GetCertificate(appCertificateThumbprint, appCertificateStoreName);
             Configure(appId, appCertificate);
-            var result = await _intuneProxy.GetGrantedPermissionsAsync().ConfigureAwait(false);
-            return result;
+            return await _intuneProxy.GetGrantedPermissionsAsync().ConfigureAwait(false);
         }
         
         #endregion

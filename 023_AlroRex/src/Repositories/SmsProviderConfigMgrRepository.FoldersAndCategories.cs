@@ -543,8 +543,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsCategory>> GetUserCategoriesAsync()
         {
-            List<SmsCategory> result = await GetCategoriesAsync("CatalogCategories").ConfigureAwait(false);
-            return result;
+            return await GetCategoriesAsync("CatalogCategories").ConfigureAwait(false);
         }
 
         public SmsCategory? GetUserCategory(string categoryName)
@@ -554,8 +553,7 @@ namespace AlroRex.Repositories
 
         public async Task<SmsCategory?> GetUserCategoryAsync(string categoryName)
         {
-            SmsCategory? result = await GetCategoryAsync(categoryName, "CatalogCategories").ConfigureAwait(false);
-            return result;
+            return await GetCategoryAsync(categoryName, "CatalogCategories").ConfigureAwait(false);
         }
 
         /// <summary>
@@ -592,8 +590,7 @@ namespace AlroRex.Repositories
 
         public async Task<List<SmsCategory>> GetAdminCategoriesAsync()
         {
-            List<SmsCategory> result = await GetCategoriesAsync("AppCategories").ConfigureAwait(false);
-            return result;
+            return await GetCategoriesAsync("AppCategories").ConfigureAwait(false);
         }
 
         public SmsCategory? GetAdminCategory(string categoryName)
@@ -603,8 +600,7 @@ namespace AlroRex.Repositories
 
         public async Task<SmsCategory?> GetAdminCategoryAsync(string categoryName)
         {
-            SmsCategory? result = await GetCategoryAsync(categoryName, "AppCategories").ConfigureAwait(false);
-            return result;
+            return await GetCategoryAsync(categoryName, "AppCategories").ConfigureAwait(false);
         }
 
         private IList<SmsCategory> GetCategories(string categoryTypeName)

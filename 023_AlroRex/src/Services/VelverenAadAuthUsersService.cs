@@ -30,8 +30,7 @@ namespace AlroRex.Services
             // The token is refreshed before every request, unlike the anonymous users service.
             await RefreshToken(cancellationToken);
 
-            var token = await _apiClient.InternalTokenAsync(customerId, _apiVersion, cancellationToken);
-            return token;
+            return await _apiClient.InternalTokenAsync(customerId, _apiVersion, cancellationToken);
         }
 
         public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)

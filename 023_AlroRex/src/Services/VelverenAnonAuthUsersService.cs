@@ -30,8 +30,7 @@ namespace AlroRex.Services
         public async Task<GetPublisherAccessTokenResponseModel> GetPublisherAccessTokenAsync(GetPublisherAccessTokenRequestModel body, CancellationToken cancellationToken)
         {
             // Unlike the user-token call, no RefreshToken step runs before this request.
-            var response = await _apiClient.PublisherTokenAsync(_apiVersion, body, cancellationToken);
-            return response;
+            return await _apiClient.PublisherTokenAsync(_apiVersion, body, cancellationToken);
         }
 
         public override void OnCloudConfigUpdated(CloudConfigDto cloudConfigDto)

@@ -215,7 +215,6 @@ public class WsusService : IWsusService
 	/// </summary>
 	public async Task<SoftwareDistributionPackage> UpdateMetaData(SoftwareDistributionPackage sourceSdp, SoftwareDistributionPackage targetSdp)
 	{
-		var results = await _wsusRepository.UpdateMetaData(sourceSdp, targetSdp).ConfigureAwait(false);
-		return results;
+		return await _wsusRepository.UpdateMetaData(sourceSdp, targetSdp).ConfigureAwait(false);
 	}
 }

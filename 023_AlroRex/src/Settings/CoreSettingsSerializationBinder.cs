@@ -11,8 +11,7 @@ namespace AlroRex.Settings
     {
         public override Type BindToType(string assemblyName, string typeName)
         {
-            var tt = Assembly.Load(assemblyName).GetType(typeName);
-            return tt;
+            return Assembly.Load(assemblyName).GetType(typeName);
         }
     }
 }
