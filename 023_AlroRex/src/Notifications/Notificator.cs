@@ -2399,7 +2399,6 @@ namespace AlroRex.Notifications
             var message = new TeamsAdaptiveCardMessage();
 
             var messageContainers = new List<TextBlock>();
-            var messageContainers2 = new List<TextBlock>();
             var messageSets = new List<TeamsMessageSetContainer>();
 
             var productColumns = new List<Column>();
@@ -2771,7 +2770,6 @@ namespace AlroRex.Notifications
             var message = new TeamsAdaptiveCardMessage();
 
             var messageContainers = new List<TextBlock>();
-            var messageContainers2 = new List<TextBlock>();
             var messageSets = new List<TeamsMessageSetContainer>()
             {
                 GetTeamsHeaderWithStatusIcon($"{title} ({notifications.Count})", result)
