@@ -33,23 +33,23 @@ namespace AlroRex.ConfigMgr
                     foreach (var smsApp in smsAppList)
                     {
                         var appWrapper = GetApplicationFromModelName(smsApp.SecurityKey);
-                        var app2 = (Microsoft.ConfigurationManagement.ApplicationManagement.Application)appWrapper.InnerAppManObject;
+                        var application = (Microsoft.ConfigurationManagement.ApplicationManagement.Application)appWrapper.InnerAppManObject;
                         // Titles that already contain the version are skipped, so running this
                         // again does not append a second " [v...]" suffix. For example, "Tool"
                         // with version 2.1 becomes "Tool [v2.1]" once and is left alone after
                         // that.
-                        if (!app2.Title.Contains(app2.SoftwareVersion))
+                        if (!application.Title.Contains(application.SoftwareVersion))
                         {
-                            Logger.Write("Appending software version " + app2.SoftwareVersion + " to " + app2.Title, Logger.Severity.Information);
+                            Logger.Write("Appending software version " + application.SoftwareVersion + " to " + application.Title, Logger.Severity.Information);
 
-                            var newTitle = app2.Title + " [v" + app2.SoftwareVersion + "]";
-                            app2.Title = newTitle;
-                            appWrapper.InnerAppManObject = app2;
+                            var newTitle = application.Title + " [v" + application.SoftwareVersion + "]";
+                            application.Title = newTitle;
+                            appWrapper.InnerAppManObject = application;
                             appWrapper.PutWithRetry();
                             Logger.Write("New application name: " + newTitle, Logger.Severity.Debug);
                         }
                         else
-                            Logger.Write("No need to append the software version to " + app2.Title, Logger.Severity.Debug);
+                            Logger.Write("No need to append the software version to " + application.Title, Logger.Severity.Debug);
                     }
                 }
                 catch (Exception ex)

@@ -85,19 +85,19 @@ namespace AlroRex.Helpers
                 _logger?.LogDebug("Clearing all PublishNow flags after sync completion.");
 
                 // Clear flags for all product types and sources
-                var updateFlag1 = new PublishNowFlag(ProductType.WsusUpdate, PackageSource.VELVEREN, false, null);
+                var wsusVelverenFlag = new PublishNowFlag(ProductType.WsusUpdate, PackageSource.VELVEREN, false, null);
                 // These four pairs are the only on-premises source and type pairs cleared here. A
                 // pair added to the enums but not listed here would keep its flag.
-                _coreSettingsService.UpdatePublishNowFlags(updateFlag1);
+                _coreSettingsService.UpdatePublishNowFlags(wsusVelverenFlag);
 
-                var updateFlag2 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.VELVEREN, false, null);
-                _coreSettingsService.UpdatePublishNowFlags(updateFlag2);
+                var configMgrVelverenFlag = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.VELVEREN, false, null);
+                _coreSettingsService.UpdatePublishNowFlags(configMgrVelverenFlag);
 
-                var updateFlag3 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.Customer, false, null);
-                _coreSettingsService.UpdatePublishNowFlags(updateFlag3);
+                var configMgrCustomerFlag = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.Customer, false, null);
+                _coreSettingsService.UpdatePublishNowFlags(configMgrCustomerFlag);
 
-                var updateFlag4 = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.WinGet, false, null);
-                _coreSettingsService.UpdatePublishNowFlags(updateFlag4);
+                var configMgrWinGetFlag = new PublishNowFlag(ProductType.ConfigMgrApp, PackageSource.WinGet, false, null);
+                _coreSettingsService.UpdatePublishNowFlags(configMgrWinGetFlag);
 
                 if (tenantIds != null)
                 {
