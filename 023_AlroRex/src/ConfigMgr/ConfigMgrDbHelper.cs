@@ -589,17 +589,17 @@ namespace AlroRex.ConfigMgr
                                     {
                                         while (await datareader.ReadAsync())
                                         {
-                                            IEnumerable <ManagedApp> appsToSearch2 = null;
+                                            IEnumerable <ManagedApp> appsToSearchForRow = null;
                                             if (enforceUseInstalledSoftware)
                                             {
-                                                appsToSearch2 = appsToSearch;
+                                                appsToSearchForRow = appsToSearch;
                                             } else
                                             {
                                                 var sqlsearchTarget = (evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets)Enum.Parse(typeof(evlaDex.Shared.Enums.ScriptRunnerEnums.SQLSearchTargets), datareader.GetString(3));
-                                                appsToSearch2 = appsBySqlSearchTarget[sqlsearchTarget];
+                                                appsToSearchForRow = appsBySqlSearchTarget[sqlsearchTarget];
                                             }
 
-                                            var found = ManagedApp.TestIsManagedApp(appsToSearch2, GetSqlString(datareader, 0), GetSqlString(datareader, 1));
+                                            var found = ManagedApp.TestIsManagedApp(appsToSearchForRow, GetSqlString(datareader, 0), GetSqlString(datareader, 1));
                                             if (found.Any())
                                             {
                                                 foreach (var foundApplication in found)

@@ -28,14 +28,14 @@ public abstract class PulseFactory<T> : Factory<T> where T : class
     public override T CreateInstance()
     {
         // The concrete factory's type name, used only in the log messages.
-        var repository = GetType().Name;
+        var factoryName = GetType().Name;
         if (_heartbeatClient.CheckHeartbeatAsync(3).GetAwaiter().GetResult() != null)
         {
-            Logger.Write($"Using API repository for {repository}.", Logger.Severity.Debug);
+            Logger.Write($"Using API repository for {factoryName}.", Logger.Severity.Debug);
             return CreateApiRepository(); 
         }
 
-        Logger.Write($"Using direct connection repository for {repository}.", Logger.Severity.Debug);
+        Logger.Write($"Using direct connection repository for {factoryName}.", Logger.Severity.Debug);
         return CreateDirectConnectionRepository();
     }
 }

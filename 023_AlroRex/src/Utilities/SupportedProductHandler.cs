@@ -372,9 +372,9 @@ namespace AlroRex.Utilities
                             // Unknown architecture names are skipped. If none parse, both masks
                             // are set to 0 instead of being left unchanged.
                             ApplicationRequirementArchitecture architectures = 0;
-                            foreach (var node1 in currentElement.Elements("Architecture"))
+                            foreach (var architectureElement in currentElement.Elements("Architecture"))
                             {
-                                if(Enum.TryParse<ApplicationRequirementArchitecture>(node1.Value, out var architecture))
+                                if(Enum.TryParse<ApplicationRequirementArchitecture>(architectureElement.Value, out var architecture))
                                 {
                                     architectures |= architecture;
                                 }
@@ -567,16 +567,16 @@ namespace AlroRex.Utilities
                             product.RegexAppToSearch = currentElement.Value;
                             break;
                         case "PreviousNames":
-                            foreach (var node1 in currentElement.Elements())
+                            foreach (var previousNameElement in currentElement.Elements())
                             {
-                                product.PreviousNames.Add(node1.Value);
+                                product.PreviousNames.Add(previousNameElement.Value);
                             }
                             break;
                         case "Dependency":
-                            foreach (var node1 in currentElement.Elements("Product"))
+                            foreach (var dependencyElement in currentElement.Elements("Product"))
                             {
                                 // Dependency entries that are not GUIDs are dropped silently.
-                                if (Guid.TryParse(node1.Value, out var id))
+                                if (Guid.TryParse(dependencyElement.Value, out var id))
                                 {
                                     product.DependencyIds.Add(id);
                                 }
@@ -810,9 +810,9 @@ namespace AlroRex.Utilities
                             // Unknown architecture names are skipped. If none parse, both masks
                             // are set to 0 instead of being left unchanged.
                             ApplicationRequirementArchitecture architectures = 0;
-                            foreach (var node1 in currentElement.Elements("Architecture"))
+                            foreach (var architectureElement in currentElement.Elements("Architecture"))
                             {
-                                if (Enum.TryParse<ApplicationRequirementArchitecture>(node1.Value, out var architecture))
+                                if (Enum.TryParse<ApplicationRequirementArchitecture>(architectureElement.Value, out var architecture))
                                 {
                                     architectures |= architecture;
                                 }
@@ -1003,16 +1003,16 @@ namespace AlroRex.Utilities
                             product.RegexAppToSearch = currentElement.Value;
                             break;
                         case "PreviousNames":
-                            foreach (var node1 in currentElement.Elements())
+                            foreach (var previousNameElement in currentElement.Elements())
                             {
-                                product.PreviousNames.Add(node1.Value);
+                                product.PreviousNames.Add(previousNameElement.Value);
                             }
                             break;
                         case "Dependency":
-                            foreach (var node1 in currentElement.Elements("Product"))
+                            foreach (var dependencyElement in currentElement.Elements("Product"))
                             {
                                 // Dependency entries that are not GUIDs are dropped silently.
-                                if (Guid.TryParse(node1.Value, out var id))
+                                if (Guid.TryParse(dependencyElement.Value, out var id))
                                 {
                                     product.DependencyIds.Add(id);
                                 }
