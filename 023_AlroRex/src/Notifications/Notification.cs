@@ -549,8 +549,8 @@ public class Notification : Model<Notification>, IComparable
         {
             // Unboxing throws for null or any other type, and ordering looks at Intent only,
             // ignoring case.
-            var ia = (IntuneAssignment)obj;
-            return string.Compare(this.Intent, ia.Intent, StringComparison.OrdinalIgnoreCase);
+            var other = (IntuneAssignment)obj;
+            return string.Compare(this.Intent, other.Intent, StringComparison.OrdinalIgnoreCase);
         }
 
         #endregion Methods
