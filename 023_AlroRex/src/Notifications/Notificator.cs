@@ -843,8 +843,7 @@ namespace AlroRex.Notifications
         public MarkdownLink GetMarkdownLink(string displayText, string url, MessagingSystem msgSystem)
         {
             var converter = GetMarkdownConverter(msgSystem);
-            var markdownLink = new MarkdownLink(displayText, url, converter);
-            return markdownLink;
+            return new MarkdownLink(displayText, url, converter);
         }
 
         /// <summary>
@@ -2400,7 +2399,6 @@ namespace AlroRex.Notifications
             var message = new TeamsAdaptiveCardMessage();
 
             var messageContainers = new List<TextBlock>();
-            var messageContainers2 = new List<TextBlock>();
             var messageSets = new List<TeamsMessageSetContainer>();
 
             var productColumns = new List<Column>();
@@ -2772,7 +2770,6 @@ namespace AlroRex.Notifications
             var message = new TeamsAdaptiveCardMessage();
 
             var messageContainers = new List<TextBlock>();
-            var messageContainers2 = new List<TextBlock>();
             var messageSets = new List<TeamsMessageSetContainer>()
             {
                 GetTeamsHeaderWithStatusIcon($"{title} ({notifications.Count})", result)
