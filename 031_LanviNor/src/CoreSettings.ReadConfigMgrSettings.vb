@@ -273,7 +273,6 @@ Partial Public Class CoreSettings
         End Try
     End Sub
 
-    ' Fix for GitIssue #75
     Private Sub SetCveToImport(currentElement As XElement)
         Try
             ' Each load replaces the dictionary instead of merging into it.
@@ -317,7 +316,6 @@ Partial Public Class CoreSettings
         End Try
     End Sub
 
-    ' Fix for GitIssue #75
     Private Sub SetUnknownCVEs(currentElement As XElement)
         Try
             UnknownCVEs.Clear()
