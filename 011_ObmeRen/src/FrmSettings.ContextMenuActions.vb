@@ -146,21 +146,21 @@ Partial Public Class FrmSettings
 
 
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim so As Product = selectedTreeNode.Tag
-                        SetConflictingProcessPolicy(so)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        SetConflictingProcessPolicy(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim sv As Vendor = selectedTreeNode.Tag
-                        SetConflictingProcessPolicy(sv)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        SetConflictingProcessPolicy(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim sav As AllVendors = selectedTreeNode.Tag
-                        SetConflictingProcessPolicy(sav)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        SetConflictingProcessPolicy(selectedAllVendors)
                     End If
 
                 Case _addCommand, _manageCommand
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim spo As Product = selectedTreeNode.Tag
-                        ManageScriptCommand(spo, selectedTreeNode, CatalogType)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageScriptCommand(selectedProduct, selectedTreeNode, CatalogType)
                     End If
 
 
@@ -238,29 +238,28 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Disable Self-Updater
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim iuV As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' Per-product toggle with no confirmation, as with the shortcut option.
-                        iuV.RightClickOptions.IsDisableSelfUpdaterEnabled = Not iuV.RightClickOptions.IsDisableSelfUpdaterEnabled
+                        selectedProduct.RightClickOptions.IsDisableSelfUpdaterEnabled = Not selectedProduct.RightClickOptions.IsDisableSelfUpdaterEnabled
                         HasChanged = True
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim iuVendor As Vendor = selectedTreeNode.Tag
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
 
-                        Dim currentList As List(Of String) = iuVendor.GetProductListWithSelfUpdaterSupport()
+                        Dim currentList As List(Of String) = selectedVendor.GetProductListWithSelfUpdaterSupport()
 
-                        ' In this case the variable holds the vendor default for
-                        ' IsDisableSelfUpdaterEnabled. It picks the title and question text.
-                        Dim isDeleteShortCutEnabled As Boolean = iuVendor.DefaultRightClickOptions.IsDisableSelfUpdaterEnabled
-                        Dim results As Boolean? = _subFormFactory.CreateProductListDialogView(If(isDeleteShortCutEnabled,
+                        ' The vendor default picks the title and question text.
+                        Dim isSelfUpdaterDisabled As Boolean = selectedVendor.DefaultRightClickOptions.IsDisableSelfUpdaterEnabled
+                        Dim results As Boolean? = _subFormFactory.CreateProductListDialogView(If(isSelfUpdaterDisabled,
                                                                                       My.Resources.DisableSelfUpdaterTitle,
                                                                                       My.Resources.EnableSelfUpdaterTitle),
-                                                                          $"{If(isDeleteShortCutEnabled, My.Resources.DontDisableSelfUpdaterAllQuestion, My.Resources.DisableSelfUpdaterAllQuestion)}
+                                                                          $"{If(isSelfUpdaterDisabled, My.Resources.DontDisableSelfUpdaterAllQuestion, My.Resources.DisableSelfUpdaterAllQuestion)}
                                 {Environment.NewLine}There are {currentList.Count} products that support this action.{Environment.NewLine}{Environment.NewLine}(See supported products below)",
                                                                           currentList).OwnedBy(Me).ShowDialog()
 
 
                         If results Then
                             Cursor = Cursors.WaitCursor
-                            SetSelfUpdater(iuVendor)
+                            SetSelfUpdater(selectedVendor)
                             Cursor = Cursors.Default
                             HasChanged = True
                         Else
@@ -273,12 +272,12 @@ Partial Public Class FrmSettings
                         Dim currentList As List(Of String) = allVendor.GetProductListWithSelfUpdaterSupport()
 
                         ' Holds the all-vendors self-updater default. It picks the dialog wording.
-                        Dim isDeleteShortCutEnabled As Boolean = allVendor.DefaultRightClickOptions.IsDisableSelfUpdaterEnabled
+                        Dim isSelfUpdaterDisabled As Boolean = allVendor.DefaultRightClickOptions.IsDisableSelfUpdaterEnabled
 
-                        Dim results As Boolean? = _subFormFactory.CreateProductListDialogView(If(isDeleteShortCutEnabled,
+                        Dim results As Boolean? = _subFormFactory.CreateProductListDialogView(If(isSelfUpdaterDisabled,
                                                                                       My.Resources.DisableSelfUpdaterTitle,
                                                                                       My.Resources.EnableSelfUpdaterTitle),
-                                                                          $"{If(isDeleteShortCutEnabled, My.Resources.DontDisableSelfUpdaterAllQuestion, My.Resources.DisableSelfUpdaterAllQuestion)}
+                                                                          $"{If(isSelfUpdaterDisabled, My.Resources.DontDisableSelfUpdaterAllQuestion, My.Resources.DisableSelfUpdaterAllQuestion)}
                                 {Environment.NewLine}There are {currentList.Count} products that support this action.{Environment.NewLine}{Environment.NewLine}(See supported products below)",
                                                                           currentList).OwnedBy(Me).ShowDialog()
 
@@ -298,19 +297,19 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Log Customization
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim sll As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
 
                         ' CatalogType is passed so the logging dialog can tell the catalog targets
                         ' apart.
-                        ManageLoggingOptionsForProduct(sll, CatalogType)
+                        ManageLoggingOptionsForProduct(selectedProduct, CatalogType)
 
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim sllv As Vendor = selectedTreeNode.Tag
-                        ManageLoggingOptionsForVendor(sllv, CatalogType)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageLoggingOptionsForVendor(selectedVendor, CatalogType)
 
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim sG As AllVendors = selectedTreeNode.Tag
-                        ManageLoggingOptionsForAllVendors(sG, CatalogType)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageLoggingOptionsForAllVendors(selectedAllVendors, CatalogType)
                     End If
 
                 Case _republishProduct
@@ -318,8 +317,8 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Re-Publish product right-click option
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim rpSo As Product = selectedTreeNode.Tag
-                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, rpSo.ProductId, tenantId)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, selectedProduct.ProductId, tenantId)
 
                         ' Same save-first rule as Pause: a product not yet saved as selected must
                         ' be applied before it can be flagged.
@@ -348,7 +347,7 @@ Partial Public Class FrmSettings
                         ' Metadata-only or disabled products are never republished. This check
                         ' runs after the save prompt, so settings may already be saved when it
                         ' exits.
-                        If rpSo.RightClickOptions.MetaData OrElse Not rpSo.Enabled Then Exit Select
+                        If selectedProduct.RightClickOptions.MetaData OrElse Not selectedProduct.Enabled Then Exit Select
 
 
                         ' Updates asks to confirm and then whether to supersede. Intune asks
@@ -401,7 +400,7 @@ Partial Public Class FrmSettings
                         Try
                             ' Errors raised here are shown to the user. Errors elsewhere in the
                             ' handler are only logged.
-                            SetRepublishProduct(rpSo, enableAssignment, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
+                            SetRepublishProduct(selectedProduct, enableAssignment, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
@@ -450,11 +449,11 @@ Partial Public Class FrmSettings
                                                                                    MessageDialogButton.YesNo) = MessageDialogResult.Yes
                         End If
 
-                        Dim svendor As Vendor = selectedTreeNode.Tag
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
                         Try
                             ' Called for every catalog type. Types other than Updates and Intune
                             ' get no prompt.
-                            SetRepublishProduct(svendor, True, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
+                            SetRepublishProduct(selectedVendor, True, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
 
                             DisplayExceptionMessage(es)
@@ -500,12 +499,12 @@ Partial Public Class FrmSettings
                                                                                    MessageDialogButton.YesNo) = MessageDialogResult.Yes
                         End If
 
-                        Dim so As AllVendors = selectedTreeNode.Tag
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
 
                         Try
                             ' enableAssignment is always True for all vendors, as it is for a
                             ' single vendor.
-                            SetRepublishProduct(so, True, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
+                            SetRepublishProduct(selectedAllVendors, True, isSupersedesUpdate, deleteAssignments, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
@@ -516,9 +515,9 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Publish Now in Intune
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim spN As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
 
-                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, spN.ProductId, tenantId)
+                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, selectedProduct.ProductId, tenantId)
 
                         ' Same save-first rule for a newly selected product.
                         If Not productFlags.IsSelected Then
@@ -541,7 +540,7 @@ Partial Public Class FrmSettings
                         ' set it, and declining leaves the handler.
                         If Not If(productFlags?.PublishNow, False) AndAlso
                            _messageDialogService.ShowQuestion(My.Resources.MsgBxSurePublishNow,
-                                                             $"Selective Sync for {spN.Name}",
+                                                             $"Selective Sync for {selectedProduct.Name}",
                                                              MessageDialogButton.YesNo) <> MessageDialogResult.Yes Then
 
                             Exit Sub
@@ -550,14 +549,14 @@ Partial Public Class FrmSettings
                         Try
                             ' Passes the opposite of the current flag. For example, if PublishNow
                             ' is False, True is sent and a sync is requested.
-                            SetPublishNow(spN, Not productFlags?.PublishNow, selectedProductType, selectedPackageSource, tenantId)
+                            SetPublishNow(selectedProduct, Not productFlags?.PublishNow, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
 
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
                         'Publish Now all vendor product right-click option
-                        Dim sv As Vendor = selectedTreeNode.Tag
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
 
                         If HasChanged Then
                             ' Check for changes in the tree
@@ -576,14 +575,14 @@ Partial Public Class FrmSettings
                         ' Vendor and all-vendor levels always ask and always pass True. Publish
                         ' Now cannot be cleared from these levels.
                         If _messageDialogService.ShowQuestion(My.Resources.MsgBxSurePublishNow,
-                                                             $"Selective Sync for {sv.Name}",
+                                                             $"Selective Sync for {selectedVendor.Name}",
                                                              MessageDialogButton.YesNo) <> MessageDialogResult.Yes Then
 
                             Exit Sub
                         End If
 
                         Try
-                            SetPublishNow(sv, True, selectedProductType, selectedPackageSource, tenantId)
+                            SetPublishNow(selectedVendor, True, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
@@ -591,7 +590,7 @@ Partial Public Class FrmSettings
 
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
                         'Publish now all products right-click options
-                        Dim sav As AllVendors = selectedTreeNode.Tag
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
 
                         If HasChanged Then
                             ' Check for changes in the tree
@@ -615,7 +614,7 @@ Partial Public Class FrmSettings
                         End If
 
                         Try
-                            SetPublishNow(sav, True, selectedProductType, selectedPackageSource, tenantId)
+                            SetPublishNow(selectedAllVendors, True, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
@@ -626,37 +625,37 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Install/Uninstall string modification
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim scna As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' Awaited, so any exception from ManageAdditionalArg reaches the outer
                         ' Catch and is logged.
-                        Await ManageAdditionalArg(scna, selectedProductType)
+                        Await ManageAdditionalArg(selectedProduct, selectedProductType)
                     End If
 
                 Case _manageReturnCodes
                     ctxMnuRules.Hide()
                     'Manage Return Codes
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim sa As Product = selectedTreeNode.Tag
-                        ManageReturnCodes(sa)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageReturnCodes(selectedProduct)
                     End If
 
                 Case _predefinedScripts
                     ctxMnuRules.Hide()
                     'Manage PreScript and Predefined scripts
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' The node and catalog type are passed along with the product, as for
                         ' script commands.
-                        ManagePredefinedScripts(s, selectedTreeNode, CatalogType)
+                        ManagePredefinedScripts(selectedProduct, selectedTreeNode, CatalogType)
                     End If
 
                 Case _manageMstFile
                     ctxMnuRules.Hide()
                     'Manage MST file
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim srcn As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' MST files are managed only per product. Other node types do nothing.
-                        ManageMstFile(srcn)
+                        ManageMstFile(selectedProduct)
                     Else
                         Exit Select
                     End If
@@ -664,28 +663,28 @@ Partial Public Class FrmSettings
                 Case _managedAppExperience
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim scnr As Product = selectedTreeNode.Tag
-                        ManageAppExperience(scnr)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageAppExperience(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim svs As Vendor = selectedTreeNode.Tag
-                        ManageAppExperience(svs)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageAppExperience(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim savd As AllVendors = selectedTreeNode.Tag
-                        ManageAppExperience(savd)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageAppExperience(selectedAllVendors)
                     End If
 
                 Case _setInstallBehavior
                     ctxMnuRules.Hide()
                     ' Manage Package Behavior
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim sbs As Product = selectedTreeNode.Tag
-                        SetInstallBehavior(sbs)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        SetInstallBehavior(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim szs As Vendor = selectedTreeNode.Tag
-                        SetInstallBehavior(szs)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        SetInstallBehavior(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim ssa As AllVendors = selectedTreeNode.Tag
-                        SetInstallBehavior(ssa)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        SetInstallBehavior(selectedAllVendors)
                     End If
 
                 Case _excludedFromAutoEnroll
@@ -703,9 +702,9 @@ Partial Public Class FrmSettings
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim scp As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' Custom app properties are per product only.
-                        SetCustomAppProperties(scp)
+                        SetCustomAppProperties(selectedProduct)
                     Else
                         Exit Select
                     End If
@@ -713,8 +712,8 @@ Partial Public Class FrmSettings
                 Case _customIntuneAppProperties
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim scp As Product = selectedTreeNode.Tag
-                        SetCustomIntuneAppProperties(scp)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        SetCustomIntuneAppProperties(selectedProduct)
                     Else
                         Exit Select
                     End If
@@ -723,13 +722,13 @@ Partial Public Class FrmSettings
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s12 As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' The folder can be set per product or per vendor. AllVendors ends the
                         ' case.
-                        SetSccmFolder(s12)
+                        SetSccmFolder(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim s13 As Vendor = selectedTreeNode.Tag
-                        SetSccmFolder(s13)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        SetSccmFolder(selectedVendor)
                     Else
                         Exit Select
                     End If
@@ -739,18 +738,18 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Manage Intune Assignments
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim sa As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' The second argument is True only for the IntuneUpdates catalog.
                         ' IntuneApps and other catalogs pass False.
-                        ManageAssignmentsForProduct(sa, CatalogType = SupportedProductTarget.IntuneUpdates)
+                        ManageAssignmentsForProduct(selectedProduct, CatalogType = SupportedProductTarget.IntuneUpdates)
 
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim sav As Vendor = selectedTreeNode.Tag
-                        ManageAssignmentsForVendor(sav, CatalogType = SupportedProductTarget.IntuneUpdates)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageAssignmentsForVendor(selectedVendor, CatalogType = SupportedProductTarget.IntuneUpdates)
 
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim sa As AllVendors = selectedTreeNode.Tag
-                        ManageAssignmentsForAllVendors(sa, CatalogType = SupportedProductTarget.IntuneUpdates)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageAssignmentsForAllVendors(selectedAllVendors, CatalogType = SupportedProductTarget.IntuneUpdates)
                     End If
 
                 Case _manageDynamicAssignments
@@ -766,56 +765,56 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'Manage Intune Categories
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s14 As Product = selectedTreeNode.Tag
-                        ManageIntuneCategories(s14)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageIntuneCategories(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim sa1 As Vendor = selectedTreeNode.Tag
-                        ManageIntuneCategories(sa1)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageIntuneCategories(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim sad As AllVendors = selectedTreeNode.Tag
-                        ManageIntuneCategories(sad)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageIntuneCategories(selectedAllVendors)
                     End If
 
                 Case _manageIntuneNamingConvention
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim o As Product = selectedTreeNode.Tag
-                        ManageIntuneNamingConvention(o)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageIntuneNamingConvention(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim sa4 As Vendor = selectedTreeNode.Tag
-                        ManageIntuneNamingConvention(sa4)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageIntuneNamingConvention(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim sa5 As AllVendors = selectedTreeNode.Tag
-                        ManageIntuneNamingConvention(sa5)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageIntuneNamingConvention(selectedAllVendors)
                     End If
 
                 Case _manageIntuneAppEsp
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s15 As Product = selectedTreeNode.Tag
-                        ManageIntuneAppEsp(s15)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageIntuneAppEsp(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim s16 As Vendor = selectedTreeNode.Tag
-                        ManageIntuneAppEsp(s16)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageIntuneAppEsp(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim s17 As AllVendors = selectedTreeNode.Tag
-                        ManageIntuneAppEsp(s17)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageIntuneAppEsp(selectedAllVendors)
                     End If
 
                 Case _manageIntuneAppRoleScopeTag
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s18 As Product = selectedTreeNode.Tag
-                        ManageIntuneAppRoleScopeTag(s18)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ManageIntuneAppRoleScopeTag(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
-                        Dim s19 As Vendor = selectedTreeNode.Tag
-                        ManageIntuneAppRoleScopeTag(s19)
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
+                        ManageIntuneAppRoleScopeTag(selectedVendor)
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
-                        Dim s20 As AllVendors = selectedTreeNode.Tag
-                        ManageIntuneAppRoleScopeTag(s20)
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
+                        ManageIntuneAppRoleScopeTag(selectedAllVendors)
                     End If
 
 
@@ -857,8 +856,8 @@ Partial Public Class FrmSettings
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim siFa As Product = selectedTreeNode.Tag
-                        SetIsFeatured(siFa)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        SetIsFeatured(selectedProduct)
                     End If
 
 
@@ -868,8 +867,8 @@ Partial Public Class FrmSettings
                     'SCCM App Update and Retention modifications
 
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim ssa As Product = selectedTreeNode.Tag
-                        ChangeSccmAppUpdateModeForProduct(ssa)
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
+                        ChangeSccmAppUpdateModeForProduct(selectedProduct)
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
                         ' The vendor and all-vendor helpers take the tree node, while the product
                         ' helper takes the Product.
@@ -882,10 +881,10 @@ Partial Public Class FrmSettings
 
                     ctxMnuRules.Hide()
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim s111 As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
                         ' Only products have architecture requirements. CatalogType is passed with
                         ' them.
-                        SetApplicationArchitectureRequirements(s111, CatalogType)
+                        SetApplicationArchitectureRequirements(selectedProduct, CatalogType)
                     Else
                         Exit Select
                     End If
@@ -899,10 +898,10 @@ Partial Public Class FrmSettings
                     ctxMnuRules.Hide()
                     'SCCM RecreateDetection option
                     If TypeOf selectedTreeNode.Tag Is Product Then
-                        Dim srn As Product = selectedTreeNode.Tag
+                        Dim selectedProduct As Product = selectedTreeNode.Tag
 
                         ' Same save-first rule as Republish and Publish Now.
-                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, srn.ProductId, tenantId)
+                        Dim productFlags = _coreSettingsService.GetProductFlags(selectedProductType, selectedPackageSource, selectedProduct.ProductId, tenantId)
                         If Not productFlags.IsSelected Then
 
                             'Check for changes in the tree
@@ -923,14 +922,14 @@ Partial Public Class FrmSettings
                         Dim isRecreateDetection As Boolean = If(productFlags?.RecreateDetection, False)
 
                         Try
-                            SetRecreateDetection(srn, Not isRecreateDetection, selectedProductType, selectedPackageSource, tenantId)
+                            SetRecreateDetection(selectedProduct, Not isRecreateDetection, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
 
                     ElseIf TypeOf selectedTreeNode.Tag Is Vendor Then
 
-                        Dim sr As Vendor = selectedTreeNode.Tag
+                        Dim selectedVendor As Vendor = selectedTreeNode.Tag
                         'Check for changes in the tree
                         If HasChanged Then
                             ' Check for changes in the tree
@@ -949,14 +948,14 @@ Partial Public Class FrmSettings
                         Try
                             ' Vendor and all-vendor levels always set True. They cannot clear a
                             ' pending recreate.
-                            SetRecreateDetection(sr, True, selectedProductType, selectedPackageSource, tenantId)
+                            SetRecreateDetection(selectedVendor, True, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
 
                     ElseIf TypeOf selectedTreeNode.Tag Is AllVendors Then
 
-                        Dim sras As AllVendors = selectedTreeNode.Tag
+                        Dim selectedAllVendors As AllVendors = selectedTreeNode.Tag
                         'Check for changes in the tree
                         If HasChanged Then
                             ' Check for changes in the tree
@@ -973,7 +972,7 @@ Partial Public Class FrmSettings
                         End If
 
                         Try
-                            SetRecreateDetection(sras, True, selectedProductType, selectedPackageSource, tenantId)
+                            SetRecreateDetection(selectedAllVendors, True, selectedProductType, selectedPackageSource, tenantId)
                         Catch es As Exception
                             DisplayExceptionMessage(es)
                         End Try
