@@ -71,8 +71,8 @@ Partial Public Class SccmHelper
             Dim i As Integer = 0
             ' Item(0) is still the old deployment type here because DeploymentTypes is not cleared
             ' until later. A failure is logged and the update continues without dependencies.
-            Dim x = sccmApplication.DeploymentTypes.Item(0).Dependencies
-            For Each item In x
+            Dim previousDependencies = sccmApplication.DeploymentTypes.Item(0).Dependencies
+            For Each item In previousDependencies
                 newDeploymentType.Dependencies.Add(item)
                 i += 1
             Next
@@ -313,9 +313,9 @@ Partial Public Class SccmHelper
 
         ' The copy is stored with the source application's category ids, and its new PackageID is
         ' returned.
-        Dim x = Store(copyOfApplication, False, applicationObject.CategoryIds)
-        Logger.Write($"PackageID of newly copied package: {x}")
-        Return CStr(x)
+        Dim newPackageId = Store(copyOfApplication, False, applicationObject.CategoryIds)
+        Logger.Write($"PackageID of newly copied package: {newPackageId}")
+        Return CStr(newPackageId)
     End Function
 
     Public Function GetRetainedAppInfo(appContent As ConfigMgrAppContent) As RetainedAppInfo

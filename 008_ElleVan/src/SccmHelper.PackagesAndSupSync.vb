@@ -187,11 +187,11 @@ Partial Public Class SccmHelper
                 Next
                 For Each folder In Directory.GetDirectories(sceContentLocation, "*", SearchOption.AllDirectories)
                     'buggy, manually have to add empty folders to files...
-                    Dim gho As String()
-                    gho = Directory.GetFiles(folder, "*", SearchOption.TopDirectoryOnly)
+                    Dim filesInFolder As String()
+                    filesInFolder = Directory.GetFiles(folder, "*", SearchOption.TopDirectoryOnly)
                     ' A folder holding only subfolders also counts as empty here. It is listed
                     ' with a trailing separator and size 0.
-                    If gho.Length = 0 Then
+                    If filesInFolder.Length = 0 Then
                         content.Files.Add(New ContentFile With {
                                         .Name = $"{folder.Substring(locationIndex)}{Path.DirectorySeparatorChar}",
                                         .Size = 0
