@@ -75,17 +75,17 @@ Public Class FrmCertificateChooser
         Try
             DgvCertificate.Rows.Clear()
             For Each certificate As InstalledCertificate In certificates
-                Dim n As Integer = DgvCertificate.Rows.Add
+                Dim rowIndex As Integer = DgvCertificate.Rows.Add
                 ' The thumbprint is compared case-sensitively; the store name ignores case.
-                DgvCertificate.Rows.Item(n).Cells("Selected").Value = (String.Compare(certificate.Certificate.Thumbprint, selectedCertificateThumbprint) = 0 AndAlso String.Compare(certificate.StoreName, storeName, True) = 0)
-                DgvCertificate.Rows.Item(n).Cells("Issuer").Value = certificate.Certificate.Issuer
-                DgvCertificate.Rows.Item(n).Cells("Subject").Value = certificate.Certificate.Subject
-                DgvCertificate.Rows.Item(n).Cells("ValidFrom").Value = certificate.Certificate.NotBefore
-                DgvCertificate.Rows.Item(n).Cells("ValidUntil").Value = certificate.Certificate.NotAfter
-                DgvCertificate.Rows.Item(n).Cells("ConvivialName").Value = certificate.Certificate.FriendlyName
-                DgvCertificate.Rows.Item(n).Cells("Thumbprint").Value = certificate.Certificate.Thumbprint
-                DgvCertificate.Rows.Item(n).Cells("StoreName").Value = certificate.StoreName
-                DgvCertificate.Rows.Item(n).Cells("SerialNumber").Value = certificate.Certificate.SerialNumber
+                DgvCertificate.Rows.Item(rowIndex).Cells("Selected").Value = (String.Compare(certificate.Certificate.Thumbprint, selectedCertificateThumbprint) = 0 AndAlso String.Compare(certificate.StoreName, storeName, True) = 0)
+                DgvCertificate.Rows.Item(rowIndex).Cells("Issuer").Value = certificate.Certificate.Issuer
+                DgvCertificate.Rows.Item(rowIndex).Cells("Subject").Value = certificate.Certificate.Subject
+                DgvCertificate.Rows.Item(rowIndex).Cells("ValidFrom").Value = certificate.Certificate.NotBefore
+                DgvCertificate.Rows.Item(rowIndex).Cells("ValidUntil").Value = certificate.Certificate.NotAfter
+                DgvCertificate.Rows.Item(rowIndex).Cells("ConvivialName").Value = certificate.Certificate.FriendlyName
+                DgvCertificate.Rows.Item(rowIndex).Cells("Thumbprint").Value = certificate.Certificate.Thumbprint
+                DgvCertificate.Rows.Item(rowIndex).Cells("StoreName").Value = certificate.StoreName
+                DgvCertificate.Rows.Item(rowIndex).Cells("SerialNumber").Value = certificate.Certificate.SerialNumber
             Next
         Catch
         End Try
