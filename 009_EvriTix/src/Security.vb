@@ -157,18 +157,18 @@ Public Class Security
     End Function
     Public Shared Sub VerifyBaseRegistryKeyAcl(registryPath As String)
         Try
-            Dim le As IdentityReference = New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing).Translate(GetType(NTAccount))
+            Dim builtinUsersAccount As IdentityReference = New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing).Translate(GetType(NTAccount))
             Using velverenSubKey As RegistryKey = Microsoft.Win32.Registry.LocalMachine
                 Using velverenSetupKey As RegistryKey = velverenSubKey.OpenSubKey(registryPath, True)
                     Dim regKeySecurity As RegistrySecurity = velverenSetupKey.GetAccessControl()
                     ' Inherited rules are included here so that a Users rule coming from a parent
                     ' key is also detected.
-                    Dim AAR As AuthorizationRuleCollection = regKeySecurity.GetAccessRules(True, True, GetType(NTAccount))
+                    Dim accessRules As AuthorizationRuleCollection = regKeySecurity.GetAccessRules(True, True, GetType(NTAccount))
                     Dim removeRegistryAccessRules As Boolean = False
                     Dim builtinUsersAllowAccessRule As New List(Of RegistryAccessRule)
 
                     ' Find Allow rules for BUILTIN\Users
-                    For Each rule As RegistryAccessRule In AAR
+                    For Each rule As RegistryAccessRule In accessRules
                         If Not removeRegistryAccessRules AndAlso rule.IsBuiltinUsersAllowRule Then
                             Write("Identified at least one over permissioned Registry Access Rule", Severity.Information)
                             removeRegistryAccessRules = True
@@ -185,9 +185,9 @@ Public Class Security
                             ' Protecting the key with inheritance preserved turned the inherited
                             ' rules into explicit ones, so reading only explicit rules here still
                             ' finds and removes rules that used to come from the parent.
-                            AAR = regKeySecurity.GetAccessRules(True, False, GetType(NTAccount))
+                            accessRules = regKeySecurity.GetAccessRules(True, False, GetType(NTAccount))
 
-                            For Each rule As RegistryAccessRule In AAR
+                            For Each rule As RegistryAccessRule In accessRules
                                 If rule.IsBuiltinUsersAllowRule Then
                                     Write("Identified an over permissioned Registry Access Rule - Remove Allow rule for BUILTIN\Users", Severity.Information)
                                     ' Remove allow rule
