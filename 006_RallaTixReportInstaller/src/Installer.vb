@@ -29,7 +29,7 @@ Public Class Installer
         Shell("notepad.exe """ & Application.StartupPath & "\ReadMe.txt""", AppWinStyle.NormalFocus, False)
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button_Instructions.Click
+    Private Sub Button_Instructions_Click(sender As Object, e As EventArgs) Handles Button_Instructions.Click
         Shell("""C:\Program Files\Windows NT\Accessories\wordpad.exe"" """ & Application.StartupPath & "\Instructions.rtf""", AppWinStyle.NormalFocus, False)
     End Sub
 
