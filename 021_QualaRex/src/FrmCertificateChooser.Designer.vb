@@ -31,7 +31,7 @@ Partial Class FrmCertificateChooser
         Me.Subject = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.ValidFrom = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.ValidUntil = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        Me.ConvivialName = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        Me.FriendlyName = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.SerialNumber = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.Thumbprint = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.StoreName = New System.Windows.Forms.DataGridViewTextBoxColumn()
@@ -63,7 +63,7 @@ Partial Class FrmCertificateChooser
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
         Me.DgvCertificate.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
-        Me.DgvCertificate.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.Selected, Me.Issuer, Me.Subject, Me.ValidFrom, Me.ValidUntil, Me.ConvivialName, Me.SerialNumber, Me.Thumbprint, Me.StoreName})
+        Me.DgvCertificate.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.Selected, Me.Issuer, Me.Subject, Me.ValidFrom, Me.ValidUntil, Me.FriendlyName, Me.SerialNumber, Me.Thumbprint, Me.StoreName})
         Me.DgvCertificate.EnableHeadersVisualStyles = False
         Me.DgvCertificate.Location = New System.Drawing.Point(12, 12)
         Me.DgvCertificate.MultiSelect = False
@@ -117,12 +117,12 @@ Partial Class FrmCertificateChooser
         Me.ValidUntil.ReadOnly = True
         Me.ValidUntil.Width = 96
         '
-        'ConvivialName
+        'FriendlyName
         '
-        Me.ConvivialName.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.Fill
-        Me.ConvivialName.HeaderText = "Friendly Name"
-        Me.ConvivialName.Name = "ConvivialName"
-        Me.ConvivialName.ReadOnly = True
+        Me.FriendlyName.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.Fill
+        Me.FriendlyName.HeaderText = "Friendly Name"
+        Me.FriendlyName.Name = "FriendlyName"
+        Me.FriendlyName.ReadOnly = True
         '
         'SerialNumber
         '
@@ -189,7 +189,7 @@ Partial Class FrmCertificateChooser
     Friend WithEvents Subject As DataGridViewTextBoxColumn
     Friend WithEvents ValidFrom As DataGridViewTextBoxColumn
     Friend WithEvents ValidUntil As DataGridViewTextBoxColumn
-    Friend WithEvents ConvivialName As DataGridViewTextBoxColumn
+    Friend WithEvents FriendlyName As DataGridViewTextBoxColumn
     Friend WithEvents SerialNumber As DataGridViewTextBoxColumn
     Friend WithEvents Thumbprint As DataGridViewTextBoxColumn
     Friend WithEvents StoreName As DataGridViewTextBoxColumn

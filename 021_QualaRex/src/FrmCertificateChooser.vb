@@ -82,7 +82,7 @@ Public Class FrmCertificateChooser
                 DgvCertificate.Rows.Item(rowIndex).Cells("Subject").Value = certificate.Certificate.Subject
                 DgvCertificate.Rows.Item(rowIndex).Cells("ValidFrom").Value = certificate.Certificate.NotBefore
                 DgvCertificate.Rows.Item(rowIndex).Cells("ValidUntil").Value = certificate.Certificate.NotAfter
-                DgvCertificate.Rows.Item(rowIndex).Cells("ConvivialName").Value = certificate.Certificate.FriendlyName
+                DgvCertificate.Rows.Item(rowIndex).Cells("FriendlyName").Value = certificate.Certificate.FriendlyName
                 DgvCertificate.Rows.Item(rowIndex).Cells("Thumbprint").Value = certificate.Certificate.Thumbprint
                 DgvCertificate.Rows.Item(rowIndex).Cells("StoreName").Value = certificate.StoreName
                 DgvCertificate.Rows.Item(rowIndex).Cells("SerialNumber").Value = certificate.Certificate.SerialNumber
