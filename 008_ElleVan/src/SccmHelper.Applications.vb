@@ -366,8 +366,7 @@ Partial Public Class SccmHelper
         Dim objRef = GetApplicationReferenceFromCIID(appCIID)
         ' When no latest revision has this CI_ID, objRef is Nothing and this call throws.
         objRef.Get()
-        Dim wrapper = AppManWrapper.WrapExisting(objRef, New ApplicationFactory())
-        Return wrapper
+        Return AppManWrapper.WrapExisting(objRef, New ApplicationFactory())
     End Function
 
 #End Region

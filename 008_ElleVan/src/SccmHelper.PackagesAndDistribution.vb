@@ -203,8 +203,7 @@ Partial Public Class SccmHelper
         Try
             Dim queryResult As Object = ExecQuery($"Select GroupID, Name From SMS_DistributionPointGroup Where Name = '{dpgName}'")
             For Each q In queryResult
-                Dim dpg = New SmsDistributionPointGroup(q.Name, q.GroupId)
-                Return dpg
+                Return New SmsDistributionPointGroup(q.Name, q.GroupId)
             Next
         Catch ex As Exception
             Logger.WriteException($"while resolving Distribution Point Group based on name of {name}", ex)

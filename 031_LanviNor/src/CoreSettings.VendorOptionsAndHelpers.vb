@@ -325,8 +325,7 @@ Partial Public Class CoreSettings
     ''' <param name="clearText"></param>
     ''' <returns>EncryptedText</returns>
     Private Function EncryptPassword(clearText As String) As String
-        Dim result = _cryptoProvider.Encrypt(clearText)
-        Return result
+        Return _cryptoProvider.Encrypt(clearText)
     End Function
 
     ''' <summary>
