@@ -578,7 +578,7 @@ Partial Class FrmSettings
         Me.LblAppCount.Location = New System.Drawing.Point(6, 20)
         Me.LblAppCount.Margin = New System.Windows.Forms.Padding(3, 3, 3, 0)
         Me.LblAppCount.Name = "LblAppCount"
-        Me.LblAppCount.Size = New System.Drawing.Size(_smartCodePublishCvePatches, 15)
+        Me.LblAppCount.Size = New System.Drawing.Size(134, 15)
         Me.LblAppCount.TabIndex = 0
         Me.LblAppCount.Text = "Published applications:"
         '
@@ -721,7 +721,7 @@ Partial Class FrmSettings
         Me.btnCollectLogs.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.btnCollectLogs.Location = New System.Drawing.Point(557, 64)
         Me.btnCollectLogs.Name = "btnCollectLogs"
-        Me.btnCollectLogs.Size = New System.Drawing.Size(_smartCodePublishCvePatches, 27)
+        Me.btnCollectLogs.Size = New System.Drawing.Size(134, 27)
         Me.btnCollectLogs.TabIndex = 6
         Me.btnCollectLogs.Text = "Collect &Logs"
         Me.btnCollectLogs.UseVisualStyleBackColor = True
@@ -776,7 +776,7 @@ Partial Class FrmSettings
         Me.btnOpenWsyncmgrLog.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.0!)
         Me.btnOpenWsyncmgrLog.Location = New System.Drawing.Point(557, 31)
         Me.btnOpenWsyncmgrLog.Name = "btnOpenWsyncmgrLog"
-        Me.btnOpenWsyncmgrLog.Size = New System.Drawing.Size(_smartCodePublishCvePatches, 27)
+        Me.btnOpenWsyncmgrLog.Size = New System.Drawing.Size(134, 27)
         Me.btnOpenWsyncmgrLog.TabIndex = 5
         Me.btnOpenWsyncmgrLog.Text = "Open &wsyncmgr.log"
         Me.btnOpenWsyncmgrLog.UseVisualStyleBackColor = True
@@ -788,7 +788,7 @@ Partial Class FrmSettings
         Me.btnOpenLogFile.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.0!)
         Me.btnOpenLogFile.Location = New System.Drawing.Point(417, 64)
         Me.btnOpenLogFile.Name = "btnOpenLogFile"
-        Me.btnOpenLogFile.Size = New System.Drawing.Size(_smartCodePublishCvePatches, 27)
+        Me.btnOpenLogFile.Size = New System.Drawing.Size(134, 27)
         Me.btnOpenLogFile.TabIndex = 4
         Me.btnOpenLogFile.Text = "&Open RallaTix.log"
         Me.btnOpenLogFile.UseVisualStyleBackColor = True
