@@ -277,12 +277,12 @@ Public Class FrmSccmConnectionOptions
             Dim result As Integer = -1
             Dim xmlConfigString As String = String.Empty
             Dim adminRoleName As String = String.Empty
-            Dim ass As Assembly = Assembly.GetExecutingAssembly()
-            Dim resources As String() = ass.GetManifestResourceNames()
+            Dim executingAssembly As Assembly = Assembly.GetExecutingAssembly()
+            Dim resources As String() = executingAssembly.GetManifestResourceNames()
             ' Single throws if no embedded resource, or more than one, ends with this name. The
             ' general handler then reports it as an import error.
             Dim roleResource As String = resources.Single(Function(str) str.EndsWith("RallaTix-SMS Role.xml"))
-            Using stream As Stream = ass.GetManifestResourceStream(roleResource)
+            Using stream As Stream = executingAssembly.GetManifestResourceStream(roleResource)
                 Using reader As StreamReader = New StreamReader(stream)
                     xmlConfigString = reader.ReadToEnd()
                     adminRoleName = AlroRex.ConfigMgr.ConfigMgrSmsProviderHelper.GetAdminRoleNameFromXML(xmlConfigString)
