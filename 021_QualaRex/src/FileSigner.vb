@@ -101,7 +101,7 @@ Public Class FileSigner
     End Structure
 
     <StructLayout(LayoutKind.Explicit)>
-    Private Structure Anonymous_a3ae7823_8a1d_432c_bc07_a72b6fc6c7d8
+    Private Structure CRYPT_OID_INFO_UNION
 
         <FieldOffset(0)>
         Public dwValue As UInt32
@@ -118,7 +118,7 @@ Public Class FileSigner
         <MarshalAs(UnmanagedType.LPWStr)>
         Public pwszName As String
         Public dwGroupId As UInt32
-        Public Union1 As Anonymous_a3ae7823_8a1d_432c_bc07_a72b6fc6c7d8
+        Public Union1 As CRYPT_OID_INFO_UNION
         Public ExtraInfo As CRYPT_ATTR_BLOB
 
     End Structure
