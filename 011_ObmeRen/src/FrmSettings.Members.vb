@@ -400,13 +400,13 @@ Partial Public Class FrmSettings
                 ReleaseSlim(Enums.ProductType.IntuneCustomUpdate)
             End Try
         Else
-            ClearCustomConfigMgrAppsNodeAsync()
+            ClearCustomConfigMgrAppsNode()
             ClearCustomIntuneAppsNode()
             ClearCustomIntuneUpdatesNode()
         End If
     End Function
 
-    Private Sub ClearCustomConfigMgrAppsNodeAsync()
+    Private Sub ClearCustomConfigMgrAppsNode()
         TreeviewHelper.GetCustomProductsNode(trvBaseInstall)?.Remove()
     End Sub
 

@@ -72,7 +72,7 @@ Partial Public Class FrmSettings
             ' This runs only after the children are in place, so it sees the refilled group.
             trvBaseInstall.UpdateNodesState()
         Else
-            ClearCustomConfigMgrAppsNodeAsync()
+            ClearCustomConfigMgrAppsNode()
         End If
     End Function
 
