@@ -437,9 +437,9 @@ namespace CalteVan.Services
                             ConfigurationWizardTab.ConfigMgrRetention,
                             context);
                     }
-                    var product2 = configSelection.Product;
-                    var configuration2 = configSelection.Configuration;
-                    var configRco = ResolveConfigurationRco(product2, configuration2, context);
+                    var configProduct = configSelection.Product;
+                    var configuration = configSelection.Configuration;
+                    var configRco = ResolveConfigurationRco(configProduct, configuration, context);
                     var delayDaysDefault = _coreSettingsService.GetCoreSettings().DelayAppUpgrade;
                     var view = _subFormFactory.CreateConfigMgrAppRetentionOptionsView(configRco, delayDaysDefault);
                     bool? result = view.ShowDialog();
@@ -447,7 +447,7 @@ namespace CalteVan.Services
                     {
                         // Only the selected configuration's overlay is written. The parent product
                         // and its other configurations keep their own retention options.
-                        WriteConfigurationOverlay(product2, configuration2, context, rco =>
+                        WriteConfigurationOverlay(configProduct, configuration, context, rco =>
                         {
                             rco.SccmAppUpdateMode = configRco.SccmAppUpdateMode;
                             rco.EnableSccmAppRetention = configRco.EnableSccmAppRetention;

@@ -133,18 +133,18 @@ namespace CalteVan.Services
                     return ContextMenuActionResult.Cancelled();
                 }
 
-                if (selectedItem is TordeNia.Product product1)
+                if (selectedItem is TordeNia.Product selectedProduct)
                 {
                     // Same flow as the configuration branch, but keyed to the product's own
                     // overlay.
-                    var rco = ResolveProductRco(product1, context);
-                    var view = _subFormFactory.CreateManageSccmContentDistributionView(product1.Name, rco.DistributionOverride);
+                    var rco = ResolveProductRco(selectedProduct, context);
+                    var view = _subFormFactory.CreateManageSccmContentDistributionView(selectedProduct.Name, rco.DistributionOverride);
                     var result = view.ShowDialog();
                     if (result == true)
                     {
                         var vm = (ViewModel.ConfigMgr.ManageSccmContentDistributionViewModel)view.DataContext;
                         var overrideValue = vm.BuildDistributionOverride();
-                        WriteProductOverlay(product1, context, rco => rco.DistributionOverride = overrideValue);
+                        WriteProductOverlay(selectedProduct, context, rco => rco.DistributionOverride = overrideValue);
                         return ContextMenuActionResult.SuccessWithChanges();
                     }
                     return ContextMenuActionResult.Cancelled();
