@@ -45,7 +45,7 @@ namespace CalteVan.Services
                 var intuneMode = CalteVan.Helpers.IntuneProductTypeHelper.IsIntuneUpdate(context.ProductType);
                 var hasLicense = await _featureManagerService.GetFeatureEnablement(FeatureFlags.IntunePublishing);
 
-                // [ADO-51589] Seed from the scoped overlay / resolver, not from the cached product.RightClickOptions.
+                // Seed from the scoped overlay / resolver, not from the cached product.RightClickOptions.
                 var productRco = ResolveProductRco(product, context);
 
                 // The diagnostic block has its own try, so a failure while gathering counts is
@@ -86,7 +86,7 @@ namespace CalteVan.Services
                     var newAssignments = vm.Assignments;
                     var newEnforce = vm.EnforceIntuneAssignments;
 
-                    // [ADO-51589] Route the edit through the scoped product overlay.
+                    // Route the edit through the scoped product overlay.
                     WriteProductOverlay(product, context, rco =>
                     {
                         rco.IntuneAssignments = newAssignments;

@@ -143,7 +143,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
         var packages = await _subFormFactory.Retrieve<IPackageRepository>()
             .GetPackageDtos(context.ProductType, product.VendorId.ToString(), product.ProductId.ToString());
 
-        // [AB#43044] diagnostic: record how many packages were returned and how many
+        // Diagnostic: record how many packages were returned and how many
         // of them are expired.
         int dtoCount = packages?.Count ?? 0;
         // Packages are counted for the diagnostic log only; the result does not affect which
@@ -154,7 +154,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
             $"productId={product.ProductId} IsExpired={product.IsExpired} " +
             $"dtoCount={dtoCount} expiredDtos={expiredDtos}");
 
-        // [AB#43044] With no packages returned, a product the catalog marks as expired
+        // With no packages returned, a product the catalog marks as expired
         // is reported as expired; otherwise the generic "No packages" dialog is shown.
         if ((packages == null || packages.Count == 0) && product.IsExpired)
         {
@@ -558,7 +558,7 @@ public partial class ProductTreeContextMenuService : IProductTreeContextMenuServ
     /// </summary>
     private ContextMenuActionResult SetPublishNowForProduct(Product product, bool publishNow, ContextMenuActionContext context)
     {
-        // [AB#41393] Unchecking PublishNow clears the flag silently, without a prompt.
+        // Unchecking PublishNow clears the flag silently, without a prompt.
         if (!publishNow)
         {
             var publishNowFlagOff = new PublishNowFlag(product.ProductId,

@@ -5,7 +5,7 @@ using CalteVan.Services.Interfaces;
 namespace CalteVan.Services
 {
     /// <summary>
-    /// One-liner guard for action handlers when the UI is in single-session read-only mode (ADO 51629).
+    /// One-liner guard for action handlers when the UI is in single-session read-only mode.
     /// </summary>
     public static class ReadOnlySessionGuard
     {

@@ -14,7 +14,7 @@ namespace CalteVan.Services
     /// </summary>
     public class ServiceAvailabilityChecker : IServiceAvailabilityChecker
     {
-        // Documentation link for the WSUS administration tools prerequisite (ADO 51901)
+        // Documentation link for the WSUS administration tools prerequisite
         internal const string WsusAdministrationToolsMoreInfoUrl = "https://vendor-docs.example/ui-doc-intune-requirements";
 
         private readonly ISettingsConfigApiClient _settingsClient;
@@ -44,7 +44,7 @@ namespace CalteVan.Services
 
         /// <summary>
         /// Checks whether the WSUS Administration Tools (RSAT UpdateServices-API) are
-        /// installed on the RallaTix publisher server (ADO 51901).
+        /// installed on the RallaTix publisher server.
         /// The check is performed remotely by the publishing service — shown results come from the service.
         /// </summary>
         /// <param name="showMessageOnFailure">Whether to show an info/warning dialog when the tools are missing or the check cannot be performed</param>

@@ -1,7 +1,7 @@
 namespace CalteVan.UIResources
 {
     /// <summary>
-    /// Data types supported by product tree columns (Issue #50574)
+    /// Data types supported by product tree columns
     /// </summary>
     public enum ColumnDataType
     {
