@@ -73,12 +73,12 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
     /// </summary>
     private static void OnStepChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
     {
-        var el  = (int)e.NewValue;
-        if (el < 1)
+        var stepMinutes  = (int)e.NewValue;
+        if (stepMinutes < 1)
         {
             ((SpinTimePicker)d).StepMinutes = 1;
         }
-        if (el > 60)
+        if (stepMinutes > 60)
         {
             ((SpinTimePicker)d).StepMinutes = 60;
         }
