@@ -39,15 +39,15 @@ namespace BriteLin
             // counts need not add up to TotalPatchCount.
             get
             {
-                Dictionary<string, object> list = new Dictionary<string, object>();
+                Dictionary<string, object> cveIds = new Dictionary<string, object>();
                 foreach (CvePatch item in Items)
                 {
-                    if (item.Source == CvePatch.PatchSource.Catalog && !list.ContainsKey(item.CveID))
+                    if (item.Source == CvePatch.PatchSource.Catalog && !cveIds.ContainsKey(item.CveID))
                     {
-                        list.Add(item.CveID, null);
+                        cveIds.Add(item.CveID, null);
                     }
                 }
-                return list.Count;
+                return cveIds.Count;
             }
         }
 
@@ -58,15 +58,15 @@ namespace BriteLin
         {
             get
             {
-                Dictionary<string, object> list = new Dictionary<string, object>();
+                Dictionary<string, object> cveIds = new Dictionary<string, object>();
                 foreach (CvePatch item in Items)
                 {
-                    if (!list.ContainsKey(item.CveID))
+                    if (!cveIds.ContainsKey(item.CveID))
                     {
-                        list.Add(item.CveID, null);
+                        cveIds.Add(item.CveID, null);
                     }
                 }
-                return list.Count;
+                return cveIds.Count;
             }
         }
 
@@ -77,17 +77,17 @@ namespace BriteLin
         {
             get
             {
-                Dictionary<string, object> list = new Dictionary<string, object>();
+                Dictionary<string, object> cveIds = new Dictionary<string, object>();
                 foreach (CvePatch item in Items)
                 {
                     // Unavailable is only set for patches from the unknown-patch constructor, so
                     // this counts CVEs matched nowhere.
-                    if (item.Status == CvePatch.PatchStatus.Unavailable && !list.ContainsKey(item.CveID))
+                    if (item.Status == CvePatch.PatchStatus.Unavailable && !cveIds.ContainsKey(item.CveID))
                     {
-                        list.Add(item.CveID, null);
+                        cveIds.Add(item.CveID, null);
                     }
                 }
-                return list.Count;
+                return cveIds.Count;
             }
         }
 
@@ -98,15 +98,15 @@ namespace BriteLin
         {
             get
             {
-                Dictionary<string, object> list = new Dictionary<string, object>();
+                Dictionary<string, object> cveIds = new Dictionary<string, object>();
                 foreach (CvePatch item in Items)
                 {
-                    if (item.Source == CvePatch.PatchSource.Wsus && !list.ContainsKey(item.CveID))
+                    if (item.Source == CvePatch.PatchSource.Wsus && !cveIds.ContainsKey(item.CveID))
                     {
-                        list.Add(item.CveID, null);
+                        cveIds.Add(item.CveID, null);
                     }
                 }
-                return list.Count;
+                return cveIds.Count;
             }
         }
 
