@@ -54,44 +54,44 @@ namespace VelbeMex
         /// </summary>
         private void buttonDown_EstimatedRuntime_Click(object sender, RoutedEventArgs e)
         {
-            int currentTextbox = 0;
+            int currentValue = 0;
             if (textbox_EstimatedRuntime.Text != "")
             {
-                currentTextbox = Convert.ToInt32(textbox_EstimatedRuntime.Text);
+                currentValue = Convert.ToInt32(textbox_EstimatedRuntime.Text);
 
             }
-            textbox_EstimatedRuntime.Text = Convert.ToString(currentTextbox -= 1);
+            textbox_EstimatedRuntime.Text = Convert.ToString(currentValue -= 1);
         }
 
         private void buttonDown_MaxRuntime_Click(object sender, RoutedEventArgs e)
         {
-            int currentTextbox = 0;
+            int currentValue = 0;
             if (textbox_MaxRuntime.Text != "")
             {
-                currentTextbox = Convert.ToInt32(textbox_MaxRuntime.Text);
+                currentValue = Convert.ToInt32(textbox_MaxRuntime.Text);
             }
-            textbox_MaxRuntime.Text = Convert.ToString(currentTextbox -= 1);
+            textbox_MaxRuntime.Text = Convert.ToString(currentValue -= 1);
         }
 
         private void buttonUp_EstimatedRuntime_Click(object sender, RoutedEventArgs e)
         {
-            int currentTextbox = 0;
+            int currentValue = 0;
             if (textbox_EstimatedRuntime.Text != "")
             {
-                currentTextbox = Convert.ToInt32(textbox_EstimatedRuntime.Text);
+                currentValue = Convert.ToInt32(textbox_EstimatedRuntime.Text);
 
             }
-            textbox_EstimatedRuntime.Text = Convert.ToString(currentTextbox += 1);
+            textbox_EstimatedRuntime.Text = Convert.ToString(currentValue += 1);
         }
 
         private void buttonUp_MaxRuntime_Click(object sender, RoutedEventArgs e)
         {
-            int currentTextbox = 0;
+            int currentValue = 0;
             if (textbox_MaxRuntime.Text != "")
             {
-                currentTextbox = Convert.ToInt32(textbox_MaxRuntime.Text);
+                currentValue = Convert.ToInt32(textbox_MaxRuntime.Text);
             }
-            textbox_MaxRuntime.Text = Convert.ToString(currentTextbox += 1);
+            textbox_MaxRuntime.Text = Convert.ToString(currentValue += 1);
         }
 
         /// <summary>
