@@ -127,10 +127,10 @@ namespace CalteVan
                 var menu = SdpDataGrid.ContextMenu;
                 // Assumes the first menu item is the copy-cell entry, matching the order declared
                 // in the XAML.
-                if (menu?.Items.Count > 0 && menu.Items[0] is MenuItem item0)
+                if (menu?.Items.Count > 0 && menu.Items[0] is MenuItem copyCellItem)
                 {
                     var columnHeader = cell.Column.Header?.ToString() ?? "cell";
-                    item0.Header = $"Copy {columnHeader} value";
+                    copyCellItem.Header = $"Copy {columnHeader} value";
                 }
             }
         }
@@ -143,10 +143,10 @@ namespace CalteVan
             if (sender is ContextMenu menu)
             {
                 // Use the current cell's column
-                if (SdpDataGrid.CurrentCell.Column != null && menu.Items.Count > 0 && menu.Items[0] is MenuItem item0)
+                if (SdpDataGrid.CurrentCell.Column != null && menu.Items.Count > 0 && menu.Items[0] is MenuItem copyCellItem)
                 {
                     var columnHeader = SdpDataGrid.CurrentCell.Column.Header?.ToString() ?? "cell";
-                    item0.Header = $"Copy {columnHeader} value";
+                    copyCellItem.Header = $"Copy {columnHeader} value";
                 }
             }
         }

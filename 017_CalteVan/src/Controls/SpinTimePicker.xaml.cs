@@ -385,20 +385,20 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
 
 
         // "7" with a PM current time becomes 19:00; 13..23 and 0 are read as 24-hour hours.
-        if (int.TryParse(t, out var hour2))
+        if (int.TryParse(t, out var bareHour))
         {
-            if (hour2 >= 1 && hour2 <= 12)
+            if (bareHour >= 1 && bareHour <= 12)
             {
-                int h = (hour2 == 12) ? 0 : hour2;
+                int h = (bareHour == 12) ? 0 : bareHour;
                 if (current is not null)
                 {
-                    if (current.Value.Hours >= 12) h = (hour2 % 12) + 12;
+                    if (current.Value.Hours >= 12) h = (bareHour % 12) + 12;
                 }
                 return new TimeSpan(h, 0, 0);
             }
-            if (hour2 >= 0 && hour2 <= 23)
+            if (bareHour >= 0 && bareHour <= 23)
             {
-                return new TimeSpan(hour2, 0, 0); 
+                return new TimeSpan(bareHour, 0, 0); 
             }
         }
 

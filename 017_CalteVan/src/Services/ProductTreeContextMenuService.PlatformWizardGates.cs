@@ -168,9 +168,9 @@ namespace CalteVan.Services
                         WriteVendorOverlay(vendor, context, rco => rco.DistributionOverride = overrideValue?.Clone());
                         // Any product-level distribution overrides under this vendor are
                         // overwritten with the vendor value.
-                        foreach (var apt in vendor.Products)
+                        foreach (var product in vendor.Products)
                         {
-                            WriteProductOverlay(apt, context, rco => rco.DistributionOverride = overrideValue?.Clone());
+                            WriteProductOverlay(product, context, rco => rco.DistributionOverride = overrideValue?.Clone());
                         }
                         return ContextMenuActionResult.SuccessWithChanges();
                     }
@@ -192,12 +192,12 @@ namespace CalteVan.Services
                         // products each gives 1 + 3 + 12 = 16 overlay writes, and each write gets
                         // a separate clone.
                         WriteAllVendorsOverlay(allVendors, context, rco => rco.DistributionOverride = overrideValue?.Clone());
-                        foreach (var apt in allVendors.Vendors)
+                        foreach (var childVendor in allVendors.Vendors)
                         {
                             // Each vendor's overlay is written before the overlays of its
                             // products.
-                            WriteVendorOverlay(apt, context, rco => rco.DistributionOverride = overrideValue?.Clone());
-                            foreach (var product in apt.Products)
+                            WriteVendorOverlay(childVendor, context, rco => rco.DistributionOverride = overrideValue?.Clone());
+                            foreach (var product in childVendor.Products)
                             {
                                 WriteProductOverlay(product, context, rco => rco.DistributionOverride = overrideValue?.Clone());
                             }
