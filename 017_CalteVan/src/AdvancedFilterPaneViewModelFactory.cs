@@ -32,9 +32,7 @@ namespace CalteVan
         {
             // Throws if AdvancedFilterPaneViewModel is not registered; its lifetime follows that
             // registration.
-            var advancedFilterPane = _services.GetRequiredService<AdvancedFilterPaneViewModel>();
-
-            return advancedFilterPane;
+            return _services.GetRequiredService<AdvancedFilterPaneViewModel>();
         }
     }
 }
