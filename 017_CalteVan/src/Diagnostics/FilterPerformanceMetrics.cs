@@ -234,11 +234,11 @@ namespace CalteVan.Diagnostics
                 report.AppendLine($"  ? Slow filtering for small product count. Check for O(n²) operations.");
             }
             
-            var uiUpadteTime = GetTiming("UI Update");
+            var uiUpdateTime = GetTiming("UI Update");
             // Each phase check compares against 30% of the overall time. With a 200 ms total, a
             // phase taking more than 60 ms triggers its hint. Phase names must match exactly, or
             // GetTiming returns 0 and the check never fires.
-            if (uiUpadteTime > TotalMilliseconds * 0.3)
+            if (uiUpdateTime > TotalMilliseconds * 0.3)
             {
                 report.AppendLine($"  ?? UI updates are slow. Consider virtualizing tree view or batching updates.");
             }
