@@ -192,9 +192,8 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
         }
 
         var t = Time.Value;
-        var newH = (t.Hours + 12) % 24;
-        var newV = new TimeSpan(newH, t.Minutes, 0);
-        Time = newV;
+        var newHour = (t.Hours + 12) % 24;
+        Time = new TimeSpan(newHour, t.Minutes, 0);
     }
     /// <summary>
     /// Handled in the preview phase so Up/Down spin the value instead of moving the caret.

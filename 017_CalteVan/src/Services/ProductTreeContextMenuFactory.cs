@@ -614,10 +614,10 @@ namespace CalteVan.Services
             var hasPreCommandUninstall = !string.IsNullOrEmpty(options.PreCommandUninstall);
             var hasPostCommandUninstall = !string.IsNullOrEmpty(options.PostCommandUninstall);
             var hasAdditionalFiles = options.AdditionalFiles?.Count > 0;
-            var hasAdditionalFoles = options.AdditionalFolders?.Count > 0;
+            var hasAdditionalFolders = options.AdditionalFolders?.Count > 0;
             // Add and Manage are mutually exclusive. Only one is visible, depending on whether any
             // script, extra file or extra folder is set.
-            var hasCommandConfigured = hasPreCommand || hasPostCommand || hasPreCommandUninstall || hasPostCommandUninstall || hasAdditionalFiles || hasAdditionalFoles;
+            var hasCommandConfigured = hasPreCommand || hasPostCommand || hasPreCommandUninstall || hasPostCommandUninstall || hasAdditionalFiles || hasAdditionalFolders;
 
             SetVisible(ProductTreeContextMenuAction.AddCommand, !hasCommandConfigured);
             SetChecked(ProductTreeContextMenuAction.AddCommand, hasCommandConfigured);
