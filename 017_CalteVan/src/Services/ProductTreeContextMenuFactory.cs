@@ -1412,26 +1412,26 @@ namespace CalteVan.Services
                     SetVisible(ProductTreeContextMenuAction.ManageDynamicAssignments, _currentTenant?.AutomaticDeploymentRules?.Any() == true);
                     SetChecked(ProductTreeContextMenuAction.ManageDynamicAssignments, _currentTenant?.AutomaticDeploymentRules?.Any() == true);
 
-                    var intuneCategoriesItemIV = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneCategories);
-                    if (intuneCategoriesItemIV != null)
+                    var intuneCategoriesItemForUpdates = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneCategories);
+                    if (intuneCategoriesItemForUpdates != null)
                     {
-                        intuneCategoriesItemIV.SetHeaderWithCount("Manage Categories", options.IntuneCategoryIDs.Count);
-                        intuneCategoriesItemIV.IsChecked = options.IntuneCategoryIDs.Count > 0;
+                        intuneCategoriesItemForUpdates.SetHeaderWithCount("Manage Categories", options.IntuneCategoryIDs.Count);
+                        intuneCategoriesItemForUpdates.IsChecked = options.IntuneCategoryIDs.Count > 0;
                     }
 
-                    var espItemIV = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneAppEsp);
-                    if (espItemIV != null)
+                    var espItemForUpdates = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneAppEsp);
+                    if (espItemForUpdates != null)
                     {
-                        espItemIV.SetHeaderWithCount("Manage Enrollment Status Page", options.IntuneAppEspIDs.Count);
-                        espItemIV.IsChecked = options.IntuneAppEspIDs.Count > 0;
+                        espItemForUpdates.SetHeaderWithCount("Manage Enrollment Status Page", options.IntuneAppEspIDs.Count);
+                        espItemForUpdates.IsChecked = options.IntuneAppEspIDs.Count > 0;
                     }
 
-                    var intuneScopeTagsItemIV = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneAppRoleScopeTag);
-                    if (intuneScopeTagsItemIV != null)
+                    var intuneScopeTagsItemForUpdates = GetMenuItem(ProductTreeContextMenuAction.ManageIntuneAppRoleScopeTag);
+                    if (intuneScopeTagsItemForUpdates != null)
                     {
                         var intuneIds = options.IntuneAppRoleScopeTagIds.Count(t => t != "0");
-                        intuneScopeTagsItemIV.SetHeaderWithCount("Manage Role Scope Tags", intuneIds);
-                        intuneScopeTagsItemIV.IsChecked = intuneIds > 0;
+                        intuneScopeTagsItemForUpdates.SetHeaderWithCount("Manage Role Scope Tags", intuneIds);
+                        intuneScopeTagsItemForUpdates.IsChecked = intuneIds > 0;
                     }
 
                     SetChecked(ProductTreeContextMenuAction.ManageIntuneNamingConvention, !string.IsNullOrEmpty(options.IntuneNamingConvention));
