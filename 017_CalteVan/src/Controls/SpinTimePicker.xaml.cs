@@ -73,12 +73,12 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
     /// </summary>
     private static void OnStepChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
     {
-        var el  = (int)e.NewValue;
-        if (el < 1)
+        var stepMinutes  = (int)e.NewValue;
+        if (stepMinutes < 1)
         {
             ((SpinTimePicker)d).StepMinutes = 1;
         }
-        if (el > 60)
+        if (stepMinutes > 60)
         {
             ((SpinTimePicker)d).StepMinutes = 60;
         }
@@ -192,9 +192,8 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
         }
 
         var t = Time.Value;
-        var newH = (t.Hours + 12) % 24;
-        var newV = new TimeSpan(newH, t.Minutes, 0);
-        Time = newV;
+        var newHour = (t.Hours + 12) % 24;
+        Time = new TimeSpan(newHour, t.Minutes, 0);
     }
     /// <summary>
     /// Handled in the preview phase so Up/Down spin the value instead of moving the caret.
@@ -385,20 +384,20 @@ public partial class SpinTimePicker : UserControl, INotifyPropertyChanged
 
 
         // "7" with a PM current time becomes 19:00; 13..23 and 0 are read as 24-hour hours.
-        if (int.TryParse(t, out var hour2))
+        if (int.TryParse(t, out var bareHour))
         {
-            if (hour2 >= 1 && hour2 <= 12)
+            if (bareHour >= 1 && bareHour <= 12)
             {
-                int h = (hour2 == 12) ? 0 : hour2;
+                int h = (bareHour == 12) ? 0 : bareHour;
                 if (current is not null)
                 {
-                    if (current.Value.Hours >= 12) h = (hour2 % 12) + 12;
+                    if (current.Value.Hours >= 12) h = (bareHour % 12) + 12;
                 }
                 return new TimeSpan(h, 0, 0);
             }
-            if (hour2 >= 0 && hour2 <= 23)
+            if (bareHour >= 0 && bareHour <= 23)
             {
-                return new TimeSpan(hour2, 0, 0); 
+                return new TimeSpan(bareHour, 0, 0); 
             }
         }
 
