@@ -202,13 +202,13 @@ namespace IxnoVik
         {
             // The log path falls back to the folder holding this assembly when neither registry
             // key has a value.
-            string velverenInstallPath = GetVELVERENLogPath();
-            string effectiveDirectory = PublisherUiLogPaths.GetEffectiveLogDirectory(velverenInstallPath);
+            string configuredLogPath = GetVELVERENLogPath();
+            string effectiveDirectory = PublisherUiLogPaths.GetEffectiveLogDirectory(configuredLogPath);
             // The effective directory is used only when it is non-blank and exists; otherwise the
             // configured log path is used as is.
             return !string.IsNullOrWhiteSpace(effectiveDirectory) && Directory.Exists(effectiveDirectory)
                 ? effectiveDirectory
-                : velverenInstallPath;
+                : configuredLogPath;
         }
 
         /// <summary>
@@ -1055,11 +1055,11 @@ namespace IxnoVik
             DiagArgs allDiagArgs = new DiagArgs(args);
 
             var archiveEntries = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-            var selviNoagFiles = new List<string>();
+            var velverenDiagFiles = new List<string>();
 
             try
             {
-                selviNoagFiles.AddRange(CollectVELVERENInstallDirectoryDiagFiles(allDiagArgs.RedactSettings));
+                velverenDiagFiles.AddRange(CollectVELVERENInstallDirectoryDiagFiles(allDiagArgs.RedactSettings));
             }
             catch (Exception ex)
             {
@@ -1068,7 +1068,7 @@ namespace IxnoVik
 
             try
             {
-                selviNoagFiles.Add(CollectSelfUpdateLogFile());
+                velverenDiagFiles.Add(CollectSelfUpdateLogFile());
             }
             catch (Exception ex)
             {
@@ -1077,7 +1077,7 @@ namespace IxnoVik
 
             // The self-update log joins the install-directory files so name collisions between
             // them are resolved together.
-            MergeFlatArchivePaths(archiveEntries, ARCHIVE_FOLDER_RALLATIX, selviNoagFiles);
+            MergeFlatArchivePaths(archiveEntries, ARCHIVE_FOLDER_RALLATIX, velverenDiagFiles);
 
             // Service logs
             AddServiceLogFiles(archiveEntries);
@@ -1145,11 +1145,11 @@ namespace IxnoVik
                 string fullZipFilePath = Path.Combine(tempFolder, archiveFileName);
 
                 var archiveEntries = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-                var selviNoagFiles = new List<string>();
+                var velverenDiagFiles = new List<string>();
 
                 try
                 {
-                    selviNoagFiles.AddRange(CollectVELVERENInstallDirectoryDiagFiles(false));
+                    velverenDiagFiles.AddRange(CollectVELVERENInstallDirectoryDiagFiles(false));
                 }
                 catch
                 {
@@ -1158,14 +1158,14 @@ namespace IxnoVik
 
                 try
                 {
-                    selviNoagFiles.Add(CollectSelfUpdateLogFile());
+                    velverenDiagFiles.Add(CollectSelfUpdateLogFile());
                 }
                 catch
                 {
                     // The self-update log may not exist.
                 }
 
-                MergeFlatArchivePaths(archiveEntries, ARCHIVE_FOLDER_RALLATIX, selviNoagFiles);
+                MergeFlatArchivePaths(archiveEntries, ARCHIVE_FOLDER_RALLATIX, velverenDiagFiles);
                 AddServiceLogFiles(archiveEntries);
                 AddUserLogFiles(archiveEntries);
                 AddBackupFiles(archiveEntries, false);
