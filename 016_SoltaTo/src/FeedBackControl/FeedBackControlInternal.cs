@@ -92,14 +92,12 @@ namespace SoltaTo.FeedBackControl
                 // TransparencyKey need it.
                 var cParams = base.CreateParams;
 
-                // WS_CHILD
-                cParams.Style = unchecked((int)0x40000000);
+                cParams.Style = (int)WS_CHILD;
 
-                // WS_CLIPSIBLINGS
-                cParams.Style |= 0x4000000;
+                cParams.Style |= (int)WS_CLIPSIBLINGS;
 
                 // Keep only WS_EX_LAYERED
-                cParams.ExStyle &= 0x80000;
+                cParams.ExStyle &= (int)WS_EX_LAYERED;
 
                 // Parent the window to the desktop
                 cParams.Parent = GetDesktopWindow();
