@@ -18,8 +18,7 @@ namespace TallaLin.Implementations
 
             // Processes sometimes spawn multiple instances; only the first one is used.
             var processId = processes[0].Id;
-            var ownerName = GetProcessOwnerName(processId);
-            return ownerName;
+            return GetProcessOwnerName(processId);
         }
 
         private static string GetProcessOwnerName(int processId)
