@@ -447,8 +447,7 @@ Public Class HtmlReportBuilderBase
         ' SummaryOfCVEs, IntuneApplicationsUpdatedLocalContent and
         ' IntuneUpdatesUpdatedLocalContent. The colour goes both into inline CSS and into the
         ' bgcolor attribute, so a reader honouring either one shows it.
-        Dim result = String.Format("<tr class=""{0}"" style=""font-size: 10px; background-color: {1}"" bgcolor=""{2}"">{3}</tr>", tableClass, bgColor, bgColor, sBuilder.ToString())
-        Return result
+        Return String.Format("<tr class=""{0}"" style=""font-size: 10px; background-color: {1}"" bgcolor=""{2}"">{3}</tr>", tableClass, bgColor, bgColor, sBuilder.ToString())
     End Function
 
     Friend Function GetTableHeaderStyle(tableType As HtmlTableType) As String
