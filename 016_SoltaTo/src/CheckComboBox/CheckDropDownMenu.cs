@@ -542,16 +542,16 @@ namespace SoltaTo.CheckComboBox
 
         private void ReIndexItems()
         {
-            List<InternalData> tampon = new List<InternalData>();
+            List<InternalData> reindexedItems = new List<InternalData>();
             for (int i = 0; i < _items.Count; i++)
             {
-                InternalData idTampon = _items[i];
-                idTampon.Index = i;
-                tampon.Add(idTampon);
+                InternalData item = _items[i];
+                item.Index = i;
+                reindexedItems.Add(item);
             }
             // Clears the old list before swapping; _items then refers to the new list.
             _items.Clear();
-            _items = tampon;
+            _items = reindexedItems;
         }
 
         private bool IsInItemsList(object itemToSearch)
