@@ -194,9 +194,9 @@ namespace TorvaVel
                         // is still reported.
                         downloadedUri = (Uri)((TaskCompletionSource<object>)e.UserState).Task.AsyncState;
                     }
-                    catch(Exception ex2)
+                    catch(Exception ex)
                     {
-                        Logger.Write(ex2.Message, Logger.Severity.Errors);
+                        Logger.Write(ex.Message, Logger.Severity.Errors);
                     }
 
                     string currentUriString = downloadedUri != null ? downloadedUri.OriginalString : string.Empty;
@@ -228,9 +228,9 @@ namespace TorvaVel
                         // only blanks the URI in the progress line.
                         downloadedUri = (Uri)((TaskCompletionSource<object>)args.UserState).Task.AsyncState;
                     }
-                    catch (Exception ex2)
+                    catch (Exception ex)
                     {
-                        Logger.Write(ex2.Message, Logger.Severity.Errors);
+                        Logger.Write(ex.Message, Logger.Severity.Errors);
                     }
 
                     Logger.Write(string.Format("WebClient reporting progress for download on file [{0}] {1}%", downloadedUri != null ? downloadedUri.OriginalString : string.Empty, progressPercentage), Logger.Severity.Debug);
