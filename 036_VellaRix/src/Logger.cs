@@ -204,8 +204,8 @@ namespace VellaRix
                     try
                     {
                         // Open the registry key where the installation path is stored
-                        using (Microsoft.Win32.RegistryKey subkey = Microsoft.Win32.Registry.LocalMachine)
-                        using (Microsoft.Win32.RegistryKey key = subkey.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service"))
+                        using (Microsoft.Win32.RegistryKey hklm = Microsoft.Win32.Registry.LocalMachine)
+                        using (Microsoft.Win32.RegistryKey key = hklm.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service"))
                         {
                             if (key != null)
                             {
@@ -241,8 +241,8 @@ namespace VellaRix
             try
             {
                 // Open the registry key where the installation path is stored
-                using (Microsoft.Win32.RegistryKey subkey = Microsoft.Win32.Registry.LocalMachine)
-                using (Microsoft.Win32.RegistryKey key = subkey.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service"))
+                using (Microsoft.Win32.RegistryKey hklm = Microsoft.Win32.Registry.LocalMachine)
+                using (Microsoft.Win32.RegistryKey key = hklm.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service"))
                 {
                     if (key != null)
                     {
@@ -519,8 +519,8 @@ namespace VellaRix
         {
             try
             {
-                using (Microsoft.Win32.RegistryKey subKey = Microsoft.Win32.Registry.LocalMachine)
-                using (Microsoft.Win32.RegistryKey key = subKey.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service", false))
+                using (Microsoft.Win32.RegistryKey hklm = Microsoft.Win32.Registry.LocalMachine)
+                using (Microsoft.Win32.RegistryKey key = hklm.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service", false))
                 {
                     // If the key is missing, key is null and the exception is caught, so the
                     // default path is returned.
@@ -554,8 +554,8 @@ namespace VellaRix
 
             try
             {
-                using (Microsoft.Win32.RegistryKey subKey = Microsoft.Win32.Registry.LocalMachine)
-                using (Microsoft.Win32.RegistryKey key = subKey.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service", true))
+                using (Microsoft.Win32.RegistryKey hklm = Microsoft.Win32.Registry.LocalMachine)
+                using (Microsoft.Win32.RegistryKey key = hklm.OpenSubKey(@"SOFTWARE\RallaTix Publishing Service", true))
                 {
                     //Set the default log path to what the user set. LogPath library variable will be used for writing (Logger.Write())
                     if (!string.IsNullOrEmpty(logPath))
