@@ -19,16 +19,16 @@ namespace AlroRex.CVE
         {
             get 
             {
-                var cat = new System.Collections.Generic.Dictionary<string, object>();
+                var catalogPatches = new System.Collections.Generic.Dictionary<string, object>();
                 foreach (var cvePatch in this.Items)
                 {
                     // A CveID appearing in several rows is counted
                     // once.
-                    if (cvePatch.Source == CvePatchSource.Catalog && !cat.ContainsKey(cvePatch.CveID))
-                        cat.Add(cvePatch.CveID, null);
+                    if (cvePatch.Source == CvePatchSource.Catalog && !catalogPatches.ContainsKey(cvePatch.CveID))
+                        catalogPatches.Add(cvePatch.CveID, null);
                 }
 
-                return cat.Count;
+                return catalogPatches.Count;
             }
         }
 
@@ -78,13 +78,13 @@ namespace AlroRex.CVE
         {
             get
             {
-                var wu = new System.Collections.Generic.Dictionary<string, object>();
+                var wsusPatches = new System.Collections.Generic.Dictionary<string, object>();
                 foreach (var cvePatch in this.Items)
                 {
-                    if (cvePatch.Source == CvePatchSource.Wsus && !wu.ContainsKey(cvePatch.CveID))
-                        wu.Add(cvePatch.CveID, null);
+                    if (cvePatch.Source == CvePatchSource.Wsus && !wsusPatches.ContainsKey(cvePatch.CveID))
+                        wsusPatches.Add(cvePatch.CveID, null);
                 }
-                return wu.Count;
+                return wsusPatches.Count;
             }
         }
         

@@ -831,9 +831,9 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                         SignOnce(string.Empty);
                         _log?.LogWarning($"Note: [{filePath}] was signed without timestamping. Please see the following article to fix timestamping https://docs.vendor.example/ui-doc-timestamping-connection-failed");
                     }
-                    catch (Exception ex2)
+                    catch (Exception retryEx)
                     {
-                        _log?.LogException($"while signing [{filePath}] without timestamping (after timestamping failed)", ex2);
+                        _log?.LogException($"while signing [{filePath}] without timestamping (after timestamping failed)", retryEx);
                         throw;
                     }
                 }

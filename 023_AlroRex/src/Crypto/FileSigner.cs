@@ -333,8 +333,8 @@ namespace AlroRex.Crypto
         //Uses the Powershell's Set-Authenticode cmdlet to sign the specified file.
         public static void SignFileWithPowerShellCommand(string filePath, string timestampServerUrl, X509Certificate2 certificate, string thumbprint, string storeName, bool enforceTimestamping)
         {
-            string err_2 = "Signing is enforced but the TimeStamperCertificate is null.  Please check the configured timestamp server and try again.";
-            // err_2 doubles as the exception text thrown by EnsurePowerShellSigningSucceeded. The
+            string missingTimestamperMessage = "Signing is enforced but the TimeStamperCertificate is null.  Please check the configured timestamp server and try again.";
+            // missingTimestamperMessage doubles as the exception text thrown by EnsurePowerShellSigningSucceeded. The
             // catch block compares against it to pick the help link, so both uses must keep the
             // same string.
             using (PowerShell powershellEngine = PowerShell.Create())
@@ -349,7 +349,7 @@ namespace AlroRex.Crypto
                     Collection<PSObject> results = powershellEngine.Invoke();
                     // Runs before any logging. On failure, the result and the information, warning
                     // and error streams are not dumped, and only the catch block logs.
-                    EnsurePowerShellSigningSucceeded(results, timestampServerUrl, enforceTimestamping, err_2);
+                    EnsurePowerShellSigningSucceeded(results, timestampServerUrl, enforceTimestamping, missingTimestamperMessage);
                     LogResult(results);
                     LogStreams(powershellEngine);
                     _log?.LogInformation("PowerShell successfully signed the file.");
@@ -376,7 +376,7 @@ namespace AlroRex.Crypto
 
                     if (origException != null)
                     {
-                        string uidocLink = origException.Message.Equals(err_2, StringComparison.OrdinalIgnoreCase) ? "https://docs.example/ui-doc-timestamp-failure" : "https://docs.example/ui-doc-certificate-not-suitable-for-code-signing";
+                        string uidocLink = origException.Message.Equals(missingTimestamperMessage, StringComparison.OrdinalIgnoreCase) ? "https://docs.example/ui-doc-timestamp-failure" : "https://docs.example/ui-doc-certificate-not-suitable-for-code-signing";
                         _log?.LogException(err, origException, uidocLink);
                         err += $": {origException.Message}";
                     }

@@ -37,10 +37,10 @@ namespace AlroRex.Api.Client
             // back the exact key text.
             string keyOne = HttpUtility.UrlEncode(publicKey1.Replace("+", "%2B"));
             string keyTwo = HttpUtility.UrlEncode(publicKey2.Replace("+", "%2B"));
-            string cN = HttpUtility.UrlEncode(connectionName);
+            string encodedConnectionName = HttpUtility.UrlEncode(connectionName);
 
             // The customer id goes into the path without encoding, so it must already be URL-safe.
-            HttpResponseMessage savePublicKeyResponse = await _httpClient.PostAsJsonAsync($"{_baseRoute}/{customerId}?publicKey1={keyOne}&publicKey2={keyTwo}&connectionName={cN}", region);
+            HttpResponseMessage savePublicKeyResponse = await _httpClient.PostAsJsonAsync($"{_baseRoute}/{customerId}?publicKey1={keyOne}&publicKey2={keyTwo}&connectionName={encodedConnectionName}", region);
             if (savePublicKeyResponse.IsSuccessStatusCode)
             {
                 Logger.Write("Cloud configuration updated");

@@ -160,23 +160,23 @@ namespace AlroRex.ConfigApi.Client
 
             // For any other status (including 5xx server errors), throw a typed exception
             // that includes status code and response body so callers can inspect details.
-            var content2 = await ReadContentSafelyAsync(resp).ConfigureAwait(false);
+            var errorBody = await ReadContentSafelyAsync(resp).ConfigureAwait(false);
 
             // 5xx responses are logged as server errors, other statuses as job failures. Both end
             // in the same ConfigApiException.
             var msg = resp.StatusCode >= HttpStatusCode.InternalServerError
-                ? $"Job {jobId} server error {(int)resp.StatusCode} {resp.ReasonPhrase}. Body: {content2}"
-                : $"Job {jobId} failed with status {(int)resp.StatusCode} {resp.ReasonPhrase}. Body: {content2}";
+                ? $"Job {jobId} server error {(int)resp.StatusCode} {resp.ReasonPhrase}. Body: {errorBody}"
+                : $"Job {jobId} failed with status {(int)resp.StatusCode} {resp.ReasonPhrase}. Body: {errorBody}";
 
             _logger.LogWarning(msg);
 
             // The parsed "error" member is preferred as the message. The status code and reason
             // phrase are used when the body has none or is not JSON.
-            var errMessage = ExtractErrorMessage(content2) ?? $"{(int)resp.StatusCode} {resp.ReasonPhrase}";
+            var errMessage = ExtractErrorMessage(errorBody) ?? $"{(int)resp.StatusCode} {resp.ReasonPhrase}";
             throw new ConfigApiException(
                 errMessage,
                 (int)resp.StatusCode,
-                content2);
+                errorBody);
         }
 
         /// <summary>

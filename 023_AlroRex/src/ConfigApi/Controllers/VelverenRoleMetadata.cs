@@ -75,33 +75,33 @@ namespace AlroRex.ConfigApi.Controllers
         /// </summary>
         private static Dictionary<VelverenRole, VelverenRole[]> BuildDirectGrants()
         {
-            var g = new Dictionary<VelverenRole, VelverenRole[]>();
+            var grants = new Dictionary<VelverenRole, VelverenRole[]>();
             // The listed read roles carry their own grants, so VelverenReader also picks up the
             // common bundle through the closure.
-            g[VelverenRole.VelverenReader] = _allReadRoles;
-            g[VelverenRole.ConfigMgrRead] = _commonReadBundle;
-            g[VelverenRole.WsusRead] = _commonReadBundle;
-            g[VelverenRole.IntuneRead] = _commonReadBundle;
-            g[VelverenRole.ServiceActionRead] = _commonReadBundle;
+            grants[VelverenRole.VelverenReader] = _allReadRoles;
+            grants[VelverenRole.ConfigMgrRead] = _commonReadBundle;
+            grants[VelverenRole.WsusRead] = _commonReadBundle;
+            grants[VelverenRole.IntuneRead] = _commonReadBundle;
+            grants[VelverenRole.ServiceActionRead] = _commonReadBundle;
 
             // Gives the write chain its feature read: CoreSettingsWrite confers CoreSettingsRead,
             // which confers FeatureRead.
-            g[VelverenRole.CoreSettingsRead] = new[] { VelverenRole.FeatureRead };
+            grants[VelverenRole.CoreSettingsRead] = new[] { VelverenRole.FeatureRead };
 
-            g[VelverenRole.ConfigMgrWrite] = new[] { VelverenRole.ConfigMgrRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
-            g[VelverenRole.WsusWrite] = new[] { VelverenRole.WsusRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
-            g[VelverenRole.IntuneWrite] = new[] { VelverenRole.IntuneRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
+            grants[VelverenRole.ConfigMgrWrite] = new[] { VelverenRole.ConfigMgrRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
+            grants[VelverenRole.WsusWrite] = new[] { VelverenRole.WsusRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
+            grants[VelverenRole.IntuneWrite] = new[] { VelverenRole.IntuneRead, VelverenRole.CoreSettingsWrite, VelverenRole.CertificateWrite };
 
-            g[VelverenRole.StagedContentReadWrite] = new[] { VelverenRole.StagedContentRead };
-            g[VelverenRole.AdditionalContentReadWrite] = new[] { VelverenRole.AdditionalContentRead };
-            g[VelverenRole.CertificateWrite] = new[] { VelverenRole.CertificateRead };
-            g[VelverenRole.CloudConnectionWrite] = new[] { VelverenRole.CloudConnectionRead };
-            g[VelverenRole.CoreSettingsWrite] = new[] { VelverenRole.CoreSettingsRead };
-            g[VelverenRole.ServiceActionWrite] = new[] { VelverenRole.ServiceActionRead };
+            grants[VelverenRole.StagedContentReadWrite] = new[] { VelverenRole.StagedContentRead };
+            grants[VelverenRole.AdditionalContentReadWrite] = new[] { VelverenRole.AdditionalContentRead };
+            grants[VelverenRole.CertificateWrite] = new[] { VelverenRole.CertificateRead };
+            grants[VelverenRole.CloudConnectionWrite] = new[] { VelverenRole.CloudConnectionRead };
+            grants[VelverenRole.CoreSettingsWrite] = new[] { VelverenRole.CoreSettingsRead };
+            grants[VelverenRole.ServiceActionWrite] = new[] { VelverenRole.ServiceActionRead };
             // A three-step chain. For example, {ServiceAction} expands to ServiceActionWrite, then
             // ServiceActionRead, then the ten-role common read bundle.
-            g[VelverenRole.ServiceAction] = new[] { VelverenRole.ServiceActionWrite };
-            return g;
+            grants[VelverenRole.ServiceAction] = new[] { VelverenRole.ServiceActionWrite };
+            return grants;
         }
 
         #endregion
