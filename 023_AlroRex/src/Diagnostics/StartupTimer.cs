@@ -76,7 +76,7 @@ namespace AlroRex.Diagnostics
                 // Both scopes still record into the summary; only PhaseScope also writes a log
                 // line through the perf timer.
                 return logger != null
-                    ? (IDisposable)new PhaseScope(logger, phaseName)
+                    ? new PhaseScope(logger, phaseName)
                     : new UnloggedPhaseScope(phaseName);
             }
             catch

@@ -30,7 +30,7 @@ namespace AlroRex.ConfigApi.Controllers
         public Task<IHttpActionResult> GetFeatureEnablementAsync()
         {
             return ExecuteServiceMethodAsync(
-                async () => (IHttpActionResult)Ok(await _featureManagerService.GetFeatureEnablement().ConfigureAwait(false)),
+                async () => Ok(await _featureManagerService.GetFeatureEnablement().ConfigureAwait(false)),
                 "while reading the feature enablement");
         }
 
@@ -43,7 +43,7 @@ namespace AlroRex.ConfigApi.Controllers
             return ExecuteServiceMethodAsync(async () =>
             {
                 EnumParameterValidator.EnsureDefined(feature, nameof(feature));
-                return (IHttpActionResult)Ok(await _featureManagerService.GetFeatureEnablement(feature).ConfigureAwait(false));
+                return Ok(await _featureManagerService.GetFeatureEnablement(feature).ConfigureAwait(false));
             }, "while reading a feature's enablement");
         }
 
@@ -56,7 +56,7 @@ namespace AlroRex.ConfigApi.Controllers
             return ExecuteServiceMethodAsync(async () =>
             {
                 await _featureManagerService.PreviewFeatures(enablePreviewFeatures).ConfigureAwait(false);
-                return (IHttpActionResult)Ok();
+                return Ok();
             }, "while switching the preview features");
         }
     }

@@ -61,7 +61,7 @@ namespace AlroRex.ConfigApi.Controllers
             return ExecuteServiceMethodAsync(async () =>
             {
                 await _packageService.RebuildProductFilterIndexAsync(_cancellationToken).ConfigureAwait(false);
-                return (IHttpActionResult)Ok();
+                return Ok();
             }, "while rebuilding the product filter indices");
         }
 

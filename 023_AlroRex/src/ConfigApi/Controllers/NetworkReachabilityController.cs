@@ -53,10 +53,10 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 EndpointReachabilityReport lastReport = _reachabilityService.LastReport;
                 // Before the first run there is no report (null), and this is answered with 204
-                // instead of an empty body. The cast gives both branches one type.
+                // instead of an empty body.
                 IHttpActionResult actionResult = lastReport != null
                     ? Ok(lastReport)
-                    : (IHttpActionResult)StatusCode(HttpStatusCode.NoContent);
+                    : StatusCode(HttpStatusCode.NoContent);
 
                 return System.Threading.Tasks.Task.FromResult(actionResult);
             }, "while reading the last network reachability report").ConfigureAwait(false);
@@ -78,7 +78,7 @@ namespace AlroRex.ConfigApi.Controllers
             var response = await ExecuteServiceMethodAsync(async () =>
             {
                 EndpointReachabilityReport report = await _reachabilityService.RunAsync(_cancellationToken).ConfigureAwait(false);
-                return (IHttpActionResult)Ok(report);
+                return Ok(report);
             }, "while running the network reachability check").ConfigureAwait(false);
 
             return response;
@@ -96,7 +96,7 @@ namespace AlroRex.ConfigApi.Controllers
             var response = await ExecuteServiceMethodAsync(async () =>
             {
                 NetworkReachabilityDebugSendResult result = await _debugSender.SendSampleAsync(scenario, _cancellationToken).ConfigureAwait(false);
-                return (IHttpActionResult)Ok(result);
+                return Ok(result);
             }, "while sending the sample network reachability report").ConfigureAwait(false);
 
             return response;

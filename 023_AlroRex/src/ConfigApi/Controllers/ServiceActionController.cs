@@ -223,7 +223,7 @@ namespace AlroRex.ConfigApi.Controllers
         public Task<IHttpActionResult> GetArmSupportEnabledAsync()
         {
             return ExecuteServiceMethodAsync(
-                async () => (IHttpActionResult)Ok(await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport).ConfigureAwait(false)),
+                async () => Ok(await _featureManagerService.GetFeatureEnablement(FeatureFlags.AllowArmSupport).ConfigureAwait(false)),
                 "while reading whether ARM support is enabled");
         }
 

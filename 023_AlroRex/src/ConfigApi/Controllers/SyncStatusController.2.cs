@@ -76,8 +76,8 @@ namespace AlroRex.ConfigApi.Controllers
         {
             return await ExecuteServiceMethodAsync(async () =>
             {
-                var lastSync = _registry?.GetRegistryValueOrDefault(LastSyncDateRegistryKey, (string)null);
-                var lastSaved = _registry?.GetRegistryValueOrDefault(LastSettingsSavedRegistryKey, (string)null);
+                var lastSync = _registry?.GetRegistryValueOrDefault(LastSyncDateRegistryKey, null);
+                var lastSaved = _registry?.GetRegistryValueOrDefault(LastSettingsSavedRegistryKey, null);
 
                 DateTime? nextSync;
                 if (recalculate)

@@ -67,7 +67,7 @@ namespace AlroRex.ConfigApi.Controllers
 
         [HttpGet, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusRead), Route("updates/sdp")]
         public Task<IHttpActionResult> GetSdpFromUpdateAsync(Guid updateId, int revisionNumber) => ExecuteServiceMethodAsync(async () =>
-            (IHttpActionResult)Json(await _wsusService.GetSdpFromUpdate(updateId, revisionNumber).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings), "while reading an update's package");
+            Json(await _wsusService.GetSdpFromUpdate(updateId, revisionNumber).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings), "while reading an update's package");
 
         [HttpGet, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusRead), Route("updates/sdpdata")]
         public Task<IHttpActionResult> GetUpdateSdpDataAsync(Guid updateId, int revisionNumber) => Answer(() => _wsusService.GetUpdateSdpData(updateId, revisionNumber), "while reading an update's package data");
@@ -103,7 +103,7 @@ namespace AlroRex.ConfigApi.Controllers
         {
             var request = body?.ToObject<WsusMetaDataUpdateRequest>(JsonSerializer.Create(WsusMetaDataUpdateRequest.JsonSettings));
             ApiInputValidation.RequireBody(request, "metadata update");
-            return (IHttpActionResult)Json(await _wsusService.UpdateMetaData(request.SourceSdp, request.TargetSdp).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings);
+            return Json(await _wsusService.UpdateMetaData(request.SourceSdp, request.TargetSdp).ConfigureAwait(false), WsusMetaDataUpdateRequest.JsonSettings);
         }, "while updating an update's metadata");
 
         [HttpPost, Authorize, AuthorizeLocalGroupMember(VelverenRole.LocalAdmin, VelverenRole.WsusWrite), Route("categories/{categoryId:guid}/enable")]
@@ -126,7 +126,7 @@ namespace AlroRex.ConfigApi.Controllers
 
         private Task<IHttpActionResult> Answer<T>(Func<Task<T>> work, string errorMessage)
         {
-            return ExecuteServiceMethodAsync(async () => (IHttpActionResult)Ok(await work().ConfigureAwait(false)), errorMessage);
+            return ExecuteServiceMethodAsync(async () => Ok(await work().ConfigureAwait(false)), errorMessage);
         }
 
         private Task<IHttpActionResult> Act(Func<Task> work, string errorMessage)
@@ -134,7 +134,7 @@ namespace AlroRex.ConfigApi.Controllers
             return ExecuteServiceMethodAsync(async () =>
             {
                 await work().ConfigureAwait(false);
-                return (IHttpActionResult)Ok();
+                return Ok();
             }, errorMessage);
         }
     }

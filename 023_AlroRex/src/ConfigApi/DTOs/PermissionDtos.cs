@@ -261,7 +261,7 @@ namespace AlroRex.ConfigApi.DTOs
                         Detail = isUnreachable
                             ? "Sample: the remote name could not be resolved (Debug Tools test message)"
                             : "Sample: HTTP 200 (Debug Tools test message)",
-                        LatencyMs = isUnreachable ? (long?)null : 42,
+                        LatencyMs = isUnreachable ? null : 42,
                         ViaProxy = proxyUsed
                     };
                 }).ToList()

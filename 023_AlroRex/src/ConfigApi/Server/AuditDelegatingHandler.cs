@@ -87,7 +87,7 @@ namespace AlroRex.ConfigApi.Server
             var correlationId = ExtractCorrelationId(request);
             // Null when the handler was built without a logger factory; slow-request logging is
             // then skipped.
-            velveren.Logger.VelverenPerfTimerLogger perfTimer = (_logger == null) ? (velveren.Logger.VelverenPerfTimerLogger)null : _logger.StartPerfTimer("[ConfigApiPerf] request");
+            velveren.Logger.VelverenPerfTimerLogger perfTimer = (_logger == null) ? null : _logger.StartPerfTimer("[ConfigApiPerf] request");
 
             using (AuditCorrelation.BeginScope(correlationId))
             {
