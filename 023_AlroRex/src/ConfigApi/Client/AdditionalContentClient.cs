@@ -27,20 +27,18 @@ namespace AlroRex.ConfigApi.Client
         {
             // A null productType or appId is sent as an empty query value, not left off, so the
             // service always gets both parameters.
-            var result = await ExecuteRequest<AdditionalContentListResponse>(
+            return await ExecuteRequest<AdditionalContentListResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/files?productType={Uri.EscapeDataString(productType ?? string.Empty)}&appId={Uri.EscapeDataString(appId ?? string.Empty)}",
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
         public async Task<AdditionalContentSpaceResponse> CheckSpaceAsync(long requiredBytes, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<AdditionalContentSpaceResponse>(
+            return await ExecuteRequest<AdditionalContentSpaceResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/space?requiredBytes={requiredBytes}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -49,20 +47,18 @@ namespace AlroRex.ConfigApi.Client
         {
             // A null path becomes an empty query value; the service decides what an empty path
             // means for readability.
-            var result = await ExecuteRequest<AdditionalContentPathReadableResponse>(
+            return await ExecuteRequest<AdditionalContentPathReadableResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/pathreadable?path={Uri.EscapeDataString(path ?? string.Empty)}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
         public async Task<AdditionalContentFileContentResponse> GetFileContentAsync(string path,
             CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<AdditionalContentFileContentResponse>(
+            return await ExecuteRequest<AdditionalContentFileContentResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/filecontent?path={Uri.EscapeDataString(path ?? string.Empty)}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -189,20 +185,18 @@ namespace AlroRex.ConfigApi.Client
                 // from fileName; every value is escaped on its own.
                 var route = $"{_baseRoute}/upload?fileName={Uri.EscapeDataString(fileName)}&productType={Uri.EscapeDataString(productType)}&appId={Uri.EscapeDataString(appId)}&sourcePath={Uri.EscapeDataString(filePath)}{relativePathParam}";
 
-                var result = await ExecuteRequest<AdditionalContentUploadResponse>(
+                return await ExecuteRequest<AdditionalContentUploadResponse>(
                     (uri, ct) => _httpClient.PostAsync(uri, streamContent, ct),
                     route, cancellationToken).ConfigureAwait(false);
-                return result;
             }
         }
 
         /// <inheritdoc />
         public async Task<AdditionalContentInventoryResponse> GetInventoryAsync(CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<AdditionalContentInventoryResponse>(
+            return await ExecuteRequest<AdditionalContentInventoryResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/inventory", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -218,10 +212,9 @@ namespace AlroRex.ConfigApi.Client
             _logger.LogInformation($"Requesting deletion of additional content file '{relativePath}' on the service.");
 
             // The relative path may contain backslashes (subfolder paths), which must be escaped as a query value.
-            var result = await ExecuteRequest<AdditionalContentDeleteResponse>(
+            return await ExecuteRequest<AdditionalContentDeleteResponse>(
                 (uri, ct) => _httpClient.DeleteAsync(uri, ct),
                 $"{_baseRoute}/files?relativePath={Uri.EscapeDataString(relativePath)}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -239,10 +232,9 @@ namespace AlroRex.ConfigApi.Client
             // disposed while it is still being sent.
             using (var stringContent = new StringContent(json, System.Text.Encoding.UTF8, "application/json"))
             {
-                var result = await ExecuteRequest<AdditionalContentMigrateResponse>(
+                return await ExecuteRequest<AdditionalContentMigrateResponse>(
                     (uri, ct) => _httpClient.PostAsync(uri, stringContent, ct),
                     $"{_baseRoute}/migrate", cancellationToken).ConfigureAwait(false);
-                return result;
             }
         }
     }

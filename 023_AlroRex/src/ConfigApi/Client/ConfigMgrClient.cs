@@ -50,14 +50,12 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 	}
 	public async Task<ConfigMgrSite> GetConfigMgrSiteInfo()
 	{
-		var result = await ExecuteRequest<ConfigMgrSite>(_httpClient.GetAsync, $"{_baseRoute}/siteinfo").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<ConfigMgrSite>(_httpClient.GetAsync, $"{_baseRoute}/siteinfo").ConfigureAwait(false);
 	}
 
 	public async Task<string> GetSiteScopeId()
 	{
-		var result = await ExecuteRequest<string>(_httpClient.GetAsync, $"{_baseRoute}/siteinfo/scopeid").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<string>(_httpClient.GetAsync, $"{_baseRoute}/siteinfo/scopeid").ConfigureAwait(false);
 	}
 
 	/// <summary>
@@ -81,71 +79,61 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 
 	public async Task<bool> IsConfigured()
 	{
-		var result = await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/isconfigured").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/isconfigured").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsDistributionPointGroup>> GetDistributionPointGroupsAsync()
 	{
-		var result = await ExecuteRequest<List<SmsDistributionPointGroup>>(_httpClient.GetAsync, $"{_baseRoute}/distributionpointgroups").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsDistributionPointGroup>>(_httpClient.GetAsync, $"{_baseRoute}/distributionpointgroups").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsSecuredCategory>> GetSecurityScopesAsync()
 	{
-		var result = await ExecuteRequest<List<SmsSecuredCategory>>(_httpClient.GetAsync, $"{_baseRoute}/securityscopes").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsSecuredCategory>>(_httpClient.GetAsync, $"{_baseRoute}/securityscopes").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsCategory>> GetAdminCategoriesAsync()
 	{
-		var result = await ExecuteRequest<List<SmsCategory>>(_httpClient.GetAsync, $"{_baseRoute}/categories/admin").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsCategory>>(_httpClient.GetAsync, $"{_baseRoute}/categories/admin").ConfigureAwait(false);
 	}
 
 	public async Task<SmsCategory?> CreateAdminCategoryAsync(string categoryName)
 	{
 		// categoryName is inserted into the query string without escaping.
-		var result = await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/admin?categoryName={categoryName}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/admin?categoryName={categoryName}").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsCategory>> GetUserCategoriesAsync()
 	{
-		var result = await ExecuteRequest<List<SmsCategory>>(_httpClient.GetAsync, $"{_baseRoute}/categories/user").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsCategory>>(_httpClient.GetAsync, $"{_baseRoute}/categories/user").ConfigureAwait(false);
 	}
 
 	public async Task<SmsCategory?> CreateUserCategoryAsync(string categoryName)
 	{
 		// categoryName is inserted into the query string without escaping, as in
 		// CreateAdminCategoryAsync.
-		var result = await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/user?categoryName={categoryName}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<SmsCategory?>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/categories/user?categoryName={categoryName}").ConfigureAwait(false);
 	}
 
 	public async Task<List<ConfigMgrCollection>> GetDeviceCollectionsAsync(string collectionId = "")
 	{
 		// An empty or null collectionId leaves the route as "/collections". Otherwise the id is
 		// appended as a path segment, for example "/collections/ABC00012".
-		var result = await ExecuteRequest<List<ConfigMgrCollection>>(_httpClient.GetAsync,
+		return await ExecuteRequest<List<ConfigMgrCollection>>(_httpClient.GetAsync,
 			$"{_baseRoute}/collections{(string.IsNullOrEmpty(collectionId) ? "" : $"/{Uri.EscapeUriString(collectionId)}")}").ConfigureAwait(false);
-		return result;
 	}
 
 	public async Task<List<DirectoryContentInfo>> GetConfigMgrDirectoryContentInfo(CancellationToken cancellationToken = default)
 	{
 		// The caller's token is passed through to GetAsync, so cancelling it aborts the HTTP call.
-		var result = await ExecuteRequest<List<DirectoryContentInfo>>((uri, ct) => _httpClient.GetAsync(uri, ct), $"{_baseRoute}/applications/directorycontentinfo", cancellationToken).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<DirectoryContentInfo>>((uri, ct) => _httpClient.GetAsync(uri, ct), $"{_baseRoute}/applications/directorycontentinfo", cancellationToken).ConfigureAwait(false);
 	}
 
 	public async Task<List<ConfigMgrAppInfo>> GetConfigMgrAppContentInfo(CancellationToken cancellationToken = default)
 	{
 		// The caller's token is passed through to GetAsync, the same as for directory content
 		// info.
-		var result = await ExecuteRequest<List<ConfigMgrAppInfo>>((uri, ct) => _httpClient.GetAsync(uri, ct), $"{_baseRoute}/applications/appcontentinfo", cancellationToken).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<ConfigMgrAppInfo>>((uri, ct) => _httpClient.GetAsync(uri, ct), $"{_baseRoute}/applications/appcontentinfo", cancellationToken).ConfigureAwait(false);
 	}
 
 	public async Task UpdateContentPath(string packageId, string contentPath)
@@ -159,42 +147,36 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 	{
 		// Runs through job polling instead of a single request. It passes the
 		// "ConfigMgrJobTimeout" setting name and a 1-second value to ExecuteRequestWithJobPolling.
-		var result = await ExecuteRequestWithJobPolling<List<ManagedApp>>(uri => _httpClient.PostAsJsonAsync(uri, currentManagedApps), $"{_baseRoute}/applications/managed", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequestWithJobPolling<List<ManagedApp>>(uri => _httpClient.PostAsJsonAsync(uri, currentManagedApps), $"{_baseRoute}/applications/managed", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
 	}
 
 	public async Task<List<DeviceAppInstance>> GetDiscoveredConfigMgrApplicationsAsync(List<ManagedApp> currentManagedApps)
 	{
 		// Uses the same job polling arguments as the managed-applications call. The current
 		// managed apps are posted as JSON in the body.
-		var result = await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(uri => _httpClient.PostAsJsonAsync(uri, currentManagedApps), $"{_baseRoute}/applications/discovered", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(uri => _httpClient.PostAsJsonAsync(uri, currentManagedApps), $"{_baseRoute}/applications/discovered", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsConsoleFolder>> GetApplicationFoldersAsync()
 	{
-		var result = await ExecuteRequest<List<SmsConsoleFolder>>(_httpClient.GetAsync, $"{_baseRoute}/applications/folders").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsConsoleFolder>>(_httpClient.GetAsync, $"{_baseRoute}/applications/folders").ConfigureAwait(false);
 	}
 
 	public async Task<int> CreateApplicationFolderAsync(string folderPath)
 	{
 		// The folder path travels in the query string, and the POST body is empty.
-		var result = await ExecuteRequest<int>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/applications/folders?folderPath={Uri.EscapeUriString(folderPath)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<int>(uri => _httpClient.PostAsync(uri, null), $"{_baseRoute}/applications/folders?folderPath={Uri.EscapeUriString(folderPath)}").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsApplicationDTO>> GetApplicationsAsync()
 	{
 		// Uses a plain GET with job polling, unlike the other application lists.
-		var result = await ExecuteRequestWithJobPolling<List<SmsApplicationDTO>>(_httpClient.GetAsync, $"{_baseRoute}/applications", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequestWithJobPolling<List<SmsApplicationDTO>>(_httpClient.GetAsync, $"{_baseRoute}/applications", _jobsClient, "ConfigMgrJobTimeout", TimeSpan.FromSeconds(1)).ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsContent>> GetApplicationContentAsync(string modelName)
 	{
-		var result = await ExecuteRequest<List<SmsContent>>(_httpClient.GetAsync, $"{_baseRoute}/applications/contentlocations?modelName={Uri.EscapeUriString(modelName)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsContent>>(_httpClient.GetAsync, $"{_baseRoute}/applications/contentlocations?modelName={Uri.EscapeUriString(modelName)}").ConfigureAwait(false);
 	}
 
 	public async Task DeleteApplicationAsync(string modelName, bool deleteContent = true)
@@ -206,14 +188,12 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 
 	public async Task<int> DeleteApplicationDeploymentsAsync(string modelName)
 	{
-		var result = await ExecuteRequest<int>(_httpClient.DeleteAsync, $"{_baseRoute}/applications/deployments?modelName={Uri.EscapeUriString(modelName)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<int>(_httpClient.DeleteAsync, $"{_baseRoute}/applications/deployments?modelName={Uri.EscapeUriString(modelName)}").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsUpdateCategoryInstance>> GetUpdateCategoriesAsync(string productName)
 	{
-		var result = await ExecuteRequest<List<SmsUpdateCategoryInstance>>(_httpClient.GetAsync, $"{_baseRoute}/updates/categories?productName={Uri.EscapeUriString(productName)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsUpdateCategoryInstance>>(_httpClient.GetAsync, $"{_baseRoute}/updates/categories?productName={Uri.EscapeUriString(productName)}").ConfigureAwait(false);
 	}
 
 	public async Task SetUpdateCategoryStateAsync(string categoryId, bool enabled)
@@ -225,20 +205,17 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 
 	public async Task<List<SmsSoftwareUpdatesPackage>> GetConflictingDeploymentPackagesAsync(string sourcePath)
 	{
-		var result = await ExecuteRequest<List<SmsSoftwareUpdatesPackage>>(_httpClient.GetAsync, $"{_baseRoute}/updates/packages/conflict?sourcePath={Uri.EscapeUriString(sourcePath)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsSoftwareUpdatesPackage>>(_httpClient.GetAsync, $"{_baseRoute}/updates/packages/conflict?sourcePath={Uri.EscapeUriString(sourcePath)}").ConfigureAwait(false);
 	}
 
 	public async Task<List<SmsComponent>> GetComponentsAsync()
 	{
-		var result = await ExecuteRequest<List<SmsComponent>>(_httpClient.GetAsync, $"{_baseRoute}/components").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<SmsComponent>>(_httpClient.GetAsync, $"{_baseRoute}/components").ConfigureAwait(false);
 	}
 
 	public async Task<SmsComponentState> QueryComponent(SmsComponent smsComponent)
 	{
-		var result = await ExecuteRequest<SmsComponentState>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/query").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<SmsComponentState>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/query").ConfigureAwait(false);
 	}
 
 	public async Task<int> RestartComponent(SmsComponent smsComponent)
@@ -250,26 +227,22 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 
 	public async Task<int> StartComponent(SmsComponent smsComponent)
 	{
-		var result = await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/start").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/start").ConfigureAwait(false);
 	}
 
 	public async Task<int> StopComponent(SmsComponent smsComponent)
 	{
-		var result = await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/stop").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, smsComponent), $"{_baseRoute}/components/stop").ConfigureAwait(false);
 	}
 
 	public async Task<bool> TestCertManagement()
 	{
-		var result = await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/components/certmanagement").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/components/certmanagement").ConfigureAwait(false);
 	}
 
 	public async Task<List<string>> GetDistributionPointsForPackageId(string packageId)
 	{
-		var result = await ExecuteRequest<List<string>>(_httpClient.GetAsync, $"{_baseRoute}/distributionpoints?packageId={Uri.EscapeUriString(packageId)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<string>>(_httpClient.GetAsync, $"{_baseRoute}/distributionpoints?packageId={Uri.EscapeUriString(packageId)}").ConfigureAwait(false);
 	}
 
 	public async Task<List<DistributionPointInfo>> GetDistributionPoints(string dpNameFilter = null)
@@ -282,8 +255,7 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 			route += $"?dpNameFilter={Uri.EscapeUriString(dpNameFilter)}";
 		}
 
-		var result = await ExecuteRequest<List<DistributionPointInfo>>(_httpClient.GetAsync, route).ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<List<DistributionPointInfo>>(_httpClient.GetAsync, route).ConfigureAwait(false);
 	}
 
 	public async Task<int> TriggerSupSyncNow(bool isFullSync)
@@ -296,8 +268,7 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 
 	public async Task<CmWsusSyncManagerConfig> GetWsusSyncManagerConfig()
 	{
-		var result = await ExecuteRequest<CmWsusSyncManagerConfig>(_httpClient.GetAsync, $"{_baseRoute}/updates/wsusSyncManagerConfig").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<CmWsusSyncManagerConfig>(_httpClient.GetAsync, $"{_baseRoute}/updates/wsusSyncManagerConfig").ConfigureAwait(false);
 	}
 
 	public async Task<bool> TestAdminRoleExists(string roleName)
@@ -305,8 +276,7 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 		// A null role name is sent as an empty value rather than the text "null". EscapeDataString
 		// also encodes '&', '=' and '?', so a role name containing them stays inside the roleName
 		// parameter.
-		var result = await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/adminroles/exists?roleName={Uri.EscapeDataString(roleName ?? string.Empty)}").ConfigureAwait(false);
-		return result;
+		return await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/adminroles/exists?roleName={Uri.EscapeDataString(roleName ?? string.Empty)}").ConfigureAwait(false);
 	}
 
 	/// <summary>
@@ -315,8 +285,7 @@ public class ConfigMgrClient : BaseApiClient, IConfigMgrClient
 	/// </summary>
 	public async Task<int> ImportAdminRole(string rolesXml, bool overwrite)
 	{
-		var result = await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, rolesXml),
+		return await ExecuteRequest<int>(uri => _httpClient.PostAsJsonAsync(uri, rolesXml),
 			$"{_baseRoute}/adminroles/import?overwrite={overwrite}").ConfigureAwait(false);
-		return result;
 	}
 }

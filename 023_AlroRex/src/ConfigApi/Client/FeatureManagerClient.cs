@@ -22,17 +22,15 @@ namespace AlroRex.ConfigApi.Client
         /// </summary>
         public async Task<IEnumerable<FeatureEnablementInfo>> GetFeatureEnablement()
         {
-            var result = await ExecuteRequest<IEnumerable<FeatureEnablementInfo>>(
+            return await ExecuteRequest<IEnumerable<FeatureEnablementInfo>>(
                 _httpClient.GetAsync, _baseRoute + "/enablement").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<bool> GetFeatureEnablement(FeatureFlags feature)
         {
-            var result = await ExecuteRequest<bool>(
+            return await ExecuteRequest<bool>(
                 (uri) => _httpClient.GetAsync(uri),
                 $"{_baseRoute}/enablement/{feature}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task PreviewFeatures(bool enablePreviewFeatures)

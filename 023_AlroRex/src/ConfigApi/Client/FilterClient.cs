@@ -33,8 +33,7 @@ namespace AlroRex.ConfigApi.Client
             // only productType. The id is appended unescaped, so it must already be valid in a
             // query string.
             var environmentIdParam = !string.IsNullOrEmpty(environmentId) ? $"&environmentId={environmentId}" : "";
-            var result = await ExecuteRequest<ProductFilterIndexDto>(_httpClient.GetAsync, $"{_baseRoute}/filterindex?productType={productType}{environmentIdParam}").ConfigureAwait(false);
-            return result;
+            return await ExecuteRequest<ProductFilterIndexDto>(_httpClient.GetAsync, $"{_baseRoute}/filterindex?productType={productType}{environmentIdParam}").ConfigureAwait(false);
         }
 
         /// <summary>
@@ -50,8 +49,7 @@ namespace AlroRex.ConfigApi.Client
             // The Guid formats in its default hyphenated form, for example
             // "currentFilterIndexId=00000000-0000-0000-0000-000000000000" style, and the enum
             // formats by its name.
-            var result = await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/newfilteravailable?productType={productType}&currentFilterIndexId={currentFilterIndexId}{environmentIdParam}").ConfigureAwait(false);
-            return result;
+            return await ExecuteRequest<bool>(_httpClient.GetAsync, $"{_baseRoute}/newfilteravailable?productType={productType}&currentFilterIndexId={currentFilterIndexId}{environmentIdParam}").ConfigureAwait(false);
         }
 
         /// <summary>

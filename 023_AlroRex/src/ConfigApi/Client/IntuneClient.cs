@@ -37,14 +37,13 @@ namespace AlroRex.ConfigApi.Client
             // Report endpoints go through job polling instead of a single request. The string is
             // the timeout setting key passed to the helper, and the one-second span is passed on
             // with it. The same pattern is used by every report method below.
-            var result = await ExecuteRequestWithJobPolling<List<ManagedApp>>(
+            return await ExecuteRequestWithJobPolling<List<ManagedApp>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/allsupportedapps?tenantId={tenantId}&productType={productType}",
                 _jobsClient,
                 "AllSupportedAppsJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task AddAppToEsp(Guid tenantId, string appId, string espId)
@@ -63,26 +62,23 @@ namespace AlroRex.ConfigApi.Client
 
         public async Task<IEnumerable<string>> GetRolesAsync(TenantAuth tenantAuth)
         {
-            var result = await ExecuteRequest<IEnumerable<string>>(
+            return await ExecuteRequest<IEnumerable<string>>(
                 uri => _httpClient.PostAsJsonAsync(uri, tenantAuth),
                 $"{_baseRoute}/getroles").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<IEnumerable<string>> GetRolesAsync(Guid tenantId)
         {
-            var result = await ExecuteRequest<IEnumerable<string>>(
+            return await ExecuteRequest<IEnumerable<string>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/roles?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<MobileAppCategory> CreateAppCategoryAsync(Guid tenantId, MobileAppCategory category)
         {
-            var result = await ExecuteRequest<MobileAppCategory>(
+            return await ExecuteRequest<MobileAppCategory>(
                 uri => _httpClient.PostAsJsonAsync(uri, category),
                 $"{_baseRoute}/categories?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         /// <summary>
@@ -136,71 +132,64 @@ namespace AlroRex.ConfigApi.Client
 
         public async Task<MobileAppCategoryCollection> GetAppCategories(Guid tenantId, string appId)
         {
-            var result = await ExecuteRequest<MobileAppCategoryCollection>(
+            return await ExecuteRequest<MobileAppCategoryCollection>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/applications/{Uri.EscapeDataString(appId)}/categories?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<MobileAppCategoryCollection> GetAppCategoriesAsync(Guid tenantId, bool refresh = false)
         {
-            var result = await ExecuteRequest<MobileAppCategoryCollection>(
+            return await ExecuteRequest<MobileAppCategoryCollection>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/categories?tenantId={tenantId}&refresh={refresh}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<IEnumerable<AppInstallationStatusItem>> GetAppInstallStatus(Guid tenantId, bool useCache, string tenantName = "", CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<IEnumerable<AppInstallationStatusItem>>(
+            return await ExecuteRequestWithJobPolling<IEnumerable<AppInstallationStatusItem>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/appinstallstatus?tenantId={tenantId}&useCache={useCache}&tenantName={Uri.EscapeDataString(tenantName)}",
                 _jobsClient,
                 "AppInstallStatusJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<AppInstallationStatusItem>> GetCachedAppInstallStatus(Guid tenantId, bool useCache, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<AppInstallationStatusItem>>(
+            return await ExecuteRequestWithJobPolling<List<AppInstallationStatusItem>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/cachedappinstallstatus?tenantId={tenantId}&useCache={useCache}",
                 _jobsClient,
                 "CachedAppInstallStatusJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<Win32LoBApp> GetApplicationById(Guid tenantId, string appId)
         {
-            var result = await ExecuteRequest<Win32LoBApp>(
+            return await ExecuteRequest<Win32LoBApp>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/applications/{Uri.EscapeDataString(appId)}?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<Win32LoBApp>> GetApplicationListAsync(Guid tenantId, string requestFilter, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<List<Win32LoBApp>>(
+            return await ExecuteRequest<List<Win32LoBApp>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/applications?tenantId={tenantId}&requestFilter={Uri.EscapeDataString(requestFilter)}",
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<Win32LoBApp>> GetCachedApplicationListAsync(Guid tenantId, bool useCache, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<Win32LoBApp>>(
+            return await ExecuteRequestWithJobPolling<List<Win32LoBApp>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/cachedapplications?tenantId={tenantId}&useCache={useCache}",
                 _jobsClient,
                 "CachedApplicationListJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <summary>
@@ -211,68 +200,62 @@ namespace AlroRex.ConfigApi.Client
 
         public async Task<MobileAppAssignmentCollection> GetAssignmentCollection(Guid tenantId, string appId, CancellationToken cancellationToken)
         {
-            var result = await ExecuteRequest<MobileAppAssignmentCollection>(
+            return await ExecuteRequest<MobileAppAssignmentCollection>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/applications/{Uri.EscapeDataString(appId)}/assignments?tenantId={tenantId}",
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<ManagedDevice>> GetDetectedAppManagedDevicesAsync(Guid tenantId, string id, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<ManagedDevice>>(
+            return await ExecuteRequestWithJobPolling<List<ManagedDevice>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/detectedappmanageddevices?tenantId={tenantId}&id={Uri.EscapeDataString(id)}",
                 _jobsClient,
                 "DetectedAppManagedDevicesJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<ManagedApp>> GetDetectedApps(Guid tenantId, bool useCache, ProductType productType = ProductType.Unknown, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<ManagedApp>>(
+            return await ExecuteRequestWithJobPolling<List<ManagedApp>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/detectedapps?tenantId={tenantId}&useCache={useCache}&productType={productType}",
                 _jobsClient,
                 "DetectedAppsJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<DeviceAppInstance>> GetCachedDeviceInstancesAsync(Guid tenantId, string applicationName,
             ProductType productType = ProductType.Unknown, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(
+            return await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/report/deviceinstances?tenantId={tenantId}&applicationName={Uri.EscapeDataString(applicationName)}&productType={productType}",
                 _jobsClient,
                 "DeviceInstancesJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<DeviceAppInstance>> GetDeviceAppInstancesAsync(Guid tenantId, List<ManagedApp> managedApp, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(
+            return await ExecuteRequestWithJobPolling<List<DeviceAppInstance>>(
                 uri => _httpClient.PostAsJsonAsync(uri, managedApp),
                 $"{_baseRoute}/report/DeviceAppInstances?tenantId={tenantId}",
                 _jobsClient,
                 "DeviceAppInstancesJobTimeout",
                 TimeSpan.FromSeconds(1),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<DeviceEnrollmentConfiguration>> GetEspProfiles(Guid tenantId, string appId)
         {
-            var result = await ExecuteRequest<List<DeviceEnrollmentConfiguration>>(
+            return await ExecuteRequest<List<DeviceEnrollmentConfiguration>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/applications/{Uri.EscapeDataString(appId)}/esp?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         /// <summary>
@@ -281,18 +264,16 @@ namespace AlroRex.ConfigApi.Client
         /// </summary>
         public async Task<List<DeviceEnrollmentConfiguration>> GetEspProfiles(Guid tenantId, bool refresh = false)
         {
-            var result = await ExecuteRequest<List<DeviceEnrollmentConfiguration>>(
+            return await ExecuteRequest<List<DeviceEnrollmentConfiguration>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/applications/esp?tenantId={tenantId}&refresh={refresh}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<AzureFilterObject> GetFilterByIdAsync(Guid tenantId, string filterId)
         {
-            var result = await ExecuteRequest<AzureFilterObject>(
+            return await ExecuteRequest<AzureFilterObject>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/filters/{Uri.EscapeDataString(filterId)}?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<AzureFilterObjectCollection> GetFilterCollection(Guid tenantId, string? nextLink,
@@ -305,56 +286,49 @@ namespace AlroRex.ConfigApi.Client
                 ? $"{_baseRoute}/filters?tenantId={tenantId}&refresh={refresh}"
                 : $"{_baseRoute}/filters?tenantId={tenantId}&nextLink={Uri.EscapeDataString(nextLink)}";
 
-            var res = await ExecuteRequest<AzureFilterObjectCollection>(_httpClient.GetAsync, route).ConfigureAwait(false);
-            return res;
+            return await ExecuteRequest<AzureFilterObjectCollection>(_httpClient.GetAsync, route).ConfigureAwait(false);
         }
 
         public async Task<List<AzureDirectoryObject>> GetGroupMembers(Guid tenantId, string groupId)
         {
-            var result = await ExecuteRequest<List<AzureDirectoryObject>>(
+            return await ExecuteRequest<List<AzureDirectoryObject>>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/securitygroups/{Uri.EscapeDataString(groupId)}/members?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<string> GetGroupName(Guid tenantId, string groupId, string defaultName)
         {
-            var result = await ExecuteRequest<string>(
+            return await ExecuteRequest<string>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/securitygroups/{Uri.EscapeDataString(groupId)}/name?tenantId={tenantId}&defaultName={Uri.EscapeDataString(defaultName)}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<RegisteredApplication?> GetRegisteredApplicationAsync(Guid tenantId)
         {
-            var result = await ExecuteRequest<RegisteredApplication?>(
+            return await ExecuteRequest<RegisteredApplication?>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/registeredapplication?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<PasswordCredential?> GetConfiguredApplicationSecretCredentialAsync(Guid tenantId)
         {
-            var result = await ExecuteRequest<PasswordCredential?>(
+            return await ExecuteRequest<PasswordCredential?>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/registeredapplication/configuredsecretcredential?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<string?> GetEntraTenantIdAsync(Guid tenantId)
         {
-            var result = await ExecuteRequest<string?>(
+            return await ExecuteRequest<string?>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/entratenantid?tenantId={tenantId}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<List<RoleScopeTag>? > GetRoleScopeTags(Guid tenantId, bool refresh = false)
         {
-            var result = await ExecuteRequest<List<RoleScopeTag>?>(
+            return await ExecuteRequest<List<RoleScopeTag>?>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/rolescopetags?tenantId={tenantId}&refresh={refresh}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<AzureGroupCollection> GetSecurityGroupCollection(Guid tenantId, string? nextLink = null)
@@ -365,8 +339,7 @@ namespace AlroRex.ConfigApi.Client
                 ? $"{_baseRoute}/securitygroups?tenantId={tenantId}"
                 : $"{_baseRoute}/securitygroups?tenantId={tenantId}&nextLink={Uri.EscapeDataString(nextLink)}";
 
-            var result = await ExecuteRequest<AzureGroupCollection>(_httpClient.GetAsync, route).ConfigureAwait(false);
-            return result;
+            return await ExecuteRequest<AzureGroupCollection>(_httpClient.GetAsync, route).ConfigureAwait(false);
         }
 
         public async Task RemoveAppFromEsp(Guid tenantId, string appId, string espId)
@@ -378,18 +351,16 @@ namespace AlroRex.ConfigApi.Client
 
         public async Task<AzureFilterObjectCollection> SearchFilterGroup(Guid tenantId, string partOfTheName)
         {
-            var result = await ExecuteRequest<AzureFilterObjectCollection>(
+            return await ExecuteRequest<AzureFilterObjectCollection>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/filters/search?tenantId={tenantId}&partOfTheName={Uri.EscapeDataString(partOfTheName)}").ConfigureAwait(false);
-            return result;
         }
 
         public async Task<AzureGroupCollection> SearchSecurityGroup(Guid tenantId, string partOfTheName, FilterDisplayName.Operator stringOperator)
         {
-            var res = await ExecuteRequest<AzureGroupCollection>(
+            return await ExecuteRequest<AzureGroupCollection>(
                 _httpClient.GetAsync,
                 $"{_baseRoute}/securitygroups/search?tenantId={tenantId}&partOfTheName={Uri.EscapeDataString(partOfTheName)}&stringOperator={stringOperator}").ConfigureAwait(false);
-            return res;
         }
 
         /// <summary>

@@ -24,19 +24,17 @@ namespace AlroRex.ConfigApi.Client
         /// <inheritdoc />
         public async Task<LocalContentListResponse> GetFilesAsync(CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<LocalContentListResponse>(
+            return await ExecuteRequest<LocalContentListResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/files", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
         public async Task<LocalContentSpaceResponse> CheckSpaceAsync(long requiredBytes, CancellationToken cancellationToken = default)
         {
-            var result = await ExecuteRequest<LocalContentSpaceResponse>(
+            return await ExecuteRequest<LocalContentSpaceResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 $"{_baseRoute}/space?requiredBytes={requiredBytes}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -57,10 +55,9 @@ namespace AlroRex.ConfigApi.Client
                 route += $"&digest={Uri.EscapeDataString(digest)}";
             }
 
-            var result = await ExecuteRequest<LocalContentMatchResponse>(
+            return await ExecuteRequest<LocalContentMatchResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 route, cancellationToken).ConfigureAwait(false);
-            return result;
         }
 
         /// <inheritdoc />
@@ -131,10 +128,9 @@ namespace AlroRex.ConfigApi.Client
                 // "True"/"False".
                 var route = $"{_baseRoute}/upload?fileName={Uri.EscapeDataString(fileName)}&storeInSubfolder={(storeInSubfolder ? "true" : "false")}";
 
-                var result = await ExecuteRequest<LocalContentUploadResponse>(
+                return await ExecuteRequest<LocalContentUploadResponse>(
                     (uri, ct) => _httpClient.PostAsync(uri, streamContent, ct),
                     route, cancellationToken).ConfigureAwait(false);
-                return result;
             }
         }
 
@@ -151,10 +147,9 @@ namespace AlroRex.ConfigApi.Client
             _logger.LogInformation($"Requesting deletion of staged content file '{relativePath}' on the service.");
 
             // The relative path may contain backslashes (subfolder paths), which must be escaped as a query value.
-            var result = await ExecuteRequest<LocalContentDeleteResponse>(
+            return await ExecuteRequest<LocalContentDeleteResponse>(
                 (uri, ct) => _httpClient.DeleteAsync(uri, ct),
                 $"{_baseRoute}/files?relativePath={Uri.EscapeDataString(relativePath)}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
     }
 }

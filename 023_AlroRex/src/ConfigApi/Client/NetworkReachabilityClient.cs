@@ -56,11 +56,10 @@ namespace AlroRex.ConfigApi.Client
         {
             // The scenario is put into the path by its enum name, so renaming a member changes the
             // route the service sees.
-            var result = await ExecuteRequest<NetworkReachabilityDebugSendResult>(
+            return await ExecuteRequest<NetworkReachabilityDebugSendResult>(
                 (uri, ct) => _httpClient.PostAsync(uri, null, ct),
                 _baseRoute + string.Format("/debug/{0}", scenario),
                 cancellationToken).ConfigureAwait(false);
-            return result;
         }
     }
 }

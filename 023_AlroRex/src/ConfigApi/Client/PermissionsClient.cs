@@ -26,10 +26,9 @@ namespace AlroRex.ConfigApi.Client
         public async Task<PermissionsResponse> GetPermissionsAsync(CancellationToken cancellationToken = default)
         {
             // The GET goes to the base route itself.
-            var result = await ExecuteRequest<PermissionsResponse>(
+            return await ExecuteRequest<PermissionsResponse>(
                 (uri, ct) => _httpClient.GetAsync(uri, ct),
                 _baseRoute, cancellationToken).ConfigureAwait(false);
-            return result;
         }
     }
 }

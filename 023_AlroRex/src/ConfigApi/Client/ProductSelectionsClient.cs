@@ -57,8 +57,7 @@ namespace AlroRex.ConfigApi.Client
 				{
 					if (response.IsSuccessStatusCode)
 					{
-						var result = await ParseResponse<IDictionary<string, bool>>(response, ct).ConfigureAwait(false);
-						return result;
+						return await ParseResponse<IDictionary<string, bool>>(response, ct).ConfigureAwait(false);
 					}
 
 					// 404 is logged as a warning because a tenant can have no selections; other

@@ -74,8 +74,7 @@ namespace AlroRex.ConfigApi.Client
                             // the status code in Message, so callers always get a response object.
                             if (response.IsSuccessStatusCode)
                             {
-                                var result = await ParseResponse<ServiceUpdateResponse>(response, ct).ConfigureAwait(false);
-                                return result;
+                                return await ParseResponse<ServiceUpdateResponse>(response, ct).ConfigureAwait(false);
                             }
                             else
                             {

@@ -20,8 +20,7 @@ namespace AlroRex.ConfigApi.Client
         {
             // The heartbeat result is returned as deserialized, with no check beyond what the base
             // request does.
-            var result = await ExecuteRequest<ServiceStatusDto>(_httpClient.GetAsync, $"{_baseRoute}/heartbeat").ConfigureAwait(false);
-                return result;
+            return await ExecuteRequest<ServiceStatusDto>(_httpClient.GetAsync, $"{_baseRoute}/heartbeat").ConfigureAwait(false);
         }
 
         public async Task RunAsync(bool selectiveSync)
@@ -95,51 +94,46 @@ namespace AlroRex.ConfigApi.Client
 
         public async Task<bool> DirectoryExistsAsync(string path)
         {
-            var result = await ExecuteRequest<bool>(
+            return await ExecuteRequest<bool>(
                 uri => _httpClient.GetAsync(uri),
                 $"{_baseRoute}/directoryexists?path=" + Uri.EscapeDataString(path ?? string.Empty))
                 .ConfigureAwait(false);
-            return result;
         }
 
         public async Task<string> GetServiceLogPathAsync()
         {
-            var result = await ExecuteRequest<string>(
+            return await ExecuteRequest<string>(
                 uri => _httpClient.GetAsync(uri),
                 $"{_baseRoute}/logpath")
                 .ConfigureAwait(false);
-            return result;
         }
 
         public async Task<string> GetServiceInstallPathAsync()
         {
-            var result = await ExecuteRequest<string>(
+            return await ExecuteRequest<string>(
                 uri => _httpClient.GetAsync(uri),
                 $"{_baseRoute}/installpath")
                 .ConfigureAwait(false);
-            return result;
         }
 
         public async Task<bool> GetArmSupportEnabledAsync()
         {
-            var result = await ExecuteRequest<bool>(
+            return await ExecuteRequest<bool>(
                 uri => _httpClient.GetAsync(uri),
                 $"{_baseRoute}/armsupport")
                 .ConfigureAwait(false);
-            return result;
         }
 
         public async Task<bool> DownloadSettingsExportAsync(string destinationPath)
         {
             // Only the headers are awaited, so the export body can be streamed to the destination
             // file instead of being buffered in memory.
-            var result = await ExecuteRequestToFile(
+            return await ExecuteRequestToFile(
                 (uri, ct) => _httpClient.GetAsync(uri, HttpCompletionOption.ResponseHeadersRead, ct),
                 $"{_baseRoute}/exportsettings",
                 destinationPath,
                 "downloading the settings export cabinet")
                 .ConfigureAwait(false);
-            return result;
         }
     }
 }

@@ -56,10 +56,9 @@ namespace AlroRex.ConfigApi.Client
                 // Only the file name and tenant id are sent; the local path is not.
                 var route = $"{_baseRoute}/upload?fileName={Uri.EscapeDataString(fileName)}&tenantId={Uri.EscapeDataString(tenantId)}";
 
-                var result = await ExecuteRequest<TenantIconUploadResponse>(
+                return await ExecuteRequest<TenantIconUploadResponse>(
                     (uri, ct) => _httpClient.PostAsync(uri, streamContent, ct),
                     route, cancellationToken).ConfigureAwait(false);
-                return result;
             }
         }
 
@@ -123,10 +122,9 @@ namespace AlroRex.ConfigApi.Client
             }
 
             // The relative path contains a forward slash, which must be escaped as a query value.
-            var result = await ExecuteRequest<TenantIconDeleteResponse>(
+            return await ExecuteRequest<TenantIconDeleteResponse>(
                 (uri, ct) => _httpClient.DeleteAsync(uri, ct),
                 $"{_baseRoute}/files?relativePath={Uri.EscapeDataString(relativePath)}", cancellationToken).ConfigureAwait(false);
-            return result;
         }
     }
 }

@@ -56,11 +56,10 @@ namespace AlroRex.ConfigApi.Client
                 // An empty JSON-typed body is sent instead of null, unlike the other parameterless
                 // posts.
                 var content = new StringContent(string.Empty, Encoding.UTF8, "application/json");
-                var result = await ExecuteRequest<UsageDebugSendResult>(
+                return await ExecuteRequest<UsageDebugSendResult>(
                     (uri, ct) => _httpClient.PostAsync(uri, content, ct),
                     route,
                     CancellationToken.None).ConfigureAwait(false);
-                return result;
             }
             catch (Exception ex)
             {

@@ -577,8 +577,7 @@ namespace AlroRex.ConfigApi.Controllers
                 // This job does not connect the report repository. The tenant is given to the
                 // repository method directly through tenantId, and useCache defaults to true on
                 // this route.
-                var result = await _intuneReportRepository.GetCachedAppInstallStatus(useCache, tenantId).ConfigureAwait(false);
-                return result;
+                return await _intuneReportRepository.GetCachedAppInstallStatus(useCache, tenantId).ConfigureAwait(false);
             });
 
             var httpResponse = Request.CreateResponse(
@@ -604,8 +603,7 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 // Like the cached install status job, this relies on tenantId being passed to the
                 // repository rather than on a connect step. useCache defaults to true here too.
-                var result = await _intuneReportRepository.GetCachedApplicationListAsync(useCache, tenantId).ConfigureAwait(false);
-                return result;
+                return await _intuneReportRepository.GetCachedApplicationListAsync(useCache, tenantId).ConfigureAwait(false);
             });
 
             var httpResponse = Request.CreateResponse(
