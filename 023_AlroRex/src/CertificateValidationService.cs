@@ -177,8 +177,7 @@ namespace AlroRex
         {
             try
             {
-                var end = cert.GetNameInfo(X509NameType.SimpleName, false);
-                return end;
+                return cert.GetNameInfo(X509NameType.SimpleName, false);
             }
             catch (Exception ex)
             {
