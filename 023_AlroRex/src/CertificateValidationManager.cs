@@ -377,14 +377,14 @@ namespace AlroRex
                 // Perform checks
                 bool isChainValid = _certificateValidationService.IsChainValid(chain, certificate2, level, out string chainError);
                 bool isSubjectApproved = _certificateValidationService.IsCNApproved(certificate2, out string subjectError);
-                bool isIssuerApproved = _certificateValidationService.IsIssuerApproved(chain, out string signerError);
+                bool isIssuerApproved = _certificateValidationService.IsIssuerApproved(chain, out string issuerError);
 
                 // Combine non-empty error messages
                 var validationMessages = new List<string>(3);
 
                 if (!string.IsNullOrWhiteSpace(chainError)) validationMessages.Add(chainError);
                 if (!string.IsNullOrWhiteSpace(subjectError)) validationMessages.Add(subjectError);
-                if (!string.IsNullOrWhiteSpace(signerError)) validationMessages.Add(signerError);
+                if (!string.IsNullOrWhiteSpace(issuerError)) validationMessages.Add(issuerError);
 
                 if (validationMessages.Count > 0)
                 {
