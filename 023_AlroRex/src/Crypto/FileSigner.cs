@@ -268,25 +268,25 @@ namespace AlroRex.Crypto
         /// </summary>
         private static uint GetCertChoiceFromSigningOption(SigningOption signingOpt)
         {
-            uint algoNumber = 0;
+            uint certChoice = 0;
 
             switch (signingOpt)
             {
                 case SigningOption.AddOnlyCertificate:
-                    algoNumber = 0;
+                    certChoice = 0;
                     break;
                 case SigningOption.AddFullCertificateChain:
-                    algoNumber = 1; // Only the signing certificate and any other certificates in the chain are included.
+                    certChoice = 1; // Only the signing certificate and any other certificates in the chain are included.
                     break;
                 case SigningOption.AddFullCertificateChainExceptRoot:
-                    algoNumber = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN_NO_ROOT;
+                    certChoice = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN_NO_ROOT;
                     break;
                 default:
-                    algoNumber = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN_NO_ROOT;
+                    certChoice = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN_NO_ROOT;
                     break;
             }
 
-            return algoNumber;
+            return certChoice;
         }
 
         private static CRYPTUI_WIZ_DIGITAL_SIGN_EXTENDED_INFO InitSignInfoExtendedStruct()
