@@ -276,7 +276,7 @@ namespace AlroRex.Crypto
                     certChoice = 0;
                     break;
                 case SigningOption.AddFullCertificateChain:
-                    certChoice = 1; // Only the signing certificate and any other certificates in the chain are included.
+                    certChoice = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN; // Only the signing certificate and any other certificates in the chain are included.
                     break;
                 case SigningOption.AddFullCertificateChainExceptRoot:
                     certChoice = (uint)SignInfoAdditionalCertChoice.CRYPTUI_WIZ_DIGITAL_SIGN_ADD_CHAIN_NO_ROOT;
