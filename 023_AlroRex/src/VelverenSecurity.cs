@@ -78,9 +78,9 @@ namespace AlroRex
         {
             using (var hash = new SHA1CryptoServiceProvider())
             {
-                using (FileStream fS = new FileStream(filePath, FileMode.Open, FileAccess.Read))
+                using (FileStream fileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read))
                 {
-                    return Convert.ToBase64String(hash.ComputeHash(fS));
+                    return Convert.ToBase64String(hash.ComputeHash(fileStream));
                 }
             }
         }
@@ -95,18 +95,18 @@ namespace AlroRex
         {
             using (var hash = new SHA1CryptoServiceProvider())
             {
-                using (FileStream fS = new FileStream(filePath, FileMode.Open, FileAccess.Read))
+                using (FileStream fileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read))
                 {
-                    using (MemoryStream memSt = new MemoryStream())
+                    using (MemoryStream memoryStream = new MemoryStream())
                     {
-                        fS.CopyTo(memSt);
-                        memSt.Position = memSt.Length - byteCount;
+                        fileStream.CopyTo(memoryStream);
+                        memoryStream.Position = memoryStream.Length - byteCount;
                         for (int i = 0; i < byteCount; i++)
                         {
-                            memSt.WriteByte(0x00);
+                            memoryStream.WriteByte(0x00);
                         }
-                        memSt.Position = 0;
-                        return Convert.ToBase64String(hash.ComputeHash(memSt));
+                        memoryStream.Position = 0;
+                        return Convert.ToBase64String(hash.ComputeHash(memoryStream));
                     }
                 }
             }
@@ -116,9 +116,9 @@ namespace AlroRex
         {
             using (var hash = SHA256.Create())
             {
-                using (var fsA = new FileStream(filePath, FileMode.Open, FileAccess.Read))
+                using (var fileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read))
                 {
-                    return Convert.ToBase64String(hash.ComputeHash(fsA));
+                    return Convert.ToBase64String(hash.ComputeHash(fileStream));
                 }
             }
         }
@@ -133,18 +133,18 @@ namespace AlroRex
         {
             using (var hash = SHA256.Create())
             {
-                using (FileStream fS = new FileStream(filePath, FileMode.Open, FileAccess.Read))
+                using (FileStream fileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read))
                 {
-                    using (MemoryStream memSt = new MemoryStream())
+                    using (MemoryStream memoryStream = new MemoryStream())
                     {
-                        fS.CopyTo(memSt);
-                        memSt.Position = memSt.Length - byteCount;
+                        fileStream.CopyTo(memoryStream);
+                        memoryStream.Position = memoryStream.Length - byteCount;
                         for (int i = 0; i < byteCount; i++)
                         {
-                            memSt.WriteByte(0x00);
+                            memoryStream.WriteByte(0x00);
                         }
-                        memSt.Position = 0;
-                        return Convert.ToBase64String(hash.ComputeHash(memSt));
+                        memoryStream.Position = 0;
+                        return Convert.ToBase64String(hash.ComputeHash(memoryStream));
                     }
                 }
             }
