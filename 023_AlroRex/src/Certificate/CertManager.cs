@@ -517,7 +517,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                         // Check that the private key of the certificate has a sufficient safe length
                         switch (certificate.PublicKey.Oid.Value)
                         {
-                            case "1.2.840.113549.1.1.1": // RSA 
+                            case RSA:
                                 var rsa = certificate.GetRSAPrivateKey();
                                 if (rsa != null)
                                 {
@@ -528,7 +528,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                                     isValid = rsa.KeySize >= 2048;
                                 }
                                 break;
-                            case "1.2.840.10040.4.1": // DSA
+                            case DSA:
                                 var dsa = certificate.GetDSAPrivateKey();
                                 if (dsa != null)
                                 {
@@ -536,7 +536,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                                     isValid = dsa.KeySize >= 2048;
                                 }
                                 break;
-                            case "1.2.840.10045.2.1": // ECC
+                            case ECC:
                                 var ecc = certificate.GetECDsaPrivateKey();
                                 if (ecc != null)
                                 {
@@ -599,7 +599,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
 
                 switch (certificate.PublicKey.Oid.Value)
                 {
-                    case "1.2.840.113549.1.1.1": // RSA 
+                    case RSA:
                         // Each using block breaks out after disposing the key; an empty result
                         // (size 0 or a null key) falls through to return an empty string.
                         using (var rsa = certificate.GetRSAPublicKey()) 
@@ -612,7 +612,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                             break;
                         }
                         
-                    case "1.2.840.10040.4.1": // DSA
+                    case DSA:
                         using (var dsa = certificate.GetDSAPublicKey()) 
                         {
                             if (dsa != null)
@@ -623,7 +623,7 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
                             break;
                         }
                         
-                    case "1.2.840.10045.2.1": // ECC
+                    case ECC:
                         using (var ecc = certificate.GetECDsaPublicKey()) 
                         {
                             if (ecc != null)
