@@ -16,10 +16,10 @@ namespace AlroRex.ConfigApi.Client
         /// </summary>
         protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
         {
-            if (!request.Headers.Contains("X-VELVEREN-Client"))
+            if (!request.Headers.Contains(UiSessionHeaders.ClientMarker))
             {
                 request.Headers.Add(
-                    "X-VELVEREN-Client",
+                    UiSessionHeaders.ClientMarker,
                     "RallaTix-Publisher");
             }
 
@@ -27,10 +27,10 @@ namespace AlroRex.ConfigApi.Client
             // The session header is added only when a non-blank session id is present, so requests
             // from outside a UI session go without it.
             if (!string.IsNullOrWhiteSpace(sessionId) &&
-                !request.Headers.Contains("X-VELVEREN-UI-Session-Id"))
+                !request.Headers.Contains(UiSessionHeaders.SessionId))
             {
                 request.Headers.Add(
-                    "X-VELVEREN-UI-Session-Id",
+                    UiSessionHeaders.SessionId,
                     sessionId);
             }
 

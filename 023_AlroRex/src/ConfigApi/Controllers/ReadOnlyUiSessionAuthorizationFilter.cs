@@ -1,4 +1,5 @@
 using AlroRex.ConfigApi.Controllers;
+using AlroRex.ConfigApi.Server;
 using AlroRex.Factories;
 using velveren.Logger.Extensions;
 using AlroRex.Services.Interfaces;
@@ -51,7 +52,7 @@ namespace AlroRex.ConfigApi.Controllers
             // going through the modules) sends this header, so a write request without it
             // is either a third-party script or a hand-crafted request - neither of which
             // the Config API supports.
-            if (!request.Headers.Contains("X-VELVEREN-Client"))
+            if (!request.Headers.Contains(UiSessionHeaders.ClientMarker))
             {
                 // Drained before the 403 is set so the response is not stuck behind unread body
                 // bytes.
@@ -64,7 +65,7 @@ namespace AlroRex.ConfigApi.Controllers
                 if (missingHeaderResolver?.GetService(typeof(ILoggerFactory)) is ILoggerFactory missingHeaderLoggerFactory)
                 {
                     missingHeaderLoggerFactory.CreateInstance(nameof(ReadOnlyUiSessionAuthorizationFilter))?.LogWarning(
-                        $"Blocked write request without {"X-VELVEREN-Client"} ({request.Method} {request.RequestUri?.AbsolutePath}).");
+                        $"Blocked write request without {UiSessionHeaders.ClientMarker} ({request.Method} {request.RequestUri?.AbsolutePath}).");
                 }
 
                 // Setting Response short-circuits the pipeline, so later filters and the action
@@ -82,7 +83,7 @@ namespace AlroRex.ConfigApi.Controllers
                 if (!string.IsNullOrWhiteSpace(missingHeaderActor))
                 {
                     // Both deny paths use this same property key for the actor.
-                    request.Properties["VELVEREN_AuthDeniedActor"] = missingHeaderActor;
+                    request.Properties[AuditDelegatingHandler.DeniedActorKey] = missingHeaderActor;
                 }
 
                 // Returning here keeps the read-only session check from running and replacing this
@@ -99,7 +100,7 @@ namespace AlroRex.ConfigApi.Controllers
 
             string uiSessionId = null;
 
-            if (request.Headers.TryGetValues("X-VELVEREN-UI-Session-Id", out IEnumerable<string> uiSessionIdValues))
+            if (request.Headers.TryGetValues(UiSessionHeaders.SessionId, out IEnumerable<string> uiSessionIdValues))
             {
                 // Only the first value is used when the header appears more than once.
                 uiSessionId = uiSessionIdValues?.FirstOrDefault();
@@ -143,7 +144,7 @@ namespace AlroRex.ConfigApi.Controllers
 
             if (!string.IsNullOrWhiteSpace(authenticatedActor))
             {
-                request.Properties["VELVEREN_AuthDeniedActor"] = authenticatedActor;
+                request.Properties[AuditDelegatingHandler.DeniedActorKey] = authenticatedActor;
             }
         }
 

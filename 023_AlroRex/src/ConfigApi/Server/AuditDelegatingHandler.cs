@@ -109,9 +109,9 @@ namespace AlroRex.ConfigApi.Server
 
                     // An id already set further down the pipeline is kept instead of adding a
                     // second value.
-                    if (response != null && !response.Headers.Contains("X-VELVEREN-Correlation-Id"))
+                    if (response != null && !response.Headers.Contains(AuditCorrelation.HeaderName))
                     {
-                        response.Headers.TryAddWithoutValidation("X-VELVEREN-Correlation-Id", correlationId);
+                        response.Headers.TryAddWithoutValidation(AuditCorrelation.HeaderName, correlationId);
                     }
 
                     // Still inside the correlation scope, so the audit entry shares the request's
@@ -176,7 +176,7 @@ namespace AlroRex.ConfigApi.Server
         /// </summary>
         private static string ExtractCorrelationId(HttpRequestMessage request)
         {
-            if (request != null && request.Headers.TryGetValues("X-VELVEREN-Correlation-Id", out var values))
+            if (request != null && request.Headers.TryGetValues(AuditCorrelation.HeaderName, out var values))
             {
                 foreach (var value in values)
                 {
