@@ -65,26 +65,26 @@ namespace AlroRex.ConfigApi.Client
 
             // Registered regardless of the setting, so the cloud can still enable migration on a
             // client that has it switched off.
-            On<EnableMigrationEvent, bool>(connection, "EnableMigration",
+            On<EnableMigrationEvent, bool>(connection, EnableMigrationEvent.EventName,
                 e => ReceiveMigrationEvent<EnableMigrationEvent>(e, ev => MigrationInbox.KeyForSignal(ev.CorrelationId, ev.EventTime)));
 
             if (_migrationEnabledAtConnection)
             {
                 _logger.LogDebug("Registering migration-specific event handlers");
 
-                On<TriggerSingleFileUploadEvent, bool>(connection, "FileUpload",
+                On<TriggerSingleFileUploadEvent, bool>(connection, TriggerSingleFileUploadEvent.EventName,
                     e => ReceiveMigrationEvent<TriggerSingleFileUploadEvent>(e, ev => MigrationInbox.KeyFor(ev)));
 
-                On<TriggerMultiFileUploadEvent, bool>(connection, "MultiFileUpload",
+                On<TriggerMultiFileUploadEvent, bool>(connection, TriggerMultiFileUploadEvent.EventName,
                     e => ReceiveMigrationEvent<TriggerMultiFileUploadEvent>(e, ev => MigrationInbox.KeyFor(ev)));
 
-                On<ResyncMigrationEvent, bool>(connection, "SyncTriggered",
+                On<ResyncMigrationEvent, bool>(connection, ResyncMigrationEvent.EventName,
                     e => ReceiveMigrationEvent<ResyncMigrationEvent>(e, ev => MigrationInbox.KeyForSignal(ev.CorrelationId, ev.EventTime)));
 
-                On<TriggerAdditionalFileUploadEvent, bool>(connection, "AdditionalFileUpload",
+                On<TriggerAdditionalFileUploadEvent, bool>(connection, TriggerAdditionalFileUploadEvent.EventName,
                     e => ReceiveMigrationEvent<TriggerAdditionalFileUploadEvent>(e, ev => MigrationInbox.KeyFor(ev)));
 
-                On<AppsFullResyncEvent, bool>(connection, "AppsFullResync",
+                On<AppsFullResyncEvent, bool>(connection, AppsFullResyncEvent.EventName,
                     e => ReceiveMigrationEvent<AppsFullResyncEvent>(e, ev => MigrationInbox.KeyForSignal(ev.CorrelationId, ev.EventTime)));
             }
         }
@@ -103,7 +103,7 @@ namespace AlroRex.ConfigApi.Client
 
             // The business key comes from the per-event builder: file uploads key on the event
             // itself, signals on correlation id plus event time.
-            return _inboxReceiver.Receive("Migration", businessKeyBuilder(migrationEvent), migrationEvent, typeof(TEvent).Name);
+            return _inboxReceiver.Receive(MigrationInbox.Topic, businessKeyBuilder(migrationEvent), migrationEvent, typeof(TEvent).Name);
         }
 
         protected override void OnReconnected(HubConnection connection, string connectionId)
