@@ -226,14 +226,14 @@ namespace AlroRex.ConfigApi.DTOs
             switch (scenario)
             {
                 case NetworkReachabilityDebugScenario.Warning:
-                    unreachableHosts.Add("content.rallatix.com");
-                    unreachableHosts.Add("signalr-eu.rallatix.com");
-                    unreachableHosts.Add("ocsp.digicert.com");
+                    unreachableHosts.Add(VELVEREN_CONTENT_HOST);
+                    unreachableHosts.Add(VELVEREN_SIGNALR_EU_HOST);
+                    unreachableHosts.Add(DIGICERT_OCSP_HOST);
                     break;
                 case NetworkReachabilityDebugScenario.Failure:
-                    unreachableHosts.Add("rallatix.com");
-                    unreachableHosts.Add("api.rallatix.com");
-                    unreachableHosts.Add("crl3.digicert.com");
+                    unreachableHosts.Add(VELVEREN_CATALOG_HOST);
+                    unreachableHosts.Add(VELVEREN_LICENSING_HOST);
+                    unreachableHosts.Add(DIGICERT_CRL3_HOST);
                     break;
             }
 
