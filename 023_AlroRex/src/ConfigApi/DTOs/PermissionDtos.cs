@@ -226,14 +226,14 @@ namespace AlroRex.ConfigApi.DTOs
             switch (scenario)
             {
                 case NetworkReachabilityDebugScenario.Warning:
-                    unreachableHosts.Add("content.rallatix.com");
-                    unreachableHosts.Add("signalr-eu.rallatix.com");
-                    unreachableHosts.Add("ocsp.digicert.com");
+                    unreachableHosts.Add(VELVEREN_CONTENT_HOST);
+                    unreachableHosts.Add(VELVEREN_SIGNALR_EU_HOST);
+                    unreachableHosts.Add(DIGICERT_OCSP_HOST);
                     break;
                 case NetworkReachabilityDebugScenario.Failure:
-                    unreachableHosts.Add("rallatix.com");
-                    unreachableHosts.Add("api.rallatix.com");
-                    unreachableHosts.Add("crl3.digicert.com");
+                    unreachableHosts.Add(VELVEREN_CATALOG_HOST);
+                    unreachableHosts.Add(VELVEREN_LICENSING_HOST);
+                    unreachableHosts.Add(DIGICERT_CRL3_HOST);
                     break;
             }
 
@@ -261,7 +261,7 @@ namespace AlroRex.ConfigApi.DTOs
                         Detail = isUnreachable
                             ? "Sample: the remote name could not be resolved (Debug Tools test message)"
                             : "Sample: HTTP 200 (Debug Tools test message)",
-                        LatencyMs = isUnreachable ? (long?)null : 42,
+                        LatencyMs = isUnreachable ? null : 42,
                         ViaProxy = proxyUsed
                     };
                 }).ToList()
