@@ -24,7 +24,7 @@ namespace NorviNor
 {
     /// <summary>
     /// The WSUS branch of a run: the catalog updates of the run's plan are prepared as signed CABs
-    /// (CabPreparationService) while the consumers of Worker.4 publish each one to the update server.
+    /// (CabPreparationService) while the consumers of Worker.CabPreparation publish each one to the update server.
     /// </summary>
     public partial class Worker : BackgroundService
     {

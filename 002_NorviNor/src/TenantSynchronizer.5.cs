@@ -1,8 +1,0 @@
-using Quartz;
-
-namespace NorviNor
-{
-    public partial class TenantSynchronizer : IJob
-    {
-    }
-}
