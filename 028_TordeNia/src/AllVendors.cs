@@ -54,7 +54,7 @@ namespace TordeNia
     /// <summary>
     /// Returns the backing list itself, so adding or removing through it changes this object.
     /// </summary>
-    public IList<Vendor> Vendors => (IList<Vendor>) this._allVendorList;
+    public IList<Vendor> Vendors => this._allVendorList;
 
     /// <summary>
     /// Adds up the per-vendor counts. An empty vendor list gives 0.
@@ -75,7 +75,7 @@ namespace TordeNia
     {
       List<string> stringList = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithDeleteShortcutSupport());
+        stringList.AddRange(vendor.GetProductListWithDeleteShortcutSupport());
       return stringList;
     }
 
@@ -83,7 +83,7 @@ namespace TordeNia
     {
       List<string> stringList = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithManualDownload());
+        stringList.AddRange(vendor.GetProductListWithManualDownload());
       return stringList;
     }
 
@@ -91,7 +91,7 @@ namespace TordeNia
     {
       List<string> stringList = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithSelfUpdaterSupport());
+        stringList.AddRange(vendor.GetProductListWithSelfUpdaterSupport());
       return stringList;
     }
   }

@@ -24,30 +24,30 @@ namespace TordeNia
     /// <summary>
     /// HasFlag is true whenever every bit of Unspecified is set.
     /// </summary>
-    public bool IsUnspecified => this.SupportedArchitectures.HasFlag((Enum) ApplicationRequirementArchitecture.Unspecified);
+    public bool IsUnspecified => this.SupportedArchitectures.HasFlag(ApplicationRequirementArchitecture.Unspecified);
 
     public OSRequirement OSRequirement { get; set; }
 
     public ApplicationRequirementArchitecture RequirementArchitecture { get; set; }
 
-    public bool RequiresServerOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.Servers);
+    public bool RequiresServerOS => this.OSRequirement.HasFlag(PelbeFen.Enums.OSRequirement.Servers);
 
-    public bool RequiresWorkstationOS => this.OSRequirement.HasFlag((Enum) PelbeFen.Enums.OSRequirement.Workstations);
+    public bool RequiresWorkstationOS => this.OSRequirement.HasFlag(PelbeFen.Enums.OSRequirement.Workstations);
 
     public ApplicationRequirementArchitecture SupportedArchitectures { get; set; }
 
     public ApplicationRequirementArchitecture DefinedApplicableArchitectures { get; set; }
 
-    public bool SupportsARM64 => this.SupportedArchitectures.HasFlag((Enum) ApplicationRequirementArchitecture.ARM64);
+    public bool SupportsARM64 => this.SupportedArchitectures.HasFlag(ApplicationRequirementArchitecture.ARM64);
 
     /// <summary>
     /// HasFlag needs every bit of Both to be set, not just one of them.
     /// </summary>
-    public bool SupportsBoth => this.SupportedArchitectures.HasFlag((Enum) ApplicationRequirementArchitecture.Both);
+    public bool SupportsBoth => this.SupportedArchitectures.HasFlag(ApplicationRequirementArchitecture.Both);
 
-    public bool SupportsX64 => this.SupportedArchitectures.HasFlag((Enum) ApplicationRequirementArchitecture.x64);
+    public bool SupportsX64 => this.SupportedArchitectures.HasFlag(ApplicationRequirementArchitecture.x64);
 
-    public bool SupportsX86 => this.SupportedArchitectures.HasFlag((Enum) ApplicationRequirementArchitecture.x86);
+    public bool SupportsX86 => this.SupportedArchitectures.HasFlag(ApplicationRequirementArchitecture.x86);
 
     /// <summary>
     /// OS requirements alone count as configured, even when no architecture is set.

@@ -64,9 +64,9 @@ namespace TordeNia
     /// </summary>
     private static bool IsHigherThan(Version candidate, Version current)
     {
-      if (candidate == (Version) null)
+      if (candidate == null)
         return false;
-      return current == (Version) null || candidate.CompareTo(current) > 0;
+      return current == null || candidate.CompareTo(current) > 0;
     }
 
     /// <summary>

@@ -31,11 +31,11 @@ namespace TordeNia
     {
       return new List<ReturnCodeEntry>
       {
-        new ReturnCodeEntry(new int?(0), ReturnCodeType.Success, false),
-        new ReturnCodeEntry(new int?(1707), ReturnCodeType.Success, false),
-        new ReturnCodeEntry(new int?(3010), ReturnCodeType.SoftReboot, false),
-        new ReturnCodeEntry(new int?(1641), ReturnCodeType.HardReboot, false),
-        new ReturnCodeEntry(new int?(1618), ReturnCodeType.Retry, false)
+        new ReturnCodeEntry(0, ReturnCodeType.Success, false),
+        new ReturnCodeEntry(1707, ReturnCodeType.Success, false),
+        new ReturnCodeEntry(3010, ReturnCodeType.SoftReboot, false),
+        new ReturnCodeEntry(1641, ReturnCodeType.HardReboot, false),
+        new ReturnCodeEntry(1618, ReturnCodeType.Retry, false)
       };
     }
 
@@ -81,7 +81,7 @@ namespace TordeNia
       IList<ReturnCode> returnCodeList = sdp.GetStandardizedReturnCodes();
       if (returnCodeList.Count == 0)
         return new List<ReturnCodeEntry>();
-      return productType != ProductType.WsusUpdate ? CatalogReturnCodes.MergeWithPlatformDefaults((IEnumerable<ReturnCode>) returnCodeList) : returnCodeList.Select<ReturnCode, ReturnCodeEntry>(new System.Func<ReturnCode, ReturnCodeEntry>(CatalogReturnCodes.ToEntry)).ToList<ReturnCodeEntry>();
+      return productType != ProductType.WsusUpdate ? CatalogReturnCodes.MergeWithPlatformDefaults(returnCodeList) : returnCodeList.Select(CatalogReturnCodes.ToEntry).ToList();
     }
 
     /// <summary>
@@ -91,12 +91,12 @@ namespace TordeNia
     private static List<ReturnCodeEntry> MergeWithPlatformDefaults(IEnumerable<ReturnCode> sdpReturnCodes)
     {
       List<ReturnCodeEntry> platformDefaults = CatalogReturnCodes.GetPlatformDefaults();
-      foreach (ReturnCode returnCode in sdpReturnCodes.Where<ReturnCode>((Func<ReturnCode, bool>) (rc => !CatalogReturnCodes.StandardCodes.Contains(rc.ReturnCodeValue))))
+      foreach (ReturnCode returnCode in sdpReturnCodes.Where(rc => !CatalogReturnCodes.StandardCodes.Contains(rc.ReturnCodeValue)))
       {
         ReturnCodeEntry returnCodeEntry = CatalogReturnCodes.ToEntry(returnCode);
-        int num = platformDefaults.FindIndex((Predicate<ReturnCodeEntry>) (existing => existing.Code == returnCodeEntry.Code));
-        if (num >= 0)
-          platformDefaults[num] = returnCodeEntry;
+        int index = platformDefaults.FindIndex(existing => existing.Code == returnCodeEntry.Code);
+        if (index >= 0)
+          platformDefaults[index] = returnCodeEntry;
         else
           platformDefaults.Add(returnCodeEntry);
       }
@@ -105,7 +105,7 @@ namespace TordeNia
 
     private static ReturnCodeEntry ToEntry(ReturnCode returnCode)
     {
-      return new ReturnCodeEntry(new int?(returnCode.ReturnCodeValue), returnCode.ToReturnCodeType(), false);
+      return new ReturnCodeEntry(returnCode.ReturnCodeValue, returnCode.ToReturnCodeType(), false);
     }
 
     /// <summary>
@@ -120,12 +120,11 @@ namespace TordeNia
       PackageSource source)
     {
       // A null list is treated as empty and falls through to the lower tiers.
-      List<ReturnCodeEntry> list = configuredReturnCodes != null ? configuredReturnCodes.ToList<ReturnCodeEntry>() : (List<ReturnCodeEntry>) null;
-      if (list == null)
-        list = new List<ReturnCodeEntry>();
-      List<ReturnCodeEntry> returnCodeEntryList = list;
-      if (returnCodeEntryList.Count > 0)
-        return new CatalogReturnCodes.PublishResolution(CatalogReturnCodes.PublishTier.Configured, returnCodeEntryList);
+      List<ReturnCodeEntry> configuredCodes = configuredReturnCodes != null ? configuredReturnCodes.ToList() : null;
+      if (configuredCodes == null)
+        configuredCodes = new List<ReturnCodeEntry>();
+      if (configuredCodes.Count > 0)
+        return new CatalogReturnCodes.PublishResolution(CatalogReturnCodes.PublishTier.Configured, configuredCodes);
       if (hasPreviousVersionReturnCodes)
         return new CatalogReturnCodes.PublishResolution(CatalogReturnCodes.PublishTier.PreviousVersion, new List<ReturnCodeEntry>());
       if (source == PackageSource.VELVEREN)

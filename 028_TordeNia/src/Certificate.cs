@@ -25,10 +25,7 @@ namespace TordeNia
     {
       get
       {
-        DateTime notBefore = this.NotBefore;
-        DateTime dateTime;
-        dateTime = new DateTime();
-        return notBefore == dateTime ? string.Empty : this.NotBefore.ToString("g");
+        return this.NotBefore == new DateTime() ? string.Empty : this.NotBefore.ToString("g");
       }
     }
 
@@ -36,10 +33,7 @@ namespace TordeNia
     {
       get
       {
-        DateTime notAfter = this.NotAfter;
-        DateTime dateTime;
-        dateTime = new DateTime();
-        return notAfter == dateTime ? string.Empty : this.NotAfter.ToString("g");
+        return this.NotAfter == new DateTime() ? string.Empty : this.NotAfter.ToString("g");
       }
     }
 
