@@ -18,9 +18,9 @@ namespace TordeNia
     /// </summary>
     public override BlockingProcessManagementPolicy Clone()
     {
-      BlockingProcessManagementPolicy policyManagementPolicy = (BlockingProcessManagementPolicy) this.MemberwiseClone();
-      policyManagementPolicy.NotificationPolicy = this.NotificationPolicy.Clone();
-      return policyManagementPolicy;
+      BlockingProcessManagementPolicy clone = (BlockingProcessManagementPolicy) this.MemberwiseClone();
+      clone.NotificationPolicy = this.NotificationPolicy.Clone();
+      return clone;
     }
 
     public override bool Equals(object obj)

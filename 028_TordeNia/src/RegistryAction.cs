@@ -113,15 +113,15 @@ namespace TordeNia
         public override bool Equals(object obj)
         {
             if (obj == null || !GetType().Equals(obj.GetType())) { return false; }
-            RegistryAction tmp = (RegistryAction)obj;
+            RegistryAction other = (RegistryAction)obj;
             // Key, value and data compare without regard to case; operation, WOW flag and type
             // must match exactly.
-            return Operation == tmp.Operation &&
-                string.Compare(RegistryKey, tmp.RegistryKey, true) == 0 &&
-                string.Compare(RegistryValue, tmp.RegistryValue, true) == 0 &&
-                string.Compare(RegistryData, tmp.RegistryData, true) == 0 &&
-                IsWow6432Node == tmp.IsWow6432Node &&
-                RegistryValueType == tmp.RegistryValueType;
+            return Operation == other.Operation &&
+                string.Compare(RegistryKey, other.RegistryKey, true) == 0 &&
+                string.Compare(RegistryValue, other.RegistryValue, true) == 0 &&
+                string.Compare(RegistryData, other.RegistryData, true) == 0 &&
+                IsWow6432Node == other.IsWow6432Node &&
+                RegistryValueType == other.RegistryValueType;
         }
 
         public override int GetHashCode()

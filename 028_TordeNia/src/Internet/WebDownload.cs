@@ -69,15 +69,15 @@ namespace TordeNia.Internet
 
         public static string GetDomainName(Uri downloadUri)
         {
-            string temp = downloadUri.Host;
+            string domainName = downloadUri.Host;
 
             // remove www. from top level website descriptors
-            if (temp.StartsWith("www.", StringComparison.InvariantCultureIgnoreCase))
+            if (domainName.StartsWith("www.", StringComparison.InvariantCultureIgnoreCase))
             {
-                temp = temp.Substring("www.".Length);
+                domainName = domainName.Substring("www.".Length);
             }
 
-            return temp;
+            return domainName;
         }
 
         public static HttpProtocol GetHttpProtocol(Uri downloadUri)
