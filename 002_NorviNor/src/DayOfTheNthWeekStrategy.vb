@@ -12,9 +12,9 @@ Public Class DayOfTheNthWeekStrategy
             settings As AlroRex.Settings.CoreSettings) As Date? Implements ISchedulingStrategy.GetFirstSyncDate
 
         Try
-            Dim date1 As Date = startingAt.Date
+            Dim startDay As Date = startingAt.Date
             ' GetNthDayOfTheWeekForMonth uses only the hour and minute of this value.
-            Dim createdAt As Date = date1.Add(New TimeSpan(settings.ScheduleTime.Hour, settings.ScheduleTime.Minute, 0))
+            Dim createdAt As Date = startDay.Add(New TimeSpan(settings.ScheduleTime.Hour, settings.ScheduleTime.Minute, 0))
 
             ' Find the day
             Dim nextDate As Date? = GetNthDayOfTheWeekForMonth(startingAt, settings.ScheduleDay, settings.ScheduleRank, createdAt)

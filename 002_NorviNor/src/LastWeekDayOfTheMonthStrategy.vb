@@ -12,15 +12,15 @@ Public Class LastWeekDayOfTheMonthStrategy
             settings As AlroRex.Settings.CoreSettings) As Date? Implements ISchedulingStrategy.GetFirstSyncDate
 
         Try
-            Dim date1 As Date = startingAt.Date
-            Dim createdAt As Date = date1.Add(New TimeSpan(settings.ScheduleTime.Hour, settings.ScheduleTime.Minute, 0))
+            Dim checkedDate As Date = startingAt.Date
+            Dim createdAt As Date = checkedDate.Add(New TimeSpan(settings.ScheduleTime.Hour, settings.ScheduleTime.Minute, 0))
 
             ' Find the day
             Dim nextDate As Date? = GetNthDayOfTheWeekForMonth(startingAt, settings.ScheduleDay, WeekRank.FifthWeek, createdAt)
             ' FifthWeek is the first occurrence plus 28 days. In a month with only four of that
             ' weekday it falls in the next month, so the fourth is the last.
-            date1 = CDate(nextDate)
-            If date1.Month <> startingAt.Month Then
+            checkedDate = CDate(nextDate)
+            If checkedDate.Month <> startingAt.Month Then
                 nextDate = GetNthDayOfTheWeekForMonth(startingAt, settings.ScheduleDay, WeekRank.FourthWeek, createdAt)
             End If
 
@@ -30,8 +30,8 @@ Public Class LastWeekDayOfTheMonthStrategy
                 startingAt = New Date(startingAt.Year, startingAt.Month, 1, startingAt.Hour, startingAt.Minute, 0)
                 startingAt = startingAt.AddMonths(1)
                 nextDate = GetNthDayOfTheWeekForMonth(startingAt, settings.ScheduleDay, WeekRank.FifthWeek, createdAt)
-                date1 = CDate(nextDate)
-                If date1.Month <> startingAt.Month Then
+                checkedDate = CDate(nextDate)
+                If checkedDate.Month <> startingAt.Month Then
                     nextDate = GetNthDayOfTheWeekForMonth(startingAt, settings.ScheduleDay, WeekRank.FourthWeek, createdAt)
                 End If
             End If

@@ -185,18 +185,18 @@ namespace BeldaVia
                             Logger.Write($"Deleting {regKey.Name}\\{arg.ApplicationID}", Logger.Severity.Information);
                             regKey.DeleteSubKey(arg.ApplicationID.ToString(), false);
                             //cleans up any stale keys.
-                            foreach (string temp in regKey.GetSubKeyNames())
+                            foreach (string subKeyName in regKey.GetSubKeyNames())
                             {
                                 try
                                 {
-                                    var subregKey = regKey.OpenSubKey(temp);
+                                    var subregKey = regKey.OpenSubKey(subKeyName);
                                     // A missing CreationDate defaults to six months ago, so keys
                                     // without one are always treated as stale.
                                     var tempDate = DateTime.Parse(subregKey.GetValue("CreationDate", DateTime.Now.AddMonths(-6).ToShortDateString()).ToString());
                                     if (tempDate.AddMonths(2) < DateTime.Now)
                                     {
-                                        Logger.Write("Deleting stale RegKey: " + regKey.Name + @"\" + temp, Logger.Severity.Information);
-                                        regKey.DeleteSubKey(temp);
+                                        Logger.Write("Deleting stale RegKey: " + regKey.Name + @"\" + subKeyName, Logger.Severity.Information);
+                                        regKey.DeleteSubKey(subKeyName);
                                     }
                                 }
                                 catch

@@ -737,7 +737,7 @@ namespace NorviNor.Publishing
                     $"Signing CAB file: {Path.GetFileName(cabFilePath)} (Timestamp server: {(bypassTimestamping ? "Disabled" : timeStampServerUrl)})", 0, true, true, true))
             {
                 // Sign the CAB using WSUS method (SignCabExForPublishingWithTimeStamp)
-                var flag = await _wsusCabPublisher.SignCabExForPublishingWithTimeStamp(
+                var signResult = await _wsusCabPublisher.SignCabExForPublishingWithTimeStamp(
                     cabFilePath,
                     timeStampServerUrl,
                     bypassTimestamping,
@@ -745,9 +745,9 @@ namespace NorviNor.Publishing
 
                 // Only a return value of 0 counts as success; any other value fails the package
                 // through the catch in PrepareSingleCabAsync.
-                if (flag != 0)
+                if (signResult != 0)
                 {
-                    throw new InvalidOperationException($"CAB signing failed with error code: {flag}");
+                    throw new InvalidOperationException($"CAB signing failed with error code: {signResult}");
                 }
             }
         }
