@@ -162,7 +162,7 @@ namespace NorviNor
                             $"An error occurred while connecting to WSUS to gather telemetry: {ex.Message}");
                     }
 
-                    // Restore ADR flags - telemetry rollup (WIT40220/WIT40948)
+                    // Restore ADR flags - telemetry rollup
                     try
                     {
                         // Each flag is reported only when its value parses as an integer above 0.
@@ -178,10 +178,10 @@ namespace NorviNor
 
                         if (_registryProvider.IsValueExist("IntuneAdrClassificationRestoreCompleted", RegistryBaseKey.LocalMachine))
                         {
-                            var restoreValue2 = _registryProvider.GetRegistryValueOrDefault(
+                            var classificationRestoreValue = _registryProvider.GetRegistryValueOrDefault(
                                 "IntuneAdrClassificationRestoreCompleted", "0", RegistryBaseKey.LocalMachine);
-                            if (Convert.ToInt32(restoreValue2) > 0)
-                                _publisherTelemToPost.AdditionalProperties.Add("WIT40948-RestoreIntuneAdr", restoreValue2);
+                            if (Convert.ToInt32(classificationRestoreValue) > 0)
+                                _publisherTelemToPost.AdditionalProperties.Add("WIT40948-RestoreIntuneAdr", classificationRestoreValue);
                         }
                     }
                     catch (Exception ex)
@@ -189,7 +189,7 @@ namespace NorviNor
                         _logger?.LogException("while checking for RestoreIntuneAdr registry key to report telemetry", ex);
                     }
 
-                    // App registration reuse across tenants // WIT40418
+                    // App registration reuse across tenants
                     try
                     {
                         // Only tenants whose ShouldProcess() is true are counted, here and in the
