@@ -222,7 +222,7 @@ namespace BeldaVia
             else
             {
                 Logger.Write("MsiExec is already running (1618).", Logger.Severity.Warning);
-                return 1618;
+                return (int)ScriptRunnerExitCode.ERROR_INSTALL_ALREADY_RUNNING;
             }
         }
 

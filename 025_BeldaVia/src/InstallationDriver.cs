@@ -227,7 +227,7 @@ namespace BeldaVia
             {
                 Logger.Write("Aborting " + WorkModeDescription + " process due to running process",
                     Logger.Severity.Information);
-                return 1618; // 1618: Another installation is already in progress
+                return (int)ScriptRunnerExitCode.ERROR_INSTALL_ALREADY_RUNNING; // 1618: Another installation is already in progress
             }
 
             return InstallAfterKillingBlockingProcesses(appSettings, arg);
@@ -341,7 +341,7 @@ namespace BeldaVia
             else
             {
                 Logger.Write("MsiExec is already running (1618).", Logger.Severity.Warning);
-                exitCode = 1618;
+                exitCode = (int)ScriptRunnerExitCode.ERROR_INSTALL_ALREADY_RUNNING;
             }
 
             // On success, cleanup runs here before Install copies and prunes logs. Install repeats
