@@ -84,7 +84,7 @@ Public MustInherit Class SchedulingStrategy
             time As Date
             ) As Date
 
-        Dim dateTime As Date = Date.Now
+        Dim nthDay As Date = Date.Now
         Dim year As Integer
         Dim month As Integer
 
@@ -98,19 +98,19 @@ Public MustInherit Class SchedulingStrategy
             ' adding the weekday still leaves the previous month, a week is added. Example: when
             ' the 1st is a Wednesday, Monday gives the 6th.
             Dim firstSunday = startingDate.AddDays(-CInt(startingDate.DayOfWeek))
-            dateTime = firstSunday.AddDays(day)
+            nthDay = firstSunday.AddDays(day)
 
-            If dateTime.Month <> month Then
-                dateTime = dateTime.AddDays(7)
+            If nthDay.Month <> month Then
+                nthDay = nthDay.AddDays(7)
             End If
 
             ' FifthWeek can spill into the next month, so callers check the month.
-            dateTime = dateTime.AddDays(CInt(weekRank) * 7)
+            nthDay = nthDay.AddDays(CInt(weekRank) * 7)
         Catch ex As Exception
             Logger.Write($"StartingDate = {month}/{year} day = {day} of the {weekRank}", Logger.Severity.Errors)
         End Try
 
-        Return dateTime
+        Return nthDay
     End Function
 
     Public Shared Function RandomizeTime(currentHour As Date?) As Date?

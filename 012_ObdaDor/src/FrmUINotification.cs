@@ -666,10 +666,10 @@ namespace ObdaDor
         {
             // Empty entries are dropped, so "a.exe,,b.exe" gives two names. Entries are not
             // trimmed, so names must be listed without spaces around the commas.
-            string[] p = argument.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
+            string[] entries = argument.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
             List<string> processesNameList = new List<string>();
 
-            foreach (string value in p)
+            foreach (string value in entries)
             {
                 processesNameList.Add(value.ToLower(CultureInfo.InvariantCulture));
             }

@@ -319,14 +319,14 @@ namespace BeldaVia
             var normalizedVersionFromDisplayVersion = GetVersionFromString(versionFromDisplayVersion);
             uninstallKeyObject.DisplayVersion = versionFromDisplayVersion;
 
-            var version1 = Version.Parse(SanitizeVersionString(normalizedVersionFromDisplayVersion));
+            var displayVersionNumber = Version.Parse(SanitizeVersionString(normalizedVersionFromDisplayVersion));
 
             var versionFromDisplayName = uninstallKeyObject.DisplayName;
 
             var normalizedVersionFromDisplayName = GetVersionFromString(versionFromDisplayName);
             uninstallKeyObject.DisplayName = versionFromDisplayName;
 
-            Version version2 = Version.Parse(SanitizeVersionString(normalizedVersionFromDisplayName));
+            Version displayNameVersionNumber = Version.Parse(SanitizeVersionString(normalizedVersionFromDisplayName));
 
             if (string.IsNullOrEmpty(uninstallKeyObject.DisplayVersion))
             {
@@ -341,9 +341,9 @@ namespace BeldaVia
                 }
             }
 
-            Version version3 = Version.Parse(SanitizeVersionString(appVersion));
+            Version appVersionNumber = Version.Parse(SanitizeVersionString(appVersion));
 
-            if (version1.CompareTo(version3) >= 0 || version2.CompareTo(version3) >= 0)
+            if (displayVersionNumber.CompareTo(appVersionNumber) >= 0 || displayNameVersionNumber.CompareTo(appVersionNumber) >= 0)
             {
                 uninstallKeyList.Add(uninstallKeyObject);
             }

@@ -73,26 +73,26 @@ namespace TordeNia
     /// </summary>
     public List<string> GetProductListWithDeleteShortcutSupport()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange(vendor.GetProductListWithDeleteShortcutSupport());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithDeleteShortcutSupport());
+      return productNames;
     }
 
     public List<string> GetProductListWithManualDownload()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange(vendor.GetProductListWithManualDownload());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithManualDownload());
+      return productNames;
     }
 
     public List<string> GetProductListWithSelfUpdaterSupport()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange(vendor.GetProductListWithSelfUpdaterSupport());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithSelfUpdaterSupport());
+      return productNames;
     }
   }
 }

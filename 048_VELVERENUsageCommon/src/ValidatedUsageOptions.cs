@@ -166,7 +166,7 @@ namespace velveren.usage.common
         {
             // Header entries are skipped rather than rejected here, unlike ValidateHeaders, so old
             // configurations keep loading.
-            var aadditional = new List<KeyValuePair<string, string>>();
+            var additionalHeaders = new List<KeyValuePair<string, string>>();
             string? edgeApiKey = null;
 
             if ( headers != null )
@@ -199,7 +199,7 @@ namespace velveren.usage.common
                     {
                         // Host is not filtered here, unlike ValidateHeaders, so a Host entry is
                         // carried through as an extra header.
-                        aadditional.Add( new KeyValuePair<string, string>( key, pair.Value ?? string.Empty ) );
+                        additionalHeaders.Add( new KeyValuePair<string, string>( key, pair.Value ?? string.Empty ) );
                     }
                 }
             }
@@ -222,7 +222,7 @@ namespace velveren.usage.common
                 OfflineCooldown           = TimeSpan.Zero,
                 OfflineFailureThreshold   = int.MaxValue,
                 CaptureRecordId           = true,
-                AdditionalHeaders         = aadditional,
+                AdditionalHeaders         = additionalHeaders,
             };
         }
 
