@@ -25,8 +25,7 @@ namespace NorviNor
         {
             // Every firing takes the next synchronizer and the queue is never refilled, so once
             // all are handed out Dequeue throws InvalidOperationException.
-            TenantSynchronizer tenantSynchronizer = this._tenantSynchronizers.Dequeue();
-            return tenantSynchronizer;
+            return this._tenantSynchronizers.Dequeue();
         }
 
         public void ReturnJob(IJob job)

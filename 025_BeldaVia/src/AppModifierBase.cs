@@ -290,8 +290,7 @@ namespace BeldaVia
                 Logger.Write("Creating a PSADT notification displayer.", Logger.Severity.Information);
                 var settings = new AdtSessionSettings(arg, PsadtHelper.GetDeploymentType(WorkMode), PsadtInstallPhase.PreInstallation, null);
                 var psadtRunner = _powerShellScriptRunnerFactory.GetPsadtInstance(ScriptRunnerEnums.PsadtContentVersion.PsadtV4, settings);
-                var instance = _notificationDisplayerFactory.GetInstance(psadtRunner);
-                return instance;
+                return _notificationDisplayerFactory.GetInstance(psadtRunner);
             }
             else
             {
