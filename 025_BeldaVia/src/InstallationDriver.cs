@@ -277,8 +277,8 @@ namespace BeldaVia
                 return 32769;
             }
 
-            var exitCode2 = RunRecommendedPreScriptInstall(arg);
-            if (arg.RecommendedPreScriptAbortOnFail && exitCode2 != 0 && exitCode2 != 3010)
+            var recommendedPreScriptExitCode = RunRecommendedPreScriptInstall(arg);
+            if (arg.RecommendedPreScriptAbortOnFail && recommendedPreScriptExitCode != 0 && recommendedPreScriptExitCode != 3010)
             {
                 Logger.Write("Aborting " + WorkModeDescription + " process because the recommended prescript script has failed.",
                     Logger.Severity.Information);
@@ -287,18 +287,18 @@ namespace BeldaVia
 
             // A new installer is created for each run. It uses the same file launcher factory as
             // the scripts.
-            var exitCode3 = _installerFactory.CreateInstance(_fileLauncherFactory).Install(WorkMode, appSettings, arg, _isSystem, _isIntuneDeployment);
+            var installerExitCode = _installerFactory.CreateInstance(_fileLauncherFactory).Install(WorkMode, appSettings, arg, _isSystem, _isIntuneDeployment);
 
             // The steps from here on run whatever the installer returned, failure codes included.
             DeleteShortcuts(arg, appSettings.InstallationBehavior);
             DisableSelfUpdaters(arg);
             // Post steps run in a fixed order: required, recommended, then the post-command. Their
             // own results are ignored, and the installer's code is returned.
-            RunRequiredPostScriptInstall(arg, exitCode3);
-            RunRecommendedPostScriptInstall(arg, exitCode3);
-            RunPostScriptInstall(arg, exitCode3);
+            RunRequiredPostScriptInstall(arg, installerExitCode);
+            RunRecommendedPostScriptInstall(arg, installerExitCode);
+            RunPostScriptInstall(arg, installerExitCode);
 
-            return exitCode3;
+            return installerExitCode;
         }
 
         /// <summary>
