@@ -25,8 +25,8 @@ Public Class ConfigMgrSUPSyncLauncher
 
     Private Shared Function GetSyncBoxPath() As String
         'Get SMS Install Dir
-        Using installDir = Registry.LocalMachine
-            Using configMgrInstallSetup = installDir.OpenSubKey("SOFTWARE\Microsoft\SMS\Setup", False)
+        Using localMachine = Registry.LocalMachine
+            Using configMgrInstallSetup = localMachine.OpenSubKey("SOFTWARE\Microsoft\SMS\Setup", False)
                 If configMgrInstallSetup Is Nothing Then
                     Logger.Write($"{Resources.Err_RegKeyNotFound} HKLM\SOFTWARE\Microsoft\SMS\Setup", Logger.Severity.Errors)
                     ' An empty string means the key is missing; CreateSynFile treats it as not
