@@ -54,7 +54,7 @@ namespace TordeNia
     /// <summary>
     /// Returns the backing list itself, so adding or removing through it changes this object.
     /// </summary>
-    public IList<Vendor> Vendors => (IList<Vendor>) this._allVendorList;
+    public IList<Vendor> Vendors => this._allVendorList;
 
     /// <summary>
     /// Adds up the per-vendor counts. An empty vendor list gives 0.
@@ -73,26 +73,26 @@ namespace TordeNia
     /// </summary>
     public List<string> GetProductListWithDeleteShortcutSupport()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithDeleteShortcutSupport());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithDeleteShortcutSupport());
+      return productNames;
     }
 
     public List<string> GetProductListWithManualDownload()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithManualDownload());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithManualDownload());
+      return productNames;
     }
 
     public List<string> GetProductListWithSelfUpdaterSupport()
     {
-      List<string> stringList = new List<string>();
+      List<string> productNames = new List<string>();
       foreach (Vendor vendor in Vendors)
-        stringList.AddRange((IEnumerable<string>) vendor.GetProductListWithSelfUpdaterSupport());
-      return stringList;
+        productNames.AddRange(vendor.GetProductListWithSelfUpdaterSupport());
+      return productNames;
     }
   }
 }
