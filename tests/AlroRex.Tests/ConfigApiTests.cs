@@ -264,7 +264,7 @@ namespace AlroRex.Tests
             {
                 await WithWsusStandIn(published, async (_, http) =>
                 {
-                    // The settings programs reach WSUS through the Config API, as 010 registers them.
+                    // The settings programs reach WSUS through the Config API, as SelviNo registers them.
                     var client = new WsusClient(http, TestRegistry, Loggers);
                     var wsus = new WsusService(new ApiWsusRepository(client), new EventAggregator());
 

@@ -12,7 +12,7 @@ using ReturnCode = Microsoft.UpdateServices.Administration.ReturnCode;
 
 namespace AlroRex.Tests
 {
-    // Rules of 028_TordeNia, 024_TallaLin and 015_TorriLor that the publishing jobs rest on.
+    // Rules of TordeNia, TallaLin and TorriLor that the publishing jobs rest on.
     public class CoreModelRulesTests
     {
         private static SoftwareDistributionPackage ExePackage(params (int code, InstallationResult result, bool reboot)[] codes)

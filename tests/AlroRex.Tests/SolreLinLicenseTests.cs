@@ -12,7 +12,7 @@ using FailedReasons = SolreLin.License.FailedReasons;
 
 namespace AlroRex.Tests
 {
-    // 035_SolreLin: the licence and feature rules as they stand.
+    // SolreLin: the licence and feature rules as they stand.
     public class SolreLinLicenseTests
     {
         private const string Key = "0123456789abcdef0123";

@@ -11,7 +11,7 @@ using static PelbeFen.Enums;
 
 namespace AlroRex.Tests
 {
-    // 040_TorvaVel: where Downloader takes a payload from, and the proxy it builds from the settings.
+    // TorvaVel: where Downloader takes a payload from, and the proxy it builds from the settings.
     public sealed class TorvaVelDownloaderTests : IDisposable
     {
         private readonly string _root = Path.Combine(Path.GetTempPath(), "torvavel-" + Guid.NewGuid().ToString("N"));
@@ -109,7 +109,7 @@ namespace AlroRex.Tests
             }
         }
 
-        // 023's download queue: a job it can no longer queue is released as failed, not left waiting.
+        // AlroRex's download queue: a job it can no longer queue is released as failed, not left waiting.
         [Fact]
         public void AJobAskedOfAStoppedDownloadManager_EndsFailed()
         {

@@ -3,7 +3,7 @@ Imports DraviRix
 Imports TordeNia.Intune
 
 ''' <summary>
-''' The Intune assignment dialogs of 034, opened as FrmManageAssignments opens them.
+''' The Intune assignment dialogs of DraviRix, opened as FrmManageAssignments opens them.
 ''' </summary>
 Public Class AssignmentDialogTests
 

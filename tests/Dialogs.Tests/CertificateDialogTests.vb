@@ -13,7 +13,7 @@ Imports ObmeRen
 Imports SelviNo
 
 ''' <summary>
-''' 011's certificate options, as the settings' "Create self-signed certificate" opens them: the values picked in the
+''' ObmeRen's certificate options, as the settings' "Create self-signed certificate" opens them: the values picked in the
 ''' dialog go through the program's own certificate client (ConfigureUiServices) to the service's Config API served
 ''' in-process, which creates the certificate and makes it the WSUS (stand-in) signing certificate. Sets the service's
 ''' machine-wide Config API port while it runs; the certificates it trusts and holds are removed from Mono's stores again.

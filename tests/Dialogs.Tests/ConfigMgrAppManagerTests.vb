@@ -13,7 +13,7 @@ Imports ObmeRen
 Imports velveren.Logger
 
 ''' <summary>
-''' The ConfigMgr Application Manager (011 FrmSccmAppManager) over the program's ConfigMgrService and SMS Provider
+''' The ConfigMgr Application Manager (ObmeRen FrmSccmAppManager) over the program's ConfigMgrService and SMS Provider
 ''' repository, the category selector that the factories create and the SMS Provider connection's role import, against
 ''' the ConfigMgr stand-in of stubs/ (the SMS Provider setting names its server).
 ''' </summary>

@@ -12,7 +12,7 @@ Imports ObmeRen
 Imports TordeNia.Intune
 
 ''' <summary>
-''' The Intune Application Manager (011 FrmAppManager), created as the settings' Intune App Manager button creates it,
+''' The Intune Application Manager (ObmeRen FrmAppManager), created as the settings' Intune App Manager button creates it,
 ''' over a listener on this machine that stands in for Graph (the tenant's app-only sign-in is taken as done), and the
 ''' assignment dialogs it opens.
 ''' </summary>

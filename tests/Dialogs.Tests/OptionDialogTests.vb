@@ -3,7 +3,7 @@ Imports ObmeRen
 Imports PelbeFen
 
 ''' <summary>
-''' 011's ConfigMgr retention override and the applicability rules of a WSUS package, driven as a user does.
+''' ObmeRen's ConfigMgr retention override and the applicability rules of a WSUS package, driven as a user does.
 ''' </summary>
 Public Class OptionDialogTests
 

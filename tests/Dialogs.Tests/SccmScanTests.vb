@@ -8,7 +8,7 @@ Imports ObnoVio
 Imports TordeNia
 
 ''' <summary>
-''' "Scan SCCM Database for Supported Products" (026) and the site-database queries it runs through TorvaDex.SqlHelper.
+''' "Scan SCCM Database for Supported Products" (ObnoVio) and the site-database queries it runs through TorvaDex.SqlHelper.
 ''' No SQL Server can be had here: the queries' text and parameters are checked, and an unreachable server is
 ''' reported by the dialog.
 ''' </summary>

@@ -7,7 +7,7 @@ Imports ObmeRen
 Imports TordeNia
 
 ''' <summary>
-''' The dialogs the WSUS options open — "Modify published updates" (011 FrmUpdatesModificationWizard) and "Show WSUS
+''' The dialogs the WSUS options open — "Modify published updates" (ObmeRen FrmUpdatesModificationWizard) and "Show WSUS
 ''' Unreferenced Folders" — over the program's WSUS service and SDK repository, against the WSUS stand-in of stubs/ in a
 ''' folder of its own.
 ''' </summary>

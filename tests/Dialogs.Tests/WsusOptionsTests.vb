@@ -14,7 +14,7 @@ Imports SelviNo
 Imports TordeNia
 
 ''' <summary>
-''' 011's WSUS options, created as the settings' "WSUS Options" button creates them (the program's dialog factory over
+''' ObmeRen's WSUS options, created as the settings' "WSUS Options" button creates them (the program's dialog factory over
 ''' its own Config API clients, ConfigureUiServices), against the service's Config API served in-process over the WSUS
 ''' stand-in of stubs/ in a folder of its own; from them the published-updates wizard and Unreferenced Folders open, and
 ''' the site server's WSUS configuration manager component restarts (the SMS Provider setting names this machine, which
@@ -66,7 +66,7 @@ Public Class WsusOptionsTests
         Dim opened As New List(Of String)
         Using New InProcessConfigApi(services)
             ' Not disposed: as in the program, the host outlives the dialogs. The dialog factory is registered as
-            ' RegisterFormServices registers it; that also registers 017's WPF views, which Mono can't load.
+            ' RegisterFormServices registers it; that also registers CalteVan's WPF views, which Mono can't load.
             Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
                 Sub(context, s)
                     DependencyInjectionConfig.ConfigureUiServices(s)

@@ -97,7 +97,7 @@ namespace TalroTia.Tests
         private static readonly bool UnderMono = Type.GetType("Mono.Runtime") != null;
 
         /// <summary>
-        /// The program's host (CreateHostBuilder). Mono can't compile 017's RegisterWpfViews, which names the WPF views:
+        /// The program's host (CreateHostBuilder). Mono can't compile CalteVan's RegisterWpfViews, which names the WPF views:
         /// under Mono its registrations are made from its IL (its calls of AddSingleton and AddTransient), and a type whose
         /// constructors Mono can't load (it names a WPF type) is registered as a factory, so that its dependents are checked.
         /// </summary>

@@ -12,7 +12,7 @@ using InstallationBehavior = evlaDex.Shared.Enums.ScriptRunnerEnums.Installation
 namespace VelbeMex.Tests
 {
     /// <summary>
-    /// The rules the ConfigMgr dialogs of 030 rest on: the user experience combinations, the database
+    /// The rules the ConfigMgr dialogs of VelbeMex rest on: the user experience combinations, the database
     /// scan's connection checks, and the scan rows over the core's managed applications.
     /// </summary>
     public class WrapperRulesTests
