@@ -52,6 +52,11 @@ Public Class DailyScheduleStragety
             OriginalSyncDate.Value.AddDays(1),
             lastSyncDate.AddDays(1))
 
+        ' Steps past any days missed since the last sync.
+        While nextDate.Value <= lastSyncDate
+            nextDate = nextDate.Value.AddDays(1)
+        End While
+
         _originalSyncDate = nextDate
 
         ' Randomize Time
