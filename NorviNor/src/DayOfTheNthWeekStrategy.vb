@@ -48,7 +48,11 @@ Public Class DayOfTheNthWeekStrategy
             settings As AlroRex.Settings.CoreSettings) As Date? Implements ISchedulingStrategy.GetNextSyncDate
 
         ' Midnight on the first of the following month makes GetFirstSyncDate search that month.
-        Dim firstOfTheMonth As New Date(lastSyncDate.Year, lastSyncDate.Month, 1)
+        Dim baseDate As Date = lastSyncDate
+        If settings.AddOffsetDay Then
+            baseDate = lastSyncDate.AddDays(-settings.OffsetDay)
+        End If
+        Dim firstOfTheMonth As New Date(baseDate.Year, baseDate.Month, 1)
         Dim nextMonth As Date = firstOfTheMonth.AddMonths(1)
         Return GetFirstSyncDate(nextMonth, settings)
     End Function
