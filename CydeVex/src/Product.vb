@@ -208,7 +208,7 @@ Public Class Product
         If (sourceOptions.InheritUserInteraction) Then
             Me.RightClickOptions.ConfigMgrAllowUserInteraction =
                 Me.ResolveUserInteraction(sourceOptions.ConfigMgrAllowUserInteraction,
-                                             sourceOptions.ConfigMgrAppLogonRequirement)
+                                             sourceOptions.AppInstallBehavior)
         End If
         If (sourceOptions.InheritRestartBehavior) Then
             Me.RightClickOptions.ConfigMgrAppRestartBehavior = sourceOptions.ConfigMgrAppRestartBehavior
