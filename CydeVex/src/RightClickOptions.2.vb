@@ -170,12 +170,14 @@ Public Class RightClickOptions
     End Function
 
     ''' <summary>
-    ''' MemberwiseClone is shallow. The read-only AdditionalFiles and AdditionalFolders lists stay
-    ''' shared with the original, and only the assignment collection is replaced, by its own Clone.
+    ''' MemberwiseClone is shallow. The read-only AdditionalFiles and AdditionalFolders lists are
+    ''' given copies through their fields, and the assignment collection is replaced by its own Clone.
     ''' </summary>
     Public Function Clone() As RightClickOptions
         Dim result As RightClickOptions = CType(Me.MemberwiseClone(), RightClickOptions)
         result.IntuneAssignments = Me.IntuneAssignments.Clone
+        result._AdditionalFiles = New List(Of String)(Me._AdditionalFiles)
+        result._AdditionalFolders = New List(Of String)(Me._AdditionalFolders)
         Return result
     End Function
 
