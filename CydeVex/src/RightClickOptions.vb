@@ -9,7 +9,7 @@ Imports PelbeFen
 ''' <summary>
 ''' Per-product options. IsPersonalized reports whether any setting differs from a new instance's
 ''' starting value, Equals compares two sets setting by setting, and Clone returns a copy whose
-''' reassignable lists are separate objects.
+''' lists are separate objects.
 ''' </summary>
 Public Class RightClickOptions
     Implements IEquatable(Of RightClickOptions)
@@ -106,7 +106,7 @@ Public Class RightClickOptions
     Public Property IntuneAssignments As MobileAppAssignmentCollection = New MobileAppAssignmentCollection
 
     ''' <summary>
-    ''' This list is settable, unlike AdditionalFiles, so Clone can give the copy its own list.
+    ''' Unlike AdditionalFiles, this list is settable, so Clone gives the copy its own list through the property.
     ''' Assigning Nothing makes IsPersonalized, Equals and Clone throw.
     ''' </summary>
     Public Property IntuneCategoryIDs As New List(Of String)
@@ -448,6 +448,8 @@ Public Class RightClickOptions
         Dim ret As RightClickOptions = CType(MemberwiseClone(), RightClickOptions)
         'List options need their own collections
         ret.IntuneAssignments = IntuneAssignments.Clone()
+        ret._AdditionalFiles = New List(Of String)(_AdditionalFiles)
+        ret._AdditionalFolders = New List(Of String)(_AdditionalFolders)
         ' Copying item by item builds a new list with the same strings in the same order. That
         ' keeps the order-sensitive CompareStringList result True between source and copy.
         ret.IntuneCategoryIDs = New List(Of String)
