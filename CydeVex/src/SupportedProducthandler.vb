@@ -121,7 +121,7 @@ Public Class SupportedProductHandler
               Case "Capability"
                 tempCapability = Product.Capabilities.Update
                 ' TryParse is case-sensitive, and comma-separated names are OR-ed into one value.
-                [Enum].TryParse(element.Value, tempCapability)
+                If Not [Enum].TryParse(element.Value, tempCapability) Then tempCapability = Product.Capabilities.Update
                 result.Capability = tempCapability
               Case "SQLSearchVersionInclude"
                 result.SqlSearchVersionInclude = element.Value
