@@ -21,9 +21,9 @@ Public Class InstallableAppSettings
             For Each node As XNode In xmlDoc.Root.Nodes
                 If node.NodeType = Xml.XmlNodeType.Element Then
                     Dim element As XElement = TryCast(node, XElement)
-                    ' Only elements with content are read. Unknown names are ignored and leave the
-                    ' defaults in place.
-                    If element IsNot Nothing AndAlso Not element.IsEmpty Then
+                    ' Only elements with content are read, except the UseUninstallString flag. Unknown
+                    ' names are ignored and leave the defaults in place.
+                    If element IsNot Nothing AndAlso (Not element.IsEmpty OrElse element.Name = "UseUninstallString") Then
                         Select Case element.Name
                             Case "VendorName"
                                 Me.VendorName = element.Value
@@ -123,7 +123,10 @@ Public Class InstallableAppSettings
         Dim oldArg As String = _mainFileArg & InstallableAppSettings.GetMainFile(Me.CommandLine)
         Dim newArg As String = _mainFileArg & newMainFile
         Dim index As Integer = Me.CommandLine.ToLower.IndexOf(oldArg.ToLower)
-        If index = 0 Then
+        If index < 0 Then
+            ' No main-file argument yet, so it is added as a new parameter.
+            Me.CommandLine = If(String.IsNullOrEmpty(Me.CommandLine), newArg, Me.CommandLine & "ÿ" & newArg)
+        ElseIf index = 0 Then
             Me.CommandLine = Me.CommandLine.Substring(oldArg.Length)
             Me.CommandLine = newArg & Me.CommandLine
         Else
