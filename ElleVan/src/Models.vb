@@ -126,7 +126,8 @@ Public Structure SmsSecuredCategory
     End Function
 
     Public Function CompareTo(other As SmsSecuredCategory) As Integer Implements IComparable(Of SmsSecuredCategory).CompareTo
-        Return CategoryName.CompareTo(other.CategoryName) + CategoryId.CompareTo(other.CategoryId)
+        Dim result As Integer = CategoryName.CompareTo(other.CategoryName)
+        Return If(result <> 0, result, CategoryId.CompareTo(other.CategoryId))
     End Function
 End Structure
 
