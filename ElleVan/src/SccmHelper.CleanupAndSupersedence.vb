@@ -121,7 +121,7 @@ Partial Public Class SccmHelper
 
         ' Only the old application's first deployment type is targeted. An application with no
         ' deployment types throws here.
-        Dim expression As New Expressions.DeploymentTypeIntentExpression(newAppObject.Id.Scope,
+        Dim expression As New Expressions.DeploymentTypeIntentExpression(oldAppObject.Id.Scope,
                                                                          oldAppObject.Id.Name, 0,
                                                                          oldAppObject.DeploymentTypes(0).Id.Scope,
                                                                          oldAppObject.DeploymentTypes(0).Name, 0,
