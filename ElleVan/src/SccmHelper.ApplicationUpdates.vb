@@ -113,7 +113,7 @@ Partial Public Class SccmHelper
 
         ' ReleaseDate is a string that GetRetainedAppInfo later reads back with DateTime.Parse, so
         ' its format must stay parseable.
-        sccmApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd hh:mm:ss}"
+        sccmApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd HH:mm:ss}"
         sccmApplication.DeploymentTypes.Clear()
         sccmApplication.DeploymentTypes.Add(newDeploymentType)
 
@@ -238,7 +238,7 @@ Partial Public Class SccmHelper
         'Carry forward any custom requirements defined by a user
         CopyNonOsRequirements(oldDeploymentType, newDeploymentType, False)
 
-        sccmApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd hh:mm:ss}"
+        sccmApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd HH:mm:ss}"
         sccmApplication.DeploymentTypes.Clear()
         sccmApplication.DeploymentTypes.Add(newDeploymentType)
 
@@ -300,7 +300,7 @@ Partial Public Class SccmHelper
         Dim copyContent = CType(orginalContent.Copy, Content)
         copyContent.Location = copyContentPath
 
-        copyOfApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd hh:mm:ss}"
+        copyOfApplication.ReleaseDate = $"{Date.Now:yyyy-MM-dd HH:mm:ss}"
         Dim scriptInstaller As ScriptInstaller = CType(copyOfApplication.DeploymentTypes.Item(0).Installer, ScriptInstaller)
 
         scriptInstaller.Contents.Clear()
@@ -335,8 +335,8 @@ Partial Public Class SccmHelper
     End Function
 
     ''' <summary>
-    ''' The loop is inside one Try, so the first failing app stops the remaining ones, and the error
-    ''' is only logged.
+    ''' UpdateAppDependencyReference logs its own errors, so a failing app does not stop the
+    ''' remaining ones, and the errors are only logged.
     ''' </summary>
     Private Sub UpdateDependencies(dependentAppList As List(Of String), oldDTID As ObjectId, newDTID As ObjectId)
         Try
