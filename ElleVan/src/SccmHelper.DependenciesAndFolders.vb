@@ -21,32 +21,34 @@ Partial Public Class SccmHelper
             Dim newApp = GetApplicationFromCIID(appCIID)
             Dim modelApp As Application = newApp.InnerAppManObject
 
-            Dim newDTs As New List(Of Rules.DeploymentTypeRule)
+            ' Every deployment type's dependency rules are rewritten. An application with no
+            ' deployment types has nothing to rewrite.
+            For Each appDT As DeploymentType In modelApp.DeploymentTypes
+                Dim newDTs As New List(Of Rules.DeploymentTypeRule)
 
-            ' Only the first deployment type's dependency rules are rewritten. An application with
-            ' no deployment types throws here, and the error is logged below.
-            For Each DTdep As Rules.DeploymentTypeRule In modelApp.DeploymentTypes.Item(0).Dependencies
-                Dim expression As Expressions.DeploymentTypeExpression = DTdep.Expression
-                For Each intent As Expressions.DeploymentTypeIntentExpression In expression.Operands
+                For Each DTdep As Rules.DeploymentTypeRule In appDT.Dependencies
+                    Dim expression As Expressions.DeploymentTypeExpression = DTdep.Expression
+                    For Each intent As Expressions.DeploymentTypeIntentExpression In expression.Operands
 
-                    ' The scope match ignores case, while the logical name match is
-                    ' case-sensitive.
-                    If String.Compare(intent.DeploymentTypeAuthoringScopeId, oldDTID.Scope, True) = 0 AndAlso
-                       String.Compare(intent.DeploymentTypeLogicalName, oldDTID.Name) = 0 Then
+                        ' The scope match ignores case, while the logical name match is
+                        ' case-sensitive.
+                        If String.Compare(intent.DeploymentTypeAuthoringScopeId, oldDTID.Scope, True) = 0 AndAlso
+                           String.Compare(intent.DeploymentTypeLogicalName, oldDTID.Name) = 0 Then
 
-                        intent.DeploymentTypeAuthoringScopeId = newDTID.Scope
-                        intent.DeploymentTypeLogicalName = newDTID.Name
+                            intent.DeploymentTypeAuthoringScopeId = newDTID.Scope
+                            intent.DeploymentTypeLogicalName = newDTID.Name
 
-                    End If
+                        End If
+                    Next
+                    ' Every rule is kept, changed or not. The list holds the same rule objects, so the
+                    ' edits above carry over when the rules are re-added in their original order.
+                    newDTs.Add(DTdep)
                 Next
-                ' Every rule is kept, changed or not. The list holds the same rule objects, so the
-                ' edits above carry over when the rules are re-added in their original order.
-                newDTs.Add(DTdep)
-            Next
 
-            modelApp.DeploymentTypes.Item(0).Dependencies.Clear()
-            For Each newDT As Rules.DeploymentTypeRule In newDTs
-                modelApp.DeploymentTypes.Item(0).Dependencies.Add(newDT)
+                appDT.Dependencies.Clear()
+                For Each newDT As Rules.DeploymentTypeRule In newDTs
+                    appDT.Dependencies.Add(newDT)
+                Next
             Next
 
             newApp.InnerAppManObject = modelApp
@@ -265,7 +267,8 @@ Partial Public Class SccmHelper
     Private Function GetConsoleFolderId(folderPath As String) As Integer
         Try
             Logger.Write($"Getting console folder ID for {folderPath}")
-            If folderPath.StartsWith("applications", StringComparison.InvariantCultureIgnoreCase) Then
+            If folderPath.Equals("applications", StringComparison.InvariantCultureIgnoreCase) OrElse
+               folderPath.StartsWith("applications\", StringComparison.InvariantCultureIgnoreCase) Then
                 folderPath = folderPath.Substring("applications".Length)
             End If
             ' Empty entries are dropped, so leading, trailing or doubled backslashes are ignored.
@@ -275,8 +278,9 @@ Partial Public Class SccmHelper
             Dim parentNodeId = 0
             For Each folderName In folderArray
                 ' Each segment is looked up under the ID of the segment before it. A failed
-                ' segment yields 0, so the next segment is then resolved from the root.
+                ' segment yields 0, and then 0 is returned without resolving further segments.
                 parentNodeId = GetConsoleFolderId(folderName, parentNodeId)
+                If parentNodeId = 0 Then Return 0
             Next
 
             Return parentNodeId
