@@ -241,6 +241,7 @@ Logger.Write(String.Format("Unable to identify SMSProviderLocation matching {0} 
 					   SmsProviderMachineName,
 					   Me.ServerName),
 					   Logger.Severity.Errors)
+swbemServicesObj = Nothing
 ' selectedProvider is the loop variable itself, so after Exit For it still holds
 ' the provider that connected, which is needed for SiteCode below.
 For Each selectedProvider In results.Where(Function(smsProv) smsProv.ProviderForLocalSite)
@@ -286,9 +287,9 @@ With app
 ' Install from a task sequence is enabled only when it is allowed and the app
 ' installs for the system.
 .AutoInstall = smsApp.AllowAppTaskSequence AndAlso smsApp.InstallationBehavior = InstallationBehavior.InstallForSystem
-' hh is the 12-hour clock with no AM/PM marker, so 14:05 local time is written as
-' 02:05:00.
-.ReleaseDate = String.Format("{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now)
+' HH is the 24-hour clock, so 14:05 local time is written as
+' 14:05:00.
+.ReleaseDate = String.Format("{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now)
 ' The description is ADMIN_COMMENT followed by the running assembly's four-part
 ' version.
 .Description = $"{ADMIN_COMMENT} {My.Application.Info.Version.ToString}"
