@@ -227,7 +227,7 @@ Public Class Security
             Dim removeFileSystemAccessRules As Boolean = False
             ' Rules are compared by SID, so no account-name translation is needed.
             For Each rule As FileSystemAccessRule In dirSec.GetAccessRules(True, False, GetType(SecurityIdentifier))
-                If rule.IdentityReference = users Then
+                If rule.IdentityReference = users AndAlso rule.AccessControlType = AccessControlType.Allow Then
                     Write("Identified an over permissioned FileSystem Access Rule - Removing Allow rule for BUILTIN\Users", Severity.Information)
                     ' Remove allow rule
                     dirSec.RemoveAccessRule(rule)
@@ -257,6 +257,7 @@ Public Class Security
                 registryProvider.SetRegistryValue(valueName, defaultValue)
             Catch ex As Exception
                 WriteException("while rotating encryption keys", ex, Severity.WARNING)
+                Throw
             End Try
         End If
 
