@@ -23,7 +23,7 @@ Friend Class FileSizeComparer
 
         ' The branches differ only in which row feeds xV, so swapping the operands reverses the
         ' result.
-        If _sortOrder = SortOrder.Descending Then
+        If _sortOrder = SortOrder.Ascending Then
             xV = row1.Field(Of Microsoft.UpdateServices.Administration.SoftwareDistributionPackage)("SdpObj").InstallableItems(0).OriginalSourceFile.Size
             yV = row2.Field(Of Microsoft.UpdateServices.Administration.SoftwareDistributionPackage)("SdpObj").InstallableItems(0).OriginalSourceFile.Size
         Else
