@@ -28,11 +28,11 @@ Public Class FrmAppRetentionSettings
         ' Checkbox for enable/disable app retention
         Me.ChkBxEnableAppRetention.Checked = (enableAppRetention.HasValue AndAlso enableAppRetention.Value)
         ' Number of applications to retain (keep)
-        Me.NupRetainCMApps.Value = If(enableAppRetention.HasValue, Math.Min(10, Math.Max(0, retentionRange.Value)), 0)
+        Me.NupRetainCMApps.Value = If(enableAppRetention.HasValue, Math.Min(10, Math.Max(0, retentionRange.GetValueOrDefault())), 0)
         ' Remove administrative categories from retained applications
         Me.ChkBxClearAdminCategories.Checked = (deleteRetainedAppCategories.HasValue AndAlso deleteRetainedAppCategories.Value)
         ' Delete apps even if they have a deployment
-        Me.ChkBxDeleteAppDeployments.Checked = (enableAppRetention.HasValue AndAlso deleteDeployments.Value)
+        Me.ChkBxDeleteAppDeployments.Checked = (enableAppRetention.HasValue AndAlso deleteDeployments.GetValueOrDefault())
     End Sub
 
     Public ReadOnly Property ApplicationUpdateMode As Enums.UpdateMode
