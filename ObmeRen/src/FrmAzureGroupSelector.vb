@@ -123,13 +123,13 @@ Public Class FrmAzureGroupSelector
     Public ReadOnly Property SelectedGroups As List(Of AzureGroup)
         Get
             Dim groups As New List(Of AzureGroup)
-            For Each row As DataGridViewRow In DgvAzureGroups.Rows
-                ' Only rows the current filter leaves in the grid are read, so a checked group
-                ' hidden by the filter is not returned.
-                If CType(row.Cells("Selected").Value, Boolean) Then
+            For Each row As DataRow In _groupTable.Rows
+                ' Every loaded row is read, so a checked group hidden by the filter is still
+                ' returned.
+                If CType(row("Selected"), Boolean) Then
                     groups.Add(New AzureGroup() With {
-                        .id = row.Cells("GroupId").Value.ToString(),
-                        .displayName = CType(row.Cells("GroupName").Value, String)
+                        .id = row("GroupId").ToString(),
+                        .displayName = CType(row("GroupName"), String)
                     })
                 End If
             Next
