@@ -180,7 +180,11 @@ Public Class FrmBaseInstallOptions
         Get
             ' Each read runs a connection check and a deployment-package query. ValidateData reads
             ' this twice, so every keystroke in the source box queries ConfigMgr.
-            Return IsUncPath(txtBxPackageSourceFolder.Text) AndAlso Not GetConflictingSourcePaths(txtBxPackageSourceFolder.Text).Any()
+            Try
+                Return IsUncPath(txtBxPackageSourceFolder.Text) AndAlso Not GetConflictingSourcePaths(txtBxPackageSourceFolder.Text).Any()
+            Catch
+                Return False
+            End Try
         End Get
     End Property
 
@@ -304,8 +308,8 @@ Public Class FrmBaseInstallOptions
     Private Function GetConflictingSourcePaths(selectedFolder As String) As List(Of SmsSoftwareUpdatesPackage)
 
         Dim conflictingSoftwareUpdatesPackageList = New List(Of SmsSoftwareUpdatesPackage)
-        ' An empty path or a failed connection returns an empty list. Any query failure below does
-        ' the same, so callers see "no conflicts" in all these cases.
+        ' An empty path or a failed connection returns an empty list, so callers see "no conflicts"
+        ' in both these cases. Any query failure below is logged and passed on to the caller.
         If String.IsNullOrWhiteSpace(selectedFolder) OrElse CanConnect() = False Then
             Return conflictingSoftwareUpdatesPackageList
         End If
@@ -313,7 +317,9 @@ Public Class FrmBaseInstallOptions
             ' The folder is URI-escaped before the query, and the async call is waited on, which
             ' blocks the UI thread until it finishes.
             conflictingSoftwareUpdatesPackageList = _configMgrService.GetConflictingDeploymentPackagesAsync(Uri.EscapeUriString(selectedFolder)).GetAwaiter.GetResult
-        Catch
+        Catch ex As Exception
+            Logger.WriteException("while querying conflicting deployment packages", ex, Logger.Severity.Errors, "", False)
+            Throw
         End Try
         Return conflictingSoftwareUpdatesPackageList
     End Function
