@@ -103,7 +103,9 @@ Public Class FrmConflictingProcessGlobalSettings
 			Try
 				If File.Exists(CompanyLogoPath) Then
 					Using stream = New FileStream(CompanyLogoPath, FileMode.Open, FileAccess.Read)
-						PctBxCompanyLogo.Image = Image.FromStream(stream)
+						Using loadedImage = Image.FromStream(stream)
+							PctBxCompanyLogo.Image = New Bitmap(loadedImage)
+						End Using
 					End Using
 				End If
 			Catch
@@ -528,12 +530,13 @@ Public Class FrmConflictingProcessGlobalSettings
 	End Sub
 
 	Private Sub BtnAddRemoveLanguage_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnAddRemoveLanguage.Click
-		Dim frmLanguages As New FrmConflictingProcessLanguages(SelectedLanguages, DefaultLanguage)
-		If frmLanguages.ShowDialog() = DialogResult.OK Then
-			DefaultLanguage = frmLanguages.SelectedDefaultLanguage
-			UpdateSelectedLanguages(frmLanguages.SelectedLanguages)
-			ValidateUserInputs()
-		End If
+		Using frmLanguages As New FrmConflictingProcessLanguages(SelectedLanguages, DefaultLanguage)
+			If frmLanguages.ShowDialog() = DialogResult.OK Then
+				DefaultLanguage = frmLanguages.SelectedDefaultLanguage
+				UpdateSelectedLanguages(frmLanguages.SelectedLanguages)
+				ValidateUserInputs()
+			End If
+		End Using
 	End Sub
 
 	Private Sub BtnResetToDefault_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnResetToDefault.Click
