@@ -129,6 +129,8 @@ Public Class FrmConflictingProcessLanguages
     Private Sub UpdateDefaultLanguage()
         CmbBxDefaultLanguage.Items.Clear()
 
+        Dim defaultLanguage As LocalizedNotificationSettings = SelectedDefaultLanguage
+
         ' Add all selected languages to combobox
         For Each row As DataRow In _selectedLanguageTable.Rows
 
@@ -139,9 +141,9 @@ Public Class FrmConflictingProcessLanguages
             lang.IsDefault = False
             CmbBxDefaultLanguage.Items.Add(lang)
 
-            ' The default is found by full culture name, so "de-AT" does not match a default of
-            ' "de".
-            If lang.Culture.Name = SelectedDefaultLanguage.Culture.Name Then
+            ' The default is found by full culture name, or else by the first language with the
+            ' same two-letter name, so "de-AT" matches a default of "de".
+            If lang.Culture.Name = defaultLanguage.Culture.Name OrElse (CmbBxDefaultLanguage.SelectedIndex = -1 AndAlso lang.Culture.TwoLetterISOLanguageName = defaultLanguage.Culture.TwoLetterISOLanguageName) Then
                 CmbBxDefaultLanguage.SelectedItem = lang
             End If
 
