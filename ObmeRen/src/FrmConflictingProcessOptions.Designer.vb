@@ -173,7 +173,7 @@ Partial Class FrmConflictingProcessOptions
         Me.NupNotificationTimeOut.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.NupNotificationTimeOut.Location = New System.Drawing.Point(93, 19)
         Me.NupNotificationTimeOut.Maximum = New Decimal(New Integer() {5, 0, 0, 0})
-        Me.NupNotificationTimeOut.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
+        Me.NupNotificationTimeOut.Minimum = New Decimal(New Integer() {1, 0, 0, 0})
         Me.NupNotificationTimeOut.Name = "NupNotificationTimeOut"
         Me.NupNotificationTimeOut.Size = New System.Drawing.Size(58, 20)
         Me.NupNotificationTimeOut.TabIndex = 2
