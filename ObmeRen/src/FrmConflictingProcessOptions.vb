@@ -72,9 +72,10 @@ Public Class FrmConflictingProcessOptions
     ''' </summary>
     Private Property EnableProcessListCustomization As Boolean = False
     ''' <summary>
-    ''' Starts empty. It is filled from a file the first time a settings button needs it.
+    ''' Starts empty. It is filled from a file the first time the default settings button needs it.
     ''' </summary>
     Public ReadOnly Property LocalizedStrings As LocalizedNotificationSettingsCollection = New LocalizedNotificationSettingsCollection
+    Private ReadOnly _tenantLocalizedStrings As LocalizedNotificationSettingsCollection = New LocalizedNotificationSettingsCollection
     Public Property OrganizationName As String
     Private ReadOnly Property Policy As BlockingProcessMgmtPolicy
         Get
@@ -250,6 +251,8 @@ Public Class FrmConflictingProcessOptions
         GrpBxNotifyTimeoutConfig.Enabled = RdBtnNotifyUser.Checked
         ' The button is enabled for every policy except None, and only when customization is on.
         BtnManageProcessList.Enabled = EnableProcessListCustomization AndAlso Not RdBtnNone.Checked
+        NupDeferXTimes.Enabled = RdBtnNotifyUser.Checked AndAlso RdBtnDeferInstallationUpTo.Checked AndAlso RdBtnAllowUserToDeferInstallation.Checked
+        NupDeferUntil.Enabled = RdBtnNotifyUser.Checked AndAlso RdBtnDeferInstallationUntil.Checked AndAlso RdBtnAllowUserToDeferInstallation.Checked
 
         ' The timeout control sits in GrpBxNotifyTimeoutConfig, which is disabled unless
         ' NotifyUser is selected. So the control stays unusable then, even though this line omits
@@ -331,17 +334,18 @@ Public Class FrmConflictingProcessOptions
             defaultProcessList = _defaultKillProcessList
         End If
 
-        Dim manageProcessList As New FrmManageProcessList(currentProcessList, defaultProcessList)
-        ' Changes are written back only on OK. UpdateUI then checks again whether OK may be
-        ' enabled.
-        If manageProcessList.ShowDialog = DialogResult.OK Then
-            If RdBtnSkipInstallation.Checked Then
-                CustomizedSkipProcessList = manageProcessList.CustomizedProcessList
-            ElseIf RdBtnKillProcesses.Checked OrElse RdBtnNotifyUser.Checked Then
-                CustomizedKillProcessList = manageProcessList.CustomizedProcessList
+        Using manageProcessList As New FrmManageProcessList(currentProcessList, defaultProcessList)
+            ' Changes are written back only on OK. UpdateUI then checks again whether OK may be
+            ' enabled.
+            If manageProcessList.ShowDialog = DialogResult.OK Then
+                If RdBtnSkipInstallation.Checked Then
+                    CustomizedSkipProcessList = manageProcessList.CustomizedProcessList
+                ElseIf RdBtnKillProcesses.Checked OrElse RdBtnNotifyUser.Checked Then
+                    CustomizedKillProcessList = manageProcessList.CustomizedProcessList
+                End If
+                UpdateUI()
             End If
-            UpdateUI()
-        End If
+        End Using
     End Sub
 
     Private Sub BtnManageDefaultSettings_Click(sender As Object, e As EventArgs) Handles BtnManageDefaultSettings.Click
@@ -357,16 +361,17 @@ Public Class FrmConflictingProcessOptions
             LocalizedStrings.AddRange(New LocalizedNotificationSettingsCollection(
                 Path.Combine(CylaTra.FileSystem.GetCurrentDirectory(), "Notification Localizations", "GlobalSettings.xml")))
         End If
-        Dim globalSettings As New FrmConflictingProcessGlobalSettings(CompanyLogoPath, OrganizationName, LocalizedStrings,
+        Using globalSettings As New FrmConflictingProcessGlobalSettings(CompanyLogoPath, OrganizationName, LocalizedStrings,
                                                                       defaultPolicy, Convert.ToInt32(count), Convert.ToInt32(deadline), defaultAction)
-        If globalSettings.ShowDialog() = DialogResult.OK Then
-            Me.CompanyLogoPath = globalSettings.CompanyLogoPath
-            Me.OrganizationName = globalSettings.OrganizationName
-            ' This replaces the collection with the languages chosen in the dialog rather than
-            ' merging them.
-            LocalizedStrings.Clear()
-            LocalizedStrings.AddRange(globalSettings.SelectedLanguages)
-        End If
+            If globalSettings.ShowDialog() = DialogResult.OK Then
+                Me.CompanyLogoPath = globalSettings.CompanyLogoPath
+                Me.OrganizationName = globalSettings.OrganizationName
+                ' This replaces the collection with the languages chosen in the dialog rather than
+                ' merging them.
+                LocalizedStrings.Clear()
+                LocalizedStrings.AddRange(globalSettings.SelectedLanguages)
+            End If
+        End Using
     End Sub
 
     Private Sub BtnManageTenantSettings_Click(sender As Object, e As EventArgs) Handles BtnManageTenantSettings.Click
@@ -375,21 +380,22 @@ Public Class FrmConflictingProcessOptions
             count = NupDeferXTimes.Value, deadline = NupDeferUntil.Value,
             defaultAction = If(CmbBxDefaultAction.SelectedIndex = 0, DeferPolicyDefaultAction.Snooze, DeferPolicyDefaultAction.CloseAndUpdate)
 
-        If LocalizedStrings.Count = 0 Then
+        If _tenantLocalizedStrings.Count = 0 Then
             ' The tenant file is named after Tenant.Id and sits in the same folder as
             ' GlobalSettings.xml.
-            LocalizedStrings.AddRange(New LocalizedNotificationSettingsCollection(
+            _tenantLocalizedStrings.AddRange(New LocalizedNotificationSettingsCollection(
                 Path.Combine(CylaTra.FileSystem.GetCurrentDirectory(), "Notification Localizations", $"{Tenant.Id}.xml")))
         End If
-        Dim globalSettings As New FrmConflictingProcessGlobalSettings(CompanyLogoPath, OrganizationName, LocalizedStrings,
+        Using globalSettings As New FrmConflictingProcessGlobalSettings(CompanyLogoPath, OrganizationName, _tenantLocalizedStrings,
                                                                       defaultPolicy, Convert.ToInt32(count), Convert.ToInt32(deadline), defaultAction, Tenant)
-        If globalSettings.ShowDialog() = DialogResult.OK Then
-            ' Only these four fields are copied back into the cloned tenant.
-            Tenant.CompanyLogoPath = globalSettings.Tenant.CompanyLogoPath
-            Tenant.OrganizationName = globalSettings.Tenant.OrganizationName
-            Tenant.OverrideCompanyLogoPath = globalSettings.Tenant.OverrideCompanyLogoPath
-            Tenant.OverrideEnduserNotificationLocalization = globalSettings.Tenant.OverrideEnduserNotificationLocalization
-        End If
+            If globalSettings.ShowDialog() = DialogResult.OK Then
+                ' Only these four fields are copied back into the cloned tenant.
+                Tenant.CompanyLogoPath = globalSettings.Tenant.CompanyLogoPath
+                Tenant.OrganizationName = globalSettings.Tenant.OrganizationName
+                Tenant.OverrideCompanyLogoPath = globalSettings.Tenant.OverrideCompanyLogoPath
+                Tenant.OverrideEnduserNotificationLocalization = globalSettings.Tenant.OverrideEnduserNotificationLocalization
+            End If
+        End Using
     End Sub
 
     Private Sub BtnOk_Click(sender As Object, e As EventArgs) Handles BtnOk.Click
