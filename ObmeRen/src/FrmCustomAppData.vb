@@ -91,14 +91,15 @@ Public Class FrmCustomAppData
 
     Private Sub BtnBrowseForIcon_Click(sender As Object, e As EventArgs) Handles BtnBrowseForIcon.Click
         Try
-            Dim ofd As New OpenFileDialog
-            ofd.Filter = "All supported files|*.png;*.jpg;*.bmp"
-            ofd.FilterIndex = 1
+            Using ofd As New OpenFileDialog
+                ofd.Filter = "All supported files|*.png;*.jpg;*.bmp"
+                ofd.FilterIndex = 1
 
-            If ofd.ShowDialog = DialogResult.OK Then
-                ' Setting this fires TxtBxIconPath_TextChanged, which loads the preview.
-                CustomIcon = ofd.FileName
-            End If
+                If ofd.ShowDialog = DialogResult.OK Then
+                    ' Setting this fires TxtBxIconPath_TextChanged, which loads the preview.
+                    CustomIcon = ofd.FileName
+                End If
+            End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
@@ -108,7 +109,9 @@ Public Class FrmCustomAppData
         Try
             ' Cleared first so a path that no longer names a file, or an unreadable image, leaves
             ' no stale preview. This runs on every keystroke.
+            Dim oldImage As Image = PctBxIcon.Image
             PctBxIcon.Image = Nothing
+            If oldImage IsNot Nothing Then oldImage.Dispose()
             Dim ifo As New IO.FileInfo(TxtBxIconPath.Text)
             If ifo.Exists Then
                 Dim bm As New Bitmap(ifo.FullName)
@@ -120,10 +123,18 @@ Public Class FrmCustomAppData
 
     Private Sub LnkLblShowDefaultDescription_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LnkLblShowDefaultDescription.LinkClicked
         Try
-            Dim f As New FrmLocalizedDescriptionViewer(DefaultLocalizedDescription)
-            f.ShowDialog()
+            Using f As New FrmLocalizedDescriptionViewer(DefaultLocalizedDescription)
+                f.ShowDialog()
+            End Using
         Catch
         End Try
+    End Sub
+
+    Private Sub FrmCustomAppData_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        If PctBxIcon.Image IsNot Nothing Then
+            PctBxIcon.Image.Dispose()
+            PctBxIcon.Image = Nothing
+        End If
     End Sub
 
     Private Sub LnkLblVendorName_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LnkLblVendorName.LinkClicked
