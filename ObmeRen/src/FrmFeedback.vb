@@ -70,11 +70,14 @@ Public Class FrmFeedBack
             ' The bitmap is the size of one monitor, and copying starts at that monitor's desktop
             ' origin, e.g. X=1920 for a screen to the right of a 1920-wide primary.
             Dim bmp As New Bitmap(selectedScreen.Bounds.Width, selectedScreen.Bounds.Height)
-            Dim graph As Graphics = Graphics.FromImage(bmp)
-            graph.CopyFromScreen(selectedScreen.Bounds.X, selectedScreen.Bounds.Y, 0, 0, selectedScreen.Bounds.Size, CopyPixelOperation.SourceCopy)
+            Using graph As Graphics = Graphics.FromImage(bmp)
+                graph.CopyFromScreen(selectedScreen.Bounds.X, selectedScreen.Bounds.Y, 0, 0, selectedScreen.Bounds.Size, CopyPixelOperation.SourceCopy)
+            End Using
             ' Every capture overwrites the same file, so it always matches the preview.
             bmp.Save(ScreenshotFile)
+            Dim oldImage As Image = PctBxScreenshot.BackgroundImage
             PctBxScreenshot.BackgroundImage = bmp
+            If oldImage IsNot Nothing Then oldImage.Dispose()
         Catch ex As Exception
             MessageBox.Show($"Unable to take a screenshot: {ex.Message}", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
