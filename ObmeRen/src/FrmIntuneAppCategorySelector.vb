@@ -30,15 +30,26 @@ Public Class FrmIntuneAppCategorySelector
     Private Sub DisplayCategories()
         ' Called from the background task, so the grid must be updated through Invoke on the UI
         ' thread.
+        If Not Me.IsHandleCreated Then Return
         Me.Invoke(Sub()
                       Me.Cursor = Cursors.WaitCursor
+
+                      Dim tickedIds As List(Of String) = Me.SelectedCategories
+                      If DgvCategories.Rows.Count > 0 Then
+                          tickedIds = New List(Of String)
+                          For Each dgvr As DataGridViewRow In DgvCategories.Rows
+                              If CBool(dgvr.Cells("IsSelected").Value) Then
+                                  tickedIds.Add(CStr(dgvr.Cells("CategoryId").Value))
+                              End If
+                          Next
+                      End If
 
                       DgvCategories.Rows.Clear()
 
                       Try
                           For Each cat In AllCategories.Items
                               Dim rowIndx = DgvCategories.Rows.Add()
-                              DgvCategories.Rows(rowIndx).Cells("IsSelected").Value = Me.SelectedCategories.Contains(cat.id)
+                              DgvCategories.Rows(rowIndx).Cells("IsSelected").Value = tickedIds.Contains(cat.id)
                               DgvCategories.Rows(rowIndx).Cells("CategoryId").Value = cat.id
                               DgvCategories.Rows(rowIndx).Cells("CategoryName").Value = cat.displayName
                           Next
@@ -175,10 +186,15 @@ Public Class FrmIntuneAppCategorySelector
     ''' Async Sub: callers continue at once while the fetch and the display run on a pool thread.
     ''' </summary>
     Private Async Sub InitializeCategories()
-        Await Task.Run(Sub()
-                           Call GetAllCategories()
-                           Call DisplayCategories()
-                       End Sub)
+        Try
+            Await Task.Run(Sub()
+                               Call GetAllCategories()
+                               Call DisplayCategories()
+                           End Sub)
+        Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
     End Sub
 End Class
 End Namespace
