@@ -11,15 +11,14 @@ Public Class FrmIntuneCustomAppData
         ' Add any initialization after the InitializeComponent() call.
         Try
             ' Only the first DisplayInfoCollection entry is read. If it is missing, the exception
-            ' is swallowed and the remaining lines are skipped, so the naming convention also
-            ' stays empty.
+            ' is swallowed and the remaining display info lines are skipped.
             Me.TxtBxLocalizedDescription.Text = product.DisplayInfoCollection(0).CustomLocalizedDescription
             Me.TxtBxIconPath.Text = product.DisplayInfoCollection(0).CustomLocalizedIcon
             Me.DefaultLocalizedDescription = product.DisplayInfoCollection(0).Description
-			Me.NamingConvention = namingConvention
-			Me.TxtBxNamingConvention.Select()
         Catch ex As Exception
         End Try
+		Me.NamingConvention = namingConvention
+		Me.TxtBxNamingConvention.Select()
 
     End Sub
 
@@ -103,7 +102,9 @@ Public Class FrmIntuneCustomAppData
         Try
             ' Cleared first so an invalid or unreadable path shows no image rather than the
             ' previous one.
+            Dim oldImage As Image = Me.PctBxIcon.Image
             Me.PctBxIcon.Image = Nothing
+            If oldImage IsNot Nothing Then oldImage.Dispose()
             Dim f As FileInfo = New FileInfo(Me.TxtBxIconPath.Text)
             If f.Exists Then
                 ' The Bitmap keeps the file open while it is displayed.
@@ -115,8 +116,9 @@ Public Class FrmIntuneCustomAppData
 
     Private Sub LnkLblShowDefaultDescription_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LnkLblShowDefaultDescription.LinkClicked
         Try
-            Dim frmDesc As FrmLocalizedDescriptionViewer = New FrmLocalizedDescriptionViewer(Me.DefaultLocalizedDescription)
-            frmDesc.ShowDialog()
+            Using frmDesc As FrmLocalizedDescriptionViewer = New FrmLocalizedDescriptionViewer(Me.DefaultLocalizedDescription)
+                frmDesc.ShowDialog()
+            End Using
         Catch ex As Exception
         End Try
     End Sub
