@@ -127,7 +127,7 @@ Public Class FrmLoggingOptions
     End Sub
 
     Private Sub ChkBxFailureCopyTo_CheckedChanged(sender As Object, e As EventArgs) Handles ChkBxFailureCopyTo.CheckedChanged
-        TxtBxFailureCoyTo.Enabled = ChkBxFailureCopyTo.Checked
+        TxtBxFailureCoyTo.Enabled = ChkBxFailureCopyTo.Checked AndAlso chkBxEnableLogging.Checked
         ValidateData()
     End Sub
 
