@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Linq
 Imports System.Threading
 Imports CyraTia
 Imports CyraTia.mobileAppAssignmentSettingsInstallTimeSettings
@@ -302,25 +303,31 @@ Public Class FrmManageAssignments
             _intuneSrv.Connect(IntuneLogin, IntunePassword)
 
             ' available
-            For Each row As DataGridViewRow In DgvAvailable.Rows
+            For Each row As DataGridViewRow In SnapshotRows(DgvAvailable)
                 Try
-                    row.Cells("AvailableGroupName").Value = _intuneSrv.GetGroupName(row.Cells("AvailableGroupId").Value.ToString())
+                    Dim id As String = CStr(Me.Invoke(New Func(Of String)(Function() row.Cells("AvailableGroupId").Value.ToString())))
+                    Dim name = _intuneSrv.GetGroupName(id)
+                    Me.Invoke(New MethodInvoker(Sub() row.Cells("AvailableGroupName").Value = name))
                 Catch
                 End Try
             Next
 
             ' required
-            For Each row As DataGridViewRow In DgvRequired.Rows
+            For Each row As DataGridViewRow In SnapshotRows(DgvRequired)
                 Try
-                    row.Cells("RequiredGroupName").Value = _intuneSrv.GetGroupName(row.Cells("RequiredGroupId").Value.ToString())
+                    Dim id As String = CStr(Me.Invoke(New Func(Of String)(Function() row.Cells("RequiredGroupId").Value.ToString())))
+                    Dim name = _intuneSrv.GetGroupName(id)
+                    Me.Invoke(New MethodInvoker(Sub() row.Cells("RequiredGroupName").Value = name))
                 Catch
                 End Try
             Next
 
             ' uninstall
-            For Each row As DataGridViewRow In DgvUninstall.Rows
+            For Each row As DataGridViewRow In SnapshotRows(DgvUninstall)
                 Try
-                    row.Cells("UninstallGroupName").Value = _intuneSrv.GetGroupName(row.Cells("UninstallGroupId").Value.ToString())
+                    Dim id As String = CStr(Me.Invoke(New Func(Of String)(Function() row.Cells("UninstallGroupId").Value.ToString())))
+                    Dim name = _intuneSrv.GetGroupName(id)
+                    Me.Invoke(New MethodInvoker(Sub() row.Cells("UninstallGroupName").Value = name))
                 Catch ex As Exception
                 End Try
             Next
@@ -331,6 +338,10 @@ Public Class FrmManageAssignments
             MessageBox.Show($"Unable to resolve Azure security group name: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
+
+    Private Function SnapshotRows(dgv As DataGridView) As List(Of DataGridViewRow)
+        Return DirectCast(Me.Invoke(New Func(Of List(Of DataGridViewRow))(Function() dgv.Rows.Cast(Of DataGridViewRow)().ToList())), List(Of DataGridViewRow))
+    End Function
 
 
     ''' <summary>
@@ -443,6 +454,7 @@ Public Class FrmManageAssignments
                 End If
             End If
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub BtnAddRequiredAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddRequiredAssignment.Click
@@ -476,8 +488,8 @@ Public Class FrmManageAssignments
             Next
         End If
 
-        ' This check and the All Devices one below run whether or not the selector returned OK.
-        If frm.IsAllUserSelected Then
+        ' This check and the All Devices one below run only when the selector returned OK.
+        If frm.DialogResult = DialogResult.OK AndAlso frm.IsAllUserSelected Then
             Dim exists As Boolean = False
             For Each row As DataGridViewRow In DgvRequired.Rows
                 Dim assignment As MobileAppAssignment = DirectCast(row.Cells("RequiredAssignment").Value, MobileAppAssignment)
@@ -498,7 +510,7 @@ Public Class FrmManageAssignments
             End If
         End If
 
-        If frm.IsAllDevicesSelected Then
+        If frm.DialogResult = DialogResult.OK AndAlso frm.IsAllDevicesSelected Then
             Dim exists As Boolean = False
             For Each row As DataGridViewRow In DgvRequired.Rows
                 Dim assignment As MobileAppAssignment = DirectCast(row.Cells("RequiredAssignment").Value, MobileAppAssignment)
@@ -518,6 +530,7 @@ Public Class FrmManageAssignments
                 addRow.Cells("RequiredGroupName").Value = "All Devices"
             End If
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub BtnAddUninstallAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddUninstallAssignment.Click
@@ -550,8 +563,8 @@ Public Class FrmManageAssignments
             Next
         End If
 
-        ' This check and the All Devices one below run whether or not the selector returned OK.
-        If frm.IsAllUserSelected Then
+        ' This check and the All Devices one below run only when the selector returned OK.
+        If frm.DialogResult = DialogResult.OK AndAlso frm.IsAllUserSelected Then
             Dim exists As Boolean = False
             For Each row As DataGridViewRow In DgvUninstall.Rows
                 Dim assignment As MobileAppAssignment = DirectCast(row.Cells("UninstallAssignment").Value, MobileAppAssignment)
@@ -572,7 +585,7 @@ Public Class FrmManageAssignments
             End If
         End If
 
-        If frm.IsAllDevicesSelected Then
+        If frm.DialogResult = DialogResult.OK AndAlso frm.IsAllDevicesSelected Then
             Dim exists As Boolean = False
             For Each row As DataGridViewRow In DgvUninstall.Rows
                 Dim assignment As MobileAppAssignment = DirectCast(row.Cells("UninstallAssignment").Value, MobileAppAssignment)
@@ -592,6 +605,7 @@ Public Class FrmManageAssignments
                 addRow.Cells("UninstallGroupName").Value = "All Devices"
             End If
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub BtnRemoveAvailableAssignment_Click(sender As Object, e As EventArgs) Handles BtnRemoveAvailableAssignment.Click
