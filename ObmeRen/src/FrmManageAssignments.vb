@@ -269,7 +269,7 @@ Public Class FrmManageAssignments
                 Else
                     ' For example, an offset of 3 with a time of 14:30 shows "+3 Days at
                     ' 14:30:00".
-                    row.Cells(5).Value = $"+{assignment.settings.installTimeSettings.startDateOffset.Value} Days at {assignment.settings.installTimeSettings.startTimeOffset.Value.TimeOfDay}"
+                    row.Cells(5).Value = $"+{assignment.settings.installTimeSettings.startDateOffset.GetValueOrDefault()} Days at {assignment.settings.installTimeSettings.startTimeOffset.GetValueOrDefault().TimeOfDay}"
                 End If
             Else
                 If Not assignment.target Is Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.exclusionGroupAssignmentTarget Then
@@ -308,7 +308,7 @@ Public Class FrmManageAssignments
                         Else
                             ' The format matches the availability column, for example "+7 Days at
                             ' 08:00:00".
-                            row.Cells(6).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.Value} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.Value.TimeOfDay}"
+                            row.Cells(6).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.GetValueOrDefault()} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.GetValueOrDefault().TimeOfDay}"
                         End If
                     Else
                         row.Cells(6).Value = "ASAP"
@@ -343,27 +343,36 @@ Public Class FrmManageAssignments
     Private Sub ResolveGroupName()
         Try
             _intuneSrv.Connect(IntuneLogin, IntunePassword)
-            For Each dgvRow As DataGridViewRow In DgvAvailable.Rows
+            For Each dgvRow As DataGridViewRow In GetRowsSnapshot(DgvAvailable)
                 Try
-                    Dim groupName As String = _intuneSrv.GetGroupName(dgvRow.Cells("AvailableGroupId").Value.ToString)
-                    dgvRow.Cells("AvailableGroupName").Value = groupName
-                    CType(dgvRow.Cells("AvailableAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                    Dim groupId As String = CStr(Invoke(New Func(Of String)(Function() dgvRow.Cells("AvailableGroupId").Value.ToString)))
+                    Dim groupName As String = _intuneSrv.GetGroupName(groupId)
+                    Invoke(New MethodInvoker(Sub()
+                                                 dgvRow.Cells("AvailableGroupName").Value = groupName
+                                                 CType(dgvRow.Cells("AvailableAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                             End Sub))
                 Catch
                 End Try
             Next
-            For Each dgvRow As DataGridViewRow In DgvRequired.Rows
+            For Each dgvRow As DataGridViewRow In GetRowsSnapshot(DgvRequired)
                 Try
-                    Dim groupName As String = _intuneSrv.GetGroupName(dgvRow.Cells("RequiredGroupId").Value.ToString)
-                    dgvRow.Cells("RequiredGroupName").Value = groupName
-                    CType(dgvRow.Cells("RequiredAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                    Dim groupId As String = CStr(Invoke(New Func(Of String)(Function() dgvRow.Cells("RequiredGroupId").Value.ToString)))
+                    Dim groupName As String = _intuneSrv.GetGroupName(groupId)
+                    Invoke(New MethodInvoker(Sub()
+                                                 dgvRow.Cells("RequiredGroupName").Value = groupName
+                                                 CType(dgvRow.Cells("RequiredAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                             End Sub))
                 Catch
                 End Try
             Next
-            For Each dgvRow As DataGridViewRow In DgvUninstall.Rows
+            For Each dgvRow As DataGridViewRow In GetRowsSnapshot(DgvUninstall)
                 Try
-                    Dim groupName As String = _intuneSrv.GetGroupName(dgvRow.Cells("UninstallGroupId").Value.ToString)
-                    dgvRow.Cells("UninstallGroupName").Value = groupName
-                    CType(dgvRow.Cells("UninstallAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                    Dim groupId As String = CStr(Invoke(New Func(Of String)(Function() dgvRow.Cells("UninstallGroupId").Value.ToString)))
+                    Dim groupName As String = _intuneSrv.GetGroupName(groupId)
+                    Invoke(New MethodInvoker(Sub()
+                                                 dgvRow.Cells("UninstallGroupName").Value = groupName
+                                                 CType(dgvRow.Cells("UninstallAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                             End Sub))
                 Catch
                 End Try
             Next
@@ -396,6 +405,16 @@ Public Class FrmManageAssignments
             MessageBox.Show($"Unable to resolve Azure security group name: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
+
+    Private Function GetRowsSnapshot(dgv As DataGridView) As List(Of DataGridViewRow)
+        Dim rows As New List(Of DataGridViewRow)
+        Invoke(New MethodInvoker(Sub()
+                                     For Each dgvRow As DataGridViewRow In dgv.Rows
+                                         rows.Add(dgvRow)
+                                     Next
+                                 End Sub))
+        Return rows
+    End Function
 
 #End Region
 
@@ -548,7 +567,7 @@ Public Class FrmManageAssignments
                 End If
             Next
         End If
-        If fSelector.IsAllUserSelected Then
+        If fSelector.DialogResult = DialogResult.OK AndAlso fSelector.IsAllUserSelected Then
             Dim alreadyAdded As Boolean = False
             For Each dgvRow As DataGridViewRow In DgvRequired.Rows
                 If CType(dgvRow.Cells("RequiredAssignment").Value, MobileAppAssignment).target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget Then
@@ -571,7 +590,7 @@ Public Class FrmManageAssignments
                 newRow.Cells("RequiredGroupName").Value = "All Users"
             End If
         End If
-        If fSelector.IsAllDevicesSelected Then
+        If fSelector.DialogResult = DialogResult.OK AndAlso fSelector.IsAllDevicesSelected Then
             Dim alreadyAdded As Boolean = False
             For Each dgvRow As DataGridViewRow In DgvRequired.Rows
                 If CType(dgvRow.Cells("RequiredAssignment").Value, MobileAppAssignment).target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget Then
@@ -624,7 +643,7 @@ Public Class FrmManageAssignments
                 End If
             Next
         End If
-        If fSelector.IsAllUserSelected Then
+        If fSelector.DialogResult = DialogResult.OK AndAlso fSelector.IsAllUserSelected Then
             Dim alreadyAdded As Boolean = False
             For Each dgvRow As DataGridViewRow In DgvUninstall.Rows
                 If CType(dgvRow.Cells("UninstallAssignment").Value, MobileAppAssignment).target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allLicensedUsersAssignmentTarget Then
@@ -644,7 +663,7 @@ Public Class FrmManageAssignments
                 newRow.Cells("UninstallGroupName").Value = "All Users"
             End If
         End If
-        If fSelector.IsAllDevicesSelected Then
+        If fSelector.DialogResult = DialogResult.OK AndAlso fSelector.IsAllDevicesSelected Then
             Dim alreadyAdded As Boolean = False
             For Each dgvRow As DataGridViewRow In DgvUninstall.Rows
                 If CType(dgvRow.Cells("UninstallAssignment").Value, MobileAppAssignment).target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.allDevicesAssignmentTarget Then
