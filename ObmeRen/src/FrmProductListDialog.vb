@@ -35,11 +35,12 @@ Public Class FrmProductListDialog
 
     Private Sub txtContent_TextChanged(sender As Object, e As EventArgs) Handles txtContent.TextChanged
         Dim textBox As TextBox = DirectCast(sender, TextBox)
-        Dim g As Graphics = textBox.CreateGraphics()
-        ' Text wraps at the box width, so the height grows with the number of wrapped lines, plus
-        ' top and bottom margins.
-        Dim sizeF As SizeF = g.MeasureString(textBox.Text, textBox.Font, textBox.Width, New StringFormat(CType(0, StringFormatFlags)))
-        textBox.Height = CInt(sizeF.Height + textBox.Margin.Top + textBox.Margin.Bottom)
+        Using g As Graphics = textBox.CreateGraphics(), sf As New StringFormat(CType(0, StringFormatFlags))
+            ' Text wraps at the box width, so the height grows with the number of wrapped lines, plus
+            ' top and bottom margins.
+            Dim sizeF As SizeF = g.MeasureString(textBox.Text, textBox.Font, textBox.Width, sf)
+            textBox.Height = CInt(sizeF.Height + textBox.Margin.Top + textBox.Margin.Bottom)
+        End Using
     End Sub
 End Class
 End Namespace
