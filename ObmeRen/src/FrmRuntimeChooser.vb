@@ -47,7 +47,7 @@ Public Class FrmRuntimeChooser
 
 #Region "Functions"
     Public Function IsDefaultValues() As Boolean
-        Return (MaxRuntime <> DefaultMaxRuntime OrElse EstimatedRuntime <> DefaultEstimatedRuntime)
+        Return (MaxRuntime = DefaultMaxRuntime AndAlso EstimatedRuntime = DefaultEstimatedRuntime)
     End Function
 #End Region
 
