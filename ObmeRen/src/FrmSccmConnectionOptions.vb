@@ -153,6 +153,7 @@ Public Class FrmSccmConnectionOptions
     Private Sub CommitChanges()
         Dim _coreSettings As CoreSettings = Me._coreSettingsService.GetCoreSettings
         _coreSettings.SmsProviderName = txtBxSmsProviderName.Text
+        _coreSettings.SmsImpersonation = chkBxSmsImpersonalisation.Checked
         ' With the box unchecked, the stored login and password are blanked so no earlier
         ' credentials stay saved.
         If chkBxSmsImpersonalisation.Checked Then
@@ -194,6 +195,7 @@ Public Class FrmSccmConnectionOptions
     End Sub
 
     Private Sub chkBxSmsImpersonalisation_CheckedChanged(sender As Object, e As EventArgs) Handles chkBxSmsImpersonalisation.CheckedChanged
+        HasChanges = True
         txtBxSmsLogin.Enabled = chkBxSmsImpersonalisation.Checked
         txtBxSmsPassword.Enabled = chkBxSmsImpersonalisation.Checked
         ValidateData()
