@@ -597,11 +597,11 @@ Public Class FrmScriptChooser
     ''' The argument affects validity, because an argument with a blank script is invalid, so it is
     ''' revalidated too.
     ''' </summary>
-    Private Sub txtBxPreCommandArg_TextChanged(sender As Object, e As EventArgs) Handles txtBxPreCommandArg.TextChanged
+    Private Sub txtBxPreCommandArg_TextChanged(sender As Object, e As EventArgs) Handles txtBxPreCommandArg.TextChanged, txtBxPreCommandArgUninstall.TextChanged
         ValidateUserInputs()
     End Sub
 
-    Private Sub txtBxPostCommandArg_TextChanged(sender As Object, e As EventArgs) Handles txtBxPostCommandArg.TextChanged
+    Private Sub txtBxPostCommandArg_TextChanged(sender As Object, e As EventArgs) Handles txtBxPostCommandArg.TextChanged, txtBxPostCommandArgUninstall.TextChanged
         ValidateUserInputs()
     End Sub
 End Class
