@@ -503,8 +503,8 @@ Public Class FrmSdpDetailsViewer
       Dim sortedView = sortedData.AsDataView()
       BindingSource1.DataSource = sortedView
 
-      FileSizeSortOrder = If(FileSizeSortOrder = SortOrder.Ascending, SortOrder.Descending, SortOrder.Ascending)
       newColumn.HeaderCell.SortGlyphDirection = FileSizeSortOrder
+      FileSizeSortOrder = If(FileSizeSortOrder = SortOrder.Ascending, SortOrder.Descending, SortOrder.Ascending)
     End If
   End Sub
 
