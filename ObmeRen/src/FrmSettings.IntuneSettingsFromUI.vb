@@ -316,6 +316,7 @@ Partial Public Class FrmSettings
                             sp.AdditionalFiles.AddRange(p.RightClickOptions.AdditionalFiles)
                             sp.AdditionalFolders.AddRange(p.RightClickOptions.AdditionalFolders)
                             sp.SkipRegistryKeyValidation = p.SkipRegistryKeyValidation
+                            sp.SkipMsiCodeValidation = p.SkipMsiCodeValidation
                             sp.AppInstallBehavior = p.InstallationBehavior
                             sp.EnforceIntuneAssignments = p.RightClickOptions.EnforceIntuneAssignments
                             sp.IntuneAssignments.Items = p.RightClickOptions.IntuneAssignments.Items
