@@ -1939,7 +1939,7 @@ Partial Class FrmSettings
         'btnApply
         '
         Me.btnApply.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.btnApply.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.btnApply.DialogResult = System.Windows.Forms.DialogResult.None
         Me.btnApply.Enabled = False
         Me.btnApply.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.btnApply.Location = New System.Drawing.Point(626, 515)
