@@ -35,7 +35,7 @@ Public Class FrmUnreferencedFolders
             ' lstFolders then stays empty.
             lstFolders = _wsusService.GetUnreferencedPackageFolders().GetAwaiter().GetResult()
 
-            DgvFolders.Rows.Clear()
+            Me.Invoke(Sub() DgvFolders.Rows.Clear())
 
             ' Add the retrieved package folders to the datagrid
             For Each strFolder As String In lstFolders
@@ -70,23 +70,29 @@ Public Class FrmUnreferencedFolders
 
         ' This runs even when the query failed, so Close is always enabled and the cursor is
         ' always reset.
-        Me.Invoke(Sub()
-                      ' Sort datagrid by foldersize
-                      DgvFolders.Sort(Me.DgvFolders.Columns("FolderSizeLong"), System.ComponentModel.ListSortDirection.Descending)
+        Try
+            Me.Invoke(Sub()
+                          ' Sort datagrid by foldersize
+                          DgvFolders.Sort(Me.DgvFolders.Columns("FolderSizeLong"), System.ComponentModel.ListSortDirection.Descending)
 
-                      ' Allow +/- all folders if there's at least one
-                      BtnSelectAll.Enabled = lstFolders.Count > 0
-                      BtnUnselectAll.Enabled = lstFolders.Count > 0
+                          ' Allow +/- all folders if there's at least one
+                          BtnSelectAll.Enabled = lstFolders.Count > 0
+                          BtnUnselectAll.Enabled = lstFolders.Count > 0
 
-                      ' Allow close button
-                      BtnClose.Enabled = True
+                          ' Allow close button
+                          BtnClose.Enabled = True
 
-                      ' Revert state
-                      Me.Cursor = Cursors.Default
-                      lblWaiting.Visible = False
+                          ' Revert state
+                          Me.Cursor = Cursors.Default
+                          lblWaiting.Visible = False
 
-                      UpdateCount()
-                  End Sub)
+                          UpdateCount()
+                      End Sub)
+        Catch ex As ObjectDisposedException
+            ' The form was closed while loading
+        Catch ex As InvalidOperationException
+            ' The form was closed while loading
+        End Try
     End Sub
 
     ''' <summary>
