@@ -701,10 +701,11 @@ Public Class CertManager
         ' Store errors are logged, not thrown, so callers continue and log success either way.
         Try
             ' import the certificate in a writable trusted store
-            Dim container As New X509Store(store, StoreLocation.LocalMachine)
-            container.Open(OpenFlags.ReadWrite)
-            container.Add(certificate)
-            container.Close()
+            Using container As New X509Store(store, StoreLocation.LocalMachine)
+                container.Open(OpenFlags.ReadWrite)
+                container.Add(certificate)
+                container.Close()
+            End Using
 
         Catch ex As Exception
             Write(My.Resources.Err_IntallCert & ex.Message, Severity.Errors)
@@ -835,48 +836,59 @@ Public Class CertManager
         Dim hStore As IntPtr = IntPtr.Zero
         Dim hMsg As IntPtr = IntPtr.Zero
         Dim pvContext As IntPtr = IntPtr.Zero
-        If Not WinCrypt.CryptQueryObject(1, Marshal.StringToHGlobalUni(filename), 1792,
-            14, 0, dwMsgAndCertEncodingType, dwContentType,
-            dwFormatType, hStore, hMsg, pvContext) Then
-            Throw New InvalidOperationException($"CryptQueryObject: Error {Marshal.GetLastWin32Error}")
-        End If
+        Dim pFileName As IntPtr = Marshal.StringToHGlobalUni(filename)
+        Try
+            If Not WinCrypt.CryptQueryObject(1, pFileName, 1792,
+                14, 0, dwMsgAndCertEncodingType, dwContentType,
+                dwFormatType, hStore, hMsg, pvContext) Then
+                Throw New InvalidOperationException($"CryptQueryObject: Error {Marshal.GetLastWin32Error}")
+            End If
 
-        ' Pass Nothing to get the size of the encoded message.
-        Dim bLen As Integer = 0
-        ' Two-call pattern: the first call with a null buffer only reports the size in bLen, and
-        ' the second fills the buffer.
-        If Not WinCrypt.CryptMsgGetParam(hMsg, 29, 0, IntPtr.Zero, bLen) Then
-            Throw New InvalidOperationException($"Error while getting the size of the encoded message: {Marshal.GetLastWin32Error}")
-        End If
-        ' Allocate memory for the encoded message.
-        Dim pbEncodedMessage(bLen) As Byte
-        ' Get the encoded message (PKCS7).
-        If Not WinCrypt.CryptMsgGetParam(hMsg, 29, 0, pbEncodedMessage, bLen) Then
-            Throw New InvalidOperationException($"Error while getting the encoded message: {Marshal.GetLastWin32Error}")
-        End If
+            ' Pass Nothing to get the size of the encoded message.
+            Dim bLen As Integer = 0
+            ' Two-call pattern: the first call with a null buffer only reports the size in bLen, and
+            ' the second fills the buffer.
+            If Not WinCrypt.CryptMsgGetParam(hMsg, 29, 0, IntPtr.Zero, bLen) Then
+                Throw New InvalidOperationException($"Error while getting the size of the encoded message: {Marshal.GetLastWin32Error}")
+            End If
+            ' Allocate memory for the encoded message.
+            Dim pbEncodedMessage(bLen) As Byte
+            ' Get the encoded message (PKCS7).
+            If Not WinCrypt.CryptMsgGetParam(hMsg, 29, 0, pbEncodedMessage, bLen) Then
+                Throw New InvalidOperationException($"Error while getting the encoded message: {Marshal.GetLastWin32Error}")
+            End If
 
-        Dim msg As SignedCms = New SignedCms
-        msg.Decode(pbEncodedMessage)
+            Dim msg As SignedCms = New SignedCms
+            msg.Decode(pbEncodedMessage)
 
-        For Each signerInfo As Pkcs.SignerInfo In msg.SignerInfos
-            For Each unsigned As CryptographicAttributeObject In signerInfo.UnsignedAttributes
-                ' countersignature OID
-                If unsigned.Oid.Value = "1.2.840.113549.1.9.6" Then
-                    For Each counterSigner As Pkcs.SignerInfo In signerInfo.CounterSignerInfos
-                        For Each signedAttr As CryptographicAttributeObject In counterSigner.SignedAttributes
+            For Each signerInfo As Pkcs.SignerInfo In msg.SignerInfos
+                For Each unsigned As CryptographicAttributeObject In signerInfo.UnsignedAttributes
+                    ' countersignature OID
+                    If unsigned.Oid.Value = "1.2.840.113549.1.9.6" Then
+                        For Each counterSigner As Pkcs.SignerInfo In signerInfo.CounterSignerInfos
+                            For Each signedAttr As CryptographicAttributeObject In counterSigner.SignedAttributes
 
-                            ' signing time
-                            If signedAttr.Oid.Value = "1.2.840.113549.1.9.5" Then
-                                Return CType(signedAttr.Values(0), Pkcs9SigningTime).SigningTime
-                            End If
+                                ' signing time
+                                If signedAttr.Oid.Value = "1.2.840.113549.1.9.5" Then
+                                    Return CType(signedAttr.Values(0), Pkcs9SigningTime).SigningTime
+                                End If
 
+                            Next
                         Next
-                    Next
-                End If
+                    End If
+                Next
             Next
-        Next
 
-        Throw New InvalidOperationException("Signing time attribute not found.")
+            Throw New InvalidOperationException("Signing time attribute not found.")
+        Finally
+            Marshal.FreeHGlobal(pFileName)
+            If hMsg <> IntPtr.Zero Then
+                WinCrypt.CryptMsgClose(hMsg)
+            End If
+            If hStore <> IntPtr.Zero Then
+                WinCrypt.CertCloseStore(hStore, 0)
+            End If
+        End Try
     End Function
 
 #End Region

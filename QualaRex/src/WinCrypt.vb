@@ -1,5 +1,5 @@
 ''' <summary>
-''' The crypt32.dll functions that read the signed message of a signed file.
+''' The crypt32.dll functions that read the signed message of a signed file and close its handles.
 ''' </summary>
 Friend NotInheritable Class WinCrypt
 
@@ -22,6 +22,14 @@ Friend NotInheritable Class WinCrypt
     <DllImport("crypt32.dll", SetLastError:=True)>
     Friend Shared Function CryptMsgGetParam(hCryptMsg As IntPtr, dwParamType As Integer, dwIndex As Integer,
                                             <Out> pvData As Byte(), ByRef pcbData As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("crypt32.dll", SetLastError:=True)>
+    Friend Shared Function CryptMsgClose(hCryptMsg As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("crypt32.dll", SetLastError:=True)>
+    Friend Shared Function CertCloseStore(hCertStore As IntPtr, dwFlags As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
 
 End Class
