@@ -499,6 +499,7 @@ Public Class FrmSccmManagedAppDisplayer
         ' Cleared before connecting, so a failed connection or scan leaves an empty grid rather
         ' than the previous results.
         FoundApplications.Clear()
+        ConnectionSuccessfull = False
         Dim sqlHlp As SqlHelper = GetSqlHelper()
         If sqlHlp.ConnectionState = ConnectionState.Open Then
             Try
@@ -508,7 +509,7 @@ Public Class FrmSccmManagedAppDisplayer
                 Dim found As List(Of SccmManagedApp) = ScanSCCM(sqlHlp, ApplicationFilters, collectionId)
                 FoundApplications.AddRange(found)
                 ' Only set after a scan completes. SaveConnectionInfo persists nothing until this
-                ' is True, and nothing resets it afterwards.
+                ' is True, and each new query resets it before connecting.
                 ConnectionSuccessfull = True
             Catch ex As Exception
                 Logger.Write($"{My.Resources.Err_ScanSCCM}{ex.Message}", Logger.Severity.Errors)
