@@ -57,7 +57,7 @@ Partial Public Class CoreSettings
                                 ' StoreName, UseCertificateAuth and the store name keep their
                                 ' defaults even though the thumbprint is still stored.
                                 If element.Attribute("StoreName") IsNot Nothing Then
-                                    intuneTenant.AuthenticationSettings.UseCertificateAuth = element.Attribute("Enabled").Value
+                                    If element.Attribute("Enabled") IsNot Nothing Then intuneTenant.AuthenticationSettings.UseCertificateAuth = element.Attribute("Enabled").Value
                                     intuneTenant.AuthenticationSettings.ApplicationCertificateStoreName = element.Attribute("StoreName").Value
                                 End If
 
