@@ -22,10 +22,10 @@ Partial Public Class CoreSettings
 
             Dim inherittedOption As RightClickOptions
 
-            ' IIf evaluates both branches, so a fresh RightClickOptions is always built. When
-            ' there is no "AllVendors" key, that default instance becomes the baseline for
-            ' comparison.
-            inherittedOption = CType(IIf(options.ContainsKey("AllVendors"), options("AllVendors"), New RightClickOptions), 
+            ' If evaluates only the chosen branch, so a fresh RightClickOptions is built only when
+            ' needed. When there is no "AllVendors" key, that default instance becomes the
+            ' baseline for comparison.
+            inherittedOption = CType(If(options.ContainsKey("AllVendors"), options("AllVendors"), New RightClickOptions), 
                                     RightClickOptions)
 
             writer.WriteStartElement("Options")
