@@ -333,7 +333,7 @@ Partial Public Class CoreSettings
                     Dim s4 As SearchPattern = searchPattern.Clone
                     s4.Product = "Adobe Acrobat DC Continuous"
                     s4.Include = "Adobe Acrobat DC Update 2%"
-                    s4.Exclude = "Adobe Acrobat DC 20.001%"
+                    s4.Exclude = "Adobe Acrobat DC Update 20.001%"
                     productList.Add(s4)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Adobe Lightroom", True) = 0 Then
@@ -1062,6 +1062,7 @@ Partial Public Class CoreSettings
                     s2.Product = "Cisco Jabber 14"
                     s2.Include = "Cisco Jabber 14%"
                     productList.Add(s2)
+                    Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Cisco WebEx Teams", True) = 0 Then
                     Logger.Write(String.Format("{0} {1}", My.Resources.Info_SplittingProduct, searchPattern.Product), Logger.Severity.Information)
                     Dim s1 As SearchPattern = searchPattern.Clone
@@ -1114,7 +1115,7 @@ Partial Public Class CoreSettings
                     productList.Add(s1)
                     Dim s2 As SearchPattern = searchPattern.Clone
                     s2.Product = "Splunk Universal Forwarder 8 (x86)"
-                    s2.Include = "Splunk Universal Forwarder 8 %x86%"
+                    s2.Include = "Splunk Universal Forwarder 8%x86%"
                     productList.Add(s2)
                     Me.ProductSplitted = True
                 ElseIf String.Compare(searchPattern.Product, "Splunk Universal Forwarder (x64)", True) = 0 Then
