@@ -204,10 +204,10 @@ Public Class FrmAzureGroupSelector
                               ' new result.
                               Dim selectedGroup As New List(Of String)
                               Dim cellValue As String
-                              For Each row As DataGridViewRow In DgvAzureGroups.Rows
+                              For Each row As DataRow In _groupTable.Rows
                                   Try
-                                      If CBool(row.Cells("Selected").Value) Then
-                                          cellValue = row.Cells("GroupId").Value.ToString()
+                                      If CBool(row("Selected")) Then
+                                          cellValue = row("GroupId").ToString()
                                           selectedGroup.Add(cellValue)
                                       End If
                                   Catch
