@@ -274,9 +274,9 @@ Public Class FrmFilterEditor
             ' and date stay in the grid.
             Dim selectedFilter As New AzureFilterObject
 
-            selectedFilter.id = CStr(selectedRow.Cells("FilterId").Value)
-            selectedFilter.displayName = CStr(selectedRow.Cells("FilterName").Value)
-            selectedFilter.description = CStr(selectedRow.Cells("FilterDescription").Value)
+            selectedFilter.id = TryCast(selectedRow.Cells("FilterId").Value, String)
+            selectedFilter.displayName = TryCast(selectedRow.Cells("FilterName").Value, String)
+            selectedFilter.description = TryCast(selectedRow.Cells("FilterDescription").Value, String)
 
             Me.SelectedFilter = selectedFilter
 
