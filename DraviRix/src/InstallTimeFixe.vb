@@ -68,9 +68,6 @@ Public Class InstallTimeFixe
                 If Not IsAvailableIntent AndAlso value.deadlineDateTime IsNot Nothing Then
                     DtDeadline.Checked = True
                     DtDeadline.Value = value.deadlineDateTime.Value
-                    DtDeadline.MinDate = DtAvailability.Value
-                Else
-                    DtDeadline.MinDate = DtAvailability.Value
                 End If
 
                 If value.startDateTime IsNot Nothing Then
@@ -79,6 +76,9 @@ Public Class InstallTimeFixe
 
                 Else
                     DtAvailability.MinDate = Now.Date
+                    ' With an availability date, its ValueChanged handler sets the deadline's
+                    ' minimum, so a loaded past deadline keeps its value.
+                    DtDeadline.MinDate = DtAvailability.Value
                 End If
             End If
 
