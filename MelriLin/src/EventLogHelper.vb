@@ -47,10 +47,11 @@ Public Class EventLogHelper
                 EventLog.CreateEventSource(SourceName, LogName)
 
                 ' Set Size to 20 MB
-                Dim regLog = New EventLog(LogName)
-                ' 20480 KB is 20 × 1024, so 20 MB. It is set only when the source is first
-                ' created, so an existing log keeps its size.
-                regLog.MaximumKilobytes = 20480
+                Using regLog = New EventLog(LogName)
+                    ' 20480 KB is 20 × 1024, so 20 MB. It is set only when the source is first
+                    ' created, so an existing log keeps its size.
+                    regLog.MaximumKilobytes = 20480
+                End Using
             End If
 
             EventLog.WriteEntry(SourceName, text, level, eventId)
@@ -63,8 +64,9 @@ Public Class EventLogHelper
     ''' Unlike WriteEntry, these calls have no Try, so exceptions reach the caller.
     ''' </summary>
     Public Sub ClearEventLog()
-        Dim log = New EventLog(LogName)
-        log.Clear()
+        Using log = New EventLog(LogName)
+            log.Clear()
+        End Using
     End Sub
 
     Public Sub DeleteEventLog()
