@@ -567,6 +567,10 @@ Public Class Notification
 
 
             Next
+            includedTargets = includedTargets.TrimEnd(trimChars)
+            excludedTargets = excludedTargets.TrimEnd(trimChars)
+            alluserTargets = alluserTargets.TrimEnd(trimChars)
+            alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
             fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, vbCrLf)
         Catch
         End Try
@@ -624,6 +628,10 @@ Public Class Notification
                     alluserTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
                 End If
             Next
+            includedTargets = includedTargets.TrimEnd(trimChars)
+            excludedTargets = excludedTargets.TrimEnd(trimChars)
+            alluserTargets = alluserTargets.TrimEnd(trimChars)
+            alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
             fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, "</br>")
 
         Catch
