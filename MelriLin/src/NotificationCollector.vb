@@ -7,6 +7,7 @@ Imports PelbeFen.Enums
 Public Class NotificationCollector
 
     Private _notifList As System.Collections.Concurrent.ConcurrentBag(Of Notification)
+    Private ReadOnly _syncRoot As New Object()
 
     Public Sub New()
         _notifList = New System.Collections.Concurrent.ConcurrentBag(Of Notification)
@@ -22,13 +23,17 @@ Public Class NotificationCollector
     End Property
 
     Public Sub Add(notification As Notification)
-        _notifList.Add(notification)
+        SyncLock _syncRoot
+            _notifList.Add(notification)
+        End SyncLock
     End Sub
 
     Public Sub AddRange(notifications As IEnumerable(Of Notification))
-        For Each item As Notification In notifications
-            _notifList.Add(item)
-        Next item
+        SyncLock _syncRoot
+            For Each item As Notification In notifications
+                _notifList.Add(item)
+            Next item
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -196,9 +201,11 @@ Public Class NotificationCollector
     ''' Notification has none.
     ''' </summary>
     Public Sub Sort()
-        Dim tmp As List(Of Notification) = _notifList.ToList()
-        tmp.Sort()
-        _notifList = New System.Collections.Concurrent.ConcurrentBag(Of Notification)(tmp)
+        SyncLock _syncRoot
+            Dim tmp As List(Of Notification) = _notifList.ToList()
+            tmp.Sort()
+            _notifList = New System.Collections.Concurrent.ConcurrentBag(Of Notification)(tmp)
+        End SyncLock
     End Sub
 
 End Class
