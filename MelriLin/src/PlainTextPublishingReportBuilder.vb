@@ -106,7 +106,7 @@ Public Class PlainTextPublishingReportBuilder
             & $"{_notifCollector.Count(Notification.TaskKind.UpdateMetaPublication, Notification.Result.Success)} update{If(_notifCollector.Count(Notification.TaskKind.UpdateMetaPublication, Notification.Result.Success) <> 1, "s were", " was")} published with Metadata only, " _
             & $"{_notifCollector.Count(Notification.TaskKind.UpdateRevision, Notification.Result.Success)} update{If(_notifCollector.Count(Notification.TaskKind.UpdateRevision, Notification.Result.Success) <> 1, "s were", " was")} revised, " _
             & $"{_notifCollector.Count(Notification.TaskKind.UpdateExpiration, Notification.Result.Success)} update{If(_notifCollector.Count(Notification.TaskKind.UpdateExpiration, Notification.Result.Success) <> 1, "s were", " was")} expired, " _
-            & $"{_notifCollector.Count(Notification.TaskKind.AutoEnrolledUpdate, Notification.Result.Success)} update{If(_notifCollector.Count(Notification.TaskKind.AutoEnrolledUpdate, Notification.Result.Success) <> 1, "s were", " was")} auto-enabled, ")
+            & $"{_notifCollector.Count(Notification.TaskKind.AutoEnrolledUpdate, Notification.Result.Success)} update{If(_notifCollector.Count(Notification.TaskKind.AutoEnrolledUpdate, Notification.Result.Success) <> 1, "s were", " was")} auto-enabled.{vbTab}")
 
 
         ' This count is called with no result argument. When it is zero, the report is only the
