@@ -76,9 +76,8 @@ Partial Public Class CoreSettings
                     newTenant.AuthenticationSettings.ApplicationCertificateThumbprint = element.Value
 
                     If element.Attribute("StoreName") IsNot Nothing Then
-                        ' Enabled is read only when StoreName is present, and it is then required.
-                        ' Otherwise .Value is read from Nothing.
-                        newTenant.AuthenticationSettings.UseCertificateAuth = CBool(element.Attribute("Enabled").Value)
+                        ' Enabled is read only when StoreName is present.
+                        If element.Attribute("Enabled") IsNot Nothing Then newTenant.AuthenticationSettings.UseCertificateAuth = CBool(element.Attribute("Enabled").Value)
                         newTenant.AuthenticationSettings.ApplicationCertificateStoreName = element.Attribute("StoreName").Value
                     End If
 
