@@ -117,13 +117,13 @@ namespace AlroRex.Settings
                     case "ApplicationCertificateThumbprint":
                         intuneTenant.AuthenticationSettings.ApplicationCertificateThumbprint =
                             (currentElement.Value);
-                        // Enabled is read only when StoreName is present. In that case a missing
-                        // Enabled attribute throws NullReferenceException.
+                        // Enabled is read only when StoreName is present.
                         if (currentElement.Attribute("StoreName") != null)
                         {
-                            intuneTenant.AuthenticationSettings.UseCertificateAuth =
-                                Convert.ToBoolean(
-                                    currentElement.Attribute("Enabled").Value);
+                            if (currentElement.Attribute("Enabled") != null)
+                                intuneTenant.AuthenticationSettings.UseCertificateAuth =
+                                    Convert.ToBoolean(
+                                        currentElement.Attribute("Enabled").Value);
                             intuneTenant.AuthenticationSettings.ApplicationCertificateStoreName =
                                 currentElement.Attribute("StoreName").Value;
                         }
