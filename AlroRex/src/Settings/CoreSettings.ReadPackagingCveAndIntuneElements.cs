@@ -485,12 +485,12 @@ namespace AlroRex.Settings
                                 case "ApplicationCertificateThumbprint":
                                     t.AuthenticationSettings.ApplicationCertificateThumbprint = child.Value;
 
-                                    // Certificate auth is enabled only when StoreName is present,
-                                    // and in that case Enabled is required. Without StoreName,
-                                    // only the thumbprint is set.
+                                    // Certificate auth is enabled only when StoreName is present.
+                                    // Without StoreName, only the thumbprint is set.
                                     if (child.Attribute("StoreName") != null)
                                     {
-                                        t.AuthenticationSettings.UseCertificateAuth = Convert.ToBoolean(child.Attribute("Enabled").Value);
+                                        if (child.Attribute("Enabled") != null)
+                                            t.AuthenticationSettings.UseCertificateAuth = Convert.ToBoolean(child.Attribute("Enabled").Value);
                                         t.AuthenticationSettings.ApplicationCertificateStoreName = child.Attribute("StoreName").Value;
                                     }
                                     break;
