@@ -443,7 +443,7 @@ namespace AlroRex.Settings
                         SearchPattern a_contmui = searchPattern.Clone();
                         a_contmui.Product = "Adobe Acrobat DC Continuous";
                         a_contmui.Include = "Adobe Acrobat DC Update 2%";
-                        a_contmui.Exclude = "Adobe Acrobat DC 20.001%";
+                        a_contmui.Exclude = "Adobe Acrobat DC Update 20.001%";
                         productList.Add(a_contmui);
 
                         ProductSplitted = true;
@@ -1564,6 +1564,7 @@ namespace AlroRex.Settings
                         jabb14.Include = "Cisco Jabber 14%";
                         productList.Add(jabb14);
 
+                        ProductSplitted = true;
                         break;
                     }
                     else if (string.Compare(searchPattern.Product, "Cisco WebEx Teams", true) == 0)
@@ -1645,7 +1646,7 @@ namespace AlroRex.Settings
 
                         SearchPattern spl8 = searchPattern.Clone();
                         spl8.Product = "Splunk Universal Forwarder 8 (x86)";
-                        spl8.Include = "Splunk Universal Forwarder 8 %x86%";
+                        spl8.Include = "Splunk Universal Forwarder 8%x86%";
                         productList.Add(spl8);
 
                         ProductSplitted = true;
