@@ -87,10 +87,12 @@ namespace VellaRix
                     EventLog.CreateEventSource(SourceName, LogName);
 
                     // Set buffer to 30 MB
-                    EventLog myLog = new EventLog(LogName);
-                    // 30720 KB is 30 MB. The size is set only when the source is first created, so
-                    // an existing log keeps whatever limit it already has.
-                    myLog.MaximumKilobytes = 30720;
+                    using (EventLog myLog = new EventLog(LogName))
+                    {
+                        // 30720 KB is 30 MB. The size is set only when the source is first created, so
+                        // an existing log keeps whatever limit it already has.
+                        myLog.MaximumKilobytes = 30720;
+                    }
                 }
 
                 // Write event log entry
@@ -109,8 +111,10 @@ namespace VellaRix
         {
             // Unlike WriteEntry, this method and the two below do not catch exceptions, so a
             // missing log or source throws to the caller.
-            EventLog myLog = new EventLog(LogName);
-            myLog.Clear();
+            using (EventLog myLog = new EventLog(LogName))
+            {
+                myLog.Clear();
+            }
         }
 
         /// <summary>
