@@ -164,7 +164,7 @@ namespace AlroRex.Notifications.Helpers
             <tbody><tr><td style="" direction: ltr; font-size: 0px; padding: 20px 0; text-align: center; vertical-align: top;"">
             <!--[if mso | IE]><table role=""presentation"" border=""0"" cellpadding=""0"" cellspacing=""0""><tr><td class="""" style=""vertical-align:top;width:1000px;"" ><![endif]-->
             <div class=""mj-column-per-100 outlook-group-fix"" style=""font-size: 13px;text-align: left;direction: ltr;display: inline-block;vertical-align: top;width: 100%;"">
-            <table border=""0"" cellpadding=""0"" cellspacing=""0"" role=""presentation"" style=""vertical-align: top"" width=""100%""></table>
+            <table border=""0"" cellpadding=""0"" cellspacing=""0"" role=""presentation"" style=""vertical-align: top"" width=""100%"">
             <tr><td align=""left"" style=""font-size: 0px;padding: 10px 25px;word-break: break-word;"">
             <table cellpadding=""0"" cellspacing=""0"" width=""100%"" border=""0"" style=""cellspacing: 0;color: #000000;font-family: Verdana;font-size: 13px;line-height: 22px;table-layout: auto;width: 100%;"">
             <tr><th colspan=""6"" class=""IntuneTenantDivider"" style=""padding-left: 5px;padding-right: 5px;border: 1px solid black;border-collapse: collapse;overflow: hidden;background-color: #2868ad;color: white;"" bgcolor=""#2868ad"">Intune Tenant: " + tenantName + @"</th>
