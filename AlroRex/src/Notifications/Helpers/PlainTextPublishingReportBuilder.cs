@@ -105,7 +105,7 @@ namespace AlroRex.Notifications.Helpers
                 + $"{_notifCollector.Count(TaskKind.UpdateMetaPublication, PublishingResult.Success)} update{(_notifCollector.Count(TaskKind.UpdateMetaPublication, PublishingResult.Success) != 1 ? "s were" : " was")} published with Metadata only, "
                 + $"{_notifCollector.Count(TaskKind.UpdateRevision, PublishingResult.Success)} update{(_notifCollector.Count(TaskKind.UpdateRevision, PublishingResult.Success) != 1 ? "s were" : " was")} revised, "
                 + $"{_notifCollector.Count(TaskKind.UpdateExpiration, PublishingResult.Success)} update{(_notifCollector.Count(TaskKind.UpdateExpiration, PublishingResult.Success) != 1 ? "s were" : " was")} expired, "
-                + $"{_notifCollector.Count(TaskKind.AutoEnrolledUpdate, PublishingResult.Success)} update{(_notifCollector.Count(TaskKind.AutoEnrolledUpdate, PublishingResult.Success) != 1 ? "s were" : " was")} auto-enabled, ");
+                + $"{_notifCollector.Count(TaskKind.AutoEnrolledUpdate, PublishingResult.Success)} update{(_notifCollector.Count(TaskKind.AutoEnrolledUpdate, PublishingResult.Success) != 1 ? "s were" : " was")} auto-enabled.\t");
 
 
             // This count is called with no result argument. When it is zero, the report is only the
