@@ -14,6 +14,7 @@ namespace AlroRex.Notifications
     public class NotificationCollector
     {
         private ConcurrentBag<Notification> _notifList = new ConcurrentBag<Notification>();
+        private readonly object _syncRoot = new object();
 
         public bool IsEmpty
         {
@@ -29,13 +30,15 @@ namespace AlroRex.Notifications
 
         public void Add(Notification notification)
         {
-            _notifList.Add(notification);
+            lock (_syncRoot)
+                _notifList.Add(notification);
         }
 
         public void AddRange(IEnumerable<Notification> notifications)
         {
-            foreach (var notification in notifications)
-                _notifList.Add(notification);
+            lock (_syncRoot)
+                foreach (var notification in notifications)
+                    _notifList.Add(notification);
         }
 
         public void Clear()
@@ -187,11 +190,14 @@ namespace AlroRex.Notifications
         /// </summary>
         public void Sort()
         {
-            var sortedNotifications = _notifList.ToList();
-            sortedNotifications.Sort();
-            // The sorted list is reversed before going into the bag; the order the new bag
-            // enumerates in is set by ConcurrentBag, not by this list.
-            _notifList = new ConcurrentBag<Notification>(sortedNotifications.AsEnumerable().Reverse());
+            lock (_syncRoot)
+            {
+                var sortedNotifications = _notifList.ToList();
+                sortedNotifications.Sort();
+                // The sorted list is reversed before going into the bag; the order the new bag
+                // enumerates in is set by ConcurrentBag, not by this list.
+                _notifList = new ConcurrentBag<Notification>(sortedNotifications.AsEnumerable().Reverse());
+            }
         }
 
         private IEnumerable<Notification> GetItems(IEnumerable<TaskKind> kinds, PublishingResult result, KeyValuePair<Guid, string> tenant)
