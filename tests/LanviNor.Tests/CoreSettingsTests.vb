@@ -46,4 +46,17 @@ Public Class CoreSettingsTests
 
         Assert.Equal(ProxyMethods.NoProxy, New CoreSettings(file).ProxyMethod)
     End Sub
+
+    <Fact>
+    Public Sub SplitProductsMatchOnlyTheirOwnUpdateTitles()
+        Dim file = Path.Combine(_folder, CoreSettings.DefaultSettingsFilename)
+        IO.File.WriteAllText(file, "<RallaTix-Settings version=""1.0""><SearchPatterns>" &
+                             "<SearchPattern vendor=""Adobe Systems, Inc."" product=""Adobe Acrobat DC"" />" &
+                             "<SearchPattern vendor=""Splunk, Inc."" product=""Splunk Universal Forwarder (x86)"" />" &
+                             "</SearchPatterns></RallaTix-Settings>")
+
+        Dim patterns = New CoreSettings(file).UpdatableApplications
+        Assert.False(patterns.Single(Function(p) p.Product = "Adobe Acrobat DC Continuous").IsMatch("Adobe Acrobat DC Update 20.001.30005"))
+        Assert.True(patterns.Single(Function(p) p.Product = "Splunk Universal Forwarder 8 (x86)").IsMatch("Splunk Universal Forwarder 8.2.6 (MSI-x86)"))
+    End Sub
 End Class
