@@ -532,6 +532,7 @@ Public Class FrmManageAssignments
                 End If
             End If
         End If
+        fSelector.Dispose()
     End Sub
 
     Private Sub BtnAddRequiredAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddRequiredAssignment.Click
@@ -613,6 +614,7 @@ Public Class FrmManageAssignments
                 newRow.Cells("RequiredGroupName").Value = "All Devices"
             End If
         End If
+        fSelector.Dispose()
     End Sub
 
     Private Sub BtnAddUninstallAssignment_Click(sender As Object, e As EventArgs) Handles BtnAddUninstallAssignment.Click
@@ -683,6 +685,7 @@ Public Class FrmManageAssignments
                 newRow.Cells("UninstallGroupName").Value = "All Devices"
             End If
         End If
+        fSelector.Dispose()
     End Sub
 
     Private Sub BtnRemoveAvailableAssignment_Click(sender As Object, e As EventArgs) Handles BtnRemoveAvailableAssignment.Click
