@@ -82,13 +82,14 @@ Public Class FrmIntuneCustomAppData
 
     Private Sub BtnBrowseForIcon_Click(sender As Object, e As System.EventArgs) Handles BtnBrowseForIcon.Click
 		Try
-			Dim ofd As OpenFileDialog = New OpenFileDialog()
-			ofd.Filter = "All supported files|*.png;*.jpg;*.bmp"
-			ofd.FilterIndex = 1
+			Using ofd As OpenFileDialog = New OpenFileDialog()
+				ofd.Filter = "All supported files|*.png;*.jpg;*.bmp"
+				ofd.FilterIndex = 1
 
-			If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-				Me.CustomIcon = ofd.FileName
-			End If
+				If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
+					Me.CustomIcon = ofd.FileName
+				End If
+			End Using
 		Catch ex As Exception
 			MessageBox.Show(ex.Message)
 		End Try
@@ -121,6 +122,13 @@ Public Class FrmIntuneCustomAppData
             End Using
         Catch ex As Exception
         End Try
+    End Sub
+
+    Private Sub FrmIntuneCustomAppData_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        If Me.PctBxIcon.Image IsNot Nothing Then
+            Me.PctBxIcon.Image.Dispose()
+            Me.PctBxIcon.Image = Nothing
+        End If
     End Sub
 
     Private Sub LnkLblVendorName_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LnkLblVendorName.LinkClicked
