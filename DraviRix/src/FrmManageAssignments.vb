@@ -672,7 +672,7 @@ Public Class FrmManageAssignments
                 Else
                     ' Example: a start offset of 2 days at 14:30 is shown as "+2 Days at
                     ' 14:30:00".
-                    row.Cells(6).Value = $"+{assignment.settings.installTimeSettings.startDateOffset.Value} Days at {assignment.settings.installTimeSettings.startTimeOffset.Value.TimeOfDay}"
+                    row.Cells(6).Value = $"+{assignment.settings.installTimeSettings.startDateOffset.GetValueOrDefault()} Days at {assignment.settings.installTimeSettings.startTimeOffset.GetValueOrDefault().TimeOfDay}"
                 End If
             Else
                 If assignment.target IsNot Nothing AndAlso assignment.target.TargetType = deviceAndAppManagementAssignmentTarget.GroupType.ExcludedGroup Then
@@ -707,7 +707,7 @@ Public Class FrmManageAssignments
                 If InstallTimeManagementMethod <> mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.offset Then
                     row.Cells(7).Value = assignment.settings.installTimeSettings.deadlineDateTime.Value
                 Else
-                    row.Cells(7).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.Value} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.Value.TimeOfDay}"
+                    row.Cells(7).Value = $"+{assignment.settings.installTimeSettings.deadlineDateOffset.GetValueOrDefault()} Days at {assignment.settings.installTimeSettings.deadlineTimeOffset.GetValueOrDefault().TimeOfDay}"
                 End If
             Else
                 row.Cells(7).Value = "ASAP"
