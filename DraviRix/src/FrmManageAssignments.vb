@@ -773,10 +773,24 @@ Public Class FrmManageAssignments
                 filterName = assignment.target.deviceAndAppManagementAssignmentFilterId
             End If
 
-            assignment.target.filterName = filterName
-            row.Cells($"{Intent}FilterName").Value = filterName
+            Invoke(New MethodInvoker(Sub()
+                                         assignment.target.filterName = filterName
+                                         row.Cells($"{Intent}FilterName").Value = filterName
+                                     End Sub))
         Catch : End Try
     End Sub
+
+    ''' <summary>
+    ''' The rows are listed on the UI thread. Once the dialog is closed, the list is empty.
+    ''' </summary>
+    Private Function GetRowsSnapshot(dgv As DataGridView) As List(Of DataGridViewRow)
+        Dim rows As New List(Of DataGridViewRow)
+        Try
+            Invoke(New MethodInvoker(Sub() rows.AddRange(dgv.Rows.Cast(Of DataGridViewRow)())))
+        Catch When IsDisposed OrElse Not IsHandleCreated
+        End Try
+        Return rows
+    End Function
 
     ''' <summary>
     ''' Each row has its own Try, so a failed lookup leaves that row showing its id and the loop
@@ -785,12 +799,15 @@ Public Class FrmManageAssignments
     ''' </summary>
     Private Sub ResolveGroupName()
         Try
-            For Each row As DataGridViewRow In DgvAvailable.Rows
+            For Each row As DataGridViewRow In GetRowsSnapshot(DgvAvailable)
                 Try
-                    If row.Cells("AvailableGroupId").Value IsNot Nothing Then
-                        Dim groupName = _intuneSrv.GetGroupName(row.Cells("AvailableGroupId").Value.ToString)
-                        row.Cells("AvailableGroupName").Value = groupName
-                        CType(row.Cells("AvailableAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                    Dim groupId = Invoke(New Func(Of Object)(Function() row.Cells("AvailableGroupId").Value))
+                    If groupId IsNot Nothing Then
+                        Dim groupName = _intuneSrv.GetGroupName(groupId.ToString)
+                        Invoke(New MethodInvoker(Sub()
+                                                     row.Cells("AvailableGroupName").Value = groupName
+                                                     CType(row.Cells("AvailableAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                                 End Sub))
                     End If
 
                     If _filterVisibleLicenseState Then
@@ -799,12 +816,15 @@ Public Class FrmManageAssignments
                 Catch : End Try
             Next
 
-            For Each row As DataGridViewRow In DgvRequired.Rows
+            For Each row As DataGridViewRow In GetRowsSnapshot(DgvRequired)
                 Try
-                    If row.Cells("RequiredGroupId").Value IsNot Nothing Then
-                        Dim groupName = _intuneSrv.GetGroupName(row.Cells("RequiredGroupId").Value.ToString)
-                        row.Cells("RequiredGroupName").Value = groupName
-                        CType(row.Cells("RequiredAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                    Dim groupId = Invoke(New Func(Of Object)(Function() row.Cells("RequiredGroupId").Value))
+                    If groupId IsNot Nothing Then
+                        Dim groupName = _intuneSrv.GetGroupName(groupId.ToString)
+                        Invoke(New MethodInvoker(Sub()
+                                                     row.Cells("RequiredGroupName").Value = groupName
+                                                     CType(row.Cells("RequiredAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                                 End Sub))
                     End If
 
                     If _filterVisibleLicenseState Then
@@ -813,13 +833,16 @@ Public Class FrmManageAssignments
                 Catch : End Try
             Next
 
-            For Each row As DataGridViewRow In DgvUninstall.Rows
+            For Each row As DataGridViewRow In GetRowsSnapshot(DgvUninstall)
                 Try
-                    If row.Cells("UninstallGroupId").Value IsNot Nothing Then
-                        Dim groupName = _intuneSrv.GetGroupName(row.Cells("UninstallGroupId").Value.ToString)
+                    Dim groupId = Invoke(New Func(Of Object)(Function() row.Cells("UninstallGroupId").Value))
+                    If groupId IsNot Nothing Then
+                        Dim groupName = _intuneSrv.GetGroupName(groupId.ToString)
 
-                        row.Cells("UninstallGroupName").Value = groupName
-                        CType(row.Cells("UninstallAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                        Invoke(New MethodInvoker(Sub()
+                                                     row.Cells("UninstallGroupName").Value = groupName
+                                                     CType(row.Cells("UninstallAssignment").Value, MobileAppAssignment).target.groupName = groupName
+                                                 End Sub))
                     End If
 
                     If _filterVisibleLicenseState Then
