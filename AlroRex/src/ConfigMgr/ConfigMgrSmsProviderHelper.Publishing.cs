@@ -95,7 +95,7 @@ namespace AlroRex.ConfigMgr
                 Publisher = smsApp.Manufacturer,
                 SoftwareVersion = smsApp.Version,
                 AutoInstall = smsApp.AllowAppTaskSequence && smsApp.InstallationBehavior == evlaDex.Shared.Enums.ScriptRunnerEnums.InstallationBehavior.System,
-                ReleaseDate = string.Format("{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now),
+                ReleaseDate = string.Format("{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now),
                 Description = "Created by RallaTix Version " + publishedByVersion
             };
 
@@ -191,7 +191,7 @@ namespace AlroRex.ConfigMgr
 
             CopyNonOsRequirements(newDt, updatedDt, false);
 
-            app.ReleaseDate = string.Format("{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now);
+            app.ReleaseDate = string.Format("{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now);
             app.DeploymentTypes.Clear();
             app.DeploymentTypes.Add(updatedDt);
             app.Description = "Created by RallaTix Version " + publishedByVersion;
@@ -325,7 +325,7 @@ namespace AlroRex.ConfigMgr
             }
 
 
-            app.ReleaseDate = string.Format("{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now);
+            app.ReleaseDate = string.Format("{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now);
             app.DeploymentTypes.Clear();
             app.DeploymentTypes.Add(updatedDt);
             app.Description = "Created by RallaTix Version " + publishedByVersion;
