@@ -569,8 +569,8 @@ namespace AlroRex.ConfigMgr
             Content content = (existingContent.Copy()) as Content;
             content.Location = newLocation;
 
-            // "hh" is a 12-hour clock with no AM/PM, so 14:05 and 02:05 give the same text.
-            application.ReleaseDate = string.Format(@"{0:yyyy-MM-dd hh:mm:ss}", DateTime.Now);
+            // "HH" is the 24-hour clock, so 14:05 and 02:05 give different text.
+            application.ReleaseDate = string.Format(@"{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now);
 
             var newInstaller = (ScriptInstaller)application.DeploymentTypes[0].Installer;
             // The cloned installer still holds the old content, so it is cleared before adding the
