@@ -423,29 +423,32 @@ namespace AlroRex.ConfigMgr
                 Logger.Write("Updating dependencies for: " + GetApplicationTitleFromCIID(appCIID), Logger.Severity.Information);
                 var appMgr = GetApplicationFromCIID(appCIID);
                 var app = (Microsoft.ConfigurationManagement.ApplicationManagement.Application)appMgr.InnerAppManObject;
-                var dependencyRules = new List<Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules.DeploymentTypeRule>();
-                // Only the first deployment type's dependencies are rewritten.
-                foreach (var rule in app.DeploymentTypes[0].Dependencies)
+                // Every deployment type's dependencies are rewritten.
+                foreach (var deploymentType in app.DeploymentTypes)
                 {
-                    foreach (var op in (rule.Expression as DeploymentTypeExpression).Operands)
+                    var dependencyRules = new List<Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules.DeploymentTypeRule>();
+                    foreach (var rule in deploymentType.Dependencies)
                     {
-                        // The scope is compared without regard to case, but the logical name is
-                        // compared with case.
-                        if ((String.Compare(op.DeploymentTypeAuthoringScopeId, oldDTID.Scope, true) == 0) &&
-                            (String.Compare(op.DeploymentTypeLogicalName, oldDTID.Name) == 0))
+                        foreach (var op in (rule.Expression as DeploymentTypeExpression).Operands)
                         {
-                            op.DeploymentTypeAuthoringScopeId = newDTID.Scope;
-                            op.DeploymentTypeLogicalName = newDTID.Name;
+                            // The scope is compared without regard to case, but the logical name is
+                            // compared with case.
+                            if ((String.Compare(op.DeploymentTypeAuthoringScopeId, oldDTID.Scope, true) == 0) &&
+                                (String.Compare(op.DeploymentTypeLogicalName, oldDTID.Name) == 0))
+                            {
+                                op.DeploymentTypeAuthoringScopeId = newDTID.Scope;
+                                op.DeploymentTypeLogicalName = newDTID.Name;
+                            }
                         }
+                        dependencyRules.Add(rule);
                     }
-                    dependencyRules.Add(rule);
-                }
-                // The rules are cleared and added back after editing, so the changed operands are
-                // written through the collection.
-                app.DeploymentTypes[0].Dependencies.Clear();
-                foreach (var rule in dependencyRules)
-                {
-                    app.DeploymentTypes[0].Dependencies.Add(rule);
+                    // The rules are cleared and added back after editing, so the changed operands are
+                    // written through the collection.
+                    deploymentType.Dependencies.Clear();
+                    foreach (var rule in dependencyRules)
+                    {
+                        deploymentType.Dependencies.Add(rule);
+                    }
                 }
                 appMgr.InnerAppManObject = app;
                 // Assigns Featured to itself before saving.
@@ -502,11 +505,10 @@ namespace AlroRex.ConfigMgr
         {
             var oldApplication = (Microsoft.ConfigurationManagement.ApplicationManagement.Application)oldApp.InnerAppManObject;
             var newApplication = (Microsoft.ConfigurationManagement.ApplicationManagement.Application)newApp.InnerAppManObject;
-            // Mixes identifiers from both applications: the new application's scope with the old
-            // application's name, then the old first deployment type's scope and name. The rule
-            // marks that deployment type as Prohibited and is attached to the new application's
-            // first deployment type.
-            var intentExpression = new DeploymentTypeIntentExpression(newApplication.Id.Scope, oldApplication.Id.Name, 0, oldApplication.DeploymentTypes[0].Id.Scope, oldApplication.DeploymentTypes[0].Name, 0, DeploymentTypeDesiredState.Prohibited, true);
+            // Names the old application by its scope and name, then the old first deployment
+            // type's scope and name. The rule marks that deployment type as Prohibited and is
+            // attached to the new application's first deployment type.
+            var intentExpression = new DeploymentTypeIntentExpression(oldApplication.Id.Scope, oldApplication.Id.Name, 0, oldApplication.DeploymentTypes[0].Id.Scope, oldApplication.DeploymentTypes[0].Name, 0, DeploymentTypeDesiredState.Prohibited, true);
             var supersedenceRule = new Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules.DeploymentTypeRule(Microsoft.SystemsManagementServer.DesiredConfigurationManagement.Rules.NoncomplianceSeverity.None, null, intentExpression);
             newApplication.DeploymentTypes[0].Supersedes.Add(supersedenceRule);
             // Only the new application is saved; the old application is never written back here.
