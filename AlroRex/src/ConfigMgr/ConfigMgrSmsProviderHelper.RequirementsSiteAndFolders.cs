@@ -533,7 +533,8 @@ namespace AlroRex.ConfigMgr
                 // A leading "Applications" is stripped, so both "Applications\A\B" and "\A\B"
                 // resolve from node 0. Empty segments from repeated or trailing backslashes are
                 // ignored.
-                if (folderPath.StartsWith("applications", StringComparison.InvariantCultureIgnoreCase))
+                if (folderPath.Equals("applications", StringComparison.InvariantCultureIgnoreCase) ||
+                    folderPath.StartsWith("applications\\", StringComparison.InvariantCultureIgnoreCase))
                 {
                     folderPath = folderPath.Substring("applications".Length);
                 }
@@ -544,9 +545,10 @@ namespace AlroRex.ConfigMgr
                 foreach (var folder in folders)
                 {
                     // Each segment is found or created under the previous one, so missing folders
-                    // along the path are created in order. A failed segment returns 0, and the
-                    // rest of the path is then built under the root.
+                    // along the path are created in order. A failed segment returns 0, and then
+                    // 0 is returned without resolving the rest of the path.
                     parentNodeId = GetConsoleFolderId(folder, parentNodeId);
+                    if (parentNodeId == 0) return 0;
                 }
 
                 return parentNodeId;
