@@ -160,7 +160,8 @@ namespace AlroRex.Repositories
             {
                 _logger.LogDebug("Getting console folder ID for " + folderPath);
 
-                if (folderPath.StartsWith("applications", StringComparison.InvariantCultureIgnoreCase))
+                if (folderPath.Equals("applications", StringComparison.InvariantCultureIgnoreCase) ||
+                    folderPath.StartsWith("applications\\", StringComparison.InvariantCultureIgnoreCase))
                 {
                     folderPath = folderPath.Substring("applications".Length);
                 }
@@ -173,8 +174,10 @@ namespace AlroRex.Repositories
                     // Missing segments are created, so this lookup can write to the server.
                     // Example: "Applications\Vendor\Tools" is stripped to "\Vendor\Tools", which
                     // gives ["Vendor", "Tools"]. An empty path, or "Applications" alone, returns
-                    // 0.
+                    // 0. A failed segment gives 0, and then 0 is returned without resolving the
+                    // rest of the path.
                     consoleFolderID = GetConsoleFolderId(folderName, consoleFolderID);
+                    if (consoleFolderID == 0) return 0;
                 }
 
                 return consoleFolderID;
