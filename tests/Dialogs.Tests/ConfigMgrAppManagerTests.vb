@@ -227,6 +227,18 @@ Public Class ConfigMgrAppManagerTests
         End Using
     End Sub
 
+    ''' <summary>A first folder whose name begins with Applications is created under the root with its whole name.</summary>
+    <Fact>
+    Public Sub FolderNamedLikeTheApplicationsNodeKeepsItsName()
+        Dim service = OpenService()
+        Assert.NotEqual(0, service.CreateNewFolder("Applications Archive\Tools").Result)
+
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Dim rootFolders = site.QueryProcessor.ExecuteQuery("SELECT Name FROM SMS_ObjectContainerNode WHERE ParentContainerNodeID='0' AND ObjectType=6000").Cast(Of IResultObject)()
+        Assert.Equal({"Applications Archive"}, rootFolders.Select(Function(r) r("Name").StringValue))
+    End Sub
+
     ''' <summary>
     ''' The SMS Provider connection imports the role embedded in the settings program; the site then holds it, and a
     ''' second import asks before overwriting it and, declined, imports nothing.
