@@ -120,17 +120,16 @@ Public Class FrmAzureGroupSelector
 
 
     ''' <summary>
-    ''' Grid rows only hold rows that pass the current filter, so a checked row hidden by the filter
-    ''' is not returned.
+    ''' Every loaded row is read, so a checked group hidden by the filter is still returned.
     ''' </summary>
     Public ReadOnly Property SelectedGroups As List(Of AzureGroup)
         Get
             Dim groups As New List(Of AzureGroup)
-            For Each row As DataGridViewRow In DgvAzureGroups.Rows
-                If CBool(row.Cells("Selected").Value) Then
+            For Each row As DataRow In _groupTable.Rows
+                If CBool(row("Selected")) Then
                     groups.Add(New AzureGroup With {
-                                   .id = row.Cells("GroupId").Value.ToString(),
-                                   .displayName = CStr(row.Cells("GroupName").Value)
+                                   .id = row("GroupId").ToString(),
+                                   .displayName = CStr(row("GroupName"))
                                    })
                 End If
             Next
