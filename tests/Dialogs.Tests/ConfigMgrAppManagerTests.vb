@@ -260,6 +260,24 @@ Public Class ConfigMgrAppManagerTests
         Assert.Equal(1, site.QueryProcessor.ExecuteQuery("SELECT RoleID FROM SMS_Role").Count)
     End Sub
 
+    <Fact>
+    Public Sub ConnectionOptionsApplySavesAlternateCredentialsTurnedOff()
+        Dim settings = OpenSettings()
+        Dim stored = settings.GetCoreSettings()
+        stored.SmsImpersonation = True
+        stored.SmsLogin = "cm\admin"
+        stored.SmsPassword = "secret"
+        settings.SaveCoreSettings(stored)
+        Dim events As New EventAggregator()
+        Using options As New FrmSccmConnectionOptions(events, settings, Nothing, New SmsProviderConfigMgrRepository(settings, events, _loggers))
+            options.Show()
+            Find(Of CheckBox)(options, "chkBxSmsImpersonalisation").Checked = False
+            Find(Of Button)(options, "BtnApply").PerformClick()
+        End Using
+        Dim saved = New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), PrivateKey, Salt, Iv).GetCoreSettings()
+        Assert.False(saved.SmsImpersonation)
+    End Sub
+
     ''' <summary>Extract Content of the application in the given row, with the folder browser answered with the target.</summary>
     Private Shared Sub ExtractContent(manager As Form, grid As DataGridView, row As Integer, target As String)
         grid.ClearSelection()
