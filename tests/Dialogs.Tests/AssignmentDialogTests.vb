@@ -36,6 +36,20 @@ Public Class AssignmentDialogTests
     End Sub
 
     <Fact>
+    Public Sub AssignmentEditorKeepsAPastDeadline()
+        Dim start = Date.Today.AddDays(-3).AddHours(8)
+        Dim deadline = start.AddDays(1)
+        Using editor As New FrmAssignmentEditor(Settings(start, deadline), False, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe)
+            editor.Show()
+            Find(Of Button)(editor, "BtnOk").PerformClick()
+
+            Assert.Equal(DialogResult.OK, editor.DialogResult)
+            Assert.Equal(start, editor.AssignmentSettings.installTimeSettings.startDateTime.Value)
+            Assert.Equal(deadline, editor.AssignmentSettings.installTimeSettings.deadlineDateTime.Value)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AssignmentEditorRefusesADeadlineWithoutAnAvailabilityDate()
         Dim start = Date.Today.AddDays(2)
         Using editor As New FrmAssignmentEditor(Settings(start, start.AddDays(1)), False, mobileAppAssignmentSettingsInstallTimeSettings.mobileAppAssignmentSettingsInstallTime.fixe)
