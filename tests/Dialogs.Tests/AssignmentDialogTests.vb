@@ -103,4 +103,29 @@ Public Class AssignmentDialogTests
         End Using
     End Sub
 
+    ''' <summary>A group ticked and then hidden by the name filter stays ticked through Reload and is returned on Ok.</summary>
+    <Fact>
+    Public Sub GroupSelectorKeepsATickedGroupThatTheFilterHides()
+        Using graph As New LoopbackGraph(
+            Function(context) "{""value"":[" &
+                "{""id"":""g-fin"",""displayName"":""Finance"",""description"":""Finance team"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}," &
+                "{""id"":""g-pay"",""displayName"":""Payroll"",""description"":""Pay"",""mailEnabled"":false,""securityEnabled"":true,""groupTypes"":[]}]}")
+            Dim server = IntuneServerBuilder.Create(New TenantAuth With {.GraphBaseUrl = graph.Url & "/beta"}).BuildWithoutContentUploadCapability(False)
+            server.IntuneProxy.AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1)
+
+            Using selector As New FrmAzureGroupSelector(server, New List(Of MobileAppAssignment))
+                selector.Show()
+                Dim groups = Find(Of DataGridView)(selector, "DgvAzureGroups")
+                Assert.True(WaitFor(Function() groups.Rows.Count = 2))
+                groups.Rows(0).Cells("Selected").Value = True
+                Find(Of TextBox)(selector, "TxtBxNameFilter").Text = "Pay"
+                Assert.Equal(1, groups.Rows.Count)
+                Find(Of Button)(selector, "BtnReload").PerformClick()
+                Find(Of Button)(selector, "BtnOk").PerformClick()
+
+                Assert.Equal({"g-fin"}, selector.SelectedGroups.Select(Function(g) g.id))
+            End Using
+        End Using
+    End Sub
+
 End Class
