@@ -146,6 +146,8 @@ namespace AlroRex.Services {
 					// nextSync now holds the last sync time, or now when none was recorded. Hourly
 					// may therefore yield a date in the past (last sync 09:00, interval 2, now
 					// 14:00 gives 11:00). A past value is returned but not cached.
+					// An offset can carry a run into the next month, so the run's month is the one before the offset.
+					DateTime runMonth = settings.ScheduleMethod == SyncScheduleType.DayOfTheNthWeek && settings.AddOffsetDay ? nextSync.AddDays(-settings.OffsetDay) : nextSync;
 					DateTime? resultNextSync = settings.ScheduleMethod switch {
 						// Hourly always adds the interval from the last run.
 						SyncScheduleType.Hourly => AsLocalTime(nextSync.AddHours(settings.HourlyInterval)),
@@ -159,7 +161,7 @@ namespace AlroRex.Services {
 						},
 
 						SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
-							new DateTime(nextSync.Year, nextSync.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
+							new DateTime(runMonth.Year, runMonth.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
 							settings
 						),
 
@@ -762,6 +764,7 @@ namespace AlroRex.Services {
 		private DateTime? GetNextSyncDateFromLastSync(DateTime lastSyncDate, CoreSettings settings) {
 			// Same rules as the root GetNextSyncDate switch, but a Disabled method yields null
 			// instead of reaching the fallback.
+			DateTime runMonth = settings.ScheduleMethod == SyncScheduleType.DayOfTheNthWeek && settings.AddOffsetDay ? lastSyncDate.AddDays(-settings.OffsetDay) : lastSyncDate;
 			return settings.ScheduleMethod switch {
 				SyncScheduleType.Hourly => AsLocalTime(lastSyncDate.AddHours(settings.HourlyInterval)),
 				SyncScheduleType.Daily => GetNextDailySync(lastSyncDate, settings),
@@ -770,7 +773,7 @@ namespace AlroRex.Services {
 					var weeklySync => weeklySync,
 				},
 				SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
-					new DateTime(lastSyncDate.Year, lastSyncDate.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
+					new DateTime(runMonth.Year, runMonth.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
 					settings),
 				SyncScheduleType.Never => null,
 				_ => LogDefaultScheduleFallback(lastSyncDate, settings)
