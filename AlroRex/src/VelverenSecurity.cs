@@ -408,7 +408,7 @@ namespace AlroRex
 
                 foreach (FileSystemAccessRule rule in filesSecurity.GetAccessRules(true, false, typeof(SecurityIdentifier)))
                 {
-                    if (rule.IdentityReference == builtInUsersSid)
+                    if (rule.IdentityReference == builtInUsersSid && rule.AccessControlType == AccessControlType.Allow)
                     {
                         _log?.LogInformation("Identified an over permissioned FileSystem Access Rule - Removing Allow rule for BUILTIN\\Users");
                         filesSecurity.RemoveAccessRule(rule);
@@ -444,6 +444,7 @@ namespace AlroRex
                 catch (Exception ex)
                 {
                     _log?.LogException("while rotating encryption keys", ex);
+                    throw;
                 }
             }
 
