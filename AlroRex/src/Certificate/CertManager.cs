@@ -1021,10 +1021,12 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
         {
             try
             {
-                X509Store certStore = new X509Store(store, StoreLocation.LocalMachine);
-                certStore.Open(OpenFlags.ReadWrite);
-                certStore.Add(certificate);
-                certStore.Close();
+                using (X509Store certStore = new X509Store(store, StoreLocation.LocalMachine))
+                {
+                    certStore.Open(OpenFlags.ReadWrite);
+                    certStore.Add(certificate);
+                    certStore.Close();
+                }
             }
             catch (Exception exc)
             {
@@ -1168,77 +1170,89 @@ public static CertificateExportResultDto ExportCertificate(string thumbprint, st
             int dwContentType;
             int dwFormatType;
 
-            // The file name is passed as an HGLOBAL UTF-16 copy from Marshal.StringToHGlobalUni;
-            // the returned store, message and context handles are left as they come back here.
-            bool bResult = WinCrypt.CryptQueryObject(
-                CERT_QUERY_OBJECT_FILE,
-                Marshal.StringToHGlobalUni(filename),
-                CERT_QUERY_CONTENT_FLAG_PKCS7_SIGNED | CERT_QUERY_CONTENT_FLAG_PKCS7_UNSIGNED | CERT_QUERY_CONTENT_FLAG_PKCS7_SIGNED_EMBED,
-                CERT_QUERY_FORMAT_FLAG_ALL,
-                0,
-                out dwMsgAndCertEncodingType,
-                out dwContentType,
-                out dwFormatType,
-                out pCertStore,
-                out pCryptMsg,
-                out ppvContext);
-
-            if (!bResult)
-                throw new InvalidOperationException($"CryptQueryObject: Error {Marshal.GetLastWin32Error()}");
-
-            int cbData = 0;
-
-            bResult = WinCrypt.CryptMsgGetParam(
-              pCryptMsg,
-              29,
-              0,
-              IntPtr.Zero,
-              ref cbData);
-
-            if (!bResult)
-                throw new InvalidOperationException($"Error while getting the size of the encoded message: {Marshal.GetLastWin32Error()}");
-
-            var pbData = new byte[cbData];
-
-            bResult = WinCrypt.CryptMsgGetParam(
-              pCryptMsg,
-              29,
-              0,
-              pbData,
-              ref cbData);
-
-            if (!bResult)
-                throw new InvalidOperationException($"Error while getting the encoded message: {Marshal.GetLastWin32Error()}");
-
-            var signedCms = new SignedCms();
-            signedCms.Decode(pbData);
-
-            // Only a PKCS#9 countersignature carries the time; a file signed without a timestamp
-            // has none, so the loops fall through to the exception below.
-            foreach (var si in signedCms.SignerInfos)
+            // The file name is passed as an HGLOBAL UTF-16 copy from Marshal.StringToHGlobalUni,
+            // freed with the returned store and message handles when done.
+            IntPtr pFileName = Marshal.StringToHGlobalUni(filename);
+            try
             {
-                foreach (var unsignedAttr in si.UnsignedAttributes)
+                bool bResult = WinCrypt.CryptQueryObject(
+                    CERT_QUERY_OBJECT_FILE,
+                    pFileName,
+                    CERT_QUERY_CONTENT_FLAG_PKCS7_SIGNED | CERT_QUERY_CONTENT_FLAG_PKCS7_UNSIGNED | CERT_QUERY_CONTENT_FLAG_PKCS7_SIGNED_EMBED,
+                    CERT_QUERY_FORMAT_FLAG_ALL,
+                    0,
+                    out dwMsgAndCertEncodingType,
+                    out dwContentType,
+                    out dwFormatType,
+                    out pCertStore,
+                    out pCryptMsg,
+                    out ppvContext);
+
+                if (!bResult)
+                    throw new InvalidOperationException($"CryptQueryObject: Error {Marshal.GetLastWin32Error()}");
+
+                int cbData = 0;
+
+                bResult = WinCrypt.CryptMsgGetParam(
+                  pCryptMsg,
+                  29,
+                  0,
+                  IntPtr.Zero,
+                  ref cbData);
+
+                if (!bResult)
+                    throw new InvalidOperationException($"Error while getting the size of the encoded message: {Marshal.GetLastWin32Error()}");
+
+                var pbData = new byte[cbData];
+
+                bResult = WinCrypt.CryptMsgGetParam(
+                  pCryptMsg,
+                  29,
+                  0,
+                  pbData,
+                  ref cbData);
+
+                if (!bResult)
+                    throw new InvalidOperationException($"Error while getting the encoded message: {Marshal.GetLastWin32Error()}");
+
+                var signedCms = new SignedCms();
+                signedCms.Decode(pbData);
+
+                // Only a PKCS#9 countersignature carries the time; a file signed without a timestamp
+                // has none, so the loops fall through to the exception below.
+                foreach (var si in signedCms.SignerInfos)
                 {
-                    if (unsignedAttr.Oid.Value == "1.2.840.113549.1.9.6") // Countersignature
+                    foreach (var unsignedAttr in si.UnsignedAttributes)
                     {
-                        foreach (var counterSignerInfo in si.CounterSignerInfos)
+                        if (unsignedAttr.Oid.Value == "1.2.840.113549.1.9.6") // Countersignature
                         {
-                            foreach (var signedAttr in counterSignerInfo.SignedAttributes)
+                            foreach (var counterSignerInfo in si.CounterSignerInfos)
                             {
-                                if (signedAttr.Oid.Value == "1.2.840.113549.1.9.5") // Signing Time
+                                foreach (var signedAttr in counterSignerInfo.SignedAttributes)
                                 {
-                                    // The first value of the first signing-time attribute found is
-                                    // returned; any later counter signers are not looked at.
-                                    var signingTime = (Pkcs9SigningTime)signedAttr.Values[0];
-                                    return signingTime.SigningTime;
+                                    if (signedAttr.Oid.Value == "1.2.840.113549.1.9.5") // Signing Time
+                                    {
+                                        // The first value of the first signing-time attribute found is
+                                        // returned; any later counter signers are not looked at.
+                                        var signingTime = (Pkcs9SigningTime)signedAttr.Values[0];
+                                        return signingTime.SigningTime;
+                                    }
                                 }
                             }
                         }
                     }
                 }
-            }
 
-            throw new InvalidOperationException("Signing time attribute not found.");
+                throw new InvalidOperationException("Signing time attribute not found.");
+            }
+            finally
+            {
+                Marshal.FreeHGlobal(pFileName);
+                if (pCryptMsg != IntPtr.Zero)
+                    WinCrypt.CryptMsgClose(pCryptMsg);
+                if (pCertStore != IntPtr.Zero)
+                    WinCrypt.CertCloseStore(pCertStore, 0);
+            }
         }
 
         public static void TestWsusCertService()
