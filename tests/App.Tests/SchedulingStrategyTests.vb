@@ -32,4 +32,14 @@ Public Class SchedulingStrategyTests
         Assert.InRange(first.Value, New Date(2025, 1, 16, 5, 55, 0), New Date(2025, 1, 16, 6, 5, 0))
         Assert.InRange(second.Value, New Date(2025, 1, 17, 5, 55, 0), New Date(2025, 1, 17, 6, 5, 0))
     End Sub
+
+    <Fact>
+    Public Sub DayOfTheNthWeekKeepsTheNextMonthsRunWhenTheOffsetCrossesIntoIt()
+        Dim strategy As New DayOfTheNthWeekStrategy()
+        Dim fourthFridayPlusThree As New CoreSettings() With {.ScheduleTime = #8:00:00 AM#, .ScheduleDay = DayOfWeek.Friday, .ScheduleRank = 3, .AddOffsetDay = True, .OffsetDay = 3}
+
+        ' February 2025's fourth Friday is the 28th, so its run falls on 3 March; March's is on the 31st.
+        Assert.Equal(New Date(2025, 3, 3, 8, 0, 0), strategy.GetFirstSyncDate(New Date(2025, 2, 10), fourthFridayPlusThree).Value)
+        Assert.Equal(New Date(2025, 3, 31, 8, 0, 0), strategy.GetNextSyncDate(New Date(2025, 3, 3, 8, 0, 0), fourthFridayPlusThree).Value)
+    End Sub
 End Class
