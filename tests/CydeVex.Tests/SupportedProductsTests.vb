@@ -56,4 +56,16 @@ Public Class SupportedProductsTests
         Assert.True(p.ShouldBeIgnored(Product.Capabilities.Update, True))
         Assert.False(p.ShouldBeIgnored(Product.Capabilities.UpdateAndInstall, False))
     End Sub
+
+    <Fact>
+    Public Sub AddingFilesAndFoldersToACloneLeavesTheOriginalUnchanged()
+        Dim original As New RightClickOptions()
+        Dim copy = original.Clone()
+        copy.AdditionalFiles.Add("setup.ini")
+        copy.AdditionalFolders.Add("data")
+
+        Assert.Empty(original.AdditionalFiles)
+        Assert.Empty(original.AdditionalFolders)
+        Assert.False(copy.Equals(original))
+    End Sub
 End Class
