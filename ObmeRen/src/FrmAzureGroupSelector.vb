@@ -192,10 +192,10 @@ Public Class FrmAzureGroupSelector
                           ' Checked ids are captured before the table is cleared so a reload or
                           ' search keeps the user's ticks on groups that come back.
                           Dim selectedGroups As New List(Of String)
-                          For Each row As DataGridViewRow In DgvAzureGroups.Rows
+                          For Each row As DataRow In _groupTable.Rows
                               Try
-                                  If CType(row.Cells("Selected").Value, Boolean) Then
-                                      selectedGroups.Add(row.Cells("GroupId").Value.ToString())
+                                  If CType(row("Selected"), Boolean) Then
+                                      selectedGroups.Add(row("GroupId").ToString())
                                   End If
                               Catch ex As Exception
                                   ' Do nothing, just skip the row
