@@ -87,7 +87,7 @@ namespace AlroRex.ConfigMgr
         /// <param name="sourcePath"></param>
         public List<SmsSoftwareUpdatesPackage> GetConflictingConfigMgrSourcePaths(string sourcePath)
         {
-            // If the package query fails, this is an empty list, so no conflicts are reported.
+            // If the package query fails, the error is passed on, so it is never read as no conflicts.
             var deploymentPackages = GetDeploymentPackages();
 
             // Normalize the path being checked by ensuring it ends with a single backslash
@@ -125,6 +125,7 @@ namespace AlroRex.ConfigMgr
             catch (Exception ex)
             {
                 Logger.WriteException("while getting ConfigMgr deployment packages", ex);
+                throw;
             }
 
             return deploymentPackages;
