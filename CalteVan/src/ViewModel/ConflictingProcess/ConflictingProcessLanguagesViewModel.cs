@@ -272,10 +272,12 @@ namespace CalteVan.ViewModel.ConflictingProcess
                     AvailableLanguages.AddItem(item);
                 }
             }
-            // The default is found by full culture name. If no selected entry has that exact name,
-            // DefaultLanguage stays null and Ok is disabled while languages are selected.
+            // The default is found by full culture name, or else by the first entry with the same
+            // two-letter name, so a selected "de-AT" stands for a default of "de".
             _defaultLanguage = SelectedLanguages.Items.FirstOrDefault(l =>
-                l.Settings.Culture.Name == _initialDefaultLanguage.Culture.Name);
+                l.Settings.Culture.Name == _initialDefaultLanguage.Culture.Name)
+                ?? SelectedLanguages.Items.FirstOrDefault(l =>
+                l.Settings.Culture.TwoLetterISOLanguageName == _initialDefaultLanguage.Culture.TwoLetterISOLanguageName);
         }
 
         private void AddLanguages(object parameter)
