@@ -32,6 +32,20 @@ Public Class OptionDialogTests
     End Sub
 
     ''' <summary>
+    ''' An override with retention off is stored without a range or flags; the dialog still opens on it, with
+    ''' retention off and nothing ticked under it.
+    ''' </summary>
+    <Fact>
+    Public Sub RetentionSettingsOpenOnAnOverrideStoredWithoutRetentionValues()
+        Using dialog As New FrmAppRetentionSettings(Enums.UpdateMode.Inherited, False, Nothing, Nothing, Nothing)
+            dialog.Show()
+            Assert.True(dialog.OverrideGlobalSettings)
+            Assert.False(dialog.EnableAppRetention)
+            Assert.False(dialog.DeleteDeployments)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The package details open a package's rules (the SDP itself): the title loses its base-install prefix, the
     ''' rule is indented by its nesting and the WSUS-generated MSI rule is named.
     ''' </summary>
