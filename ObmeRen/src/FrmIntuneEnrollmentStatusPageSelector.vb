@@ -136,9 +136,20 @@ Public Class FrmIntuneEnrollmentStatusPageSelector
 
         Cursor = Cursors.WaitCursor
 
+        ' A refresh keeps the ticks already in the grid, so unsaved changes are not lost.
+        Dim tickedIds As List(Of String) = SelectedEsp
+        If DgvEsp.Rows.Count > 0 Then
+            tickedIds = New List(Of String)
+            For Each row As DataGridViewRow In DgvEsp.Rows
+                If CBool(row.Cells("IsSelected").Value) Then
+                    tickedIds.Add(CStr(row.Cells("Id").Value))
+                End If
+            Next
+        End If
+
         For Each esp In AllEsp
             ' Rows whose IDs were passed to the constructor start ticked.
-            table.Rows.Add(SelectedEsp.Contains(esp.id), esp.id, esp.displayName, esp.selectedMobileAppIds.Count)
+            table.Rows.Add(tickedIds.Contains(esp.id), esp.id, esp.displayName, esp.selectedMobileAppIds.Count)
         Next
 
         DgvEsp.DataSource = table
