@@ -539,13 +539,8 @@ Public Class Notification
                     fullString = $"   {vbCrLf}{boldWrapper}{Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(assignment.Intent)}{boldWrapper}: "
                 ElseIf String.Compare(intent, assignment.Intent, True) <> 0 Then
                     intent = assignment.Intent
-                    ' Strips the trailing ", " left by each appended entry before the lists are
-                    ' joined. TrimEnd also drops any spaces or commas at the end of a group name.
+                    ' Strips the space that ends the heading before the lists are appended.
                     fullString = fullString.TrimEnd(trimChars)
-                    includedTargets = includedTargets.TrimEnd(trimChars)
-                    excludedTargets = excludedTargets.TrimEnd(trimChars)
-                    alluserTargets = alluserTargets.TrimEnd(trimChars)
-                    alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
                     fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, vbCrLf)
 
                     fullString &= $"   {vbCrLf}{boldWrapper}{Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(assignment.Intent)}{boldWrapper}: "
@@ -567,10 +562,6 @@ Public Class Notification
 
 
             Next
-            includedTargets = includedTargets.TrimEnd(trimChars)
-            excludedTargets = excludedTargets.TrimEnd(trimChars)
-            alluserTargets = alluserTargets.TrimEnd(trimChars)
-            alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
             fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, vbCrLf)
         Catch
         End Try
@@ -605,10 +596,6 @@ Public Class Notification
                 ElseIf String.Compare(intent, assignment.Intent, True) <> 0 Then
                     intent = assignment.Intent
                     fullString = fullString.TrimEnd(trimChars)
-                    includedTargets = includedTargets.TrimEnd(trimChars)
-                    excludedTargets = excludedTargets.TrimEnd(trimChars)
-                    alluserTargets = alluserTargets.TrimEnd(trimChars)
-                    alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
                     fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, "</br>")
 
                     includedTargets = String.Empty
@@ -628,10 +615,6 @@ Public Class Notification
                     alluserTargets &= $"[Group: {assignment.GroupName}]{If(intuneAssignmentWithoutAE, $" [Source: {assignment.Source}]", String.Empty)}, "
                 End If
             Next
-            includedTargets = includedTargets.TrimEnd(trimChars)
-            excludedTargets = excludedTargets.TrimEnd(trimChars)
-            alluserTargets = alluserTargets.TrimEnd(trimChars)
-            alldeviceTargets = alldeviceTargets.TrimEnd(trimChars)
             fullString += AppendAssignments(includedTargets, excludedTargets, alluserTargets, alldeviceTargets, "</br>")
 
         Catch
@@ -645,9 +628,15 @@ Public Class Notification
 #Region "Private Methods"
     ''' <summary>
     ''' Lists are always emitted in this order: Included, Excluded, All Users, All Devices. Empty
-    ''' lists are skipped, so all-empty input returns an empty string.
+    ''' lists are skipped, so all-empty input returns an empty string. Each list loses the
+    ''' trailing ", " left by its last entry; TrimEnd also drops any spaces or commas at the end of
+    ''' a group name.
     ''' </summary>
     Private Function AppendAssignments(incAssignments As String, excAssignments As String, allUserAssignments As String, allDeviceAssignments As String, seperator As String)
+        incAssignments = incAssignments.TrimEnd(trimChars)
+        excAssignments = excAssignments.TrimEnd(trimChars)
+        allUserAssignments = allUserAssignments.TrimEnd(trimChars)
+        allDeviceAssignments = allDeviceAssignments.TrimEnd(trimChars)
         Dim returnValue As String = String.Empty
         ' Any on a String checks for at least one character, i.e. a non-empty string.
         If incAssignments.Any Then
