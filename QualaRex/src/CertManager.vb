@@ -560,7 +560,7 @@ Public Class CertManager
 
         ' get the cert
         Dim codeSigningCert As X509Certificate2 = GetCertificate(thumbprint, storeName)
-        Write($"Code signing certificate signature algorithm: {codeSigningCert.SignatureAlgorithm.FriendlyName}", Severity.Information)
+        Write($"Code signing certificate signature algorithm: {codeSigningCert?.SignatureAlgorithm.FriendlyName}", Severity.Information)
 
         If useLegacySigningMethod Then
             ' process using PowerShell command

@@ -49,6 +49,19 @@ Public Class CertManagerTests
     End Sub
 
     <Fact>
+    Public Sub SigningWithAThumbprintMatchingNoCertificateFailsAsASigningFailure()
+        Dim script = Path.Combine(Path.GetTempPath(), $"{Guid.NewGuid()}.ps1")
+        File.WriteAllText(script, "Write-Output 1")
+        Try
+            Dim unknown = New String("0"c, 40)
+            Assert.Throws(Of AuthenticodeSignatureException)(Sub() CertManager.SignTextFile(script, "http://localhost/timestamp", unknown, "My", True))
+            CertManager.SignTextFile(script, "http://localhost/timestamp", unknown, "My", False)
+        Finally
+            File.Delete(script)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SelfSignedCertificateBecomesWsusSigningCertificateAndIsTrusted()
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Environment.SetEnvironmentVariable("WsusStandInFolder", folder)
