@@ -221,9 +221,10 @@ Partial Public Class SccmHelper
     Public Sub DeleteAllPackages(sourceFolder As String)
         Try
             ' Backslashes are doubled and quotes escaped for WQL, and "[" becomes "[[]" so it is
-            ' taken literally by LIKE. The trailing "%" selects every package whose source path
-            ' starts with the folder, including subfolders.
-            Dim packageQuery As String = $"SELECT * FROM SMS_Package WHERE (PkgSourcePath LIKE '{sourceFolder.Replace("\", "\\").Replace("'", "\'").Replace("[", "[[]")}%')"
+            ' taken literally by LIKE. A package is selected when its source path is the folder or
+            ' lies under it, so a sibling folder whose name starts with this one's is left alone.
+            Dim folderPattern As String = sourceFolder.TrimEnd("\"c).Replace("\", "\\").Replace("'", "\'").Replace("[", "[[]")
+            Dim packageQuery As String = $"SELECT * FROM SMS_Package WHERE (PkgSourcePath LIKE '{folderPattern}' OR PkgSourcePath LIKE '{folderPattern}\\%')"
             Dim packageInstanceColl As Object = ExecQuery(packageQuery)
 
             ' Packages are deleted before their folders. Each failure is swallowed, so a partial
