@@ -140,6 +140,27 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public async Task Sms_provider_test_keeps_the_masked_password_only_for_the_saved_provider_and_login()
+        {
+            var settingsService = _provider.GetRequiredService<ICoreSettingsService>();
+            var saved = settingsService.GetCoreSettings();
+            saved.SmsProviderName = "siteserver";
+            saved.SmsLogin = @"CORP\admin";
+            saved.SmsPassword = "stored-secret";
+            Assert.True(settingsService.SaveCoreSettings(saved).Success);
+            var loggers = _provider.GetRequiredService<ILoggerFactory>();
+            var events = _provider.GetRequiredService<IEventAggregator>();
+            var controller = new ConfigMgrController(new ConfigMgrService(new SmsProviderConfigMgrRepository(settingsService, events, loggers), new WmiConfigMgrComponentManager(settingsService, events, loggers), null),
+                settingsService, events, loggers, new CancellationTokenSource(), null);
+            const string mask = "••••••••••••••••••••••••••••••••";
+
+            Assert.True(Answer<SmsProviderTestResultDto>(await controller.TestConnectionAsync(new SmsProviderTestRequestDto { SmsProviderName = "siteserver", SmsLogin = @"CORP\admin", SmsPassword = mask })).Success);
+            // Another provider, or another login, is not given the saved password.
+            Assert.False(Answer<SmsProviderTestResultDto>(await controller.TestConnectionAsync(new SmsProviderTestRequestDto { SmsProviderName = "otherhost", SmsLogin = @"CORP\admin", SmsPassword = mask })).Success);
+            Assert.False(Answer<SmsProviderTestResultDto>(await controller.TestConnectionAsync(new SmsProviderTestRequestDto { SmsProviderName = "siteserver", SmsLogin = @"CORP\other", SmsPassword = mask })).Success);
+        }
+
+        [Fact]
         public async Task Notification_preview_writes_the_session_settings_and_the_tenant_test_texts_despite_a_missing_logo()
         {
             var tenantId = Guid.NewGuid().ToString();

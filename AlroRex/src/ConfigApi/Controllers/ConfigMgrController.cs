@@ -622,18 +622,22 @@ namespace AlroRex.ConfigApi.Controllers
             {
                 // The GUI masks the password with unicode dots when it loads existing settings rather
                 // than sending a blank value. Treat the mask as "keep current" so a test run from the
-                // Settings page does not clobber the stored password, and validate against the new
-                // SMS Provider URI without persisting it.
+                // Settings page does not clobber the stored password; the stored password is only
+                // used for the stored SMS Provider and login, as a settings save keeps it.
                 var password = request.SmsPassword;
                 // Only this exact string of 32 dots means "keep current"; any other value,
                 // including an empty or null password, is passed through to the connection test as
                 // given.
                 if (password == "••••••••••••••••••••••••••••••••")
                 {
-                    // If no core settings exist the password becomes null and the test runs
-                    // without one. Nothing from the request is saved here, so the stored settings
-                    // stay unchanged whatever the outcome.
-                    password = _coreSettingsService.GetCoreSettings()?.SmsPassword;
+                    // If no core settings exist, or the provider or login differs from the stored
+                    // one, the password becomes null and the test runs without one. Nothing from the
+                    // request is saved here, so the stored settings stay unchanged whatever the outcome.
+                    var current = _coreSettingsService.GetCoreSettings();
+                    password = current != null
+                        && string.Equals(current.SmsProviderName ?? string.Empty, request.SmsProviderName, StringComparison.OrdinalIgnoreCase)
+                        && string.Equals(current.SmsLogin ?? string.Empty, request.SmsLogin ?? string.Empty, StringComparison.Ordinal)
+                        ? current.SmsPassword : null;
                 }
 
                 _configMgrService.EnsureConnection(request.SmsProviderName, request.SmsLogin, password);
