@@ -592,9 +592,10 @@ Public Class FrmWsusOptions
 
     ''' <summary>
     ''' UseExternalSql is set only at the end of the constructor, after the checkbox events have
-    ''' run, so column visibility and validation are applied again here.
+    ''' run, so the SYSTEM account checkbox, column visibility and validation are applied again here.
     ''' </summary>
     Private Async Sub FrmWsusOptions_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        chkBxUseSystemAccount.Enabled = UseExternalSql AndAlso chkBxShowUpdates.Checked
         dgvProductSelection.Columns(1).Visible = Not chkBxShowUpdates.Checked
         dgvProductSelection.Columns(2).Visible = chkBxShowUpdates.Checked
         ValidateUserInput()

@@ -111,4 +111,61 @@ Public Class WsusOptionsTests
         Assert.Equal({"FrmUpdatesModificationWizard: Foo 1.0", "cleared: Bar 2.0,Foo 1.0", $"FrmUnreferencedFolders: {Path.GetDirectoryName(orphan)}"}, opened)
     End Sub
 
+    ''' <summary>
+    ''' The update server's database as an external SQL server: the WSUS stand-in of stubs/ reports WID, and all else is
+    ''' the stand-in's.
+    ''' </summary>
+    Private NotInheritable Class ExternalSqlWsusRepository
+        Inherits SdkWsusRepository
+        Implements AlroRex.Repositories.Interfaces.IWsusRepository
+
+        Public Sub New(events As IEventAggregator)
+            MyBase.New(Nothing, events, Nothing)
+        End Sub
+
+        Private Async Function GetExternalSqlConfiguration() As Task(Of TordeNia.Wsus.WsusConfiguration) Implements AlroRex.Repositories.Interfaces.IWsusRepository.GetWsusConfiguration
+            Dim configuration = Await GetWsusConfiguration()
+            configuration.UseExternalSql = True
+            Return configuration
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub WsusOptionsOnAnExternalSqlServerWithUpdatesShownInTheConsoleLetTheSystemAccountBeChosen()
+        Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, Directory.CreateDirectory(Path.Combine(_dir, "Wsus")).FullName)
+        Dim loggers As ILoggerFactory = New TestLoggerFactory()
+        Dim events As New EventAggregator()
+        Dim cancellation As New CancellationTokenSource()
+        Dim settings As New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, loggers, Nothing)
+        Dim site = settings.GetCoreSettings()
+        site.ShowUpdates = True
+        settings.SaveCoreSettings(site)
+        Dim services As IServiceProvider = New ServiceCollection() _
+            .AddSingleton(loggers) _
+            .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
+            .AddSingleton(Of IEventAggregator)(events) _
+            .AddSingleton(cancellation) _
+            .AddSingleton(Of IWsusService)(New WsusService(New ExternalSqlWsusRepository(events), events)) _
+            .AddSingleton(Of IConfigMgrService)(Function(sp) New ConfigMgrService(New SmsProviderConfigMgrRepository(settings, events, loggers), New WmiConfigMgrComponentManager(settings, events, loggers), sp.GetRequiredService(Of IServiceScopeFactory)())) _
+            .AddTransient(Of HeartbeatController)() _
+            .AddTransient(Function(sp) New CoreSettingsController(settings, Nothing, Nothing, events, loggers, cancellation)) _
+            .AddTransient(Of WsusController)() _
+            .AddTransient(Function(sp) New ConfigMgrController(sp.GetRequiredService(Of IConfigMgrService)(), settings, events, loggers, cancellation, Nothing)) _
+            .BuildServiceProvider()
+
+        Using New InProcessConfigApi(services)
+            Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
+                Sub(context, s)
+                    DependencyInjectionConfig.ConfigureUiServices(s)
+                    s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
+                End Sub).Build()
+            Using options = ui.Services.GetRequiredService(Of ISubWinFormFactory)().CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
+                options.Show()
+                ' Shown applies what rests on the external SQL server: the credential fields are then usable.
+                Assert.True(WaitFor(Function() Find(Of TextBox)(options, "txtBxSqlLogin").Enabled))
+                Assert.True(Find(Of CheckBox)(options, "chkBxUseSystemAccount").Enabled)
+            End Using
+        End Using
+    End Sub
+
 End Class
