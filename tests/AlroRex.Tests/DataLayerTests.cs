@@ -157,6 +157,23 @@ namespace AlroRex.Tests
             Assert.Same(second.Helper, (await Query()).Helper);
         }
 
+        /// <summary>
+        /// Restarting a ConfigMgr component on the site server that the SMS Provider setting names (this machine) stops it,
+        /// starts it again once it reports Stopped, and leaves it running.
+        /// </summary>
+        [Fact]
+        public void ConfigMgr_component_restart_starts_the_stopped_component_again()
+        {
+            string path = PathOf("Settings.xml");
+            var settingsRepository = new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv);
+            Assert.True(settingsRepository.SaveCoreSettings(new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv)) { SmsProviderName = Environment.MachineName }).Success);
+            var manager = new ConfigMgrComponentManager(new CoreSettingsService(settingsRepository, new EventAggregator(), _loggers, null));
+            var component = manager.GetComponents().Single(c => c.ComponentName == "SMS_WSUS_SYNC_MANAGER");
+
+            Assert.Equal(0, manager.RestartComponent(component));
+            Assert.Equal(SmsComponentState.Running, manager.QueryComponent(component));
+        }
+
         [Fact]
         public void Sync_results_are_stored_and_bounded_by_oldest_and_newest_run()
         {

@@ -177,13 +177,14 @@ namespace AlroRex.ConfigMgr
           System.Threading.Thread.Sleep(1000);
         }
 
-        if (!runStateSet)
+        if (runStateSet)
         {
           if (StartComponent(smsComponent) == 0) //start back up after the shutdown
           { 
             if (waitTimer < 120){
               waitTimer = 0; //reset timer and runstate bool; now we're looking at the start sequence
               componentRunning = true;
+              runStateSet = false;
               // This phase waits while the component reports Starting and stops waiting on any
               // other state.
               while (!runStateSet & componentRunning){
