@@ -3,12 +3,16 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.Http;
 using System.Net.Sockets;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading.Tasks;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Factories.Interfaces;
+using AlroRex.Intune;
+using AlroRex.Intune.Interfaces;
 using AlroRex.Net;
 using AlroRex.Repositories;
 using AlroRex.Services;
@@ -162,6 +166,59 @@ namespace AlroRex.Tests
                 listener.Stop();
                 await serving;
             }
+        }
+
+        /// <summary>Answers each batch of device requests at once: every device of the batch with the same detected apps.</summary>
+        private sealed class DetectedAppsAnswers : IIntuneProxy
+        {
+            private readonly string _answer;
+
+            public DetectedAppsAnswers(int appsPerDevice)
+            {
+                var apps = new JArray(Enumerable.Range(0, appsPerDevice).Select(i => new JObject(new JProperty("id", "app" + i), new JProperty("displayName", "App " + i))));
+                _answer = new JObject(new JProperty("responses", new JArray(Enumerable.Range(1, 20).Select(id => new JObject(new JProperty("id", id), new JProperty("status", 200),
+                    new JProperty("body", new JObject(new JProperty("deviceName", "PC" + id), new JProperty("detectedApps", apps)))))))).ToString();
+            }
+
+            public Task<string> PostBatchToAzureAsync(StringContent batch) => Task.FromResult(_answer);
+
+            public string ApplicationId { get; set; }
+            public string ApplicationSecret { get; set; }
+            public string ApplicationCertificateThumbprint { get; set; }
+            public string ApplicationCertificateStoreName { get; set; }
+            public X509Certificate2 ApplicationCertificate { get; set; }
+            public string AuthenticationUrl => null;
+            public DateTime AuthHeaderExpirationDate { get; set; }
+            public string Authority => null;
+            public string JsonWebToken => null;
+            public IWebProxy WebProxy => null;
+            public string IntuneTenantId => null;
+            public Task DeleteFromIntuneAsync(string url) => throw new NotSupportedException();
+            public Task<IEnumerable<string>> GetGrantedPermissionsAsync() => throw new NotSupportedException();
+            public Task<string> GetFromIntuneAsync(string url, IntuneProxy.ConsistencyLevel level = IntuneProxy.ConsistencyLevel.Default, bool lightweightRetry = false) => throw new NotSupportedException();
+            public string PostBatchToAzure(string batch) => throw new NotSupportedException();
+            public Task<HttpResponseMessage> PatchToIntuneAsync(string url, string body) => throw new NotSupportedException();
+            public HttpResponseMessage PatchToIntune(string url, string body) => throw new NotSupportedException();
+            public Task<HttpResponseMessage> PostToIntuneAsync(string url, string body) => throw new NotSupportedException();
+            public string PostToIntune(string url, string body) => throw new NotSupportedException();
+            public void DownloadFromAzure(string url, string path) => throw new NotSupportedException();
+            public Task DownloadFile(string url, string path, System.Threading.CancellationToken ct) => throw new NotSupportedException();
+            public HttpResponseMessage PutToAzure(string url, string body) => throw new NotSupportedException();
+            public Task<HttpResponseMessage> PutToAzureAsync(string url, string body) => throw new NotSupportedException();
+        }
+
+        /// <summary>The detected apps of many devices, asked in batches that Graph answers side by side, are all kept.</summary>
+        [Fact]
+        public async Task Detected_apps_of_devices_asked_in_parallel_batches_are_all_kept()
+        {
+            var server = IntuneServerBuilder.Create(new TenantAuth { GraphBaseUrl = "http://127.0.0.1/beta" })
+                .WithIntuneProxy(new DetectedAppsAnswers(appsPerDevice: 25)).BuildWithoutContentUploadCapability(connect: false);
+            var devices = Enumerable.Range(0, 20 * 400).Select(i => "device" + i).ToList();
+
+            var apps = await server.GetManagedDeviceDetectedAppsAsync(devices);
+
+            Assert.Equal(devices.Count * 25, apps.Count);
+            Assert.DoesNotContain(null, apps);
         }
     }
 }

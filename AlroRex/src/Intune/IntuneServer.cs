@@ -631,7 +631,7 @@ namespace AlroRex.Intune
                     StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<DetectedAppsResponse, DetectedApp> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<DetectedAppsResponse, DetectedApp>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
-                    detectedApps.AddRange(responses.GetSummary());
+                    lock (detectedApps) detectedApps.AddRange(responses.GetSummary());
 
                     sw.Stop();
                     Logger.Write($"Batch runtime: {sw.Elapsed}", Logger.Severity.Debug);
