@@ -2200,7 +2200,7 @@ namespace AlroRex.Intune
                     StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<AppCategoriesResponse, MobileAppCategoryCollection> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<AppCategoriesResponse, MobileAppCategoryCollection>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
-                    result.AddRange(responses.GetSummary());
+                    lock (result) result.AddRange(responses.GetSummary());
                 }).ConfigureAwait(false);
             }, Environment.ProcessorCount).ConfigureAwait(false);
             Logger.Write($"{result.Count} App category collections retrieved.", Logger.Severity.Debug);
