@@ -2307,7 +2307,7 @@ namespace AlroRex.Intune
 
                     GraphBatchResponseCollection<AppExtendedInfoResponse, MobileAppExtendedInfo> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<AppExtendedInfoResponse, MobileAppExtendedInfo>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
 
-                    appExtendedInfoList.AddRange(responses.GetSummary());
+                    lock (appExtendedInfoList) appExtendedInfoList.AddRange(responses.GetSummary());
                 }).ConfigureAwait(false);
             }, Environment.ProcessorCount).ConfigureAwait(false);
             Logger.Write($"{appExtendedInfoList.Count} AppExtendedInfo retrieved.", Logger.Severity.Debug);
