@@ -2345,7 +2345,7 @@ namespace AlroRex.Intune
                     StringContent httpContent = new StringContent(JsonConvert.SerializeObject(batch, _jsonSettings), Encoding.UTF8, "application/json");
 
                     GraphBatchResponseCollection<InstallSummaryResponse, MobileAppInstallSummary> responses = JsonConvert.DeserializeObject<GraphBatchResponseCollection<InstallSummaryResponse, MobileAppInstallSummary>>(await IntuneProxy.PostBatchToAzureAsync(httpContent).ConfigureAwait(false), _jsonSettings);
-                    installSummaries.AddRange(responses.GetSummary());
+                    lock (installSummaries) installSummaries.AddRange(responses.GetSummary());
                 }).ConfigureAwait(false);
             }, Environment.ProcessorCount).ConfigureAwait(false);
             Logger.Write($"{installSummaries.Count} install summaries retrieved.", Logger.Severity.Debug);
