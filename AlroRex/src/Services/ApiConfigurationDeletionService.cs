@@ -91,11 +91,16 @@ namespace AlroRex.Services
             {
                 onProgress?.Invoke("Deleting published artifacts...");
 
-                // deletableKinds is validated but not passed to the client. The whole impact is
-                // sent as it is.
-                var result = await _client.DeleteTrackedArtifacts(impact).ConfigureAwait(false);
+                // Only the items of the given kinds are sent. A selected item of another kind is
+                // kept and reported as not deleted, as the local service reports it.
+                var sent = new ConfigurationDeletionImpact(impact.ConfigId, impact.ConfigurationName);
+                sent.Items.AddRange(impact.Items.Where(i => deletableKinds.Contains(i.Kind)));
+                var result = await _client.DeleteTrackedArtifacts(sent).ConfigureAwait(false) ?? BuildUnreachableResult(sent, "The service returned no result.");
 
-                return result ?? BuildUnreachableResult(impact, "The service returned no result.");
+                foreach (var item in impact.Items.Where(i => i.IsSelected && !deletableKinds.Contains(i.Kind)))
+                    result.ItemResults.Add(new ConfigurationDeletionItemResult(item.Kind, item.Identifier, false, "Not authorized to delete " + item.Platform + " artifacts."));
+
+                return result;
             }
             catch (Exception ex)
             {
