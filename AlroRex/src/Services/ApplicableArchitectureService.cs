@@ -128,10 +128,11 @@ namespace AlroRex.Services
 
             _logger.LogInformation("Checking if Supported Products has Requirement Architecture set.");
 
-            // Unlike the previous check, Unknown is not excluded here, so an Unknown
-            // RequirementArchitecture is still returned as the result.
+            // As in the previous checks, None and Unspecified count as unset and leave the
+            // architecture to inference.
             if (applicableArchitectures != null && applicableArchitectures.SupportedArchitectures == ApplicationRequirementArchitecture.None &&
-                applicableArchitectures.RequirementArchitecture != ApplicationRequirementArchitecture.None)
+                applicableArchitectures.RequirementArchitecture != ApplicationRequirementArchitecture.None &&
+                applicableArchitectures.RequirementArchitecture != ApplicationRequirementArchitecture.Unspecified)
             {
                 _logger.LogDebug($"Required Architectures is set in SupportedProducts to {applicableArchitectures.RequirementArchitecture}, using that to set requirement rule.");
                 _logger.LogDebug($"[ARCH-TRACE] Using RequirementArchitecture: {applicableArchitectures.RequirementArchitecture}");
