@@ -259,14 +259,15 @@ namespace AlroRex.Services
             // Apply pattern to the main product
             product.Enabled = !pattern.ExcludedFromAutoEnroll;
 
-            // Apply pattern settings directly to the product (root level)
-            ApplyPatternToRightClickOptions(product.RightClickOptions, pattern, product);
-
-            // Base Properties equivalent of packaging options
+            // Base Properties equivalent of packaging options. Set before the root options below,
+            // so a per-user behaviour forces their interaction settings as for a configuration.
             if (pattern.SetInstallBehavior || pattern.AppInstallBehavior != ScriptRunnerEnums.InstallationBehavior.System)
             {
                 product.InstallationBehavior = pattern.AppInstallBehavior;
             }
+
+            // Apply pattern settings directly to the product (root level)
+            ApplyPatternToRightClickOptions(product.RightClickOptions, pattern, product);
 
             product.RunAs32On64 = pattern.RunAs32On64;
 
