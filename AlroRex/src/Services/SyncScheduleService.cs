@@ -146,8 +146,6 @@ namespace AlroRex.Services {
 					// nextSync now holds the last sync time, or now when none was recorded. Hourly
 					// may therefore yield a date in the past (last sync 09:00, interval 2, now
 					// 14:00 gives 11:00). A past value is returned but not cached.
-					// An offset can carry a run into the next month, so the run's month is the one before the offset.
-					DateTime runMonth = settings.ScheduleMethod == SyncScheduleType.DayOfTheNthWeek && settings.AddOffsetDay ? nextSync.AddDays(-settings.OffsetDay) : nextSync;
 					DateTime? resultNextSync = settings.ScheduleMethod switch {
 						// Hourly always adds the interval from the last run.
 						SyncScheduleType.Hourly => AsLocalTime(nextSync.AddHours(settings.HourlyInterval)),
@@ -160,8 +158,10 @@ namespace AlroRex.Services {
 							var weeklySync => weeklySync,
 						},
 
+						// The first run after the last sync: this month's when it is still ahead of it,
+						// also when an offset carries it into the next month.
 						SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
-							new DateTime(runMonth.Year, runMonth.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
+							nextSync,
 							settings
 						),
 
