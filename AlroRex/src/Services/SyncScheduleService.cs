@@ -764,7 +764,6 @@ namespace AlroRex.Services {
 		private DateTime? GetNextSyncDateFromLastSync(DateTime lastSyncDate, CoreSettings settings) {
 			// Same rules as the root GetNextSyncDate switch, but a Disabled method yields null
 			// instead of reaching the fallback.
-			DateTime runMonth = settings.ScheduleMethod == SyncScheduleType.DayOfTheNthWeek && settings.AddOffsetDay ? lastSyncDate.AddDays(-settings.OffsetDay) : lastSyncDate;
 			return settings.ScheduleMethod switch {
 				SyncScheduleType.Hourly => AsLocalTime(lastSyncDate.AddHours(settings.HourlyInterval)),
 				SyncScheduleType.Daily => GetNextDailySync(lastSyncDate, settings),
@@ -773,7 +772,7 @@ namespace AlroRex.Services {
 					var weeklySync => weeklySync,
 				},
 				SyncScheduleType.DayOfTheNthWeek or SyncScheduleType.Monthly or SyncScheduleType.LastWeekDayOfTheMonth or SyncScheduleType.LastDayOfTheMonth => GetSyncDate(
-					new DateTime(runMonth.Year, runMonth.Month, 1, 0, 0, 0, DateTimeKind.Local).AddMonths(1),
+					lastSyncDate,
 					settings),
 				SyncScheduleType.Never => null,
 				_ => LogDefaultScheduleFallback(lastSyncDate, settings)
