@@ -7,10 +7,13 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using AlroRex.ConfigApi.Client;
+using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Factories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services;
+using AlroRex.Settings;
+using evlaDex.Shared.Enums;
 using TallaLin.Implementations;
 using TordeNia;
 using TordeNia.Licensing;
@@ -139,6 +142,84 @@ namespace AlroRex.Tests
             var killed = new FeatureManagerService(new LicensedFeatures(on, kill));
             await killed.GetFeatureEnablement();
             Assert.False(await UsageTelemetryRegistration.IsUsageEnabledAsync(killed));
+        }
+
+        /// <summary>Deletes every selected item of the impact it is handed.</summary>
+        private sealed class DeletingClient : IProductConfigurationClient
+        {
+            public Task<ConfigurationDeletionImpact> GetDeletionImpact(Guid configId, string configurationName) => throw new NotSupportedException();
+
+            public Task<ConfigurationDeletionResult> DeleteTrackedArtifacts(ConfigurationDeletionImpact impact)
+            {
+                var result = new ConfigurationDeletionResult(impact.ConfigId);
+                result.ItemResults.AddRange(impact.Items.Where(i => i.IsSelected).Select(i => new ConfigurationDeletionItemResult(i.Kind, i.Identifier, true)));
+                return Task.FromResult(result);
+            }
+        }
+
+        [Fact]
+        public async Task Deleting_the_tracked_artifacts_of_some_kinds_keeps_the_other_kinds()
+        {
+            var impact = new ConfigurationDeletionImpact(Guid.NewGuid(), "config");
+            impact.Items.Add(new ConfigurationDeletionImpactItem(ConfigurationDeletionArtifactKind.WsusUpdate, "WSUS update", "wsus"));
+            impact.Items.Add(new ConfigurationDeletionImpactItem(ConfigurationDeletionArtifactKind.ConfigMgrApplication, "ConfigMgr application", "cm"));
+            var service = new ApiConfigurationDeletionService(new DeletingClient(), new ProductConfigurationService(), null);
+
+            var result = await service.DeleteTrackedArtifactsAsync(impact, new[] { ConfigurationDeletionArtifactKind.WsusUpdate });
+
+            Assert.Equal(new[] { ("wsus", true), ("cm", false) }, result.ItemResults.Select(r => (r.Identifier, r.Success)).ToArray());
+        }
+
+        [Fact]
+        public void A_catalog_requirement_architecture_of_unspecified_leaves_every_architecture_allowed()
+        {
+            var pattern = new SearchPattern { Product = "Foo", ApplicableArchitectures = new ApplicableArchitectures { RequirementArchitecture = ApplicationRequirementArchitecture.Unspecified } };
+            var architectures = new ApplicableArchitectureService(new TestLoggerFactory()).CreateFromPackage(new Package(null, pattern));
+
+            Assert.Equal(ApplicationRequirementArchitecture.x86 | ApplicationRequirementArchitecture.x64 | ApplicationRequirementArchitecture.ARM64, architectures.SupportedArchitectures);
+        }
+
+        [Fact]
+        public async Task A_per_user_pattern_on_a_per_system_product_forces_user_interaction_at_the_root()
+        {
+            var vendor = new Vendor(Guid.NewGuid(), "Contoso");
+            var product = new Product(Guid.NewGuid(), vendor.VendorId, "Foo", "Foo%", null);
+            vendor.Products.Add(product);
+            var pattern = new SearchPattern(product.ProductId, vendor.VendorId) { AppInstallBehavior = ScriptRunnerEnums.InstallationBehavior.User };
+
+            await new ProductMatchingService(new TestLoggerFactory()).ApplySearchPatternsToProductsAsync(new List<Vendor> { vendor }, new List<SearchPattern> { pattern });
+
+            Assert.Equal((true, LogonRequirement.OnlyLoggedOn), (product.RightClickOptions.ConfigMgrAllowUserInteraction, product.RightClickOptions.ConfigMgrAppLogonRequirement));
+        }
+
+        [Fact]
+        public void A_monthly_schedule_keeps_this_months_run_after_an_earlier_sync_in_the_month()
+        {
+            string dir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "AlroRexSchedule_" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(dir);
+            try
+            {
+                string path = System.IO.Path.Combine(dir, "Settings.xml");
+                var repository = new AlroRex.Repositories.XmlCoreSettingsRepository(path, "test-private-key", "test-salt-value", "0123456789abcdef");
+                var settings = new CoreSettings(path, new VelverenCrypto("test-private-key", "test-salt-value", "0123456789abcdef"))
+                {
+                    ScheduleMethod = SyncScheduleType.Monthly, ScheduleDate = 20, ScheduleTime = new DateTime(2025, 1, 1, 8, 0, 0)
+                };
+                Assert.True(repository.SaveCoreSettings(settings).Success);
+                var registry = new Registry(@"SOFTWARE\AlroRexTests\MonthlySchedule");
+                registry.SetRegistryValue("LastSyncDateISO", "2025-03-05T10:00:00");
+                var loggers = new TestLoggerFactory();
+                var events = new AlroRex.Events.EventAggregator();
+                var service = new SyncScheduleService(loggers, registry, events, new CoreSettingsService(repository, events, loggers, registry));
+
+                Assert.Equal(new DateTime(2025, 3, 20, 8, 0, 0), service.GetNextSyncDate());
+                var entry = new SyncScheduleEntry { Enabled = true, Recurrence = new SyncScheduleModel { ScheduleType = SyncScheduleType.Monthly, ScheduleDate = 20, ScheduleTime = settings.ScheduleTime } };
+                Assert.Equal(new DateTime(2025, 3, 20, 8, 0, 0), service.GetNextSyncDate(entry));
+            }
+            finally
+            {
+                System.IO.Directory.Delete(dir, true);
+            }
         }
     }
 }
