@@ -76,7 +76,7 @@ namespace TordeNia
 
     /// <summary>
     /// Precedence: SupportedArchitectures, else DefinedApplicableArchitectures unless it is None or
-    /// Unspecified, else RequirementArchitecture, else an empty list.
+    /// Unspecified, else RequirementArchitecture unless it is None or Unspecified, else an empty list.
     /// </summary>
     public System.Collections.Generic.List<ApplicationRequirementArchitecture> GetApplicableArchitectures()
     {
@@ -88,9 +88,10 @@ namespace TordeNia
       }
 
       // RequirementArchitecture is returned as one item without splitting, so it may hold several
-      // flags.
+      // flags. Unspecified counts as unset, as it does for the defined architectures.
       if (SupportedArchitectures == ApplicationRequirementArchitecture.None &&
-          RequirementArchitecture != ApplicationRequirementArchitecture.None)
+          RequirementArchitecture != ApplicationRequirementArchitecture.None &&
+          RequirementArchitecture != ApplicationRequirementArchitecture.Unspecified)
       {
         return new System.Collections.Generic.List<ApplicationRequirementArchitecture>
         {

@@ -177,6 +177,7 @@ namespace AlroRex.Tests
             var architectures = new ApplicableArchitectureService(new TestLoggerFactory()).CreateFromPackage(new Package(null, pattern));
 
             Assert.Equal(ApplicationRequirementArchitecture.x86 | ApplicationRequirementArchitecture.x64 | ApplicationRequirementArchitecture.ARM64, architectures.SupportedArchitectures);
+            Assert.Empty(pattern.ApplicableArchitectures.GetApplicableArchitectures());
         }
 
         [Fact]
