@@ -223,7 +223,7 @@ namespace CalteVan.ViewModel.Intune
             catch (Exception ex)
             {
                 IsLoading = false;
-                MessageDialogService.ShowError($"Failed to retrieve certificates from service: {ex.Message}", "Certificate Selection Error", MessageDialogButton.OK);
+                MessageDialogService?.ShowError($"Failed to retrieve certificates from service: {ex.Message}", "Certificate Selection Error", MessageDialogButton.OK);
             }
         }
 
