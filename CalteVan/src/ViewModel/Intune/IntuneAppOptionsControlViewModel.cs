@@ -272,7 +272,7 @@ namespace CalteVan.ViewModel.Intune
             catch (Exception ex)
             {
                 IsLoading = false;
-                MessageDialogService.ShowError($"An error occurred: {ex.Message}", "Error", MessageDialogButton.OK);
+                MessageDialogService?.ShowError($"An error occurred: {ex.Message}", "Error", MessageDialogButton.OK);
             }
         }
 
