@@ -12,6 +12,8 @@ using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
+using CalteVan.ViewModel.ProductTree;
+using CalteVan.ViewModel.Settings.Tabs;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
 using TallaLin.Interfaces;
 using TordeNia;
@@ -115,6 +117,44 @@ namespace CalteVan.Tests
                 Assert.Empty(EnabledIds(Loader(ProductType.IntuneApp).LoadVendorsAsync(ProductType.IntuneApp, CancellationToken.None).GetAwaiter().GetResult()));
 
                 Assert.Equal("ConfigMgrApp,WsusUpdate,IntuneApp,IntuneApp", string.Join(",", catalog.Asked));
+            }
+            finally
+            {
+                try { Directory.Delete(folder, true); } catch (IOException) { }
+            }
+        }
+
+        /// <summary>Answers each load with the next of its answers.</summary>
+        private sealed class ScriptedLoader : IProductTreeDataLoader
+        {
+            private readonly Queue<Func<List<Vendor>>> _answers;
+
+            public ScriptedLoader(params Func<List<Vendor>>[] answers) => _answers = new Queue<Func<List<Vendor>>>(answers);
+
+            public Task<List<Vendor>> LoadVendorsAsync(ProductType productType, CancellationToken cancellationToken) => Task.Run(_answers.Dequeue());
+            public bool IsConnected => true;
+            public string StatusMessage => string.Empty;
+        }
+
+        [Fact]
+        public void A_reload_that_fails_or_is_cancelled_keeps_the_trees_last_good_vendors()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "CalteVan.Tests." + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                var settingsService = new CoreSettingsService(
+                    new XmlCoreSettingsRepository(Path.Combine(folder, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"),
+                    new EventAggregator(), SettingsJobTests.Loggers, new TallaLin.Implementations.Registry(@"SOFTWARE\CalteVan.Tests"));
+                var catalog = new List<Vendor> { new Vendor(VendorId, "Acme") };
+                var tree = new ProductTreeViewModel(ProductType.IntuneCustomApp, "Custom", "", new AdvancedFilterPaneViewModel(settingsService),
+                    new ScriptedLoader(() => catalog, () => throw new OperationCanceledException(), () => throw new IOException("The service is not running.")));
+
+                Assert.Equal(TreeLoadOutcome.Loaded, tree.ReloadVendorsAsync().GetAwaiter().GetResult());
+                Assert.Equal(TreeLoadOutcome.Failed, tree.ReloadVendorsAsync().GetAwaiter().GetResult());
+                Assert.Same(catalog, tree.Vendors);
+                Assert.Equal(TreeLoadOutcome.Failed, tree.ReloadVendorsAsync().GetAwaiter().GetResult());
+                Assert.Same(catalog, tree.Vendors);
             }
             finally
             {

@@ -297,8 +297,8 @@ namespace CalteVan.ViewModel.Settings.Tabs
 
 				var vendors = await _dataLoader.LoadVendorsAsync(ProductType, _cancellationToken);
 
-				// A null result reports Failed but leaves Vendors untouched, unlike the exception
-				// paths below, which clear it.
+				// A null result reports Failed and leaves Vendors untouched, as the exception
+				// paths below do.
 				if (vendors == null)
 					return TreeLoadOutcome.Failed;
 
@@ -307,14 +307,12 @@ namespace CalteVan.ViewModel.Settings.Tabs
 			}
 			catch (OperationCanceledException)
 			{
-				// Cancellation is handled the same as any other error: Vendors is cleared and
-				// Failed is returned.
-				Vendors = null;
+				// Cancellation is handled the same as any other error: Vendors keeps the last
+				// good list and Failed is returned.
 				return TreeLoadOutcome.Failed;
 			}
 			catch
 			{
-				Vendors = null;
 				return TreeLoadOutcome.Failed;
 			}
 			finally
