@@ -301,6 +301,24 @@ namespace CalteVan.Tests
         }
 
         [Fact]
+        public void Lowering_the_pickers_selection_limit_below_its_selection_updates_the_selected_count()
+        {
+            // The base picker's count (this picker shows its own count of its groups).
+            var groups = new EntraIDGroupSelectorViewModel(Guid.NewGuid(), null, null, null);
+            PickerViewModelBase<AzureGroupItemViewModel> picker = groups;
+            foreach (var group in groups.AllGroups)
+            {
+                group.IsSelected = true;
+            }
+            Assert.Equal(2, picker.SelectedCount);
+
+            picker.MaxSelectionCount = 1;
+
+            Assert.Equal(1, groups.AllGroups.Count(g => g.IsSelected));
+            Assert.Equal(1, picker.SelectedCount);
+        }
+
+        [Fact]
         public void The_return_codes_of_a_product_without_its_own_list_open_with_the_standard_codes()
         {
             var codes = new ReturnCodesViewModel(new Product { Name = "Reader", ReturnCodes = null });

@@ -49,6 +49,8 @@ namespace CalteVan.ViewModel
                 if (this.SetProperty(ref this._maxSelectionCount, value))
                 {
                     this.EnforceMaxSelectionCount();
+                    this.UpdateSelectedCount();
+                    this.OnSelectionChanged();
                 }
             }
         }
