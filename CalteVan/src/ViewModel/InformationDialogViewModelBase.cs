@@ -19,6 +19,7 @@ namespace CalteVan.ViewModel
     public abstract class InformationDialogViewModelBase<T> : ViewModelBase, IInformationDialogSelectionOptions
     {
         private string _filter = string.Empty;
+        private string _target = string.Empty;
         private ICollectionView _view;
 
         protected InformationDialogViewModelBase(ILoggerFactory loggerFactory = null) : base(loggerFactory)
@@ -52,7 +53,17 @@ namespace CalteVan.ViewModel
         public string ItemType { get; set; } = "Items";
 
         /// <summary>Optional name of what the items belong to, shown in the header.</summary>
-        public string Target { get; set; } = string.Empty;
+        public string Target
+        {
+            get => _target;
+            set
+            {
+                if (SetProperty(ref _target, value))
+                {
+                    RaisePropertyChanged(nameof(Header));
+                }
+            }
+        }
 
         public string Header => !string.IsNullOrEmpty(Target) ? $"{ItemType} for {Target}" : ItemType;
 
