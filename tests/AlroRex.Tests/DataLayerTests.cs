@@ -19,6 +19,7 @@ using AlroRex.Resiliency.Interfaces;
 using AlroRex.Scheduling;
 using AlroRex.Services;
 using AlroRex.Settings;
+using Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Options;
 using TordeNia;
@@ -172,6 +173,34 @@ namespace AlroRex.Tests
 
             Assert.Equal(0, manager.RestartComponent(component));
             Assert.Equal(SmsComponentState.Running, manager.QueryComponent(component));
+        }
+
+        /// <summary>
+        /// A query through the SMS Provider repository runs on the site that the settings name, hands back every row
+        /// mapped, and ends.
+        /// </summary>
+        [Fact]
+        public async Task ConfigMgr_query_returns_its_mapped_rows_and_ends()
+        {
+            string path = PathOf("Settings.xml");
+            string site = "cm-" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            var settingsRepository = new XmlCoreSettingsRepository(path, PrivateKey, Salt, Iv);
+            Assert.True(settingsRepository.SaveCoreSettings(new CoreSettings(path, new VelverenCrypto(PrivateKey, Salt, Iv)) { SmsProviderName = site }).Success);
+            var stored = new WqlConnectionManager();
+            stored.Connect(site);
+            foreach (var name in new[] { "App", "Tool" })
+            {
+                var instance = stored.CreateInstance("SMS_Package");
+                instance["Name"].StringValue = name;
+                instance.Put();
+            }
+            var events = new EventAggregator();
+            var repository = new SmsProviderConfigMgrRepository(new CoreSettingsService(settingsRepository, events, _loggers, null), events, _loggers);
+
+            var query = repository.QueryAsync("SELECT * FROM SMS_Package", r => r["Name"].StringValue, timeout: TimeSpan.FromSeconds(30));
+
+            Assert.Same(query, await Task.WhenAny(query, Task.Delay(TimeSpan.FromSeconds(30))));
+            Assert.Equal(new[] { "App", "Tool" }, (await query).OrderBy(n => n));
         }
 
         [Fact]

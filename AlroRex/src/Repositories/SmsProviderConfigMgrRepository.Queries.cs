@@ -23,7 +23,7 @@ namespace AlroRex.Repositories {
         public async Task<IEnumerable<T>> QueryAsync<T>(string query, Func<WqlResultObject, T> map, bool disposeOfResult = false, int maxQueryThreads = -1, TimeSpan? timeout = null) where T : class {
             var channel = Channel.CreateUnbounded<WqlResultObject>(new UnboundedChannelOptions {
                 SingleWriter = false,
-                SingleReader = true,
+                SingleReader = false,
                 AllowSynchronousContinuations = false
             });
             // completedFlag and inFlight together decide when the channel closes: only after
@@ -86,6 +86,29 @@ namespace AlroRex.Repositories {
                     }
                 }
             })).ToArray();
+
+            // The query runs on a worker task: each row goes to objectReady, and the end of the
+            // enumeration, its error or the timeout, whichever comes first, to enumerationComplete.
+            var ended = 0;
+            if (timeout.HasValue)
+                _ = Task.Delay(timeout.Value).ContinueWith(_ => {
+                    if (Interlocked.Exchange(ref ended, 1) == 0)
+                        enumerationComplete(this, new RunWorkerCompletedEventArgs(null, null, true));
+                });
+            _ = Task.Run(() => {
+                Exception error = null;
+                try {
+                    foreach (IResultObject row in ExecuteQuery(query)) {
+                        if (Volatile.Read(ref ended) != 0) break;
+                        objectReady(this, new QueryProcessorObjectEventArgs(row));
+                    }
+                }
+                catch (Exception ex) {
+                    error = ex;
+                }
+                if (Interlocked.Exchange(ref ended, 1) == 0)
+                    enumerationComplete(this, new RunWorkerCompletedEventArgs(null, error, false));
+            });
 
             await Task.WhenAll(consumers);
             // Result order is not defined, and null mappings are dropped.
