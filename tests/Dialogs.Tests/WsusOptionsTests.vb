@@ -26,10 +26,46 @@ Public Class WsusOptionsTests
 
     Private ReadOnly _dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "WsusOptions_" & Guid.NewGuid().ToString("N"))).FullName
 
+    Private ReadOnly _loggers As ILoggerFactory = New TestLoggerFactory()
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, Nothing)
         Directory.Delete(_dir, True)
     End Sub
+
+    Private Function OpenSettings(events As IEventAggregator) As CoreSettingsService
+        Return New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, _loggers, Nothing)
+    End Function
+
+    ''' <summary>The controllers that the Config API serves, over the given WSUS repository.</summary>
+    Private Function ConfigApiServices(settings As CoreSettingsService, events As IEventAggregator, wsus As SdkWsusRepository) As IServiceProvider
+        Dim cancellation As New CancellationTokenSource()
+        Return New ServiceCollection() _
+            .AddSingleton(_loggers) _
+            .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
+            .AddSingleton(events) _
+            .AddSingleton(cancellation) _
+            .AddSingleton(Of IWsusService)(New WsusService(wsus, events)) _
+            .AddSingleton(Of IConfigMgrService)(Function(sp) New ConfigMgrService(New SmsProviderConfigMgrRepository(settings, events, _loggers), New WmiConfigMgrComponentManager(settings, events, _loggers), sp.GetRequiredService(Of IServiceScopeFactory)())) _
+            .AddTransient(Of HeartbeatController)() _
+            .AddTransient(Function(sp) New CoreSettingsController(settings, Nothing, Nothing, events, _loggers, cancellation)) _
+            .AddTransient(Of WsusController)() _
+            .AddTransient(Function(sp) New ConfigMgrController(sp.GetRequiredService(Of IConfigMgrService)(), settings, events, _loggers, cancellation, Nothing)) _
+            .BuildServiceProvider()
+    End Function
+
+    ''' <summary>
+    ''' The program's dialog factory, registered as RegisterFormServices registers it; that also registers CalteVan's WPF
+    ''' views, which Mono can't load. The host is not disposed: as in the program, it outlives the dialogs.
+    ''' </summary>
+    Private Shared Function DialogFactory() As ISubWinFormFactory
+        Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
+            Sub(context, s)
+                DependencyInjectionConfig.ConfigureUiServices(s)
+                s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
+            End Sub).Build()
+        Return ui.Services.GetRequiredService(Of ISubWinFormFactory)()
+    End Function
 
     <Fact>
     Public Sub WsusOptionsOpenThePublishedUpdatesWizardAndTheUnreferencedFoldersAndRestartTheWcmComponent()
@@ -43,36 +79,15 @@ Public Class WsusOptionsTests
         Dim orphan = Directory.CreateDirectory(Path.Combine(wsus, "WsusContent", "UpdateServicesPackages", Guid.NewGuid().ToString("D"), "0")).FullName
         File.WriteAllBytes(Path.Combine(orphan, "setup.msi"), New Byte(1023) {})
 
-        Dim loggers As ILoggerFactory = New TestLoggerFactory()
         Dim events As New EventAggregator()
-        Dim cancellation As New CancellationTokenSource()
-        Dim settings As New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, loggers, Nothing)
+        Dim settings = OpenSettings(events)
         Dim site = settings.GetCoreSettings()
         site.SmsProviderName = Environment.MachineName
         settings.SaveCoreSettings(site)
-        Dim services As IServiceProvider = New ServiceCollection() _
-            .AddSingleton(loggers) _
-            .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
-            .AddSingleton(Of IEventAggregator)(events) _
-            .AddSingleton(cancellation) _
-            .AddSingleton(Of IWsusService)(New WsusService(New SdkWsusRepository(Nothing, events, Nothing), events)) _
-            .AddSingleton(Of IConfigMgrService)(Function(sp) New ConfigMgrService(New SmsProviderConfigMgrRepository(settings, events, loggers), New WmiConfigMgrComponentManager(settings, events, loggers), sp.GetRequiredService(Of IServiceScopeFactory)())) _
-            .AddTransient(Of HeartbeatController)() _
-            .AddTransient(Function(sp) New CoreSettingsController(settings, Nothing, Nothing, events, loggers, cancellation)) _
-            .AddTransient(Of WsusController)() _
-            .AddTransient(Function(sp) New ConfigMgrController(sp.GetRequiredService(Of IConfigMgrService)(), settings, events, loggers, cancellation, Nothing)) _
-            .BuildServiceProvider()
 
         Dim opened As New List(Of String)
-        Using New InProcessConfigApi(services)
-            ' Not disposed: as in the program, the host outlives the dialogs. The dialog factory is registered as
-            ' RegisterFormServices registers it; that also registers CalteVan's WPF views, which Mono can't load.
-            Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
-                Sub(context, s)
-                    DependencyInjectionConfig.ConfigureUiServices(s)
-                    s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
-                End Sub).Build()
-            Dim factory = ui.Services.GetRequiredService(Of ISubWinFormFactory)()
+        Using New InProcessConfigApi(ConfigApiServices(settings, events, New SdkWsusRepository(Nothing, events, Nothing)))
+            Dim factory = DialogFactory()
             ' Foo is enabled, as a catalog product with its ids; the published updates name their product only.
             Using options = factory.CreateWsusOptionsForm(New List(Of Product) From {New Product(Guid.NewGuid(), Guid.NewGuid(), "foo", "", "")}, False, String.Empty)
                 options.Show()
@@ -133,33 +148,13 @@ Public Class WsusOptionsTests
     <Fact>
     Public Sub WsusOptionsOnAnExternalSqlServerWithUpdatesShownInTheConsoleLetTheSystemAccountBeChosen()
         Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, Directory.CreateDirectory(Path.Combine(_dir, "Wsus")).FullName)
-        Dim loggers As ILoggerFactory = New TestLoggerFactory()
         Dim events As New EventAggregator()
-        Dim cancellation As New CancellationTokenSource()
-        Dim settings As New CoreSettingsService(New XmlCoreSettingsRepository(Path.Combine(_dir, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"), events, loggers, Nothing)
+        Dim settings = OpenSettings(events)
         Dim site = settings.GetCoreSettings()
         site.ShowUpdates = True
         settings.SaveCoreSettings(site)
-        Dim services As IServiceProvider = New ServiceCollection() _
-            .AddSingleton(loggers) _
-            .AddSingleton(Of TallaLin.Interfaces.IRegistry)(New TallaLin.Implementations.Registry("SOFTWARE\Dialogs.Tests")) _
-            .AddSingleton(Of IEventAggregator)(events) _
-            .AddSingleton(cancellation) _
-            .AddSingleton(Of IWsusService)(New WsusService(New ExternalSqlWsusRepository(events), events)) _
-            .AddSingleton(Of IConfigMgrService)(Function(sp) New ConfigMgrService(New SmsProviderConfigMgrRepository(settings, events, loggers), New WmiConfigMgrComponentManager(settings, events, loggers), sp.GetRequiredService(Of IServiceScopeFactory)())) _
-            .AddTransient(Of HeartbeatController)() _
-            .AddTransient(Function(sp) New CoreSettingsController(settings, Nothing, Nothing, events, loggers, cancellation)) _
-            .AddTransient(Of WsusController)() _
-            .AddTransient(Function(sp) New ConfigMgrController(sp.GetRequiredService(Of IConfigMgrService)(), settings, events, loggers, cancellation, Nothing)) _
-            .BuildServiceProvider()
-
-        Using New InProcessConfigApi(services)
-            Dim ui = Host.CreateDefaultBuilder().ConfigureServices(
-                Sub(context, s)
-                    DependencyInjectionConfig.ConfigureUiServices(s)
-                    s.AddSingleton(Of ISubWinFormFactory, SubWinFormFactory)()
-                End Sub).Build()
-            Using options = ui.Services.GetRequiredService(Of ISubWinFormFactory)().CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
+        Using New InProcessConfigApi(ConfigApiServices(settings, events, New ExternalSqlWsusRepository(events)))
+            Using options = DialogFactory().CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
                 options.Show()
                 ' Shown applies what rests on the external SQL server: the credential fields are then usable.
                 Assert.True(WaitFor(Function() Find(Of TextBox)(options, "txtBxSqlLogin").Enabled))
