@@ -43,7 +43,7 @@ namespace AlroRex.Tests
         }
 
         [Fact]
-        public async Task Package_content_sync_follows_only_the_links_below_the_content_folder()
+        public async Task Package_content_sync_follows_only_the_links_below_the_content_folder_and_fetches_each_file_there()
         {
             int port = IntuneAppInventoryTests.FreePort();
             var listener = new HttpListener();
@@ -56,11 +56,13 @@ namespace AlroRex.Tests
                 {
                     var context = await listener.GetContextAsync();
                     string path = Uri.UnescapeDataString(context.Request.Url.AbsolutePath);
-                    string body = path.EndsWith(".INI") ? "[Packages]\r\nABC00001=\r\n" : path.EndsWith(".msi") ? "msi"
+                    // Files: an installer, a text file served as text/plain and an empty one.
+                    string body = path.EndsWith(".INI") ? "[Packages]\r\nABC00001=\r\n" : path.EndsWith(".msi") ? "msi" : path.EndsWith(".txt") ? "notes" : path.EndsWith(".cfg") ? ""
                         : path == "/SMS_DP_SMSPKG$/" ? "<a href=\"/SMS_DP_SMSPKG$/ABC00001/\">ABC00001</a>"
-                        : "<a href=\"/SMS_DP_SMSPKG$/\">[To Parent Directory]</a><a href=\"/SMS_DP_SMSPKG$/ABC00001/setup.msi\">setup.msi</a>";
+                        : "<a href=\"/SMS_DP_SMSPKG$/\">[To Parent Directory]</a><a href=\"/SMS_DP_SMSPKG$/ABC00001/setup.msi\">setup.msi</a>"
+                          + "<a href=\"/SMS_DP_SMSPKG$/ABC00001/readme.txt\">readme.txt</a><a href=\"/SMS_DP_SMSPKG$/ABC00001/empty.cfg\">empty.cfg</a>";
                     byte[] bytes = Encoding.UTF8.GetBytes(body);
-                    context.Response.ContentType = path.EndsWith(".msi") ? "application/octet-stream" : "text/html";
+                    context.Response.ContentType = path.EndsWith(".msi") || path.EndsWith(".cfg") ? "application/octet-stream" : path.EndsWith(".txt") ? "text/plain" : "text/html";
                     context.Response.ContentLength64 = bytes.Length;
                     if (context.Request.HttpMethod != "HEAD")
                         await context.Response.OutputStream.WriteAsync(bytes, 0, bytes.Length);
@@ -76,6 +78,8 @@ namespace AlroRex.Tests
                 Assert.Same(sync, await Task.WhenAny(sync, Task.Delay(TimeSpan.FromSeconds(30))));
                 await sync;
                 Assert.Equal("msi", File.ReadAllText(Path.Combine(destination, "ABC00001", "setup.msi")));
+                Assert.Equal("notes", File.ReadAllText(Path.Combine(destination, "ABC00001", "readme.txt")));
+                Assert.True(File.Exists(Path.Combine(destination, "ABC00001", "empty.cfg")));
             }
             finally
             {

@@ -289,8 +289,8 @@ namespace AlroRex.ConfigMgr
                         throw new InvalidOperationException($"HEAD {current} failed with {(int)headResponse.StatusCode} {headResponse.ReasonPhrase}");
                     }
 
-                    // A positive content length with an octet-stream type marks a file rather than a folder.
-                    if (headResponse.Content.Headers.ContentLength.HasValue && headResponse.Content.Headers.ContentLength.Value > 0 && string.Equals(headResponse.Content.Headers.ContentType?.MediaType, "application/octet-stream", StringComparison.OrdinalIgnoreCase))
+                    // Only a folder answers with an HTML listing; any other type, also an empty file, marks a file.
+                    if (headResponse.Content.Headers.ContentLength.HasValue && !string.Equals(headResponse.Content.Headers.ContentType?.MediaType, "text/html", StringComparison.OrdinalIgnoreCase))
                     {
                         manifest[current] = headResponse.Content.Headers.ContentLength.Value;
                         _logger.LogDebug($"[ConfigMgrContentDownloader] File detected '{current}' size={headResponse.Content.Headers.ContentLength.Value}");
