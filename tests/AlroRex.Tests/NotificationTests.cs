@@ -17,6 +17,20 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void SlackSections_WithQuotesAndBackslashesInTitleOrText_AreValidJson()
+        {
+            var slack = new SlackMrkdwnConverterStrategy();
+            var message = new SlackMessage("Sync done", new MarkdownString("body", slack));
+            message.Sections.Add(new Section(new MarkdownString("Vendor \"A\"", slack), new MarkdownString(@"C:\Temp", slack), new SlackSectionConverterStrategy()));
+            message.Sections.Add(new Section(null, new MarkdownString("App \"x64\"", slack), new SlackSectionConverterStrategy()));
+
+            var blocks = JObject.Parse(message.ToString())["blocks"];
+
+            Assert.Equal("Vendor \"A\"\n" + @"C:\Temp", (string)blocks[2]["text"]["text"]);
+            Assert.Equal("App \"x64\"", (string)blocks[3]["text"]["text"]);
+        }
+
+        [Fact]
         public void TeamsRateLimit_DelaysOnceAWindowHoldsItsMaximum()
         {
             var teams = new AlroRex.Notifications.Helpers.RateLimitEnforcerFactory(PelbeFen.Enums.MessagingSystem.MSTeams).GetInstance();

@@ -1,3 +1,5 @@
+using Newtonsoft.Json;
+using System;
 using System.Linq;
 using System.Text;
 
@@ -5,7 +7,7 @@ namespace AlroRex.Notifications
 {
     /// <summary>
     /// Builds one chat-service "section" block as a JSON object string, using the string forms of
-    /// the section's facts, title and text.
+    /// the section's facts, title and text; the title and text are JSON-escaped.
     /// </summary>
     public class SlackSectionConverterStrategy : ISectionConverter
     {
@@ -43,21 +45,22 @@ namespace AlroRex.Notifications
 
                 if (section.Title != null && !string.IsNullOrEmpty(section.Title.Text))
                 {
-                    sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": \"{0}\"}}", section.Title));
+                    sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": {0}}}", JsonConvert.ToString(Convert.ToString(section.Title))));
                 }
                     
 
                 if (section.Text != null && !string.IsNullOrEmpty(section.Text.Text))
                 {
                     // When a title object was written before it, the text is joined onto that
-                    // object's string, since "text" holds a single object.
+                    // object's string, since "text" holds a single object: the escaped text,
+                    // without its opening quote, takes the place of the title's closing quote.
                     if (section.Title != null && !string.IsNullOrEmpty(section.Title.Text))
                     {
                         sb.Length -= 2;
-                        sb.Append(string.Format("\\n{0}\"}}", section.Text));
+                        sb.Append(string.Format("\\n{0}}}", JsonConvert.ToString(Convert.ToString(section.Text)).Substring(1)));
                     }
                     else
-                        sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": \"{0}\"}}", section.Text));
+                        sb.Append(string.Format("{{\"type\": \"mrkdwn\",\n\"text\": {0}}}", JsonConvert.ToString(Convert.ToString(section.Text))));
                 }
                     
             }
