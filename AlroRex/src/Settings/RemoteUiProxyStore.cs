@@ -66,8 +66,8 @@ namespace AlroRex.Settings
                 configuration.ProxyLogin = _registry.GetValueFromSubKey(SubKeyPath, ValueLogin, string.Empty, RegistryBaseKey.LocalMachine);
 
                 string protectedPassword = _registry.GetValueFromSubKey(SubKeyPath, ValuePassword, string.Empty, RegistryBaseKey.LocalMachine);
-                // Protection uses CurrentUser scope, so a password saved by one account reads back
-                // as empty for any other account even though the key is machine wide.
+                // Protection uses LocalMachine scope, like the key, so a password saved by one account
+                // reads back for the service and every other account on this machine.
                 configuration.ProxyPassword = Unprotect(protectedPassword);
 
                 _logger?.LogDebug($"Loaded Remote UI proxy configuration (method: {configuration.ProxyMethod})");
@@ -155,7 +155,7 @@ namespace AlroRex.Settings
                 byte[] protectedBytes = ProtectedData.Protect(
                     Encoding.UTF8.GetBytes(clearText),
                     Entropy,
-                    DataProtectionScope.CurrentUser);
+                    DataProtectionScope.LocalMachine);
 
                 return Convert.ToBase64String(protectedBytes);
             }
@@ -180,14 +180,14 @@ namespace AlroRex.Settings
                 byte[] clearBytes = ProtectedData.Unprotect(
                     Convert.FromBase64String(protectedText),
                     Entropy,
-                    DataProtectionScope.CurrentUser);
+                    DataProtectionScope.LocalMachine);
 
                 return Encoding.UTF8.GetString(clearBytes);
             }
             catch (Exception ex)
             {
-                // Bad Base64, a different user or changed entropy all end here and yield an empty
-                // password.
+                // Bad Base64, a value protected on another machine or changed entropy all end here
+                // and yield an empty password.
                 _logger?.LogException("while unprotecting the Remote UI proxy password", ex);
                 return string.Empty;
             }
