@@ -102,6 +102,7 @@ namespace TorvaVel
             if (tmpDestination.Exists)
             {
                 Logger.Write(Resources.Info_GettingFileFromCache, Logger.Severity.Information);
+                payloadFile.DestinationFile.Directory.Create();
                 tmpDestination.CopyTo(payloadFile.DestinationFile.FullName, true);
                 payloadFile.DestinationFile.Refresh();
 

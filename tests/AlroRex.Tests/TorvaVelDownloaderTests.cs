@@ -96,9 +96,8 @@ namespace AlroRex.Tests
                     Assert.Equal("online payload", File.ReadAllText(Path.Combine(_root, "first", "setup.msi")));
                 }
 
-                // The source is gone now: the cached copy still serves the same file id, nothing else does.
-                // A staging hit copies into an existing folder only (the other paths create it).
-                Directory.CreateDirectory(Path.Combine(_root, "second"));
+                // The source is gone now: the cached copy still serves the same file id, into a folder not made yet;
+                // nothing else does.
                 var second = downloader.DownloadPayloadFileToCache(Payload(source, "second", cache: true, fileId: fileId));
                 Assert.True(second.IsSuccessful);
                 Assert.Equal("online payload", File.ReadAllText(Path.Combine(_root, "second", "setup.msi")));
