@@ -232,10 +232,6 @@ namespace BeldaVia
                     _ => throw new ArgumentOutOfRangeException(nameof(deploymentType), $"Unsupported deployment type: {deploymentType}")
                 };
 
-                // This runs before the strings are embedded in the single-quoted PowerShell
-                // literals below.
-                PsadtHelper.EscapeSingleQuotes(psadtLocalStrings);
-
                 var appDeferHistory = PsadtHelper
                             .GetDeferHistory()
                             .GetItem(arg, (isSystem || isUserAdmin) ? DeferHistoryTarget.System : DeferHistoryTarget.User);
@@ -251,6 +247,10 @@ namespace BeldaVia
                     OrganizationName,
                     appDeferHistory?.DeferTimesRemaining,
                     appDeferHistory?.DeferDeadline);
+
+                // This runs after the tokens are filled in and before the strings are embedded in
+                // the single-quoted PowerShell literals below.
+                PsadtHelper.EscapeSingleQuotes(psadtLocalStrings);
 
                 // These lines run in the same script before Show-ADTInstallationWelcome, so the
                 // overridden text is what the dialog shows.

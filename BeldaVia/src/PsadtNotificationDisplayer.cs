@@ -257,9 +257,6 @@ namespace BeldaVia
                     ScriptRunnerEnums.EngineMode.UpdateInstallation => "Install", // For PSADT, RallaTix is the same as Install
                     _ => throw new ArgumentOutOfRangeException(nameof(deploymentType), $"Unsupported deployment type: {deploymentType}")
                 };
-                // Doubles single quotes in place so each value can sit inside the single-quoted
-                // literals below.
-                PsadtHelper.EscapeSingleQuotes(text);
                 // Get defer history item from registry if any and modify its DeferHistory value
                 var deferTarget = (isSystem || isUserAdmin) ? DeferHistoryTarget.Machine : DeferHistoryTarget.User; // Treating admin users as 'NT AUTHORITY\SYSTEM' so ask them to close or asking users in general
                 // With no stored entry, an item built from arg still gives the tokens deferral
@@ -271,6 +268,9 @@ namespace BeldaVia
                                        OrganizationName,
                                        deferHistoryItem?.DeferTimesRemaining,
                                        deferHistoryItem?.DeferDeadline);
+                // Doubles single quotes in place, the filled-in values' too, so each value can sit
+                // inside the single-quoted literals below.
+                PsadtHelper.EscapeSingleQuotes(text);
 
                 psCommand.AppendLine("$adtStringTable = Get-ADTStringTable");
                 // The same main text is used whether or not blocking processes are running.

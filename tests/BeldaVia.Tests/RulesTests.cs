@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using evlaDex.Shared.Enums;
@@ -42,6 +43,36 @@ namespace BeldaVia.Tests
             AppModifierBase.ParseUninstallString(ref path, ref args);
             Assert.Equal("C:\\Widget\\uninst.exe", path);
             Assert.Equal(string.Empty, args);
+        }
+
+        private sealed class Runner : IPowerShellScriptRunner
+        {
+            public string[] RunCommand(string command) => ["Acme_Widget"];
+            public int RunScript(string scriptPath, string scriptArguments) => 0;
+        }
+
+        // The PSADT prompt's texts sit in single-quoted PowerShell strings: a filled-in value's apostrophe is doubled too.
+        [Fact]
+        public void PsadtPromptDoublesTheApostrophesOfFilledInValues()
+        {
+            var file = Path.Combine(Folder, ScriptRunnerEnums.LOCALIZATION_FILENAME);
+            var culture = CultureInfo.CurrentUICulture;
+            File.WriteAllText(file, "<Languages default=\"en-US\" OrganizationName=\"O'Brien Ltd\"><Language name=\"en-US\">" +
+                "<Install><Header>%ProductName%</Header><MainText>%OrganizationName% asks you to close it.</MainText></Install></Language></Languages>");
+            try
+            {
+                CultureInfo.CurrentUICulture = new CultureInfo("en-US");
+                var command = new PsadtNotificationDisplayer(new Runner()).GetShowCommand(
+                    new Arguments([]) { ApplicationName = "Bob's Tool" }, false, false, ScriptRunnerEnums.EngineMode.AppInstallation);
+
+                Assert.Contains("DialogMessage.Install = 'O''Brien Ltd asks you to close it.'", command);
+                Assert.Contains("Subtitle.Install = 'Bob''s Tool'", command);
+            }
+            finally
+            {
+                CultureInfo.CurrentUICulture = culture;
+                File.Delete(file);
+            }
         }
 
         // Bits in the order the expander reads them, each byte least significant bit first.
