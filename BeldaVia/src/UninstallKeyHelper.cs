@@ -73,7 +73,7 @@ namespace BeldaVia
             List<UninstallKey> uninstallKeysFound = new List<UninstallKey>();
 
             // Passing true makes GetAllUninstallKeys read the 32-bit view of the machine hive.
-            if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target64Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
+            if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target32Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
             {
                 var arp32UninstallKeys = GetAppUninstallKeys(appSettings.ApplicationNameFilter,
                 appSettings.ApplicationNameExclude,
@@ -88,7 +88,7 @@ namespace BeldaVia
             // The second pass, which reads the 64-bit view, runs only on a 64-bit OS.
             if (Environment.Is64BitOperatingSystem)
             {
-                if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target32Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
+                if (appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.Target64Bit || appSettings.SQLSearchTargets == ScriptRunnerEnums.SQLSearchTargets.TargetDefault)
                 {
                     var arp64UninstallKeys = GetAppUninstallKeys(appSettings.ApplicationNameFilter,
                         appSettings.ApplicationNameExclude,
