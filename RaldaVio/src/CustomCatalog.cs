@@ -52,13 +52,13 @@ namespace RaldaVio
             // is always taken from packages already fetched and known to be Published.
             if ( tenant.EnableApplicationsPublishing && tenant.EnabledCustomApplications.Any() )
             {
-                var appPackages = await SelectCustomPackagesForPublishing( tenant.EnabledCustomApplications, cancellationToken );
+                var appPackages = await SelectCustomPackagesForPublishing( tenant.EnabledCustomApplications, true, cancellationToken );
                 packagesToProcess.MatchedCustomApplications.AddRange( appPackages );
             }
 
             if ( tenant.EnableUpdatesPublishing && tenant.EnabledCustomUpdates.Any() )
             {
-                var patchPackages = await SelectCustomPackagesForPublishing( tenant.EnabledCustomUpdates, cancellationToken );
+                var patchPackages = await SelectCustomPackagesForPublishing( tenant.EnabledCustomUpdates, false, cancellationToken );
                 packagesToProcess.MatchedCustomUpdates.AddRange( patchPackages );
             }
 
@@ -120,16 +120,16 @@ namespace RaldaVio
 		/// <summary>
 		/// Returns all packages for custom search patterns.
 		/// </summary>
-		public async Task<IList<Package>> SelectCustomPackagesForPublishing(List<SearchPattern> patterns, CancellationToken cancellationToken)
+		public async Task<IList<Package>> SelectCustomPackagesForPublishing(List<SearchPattern> patterns, bool isSelectedApplication, CancellationToken cancellationToken)
 		{
-			var searchPatterns = await GetCustomApplicationPackages(patterns, cancellationToken);
+			var searchPatterns = await GetCustomApplicationPackages(patterns, isSelectedApplication, cancellationToken);
 			return searchPatterns;
 		}
 
 		/// <summary>
 		/// Gets all the custom application packages we can find.
 		/// </summary>
-		private async Task<IList<Package>> GetCustomApplicationPackages(List<SearchPattern> enabledPatterns, CancellationToken cancellationToken)
+		private async Task<IList<Package>> GetCustomApplicationPackages(List<SearchPattern> enabledPatterns, bool isSelectedApplication, CancellationToken cancellationToken)
 		{
 			var packages = new List<Package>();
 
@@ -146,10 +146,10 @@ namespace RaldaVio
 					// continues, so the result may be shorter than the enabled list or empty.
 					var sdp = await GetSdp(searchPattern.ProductId.ToString(), cancellationToken); 
 
-					// Only Published packages are kept, and each is marked as selected regardless
-					// of whether it came from the application or update list.
+					// Only Published packages are kept, each marked as a selected application or,
+					// from the update list, as a selected update.
 					if (sdp.PublicationState == Microsoft.UpdateServices.Administration.PackagePublicationState.Published)
-						packages.Add(new Package(sdp, searchPattern, isSelectedApplication: true));
+						packages.Add(new Package(sdp, searchPattern, isSelectedApplication: isSelectedApplication));
                     else
                         Logger.Write($"The latest SDP for {searchPattern.Vendor}:{searchPattern.Product} is not marked as Published.", Logger.Severity.Warning);
                 }
