@@ -1,16 +1,27 @@
 using System.Collections.Generic;
 using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading.Tasks;
 using AlroRex.ConfigMgr;
+using AlroRex.Exceptions;
+using AlroRex.Services.Interfaces;
 using AlroRex.Settings;
+using AlroRex.UI.Services;
+using CalteVan.UIResources;
+using CalteVan.ViewModel.ConfigMgr;
+using CalteVan.Wrapper;
 using TordeNia;
 using Xunit;
 using static evlaDex.Shared.Enums.ScriptRunnerEnums;
+using static CalteVan.Tests.AlertsAndTenantJobTests;
+using static PelbeFen.Enums;
 
 namespace CalteVan.Tests
 {
     /// <summary>
     /// The ConfigMgr scan tab's query (ScanTabViewModelBase needs CollectionViewSource, which Mono
-    /// lacks): the SQL that the database helper builds from the managed applications it searches.
+    /// lacks): the SQL that the database helper builds from the managed applications it searches,
+    /// and what the tab shows when the query fails.
     /// </summary>
     public class ConfigMgrScanQueryTests
     {
@@ -56,6 +67,30 @@ namespace CalteVan.Tests
             Assert.Contains("FROM dbo.v_GS_INSTALLED_SOFTWARE arp  INNER JOIN v_R_System s ON s.ResourceID = arp.ResourceID", installed);
             Assert.Contains("(arp.ProductName0 LIKE 'Contoso Reader%') OR (arp.ProductName0 = 'Editor' AND NOT arp.ProductName0 = 'Editor Beta' AND arp.ProductVersion0 LIKE '2.%') OR (arp.ProductName0 = 'O''Brien Tool')", installed);
             Assert.DoesNotContain("GROUP BY", installed);
+        }
+
+        [Fact]
+        public async Task A_query_that_the_service_fails_on_the_installed_programs_view_shows_its_error()
+        {
+            // The tab's constructor needs CollectionViewSource: the query runs on the fields it would set.
+            var tab = (ConfigMgrBaseScanTabViewModel)FormatterServices.GetUninitializedObject(typeof(ConfigMgrBaseScanTabViewModel));
+            void Set(string field, object value) => typeof(ConfigMgrBaseScanTabViewModel).GetField(field, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(tab, value);
+            var settings = new CoreSettings();
+            Set("_coreSettingsService", Answering<ICoreSettingsService>.Create((name, args) => settings));
+            Set("<Settings>k__BackingField", new DbScanSettingWrapper(settings));
+            Set("<Filter>k__BackingField", new ManagedAppFilterWrapper(new ManagedAppFilter()));
+            Set("<QueryCommand>k__BackingField", new DelegateCommand(() => { }));
+            Set("<ExportToCsvCommand>k__BackingField", new DelegateCommand(() => { }));
+            Set("_currentManagedApps", new List<ManagedApp>());
+            Set("_configMgrService", Answering<IConfigMgrService>.Create((name, args) =>
+                Task.FromException<List<ManagedApp>>(new ConfigApiException("Invalid object name 'dbo.v_Add_Remove_Programs'.", 500))));
+            string shown = null;
+            tab.MessageDialogService = Answering<IMessageDialogService>.Create((name, args) => { shown = (string)args[0]; return MessageDialogResult.OK; });
+
+            await (Task)typeof(ConfigMgrBaseScanTabViewModel).GetMethod("OnQueryExecuteAsync", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(tab, null);
+
+            Assert.Equal("An error occurred while querying managed applications: Invalid object name 'dbo.v_Add_Remove_Programs'.", shown);
+            Assert.False(tab.IsLoading);
         }
     }
 }

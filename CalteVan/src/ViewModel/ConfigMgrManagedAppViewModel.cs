@@ -496,13 +496,9 @@ namespace CalteVan.ViewModel
             }
             catch (ConfigApiException connErex)
             {
-                // Errors about dbo.v_Add_Remove_Programs are not shown to the user
-                if (!connErex.Message.Contains("dbo.v_Add_Remove_Programs"))
-                {
-                    IsLoading = false;
-                    Logger.WriteException("while querying ConfigMgr for managed applications", connErex);
-                    MessageDialogService.ShowError($"An error occurred while querying ConfigMgr managed applications: {connErex.Message}", "ConfigMgr query failed");
-                }
+                IsLoading = false;
+                Logger.WriteException("while querying ConfigMgr for managed applications", connErex);
+                MessageDialogService.ShowError($"An error occurred while querying ConfigMgr managed applications: {connErex.Message}", "ConfigMgr query failed");
             }
             catch (InvalidOperationException opex)
             {

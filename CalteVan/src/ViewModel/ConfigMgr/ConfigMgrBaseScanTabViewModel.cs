@@ -703,14 +703,9 @@ public class ConfigMgrBaseScanTabViewModel : ScanTabViewModelBase
         }
         catch (ConfigApiException apiException)
         {
-            // A ConfigApiException whose message mentions this view is neither logged nor shown to
-            // the user. The finally block still clears IsLoading and refreshes the commands.
-            if (!apiException.Message.Contains("dbo.v_Add_Remove_Programs"))
-            {
-                IsLoading = false;
-                _uiLogger?.LogException($"{_logPrefix}: while querying ConfigMgr for managed applications", apiException);
-                MessageDialogService?.ShowError($"An error occurred while querying managed applications: {apiException.Message}", "Scan query failed");
-            }
+            IsLoading = false;
+            _uiLogger?.LogException($"{_logPrefix}: while querying ConfigMgr for managed applications", apiException);
+            MessageDialogService?.ShowError($"An error occurred while querying managed applications: {apiException.Message}", "Scan query failed");
         }
         catch (InvalidOperationException ie)
         {
