@@ -1,12 +1,20 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading;
+using System.Threading.Tasks;
+using AlroRex.ConfigApi.Client.Interfaces;
 using AlroRex.ConfigApi.DTOs;
 using AlroRex.Scheduling;
+using CalteVan.UIResources;
 using CalteVan.ViewModel;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.ViewModel.Settings;
+using CalteVan.ViewModel.Intune;
 using CalteVan.ViewModel.Intune.AssignmentManager;
+using CalteVan.Wrapper.Intune;
 using TordeNia.Intune;
 using TordeNia;
 using Xunit;
@@ -324,6 +332,34 @@ namespace CalteVan.Tests
             var codes = new ReturnCodesViewModel(new Product { Name = "Reader", ReturnCodes = null });
 
             Assert.Contains(codes.ReturnCodes, c => c.Code == 3010 && c.Type == ReturnCodeType.SoftReboot);
+        }
+
+        [Fact]
+        public void The_signing_certificates_name_shows_when_its_lookup_ends_and_reading_it_does_not_wait_for_the_lookup()
+        {
+            var lookup = new TaskCompletionSource<CertificateDto>();
+            var client = AlertsAndTenantJobTests.Answering<ICertificateClient>.Create((name, args) => lookup.Task);
+            var options = new PublishingOptionsWrapper(new PublishingOptions { CodeSigningCertificateThumbprint = "AB12CD", CodeSigningCertificateStoreName = "My" });
+            // Built as its constructor builds it, less the dialog factory, whose proxy Mono can't
+            // always make: it names WPF types.
+            var control = (IntuneAppOptionsControlViewModel)FormatterServices.GetUninitializedObject(typeof(IntuneAppOptionsControlViewModel));
+            void Set(string field, object value) => typeof(IntuneAppOptionsControlViewModel).GetField(field, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(control, value);
+            Set("<Options>k__BackingField", options);
+            Set("_certificateClient", client);
+            Set("<DisplayCodeSigningCertCommand>k__BackingField", new DelegateCommand(() => { }, (Func<bool>)Delegate.CreateDelegate(typeof(Func<bool>), control, "CanDisplayCodeSigningCert")));
+            var raised = new ManualResetEventSlim();
+            control.PropertyChanged += (s, e) => { if (e.PropertyName == nameof(control.CodeSigningCertificateDisplayText)) raised.Set(); };
+
+            // The binding reads on the UI thread, which must not wait for the service.
+            Task<string> read = Task.Run(() => control.CodeSigningCertificateDisplayText);
+            Assert.True(read.Wait(TimeSpan.FromSeconds(5)), "Reading the display text waited for the certificate lookup");
+            Assert.Equal("AB12CD", read.Result);
+            Assert.False(control.DisplayCodeSigningCertCommand.CanExecute(null));
+
+            lookup.SetResult(new CertificateDto { FriendlyName = "Contoso code signing" });
+            Assert.True(raised.Wait(TimeSpan.FromSeconds(5)));
+            Assert.Equal("Contoso code signing", control.CodeSigningCertificateDisplayText);
+            Assert.True(control.DisplayCodeSigningCertCommand.CanExecute(null));
         }
     }
 }

@@ -7,6 +7,7 @@ using CalteVan.View.Certificates;
 using CalteVan.Wrapper.Intune;
 using System;
 using System.Linq;
+using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
 
@@ -27,6 +28,8 @@ namespace CalteVan.ViewModel.Intune
         private bool _showCertificateSection = true;
         private bool _showAppSpecificOptions = true;
         private bool _showUpdateSpecificOptions = true;
+        private Task<AlroRex.ConfigApi.DTOs.CertificateDto> _codeSigningCertificateLookup;
+        private string _codeSigningCertificateLookupKey;
 
         #endregion
 
@@ -125,9 +128,10 @@ namespace CalteVan.ViewModel.Intune
 
                 try
                 {
-                    // Blocks the calling thread until the lookup finishes, and runs on every read
-                    // of the binding. Any exception falls through to the thumbprint.
-                    var resultCode = _certificateClient.GetCertificateAsync(Options.CodeSigningCertificateThumbprint, Options.CodeSigningCertificateStoreName).GetAwaiter().GetResult();
+                    // The lookup doesn't block the reading (UI) thread: until it has finished the
+                    // thumbprint shows. A failed lookup falls through to the thumbprint.
+                    var lookup = CodeSigningCertificateLookup();
+                    var resultCode = lookup.Status == TaskStatus.RanToCompletion ? lookup.Result : null;
                     if (resultCode != null && !string.IsNullOrWhiteSpace(resultCode.FriendlyName))
                     {
                         return resultCode.FriendlyName;
@@ -228,16 +232,37 @@ namespace CalteVan.ViewModel.Intune
         }
 
         /// <summary>
-        /// Runs a blocking lookup each time WPF re-queries CanExecute. It returns false for an
-        /// empty thumbprint, a missing certificate, or any exception.
+        /// The certificate lookup of the current thumbprint and store, started once for each pair
+        /// without waiting for it; when it ends, the display text and the display command are
+        /// raised again on the UI thread.
+        /// </summary>
+        private Task<AlroRex.ConfigApi.DTOs.CertificateDto> CodeSigningCertificateLookup()
+        {
+            var lookupKey = Options.CodeSigningCertificateThumbprint + "|" + Options.CodeSigningCertificateStoreName;
+            if (_codeSigningCertificateLookup == null || _codeSigningCertificateLookupKey != lookupKey)
+            {
+                _codeSigningCertificateLookup = _certificateClient.GetCertificateAsync(Options.CodeSigningCertificateThumbprint, Options.CodeSigningCertificateStoreName);
+                _codeSigningCertificateLookupKey = lookupKey;
+                _codeSigningCertificateLookup.ContinueWith(_ => InvokeOnUIThread(() =>
+                {
+                    ((DelegateCommand)DisplayCodeSigningCertCommand).RaiseCanExecuteChanged();
+                    RaisePropertyChanged(nameof(CodeSigningCertificateDisplayText));
+                }));
+            }
+            return _codeSigningCertificateLookup;
+        }
+
+        /// <summary>
+        /// Reads the lookup without waiting for it. It returns false for an empty thumbprint, a
+        /// lookup still running, a missing certificate, or any exception.
         /// </summary>
         private bool CanDisplayCodeSigningCert()
         {
             if (string.IsNullOrEmpty(Options.CodeSigningCertificateThumbprint)) return false;
             try
             {
-                var cert = _certificateClient.GetCertificateAsync(Options.CodeSigningCertificateThumbprint, Options.CodeSigningCertificateStoreName).GetAwaiter().GetResult();
-                return cert != null;
+                var lookup = CodeSigningCertificateLookup();
+                return lookup.Status == TaskStatus.RanToCompletion && lookup.Result != null;
             }
             catch
             {
