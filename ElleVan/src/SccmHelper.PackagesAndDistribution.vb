@@ -220,10 +220,11 @@ Partial Public Class SccmHelper
 
     Public Sub DeleteAllPackages(sourceFolder As String)
         Try
-            ' Backslashes are doubled and quotes escaped for WQL, and "[" becomes "[[]" so it is
-            ' taken literally by LIKE. A package is selected when its source path is the folder or
-            ' lies under it, so a sibling folder whose name starts with this one's is left alone.
-            Dim folderPattern As String = sourceFolder.TrimEnd("\"c).Replace("\", "\\").Replace("'", "\'").Replace("[", "[[]")
+            ' Backslashes are doubled and quotes escaped for WQL, and "[", "%" and "_" become "[[]",
+            ' "[%]" and "[_]" so LIKE takes them literally. A package is selected when its source path
+            ' is the folder or lies under it, so a sibling folder whose name starts with this one's is
+            ' left alone.
+            Dim folderPattern As String = sourceFolder.TrimEnd("\"c).Replace("\", "\\").Replace("'", "\'").Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]")
             Dim packageQuery As String = $"SELECT * FROM SMS_Package WHERE (PkgSourcePath LIKE '{folderPattern}' OR PkgSourcePath LIKE '{folderPattern}\\%')"
             Dim packageInstanceColl As Object = ExecQuery(packageQuery)
 

@@ -42,10 +42,10 @@ Public Class ElleVanSccmHelperTests
     End Class
 
     <Fact>
-    Public Sub DeletingAFoldersPackagesKeepsASiblingFolderThatItsNamePrefixes()
+    Public Sub DeletingAFoldersPackagesKeepsASiblingFolderThatItsNamePrefixesOrItsWildcardsMatch()
         Dim site As New WqlConnectionManager()
         site.Connect("cm-" & Guid.NewGuid().ToString("N").Substring(0, 8))
-        For Each package In {("App", "\\srv\Pkgs\App"), ("App 1.0", "\\srv\Pkgs\App\1.0"), ("App2 1.0", "\\srv\Pkgs\App2\1.0")}
+        For Each package In {("App", "\\srv\Pkgs\App_1"), ("App 1.0", "\\srv\Pkgs\App_1\1.0"), ("App2 1.0", "\\srv\Pkgs\App_12\1.0"), ("AppX 1.0", "\\srv\Pkgs\AppX1\1.0")}
             Dim instance = site.CreateInstance("SMS_Package")
             instance("Name").StringValue = package.Item1
             instance("PkgSourcePath").StringValue = package.Item2
@@ -54,9 +54,9 @@ Public Class ElleVanSccmHelperTests
         Dim helper = CType(FormatterServices.GetUninitializedObject(GetType(ElleVan.SccmHelper)), ElleVan.SccmHelper)
         GetType(ElleVan.SccmHelper).GetProperty("SwbemServices", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(helper, New SiteServices(site))
 
-        helper.DeleteAllPackages("\\srv\Pkgs\App")
+        helper.DeleteAllPackages("\\srv\Pkgs\App_1")
 
-        Assert.Equal({"App2 1.0"}, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Package").Cast(Of IResultObject)().Select(Function(r) r("Name").StringValue))
+        Assert.Equal({"App2 1.0", "AppX 1.0"}, site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Package").Cast(Of IResultObject)().Select(Function(r) r("Name").StringValue))
     End Sub
 
 End Class
