@@ -66,7 +66,6 @@ Public Class FrmWsusOptions
         _subFormFactory = subFormFactory
         _eventAggregator = eventAggregator
         _wsusService = wsusService
-        _wsusConfiguration = _wsusService.GetWsusConfiguration().GetAwaiter().GetResult()
         UseExternalSql = UseExternalSql
         _TimestampServerUrl = timestampServerUrl
         _EnableResign = enableResign
@@ -105,6 +104,7 @@ Public Class FrmWsusOptions
         Try
             ' If the WSUS configuration cannot be read, UseExternalSql stays False and the SQL
             ' credential fields stay disabled.
+            _wsusConfiguration = _wsusService.GetWsusConfiguration().GetAwaiter().GetResult()
             UseExternalSql = _wsusConfiguration.UseExternalSql
         Catch ex As Exception
             Logger.WriteException("while attempting to connect to WSUS", ex, Logger.Severity.Errors, "", False)

@@ -163,4 +163,21 @@ Public Class WsusOptionsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WsusOptionsOpenWithTheSqlFieldsOffWhenTheWsusConfigurationCantBeRead()
+        ' The update server can't be reached: the stand-in's folder is a file.
+        Dim unreachable = Path.Combine(_dir, "Wsus")
+        File.WriteAllText(unreachable, String.Empty)
+        Environment.SetEnvironmentVariable(AdminProxy.FolderSetting, unreachable)
+        Dim events As New EventAggregator()
+        Using New InProcessConfigApi(ConfigApiServices(OpenSettings(events), events, New SdkWsusRepository(Nothing, events, Nothing)))
+            Using options = DialogFactory().CreateWsusOptionsForm(New List(Of Product), False, String.Empty)
+                options.Show()
+                Application.DoEvents()
+                Assert.False(Find(Of TextBox)(options, "txtBxSqlLogin").Enabled)
+                Assert.False(Find(Of CheckBox)(options, "chkBxUseSystemAccount").Enabled)
+            End Using
+        End Using
+    End Sub
+
 End Class
