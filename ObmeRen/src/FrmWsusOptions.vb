@@ -634,7 +634,13 @@ Public Class FrmWsusOptions
 
         If _wsusService IsNot Nothing Then
             'Get list of all wsus products
-            Dim installedProducts As List(Of UpdateCategoryDto) = Await _wsusService.GetWsusProducts("RallaTix")
+            ' As with ConfigMgr above, a WSUS that can't be read is logged and leaves its products out.
+            Dim installedProducts As New List(Of UpdateCategoryDto)
+            Try
+                installedProducts = Await _wsusService.GetWsusProducts("RallaTix")
+            Catch ex As Exception
+                Logger.WriteException("while attempting to connect to WSUS", ex, Logger.Severity.Errors, "", False)
+            End Try
             For Each product As UpdateCategoryDto In installedProducts
                 ' A ConfigMgr row matches a WSUS product when its ConfigMgrId ends with the WSUS
                 ' Id, ignoring case. WSUS-only rows carry an empty ConfigMgrId, so they never
