@@ -29,7 +29,7 @@ Partial Public Class FrmSettings
 
         ' The flag is read once and passed to both fills, so the update tree and the install tree
         ' use the same setting.
-        Dim supportsShouldUpdate As Boolean = _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport).GetAwaiter().GetResult()
+        Dim supportsShouldUpdate As Boolean = Await _featureManagerService.GetFeatureEnablement(Enums.FeatureFlags.AllowArmSupport)
         FillVendorsTreeView(trvVendors, _supportedProductsForUpdate, Settings.UpdatableApplications, Settings.DefaultRightClickOptionsForWsus, True, supportsShouldUpdate, Nothing)
         ' The ConfigMgr install tree is filled only while the ConfigMgr lock is held; ReleaseSlim must
         ' follow with the same product type.
