@@ -25,14 +25,17 @@ Public Class FrmAzureGroupMembersDisplayer
         Me.IntuneSrv = intuneSrv
     End Sub
     Private Sub DisplayMembers()
-        ' Invoke runs this whole body on the UI thread, service call included; the worker thread
-        ' only waits. Shown ensures the handle Invoke needs exists.
+        ' Only the control updates are invoked on the UI thread; the service call runs on this
+        ' worker thread, so the form keeps answering while it loads. Shown ensures the handle
+        ' Invoke needs exists.
         Me.Invoke(Sub()
-                      Try
-                          BtnClose.Enabled = False
-                          LblCount.Text = $"Count: N/A"
-                          DgvMembers.Rows.Clear()
-                          Dim members = IntuneSrv.GetGroupMembers(GroupID)
+                      BtnClose.Enabled = False
+                      LblCount.Text = $"Count: N/A"
+                      DgvMembers.Rows.Clear()
+                  End Sub)
+        Try
+            Dim members = IntuneSrv.GetGroupMembers(GroupID)
+            Me.Invoke(Sub()
                           Dim count = 0
                           For Each member In members
                               ' Rows.Add returns the new row's index (0, 1, 2...), not a running
@@ -41,12 +44,12 @@ Public Class FrmAzureGroupMembersDisplayer
                               DgvMembers.Rows(count).Cells("memberName").Value = member.displayName
                           Next
                           LblCount.Text = $"Count: {DgvMembers.Rows.Count}"
-                      Catch ex As Exception
-                          Logger.Write($"An error occurred while showing the group members: {ex.Message}", Logger.Severity.Errors)
-                      End Try
-                      ' Kept outside the Try so errors still leave a way out; ControlBox is off.
-                      BtnClose.Enabled = True
-                  End Sub)
+                      End Sub)
+        Catch ex As Exception
+            Logger.Write($"An error occurred while showing the group members: {ex.Message}", Logger.Severity.Errors)
+        End Try
+        ' Kept outside the Try so errors still leave a way out; ControlBox is off.
+        Me.Invoke(Sub() BtnClose.Enabled = True)
     End Sub
 
     Private Sub FrmAzureGroupMembersDisplayer_Shown(sender As Object, e As EventArgs) Handles Me.Shown

@@ -128,4 +128,39 @@ Public Class AssignmentDialogTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The members form answers while Graph is still busy with the group's members: the close button stays off
+    ''' until they arrive, then the form lists one row a member and the count.
+    ''' </summary>
+    <Fact>
+    Public Sub GroupMembersLoadWhileTheFormKeepsAnswering()
+        Using reply As New Threading.ManualResetEventSlim(False), asked As New Threading.ManualResetEventSlim(False)
+            Using graph As New LoopbackGraph(
+                Function(context)
+                    asked.Set()
+                    reply.Wait(TimeSpan.FromSeconds(10))
+                    Return "{""value"":[" &
+                        "{""id"":""u-1"",""@odata.type"":""#microsoft.graph.user"",""displayName"":""Ann""}," &
+                        "{""id"":""d-1"",""@odata.type"":""#microsoft.graph.device"",""displayName"":""PC-7""}]}"
+                End Function)
+                Dim server = IntuneServerBuilder.Create(New TenantAuth With {.GraphBaseUrl = graph.Url & "/beta"}).BuildWithoutContentUploadCapability(False)
+                server.IntuneProxy.AuthHeaderExpirationDate = DateTime.UtcNow.AddHours(1)
+
+                Using members As New FrmAzureGroupMembersDisplayer(server, "Finance", "g-fin")
+                    members.Show()
+                    Dim close = Find(Of Button)(members, "BtnClose")
+                    ' The UI thread is free while Graph has not answered yet.
+                    Assert.True(WaitFor(Function() asked.IsSet))
+                    Assert.False(close.Enabled)
+                    reply.Set()
+
+                    Assert.True(WaitFor(Function() close.Enabled))
+                    Dim rows = Find(Of DataGridView)(members, "DgvMembers").Rows
+                    Assert.Equal({"Ann", "PC-7"}, rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("memberName").Value)))
+                    Assert.Equal("Count: 2", Find(Of Label)(members, "LblCount").Text)
+                End Using
+            End Using
+        End Using
+    End Sub
+
 End Class
