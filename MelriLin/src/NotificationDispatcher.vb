@@ -15,19 +15,19 @@ Public Class NotificationDispatcher
     Private ReadOnly _notificationSenderFactory As INotificationSenderFactory
     Private ReadOnly _uploader As IUploader
     ''' <summary>
-    ''' Each sender gets its own rate-limit enforcer, but one retry policy instance is shared by all
-    ''' senders.
+    ''' Each sender gets its own rate-limit enforcer and its own retry policy, so one webhook's
+    ''' retry count is not changed by another's sends.
     ''' </summary>
     Private ReadOnly _rateLimitEnforcerFactory As RateLimitEnforcerFactory
-    Private ReadOnly _retryPolicy As IRetryPolicy
+    Private ReadOnly _retryPolicyFactory As Func(Of IRetryPolicy)
 
-    Public Sub New(notificationSenderFactory As INotificationSenderFactory, uploader As IUploader, rateLimitEnforcerFactory As RateLimitEnforcerFactory, retryPolicy As IRetryPolicy)
+    Public Sub New(notificationSenderFactory As INotificationSenderFactory, uploader As IUploader, rateLimitEnforcerFactory As RateLimitEnforcerFactory, retryPolicyFactory As Func(Of IRetryPolicy))
         _senders = New Dictionary(Of String, NotificationSender)
         _senderTasks = New List(Of Threading.Tasks.Task)
         _notificationSenderFactory = notificationSenderFactory
         _uploader = uploader
         _rateLimitEnforcerFactory = rateLimitEnforcerFactory
-        _retryPolicy = retryPolicy
+        _retryPolicyFactory = retryPolicyFactory
     End Sub
 
     ''' <summary>
@@ -70,7 +70,7 @@ Public Class NotificationDispatcher
             Dim notificationSender = _notificationSenderFactory.GetInstance(webhook,
                                                                             _uploader,
                                                                             _rateLimitEnforcerFactory.GetInstance(),
-                                                                            _retryPolicy)
+                                                                            _retryPolicyFactory())
             ' The cast runs before Add, so a factory that returns another sender type throws
             ' InvalidCastException without leaving a registered entry.
             _senders.Add(webhook, CType(notificationSender, NotificationSender))

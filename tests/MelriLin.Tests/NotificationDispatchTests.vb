@@ -39,7 +39,7 @@ Public Class NotificationDispatchTests
         Dim listener = StartWebhook(statuses, bodies, url)
         Using dispatcher As New NotificationDispatcher(New NotificationSenderFactory(), New AlroRex.Net.Uploader(Nothing),
                                                         New RateLimitEnforcerFactory(MessagingSystem.MSTeams),
-                                                        RetryPolicyFactory.GetInstance(MessagingSystem.MSTeams))
+                                                        Function() RetryPolicyFactory.GetInstance(MessagingSystem.MSTeams))
             dispatcher.SendNotification(New List(Of String) From {url}, card)
             Dim body As String = Nothing
             Assert.True(bodies.TryTake(body, 10000))
@@ -99,5 +99,51 @@ Public Class NotificationDispatchTests
         teams.IncrementRetryCount()
         ' The wait grows from 4 s by a fifth of the 600 s range per retry.
         Assert.Equal(TimeSpan.FromSeconds(244), teams.GetDelay(Nothing))
+    End Sub
+
+    ' Webhook "a" is always rejected with 429; "b" succeeds while the second try of "a" is under
+    ' way.
+    Private Class RejectingUploader
+        Implements AlroRex.Net.IUploader
+
+        Public ReadOnly ASecondTry As New Threading.ManualResetEventSlim(False)
+        Public ReadOnly BSent As New Threading.ManualResetEventSlim(False)
+        Public AAttempts As Integer
+
+        Public Sub SendMessage(webHook As String, message As String) Implements AlroRex.Net.IUploader.SendMessage
+            If webHook = "b" Then
+                ASecondTry.Wait(10000)
+                BSent.Set()
+                Return
+            End If
+            If Threading.Interlocked.Increment(AAttempts) = 2 Then
+                ASecondTry.Set()
+                BSent.Wait(10000)
+                Threading.Thread.Sleep(300)
+            End If
+            Throw New AlroRex.TooManyRequestsException(TimeSpan.Zero)
+        End Sub
+
+        Public Function Post(requestUri As String, content As HttpContent) As Task(Of HttpResponseMessage) Implements AlroRex.Net.IUploader.Post
+            Throw New NotSupportedException()
+        End Function
+
+        Public Function SendMessageAsync(webhookUrl As String, message As String) As Task Implements AlroRex.Net.IUploader.SendMessageAsync
+            Throw New NotSupportedException()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub WebhookThatKeepsFailingGivesUpAfterItsOwnRetriesWhileAnotherSucceeds()
+        Dim uploader As New RejectingUploader()
+        Using dispatcher As New NotificationDispatcher(New NotificationSenderFactory(), uploader,
+                                                        New RateLimitEnforcerFactory(MessagingSystem.Slack),
+                                                        Function() RetryPolicyFactory.GetInstance(MessagingSystem.Slack))
+            dispatcher.SendNotification(New List(Of String) From {"a", "b"}, "{}")
+            Assert.True(uploader.BSent.Wait(15000))
+            Threading.Thread.Sleep(1000)
+        End Using
+        ' One try and Slack's four retries.
+        Assert.Equal(5, uploader.AAttempts)
     End Sub
 End Class
