@@ -346,8 +346,7 @@ Public Class FileSigner
             LogStreams(psEngine)
             Logger.Write("PowerShell successfully signed the file.", Logger.Severity.Information)
         Catch ex As Exception
-            ' Only an invocation that recorded errors is logged. The exception is rethrown
-            ' only in the enforced-timestamp case below.
+            ' Only an invocation that recorded errors is logged and rethrown.
             If psEngine.HadErrors Then
 
                 Dim msgPart As String = "while signing the file"
@@ -379,12 +378,9 @@ Public Class FileSigner
                     Logger.Write($"An error occurred {msgPart}", Logger.Severity.Errors)
                 End If
 
-                ' ALWAYS throw an error, if timestamping should be enforced, but is not working
-                If Not String.IsNullOrEmpty(timestampServerUrl) Then
-                    If enforceTimestamping Then
-                        Throw New AuthenticodeSignatureException(msgPart)
-                    End If
-                End If
+                ' ALWAYS throw an error: the file is not signed. A timestamp failure fails the
+                ' script only when timestamping is enforced.
+                Throw New AuthenticodeSignatureException(msgPart)
             End If
         End Try
     End Sub

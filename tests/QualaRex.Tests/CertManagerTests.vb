@@ -35,14 +35,14 @@ Public Class CertManagerTests
     End Sub
 
     <Fact>
-    Public Sub SigningFailureThrowsOnlyWhenTimestampingIsEnforced()
+    Public Sub SigningFailureThrowsWhetherOrNotTimestampingIsEnforced()
         Dim cert = NewCertificate(1, 2048)
         Dim script = Path.Combine(Path.GetTempPath(), $"{Guid.NewGuid()}.ps1")
         File.WriteAllText(script, "Write-Output 1")
         Try
             ' Neither cryptui.dll nor a PowerShell engine is available here, so both signing methods fail.
             Assert.Throws(Of AuthenticodeSignatureException)(Sub() CertManager.SignTextFile(script, "http://localhost/timestamp", cert.Thumbprint, "My", True))
-            CertManager.SignTextFile(script, "http://localhost/timestamp", cert.Thumbprint, "My", False)
+            Assert.Throws(Of AuthenticodeSignatureException)(Sub() CertManager.SignTextFile(script, "http://localhost/timestamp", cert.Thumbprint, "My", False))
         Finally
             File.Delete(script)
         End Try
@@ -55,7 +55,7 @@ Public Class CertManagerTests
         Try
             Dim unknown = New String("0"c, 40)
             Assert.Throws(Of AuthenticodeSignatureException)(Sub() CertManager.SignTextFile(script, "http://localhost/timestamp", unknown, "My", True))
-            CertManager.SignTextFile(script, "http://localhost/timestamp", unknown, "My", False)
+            Assert.Throws(Of AuthenticodeSignatureException)(Sub() CertManager.SignTextFile(script, "http://localhost/timestamp", unknown, "My", False))
         Finally
             File.Delete(script)
         End Try
