@@ -168,6 +168,43 @@ namespace AlroRex.Tests
             }
         }
 
+        /// <summary>
+        /// Setting an app's content when the file commit ends in commitFileFailed repeats the sequence on a new content
+        /// version, and the app is pointed at the version whose file committed.
+        /// </summary>
+        [Fact]
+        public async Task A_failed_file_commit_is_retried_on_a_new_content_version()
+        {
+            string file = Path.Combine(_dir, "app.intunewin");
+            File.WriteAllBytes(file, new byte[] { 1, 2, 3 });
+            int versions = 0, commits = 0;
+            string graph = null, committed = null;
+            var (repository, url, listener, serving) = await ServeGraphAsync((method, query, body) =>
+            {
+                if (query.EndsWith("/contentVersions")) return "{\"id\":\"" + ++versions + "\"}";
+                if (query.EndsWith("/Files")) return "{\"id\":\"f" + versions + "\"}";
+                if (query.EndsWith("/commit")) commits++;
+                if (method == "PATCH") committed = (string)JObject.Parse(body)["committedContentVersion"];
+                if (method != "GET") return "{}";
+                return commits < versions
+                    ? "{\"uploadState\":\"azureStorageUriRequestSuccess\",\"azureStorageUri\":\"" + graph + "/blob?sig=1\",\"azureStorageUriExpirationDateTime\":\"2100-01-01T00:00:00Z\"}"
+                    : "{\"uploadState\":\"" + (commits == 1 ? "commitFileFailed" : "commitFileSuccess") + "\"}";
+            });
+            graph = url;
+            try
+            {
+                await repository.SetApplicationContentAsync(file, new IntuneWinInfo { FileName = "app.intunewin" }, new Win32LoBApp { id = "a1", displayName = "App" });
+
+                Assert.Equal(2, versions);
+                Assert.Equal("2", committed);
+            }
+            finally
+            {
+                listener.Stop();
+                await serving;
+            }
+        }
+
         /// <summary>Answers each batch of device requests at once: every device of the batch with the same detected apps.</summary>
         private sealed class DetectedAppsAnswers : IIntuneProxy
         {

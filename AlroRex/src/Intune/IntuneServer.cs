@@ -319,7 +319,7 @@ namespace AlroRex.Intune
 
                 if (contentFile.uploadState != pendingState)
                 {
-                    throw new AzureUploadException("Azure operation failed: " + contentFile.uploadState.ToString());
+                    throw new AzureUploadException("Azure operation failed: " + contentFile.uploadState.ToString(), contentFile.uploadState);
                 }
 
                 Thread.Sleep(delay);
@@ -758,8 +758,13 @@ namespace AlroRex.Intune
                 {
                     Logger.WriteException("while trying to set content: " + win32LoBApp.displayName, ex);
 
-                    // Every failure inside the sequence, including AzureUploadException, leaves
-                    // this lambda wrapped as ApplicationCreationFailedException with the app id.
+                    // AzureUploadException leaves as it is, so the outer retry can repeat the
+                    // sequence on CommitFileFailed; every other failure is wrapped as
+                    // ApplicationCreationFailedException with the app id.
+                    if (ex is AzureUploadException)
+                    {
+                        throw;
+                    }
                     throw new ApplicationCreationFailedException(win32LoBApp.id, ex);
                 }
             }, retryStates: new[] { MobileAppContentFile.mobileAppContentFileUploadState.commitFileFailed });
