@@ -205,6 +205,30 @@ namespace AlroRex.Tests
             }
         }
 
+        /// <summary>A property value with quotes, a backslash and a line break reaches Graph as that same value.</summary>
+        [Fact]
+        public async Task Updating_a_property_sends_its_value_as_a_json_string()
+        {
+            string patched = null;
+            var (repository, _, listener, serving) = await ServeGraphAsync((method, query, body) =>
+            {
+                patched = body;
+                return "{}";
+            });
+            try
+            {
+                const string publisher = "The \"Tools\" Team\\EU\r\nLtd";
+                await repository.UpdateApplicationPropertiesAsync(new Win32LoBApp { id = "a1" }, new Dictionary<string, string> { { "publisher", publisher } });
+
+                Assert.Equal(publisher, (string)JObject.Parse(patched)["publisher"]);
+            }
+            finally
+            {
+                listener.Stop();
+                await serving;
+            }
+        }
+
         /// <summary>Answers each batch of device requests at once: every device of the batch with the same detected apps.</summary>
         private sealed class DetectedAppsAnswers : IIntuneProxy
         {

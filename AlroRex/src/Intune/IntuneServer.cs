@@ -813,7 +813,7 @@ namespace AlroRex.Intune
                 foreach (var kvPair in propertyNameAndValues)
                 {
                     requestBody += ",\r\n" +
-                                   " \"" + kvPair.Key + "\": \"" + kvPair.Value + "\"";
+                                   " \"" + kvPair.Key + "\": " + JsonConvert.ToString(kvPair.Value);
                     Logger.Write(kvPair.Key + "=" + kvPair.Value);
                 }
                 // allowAvailableUninstall is added from the app object only when the caller did
