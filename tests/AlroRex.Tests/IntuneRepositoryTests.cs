@@ -229,6 +229,32 @@ namespace AlroRex.Tests
             }
         }
 
+        /// <summary>An app's role scope tags are the tenant's tags whose ids the app lists.</summary>
+        [Fact]
+        public async Task An_apps_role_scope_tags_are_the_tenants_tags_it_lists()
+        {
+            var (repository, url, listener, serving) = await ServeGraphAsync((method, query, body) =>
+                query.EndsWith("/roleScopeTags/")
+                    ? "{\"value\":[{\"id\":\"0\",\"displayName\":\"Default\"},{\"id\":\"3\",\"displayName\":\"Berlin\"},{\"id\":\"5\",\"displayName\":\"Paris\"}]}"
+                    : query.EndsWith("/mobileApps/a1")
+                        ? "{\"id\":\"a1\",\"roleScopeTagIds\":[\"5\",\"0\"]}"
+                        : "{\"error\":{\"code\":\"BadRequest\"}}");
+            try
+            {
+                var server = IntuneServerBuilder.Create(new TenantAuth { GraphBaseUrl = url })
+                    .WithIntuneProxy(await repository.GetIntuneProxyAsync()).BuildWithoutContentUploadCapability(connect: false);
+
+                var tags = await server.GetRoleScopeTagsAsync("a1", refreshRoleScopeTags: true);
+
+                Assert.Equal(new[] { "Default", "Paris" }, tags.Items.Select(tag => tag.displayName));
+            }
+            finally
+            {
+                listener.Stop();
+                await serving;
+            }
+        }
+
         /// <summary>Answers each batch of device requests at once: every device of the batch with the same detected apps.</summary>
         private sealed class DetectedAppsAnswers : IIntuneProxy
         {

@@ -2278,9 +2278,8 @@ namespace AlroRex.Intune
             Win32LoBApp app = await GetApplicationByIdAsync(appId).ConfigureAwait(false);
             List<string> allAppsList = [.. RoleScopeTags.Select(scope => scope.id)];
             List<string> appedRoleScopeTags = [.. allAppsList.Intersect(app.roleScopeTagIds)];
-            string json = await IntuneProxy.GetFromIntuneAsync(this.UrlFact.GetUrl(UrlFactory.Perimeter.RoleScopeTag, appId)).ConfigureAwait(false);
 
-            return JsonConvert.DeserializeObject<RoleScopeTagCollection>(json, this._jsonSettings);
+            return new RoleScopeTagCollection { Items = [.. RoleScopeTags.Where(scope => appedRoleScopeTags.Contains(scope.id))] };
         }
         #endregion Role scope tags
 
