@@ -6,13 +6,16 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Web.Http.Results;
 using AlroRex.ConfigApi.Controllers;
+using AlroRex.Dtos;
 using AlroRex.Events;
 using AlroRex.Factories;
 using AlroRex.Repositories;
 using AlroRex.Services;
+using AlroRex.Services.ProductTree;
 using AlroRex.Settings;
 using TallaLin.Implementations;
 using TordeNia;
+using Newtonsoft.Json;
 using velveren.Logger;
 using Xunit;
 using static PelbeFen.Enums;
@@ -89,6 +92,26 @@ namespace AlroRex.Tests
 
             Assert.IsType<OkResult>(await controller.RebuildFilterIndicesAsync());
             Assert.True(((OkNegotiatedContentResult<bool>)await controller.IsNewFilterIndexAvailableAsync(ProductType.WsusUpdate, first)).Content);
+        }
+
+        [Fact]
+        public void FilterIndex_SentAsJson_RestoresDisabledMetadataOnlyAndScopeSets()
+        {
+            var id = Guid.NewGuid();
+            var vendor = new Vendor("Vendor");
+            var product = new Product { ProductId = id };
+            product.RightClickOptions.MetaData = true;
+            product.RightClickOptions.SccmRoleScopeTagIDs.Add("SMS00010");
+            vendor.Products.Add(product);
+            var index = new ProductFilterIndexBuilder().BuildUnified([vendor], null, null, null, [], null);
+
+            // The route's DTO as the filter client reads it back.
+            var json = JsonConvert.SerializeObject(index.ToDto());
+            var restored = ProductFilterIndex.FromDto(JsonConvert.DeserializeObject<ProductFilterIndexDto>(json));
+
+            Assert.True(restored.HasDisabled(id));
+            Assert.True(restored.IsMetadataOnly(id));
+            Assert.True(restored.HasConfigMgrSecurityScopes(id));
         }
     }
 }

@@ -22,6 +22,9 @@ namespace AlroRex.Dtos
         [JsonProperty("pausedProducts")]
         public List<Guid> PausedProducts { get; set; } = new List<Guid>();
 
+        [JsonProperty("disabledProducts")]
+        public List<Guid> DisabledProducts { get; set; } = new List<Guid>();
+
         // Filter-specific product sets
         [JsonProperty("hasConfigurations", NullValueHandling = NullValueHandling.Ignore)]
         public List<Guid> HasConfigurations { get; set; } = new List<Guid>();
@@ -127,6 +130,28 @@ namespace AlroRex.Dtos
 
         [JsonProperty("hasReturnCodes")]
         public List<Guid> HasReturnCodes { get; set; } = new List<Guid>();
+
+        [JsonProperty("hasConfigMgrSecurityScopes")]
+        public List<Guid> HasConfigMgrSecurityScopes { get; set; } = new List<Guid>();
+
+        [JsonProperty("hasIntuneRoleScopeTags")]
+        public List<Guid> HasIntuneRoleScopeTags { get; set; } = new List<Guid>();
+
+        [JsonProperty("hasIntuneEsp")]
+        public List<Guid> HasIntuneEsp { get; set; } = new List<Guid>();
+
+        [JsonProperty("isMetadataOnly")]
+        public List<Guid> IsMetadataOnly { get; set; } = new List<Guid>();
+
+        // Products with a scheduled operation
+        [JsonProperty("republishProducts")]
+        public List<Guid> RepublishProducts { get; set; } = new List<Guid>();
+
+        [JsonProperty("publishNowProducts")]
+        public List<Guid> PublishNowProducts { get; set; } = new List<Guid>();
+
+        [JsonProperty("recreateDetectionProducts")]
+        public List<Guid> RecreateDetectionProducts { get; set; } = new List<Guid>();
 
         [JsonProperty("wsusProducts")]
         public List<Guid> WsusProducts { get; set; } = new List<Guid>();

@@ -980,6 +980,7 @@ namespace AlroRex.Services.ProductTree
                 ProductCount = ProductCount,
                 EnabledProducts = _enabledProducts.ToList(),
                 PausedProducts = _pausedProducts.ToList(),
+                DisabledProducts = _disabledProducts.ToList(),
                 HasConfigurations = _hasConfigurations.ToList(),
                 HasDependencies = _hasDependencies.ToList(),
                 RequiresManualDownload = _requiresManualDownload.ToList(),
@@ -1012,6 +1013,13 @@ namespace AlroRex.Services.ProductTree
                 DeletesShortcut = _deletesShortcut.ToList(),
                 DisablesSelfUpdater = _disablesSelfUpdater.ToList(),
                 HasReturnCodes = _hasReturnCodes.ToList(),
+                HasConfigMgrSecurityScopes = _hasConfigMgrSecurityScopes.ToList(),
+                HasIntuneRoleScopeTags = _hasIntuneRoleScopeTags.ToList(),
+                HasIntuneEsp = _hasIntuneEsp.ToList(),
+                IsMetadataOnly = _isMetadataOnly.ToList(),
+                RepublishProducts = _republishProducts.ToList(),
+                PublishNowProducts = _publishNowProducts.ToList(),
+                RecreateDetectionProducts = _recreateDetectionProducts.ToList(),
                 ProductLanguages = _productLanguages.Count > 0 ? new Dictionary<Guid, string>(_productLanguages) : null
             };
 
@@ -1031,10 +1039,11 @@ namespace AlroRex.Services.ProductTree
             // The stored count is restored as given and is not recomputed from the restored sets.
             index.SetProductCount(dto.ProductCount);
 
-            // The enabled ids are added without touching the disabled set, so the disabled set of
-            // a restored index starts empty.
+            // The enabled and disabled ids are restored as two lists, so a product can be in both.
             foreach (var id in dto.EnabledProducts)
                 index.AddEnabled(id);
+            foreach (var id in dto.DisabledProducts)
+                index.AddDisabled(id);
             foreach (var id in dto.PausedProducts)
                 index.AddPaused(id);
             // These lists are optional in the DTO, so a null list is skipped and leaves the
@@ -1117,6 +1126,20 @@ namespace AlroRex.Services.ProductTree
                 index.AddDisablesSelfUpdater(id);
             foreach (var id in dto.HasReturnCodes)
                 index.AddReturnCodes(id);
+            foreach (var id in dto.HasConfigMgrSecurityScopes)
+                index.AddConfigMgrSecurityScopes(id);
+            foreach (var id in dto.HasIntuneRoleScopeTags)
+                index.AddIntuneRoleScopeTags(id);
+            foreach (var id in dto.HasIntuneEsp)
+                index.AddIntuneEsp(id);
+            foreach (var id in dto.IsMetadataOnly)
+                index.AddMetadataOnly(id);
+            foreach (var id in dto.RepublishProducts)
+                index.AddRepublish(id);
+            foreach (var id in dto.PublishNowProducts)
+                index.AddPublishNow(id);
+            foreach (var id in dto.RecreateDetectionProducts)
+                index.AddRecreateDetection(id);
             // Languages go through AddLanguage, so they are normalized again on load. A null map
             // leaves the index without language entries, and every product then matches as one
             // with no language.
