@@ -89,6 +89,9 @@ namespace AlroRex.Tests
             Assert.IsType<OkResult>(await controller.RebuildFilterIndicesAsync());
             var first = packages.GetProductFilterIndex(ProductType.WsusUpdate).Id;
             Assert.False(((OkNegotiatedContentResult<bool>)await controller.IsNewFilterIndexAvailableAsync(ProductType.WsusUpdate, first)).Content);
+            // An index restored from the route's DTO asks with the same id.
+            var restored = ProductFilterIndex.FromDto(((OkNegotiatedContentResult<ProductFilterIndexDto>)await controller.GetProductFilterIndexAsync(ProductType.WsusUpdate)).Content);
+            Assert.False(((OkNegotiatedContentResult<bool>)await controller.IsNewFilterIndexAvailableAsync(ProductType.WsusUpdate, restored.Id)).Content);
 
             Assert.IsType<OkResult>(await controller.RebuildFilterIndicesAsync());
             Assert.True(((OkNegotiatedContentResult<bool>)await controller.IsNewFilterIndexAvailableAsync(ProductType.WsusUpdate, first)).Content);

@@ -1147,7 +1147,8 @@ namespace AlroRex.Services.ProductTree
                 foreach (var kvp in dto.ProductLanguages)
                     index.AddLanguage(kvp.Key, kvp.Value);
 
-            // The restored index gets a new default Id, because the DTO's id is not applied here.
+            // The restored index keeps the DTO's id, which newfilteravailable compares.
+            index.SetId(dto.ProductFilterIndexId);
             return index;
         }
     }
