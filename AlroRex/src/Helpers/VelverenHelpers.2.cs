@@ -199,7 +199,7 @@ namespace AlroRex.Helpers
                 misconfigurationString += "\r\n\r\n" + "• " + item.Text + " [" + item.Tab.ToString().Replace("_", " ") + "]";
             }
 
-            return messageDialogService.Show(misconfigurationString, "Please, review your settings…", Enums.MessageDialogButton.OK);
+            return messageDialogService.Show(misconfigurationString, "Please, review your settings…", Enums.MessageDialogButton.OKCancel);
         }
     }
 }
