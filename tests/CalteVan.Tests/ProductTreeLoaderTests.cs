@@ -1,7 +1,10 @@
 using System;
 using System.Collections.Generic;
+using System.Collections.ObjectModel;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Threading;
 using System.Threading.Tasks;
 using AlroRex.ConfigApi.Client.Interfaces;
@@ -160,6 +163,28 @@ namespace CalteVan.Tests
             {
                 try { Directory.Delete(folder, true); } catch (IOException) { }
             }
+        }
+
+        [Fact]
+        public void Saving_before_the_custom_and_external_trees_have_loaded_keeps_their_saved_selections()
+        {
+            var tab = (IntuneAppsTabViewModel)FormatterServices.GetUninitializedObject(typeof(IntuneAppsTabViewModel));
+            // No tree of the tab has loaded yet.
+            typeof(ProductTreeTabViewModelBase).GetField("_productTreeViewModels", BindingFlags.Instance | BindingFlags.NonPublic)
+                .SetValue(tab, new ObservableCollection<ProductTreeViewModel>());
+            var tenant = new Tenant
+            {
+                EnabledCustomApplications = new List<SearchPattern> { new SearchPattern(ProductA, VendorId) },
+                EnabledWinGetApplications = new List<SearchPattern> { new SearchPattern(ProductB, VendorId) }
+            };
+            tenant.DefaultRightClickOptionsForCustomIntuneApps["Acme"] = new RightClickOptions();
+
+            foreach (string save in new[] { "SaveCustomProducts", "SaveWinGetProducts" })
+                typeof(IntuneAppsTabViewModel).GetMethod(save, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(tab, new object[] { tenant });
+
+            Assert.Equal(new Guid?[] { ProductA }, tenant.EnabledCustomApplications.Select(p => p.ProductId));
+            Assert.Equal(new Guid?[] { ProductB }, tenant.EnabledWinGetApplications.Select(p => p.ProductId));
+            Assert.True(tenant.DefaultRightClickOptionsForCustomIntuneApps.ContainsKey("Acme"));
         }
     }
 }

@@ -518,16 +518,16 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                // Clear existing custom products to ensure we have an up-to-date list
-                settingsTenant.EnabledCustomApplications.Clear();
-
-                // Get custom products from CustomTree (if it exists and is loaded)
+                // Get custom products from CustomTree (if it exists and is loaded). A tree that is
+                // not loaded yet leaves the saved custom products and their defaults as they were.
                 if (CustomTree?.BindingViewModel == null)
                 {
-                    _uiLogger?.LogDebug("CustomTree is null or not loaded, no custom products to save");
-                    settingsTenant.DefaultRightClickOptionsForCustomIntuneApps.Clear();
+                    _uiLogger?.LogDebug("CustomTree is null or not loaded, saved custom products are kept");
                     return;
                 }
+
+                // Clear existing custom products to ensure we have an up-to-date list
+                settingsTenant.EnabledCustomApplications.Clear();
 
                 // Get custom vendors and products from CustomTree
                 var allVendors = CustomTree.BindingViewModel.AllVendors?.Vendors;
@@ -613,17 +613,17 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                // Clear existing WinGet products to ensure we have an up-to-date list
-                settingsTenant.EnabledWinGetApplications.Clear();
-
                 // Get WinGet products from WinGetTree (if it exists and is loaded)
                 if (WinGetTree?.BindingViewModel == null)
                 {
-                    _uiLogger?.LogDebug("WinGetTree is null or not loaded, no WinGet products to save");
-                    // Unlike the empty-vendors branch below, this branch leaves the WinGet
-                    // right-click option defaults as they were.
+                    _uiLogger?.LogDebug("WinGetTree is null or not loaded, saved WinGet products are kept");
+                    // Unlike the empty-vendors branch below, this branch leaves the saved WinGet
+                    // products and right-click option defaults as they were.
                     return;
                 }
+
+                // Clear existing WinGet products to ensure we have an up-to-date list
+                settingsTenant.EnabledWinGetApplications.Clear();
 
                 // Get WinGet vendors and products from WinGetTree
                 var allVendors = WinGetTree.BindingViewModel.AllVendors?.Vendors;
