@@ -15,6 +15,7 @@ using AlroRex.Repositories;
 using AlroRex.Repositories.Interfaces;
 using AlroRex.Services;
 using AlroRex.Services.Interfaces;
+using AlroRex.Settings;
 using CalteVan.ViewModel.ProductTree;
 using CalteVan.ViewModel.Settings.Tabs;
 using CalteVan.ViewModel.Settings.Tabs.DataLoaders;
@@ -168,23 +169,44 @@ namespace CalteVan.Tests
         [Fact]
         public void Saving_before_the_custom_and_external_trees_have_loaded_keeps_their_saved_selections()
         {
-            var tab = (IntuneAppsTabViewModel)FormatterServices.GetUninitializedObject(typeof(IntuneAppsTabViewModel));
-            // No tree of the tab has loaded yet.
-            typeof(ProductTreeTabViewModelBase).GetField("_productTreeViewModels", BindingFlags.Instance | BindingFlags.NonPublic)
-                .SetValue(tab, new ObservableCollection<ProductTreeViewModel>());
+            void SaveWithNoTreeLoaded(Type tabType, object saved)
+            {
+                object tab = FormatterServices.GetUninitializedObject(tabType);
+                typeof(ProductTreeTabViewModelBase).GetField("_productTreeViewModels", BindingFlags.Instance | BindingFlags.NonPublic)
+                    .SetValue(tab, new ObservableCollection<ProductTreeViewModel>());
+                foreach (string save in new[] { "SaveCustomProducts", "SaveWinGetProducts" })
+                    tabType.GetMethod(save, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(tab, new[] { saved });
+            }
+            List<SearchPattern> Selection(Guid productId) => new List<SearchPattern> { new SearchPattern(productId, VendorId) };
+            IEnumerable<Guid?> Ids(List<SearchPattern> selection) => selection.Select(p => p.ProductId);
+
             var tenant = new Tenant
             {
-                EnabledCustomApplications = new List<SearchPattern> { new SearchPattern(ProductA, VendorId) },
-                EnabledWinGetApplications = new List<SearchPattern> { new SearchPattern(ProductB, VendorId) }
+                EnabledCustomApplications = Selection(ProductA),
+                EnabledWinGetApplications = Selection(ProductB),
+                EnabledCustomUpdates = Selection(ProductA),
+                EnabledWinGetUpdates = Selection(ProductB)
             };
             tenant.DefaultRightClickOptionsForCustomIntuneApps["Acme"] = new RightClickOptions();
+            tenant.DefaultRightClickOptionsForCustomIntuneUpdates["Acme"] = new RightClickOptions();
+            var settings = new CoreSettings();
+            settings.CustomInstallableApplications.Add(new SearchPattern(ProductA, VendorId));
+            settings.WinGetInstallableApplications.Add(new SearchPattern(ProductB, VendorId));
+            settings.DefaultRightClickOptionsForCustomSccm["Acme"] = new RightClickOptions();
 
-            foreach (string save in new[] { "SaveCustomProducts", "SaveWinGetProducts" })
-                typeof(IntuneAppsTabViewModel).GetMethod(save, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(tab, new object[] { tenant });
+            SaveWithNoTreeLoaded(typeof(IntuneAppsTabViewModel), tenant);
+            SaveWithNoTreeLoaded(typeof(IntuneUpdatesTabViewModel), tenant);
+            SaveWithNoTreeLoaded(typeof(ConfigMgrAppsTabViewModel), settings);
 
-            Assert.Equal(new Guid?[] { ProductA }, tenant.EnabledCustomApplications.Select(p => p.ProductId));
-            Assert.Equal(new Guid?[] { ProductB }, tenant.EnabledWinGetApplications.Select(p => p.ProductId));
+            Assert.Equal(new Guid?[] { ProductA }, Ids(tenant.EnabledCustomApplications));
+            Assert.Equal(new Guid?[] { ProductB }, Ids(tenant.EnabledWinGetApplications));
             Assert.True(tenant.DefaultRightClickOptionsForCustomIntuneApps.ContainsKey("Acme"));
+            Assert.Equal(new Guid?[] { ProductA }, Ids(tenant.EnabledCustomUpdates));
+            Assert.Equal(new Guid?[] { ProductB }, Ids(tenant.EnabledWinGetUpdates));
+            Assert.True(tenant.DefaultRightClickOptionsForCustomIntuneUpdates.ContainsKey("Acme"));
+            Assert.Equal(new Guid?[] { ProductA }, Ids(settings.CustomInstallableApplications));
+            Assert.Equal(new Guid?[] { ProductB }, Ids(settings.WinGetInstallableApplications));
+            Assert.True(settings.DefaultRightClickOptionsForCustomSccm.ContainsKey("Acme"));
         }
     }
 }

@@ -472,19 +472,17 @@ namespace CalteVan.ViewModel.Settings.Tabs {
         /// </summary>
         private void SaveCustomProducts(CoreSettings settings) {
             try {
-                // The collection is cleared before any early return. A missing tree or missing
-                // vendors therefore saves an empty custom selection.
-                settings.CustomInstallableApplications.Clear();
-
                 ProductTreeViewModel customTreeVm = CustomTree;
-                // The tree is checked before its vendors, so an unbound tree and an empty tree
-                // both end with cleared custom defaults.
+                // A tree that is not loaded yet leaves the saved custom selection and its defaults
+                // as they were.
                 if (customTreeVm?.BindingViewModel == null) {
-                    this._uiLogger?.LogDebug("CustomTree binding ViewModel is null, no custom products to save");
-                    // No custom products - clear the custom catalog defaults
-                    settings.DefaultRightClickOptionsForCustomSccm.Clear();
+                    this._uiLogger?.LogDebug("CustomTree binding ViewModel is null, saved custom products are kept");
                     return;
                 }
+
+                // The collection is cleared before the vendor check, so a loaded tree with no
+                // vendors saves an empty custom selection.
+                settings.CustomInstallableApplications.Clear();
 
                 var vendors = customTreeVm.BindingViewModel.AllVendors?.Vendors;
                 // A null or empty vendor list is treated the same way.
@@ -553,17 +551,17 @@ namespace CalteVan.ViewModel.Settings.Tabs {
         /// </summary>
         private void SaveWinGetProducts(CoreSettings settings) {
             try {
-                // The collection is cleared up front, so an unavailable WinGet tree results in an
-                // empty WinGet selection.
-                settings.WinGetInstallableApplications.Clear();
-
                 ProductTreeViewModel winGetTreeVm = WinGetTree;
                 if (winGetTreeVm?.BindingViewModel == null) {
-                    this._uiLogger?.LogDebug("WinGetTree binding ViewModel is null, no WinGet products to save");
-                    // Unlike the no-vendor case below, the WinGet defaults are left as they are
-                    // when the tree is not bound.
+                    this._uiLogger?.LogDebug("WinGetTree binding ViewModel is null, saved WinGet products are kept");
+                    // Unlike the no-vendor case below, the saved WinGet selection and defaults are
+                    // left as they are when the tree is not bound.
                     return;
                 }
+
+                // The collection is cleared before the vendor check, so a loaded tree with no
+                // vendors results in an empty WinGet selection.
+                settings.WinGetInstallableApplications.Clear();
 
                 var vendors = winGetTreeVm.BindingViewModel.AllVendors?.Vendors;
                 if (vendors == null || !vendors.Any()) {

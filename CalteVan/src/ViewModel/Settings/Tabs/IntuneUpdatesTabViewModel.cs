@@ -499,17 +499,17 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                // The stored custom list is emptied before any checks. If the custom tree has no
-                // data, the saved custom selection ends up empty, together with its default
-                // right-click options.
-                settingsTenant.EnabledCustomUpdates.Clear();
-
+                // A custom tree that is not loaded yet leaves the saved custom selection and its
+                // default right-click options as they were.
                 if (CustomTree?.BindingViewModel == null)
                 {
-                    _uiLogger?.LogDebug("CustomTree is null or not loaded, no custom products to save");
-                    settingsTenant.DefaultRightClickOptionsForCustomIntuneUpdates.Clear();
+                    _uiLogger?.LogDebug("CustomTree is null or not loaded, saved custom products are kept");
                     return;
                 }
+
+                // A loaded tree with no vendors empties the saved custom selection, together with
+                // its default right-click options.
+                settingsTenant.EnabledCustomUpdates.Clear();
 
                 var vendors = CustomTree.BindingViewModel.AllVendors?.Vendors;
                 if (vendors == null || !vendors.Any())
@@ -587,15 +587,15 @@ namespace CalteVan.ViewModel.Settings.Tabs
         {
             try
             {
-                // Unlike the custom save, the branch below for a tree that is not loaded keeps the
-                // WinGet default right-click options and only empties the enabled list.
-                settingsTenant.EnabledWinGetUpdates.Clear();
-
+                // A WinGet tree that is not loaded yet leaves the saved WinGet selection and its
+                // default right-click options as they were.
                 if (WinGetTree?.BindingViewModel == null)
                 {
-                    _uiLogger?.LogDebug("WinGetTree is null or not loaded, no WinGet products to save");
+                    _uiLogger?.LogDebug("WinGetTree is null or not loaded, saved WinGet products are kept");
                     return;
                 }
+
+                settingsTenant.EnabledWinGetUpdates.Clear();
 
                 var vendors = WinGetTree.BindingViewModel.AllVendors?.Vendors;
                 if (vendors == null || !vendors.Any())
