@@ -76,6 +76,12 @@ namespace CalteVan.UIResources
             DependencyProperty.RegisterAttached("ColumnsHandler", typeof(NotifyCollectionChangedEventHandler), typeof(DataGridColumnWidthBehavior));
 
         /// <summary>
+        /// Set on a column the user resized by hand, so the viewport fill keeps its width.
+        /// </summary>
+        private static readonly DependencyProperty ManuallyResizedProperty =
+            DependencyProperty.RegisterAttached("ManuallyResized", typeof(bool), typeof(DataGridColumnWidthBehavior), new PropertyMetadata(false));
+
+        /// <summary>
         /// Gets the EnableSmartResizing value.
         /// </summary>
         public static bool GetEnableSmartResizing(DependencyObject obj)
@@ -164,6 +170,7 @@ namespace CalteVan.UIResources
                 {
                     UnsubscribeFromColumnVisibilityChanged(dataGrid, column);
                     UnsubscribeFromColumnWidthChanged(dataGrid, column);
+                    column.ClearValue(ManuallyResizedProperty);
                 }
 
                 // Clean up
@@ -300,6 +307,10 @@ namespace CalteVan.UIResources
                 // Remember the manual width first, so the fill pass below leaves it alone and
                 // any later toggle/reload keeps it.
                 originalWidths[changedColumn] = new DataGridLength(pinned);
+                // A drag leaves a pixel width; an Auto column that reports its measured size is not
+                // pinned.
+                if (changedColumn.Width.IsAbsolute)
+                    changedColumn.SetValue(ManuallyResizedProperty, true);
 
                 // The resized column is excluded so the fill pass cannot change the width it was
                 // just dragged to.
@@ -485,6 +496,7 @@ namespace CalteVan.UIResources
 
         /// <summary>
         /// Adjusts column widths so the visible fixed-width columns together fill the viewport.
+        /// Columns resized by hand keep their width; the others are scaled to fill the rest.
         /// </summary>
         private static void AdjustColumnWidths(DataGrid dataGrid)
         {
@@ -522,7 +534,9 @@ namespace CalteVan.UIResources
 
             try
             {
-                ScaleColumnsToFill(visibleColumns, availableWidth, originalWidths);
+                var pinnedColumns = visibleColumns.Where(c => (bool)c.GetValue(ManuallyResizedProperty)).ToList();
+                double pinnedWidth = pinnedColumns.Sum(c => c.Width.IsAbsolute ? c.Width.Value : AssumedWidthOf(c, originalWidths));
+                ScaleColumnsToFill(visibleColumns.Except(pinnedColumns).ToList(), availableWidth - pinnedWidth, originalWidths);
             }
             finally
             {
