@@ -184,6 +184,26 @@ Public Class ConfigMgrAppManagerTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The logon requirement reaches the published deployment type as RequiresLogOn: Nothing when the install runs
+    ''' whether or not a user is logged on, after the install context is corrected.
+    ''' </summary>
+    <Fact>
+    Public Sub LogonRequirementReachesTheDeploymentType()
+        Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
+        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
+        Dim service = OpenService()
+        Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc", .LogonRequirement = PelbeFen.Enums.LogonRequirement.OnlyLoggedOn}
+        app.PackageID = service.PublishSMSApplication(app)
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Dim requiresLogOn = Function() CType(CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Cast(Of IResultObject)().Single()("Application").ObjectArrayValue(0), Microsoft.ConfigurationManagement.ApplicationManagement.Application).DeploymentTypes.Single().Installer, Microsoft.ConfigurationManagement.ApplicationManagement.ScriptInstaller).RequiresLogOn
+
+        app.LogonRequirement = PelbeFen.Enums.LogonRequirement.LoggedOnOrOff
+        service.UpdateInstallContext(app)
+        Assert.Null(requiresLogOn())
+    End Sub
+
     ''' <summary>Categories created through the program's own call are listed by name in the category selector.</summary>
     <Fact>
     Public Sub CategorySelectorFromTheFactoryKeepsTheCheckedCategories()

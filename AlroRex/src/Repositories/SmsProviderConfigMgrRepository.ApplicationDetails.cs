@@ -281,12 +281,12 @@ namespace AlroRex.Repositories
 
             switch (logonRequirement)
             {
-                // LoggedOnOrOff gives true, OnlyLoggedOn gives null, NoUserLoggedOn gives false.
+                // LoggedOnOrOff gives null, OnlyLoggedOn gives true, NoUserLoggedOn gives false.
                 case Enums.LogonRequirement.LoggedOnOrOff:
-                    requiresUserLogon = true;
+                    requiresUserLogon = null;
                     break;
                 case Enums.LogonRequirement.OnlyLoggedOn:
-                    requiresUserLogon = null;
+                    requiresUserLogon = true;
                     break;
                 case Enums.LogonRequirement.NoUserLoggedOn:
                     requiresUserLogon = false;
