@@ -185,8 +185,8 @@ Public Class ConfigMgrAppManagerTests
     End Sub
 
     ''' <summary>
-    ''' The logon requirement reaches the published deployment type as RequiresLogOn: Nothing when the install runs
-    ''' whether or not a user is logged on, after the install context is corrected.
+    ''' The logon requirement reaches the published deployment type as RequiresLogOn: True when the install runs only
+    ''' when a user is logged on, and Nothing whether or not one is, after the install context is corrected.
     ''' </summary>
     <Fact>
     Public Sub LogonRequirementReachesTheDeploymentType()
@@ -198,6 +198,7 @@ Public Class ConfigMgrAppManagerTests
         Dim site As New WqlConnectionManager()
         site.Connect(_server)
         Dim requiresLogOn = Function() CType(CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Cast(Of IResultObject)().Single()("Application").ObjectArrayValue(0), Microsoft.ConfigurationManagement.ApplicationManagement.Application).DeploymentTypes.Single().Installer, Microsoft.ConfigurationManagement.ApplicationManagement.ScriptInstaller).RequiresLogOn
+        Assert.True(requiresLogOn())
 
         app.LogonRequirement = PelbeFen.Enums.LogonRequirement.LoggedOnOrOff
         service.UpdateInstallContext(app)

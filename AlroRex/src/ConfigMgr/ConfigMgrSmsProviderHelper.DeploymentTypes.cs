@@ -59,8 +59,8 @@ namespace AlroRex.ConfigMgr
             }
         }
         /// <summary>
-        /// Maps the logon requirement to RequiresLogOn: NoUserLoggedOn gives true,
-        /// OnlyLoggedOn gives false, and LoggedOnOrOff gives null. Any other
+        /// Maps the logon requirement to RequiresLogOn: NoUserLoggedOn gives false,
+        /// OnlyLoggedOn gives true, and LoggedOnOrOff gives null. Any other
         /// value also returns null.
         /// </summary>
         public bool? GetLogonRequirement(Enums.LogonRequirement logonRequirement)
@@ -70,13 +70,13 @@ namespace AlroRex.ConfigMgr
             switch (logonRequirement)
             {
                 case Enums.LogonRequirement.NoUserLoggedOn:
-                    requiresLogon = true;
+                    requiresLogon = false;
                     break;
                 case Enums.LogonRequirement.LoggedOnOrOff:
                     requiresLogon = null;
                     break;
                 case Enums.LogonRequirement.OnlyLoggedOn:
-                    requiresLogon = false;
+                    requiresLogon = true;
                     break;
             }
 
