@@ -260,6 +260,17 @@ Public Class ConfigMgrAppManagerTests
         Assert.Equal({"Applications Archive"}, rootFolders.Select(Function(r) r("Name").StringValue))
     End Sub
 
+    ''' <summary>A folder that can't be found or created, here with no SMS Provider set, fails instead of answering the root's 0.</summary>
+    <Fact>
+    Public Sub FolderThatCannotBeCreatedIsNotTakenForTheRoot()
+        Dim settings = OpenSettings()
+        Dim stored = settings.GetCoreSettings()
+        stored.SmsProviderName = String.Empty
+        settings.SaveCoreSettings(stored)
+        Dim repository As New SmsProviderConfigMgrRepository(settings, New EventAggregator(), _loggers)
+        Assert.ThrowsAny(Of Exception)(Function() repository.CreateNewFolder("Applications\Vendor").Result)
+    End Sub
+
     ''' <summary>
     ''' The SMS Provider connection imports the role embedded in the settings program; the site then holds it, and a
     ''' second import asks before overwriting it and, declined, imports nothing.

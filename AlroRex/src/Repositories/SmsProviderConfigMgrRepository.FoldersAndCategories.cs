@@ -174,10 +174,10 @@ namespace AlroRex.Repositories
                     // Missing segments are created, so this lookup can write to the server.
                     // Example: "Applications\Vendor\Tools" is stripped to "\Vendor\Tools", which
                     // gives ["Vendor", "Tools"]. An empty path, or "Applications" alone, returns
-                    // 0. A failed segment gives 0, and then 0 is returned without resolving the
-                    // rest of the path.
+                    // 0. A failed segment gives 0, and then the lookup throws without resolving
+                    // the rest of the path, so a failure is not taken for the root.
                     consoleFolderID = GetConsoleFolderId(folderName, consoleFolderID);
-                    if (consoleFolderID == 0) return 0;
+                    if (consoleFolderID == 0) throw new InvalidOperationException("The console folder " + folderName + " could not be found or created.");
                 }
 
                 return consoleFolderID;
@@ -185,9 +185,8 @@ namespace AlroRex.Repositories
             catch (Exception ex)
             {
                 _logger.LogException("while getting folderId for " + folderPath, ex);
+                throw;
             }
-
-            return 0;
         }
 
         /// <summary>
