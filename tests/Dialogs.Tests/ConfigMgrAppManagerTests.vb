@@ -6,6 +6,7 @@ Imports AlroRex.Factories
 Imports AlroRex.Repositories
 Imports AlroRex.Services
 Imports AlroRex.Settings
+Imports AppModel = Microsoft.ConfigurationManagement.ApplicationManagement
 Imports Microsoft.ConfigurationManagement.ManagementProvider
 Imports Microsoft.ConfigurationManagement.ManagementProvider.WqlQueryEngine
 Imports Microsoft.Extensions.DependencyInjection
@@ -195,15 +196,49 @@ Public Class ConfigMgrAppManagerTests
         Dim service = OpenService()
         Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc", .LogonRequirement = PelbeFen.Enums.LogonRequirement.OnlyLoggedOn}
         app.PackageID = service.PublishSMSApplication(app)
-        Dim site As New WqlConnectionManager()
-        site.Connect(_server)
-        Dim requiresLogOn = Function() CType(CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Cast(Of IResultObject)().Single()("Application").ObjectArrayValue(0), Microsoft.ConfigurationManagement.ApplicationManagement.Application).DeploymentTypes.Single().Installer, Microsoft.ConfigurationManagement.ApplicationManagement.ScriptInstaller).RequiresLogOn
+        Dim requiresLogOn = Function() CType(StoredApplication().DeploymentTypes.Single().Installer, AppModel.ScriptInstaller).RequiresLogOn
         Assert.True(requiresLogOn())
 
         app.LogonRequirement = PelbeFen.Enums.LogonRequirement.LoggedOnOrOff
         service.UpdateInstallContext(app)
         Assert.Null(requiresLogOn())
     End Sub
+
+    ''' <summary>
+    ''' A detection script update saves the new script on the application's script deployment type beside a deployment
+    ''' type of another kind, which it passes over.
+    ''' </summary>
+    <Fact>
+    Public Sub DetectionScriptIsSavedBesideADeploymentTypeOfAnotherKind()
+        Dim content = Directory.CreateDirectory(Path.Combine(_dir, "Content")).FullName
+        File.WriteAllText(Path.Combine(content, "setup.msi"), "msi")
+        Dim service = OpenService()
+        Dim app As New TordeNia.ConfigMgr.SmsApplication("Foo Editor 7.1", "Foo Editor%", content) With {.Manufacturer = "Foo Inc", .PowerShellDetectionScript = "Test-Path C:\Foo\7.1"}
+        app.PackageID = service.PublishSMSApplication(app)
+        Dim stored = StoredApplication()
+        stored.DeploymentTypes.Add(New AppModel.DeploymentType(New VirtualAppInstaller(), "AppV5X", "AppV5X"))
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Dim instance = site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Cast(Of IResultObject)().Single()
+        instance("Application").ObjectArrayValue = {stored}
+        instance.Put()
+
+        app.PowerShellDetectionScript = "Test-Path C:\Foo\7.2"
+        service.UpdateDetectionMethod(app)
+        Assert.Equal("Test-Path C:\Foo\7.2", CType(StoredApplication().DeploymentTypes(0).Installer, AppModel.ScriptInstaller).DetectionScript.Text)
+    End Sub
+
+    ''' <summary>An installer that is not a script installer, as a virtual application's is.</summary>
+    Private Class VirtualAppInstaller
+        Inherits AppModel.Installer
+    End Class
+
+    ''' <summary>The application that the site holds.</summary>
+    Private Function StoredApplication() As AppModel.Application
+        Dim site As New WqlConnectionManager()
+        site.Connect(_server)
+        Return CType(site.QueryProcessor.ExecuteQuery("SELECT * FROM SMS_Application").Cast(Of IResultObject)().Single()("Application").ObjectArrayValue(0), AppModel.Application)
+    End Function
 
     ''' <summary>Categories created through the program's own call are listed by name in the category selector.</summary>
     <Fact>

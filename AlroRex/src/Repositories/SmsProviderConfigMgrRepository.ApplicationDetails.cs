@@ -100,8 +100,10 @@ namespace AlroRex.Repositories
 
             foreach (var dep in app.DeploymentTypes)
             {
-                // The detection script is replaced on every deployment type of the application.
+                // The detection script is replaced on every script deployment type of the
+                // application; a deployment type of another kind has none and is passed over.
                 var scriptInstaller = dep.Installer as ScriptInstaller;
+                if (scriptInstaller == null) continue;
 
                 scriptInstaller.DetectionScript = new Script()
                 {
