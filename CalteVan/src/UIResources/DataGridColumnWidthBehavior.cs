@@ -535,7 +535,7 @@ namespace CalteVan.UIResources
             try
             {
                 var pinnedColumns = visibleColumns.Where(c => (bool)c.GetValue(ManuallyResizedProperty)).ToList();
-                double pinnedWidth = pinnedColumns.Sum(c => c.Width.IsAbsolute ? c.Width.Value : AssumedWidthOf(c, originalWidths));
+                double pinnedWidth = pinnedColumns.Sum(c => AssumedWidthOf(c, originalWidths));
                 ScaleColumnsToFill(visibleColumns.Except(pinnedColumns).ToList(), availableWidth - pinnedWidth, originalWidths);
             }
             finally
