@@ -135,9 +135,9 @@ namespace AlroRex.Repositories
                     Thread.Sleep(1000);
                 }
 
-                // Stopped means the component stayed down after the stop request, so it is not
-                // started and the method reports failure.
-                if (!isStopped)
+                // Only a component that reached Stopped is started again; any other state
+                // reports failure.
+                if (isStopped)
                 {
                     int startResult = StartComponent(smsComponent);
                     // If the first wait used up the full time, the start is still sent but its
@@ -146,6 +146,7 @@ namespace AlroRex.Repositories
                     {
                         totalWaitTimeSec = 0;
                         hasState = true;
+                        isStopped = false;
 
                         // Same polling, now while the state is Starting or Loading; reaching
                         // Stopped here also ends the loop and counts as success if within the time
