@@ -56,6 +56,14 @@ namespace AlroRex.Tests
         }
 
         [Fact]
+        public void A_clone_keeps_the_sources_passwords_and_not_their_ciphertext()
+        {
+            var source = new CoreSettings(PathOf("Settings.xml"), _crypto) { SmtpPassword = "smtp-secret" };
+
+            Assert.Equal("smtp-secret", CoreSettingsMerge.Clone(source).SmtpPassword);
+        }
+
+        [Fact]
         public void Missing_file_gets_defaults_written_but_strict_load_throws_and_writes_nothing()
         {
             var strictPath = PathOf("strict.xml");

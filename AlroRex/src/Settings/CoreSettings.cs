@@ -127,6 +127,8 @@ namespace AlroRex.Settings
             _cryptoProvider = cryptoProvider;
         }
 
+        internal ISettingsCryptoProvider CryptoProvider => _cryptoProvider;
+
         public string SettingsPath { get; set; } = string.Empty;
 
         /// <summary>

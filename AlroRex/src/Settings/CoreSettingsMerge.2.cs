@@ -28,9 +28,9 @@ namespace AlroRex.Settings
             {
                 settings.SaveToStream(stream);
                 stream.Position = 0;
-                // The copy is read back with no crypto provider, so secrets are taken from the
-                // stream as SaveToStream wrote them.
-                return new CoreSettings(stream, (ISettingsCryptoProvider)null);
+                // The copy is read back with the source's crypto provider, so secrets decrypt to
+                // what the source holds.
+                return new CoreSettings(stream, settings.CryptoProvider);
             }
         }
 

@@ -21,7 +21,7 @@ namespace AlroRex.Settings
 				// Rewind so the constructor reads from the start rather than the end of what was
 				// written.
 				stream.Position = 0;
-				return new CoreSettings(stream);
+				return new CoreSettings(stream, settings.CryptoProvider);
 			}
 		}
 
