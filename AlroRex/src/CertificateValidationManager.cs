@@ -152,7 +152,7 @@ namespace AlroRex
         public override bool ValidateServerCertificate(object request, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors)
         {
             // Waits while pinning is being toggled, so it cannot run during the unpinned window.
-            _resetEvent.Wait();
+            WaitForCertPinningToggle();
 
             if (request == null)
             {

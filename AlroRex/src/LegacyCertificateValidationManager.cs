@@ -49,7 +49,7 @@ namespace AlroRex
             X509Chain chain,
             SslPolicyErrors sslPolicyErrors)
         {
-            _resetEvent.Wait();
+            WaitForCertPinningToggle();
 
             if (request == null)
             {

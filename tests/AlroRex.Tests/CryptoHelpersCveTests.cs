@@ -1,12 +1,20 @@
 using System;
 using System.IO;
+using System.Net;
+using System.Net.Security;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using AlroRex.CVE;
 using AlroRex.Certificate;
+using AlroRex.Factories;
 using AlroRex.Helpers;
+using AlroRex.Repositories;
+using AlroRex.Services.Interfaces;
 using TordeNia.CVE;
 using TordeNia.Dtos;
+using TordeNia.Telemetry;
+using velveren.Logger;
 using Xunit;
 using static PelbeFen.Enums;
 
@@ -101,6 +109,44 @@ namespace AlroRex.Tests
 
             var weak = CertManager.CreateSelfSignedCertificate("RallaTix Test Signing", "test", 1, 1024);
             Assert.Equal(CertManager.CertVerificationFailedReasons.Weak_Private_Key, CertManager.CheckCertificateValidity(weak));
+        }
+
+        /// <summary>Sends usage the way the framework does over TLS: its handshake asks the process's certificate callback.</summary>
+        private sealed class TlsUsageSend : IUsageService
+        {
+            public bool Sent { get; private set; }
+
+            public Task<TelemetrySendOutcome> SendHeartbeatAsync(DateTime heartbeat) => throw new NotSupportedException();
+
+            public Task<bool> SendUsageAsync(PublisherUsage publisherUsage) => Task.FromResult(true);
+
+            public Task SendUsageDetailsAsync(PublisherUsage publisherUsage)
+            {
+                var callback = ServicePointManager.ServerCertificateValidationCallback;
+                Sent = Task.Run(() => callback == null || callback(WebRequest.CreateHttp("https://usage.example/"), null, null, SslPolicyErrors.None)).Wait(TimeSpan.FromSeconds(5));
+                return Task.CompletedTask;
+            }
+        }
+
+        [Fact]
+        public void A_pinning_failure_is_reported_past_the_pinning_that_failed()
+        {
+            string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AlroRexPinning_" + Guid.NewGuid().ToString("N"))).FullName;
+            var usage = new TlsUsageSend();
+            var validator = new LegacyCertificateValidationManager(new TallaLin.Implementations.Registry(@"SOFTWARE\AlroRexTests"), null,
+                new XmlCoreSettingsRepository(Path.Combine(folder, "Settings.xml"), "test-private-key", "test-salt-value", "0123456789abcdef"),
+                new ProxyFactory(null, null), null, usage, new VelverenLogger("pinning", () => new VelverenLoggerConfiguration()));
+            validator.ConfigureCertPinning();
+            try
+            {
+                Assert.False(validator.ValidateServerCertificate(WebRequest.CreateHttp("https://api.rallatix.com/"), null, null, SslPolicyErrors.RemoteCertificateChainErrors));
+                Assert.True(usage.Sent);
+            }
+            finally
+            {
+                validator.UnconfigureCertPinning();
+                Directory.Delete(folder, true);
+            }
         }
     }
 }
